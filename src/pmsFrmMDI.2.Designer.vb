@@ -1,0 +1,57 @@
+Partial Class pmsFrmMDI
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents HelpMenu As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents AboutToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolTip As System.Windows.Forms.ToolTip
+    Friend WithEvents ToolStripStatusLabel As System.Windows.Forms.ToolStripStatusLabel
+    Friend WithEvents StatusStrip As System.Windows.Forms.StatusStrip
+    Friend WithEvents MenuStrip As System.Windows.Forms.MenuStrip
+    Friend WithEvents ToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ToolStripMenuItem2 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents GSTR1ToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents GSTR2ToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents GSTR3ToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ExitToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents TextBox1 As System.Windows.Forms.TextBox
+    Friend WithEvents ToolStripStatusLabel1 As System.Windows.Forms.ToolStripStatusLabel
+    Friend WithEvents ToolStripStatusLabel2 As System.Windows.Forms.ToolStripStatusLabel
+    Friend WithEvents ToolStripStatusLabel3 As System.Windows.Forms.ToolStripStatusLabel
+    Friend WithEvents tssRegNo As System.Windows.Forms.ToolStripStatusLabel
+    Friend WithEvents ToolStripStatusLabel4 As System.Windows.Forms.ToolStripStatusLabel
+    Friend WithEvents tspInterNet As System.Windows.Forms.ToolStripStatusLabel
+    Friend WithEvents ToolStripStatusLabel5 As System.Windows.Forms.ToolStripStatusLabel
+    Friend WithEvents tssUser As System.Windows.Forms.ToolStripStatusLabel
+    Friend WithEvents ToolStripStatusLabel6 As System.Windows.Forms.ToolStripStatusLabel
+    Friend WithEvents tspDatabase As System.Windows.Forms.ToolStripStatusLabel
+    Friend WithEvents ToolStripMenuItem6 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents GSTParametersToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents GSTR1ToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents GSTR2ToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents GSTR4ToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents GSTR9ToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents GSTReportToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents OUTWardReportToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents HSNSummaryToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents HSNBillCopyDateWiseToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents INWardReportToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents HSNSummaryToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents HSNBillCopyDateWiseToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents TaxStructureListToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents HSNWiseTaxListWithTaxPlanToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ReverseChargeReportToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents AdvanceReceiptReportToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents AdvancePaymentReportToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents INTERINTRASTATEINOUTReportToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents GSTInputOutputReportToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents WindowReportToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents GSTLedgerToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents DataValidationForUpdateToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents GSTRReportsToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents WindowReportsToolStripvr1_7 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents CrystalReportToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents GenerateExcelForEWayBillToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents InvoiceTypeWiseReportsToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents InvoiceTypeWiseReportsToolStripMenuItem1 As ToolStripMenuItem
+    Friend WithEvents GSTRDataPreparationToolStripMenuItem1 As ToolStripMenuItem
+End Class
