@@ -54,4 +54,17 @@ Partial Class pmsFrmMDI
     Friend WithEvents InvoiceTypeWiseReportsToolStripMenuItem As ToolStripMenuItem
     Friend WithEvents InvoiceTypeWiseReportsToolStripMenuItem1 As ToolStripMenuItem
     Friend WithEvents GSTRDataPreparationToolStripMenuItem1 As ToolStripMenuItem
+    Friend WithEvents EWBPREPARATIONTOOLToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents CEWBPREPARATIONTOOLToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents MASTERPREPAToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents GenerateExcelForOfflineUtilityVr19LatestToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents GenerateExcelForOfflineUtilityVr19LatestToolStripMenuItemFast As ToolStripMenuItem
+    Friend WithEvents Tsmi_GenerateExcelForOfflineUtilityVr20 As ToolStripMenuItem
+    Friend WithEvents TSMI_GenerateExcelForOfflineUtilityVr21 As ToolStripMenuItem
+    Friend WithEvents TSMI_GenerateExcelForOfflineUtilityVr22 As ToolStripMenuItem
+    Friend WithEvents EWAYBILLSYSTEM As ToolStripMenuItem
+    Friend WithEvents GSTR1ArchiveToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents GSTR2ArchiveToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents GSTR3ArchiveToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents GSTR4ArchiveToolStripMenuItem As ToolStripMenuItem
 End Class
