@@ -236,7 +236,7 @@ Friend NotInheritable Class Gstr1OpenXmlWorkbook
         End Try
     End Function
 
-    Private Shared Function FormatLikeLegacyCell(value As Object,
+    Friend Shared Function FormatLikeLegacyCell(value As Object,
                                                  valueType As Type) As String
         If value Is Nothing OrElse Convert.IsDBNull(value) Then
             Return ""

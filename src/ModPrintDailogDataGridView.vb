@@ -38,11 +38,12 @@ Partial Module ModPrintDailogDataGridView
         Dim jkOption8 As Short
 
         Dim pf1, pf5, pf2, pf7 As Integer
-        Dim PrintFormf As dorlelioFrmPrintDialogDataGridView = New dorlelioFrmPrintDialogDataGridView()
+        Dim PrintFormf As pmsFrmPrintDialogDataGridView = New pmsFrmPrintDialogDataGridView()
         PrintFormf.Label14.Text = FirstGridCurrentRowIndex
         PrintFormf.Label15.Text = FirstGridRowCount
         PrintFormf.Tag = tag
         PrintFormf.lblTitle.Text = title
+        mdlCommon.PTempFormforPrint = parantForm
 
 
         ' The dialog puts "1" in lblPrintOrClose to request printing. Any other value means it was
@@ -210,8 +211,8 @@ reprint:
                     Directory.CreateDirectory(JKspeedPFolder)
                 End If
                 Dim st As String = ""
-                ' Dot-printer output is read from OPERATION\PRINTING, while save, append and edit
-                ' use WAreaAppPath & PFile.
+                ' Dot-printer output and save (SaveReport) read OPERATION\PRINTING, while append and
+                ' edit use WAreaAppPath & PFile.
                 st = JKspeedPFolder & PFile
                 ' Without speed1.exe, a batch file types the report to the DOS prn device.
                 If System.IO.File.Exists(WAreaAppPath & "\speed1.exe") = False Then
@@ -275,7 +276,7 @@ reprint:
 
                 ' FileName is empty when the save dialog is cancelled.
                 If PntTitle <> "" Then
-                    FileCopy(WAreaAppPath & PFile, CType(PntTitle, String))
+                    PrintFormf.SaveReport(PntTitle)
                 Else
                     PFile = ""
                     Exit Function

@@ -13,6 +13,7 @@ Public Class asFrmGST
     Dim dsSale As New DataSet
     Dim dsCredit As New DataSet
     Dim dsGstr2 As New DataSet
+    Dim crDs As DataSet
     ''' <summary>
     ''' Builds the GSTR-1 sales listing. dtReturn feeds the grid and the uploader, and fills invoice
     ''' columns only on an invoice's first line. dtSaveReturn has the same columns but repeats them
@@ -1869,14 +1870,14 @@ Public Class asFrmGST
 
     ''' <summary>
     ''' This sends whatever the last Show built. Changing the combo or dates afterwards does not
-    ''' rebuild the datasets. The period sent is the start date's month as MM-yyyy.
+    ''' rebuild the datasets. The period sent is the start date's month (written as MMyyyy).
     ''' </summary>
     Private Sub btnSend_Click(sender As Object, e As EventArgs) Handles btnSend.Click
-        Dim gstFileUpload As New pmsClsGSTFileUpload
+        Dim gstFileUpload As New dorlelioClsGSTFileUpload
         If cmbGSTType.Text = "GSTR-1" Then
-            gstFileUpload.dmSaveGSTR_1_Data(txtGSTIN.Text, Format(dtp1.Value, "MM-yyyy"), txtGross.Text, dsSale, dsCredit)
+            gstFileUpload.dmSaveGSTR_1_Data(txtGSTIN.Text, dtp1.Value, txtGross.Text, dsSale, dsCredit)
         ElseIf cmbGSTType.Text = "GSTR-2" Then
-            gstFileUpload.dmSaveGSTR_2_Data(txtGSTIN.Text, Format(dtp1.Value, "MM-yyyy"), txtGross.Text, dsGstr2)
+            gstFileUpload.dmSaveGSTR_2_Data(txtGSTIN.Text, dtp1.Value, txtGross.Text, dsGstr2)
         ElseIf cmbGSTType.Text = "GSTR-3" Then
             Exit Sub
         ElseIf cmbGSTType.Text = "GSTR-8" Then

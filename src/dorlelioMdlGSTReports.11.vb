@@ -257,7 +257,7 @@ Partial Module dorlelioMdlGSTReports
         clsDtGstr1 = New DataTable
         clsDtGstr1.TableName = "SaleTable"
 
-        dorlelioLoadGrossGSTR1(cn)
+        pmsLoadGrossGSTR1(cn)
 
         MR_CreateColumnForUIN(clsDtGstr1)
 
@@ -403,7 +403,7 @@ Partial Module dorlelioMdlGSTReports
         clsDtGstr1 = New DataTable
         clsDtGstr1.TableName = "SaleTable"
 
-        dorlelioLoadGrossGSTR1(cn)
+        pmsLoadGrossGSTR1(cn)
 
         MR_CreateColumnForSTCode(clsDtGstr1)
 

@@ -132,7 +132,7 @@ Partial Module dorlelioMdlGSTReports
     ''' <summary>
     ''' Adds the party and invoice columns to dtAdv, typed as Object so any value can be stored.
     ''' </summary>
-    Private Sub MR_CreateColumnForInterIntra(ByVal dtAdv As DataTable)
+    Friend Sub MR_CreateColumnForInterIntra(ByVal dtAdv As DataTable)
         On Error Resume Next
 
         Dim dcol As New DataColumn

@@ -14,7 +14,7 @@ Partial Module dorlelioMdlGSTReports
     ''' Adding a name that already exists throws, and the error is skipped, so a second call leaves
     ''' the existing columns as they are.
     ''' </summary>
-    Private Sub MR_CreateColumnForAdvanceDetailsGSTR22_Vr1_5(ByVal dtAdv As DataTable)
+    Friend Sub MR_CreateColumnForAdvanceDetailsGSTR22_Vr1_5(ByVal dtAdv As DataTable)
         On Error Resume Next
         dtAdv.Columns.Add(New DataColumn("Summary For B2CL(5)", GetType(Object)))
         dtAdv.Columns.Add(New DataColumn("A1", GetType(Object)))
@@ -31,7 +31,7 @@ Partial Module dorlelioMdlGSTReports
     ''' This sub writes items 0 to 9, so the table needs the ten columns from the sub above. Without
     ''' them, each write fails and is skipped silently.
     ''' </summary>
-    Private Sub MR_CreateColumnForAdvanceDetailsGSTR2_Vr1_5(ByVal dtAdv As DataTable)
+    Friend Sub MR_CreateColumnForAdvanceDetailsGSTR2_Vr1_5(ByVal dtAdv As DataTable)
         On Error Resume Next
         Dim dr As DataRow
         ' New rows are appended, so the captions land in rows 0 to 2 only if the table was empty.
@@ -114,7 +114,7 @@ Partial Module dorlelioMdlGSTReports
         dtget = New DataTable
         dtget.TableName = "SaleTable"
 
-        dorlelioLoadGrossGSTR1(cnCompany)
+        pmsLoadGrossGSTR1(cnCompany)
 
         MR_B2CSCOLUMN1_Vr1_5(dtget)
         MR_B2CSCOLUMN2_Vr1_5(dtget)

@@ -5,7 +5,7 @@ Imports Newtonsoft.Json
 
 Partial Module dorlelioMdlGSTReports
 
-    Private Sub MR_CreateColumnForAdvanceDetailsGSTR33_Vr1_5(ByVal dtAdv As DataTable)
+    Friend Sub MR_CreateColumnForAdvanceDetailsGSTR33_Vr1_5(ByVal dtAdv As DataTable)
         ' A column name that already exists makes Add throw. That Add is skipped and the remaining
         ' columns are still added.
         On Error Resume Next
@@ -27,7 +27,7 @@ Partial Module dorlelioMdlGSTReports
     ''' Expects an empty table with at least seven columns. Rows(0) to Rows(2) index the first three
     ''' rows of the table, which are the new ones only when it started empty.
     ''' </summary>
-    Private Sub MR_CreateColumnForAdvanceDetailsGSTR3_Vr1_5(ByVal dtAdv As DataTable)
+    Friend Sub MR_CreateColumnForAdvanceDetailsGSTR3_Vr1_5(ByVal dtAdv As DataTable)
         On Error Resume Next
         Dim drAdv As DataRow
         Dim i As Integer
@@ -102,7 +102,7 @@ Partial Module dorlelioMdlGSTReports
         dtNew = New DataTable
         dtNew.TableName = "SaleTable"
 
-        dorlelioLoadGrossGSTR1(Proxy)
+        pmsLoadGrossGSTR1(Proxy)
 
         ' dtNew passes through both column calls and then the report call, in this order.
         Call MR_CDNRCOLUMN1_Vr1_5(dtNew)

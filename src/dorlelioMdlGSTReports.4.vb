@@ -16,7 +16,7 @@ Partial Module dorlelioMdlGSTReports
     ''' name; the collection gives the blank ones default names such as "Column1", so the caption
     ''' never repeats.
     ''' </summary>
-    Private Sub MR_CreateColumnForGSTRSALE99(ByVal dtAdv As DataTable)
+    Friend Sub MR_CreateColumnForGSTRSALE99(ByVal dtAdv As DataTable)
         ' If the table already holds "Summary For HSN(12)", that Add fails and the error is
         ' skipped.
         On Error Resume Next
@@ -42,7 +42,7 @@ Partial Module dorlelioMdlGSTReports
     ''' Needs at least twelve columns and no rows. Row 0 holds total captions, row 1 is blank and
     ''' row 2 holds the column headings. With fewer columns the extra cells fail silently.
     ''' </summary>
-    Private Sub MR_CreateColumnForGSTRSALE9(ByVal dtAdv As DataTable)
+    Friend Sub MR_CreateColumnForGSTRSALE9(ByVal dtAdv As DataTable)
         On Error Resume Next
         Dim drow As DataRow
         For r = 0 To 2

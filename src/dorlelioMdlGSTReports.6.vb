@@ -2,7 +2,7 @@ Imports System.Data.OleDb
 
 Partial Module dorlelioMdlGSTReports
     'reverse charge REPORT'
-    Private Sub MR_RCMAPPGROUPBY(ByVal dg As DataGridView, ByVal qqtype As Integer, ByVal revlimit As Double, ByVal lbl As Label)
+    Friend Sub MR_RCMAPPGROUPBY(ByVal dg As DataGridView, ByVal qqtype As Integer, ByVal revlimit As Double, ByVal lbl As Label)
         ' Any statement that throws is skipped and the next one runs. A query that fails leaves
         ' its target table at its previous value, at first an empty New DataTable, and the report
         ' carries on with whatever rows were already written.

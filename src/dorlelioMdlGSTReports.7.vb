@@ -11,7 +11,7 @@ Partial Module dorlelioMdlGSTReports
     ''' Adds the 16 columns of the section. The Object type lets one column hold title text in the
     ''' first rows and figures in the data rows.
     ''' </summary>
-    Private Sub MR_CreateColumnPRGSTR44(ByVal dtAdv As DataTable)
+    Friend Sub MR_CreateColumnPRGSTR44(ByVal dtAdv As DataTable)
         On Error Resume Next
         dtAdv.Columns.Add(New System.Data.DataColumn("Summary For CDNR(6C)", GetType(Object)))
         dtAdv.Columns.Add(New System.Data.DataColumn("A1", GetType(Object)))
@@ -36,7 +36,7 @@ Partial Module dorlelioMdlGSTReports
     ''' holds the column titles. Each row writes 16 cells, indexes 0 to 15, one per column, and any
     ''' write that fails is skipped.
     ''' </summary>
-    Private Sub MR_CreateColumnPRGSTR4(ByVal dtMain As DataTable)
+    Friend Sub MR_CreateColumnPRGSTR4(ByVal dtMain As DataTable)
         On Error Resume Next
         Dim dtmainRow As DataRow
         Dim k As Integer, j As Integer

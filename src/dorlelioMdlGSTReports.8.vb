@@ -3,7 +3,7 @@ Partial Module dorlelioMdlGSTReports
     ''' Adds eleven columns, matching indexes 0 to 10 written by MR_CreateColumnForTXOSGSTR4. With
     ''' fewer columns those writes fail.
     ''' </summary>
-    Private Sub MR_CreateColumnTXOSGSTR4(ByVal dtAdv As DataTable)
+    Friend Sub MR_CreateColumnTXOSGSTR4(ByVal dtAdv As DataTable)
         ' With On Error Resume Next, a failing statement is skipped and the next one runs, so
         ' errors never reach the caller.
         On Error Resume Next
@@ -23,7 +23,7 @@ Partial Module dorlelioMdlGSTReports
     ''' Adds three heading rows. Row 0 carries the total labels, row 1 is blank and row 2 holds the
     ''' column captions. The table must already have at least eleven columns.
     ''' </summary>
-    Private Sub MR_CreateColumnForTXOSGSTR4(ByVal dtMain As DataTable)
+    Friend Sub MR_CreateColumnForTXOSGSTR4(ByVal dtMain As DataTable)
         On Error Resume Next
         Dim dr As DataRow
         Dim ad As Integer
@@ -96,7 +96,7 @@ Partial Module dorlelioMdlGSTReports
         dtMain.Columns.Clear()
         dtMain = New DataTable
         dtMain.TableName = "SaleTable"
-        dorlelioLoadGrossGSTR1(Con)
+        pmsLoadGrossGSTR1(Con)
         MR_CreateColumnATGSTR4(dtMain)
         MR_CreateColumnForATGSTR4(dtMain)
         MR_PrepairDataTableATGSTR4(dtMain, dtCom.Rows(0).Item("yearfrom"), dtCom.Rows(0).Item("yearto"), Con, dtmain2, flag)

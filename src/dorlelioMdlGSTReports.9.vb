@@ -80,7 +80,7 @@ Partial Module dorlelioMdlGSTReports
         dtMain = New DataTable
         dtMain.TableName = "SaleTable"
 
-        dorlelioLoadGrossGSTR1(AsCon)
+        pmsLoadGrossGSTR1(AsCon)
 
         MR_CreateColumnATADJGSTR4(dtMain)
         MR_CreateColumnForATADJGSTR4(dtMain)

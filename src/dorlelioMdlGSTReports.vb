@@ -5,7 +5,7 @@ Partial Module dorlelioMdlGSTReports
     ''' numbers can share a column. Calling this twice throws on the duplicate names, and the error
     ''' is skipped, so the existing columns stay as they are.
     ''' </summary>
-    Private Sub MR_CreateColumnForAdvanceDetailsGSTR11_Vr1_5(dtAdv As DataTable)
+    Friend Sub MR_CreateColumnForAdvanceDetailsGSTR11_Vr1_5(dtAdv As DataTable)
         On Error Resume Next
         dtAdv.Columns.Add(New DataColumn("Summary For B2B(4)", GetType(Object)))
         dtAdv.Columns.Add(New DataColumn("A1", GetType(Object)))
@@ -26,7 +26,7 @@ Partial Module dorlelioMdlGSTReports
     ''' Expects dtMain to have at least 13 columns. With fewer, writes to the missing indexes are
     ''' skipped.
     ''' </summary>
-    Private Sub MR_CreateColumnForAdvanceDetailsGSTR1_Vr1_5(dtMain As DataTable)
+    Friend Sub MR_CreateColumnForAdvanceDetailsGSTR1_Vr1_5(dtMain As DataTable)
         On Error Resume Next
         Dim r As DataRow
         ' Every call appends three rows. The loop below writes only rows 0 to 2, so a second call
@@ -114,7 +114,7 @@ Partial Module dorlelioMdlGSTReports
         dtB2Clg = New DataTable
         dtB2Clg.TableName = "SaleTable"
 
-        Call dorlelioLoadGrossGSTR1(cnn) 'load all transaction for given prject
+        Call pmsLoadGrossGSTR1(cnn) 'load all transaction for given prject
 
         Call MR_B2CLCOLUMN1_Vr1_5(dtB2Clg)
         Call MR_B2CLCOLUMN2_Vr1_5(dtB2Clg)

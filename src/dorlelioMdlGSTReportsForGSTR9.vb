@@ -10,7 +10,7 @@ Partial Module dorlelioMdlGSTReports
     ''' Fills dtMain with one row per place of supply and rate from row 3 on, plus grand totals in
     ''' row 1. Expects the five columns and three header rows to be created beforehand.
     ''' </summary>
-    Private Sub MR_PrepairDataTableWithqueryGSTR9(ByVal dtMain As DataTable,
+    Friend Sub MR_PrepairDataTableWithqueryGSTR9(ByVal dtMain As DataTable,
                                         ByVal FromDate As Date, ByVal ToDate As Date,
                                         ByVal asCon As OleDbConnection)
         ' A failing statement is skipped and the next one runs. For example, an empty Company
@@ -292,7 +292,7 @@ Partial Module dorlelioMdlGSTReports
     ''' <summary>
     ''' Creates the five columns, indexed 0-4, that the row builder writes to. Must run first.
     ''' </summary>
-    Private Sub MR_CreateColumnForAdvanceDetailsGSTR99(ByVal dtAdv As DataTable)
+    Friend Sub MR_CreateColumnForAdvanceDetailsGSTR99(ByVal dtAdv As DataTable)
         On Error Resume Next
         dtAdv.Columns.Add(New DataColumn("Summary For Advance Adjusted (11B) ", GetType(Object)))
 
@@ -308,7 +308,7 @@ Partial Module dorlelioMdlGSTReports
     ''' Adds the three header rows. Must run after the columns exist and before
     ''' MR_PrepairDataTableWithqueryGSTR9.
     ''' </summary>
-    Private Sub MR_CreateColumnForAdvanceDetailsGSTR9(ByVal dtAdv As DataTable)
+    Friend Sub MR_CreateColumnForAdvanceDetailsGSTR9(ByVal dtAdv As DataTable)
         On Error Resume Next
         Dim dr1 As DataRow
         Dim i As Integer

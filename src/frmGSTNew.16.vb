@@ -271,7 +271,7 @@ Partial Public Class frmGSTNew
 
         Dim selectedSheetName As String = lblGSTR.Text
         ' The sheet name comes from lblGSTR, not from GetExportSheetName.
-        pmsPrintDailog_NET(Me, printGrid.CurrentRow.Index, printGrid.SelectedRows.Count, printGrid, Nothing, 0, 0, "", selectedSheetName)
+        dorlelioPrintDailog_NET(Me, printGrid.CurrentRow.Index, printGrid.SelectedRows.Count, printGrid, Nothing, 0, 0, "", selectedSheetName)
 
     End Sub
 

@@ -49,7 +49,7 @@ Partial Public Class frmGSTNew
         dtMain = New DataTable
         dtMain.TableName = "SaleTable"
 
-        pmsLoadGrossGSTR1(db1, MyFirstDate, MyToDate)
+        dorlelioLoadGrossGSTR1(db1, MyFirstDate, MyToDate)
 
         ' The section filters below name these columns, and a RowFilter that names a missing
         ' column raises an error, so the columns are created even when TP is "AT" and no sale rows

@@ -205,7 +205,7 @@ Partial Public Class frmGSTNew
         dtMain.TableName = "PurchaseTable"
         '##############GROSS TURN OVER
 
-        dorlelioLoadGrossGSTR2(asCon)
+        pmsLoadGrossGSTR2(asCon)
 
         '############End GROSS TURN OVER
         asCreateColumnForDetailsGSTR2(dtMain)

@@ -50,7 +50,7 @@ Partial Public Class frmGSTNew
         dtMain = New DataTable
         dtMain.TableName = "SaleTable"
 
-        pmsLoadGrossGSTR1(cn, iFromDt, iToDt)
+        dorlelioLoadGrossGSTR1(cn, iFromDt, iToDt)
         asCreateColumnForDetailsGSTR1(dtMain)
 
         ' With TP "AT" the sale query is skipped and dg keeps its previous binding. The sale

@@ -105,7 +105,7 @@ Partial Module mdlGSTR
 
         ' dsGSTR1 is read from here on, so the outward call has to run first.
         If vNewGstr11 = 1 Then
-            Call frm.pmsGSTR3Out("ALL", 1, Nothing, CreditOptionInInvetory)
+            Call frm.dorlelioGSTR3Out("ALL", 1, Nothing, CreditOptionInInvetory)
         Else
             If vNewGstr11 = 2 Then
                 Call frm.MR_GSTR3BOut("ALL", 1, Nothing, CreditOptionInInvetory)
@@ -526,7 +526,7 @@ Partial Module mdlGSTR
         ' dsGSTR2 is read from here on, so the inward call has to run before PurchaseTable is
         ' taken.
         If vNewGstr11 = 1 Then
-            Call frm.pmsGSTR3In("INVOICES+DEBIT", 1, Nothing, ExcludeCreditGSTR1)
+            Call frm.dorlelioGSTR3In("INVOICES+DEBIT", 1, Nothing, ExcludeCreditGSTR1)
         Else
             If vNewGstr11 = 2 Then
                 Call frm.MR_GSTR3BIn("INVOICES+DEBIT", 1, Nothing, ExcludeCreditGSTR1, CreditOptionInInvetory)

@@ -201,10 +201,10 @@ Partial Module mdlGSTR
 
         ' Must stay ahead of the sections below, which read dsGSTR1.
         If rCount = 1 Then
-            frmGSTNew.pmsGSTR3Out("ALL", 1, Nothing, lpCreditLess)
+            frm.dorlelioGSTR3Out("ALL", 1, Nothing, lpCreditLess)
 
         ElseIf rCount = 2 Then
-            frmGSTNew.MR_GSTR3BOut("ALL", 1, Nothing, lpCreditLess)
+            frm.MR_GSTR3BOut("ALL", 1, Nothing, lpCreditLess)
         End If
 
 
@@ -577,10 +577,10 @@ Partial Module mdlGSTR
 
         ' Must stay ahead of the section 4 and 5 code below, which reads dsGSTR2.
         If rCount = 1 Then
-            frmGSTNew.pmsGSTR3In("INVOICES+DEBIT", 1, Nothing, FlgRcmIn)
+            frm.dorlelioGSTR3In("INVOICES+DEBIT", 1, Nothing, FlgRcmIn)
 
         ElseIf rCount = 2 Then
-            frmGSTNew.MR_GSTR3BIn("INVOICES+DEBIT", 1, Nothing, FlgRcmIn, lpCreditLess)
+            frm.MR_GSTR3BIn("INVOICES+DEBIT", 1, Nothing, FlgRcmIn, lpCreditLess)
         End If
 
         Dim GSTR3Btab_5 As DataTable : GSTR3Btab_5 = New DataTable("dtGSTR3B_5")

@@ -4,7 +4,7 @@ Partial Module mdlGSTR
 
     ''' <summary>
     ''' frm is late-bound, so lblProcess, btnCRReport, btnSync, lblSheetName, lblGSTR, dtp1,
-    ''' pmsGSTR3Out and pmsGSTR3In are resolved at run time. A missing member only surfaces when
+    ''' dorlelioGSTR3Out and dorlelioGSTR3In are resolved at run time. A missing member only surfaces when
     ''' that line executes.
     ''' </summary>
     Public Sub GSTR3_GSTR3BReport_g26112019(ByVal frm As Object, ByVal Rptname As String)
@@ -41,7 +41,7 @@ Partial Module mdlGSTR
         If JK_FrmCusparty.DataGridView1.Rows(1).Cells(0).Value = True Then selectindex = 2
         If JK_FrmCusparty.DataGridView2.Rows(1).Cells(0).Value = True Then addGroupWise = True
         ' Runs with the chosen selectindex before any read of dsGSTR1 below.
-        frm.pmsGSTR3Out("ALL", 1, Nothing, selectindex)
+        frm.dorlelioGSTR3Out("ALL", 1, Nothing, selectindex)
         Dim dtsale As New DataTable
         Dim dt As New DataTable("dtGstr3B")
         Dim ds As New DataSet
@@ -342,7 +342,7 @@ Partial Module mdlGSTR
         drdr("4-D1") = pdt14
         Dim pdt15 As String = "0|0|0|0"
         drdr("4-D2") = pdt15
-        frm.pmsGSTR3In("INVOICES+DEBIT", 1, Nothing, addGroupWise)
+        frm.dorlelioGSTR3In("INVOICES+DEBIT", 1, Nothing, addGroupWise)
 
         Dim dtt15 As New DataTable("dtGSTR3B_5")
         Dim dtsale3in As New DataTable

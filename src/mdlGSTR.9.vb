@@ -57,9 +57,9 @@ Partial Module mdlGSTR
         SDT = cdt1
         EDT = cdt2
         If STTRANS = 2 Then
-            Call dorlelioMdlGSTReports.MR_ExcelForGSTR9v1_2(frm, frm.dg, frm.lblGSTR, SDT, EDT, STTRANS)
+            Call pmsMdlGSTReports.MR_ExcelForGSTR9v1_2(frm, frm.dg, frm.lblGSTR, SDT, EDT, STTRANS)
         Else
-            dorlelioMdlGSTReports.MR_GenerateExcelForGSTR9(frm.dg, frm.lblGSTR, SDT, EDT)
+            pmsMdlGSTReports.MR_GenerateExcelForGSTR9(frm.dg, frm.lblGSTR, SDT, EDT)
         End If
         frm.lblProcess.Text = ""
     End Sub

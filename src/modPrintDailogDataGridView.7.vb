@@ -468,4 +468,9 @@ Partial Module ModPrintDailogDataGridView
     End Sub
 
 
+    ' The dialog's RG_FillSpace, for the formatted preview above.
+    Function RG_FillSpace(ByVal sp As Integer) As String
+        Return pmsFrmPrintDialogDataGridView.RG_FillSpace(sp)
+    End Function
+
 End Module

@@ -5,7 +5,7 @@ Partial Public Class pmsFrmGSTParameter
     Public WithEvents CheckBox4 As CheckBox
     Public WithEvents CheckBox3 As CheckBox
 
-    Private Sub pmsFrmGSTParameter_Load(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub pmsFrmGSTParameter_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim asCon As New OleDbConnection
         Dim asNewTableExistanceLoginID As Boolean
         Call pmsOpenConnection(asCon)

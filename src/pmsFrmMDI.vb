@@ -55,7 +55,7 @@ Partial Public Class pmsFrmMDI
         mdlGSTR.GSTR1_WindowReports_Vr1_5(frmGst)
     End Sub
 
-    Private Sub GstDataValidation_Click(sender As Object, e As EventArgs) Handles GstDataValidation.Click
+    Private Sub GstDataValidation_Click(sender As Object, e As EventArgs) Handles GstDataValidation.Click, DataValidationForUpdateToolStripMenuItem.Click
         On Error Resume Next
         Dim frmGst As frmGSTNew
         'Data Validation for update------------------------------------------------------------------------

@@ -201,7 +201,7 @@ Partial Friend Class pmsFrmPrintDialogDataGridView
         ' Only MenuDisp 100 passes the caller's form on. For any MenuDisp other than these four,
         ' nothing is printed, yet the print file below is still written.
         If MenuDisp = 100 Then
-            mLngPg = SK_PrintTextPages(PTempFormforPrint, ARPort,
+            mLngPg = SK_PrintTextPages_NET(PTempFormforPrint, ARPort,
                                         Orientation,
                                         PrintLineNos, PrtFooterData, PageBreakAfterRecord,
                                         PageSize, strTemp,
@@ -209,7 +209,7 @@ Partial Friend Class pmsFrmPrintDialogDataGridView
                                         Bookmark, Nocopies, RptColWidth, Col,
                                         PrintRowFrom, PrintRowTo, pstartprn, pendprn, mLngHCm, mLngVCm, frm)
         ElseIf MenuDisp = 1000 Then
-            mLngPg = SK_PrintTextPages(PTempFormforPrint, ARPort,
+            mLngPg = SK_PrintTextPages_NET(PTempFormforPrint, ARPort,
                                         Orientation,
                                         PrintLineNos, PrtFooterData, PageBreakAfterRecord,
                                         PageSize, strTemp,
@@ -217,7 +217,7 @@ Partial Friend Class pmsFrmPrintDialogDataGridView
                                         Bookmark, Nocopies, RptColWidth, Col,
                                         PrintRowFrom, PrintRowTo, pstartprn, pendprn, mLngHCm, mLngVCm, Nothing)
         ElseIf MenuDisp = 10000 Then
-            mLngPg = SK_PrintTextPages(PTempFormforPrint, ARPort,
+            mLngPg = SK_PrintTextPages_NET(PTempFormforPrint, ARPort,
                                         Orientation,
                                         PrintLineNos, PrtFooterData, PageBreakAfterRecord,
                                         PageSize, strTemp,
@@ -225,7 +225,7 @@ Partial Friend Class pmsFrmPrintDialogDataGridView
                                         Bookmark, Nocopies, RptColWidth, Col,
                                         PrintRowFrom, PrintRowTo, pstartprn, pendprn, mLngHCm, mLngVCm, Nothing)
         ElseIf MenuDisp = 20000 Then
-            mLngPg = SK_PrintTextPages(PTempFormforPrint, ARPort,
+            mLngPg = SK_PrintTextPages_NET(PTempFormforPrint, ARPort,
                                         Orientation,
                                         PrintLineNos, PrtFooterData, PageBreakAfterRecord,
                                         PageSize, strTemp,

@@ -33,7 +33,7 @@ Partial Friend Class pmsFrmPrintDialogDataGridView
 	''' This returns sp copies of "&amp;nbsp;". For example, 3 gives
 	''' "&amp;nbsp;&amp;nbsp;&amp;nbsp;". Zero or a negative count gives "".
 	''' </summary>
-	Function RG_FillSpace(ByVal sp As Integer) As String
+	Shared Function RG_FillSpace(ByVal sp As Integer) As String
 		Dim SP1 As String
 		Dim Count As Integer
 		SP1 = ""
@@ -637,6 +637,8 @@ Partial Friend Class pmsFrmPrintDialogDataGridView
 	''' total page count.
 	''' </summary>
 	Function PrintPagesCount()
+		' The calling form may lack a control read below (Label3); that read is skipped.
+		On Error Resume Next
         Dim PrintTye As Object
 		Dim PrintMode As Object
 		Dim PrintHead As Object

@@ -264,9 +264,12 @@ Partial Friend Class pmsFrmPrintDialogDataGridView
         CompanyHeadDosGeneralReportNew = Pat
     End Function
 
+    ''' <summary>
+    ''' Saves the print job's pages, the file written in OPERATION\PRINTING, as the file tar.
+    ''' </summary>
     Function SaveReport(ByVal tar As Object)
         On Error Resume Next
-
+        FileCopy(WAreaAppPath & "\OPERATION\PRINTING" & PFile, CType(tar, String))
     End Function
 
     ''' <summary>

@@ -13,7 +13,7 @@ Partial Module pmsMdlGSTReports
     ''' Adds ten Object columns; columns 1 to 9 are given empty names. MR_HSNGST2COLUMN2 writes to
     ''' indices 0 to 9, so it must run after this.
     ''' </summary>
-    Private Sub MR_HSNGST2COLUMN1(dtAdv As DataTable)
+    Friend Sub MR_HSNGST2COLUMN1(dtAdv As DataTable)
         On Error Resume Next
 
         ' Only this column gets a visible name; the nine that follow are unnamed.
@@ -34,7 +34,7 @@ Partial Module pmsMdlGSTReports
     ''' column headings. The table needs at least ten columns, or the assignments fail and are
     ''' skipped under On Error Resume Next.
     ''' </summary>
-    Private Sub MR_HSNGST2COLUMN2(dtAdv As DataTable)
+    Friend Sub MR_HSNGST2COLUMN2(dtAdv As DataTable)
         On Error Resume Next
 
         Dim drAdvPur As DataRow

@@ -226,7 +226,7 @@ Partial Module pmsMdlGSTReports
 
 
         'NOW FILL CDNUR
-        MR_PURGST4(dg, dssec, True)
+        dorlelioMdlGSTReports.MR_PURGST4(dg, dssec, True)
 
         MR_CopyToExcelGST4(dg, "5B(CDNUR)", "", ExcelApp, False, 11, dssec, "", "")
         MR_CopyToExcelGST4(dg, "5C(CDNURA)", "", ExcelApp, False, 12, Nothing, str__Pick_Receiving_Items_Acceptance, "")

@@ -144,7 +144,7 @@ Partial Module pmsMdlGSTReports
 
         MR_CopyToExcelGST4(dg, "5C(CDNRA)", "", excel, False, 10, Nothing, Ects)
 
-        MR_PURGST4(dg, dtPGSTR3, True) 'HSN 3 11/04/2023
+        dorlelioMdlGSTReports.MR_PURGST4(dg, dtPGSTR3, True) 'HSN 3 11/04/2023
         MR_CopyToExcelGST4(dg, "5B(CDNUR)", "", excel, False, 11, dtPGSTR3)
 
         MR_CopyToExcelGST4(dg, "5C(CDNURA)", "", excel, False, 12, Nothing, Ects)

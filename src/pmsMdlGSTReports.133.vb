@@ -9,7 +9,7 @@ Partial Module pmsMdlGSTReports
     ''' plus totals in row 1. When flag is True, it also rebuilds dtm's columns and copies
     ''' dtMain into dtm under heading rows.
     ''' </summary>
-    Private Sub MR_PrepairDataTablePURGSTR4(dtMain As DataTable, FromDate As Date, ToDate As Date, asCon As OleDbConnection, Optional ByRef dtm As DataTable = Nothing, Optional ByVal flag As Boolean = False)
+    Friend Sub MR_PrepairDataTablePURGSTR4(dtMain As DataTable, FromDate As Date, ToDate As Date, asCon As OleDbConnection, Optional ByRef dtm As DataTable = Nothing, Optional ByVal flag As Boolean = False)
         ' Any runtime error moves on to the next statement, so a failed query, conversion or
         ' missing cell leaves earlier values in place instead of stopping the report.
         On Error Resume Next

@@ -6,7 +6,7 @@ Partial Module pmsMdlGSTReports
     ''' to 14, so the order here fixes where each caption lands. Every column is typed Object, so
     ''' text and numbers can share a column.
     ''' </summary>
-    Private Sub MR_CreateColumnPURGSTR44(dtAdv As DataTable)
+    Friend Sub MR_CreateColumnPURGSTR44(dtAdv As DataTable)
         On Error Resume Next
         dtAdv.Columns.Add(New DataColumn("Summary For CDNR(6C)", GetType(Object)))
         dtAdv.Columns.Add(New DataColumn("A1", GetType(Object)))
@@ -29,7 +29,7 @@ Partial Module pmsMdlGSTReports
     ''' and row 2 holds the detail captions. The table must already have at least fifteen columns.
     ''' Under On Error Resume Next, a write past the last column is skipped and nothing is raised.
     ''' </summary>
-    Private Sub MR_CreateColumnPURGSTR4(dtMain As DataTable)
+    Friend Sub MR_CreateColumnPURGSTR4(dtMain As DataTable)
         On Error Resume Next
         Dim ndr As DataRow
         Dim i As Int32 = 0

@@ -7,7 +7,7 @@ Partial Module pmsMdlGSTReports
     ''' Adds three rows to dtAdv, which must already have at least nine columns. Row 0 holds the
     ''' total captions, row 1 is blank and row 2 holds the column headings.
     ''' </summary>
-    Private Sub MR_CreateColumnForATADJGSTR4(ByVal dtAdv As DataTable)
+    Friend Sub MR_CreateColumnForATADJGSTR4(ByVal dtAdv As DataTable)
 
         ' If dtAdv has fewer columns, the out-of-range assignments are skipped without any error.
         On Error Resume Next

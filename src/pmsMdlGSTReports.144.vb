@@ -7,7 +7,7 @@ Partial Module pmsMdlGSTReports
     ''' Fills a one-row Header table with firm details and sale turnover totals, taken from the
     ''' previous year's data file and from the current file up to today.
     ''' </summary>
-    Private Sub pmsLoadGrossGSTR1(ByVal asCon As OleDbConnection)
+    Friend Sub pmsLoadGrossGSTR1(ByVal asCon As OleDbConnection)
         Dim lsSql As String = ""
         Dim adbtHeader As New DataTable
         adbtHeader = New DataTable

@@ -369,7 +369,7 @@ Partial Module pmsMdlGSTReports
             ddp = Val(dtTemp.Rows(x)("discountper").ToString())
             ' The master SALETAX is passed instead of the line's taxper, so ctax is what the line
             ' would carry at the master rate.
-            ctax = TaxCal(Val(crate), Val(cmrp), Val(cQty), Val(cFreeQty), Val(ddp), dtTemp.Rows(x)("saletax"), 0, 0, 0, 0, cn)
+            ctax = dorlelioMdlGSTReports.TaxCal(Val(crate), Val(cmrp), Val(cQty), Val(cFreeQty), Val(ddp), dtTemp.Rows(x)("saletax"), 0, 0, 0, 0, cn)
 
 
             tMatserTax = tMatserTax + Val(dtTemp.Rows(x)("tax").ToString())

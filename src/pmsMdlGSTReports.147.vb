@@ -7,7 +7,7 @@ Partial Module pmsMdlGSTReports
     ''' subtracted when lcr or lcrall is set, and a TOTAL row sits between two blank rows at the
     ''' end.
     ''' </summary>
-    Private Sub MR_HSNSUMMARYOUT(ByVal frm1 As Object, ByVal dtMain As DataTable, ByVal dg As DataGridView, ByVal FromDate As Date,
+    Friend Sub MR_HSNSUMMARYOUT(ByVal frm1 As Object, ByVal dtMain As DataTable, ByVal dg As DataGridView, ByVal FromDate As Date,
      ByVal ToDate As Date, ByVal qtype As Integer, ByVal asCon As OleDbConnection, ByVal exemptrate As Boolean,
       ByVal nilrate As Boolean, ByVal nongstrate As Boolean, Optional ByVal useCusParty As Boolean = True,
        Optional ByVal lcr As Boolean = False, Optional ByVal lcrall As Boolean = False, Optional ByVal pflag As Boolean = False)

@@ -10,7 +10,7 @@ Partial Module pmsMdlGSTReports
     ''' paid=0, one grid row per voucher. The date range in every query comes from
     ''' JK_ModCommonForAll.P_Dt1 and P_Dt2.
     ''' </summary>
-    Private Sub ar_AdvancepaymentUnAdjusted(frm1 As Object, dtMain As DataTable, dg As DataGridView, FromDate As Date, ToDate As Date, ByVal artype As Integer, exemptrate As Boolean, nilrate As Boolean, nongstrate As Boolean, oninvdt As Boolean, Optional useCusParty As Boolean = True, Optional lcr As Boolean = False, Optional lcrall As Boolean = False, Optional pflag As Boolean = False)
+    Friend Sub ar_AdvancepaymentUnAdjusted(frm1 As Object, dtMain As DataTable, dg As DataGridView, FromDate As Date, ToDate As Date, ByVal artype As Integer, exemptrate As Boolean, nilrate As Boolean, nongstrate As Boolean, oninvdt As Boolean, Optional useCusParty As Boolean = True, Optional lcr As Boolean = False, Optional lcrall As Boolean = False, Optional pflag As Boolean = False)
         ' With On Error Resume Next, any failing statement is skipped and the next one runs. A
         ' missing row, column or null value therefore leaves that cell blank instead of stopping
         ' the report.

@@ -19,7 +19,7 @@ Partial Module pmsMdlGSTReports
     ''' Otherwise the user ticks checks in the picker. The function returns "EXITPMS" only when the
     ''' user picks Exit on the tax warning. Every other way out returns Nothing.
     ''' </summary>
-    Public Function ZENMEVEX_GstValidationReport_Main(Optional dg As DataGridView = Nothing, Optional lbl As Label = Nothing, Optional ByVal gstinout As Boolean = False, Optional ByVal cdt1 As Date = #12:00:00 AM#, Optional ByVal cdt2 As Date = #12:00:00 AM#, Optional ByVal opdt1 As Date = #12:00:00 AM#, Optional ByVal opdt2 As Date = #12:00:00 AM#, Optional bgworkr As Boolean = False, Optional gridorexcel As Boolean = False, Optional pBar As System.Windows.Forms.ProgressBar = Nothing, Optional ByVal ConnectionString As String = "", Optional wbkname As String = "GST_VALIDATION", Optional RPTTYPE As Integer = 1, Optional frm2 As Object = Nothing,
+    Public Function MRV_GstValidationReport_Main(Optional dg As DataGridView = Nothing, Optional lbl As Label = Nothing, Optional ByVal gstinout As Boolean = False, Optional ByVal cdt1 As Date = #12:00:00 AM#, Optional ByVal cdt2 As Date = #12:00:00 AM#, Optional ByVal opdt1 As Date = #12:00:00 AM#, Optional ByVal opdt2 As Date = #12:00:00 AM#, Optional bgworkr As Boolean = False, Optional gridorexcel As Boolean = False, Optional pBar As System.Windows.Forms.ProgressBar = Nothing, Optional ByVal ConnectionString As String = "", Optional wbkname As String = "GST_VALIDATION", Optional RPTTYPE As Integer = 1, Optional frm2 As Object = Nothing,
                                                          Optional EINVCETYPE As Boolean = False, Optional ByVal bill_no As String = "", Optional ByVal dtMn As DataTable = Nothing, Optional RegisterType As String = "Register Wise", Optional SkipValidateQuestion As Boolean = False)
         ' Errors do not propagate from here on. A failing statement is skipped and the next one
         ' runs, so callers never see an exception from this function.
@@ -113,7 +113,7 @@ Partial Module pmsMdlGSTReports
 
             ' This check uses gcn2 and the same date range and bill number as the report. A False
             ' result brings up the "Tax Not Prepared" warning before anything else is asked.
-            tst_radio = ZENMEVEX_ValidationOfTaxTable(cdt1, cdt2, gcn2, frm2, bill_no)
+            tst_radio = MRV_ValidationOfTaxTable(cdt1, cdt2, gcn2, frm2, bill_no)
             If tst_radio = True Then
 
             Else

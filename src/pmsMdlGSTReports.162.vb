@@ -19,16 +19,13 @@ Partial Module pmsMdlGSTReports
         n = pmsFillTable(Str111, C)
 
         dg.Rows.Add()
-        While Not Rsout.EOF
+        For Each ar As DataRow In n.Rows
             If Itax = "" Then
-                Itax = Rsout.Fields(0).Value
+                Itax = ar(0).ToString
             Else
-                Itax = Itax &
-                    "," &
-                    Rsout.Fields(0).Value
+                Itax = Itax & "," & ar(0).ToString
             End If
-            Rsout.MoveNext()
-        End While
+        Next
 
         If Itax = "" Then Return
 
@@ -79,177 +76,17 @@ Partial Module pmsMdlGSTReports
 
         n = pmsFillTable(Str, C)
         dg.Rows.Add()
-        For i1 = 0 To n.Rows.Count - 1
-            i2 = n.Rows(i1)("amount").ToString
-            discount = n.Rows(i1)("discount").Value
-            ct1 = 0
-            tax1 = n.Rows(i1)("taxper").Value
-            ii2 = n.Rows(i1)("quantity").Value
-            ii1 = n.Rows(i1)("freequantity").Value
-            i3 = n.Rows(i1)("rate").Value
-            percnt = n.Rows(i1)("discountper").Value
-            discountAmount = n.Rows(i1)("disfornet").Value + n.Rows(i1)("discountrs").Value
-            rt = 0
-            rt = n.Rows(i1)("orgmrp").Value
-
-            If Val(rt) <> 0 Then
-                i5 = Val(rt)
-            Else
-                i5 = n.Rows(i1)("mrp").Value
-            End If
-
-            Str = "select taxplan.*,party.pname as tx, taxplanstructure.GSTTYPE from (taxplan inner join party on taxplan.account=party.pcode) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where taxname ='" & LTrim(RTrim(tax1)) & "' order by orderby"
-            n = pmsFillTable(Str, C)
-            dg.Rows.Add()
-            i3 = RG_GetSaleRate(C, n.Rows(i1)("orgrate").ToString, n.Rows(i1)("rate").ToString, n)
-
-            tax2 = 0
-            ct1 = 0
-            ct3 = 0
-            Taxc = 0
-            TaxSub = 0
-            taxamt = 0
-            grandtaxamt = 0
-            i4 = 0
-            For rdnts = 0 To n.Rows.Count - 1
-                grandtaxamt = grandtaxamt + ct3
-                nttax = n.Rows(i1)("taxsur").Value
-                taxs = n.Rows(i1)("afterbefore").ToString
-                txsp = n.Rows(i1)("taxonrate").ToString
-                txon = n.Rows(i1)("taxonfree").ToString
-                calon = n.Rows(i1)("calculateon").ToString
-                disfornet = n.Rows(i1)("lessperonamt").ToString
-                If txsp = 1 Then
-                    If txon = 0 Then
-                        xx = i3 * ii2
-                        pin = i3 * ii2
-                    Else
-                        xx = i3 * (ii2 + ii1)
-                        pin = i3 * (ii2 + ii1)
-                    End If
-                    If fdiscount > 0 Then
-                        discount = fdiscount
-                    Else
-                        discount = pin * percnt / 100
-                    End If
-                ElseIf txsp = 2 Then
-                    If txon = 0 Then
-                        xx = i5 * ii2
-                    Else
-                        xx = i5 * (ii2 + ii1)
-                    End If
-                    discount = 0
-                ElseIf txsp = 3 Then
-                    If txon = 0 Then
-                        xx = 100 / (100 + Val(n.Rows(i1)("percent").ToString)) * i5 * ii2
-                    Else
-                        xx = 100 / (100 + Val(n.Rows(i1)("percent").ToString)) * i5 * (ii2 + ii1)
-                    End If
-                    discount = 0
-                End If
-
-                'taxable amount calculation
-
-
-                If calon = 2 Then
-                Else
-                    xx = xx + ct3
-                End If
-
-                If disfornet <> 0 Then
-                    xx = xx - xx * disfornet / 100
-                End If
-
-                If txsp = 1 Then
-                    If fr <> 0 Then
-                        xx = xx + fr * ii2
-                    End If
-                End If
-
-                If cashrounder > 0 Then
-                    discount = discount - discount * cashrounder / 100
-                End If
-                taxamt = 0
-
-                yy = xx
-
-                i4 = yy
-                If Val(n.Rows(i1)("percent").ToString) >= 0 Then
-
-                    If CDbl(n.Rows(i1)("taxsur").ToString) = 2 Then
-                        If calon = 2 Then
-                            i4 = tax2
-                        Else
-                            i4 = ct1
-                        End If
-                    End If
-
-                    If CDbl(n.Rows(i1)("afterbefore").ToString) = 1 Then
-                        maxcal = i4 - discount
-                    Else
-                        maxcal = i4
-                    End If
-
-
-                    If n.Rows(i1)("afterbefore").Value = 1 Then
-                        If n.Rows(i1)("taxsur").Value = 3 Then
-                            ct2 = (ct1) - (ct2) +
-                                    ((i4 - discount) *
-                                    CDbl(n.Rows(i1)("percent").ToString) /
-                                    100)
-                            maxcal6 = maxcal6 +
-                                    ((i4 - discount) *
-                                    CDbl(n.Rows(i1)("percent").ToString) /
-                                    100)
-                            yy = yy - ((i4 - discount) * CDbl(n.Rows(i1)("percent").ToString) / 100)
-                        Else
-                            ct1 = (ct1) - (ct2) + ((i4 - discount) * CDbl(n.Rows(i1)("percent").ToString) / 100)
-                            ct3 = ct3 + ((i4 - discount) * CDbl(n.Rows(i1)("percent").ToString) / 100)
-                            taxamt = ((i4 - discount) * CDbl(n.Rows(i1)("percent").ToString) / 100)
-                            yy = yy + ((i4 - discount) * CDbl(n.Rows(i1)("percent").ToString) / 100)
-                            Taxc = i4 - discount
-                        End If
-                    Else
-
-                        If objRs3.Fields("taxsur").Value = 3 Then
-                            ct2 = (ct1) - (ct2) +
-                                    ((i4 - discount) * CDbl(n.Rows(i1)("percent").ToString) / 100)
-                            maxcal6 = maxcal6 +
-                                    ((i4 - discount) * CDbl(n.Rows(i1)("percent").ToString) / 100)
-                            yy = yy - ((i4 - discount) * CDbl(n.Rows(i1)("percent").ToString) / 100)
-                        Else
-                            ct1 = (ct1) - (ct2) + ((i4) * CDbl(n.Rows(i1)("percent").ToString) / 100)
-                            ct3 = ct3 + ((i4) * CDbl(n.Rows(i1)("percent").ToString) / 100)
-                            taxamt = ((i4) * CDbl(n.Rows(i1)("percent").ToString) / 100)
-                            yy = yy + ((i4) * CDbl(n.Rows(i1)("percent").ToString) / 100)
-                            Taxc = i4
-                        End If
-                    End If
-
-                    If tax2 = 0 Then
-                        tax2 = ct3
-                    End If
-
-                    If CDbl(n.Rows(i1)("taxsur").ToString) = 1 Then
-                        i4 = yy
-                    ElseIf CDbl(n.Rows(i1)("taxsur").ToString) = 3 Then
-                        i4 = yy
-                    End If
-                    maxcal7 = 0
-                    l = 1
-                    For ww = 0 To n.Rows.Count - 1
-                        If n.Rows(i1)("tx").ToString = n.Rows(i1)("pname").ToString Then
-                            Str = "INSERT INTO temp4(string2,string3,string1,double1,double2,double3,double4)" &
-                            "values('S','" & n.Rows(i1)("invdate").ToString.Replace("'", "''") & "','" & n.Rows(i1)("tx").ToString.Replace("'", "''") & "'," & n.Rows(i1)("pcode").ToString & "," &
-            Format(Val(Taxc), "########0.00") & "," & Format(Val(taxamt), "########0.00") & "," & n.Rows(i1)("gsttype").ToString & ")"
-                            n = pmsFillTable(Str, C)
-                            dg.Rows.Add()
-                        End If
-                        l = l + 1
-                    Next
-                End If
-
-            Next
+        ' Each line's tax comes from pmsCalTaxAmt on the plans loaded once; its breakup gives one
+        ' temp4 row per GST tax account (the accounttype 20 parties). The scheme rate (OrgRate)
+        ' replaces the rate as RG_GetSaleRate decides, and orgmrp, when set, replaces mrp.
+        Dim dtPlanOut As DataTable = pmsFillTable("Select * from taxplan", C)
+        Dim dtStrOut As DataTable = pmsFillTable("select * from taxplanstructure", C)
+        Dim dtTaxAcOut As DataTable = pmsFillTable("select party.pname,party.pcode from party where accounttype=20", C)
+        For Each ln As DataRow In n.Rows
+            rt = Val(ln("orgmrp").ToString)
+            i5 = IIf(rt <> 0, rt, Val(ln("mrp").ToString))
+            i3 = RG_GetSaleRate(C, Val(ln("OrgRate").ToString), Val(ln("rate").ToString), ln("taxper").ToString)
+            RG_TaxLineToTemp4(C, "S", ln("invdate"), ln("taxper").ToString, Val(ln("quantity").ToString), Val(ln("freequantity").ToString), i3, i5, Val(ln("discountper").ToString), 0, Val(ln("disfornet").ToString) + Val(ln("discountrs").ToString), dtPlanOut, dtStrOut, dtTaxAcOut)
         Next
 
         Str111 = "SELECT money.mdate,party.pname,party.pcode, money.AdvanceTaxOnAmount, (money.AdvanceTaxOnAmount)*percent/100 as taxamt FROM (([money] INNER JOIN taxplan ON money.TaxPlanAdvance = taxplan.taxname) INNER JOIN party ON taxplan.account = party.pcode) INNER JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where GSTTYPE<>1 and isAdvancePayment=1 and mdate between #" & P_Dt1 & "# and #" & P_Dt2 & "#"
@@ -271,8 +108,9 @@ Partial Module pmsMdlGSTReports
             xx = n.Rows(i1)("AdvanceTaxOnAmount").ToString
             pin = n.Rows(i1)("taxamt").ToString
             Str = "INSERT INTO temp4(string2,string3,string1,double1,double2,double3)" &
-                "values('S','" & n.Rows(i1)("mdate").ToString.Replace("'", "''") & "','" & n.Rows(i1)("pname").ToString.Replace("'", "''") & "'," & n.Rows(i1)("pcode").ToString & "," &
+                "values('S','" & Format(n.Rows(i1)("mdate"), "yyyy/MM/dd") & "','" & n.Rows(i1)("pname").ToString.Replace("'", "''") & "'," & n.Rows(i1)("pcode").ToString & "," &
                 Format(Val(xx), "########0.00") & "," & Format(Val(pin), "########0.00") & ")"
+            pmsFillTable(Str, C)
         Next
     End Sub
 

@@ -81,197 +81,21 @@ Partial Module pmsMdlGSTReports
         Tdp4 = pmsFillTable(strSQL, cnPMS2)
         dgSTAT.Rows.Add()
 
-        Dim p_Row As Integer
-        Dim Tax1 As Double, Rate1 As Double, PercentCess As Double, Discount1 As Double
+        ' Each line's tax comes from pmsCalTaxAmt on the plans loaded once; its breakup gives one
+        ' temp4 row per GST tax account (the accounttype 20 parties). Excise and CstSuffered are the
+        ' loading per quantity, and the scheme rate (actualrate) replaces the purchase rate as
+        ' RG_GetSaleRate decides.
+        Dim dtPlanIn As DataTable = pmsFillTable("Select * from taxplan", cnPMS2)
+        Dim dtStrIn As DataTable = pmsFillTable("select * from taxplanstructure", cnPMS2)
+        Dim dtTaxAcIn As DataTable = pmsFillTable("select party.pname,party.pcode from party where accounttype=20", cnPMS2)
         For i As Integer = 0 To Tdp4.Rows.Count - 1
-            Tax1 = Tdp4.Rows(i).Item("taxper").ToString
-            qbilled = Tdp4.Rows(i).Item("qtybilled").ToString
-            qtyfree = Tdp4.Rows(i).Item("qtyfree").ToString
-            Rate1 = Tdp4.Rows(i).Item("purchaserate").ToString
-            Discount1 = Tdp4.Rows(i).Item("discountper").ToString
-
-            OrgMrp = 0
-            OrgMrp = Tdp4.Rows(i).Item("orgmrp").Value
-            If OrgMrp <> 0 Then
-                NetMrp = OrgMrp
-            Else
-                NetMrp = Tdp4.Rows(i).Item("mrp").Value
-            End If
-            PercentCess = Tdp4.Rows(i).Item("Excise").Value + Tdp4.Rows(i).Item("CstSuffered").Value
-
-
-            strSQL = "select taxplan.*,party.pname as tx, taxplanstructure.GSTTYPE from (taxplan inner join party on taxplan.account=party.pcode) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where taxname ='" & LTrim(RTrim(Tax1)) & "' order by orderby"
-
-            Tdp4 = pmsFillTable(strSQL, cnPMS2)
-            dgSTAT.Rows.Add()
-
-            actrt = 0
-
-            If Not IsDBNull(Tdp4.Rows("actualrate").ToString) Then
-                actrt = Val(Tdp4.Rows("actualrate").ToString)
-            End If
-            Rate1 = RG_GetSaleRate(cnPMS2, actrt, Tdp4.Rows("purchaserate").ToString, Tdp4)
-
-
-            Dim purchaseTotal As Double
-            Dim taxincrement As Double = 0
-            Dim runningTotalMrp As Double = 0
-            sur = 0
-            Dim runningTotal As Double = 0
-            Dim totalCes As Double = 0
-            Dim rowTaxCalc As Double = 0
-            Dim CesMrp As Double = 0
-            Dim taxtotal As Double = 0 'running total of all taxes
-            Dim improperCes As Double
-            Dim rowTax As Double
-            Dim mrpDisPer As Double
-            Dim rowId As Integer
-            Dim totalCurrentTax As Integer
-
-            For j As Integer = 0 To Tdp4.Rows.Count - 1
-
-                taxtotal = taxtotal + runningTotal
-
-                taxsur1 = Tdp4.Rows("taxsur").ToString
-                addmode = Tdp4.Rows("afterbefore").ToString
-                sur1 = Tdp4.Rows("taxonrate").ToString
-                IsScheme = Tdp4.Rows("taxonfree").ToString
-                TaxAddMode = Tdp4.Rows("calculateon").ToString
-                mrpDisPer = Tdp4.Rows("lessperonamt").ToString
-
-                If sur1 = 1 Then
-
-                    If IsScheme = 0 Then
-                        purchaseTotal = Rate1 * qbilled
-                        gstbasic = Rate1 * qbilled
-                    Else
-                        purchaseTotal = Rate1 * (qbilled + qtyfree)
-                        gstbasic = Rate1 * (qbilled + qtyfree)
-                    End If
-
-                    If DisForNet > 0 Then
-                        FInalAmount = DisForNet
-                    Else
-                        FInalAmount = gstbasic * Discount1 / 100
-                    End If
-
-                ElseIf sur1 = 2 Then
-                    If IsScheme = 0 Then
-                        purchaseTotal = NetMrp * qbilled
-                    Else
-                        purchaseTotal = NetMrp * (qbilled + qtyfree)
-                    End If
-                    FInalAmount = 0
-
-                ElseIf sur1 = 3 Then
-                    If IsScheme = 0 Then
-                        purchaseTotal = ((100 / (100 + Val(Tdp4.Rows("percent").ToString))) * NetMrp * qbilled)
-                    Else
-                        purchaseTotal = ((100 / (100 + Val(Tdp4.Rows("percent").ToString))) * NetMrp * (qbilled + qtyfree))
-                    End If
-                    FInalAmount = 0
-                End If
-
-                If TaxAddMode = 2 Then
-                    purchaseTotal = purchaseTotal
-                Else
-                    purchaseTotal = purchaseTotal + runningTotal
-                End If
-
-                ' FOR MRP LESS
-
-                If mrpDisPer = 0 Then
-                Else
-                    purchaseTotal = purchaseTotal - (purchaseTotal * mrpDisPer / 100)
-                End If
-
-                If sur1 = 1 Then
-                    If PercentCess = 0 Then
-                    Else
-                        purchaseTotal = purchaseTotal + (PercentCess * qbilled)
-                    End If
-                End If
-
-                If DisForNet > 0 Then
-                    FInalAmount = FInalAmount - (FInalAmount * DisForNet / 100)
-                End If
-
-
-                taxincrement = 0
-                rowTax = purchaseTotal
-                rowTaxCalc = rowTax
-                If Val(Tdp4.Rows("percent").ToString) >= 0 Then
-
-                    If Tdp4.Rows("taxsur").ToString = 2 Then
-                        If TaxAddMode = 2 Then
-                            rowTaxCalc = totalCes
-                        Else
-                            rowTaxCalc = CesMrp
-                        End If
-                    End If
-
-                    If Tdp4.Rows("afterbefore").ToString = 1 Then
-                        TaxableAmount = rowTaxCalc - FInalAmount
-                    Else
-                        TaxableAmount = rowTaxCalc
-                    End If
-
-                    If Tdp4.Rows("afterbefore").ToString = 1 Then
-                        If Tdp4.Rows("taxsur").ToString = 3 Then
-                            improperCes = CesMrp - improperCes + (rowTaxCalc - FInalAmount) * Tdp4.Rows("percent").ToString / 100
-                            tax = tax + (rowTaxCalc - FInalAmount) * Tdp4.Rows("percent").ToString / 100
-                            rowTax = rowTax - ((rowTaxCalc - FInalAmount) * Tdp4.Rows("percent").ToString / 100)
-                        Else
-                            CesMrp = CesMrp - improperCes + (rowTaxCalc - FInalAmount) * Tdp4.Rows("percent").ToString / 100
-                            runningTotal = runningTotal + ((rowTaxCalc - FInalAmount) * Tdp4.Rows("percent").ToString / 100)
-                            taxincrement = (rowTaxCalc - FInalAmount) * Tdp4.Rows("percent").ToString / 100
-                            rowTax = rowTax + ((rowTaxCalc - FInalAmount) * Tdp4.Rows("percent").ToString / 100)
-                            runningTotalMrp = rowTaxCalc - FInalAmount
-
-                        End If
-                    Else
-                        If rsTaxPlan("taxsur").Value = 3 Then
-                            improperCes = CesMrp - improperCes + (rowTaxCalc - FInalAmount) * Tdp4.Rows("percent").ToString / 100
-                            tax = tax + (rowTaxCalc - FInalAmount) * Tdp4.Rows("percent").ToString / 100
-                            rowTax = rowTax - ((rowTaxCalc - FInalAmount) * Tdp4.Rows("percent").ToString / 100)
-                        Else
-                            CesMrp = CesMrp - improperCes + rowTaxCalc * Tdp4.Rows("percent").ToString / 100
-                            runningTotal = runningTotal + (rowTaxCalc * Tdp4.Rows("percent").ToString / 100)
-                            taxincrement = (rowTaxCalc * Tdp4.Rows("percent").ToString / 100)
-                            rowTax = rowTax + (rowTaxCalc * Tdp4.Rows("percent").ToString / 100)
-                            runningTotalMrp = rowTaxCalc
-
-                        End If
-                    End If
-
-                    If totalCes = 0 Then
-                        totalCes = runningTotal
-                    End If
-
-                    If Tdp4.Rows("taxsur").ToString = 1 Then
-                        rowTaxCalc = rowTax
-                    Else
-                        If Tdp4.Rows("taxsur").ToString = 3 Then
-                            rowTaxCalc = rowTax
-                        End If
-                    End If
-
-                    totalCurrentTax = 0
-                    rowId = 1
-
-                    For k As Integer = 0 To Tdp4.Rows.Count - 1
-                        If Tdp4.Rows("tx").ToString = Tdp4.Rows("pname").ToString Then
-                            strSQL = "INSERT INTO temp4(string2,string3,string1,double1,double2,double3,double4)values('P','" & Tdp4.Rows("sdate").ToString & "','" & Tdp4.Rows("tx").ToString & "'," & Tdp4.Rows("pcode").ToString & "," & Format(Val(runningTotalMrp), "########0.00") & "," & Format(Val(taxincrement), "########0.00") & "," & Tdp4.Rows("gsttype").ToString & ")"
-                            Tdp4 = pmsFillTable(strSQL, cnPMS2)
-                            dgSTAT.Rows.Add()
-                        End If
-                        rowId = rowId + 1
-                    Next
-                End If
-
-            Next
-            p_Row = 0
-
+            Dim ln As DataRow = Tdp4.Rows(i)
+            OrgMrp = Val(ln.Item("orgmrp").ToString)
+            NetMrp = IIf(OrgMrp <> 0, OrgMrp, Val(ln.Item("mrp").ToString))
+            actrt = Val(ln.Item("actualrate").ToString)
+            Dim Rate1 As Double = RG_GetSaleRate(cnPMS2, actrt, Val(ln.Item("purchaserate").ToString), ln.Item("taxper").ToString)
+            Dim PercentCess As Double = Val(ln.Item("Excise").ToString) + Val(ln.Item("CstSuffered").ToString)
+            RG_TaxLineToTemp4(cnPMS2, "P", ln.Item("sdate"), ln.Item("taxper").ToString, Val(ln.Item("qtybilled").ToString), Val(ln.Item("qtyfree").ToString), Rate1, NetMrp, Val(ln.Item("discountper").ToString), PercentCess, Val(ln.Item("discountrs").ToString) + Val(ln.Item("DisForNet").ToString), dtPlanIn, dtStrIn, dtTaxAcIn)
         Next
 
     End Sub

@@ -6,7 +6,7 @@ Imports System.Drawing
 Imports System.Web.Script.Serialization
 Partial Module pmsMdlGSTReports
 #Region "Named getreports52gstr_w_bh3"
-    Private Sub ZENMEVEX_CLIENTTOOL(ByVal dtMain As DataTable, ByVal FromDate As Date, ByVal ToDate As Date, ByVal asCon As OleDbConnection, ByVal bill_no As String, dtMn As DataTable,
+    Private Sub MRV_CLIENTTOOL(ByVal dtMain As DataTable, ByVal FromDate As Date, ByVal ToDate As Date, ByVal asCon As OleDbConnection, ByVal bill_no As String, dtMn As DataTable,
         Optional ByVal useCusParty As Boolean = True, Optional ByVal ExNilAll As Boolean = False, Optional ByVal ExNilHsn As Boolean = False, Optional ByVal ExAll As Boolean = False,
                                Optional ByVal ExHsn As Boolean = False, Optional ByVal NilAll As Boolean = False, Optional ByVal NilHsn As Boolean = False,
                                Optional ByVal NonGstAll As Boolean = False, Optional ByVal NonGstHsn As Boolean = False, Optional ByVal NonOpt As Boolean = False, Optional pflag As Boolean = False, Optional ByVal prjnm As String = "PMS")

@@ -62,6 +62,7 @@ Partial Module pmsMdlGSTReports
         Dim qrysplitname, qrysplitval As String
         Dim sqrysplitname As String
         Dim sqrysplitval As String
+        Dim sqrysumamtcess As String
         Dim qrycolnameL1, qrycolnameL2, qrycolnameL3 As String
         Dim qrycolnameL4 As String
         Dim qrycolsuml1 As String

@@ -13,7 +13,7 @@ Partial Module pmsMdlGSTReports
     ''' category 4, each net of matching credit notes. The finished table is then added to gsthsn as
     ''' EXEMPTED.
     ''' </summary>
-    Private Sub MR_NILRATED_EXEMPTED_NONGSTREPORT(ByVal dtMain As DataTable, ByVal FromDate As Date, ByVal ToDate As Date, ByVal lcr As Boolean, ByVal lcrall As Boolean, ByVal asCon As OleDbConnection)
+    Friend Sub MR_NILRATED_EXEMPTED_NONGSTREPORT(ByVal dtMain As DataTable, ByVal FromDate As Date, ByVal ToDate As Date, ByVal lcr As Boolean, ByVal lcrall As Boolean, ByVal asCon As OleDbConnection)
         ' Any statement that raises an error is skipped and the next one runs, so a row can still
         ' be added with whatever values were set before the failure.
         On Error Resume Next

@@ -14,7 +14,7 @@ Imports Newtonsoft.Json
 
 
 Partial Module pmsMdlGSTReports
-    Private Sub MR_NILRATED_EXEMPTED_NONGSTCOL1(ByVal dtAdv As DataTable)
+    Friend Sub MR_NILRATED_EXEMPTED_NONGSTCOL1(ByVal dtAdv As DataTable)
         On Error Resume Next
         dtAdv.Columns.Add(New DataColumn("Summary For Nil rated, exempted and non GST outward supplies (8)", GetType(Object)))
         ' A column added with an empty name is given a default name, so these three do not clash.
@@ -28,7 +28,7 @@ Partial Module pmsMdlGSTReports
     ''' Expects at least four columns, as added by MR_NILRATED_EXEMPTED_NONGSTCOL1, and an empty
     ''' table, because the labels are written to rows 0 to 2 by index.
     ''' </summary>
-    Private Sub MR_NILRATED_EXEMPTED_NONGSTCOL2(ByVal dtMain As DataTable)
+    Friend Sub MR_NILRATED_EXEMPTED_NONGSTCOL2(ByVal dtMain As DataTable)
         On Error Resume Next
         Dim drCurr As DataRow
         For j = 0 To 2

@@ -5,7 +5,7 @@ Partial Module pmsMdlGSTReports
     ''' Builds the ten columns that later code reads by position, 0 to 9. The columns are typed
     ''' Object so one column can hold both text labels and figures.
     ''' </summary>
-    Private Sub MR_B2CLCOLUMN1_Vr1_5(dtAdv As DataTable)
+    Friend Sub MR_B2CLCOLUMN1_Vr1_5(dtAdv As DataTable)
         ' On Error Resume Next
         dtAdv.Columns.Add(New DataColumn("Summary For B2CL(5)", GetType(Object)))
         dtAdv.Columns.Add(New DataColumn("A1", GetType(Object)))
@@ -22,7 +22,7 @@ Partial Module pmsMdlGSTReports
     ''' Expects the ten columns from the column builder. With fewer columns, the indexed assignments
     ''' below throw. All three rows are added first so they can then be filled by index.
     ''' </summary>
-    Private Sub MR_B2CLCOLUMN2_Vr1_5(dtAdv As DataTable)
+    Friend Sub MR_B2CLCOLUMN2_Vr1_5(dtAdv As DataTable)
         ' On Error Resume Next
 
         Dim dr As DataRow

@@ -6,7 +6,7 @@ Partial Module pmsMdlGSTReports
     ''' place of supply and total tax rate. It stores the result in gsthsn as "B2CS DETAIL" and,
     ''' when pflag is set, also writes it into dtMain.
     ''' </summary>
-    Private Sub MR_B2CSGSTREPORT_Vr1_5(dtMain As DataTable, FromDate As Date, ToDate As Date, prjname As String, asCon As OleDbConnection, Optional useCusParty As Boolean = True, Optional b2cscdnr As Boolean = False, Optional ExNilAll As Boolean = False, Optional ExNilHsn As Boolean = False, Optional ExAll As Boolean = False, Optional ExHsn As Boolean = False, Optional NilAll As Boolean = False, Optional NilHsn As Boolean = False, Optional NonGstAll As Boolean = False, Optional NonGstHsn As Boolean = False, Optional NonOpt As Boolean = False, Optional pflag As Boolean = False)
+    Friend Sub MR_B2CSGSTREPORT_Vr1_5(dtMain As DataTable, FromDate As Date, ToDate As Date, prjname As String, asCon As OleDbConnection, Optional useCusParty As Boolean = True, Optional b2cscdnr As Boolean = False, Optional ExNilAll As Boolean = False, Optional ExNilHsn As Boolean = False, Optional ExAll As Boolean = False, Optional ExHsn As Boolean = False, Optional NilAll As Boolean = False, Optional NilHsn As Boolean = False, Optional NonGstAll As Boolean = False, Optional NonGstHsn As Boolean = False, Optional NonOpt As Boolean = False, Optional pflag As Boolean = False)
         ' Any failing statement is skipped and the method carries on. A failed query or a
         ' missing row does not stop it, so the stored table may end up empty or incomplete.
         On Error Resume Next

@@ -6,7 +6,7 @@ Partial Module pmsMdlGSTReports
     ''' Builds the seven columns the B2CS heading rows expect. The first column's name carries the
     ''' section title. A1 to A6 only hold places for the other six cells.
     ''' </summary>
-    Private Sub MR_B2CSCOLUMN1_Vr1_5(ByVal dtAdv As DataTable)
+    Friend Sub MR_B2CSCOLUMN1_Vr1_5(ByVal dtAdv As DataTable)
         On Error Resume Next
 
         dtAdv.Columns.Add(New System.Data.DataColumn("Summary For B2CS(7)", GetType(Object)))
@@ -24,7 +24,7 @@ Partial Module pmsMdlGSTReports
     ''' Needs the seven columns from MR_B2CSCOLUMN1_Vr1_5. Under On Error Resume Next, any missing
     ''' column index is skipped silently and leaves that cell unset.
     ''' </summary>
-    Private Sub MR_B2CSCOLUMN2_Vr1_5(ByVal dtAdv As DataTable)
+    Friend Sub MR_B2CSCOLUMN2_Vr1_5(ByVal dtAdv As DataTable)
         On Error Resume Next
         Dim drr As DataRow
         ' Adds three rows. Row 0 labels the totals over columns 4 and 5, row 1 is a blank spacer,

@@ -8,7 +8,7 @@ Partial Module pmsMdlGSTReports
     ''' into dtMain and writes the summary counts and totals. dtMain must already have the columns
     ''' and three rows from MR_CDNRCOLUMN1 and MR_CDNRCOLUMN2.
     ''' </summary>
-    Private Sub MR_CDNRGSTREPORT_Vr1_5(ByVal dtMain As DataTable, ByVal FromDate As Date, ByVal ToDate As Date, ByVal asCon As OleDbConnection, Optional ByVal pflag As Boolean = False)
+    Friend Sub MR_CDNRGSTREPORT_Vr1_5(ByVal dtMain As DataTable, ByVal FromDate As Date, ByVal ToDate As Date, ByVal asCon As OleDbConnection, Optional ByVal pflag As Boolean = False)
         ' Every failing statement is skipped and execution continues. A failed fill leaves its
         ' variable as it was, and the later steps still run.
         On Error Resume Next
@@ -341,7 +341,7 @@ Partial Module pmsMdlGSTReports
     ''' Adds the 14 columns, indexes 0 to 13, that the other routines address by position. If a
     ''' column of the same name already exists, Add throws and that column is skipped.
     ''' </summary>
-    Private Sub MR_CDNRCOLUMN1_Vr1_5(ByVal dtAdv As DataTable)
+    Friend Sub MR_CDNRCOLUMN1_Vr1_5(ByVal dtAdv As DataTable)
         On Error Resume Next
         dtAdv.Columns.Add(New DataColumn("Summary For CDNR(9B)", GetType(Object)))
         dtAdv.Columns.Add(New DataColumn("A1", GetType(Object)))
@@ -364,7 +364,7 @@ Partial Module pmsMdlGSTReports
     ''' 2 holds the detail headings. Run this after MR_CDNRCOLUMN1 and before MR_CDNRGSTREPORT_Vr1_5
     ''' with pflag set.
     ''' </summary>
-    Private Sub MR_CDNRCOLUMN2_Vr1_5(ByVal dtMain As DataTable)
+    Friend Sub MR_CDNRCOLUMN2_Vr1_5(ByVal dtMain As DataTable)
         On Error Resume Next
         Dim NewRowMain As DataRow
         For i As Integer = 0 To 2

@@ -5,7 +5,7 @@ Partial Module pmsMdlGSTReports
     ''' Fills dtMain with the inward-supply HSN summary for the date range: one row per HSN,
     ''' description and rate, with quantity, taxable value and each tax.
     ''' </summary>
-    Private Sub MR_HSNGSTR9INREPORTV1_2(ByRef dtMain As DataTable, ByVal FromDate As Date, ByVal ToDate As Date, ByVal oninvdt As Boolean, ByVal asCon As OleDbConnection, Optional ByVal ExNilAll As Boolean = False, Optional ExNilHsn As Boolean = False, Optional ByVal ExAll As Boolean = False, Optional ByVal ExHsn As Boolean = False, Optional ByVal NilAll As Boolean = False, Optional NilHsn As Boolean = False, Optional NonGstAll As Boolean = False, Optional NonGstHsn As Boolean = False, Optional NonOpt As Boolean = False, Optional ByVal useCusParty As Boolean = True, Optional lcr As Boolean = False, Optional lcrall As Boolean = False)
+    Friend Sub MR_HSNGSTR9INREPORTV1_2(ByRef dtMain As DataTable, ByVal FromDate As Date, ByVal ToDate As Date, ByVal oninvdt As Boolean, ByVal asCon As OleDbConnection, Optional ByVal ExNilAll As Boolean = False, Optional ExNilHsn As Boolean = False, Optional ByVal ExAll As Boolean = False, Optional ByVal ExHsn As Boolean = False, Optional ByVal NilAll As Boolean = False, Optional NilHsn As Boolean = False, Optional NonGstAll As Boolean = False, Optional NonGstHsn As Boolean = False, Optional NonOpt As Boolean = False, Optional ByVal useCusParty As Boolean = True, Optional lcr As Boolean = False, Optional lcrall As Boolean = False)
         On Error Resume Next
         Dim rsTemp As New DataTable
         Dim asPara As New DataTable

@@ -11,7 +11,7 @@ Partial Module pmsMdlGSTReports
     ''' <summary>
     ''' Adds the twelve columns that MR_HSNGSTR9INCOLUMN2V1_2 fills by index 0 to 11.
     ''' </summary>
-    Private Sub MR_HSNGSTR9INCOLUMN1V1_2(ByRef dtAdv As DataTable)
+    Friend Sub MR_HSNGSTR9INCOLUMN1V1_2(ByRef dtAdv As DataTable)
 
         On Error Resume Next
 

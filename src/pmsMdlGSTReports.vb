@@ -29,7 +29,7 @@ Partial Module pmsMdlGSTReports
 
 #Region "Common Public"
 
-    Public MRV_SPD As Specialized.ListDictionary = New Specialized.ListDictionary
+    Public ZENMEVEX_SPD As Specialized.ListDictionary = New Specialized.ListDictionary
 
     Public vldhsn As String = "", vldhsnData As DataTable = Nothing, HSNVLD As Boolean = False
 

@@ -43,6 +43,15 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("Data\GST.db")>  _
+        Public ReadOnly Property DatabasePath() As String
+            Get
+                Return CType(Me("DatabasePath"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 

@@ -1,0 +1,226 @@
+Imports System.IO
+Imports System.Data.OleDb
+Imports System.Runtime.InteropServices
+
+Partial Module dorlelioMdlGSTReports
+
+#Region "E-invoice Form B and e-way bill preparation tools"
+    ''' <summary>
+    ''' The bills of the period as a ready IN list ('1','2',...) for the _MAIN grid builders. Over
+    ''' 8000 characters the builders join Temp4 instead (MRVJHN_GV), so Temp4.string1 is then
+    ''' filled with the same numbers.
+    ''' </summary>
+    Private Function MRV_BillListForPeriod(ByVal cn As OleDbConnection, ByVal SDT As Date, ByVal EDT As Date) As String
+        On Error Resume Next
+        Dim dt As New DataTable
+        Using da As New OleDbDataAdapter("select invno from sale where invdate between ? and ? order by invdate, invno", cn)
+            da.SelectCommand.Parameters.Add(New OleDbParameter("@d1", OleDbType.Date)).Value = SDT
+            da.SelectCommand.Parameters.Add(New OleDbParameter("@d2", OleDbType.Date)).Value = EDT
+            da.Fill(dt)
+        End Using
+        Dim lst As New List(Of String)
+        For Each r As DataRow In dt.Rows
+            lst.Add("'" & Replace(r("invno").ToString, "'", "''") & "'")
+        Next
+        Dim bill_no As String = IIf(lst.Count = 0, "''", String.Join(",", lst))
+        pmsMdlGSTReports.MRVJHN_GV = Len(bill_no)
+        If pmsMdlGSTReports.MRVJHN_GV > 8000 Then
+            dorlelioFillTable("delete from temp4", cn)
+            For Each r As DataRow In dt.Rows
+                Using cmd As New OleDbCommand("insert into temp4(string1) values(?)", cn)
+                    cmd.Parameters.AddWithValue("@p1", r("invno").ToString)
+                    cmd.ExecuteNonQuery()
+                End Using
+            Next
+        End If
+        Return bill_no
+    End Function
+
+    ''' <summary>The option table the _MAIN builders read; row 7 column 1 "Yes" adds batch details.</summary>
+    Private Function MRV_ToolOptions() As DataTable
+        Dim dtMn As New DataTable
+        dtMn.Columns.Add("Option", GetType(String))
+        dtMn.Columns.Add("Value", GetType(String))
+        For i As Integer = 0 To 7
+            dtMn.Rows.Add("", "No")
+        Next
+        dtMn.Rows(7)(0) = "Batch Details"
+        Return dtMn
+    End Function
+
+    ''' <summary>
+    ''' Copies the template from OPERATION (moving it there from the startup folder once), names
+    ''' the output OPERATION\GSTUPDATE\(outName)(Month)(Year)(ext) and asks before replacing it.
+    ''' Returns "" when the template is missing or the user keeps the old file.
+    ''' </summary>
+    Private Function MRV_PrepareToolWorkbook(ByVal template As String, ByVal outName As String, ByVal EDT As Date) As String
+        If Not File.Exists(Application.StartupPath & "\OPERATION\" & template) Then
+            If Not File.Exists(Application.StartupPath & "\" & template) Then
+                MessageBox.Show("FILE: " & template & " Not Exist in PMS." & vbNewLine & "Please copy this file under folder:-" & Application.StartupPath)
+                Return ""
+            End If
+            File.Move(Application.StartupPath & "\" & template, Application.StartupPath & "\OPERATION\" & template)
+        End If
+        If Not Directory.Exists(Application.StartupPath & "\OPERATION\GSTUPDATE") Then
+            Directory.CreateDirectory(Application.StartupPath & "\OPERATION\GSTUPDATE")
+        End If
+        Dim lstrfile As String = Application.StartupPath & "\OPERATION\GSTUPDATE\" & outName & MonthName(EDT.Month) & EDT.Year & Path.GetExtension(template)
+        If File.Exists(lstrfile) Then
+            If MessageBox.Show(" " & outName & " all ready exist." & vbNewLine & "Do you want to replace?", "PMS", MessageBoxButtons.YesNo, MessageBoxIcon.Warning) = DialogResult.No Then
+                Return ""
+            End If
+        End If
+        File.Copy(Application.StartupPath & "\OPERATION\" & template, lstrfile, True)
+        Return lstrfile
+    End Function
+
+    Private Function MRV_GridTable(ByVal dg As DataGridView) As DataTable
+        Dim dt As DataTable = TryCast(dg.DataSource, DataTable)
+        If dt Is Nothing Then Return New DataTable
+        Return dt.Copy
+    End Function
+
+    ''' <summary>
+    ''' E-invoice FORM B: the invoice sheet (MRV_EINVOICING_MAIN) and the item sheet
+    ''' (MRV_EINVOICINGITEMS_MAIN) of the registered-party bills of SDT..EDT, written to a copy
+    ''' of E-Invoice_Form_B.xlsx.
+    ''' </summary>
+    Public Function MRV_FormBEInvoiceSystem_20042021(ByVal frm As Object, ByVal dg As DataGridView, ByVal lbl As Label, ByVal SDT As Date, ByVal EDT As Date, ByVal STTRANS As Integer, ByVal M_STTrans As String) As String
+        On Error Resume Next
+        Dim cn As New OleDbConnection
+        dorlelioOpenConnection(cn)
+        P_Dt1 = Format(SDT, "yyyy/MM/dd") : P_Dt2 = Format(EDT, "yyyy/MM/dd")
+        Dim bill_no As String = MRV_BillListForPeriod(cn, SDT, EDT)
+        Dim dtMn As DataTable = MRV_ToolOptions()
+
+        MRV_EINVOICING_MAIN(dg, M_STTrans, bill_no, dtMn, 1, , , , , , , , , , False, M_STTrans)
+        Dim dtInv As DataTable = MRV_GridTable(dg)
+        MRV_EINVOICINGITEMS_MAIN(dg, M_STTrans, bill_no, dtMn, 1, , , , , , , , , , False, M_STTrans)
+        Dim dtItems As DataTable = MRV_GridTable(dg)
+
+        Dim lstrfile As String = MRV_PrepareToolWorkbook("E-Invoice_Form_B.xlsx", "EInvoice_FormB_", EDT)
+        If lstrfile <> "" Then
+            Dim lobjExcel As Object = CreateObject("Excel.Application")
+            lobjExcel.Workbooks.Open(lstrfile)
+            MR_CopyToeWayBill(dg, "Invoice", "", lobjExcel, False, 1, dtInv, "", "", "E-Invoice_Form_B")
+            MR_CopyToeWayBill(dg, "Items", "", lobjExcel, True, 2, dtItems, "", lstrfile, "E-Invoice_Form_B")
+            Marshal.ReleaseComObject(lobjExcel)
+            lobjExcel = Nothing
+        End If
+        dg.DataSource = Nothing
+        dg.Rows.Clear()
+        dg.Columns.Clear()
+        dg.DataSource = dtInv
+        lbl.Text = "E-INVOICE SYSTEM > FORM B [" & Format(SDT, "dd/MM/yyyy") & " To " & Format(EDT, "dd/MM/yyyy") & "]"
+        cn.Close()
+        Return ""
+    End Function
+
+    ''' <summary>
+    ''' EWB preparation tool: the e-way bill sheet (MRV_EWBPREPARATIONTOOL_MAIN, for the party
+    ''' choice All / Register Wise / UnRegister Wise) written to a copy of EWB_Preparation_Tool.xlsm.
+    ''' </summary>
+    Public Function MRV_EWBPREPERATIONUTILITY_04052021(ByVal frm As Object, ByVal dg As DataGridView, ByVal lbl As Label, ByVal SDT As Date, ByVal EDT As Date, ByVal STTRANS As Integer, ByVal M_STTrans As String, Optional ByVal RegisterType As String = "All") As String
+        On Error Resume Next
+        Dim cn As New OleDbConnection
+        dorlelioOpenConnection(cn)
+        P_Dt1 = Format(SDT, "yyyy/MM/dd") : P_Dt2 = Format(EDT, "yyyy/MM/dd")
+        Dim bill_no As String = MRV_BillListForPeriod(cn, SDT, EDT)
+        Dim dtMn As DataTable = MRV_ToolOptions()
+
+        MRV_EWBPREPARATIONTOOL_MAIN(dg, M_STTrans, bill_no, dtMn, 1, , , , , , , , , , False, M_STTrans, RegisterType)
+        Dim dtEway As DataTable = MRV_GridTable(dg)
+
+        Dim lstrfile As String = MRV_PrepareToolWorkbook("EWB_Preparation_Tool.xlsm", "EWB_Preparation_Tool_", EDT)
+        If lstrfile <> "" Then
+            Dim lobjExcel As Object = CreateObject("Excel.Application")
+            lobjExcel.Workbooks.Open(lstrfile)
+            MR_CopyToeWayBill(dg, "Welcome", "", lobjExcel, False, 1, Nothing)
+            MR_CopyToeWayBill(dg, "eWayBill", "", lobjExcel, False, 2, dtEway, "", "", "EWB_Preparation_Tool")
+            MR_CopyToeWayBill(dg, "Master Codes", "", lobjExcel, False, 3, Nothing, "", "")
+            MR_CopyToeWayBill(dg, "Sample eWayBill", "", lobjExcel, True, 4, Nothing, "", lstrfile)
+            Marshal.ReleaseComObject(lobjExcel)
+            lobjExcel = Nothing
+        End If
+        lbl.Text = "E-WAY BILL SYSTEM > EWB PREPARATION TOOL (" & RegisterType & ") [" & Format(SDT, "dd/MM/yyyy") & " To " & Format(EDT, "dd/MM/yyyy") & "]"
+        cn.Close()
+        Return ""
+    End Function
+
+    ''' <summary>
+    ''' CEWB preparation tool: the consolidated e-way bill sheet (MRV_CEWBPREPARATIONTOOL_MAIN)
+    ''' written to a copy of CEWB_Preparation_Tool.xlsm.
+    ''' </summary>
+    Public Function MRV_CEWBPREPERATIONUTILITY_06052021(ByVal frm As Object, ByVal dg As DataGridView, ByVal lbl As Label, ByVal SDT As Date, ByVal EDT As Date, ByVal STTRANS As Integer, ByVal M_STTrans As String) As String
+        On Error Resume Next
+        Dim cn As New OleDbConnection
+        dorlelioOpenConnection(cn)
+        P_Dt1 = Format(SDT, "yyyy/MM/dd") : P_Dt2 = Format(EDT, "yyyy/MM/dd")
+        Dim bill_no As String = MRV_BillListForPeriod(cn, SDT, EDT)
+        Dim dtMn As DataTable = MRV_ToolOptions()
+
+        MRV_CEWBPREPARATIONTOOL_MAIN(dg, M_STTrans, bill_no, dtMn, 1, , , , , , , , , , False, M_STTrans)
+        Dim dtCewb As DataTable = MRV_GridTable(dg)
+
+        Dim lstrfile As String = MRV_PrepareToolWorkbook("CEWB_Preparation_Tool.xlsm", "CEWB_Preparation_Tool_", EDT)
+        If lstrfile <> "" Then
+            Dim lobjExcel As Object = CreateObject("Excel.Application")
+            lobjExcel.Workbooks.Open(lstrfile)
+            MR_CopyToeWayBill(dg, "Welcome", "", lobjExcel, False, 1, Nothing)
+            MR_CopyToeWayBill(dg, "eWayBill", "", lobjExcel, False, 2, dtCewb, "", "", "CEWB_Preparation_Tool")
+            MR_CopyToeWayBill(dg, "Master Codes", "", lobjExcel, False, 3, Nothing, "", "")
+            MR_CopyToeWayBill(dg, "Sample Consolidated eWayBill", "", lobjExcel, True, 4, Nothing, "", lstrfile)
+            Marshal.ReleaseComObject(lobjExcel)
+            lobjExcel = Nothing
+        End If
+        lbl.Text = "E-WAY BILL SYSTEM > CEWB PREPARATION TOOL [" & Format(SDT, "dd/MM/yyyy") & " To " & Format(EDT, "dd/MM/yyyy") & "]"
+        cn.Close()
+        Return ""
+    End Function
+
+    ''' <summary>
+    ''' Master preparation tool: the Products, Clients, Suppliers and Transporter sheets
+    ''' (MRV_PRODUCTTOOL_MAIN, MRV_CLIENTTOOL_MAIN, MRV_SUPPLIERTOOL_MAIN,
+    ''' ZENMEVEX_TRANSPORTERTOOL_MAIN) written to a copy of Masters_Preparation_Tool.xlsm.
+    ''' </summary>
+    Public Function MRV_MASTERPREPERATIONUTILITY_13052021(ByVal frm As Object, ByVal dg As DataGridView, ByVal lbl As Label, ByVal SDT As Date, ByVal EDT As Date, ByVal STTRANS As Integer, ByVal M_STTrans As String) As String
+        On Error Resume Next
+        Dim cn As New OleDbConnection
+        dorlelioOpenConnection(cn)
+        P_Dt1 = Format(SDT, "yyyy/MM/dd") : P_Dt2 = Format(EDT, "yyyy/MM/dd")
+        Dim bill_no As String = MRV_BillListForPeriod(cn, SDT, EDT)
+        Dim dtMn As DataTable = MRV_ToolOptions()
+
+        MRV_PRODUCTTOOL_MAIN(dg, M_STTrans, bill_no, dtMn, 1, , , , , , , , , , False, M_STTrans)
+        Dim dtProd As DataTable = MRV_GridTable(dg)
+        MRV_CLIENTTOOL_MAIN(dg, M_STTrans, bill_no, dtMn, 1, , , , , , , , , , False, M_STTrans)
+        Dim dtClient As DataTable = MRV_GridTable(dg)
+        MRV_SUPPLIERTOOL_MAIN(dg, M_STTrans, bill_no, dtMn, 1, , , , , , , , , , False, M_STTrans)
+        Dim dtSupp As DataTable = MRV_GridTable(dg)
+        ZENMEVEX_TRANSPORTERTOOL_MAIN(dg, M_STTrans, bill_no, dtMn, 1, , , , , , , , , , False, M_STTrans)
+        Dim dtTrans As DataTable = MRV_GridTable(dg)
+
+        Dim lstrfile As String = MRV_PrepareToolWorkbook("Masters_Preparation_Tool.xlsm", "Masters_Preparation_Tool_", EDT)
+        If lstrfile <> "" Then
+            Dim lobjExcel As Object = CreateObject("Excel.Application")
+            lobjExcel.Workbooks.Open(lstrfile)
+            MR_CopyToeWayBill(dg, "Welcome", "", lobjExcel, False, 1, Nothing)
+            MR_CopyToeWayBill(dg, "Products", "", lobjExcel, False, 2, dtProd)
+            MR_CopyToeWayBill(dg, "Clients", "", lobjExcel, False, 3, dtClient)
+            MR_CopyToeWayBill(dg, "Suppliers", "", lobjExcel, False, 4, dtSupp)
+            MR_CopyToeWayBill(dg, "Tranporter", "", lobjExcel, False, 5, dtTrans, "", "")
+            MR_CopyToeWayBill(dg, "Master Codes", "", lobjExcel, True, 6, Nothing, "", lstrfile)
+            Marshal.ReleaseComObject(lobjExcel)
+            lobjExcel = Nothing
+        End If
+        dg.DataSource = Nothing
+        dg.Rows.Clear()
+        dg.Columns.Clear()
+        dg.DataSource = dtProd
+        lbl.Text = "E-WAY BILL SYSTEM > MASTER PREPARATION TOOL [" & Format(SDT, "dd/MM/yyyy") & " To " & Format(EDT, "dd/MM/yyyy") & "]"
+        cn.Close()
+        Return ""
+    End Function
+#End Region
+
+End Module

@@ -1,0 +1,263 @@
+Imports System.Data.OleDb
+
+''' <summary>
+''' GSTR-1 jobs on a database with one period (April 2024): a B2B invoice to a Gujarat dealer,
+''' a B2C large invoice to an unregistered Delhi buyer, a B2C small local invoice, a credit note
+''' against the B2B invoice and an advance receipt. Modal dialogs are answered by a timer: the
+''' period dialog gets April 2024, pickers keep their default ticks (or pick(grid) first), popups
+''' take their second option (New style / Continue).
+''' </summary>
+Public Class Gstr1Tests
+
+    Private Shared ReadOnly D1 As Date = #4/1/2024#
+    Private Shared ReadOnly D2 As Date = #4/30/2024#
+
+    ' Maharashtra (27) company; SGST 101 / CGST 102 / IGST 103 are the GST tax accounts.
+    Private Shared ReadOnly Seed As String() = {
+        "insert into Company(STATECODE,name,bstno,address1,city,pincode,STATE,partytype,yearfrom,yearto) values('27','Test Traders','27AAAAA0000A1Z5','Road 1','Pune','411001','Maharashtra',1,#2024/04/01#,#2025/03/31#)",
+        "insert into StateMaster(StateCode,StateName) values('27','Maharashtra')",
+        "insert into StateMaster(StateCode,StateName) values('24','Gujarat')",
+        "insert into StateMaster(StateCode,StateName) values('07','Delhi')",
+        "insert into party(pcode,pname,bstno,STATECODE,accounttype,partytype,address1,city,phone1,pincode) values(1,'Gujarat Dealer','24CCCCC2222C1Z5','24',1,0,'GIDC','Surat','1','395001')",
+        "insert into party(pcode,pname,bstno,STATECODE,accounttype,partytype,address1,city,phone1,pincode) values(2,'Delhi Buyer','','07',1,0,'CP','Delhi','2','110001')",
+        "insert into party(pcode,pname,bstno,STATECODE,accounttype,partytype,address1,city,phone1,pincode) values(3,'Local Buyer','','27',1,0,'MG Road','Pune','3','411001')",
+        "insert into party(pcode,pname,accounttype) values(101,'SGST',20)",
+        "insert into party(pcode,pname,accounttype) values(102,'CGST',20)",
+        "insert into party(pcode,pname,accounttype) values(103,'IGST',20)",
+        "insert into taxplanstructure(AccountNo,GSTTYPE,StructureName) values(101,0,'SGST')",
+        "insert into taxplanstructure(AccountNo,GSTTYPE,StructureName) values(102,2,'CGST')",
+        "insert into taxplanstructure(AccountNo,GSTTYPE,StructureName) values(103,1,'IGST')",
+        "insert into taxplan(taxname,applicablefor,account,percent,taxsur,afterbefore,orderby,printname,TaxOnRate,TaxOnFree,CalculateOn,LessPerOnAmt,TAXINQTY,schemewisetaxplan) values('GST18%',1,101,9,1,1,1,'18%',1,0,2,0,0,0)",
+        "insert into taxplan(taxname,applicablefor,account,percent,taxsur,afterbefore,orderby,printname,TaxOnRate,TaxOnFree,CalculateOn,LessPerOnAmt,TAXINQTY,schemewisetaxplan) values('GST18%',1,102,9,1,1,2,'18%',1,0,2,0,0,0)",
+        "insert into taxplan(taxname,applicablefor,account,percent,taxsur,afterbefore,orderby,printname,TaxOnRate,TaxOnFree,CalculateOn,LessPerOnAmt,TAXINQTY,schemewisetaxplan) values('IGST18%',1,103,18,1,1,1,'18%',1,0,2,0,0,0)",
+        "insert into unit(unitno,unitname) values(1,'NOS')",
+        "insert into product(pno1,pno,pname,prodpack,unit,gstProdCategory,itc,producttype,SaleTax,PURCHASETAX) values(1,'P1','Widget','8471',1,1,1,'G',18,18)",
+        "insert into sale(invno,seriesname,csno,invdate,pcode,gross,total,taxper,TAXPLAN,invtype) values('S1','A','1',#2024/04/05#,1,11800,11800,18,'IGST18%',2)",
+        "insert into SALEDETAIL(invno,pno1,batchno,TAXPER,quantity,freequantity,rate,mrp,discountper,discountrs,DisForNet,amount,netamount,productpos,repqty) values('S1',1,'B1','IGST18%',10,0,1000,1500,0,0,0,10000,11800,1,0)",
+        "insert into sale(invno,seriesname,csno,invdate,pcode,gross,total,taxper,TAXPLAN,invtype) values('S2','A','2',#2024/04/10#,2,354000,354000,18,'IGST18%',2)",
+        "insert into SALEDETAIL(invno,pno1,batchno,TAXPER,quantity,freequantity,rate,mrp,discountper,discountrs,DisForNet,amount,netamount,productpos,repqty) values('S2',1,'B1','IGST18%',300,0,1000,1500,0,0,0,300000,354000,1,0)",
+        "insert into sale(invno,seriesname,csno,invdate,pcode,gross,total,taxper,TAXPLAN,invtype) values('S3','A','3',#2024/04/12#,3,590,590,18,'GST18%',1)",
+        "insert into SALEDETAIL(invno,pno1,batchno,TAXPER,quantity,freequantity,rate,mrp,discountper,discountrs,DisForNet,amount,netamount,productpos,repqty) values('S3',1,'B1','GST18%',5,0,100,150,0,0,0,500,590,1,0)",
+        "insert into Credit(creditno,csno,creditdate,pcode,gross,amount,postinginaccount) values('C1','1',#2024/04/15#,1,1180,1180,-1)",
+        "insert into CreditDETAIL(creditno,pno1,batchno,taxtype,quantity,quantityfree,qtyrepl,rate1,rate2,orgrate,mrp,discountper,discount,amount,taxamount,retinvno,retinvdate,status,scheme) values('C1',1,'B1','IGST18%',1,0,0,1000,0,0,1500,0,0,1000,180,'S1',#2024/04/05#,0,'')",
+        "insert into money(mno,csno,mdate,isAdvancePayment,ProductCode,AdvanceAmount,AdvanceTaxAmount,AdvanceTaxOnAmount,TaxPlanAdvance) values('M1','1',#2024/04/20#,1,1,1180,180,1000,'GST18%')",
+        "insert into moneydetail(mno,pcode,acctype,cramount,dramount,mdate,paid) values('M1',3,'Cr',1180,0,#2024/04/20#,1180)"}
+
+    Private Shared Function NewDatabase(ParamArray extra As String()) As String
+        Dim dbPath As String = Path.Combine(Path.GetTempPath(), "gstr1_" & Guid.NewGuid().ToString("N") & ".db")
+        mdlCommon.pmsCreateDatabase(dbPath)
+        mdlCommon.pmsConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & dbPath
+        Using cn As New OleDbConnection(mdlCommon.pmsConnectionString)
+            cn.Open()
+            For Each s As String In Seed.Concat(extra)
+                Using cmd As New OleDbCommand(s, cn)
+                    cmd.ExecuteNonQuery()
+                End Using
+            Next
+        End Using
+        JK_ModCommonForAll.cdt1 = D1 : JK_ModCommonForAll.cdt2 = D2
+        JK_ModCommonForAll.P_Dt1 = Format(D1, "yyyy/MM/dd") : JK_ModCommonForAll.P_Dt2 = Format(D2, "yyyy/MM/dd")
+        Return dbPath
+    End Function
+
+    ''' <summary>
+    ''' Runs job with a job window, answering every modal dialog: the period dialog with April
+    ''' 2024, the picker with its defaults (or pick(grid) first), other popups with their second
+    ''' option or OK.
+    ''' </summary>
+    Private Shared Function RunJob(job As Action(Of frmGSTNew), Optional pick As Action(Of JK_FrmCusparty) = Nothing) As frmGSTNew
+        Dim frm As New frmGSTNew
+        frm.Show()
+        Dim answered As New HashSet(Of Form)
+        Dim t As New Timer With {.Interval = 50}
+        AddHandler t.Tick, Sub()
+                               For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                                   If Not f.Visible OrElse Not f.Modal OrElse answered.Contains(f) Then Continue For
+                                   answered.Add(f)
+                                   If TypeOf f Is Sk_FrmDateDialog Then
+                                       Dim dd = DirectCast(f, Sk_FrmDateDialog)
+                                       dd.dtpFrom.Value = D1 : dd.dtpTo.Value = D2
+                                       dd.btnOK.PerformClick()
+                                   ElseIf TypeOf f Is JK_FrmCusparty Then
+                                       If pick IsNot Nothing Then pick(DirectCast(f, JK_FrmCusparty))
+                                       DirectCast(f, JK_FrmCusparty).btnOK.PerformClick()
+                                   Else
+                                       Dim b = f.Controls.Find("btnOption2", True).FirstOrDefault()
+                                       If b IsNot Nothing Then DirectCast(b, Button).PerformClick() Else f.Close()
+                                   End If
+                               Next
+                           End Sub
+        t.Start()
+        Try
+            job(frm)
+        Finally
+            t.Stop()
+        End Try
+        Return frm
+    End Function
+
+    Private Shared Function Tick(text As String) As Action(Of JK_FrmCusparty)
+        Return Sub(p)
+                   For Each r As DataGridViewRow In p.DataGridView1.Rows
+                       r.Cells(0).Value = r.Cells(1).Value IsNot Nothing AndAlso r.Cells(1).Value.ToString.StartsWith(text)
+                   Next
+               End Sub
+    End Function
+
+    Private Shared ReadOnly TickAll As Action(Of JK_FrmCusparty) = Sub(p)
+                                                                        For Each r As DataGridViewRow In p.DataGridView1.Rows
+                                                                            r.Cells(0).Value = True
+                                                                        Next
+                                                                    End Sub
+
+    Private Shared Function GridText(dg As DataGridView) As String
+        Dim dt As DataTable = TryCast(dg.DataSource, DataTable)
+        If dt Is Nothing Then Return ""
+        Return String.Join("|", dt.Rows.Cast(Of DataRow)().Select(Function(r) String.Join(";", r.ItemArray)))
+    End Function
+
+    <Fact>
+    Public Sub Gstr1All_FillsSaleCreditAndAdvanceGrids()
+        NewDatabase()
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_All(f, "All", Nothing))
+            Dim dt As DataTable = DirectCast(frm.dg.DataSource, DataTable)
+            Assert.Equal({"CREDIT", "SALE", "SALE", "SALE"}, dt.Rows.Cast(Of DataRow)().Select(Function(r) r("Documenttype").ToString).OrderBy(Function(s) s).ToArray())
+            ' B2B S1: 10000 at IGST 18%.
+            Dim s1 = dt.Select("InvNo='S1'").Single()
+            Assert.Equal("B2B", s1("InvoiceType"))
+            Assert.Equal(1800.0, s1("IntegratedTaxAmount"))
+            ' Advance M1 from the local buyer: 1000 at CGST/SGST 9% each.
+            Dim adv As DataTable = DirectCast(frm.dg1.DataSource, DataTable)
+            Dim m1 = adv.Rows.Cast(Of DataRow)().Single()
+            Assert.Equal("MRT", m1("DocType"))
+            Assert.Equal(90.0, m1("StateTaxAmount"))
+            Assert.Equal(90.0, m1("CentralTaxAmount"))
+            Assert.Equal("GSTR1", frm.btnCRReport.Tag)
+            Assert.StartsWith("GSTR-1 (All)", frm.lblGSTR.Text)
+            ' The print set cuts the sections from the same rows: B2B, B2C large.
+            Assert.Equal("S1", mdlGSTR.dsGSTR1Print.Tables("tblGSTR1_4A").Rows.Cast(Of DataRow)().Single()("InvNo"))
+            Assert.Equal("S2", mdlGSTR.dsGSTR1Print.Tables("tblGSTR1_5A").Rows.Cast(Of DataRow)().Single()("InvNo"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Gstr1CreditDebitNote_ListsOnlyCreditNotes()
+        NewDatabase()
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_All(f, "Credit / Debit Note", Nothing))
+            Dim dt As DataTable = DirectCast(frm.dg.DataSource, DataTable)
+            Assert.Equal("C1", dt.Rows.Cast(Of DataRow)().Single()("InvNo"))
+            Assert.True(frm.SplitContainer1.Panel2Collapsed)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Gstr1AdvanceTaxReceipt_ShowsOnlyAdvanceGrid()
+        NewDatabase()
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_All(f, "Advance Tax Receipt", Nothing))
+            Assert.Equal("M1", DirectCast(frm.dg1.DataSource, DataTable).Rows(0)("MNO"))
+            Assert.True(frm.SplitContainer1.Panel1Collapsed)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Gstr1ReverseTaxInput_RunsOnRtiQuery()
+        NewDatabase()
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_All(f, "Reverse Tax Input", Nothing))
+            Assert.Equal(0, DirectCast(frm.dg.DataSource, DataTable).Rows.Count)
+            Assert.Equal("GSTR1", frm.btnCRReport.Tag)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DataValidationForUpdate_ListsEveryCheckAndTheWrongGstin()
+        NewDatabase("insert into party(pcode,pname,bstno,STATECODE,accounttype) values(4,'Bad Gst','27ABC','27',1)")
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_DataValidationForUpdate(f), TickAll)
+            Dim text = GridText(frm.dg)
+            Assert.Contains("1. LIST OF PARTY HAVING WRONG GST NO", text)
+            Assert.Contains("Bad Gst", text)
+            Assert.Contains("22. COMPANY INFORMATION IS NOT CORRECT;;;;NO EXCEPTION FOUND", text)
+            Assert.StartsWith("DATA EXCEPTION REPORT[01/04/2024", frm.lblGSTR.Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AdditionalReport_WrongGstinList()
+        NewDatabase("insert into party(pcode,pname,bstno,STATECODE,accounttype) values(4,'Bad Gst','27ABC','27',1)")
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_AdditionalReports(f), Tick("WRONG GSTIN"))
+            Assert.Contains("Bad Gst", GridText(frm.dg))
+            Assert.Equal("WRONG GSTIN PARTY/SUPPLIER LIST", frm.lblSheetName.Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub HsnBillWise_FillsHsnRows()
+        NewDatabase()
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_HSNBILLWISE(f), Tick("SALE"))
+            Assert.Contains("8471", GridText(frm.dg))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WindowReports_B2BSection_Vr17AndVr15()
+        NewDatabase()
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_WindowReports(f), Tick("B2B"))
+            Assert.Contains("24CCCCC2222C1Z5", GridText(frm.dg))
+            Assert.Equal("B2B", frm.lblSheetName.Text)
+        End Using
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_WindowReports_Vr1_5(f), Tick("B2CL"))
+            Assert.Contains("S2", GridText(frm.dg))
+        End Using
+    End Sub
+
+    ' ---- rules and branches ----
+
+    <Fact>
+    Public Sub MenuTextPicksTp_TagWins()
+        Assert.Equal("ALL", mdlGSTR.GSTR1_TPFromMenu("&All", Nothing))
+        Assert.Equal("DEBITCREDIT", mdlGSTR.GSTR1_TPFromMenu("Credit / Debit Note", Nothing))
+        Assert.Equal("RTI", mdlGSTR.GSTR1_TPFromMenu("Reverse Tax Input", ""))
+        Assert.Equal("AT", mdlGSTR.GSTR1_TPFromMenu("Advance Tax Receipt", Nothing))
+        Assert.Equal("INVOICES", mdlGSTR.GSTR1_TPFromMenu("All", "INVOICES"))
+    End Sub
+
+    <Fact>
+    Public Sub GstinCheck_FormAndStatePrefix()
+        Assert.True(pmsMdlGSTReports.ZenGstinValid("24CCCCC2222C1Z5", "24"))
+        Assert.False(pmsMdlGSTReports.ZenGstinValid("24CCCCC2222C1Z5", "27"))
+        Assert.False(pmsMdlGSTReports.ZenGstinValid("24CCCCC2222C1X5", ""))
+    End Sub
+
+    <Fact>
+    Public Sub TaxBreakup_RolesByGstType_CessAddsUp()
+        Dim dt As New DataTable
+        pmsMdlGSTReports.asCreateColumnForAdvanceDetailsGSTR1(dt)
+        Dim r = dt.NewRow
+        Dim pct = pmsMdlGSTReports.asSplitTaxStrip(r, "1000;9;90;101;SGST;0|PMS|1000;9;90;102;CGST;2|PMS|1000;1;10;104;CESS;4|PMS|1000;0;5;105;CESS2;3", New DataTable)
+        Assert.Equal(18.0, pct)
+        Assert.Equal(90.0, r("StateTaxAmount"))
+        Assert.Equal(90.0, r("CentralTaxAmount"))
+        Assert.Equal(15.0, r("CessTaxAmount"))
+    End Sub
+
+    <Fact>
+    Public Sub Validation_NoFindingsLeavesGridEmptyForGenerators()
+        NewDatabase()
+        pmsMdlGSTReports.ZENMEVEX_SPD.Clear()
+        pmsMdlGSTReports.ZENMEVEX_SPD.Add("1", "1. LIST OF PARTY HAVING WRONG GST NO")
+        pmsMdlGSTReports.ZENMEVEX_SPD.Add("28", "28. LIST OF PRODUCT HAVING HSN WITH MULTI RATES")
+        Dim dg As New DataGridView
+        pmsMdlGSTReports.ZENMEVEX_GstValidationReport(dg, D1, D2, False, Nothing, "", "GST_VALIDATION", 1, Nothing, False, "", Nothing, "Register Wise")
+        Assert.Equal(0, dg.RowCount)
+    End Sub
+
+    <Fact>
+    Public Sub Validation_CreditNoteChecks_MultipleAndMissingReturnInvoice()
+        NewDatabase("insert into CreditDETAIL(creditno,pno1,batchno,taxtype,quantity,rate1,amount,taxamount,retinvno) values('C1',1,'B1','IGST18%',1,1000,1000,180,'S2')",
+                    "insert into Credit(creditno,creditdate,pcode,gross,postinginaccount) values('C2',#2024/04/16#,3,590,0)",
+                    "insert into CreditDETAIL(creditno,pno1,batchno,taxtype,quantity,rate1,amount,taxamount,retinvno) values('C2',1,'B1','GST18%',5,100,500,90,'')")
+        Dim d As New pmsMdlGSTReports.ZenValidationData(New OleDbConnection(mdlCommon.pmsConnectionString), D1, D2, "")
+        Assert.Equal("C1", pmsMdlGSTReports.ZenRunValidation(14, d).Single()(0))
+        Assert.Equal("C2", pmsMdlGSTReports.ZenRunValidation(15, d).Single()(0))
+        Assert.Equal("C2", pmsMdlGSTReports.ZenRunValidation(4, d).Single()(0))
+    End Sub
+End Class

@@ -1,0 +1,162 @@
+Imports System.Collections.Specialized
+
+''' <summary>
+''' GSTR-2 / 3B / 4 / 9, e-way bill and GST Report jobs on a database with one period (April
+''' 2024) of purchases, a debit note, a reverse-charge voucher, an advance payment and a receipt.
+''' Modal dialogs are answered by a timer: the period dialog gets April 2024, pickers keep their
+''' default ticks, the Old/New style popup takes New.
+''' </summary>
+Public Class Gstr2Tests
+
+    Private Shared ReadOnly D1 As Date = #4/1/2024#
+    Private Shared ReadOnly D2 As Date = #4/30/2024#
+
+    ' Maharashtra (27) company; SGST 101 / CGST 102 / IGST 103 are the GST tax accounts.
+    Private Shared ReadOnly Seed As String() = {
+        "insert into Company(STATECODE,name,bstno,address1,city,pincode,STATE,partytype,yearfrom,yearto) values('27','Test Traders','27AAAAA0000A1Z5','Road 1','Pune','411001','Maharashtra',1,#2024/04/01#,#2025/03/31#)",
+        "insert into StateMaster(StateCode,StateName) values('27','Maharashtra')",
+        "insert into StateMaster(StateCode,StateName) values('24','Gujarat')",
+        "insert into party(pcode,pname,bstno,STATECODE,accounttype,partytype) values(1,'Local Supplier','27BBBBB1111B1Z5','27',2,0)",
+        "insert into party(pcode,pname,bstno,STATECODE,accounttype,partytype) values(2,'Gujarat Supplier','24CCCCC2222C1Z5','24',2,0)",
+        "insert into party(pcode,pname,bstno,STATECODE,accounttype,partytype) values(3,'Cash Supplier','','27',2,0)",
+        "insert into party(pcode,pname,bstno,STATECODE,accounttype,partytype) values(4,'Gujarat Customer','','24',1,0)",
+        "insert into party(pcode,pname,accounttype) values(101,'SGST',20)",
+        "insert into party(pcode,pname,accounttype) values(102,'CGST',20)",
+        "insert into party(pcode,pname,accounttype) values(103,'IGST',20)",
+        "insert into taxplanstructure(AccountNo,GSTTYPE,StructureName) values(101,0,'SGST')",
+        "insert into taxplanstructure(AccountNo,GSTTYPE,StructureName) values(102,2,'CGST')",
+        "insert into taxplanstructure(AccountNo,GSTTYPE,StructureName) values(103,1,'IGST')",
+        "insert into taxplan(taxname,applicablefor,account,percent,taxsur,afterbefore,orderby,printname,TaxOnRate,TaxOnFree,CalculateOn,LessPerOnAmt,TAXINQTY,schemewisetaxplan) values('GST18%',1,101,9,1,1,1,'18%',1,0,2,0,0,0)",
+        "insert into taxplan(taxname,applicablefor,account,percent,taxsur,afterbefore,orderby,printname,TaxOnRate,TaxOnFree,CalculateOn,LessPerOnAmt,TAXINQTY,schemewisetaxplan) values('GST18%',1,102,9,1,1,2,'18%',1,0,2,0,0,0)",
+        "insert into taxplan(taxname,applicablefor,account,percent,taxsur,afterbefore,orderby,printname,TaxOnRate,TaxOnFree,CalculateOn,LessPerOnAmt,TAXINQTY,schemewisetaxplan) values('IGST18%',1,103,18,1,1,1,'18%',1,0,2,0,0,0)",
+        "insert into unit(unitno,unitname) values(1,'NOS')",
+        "insert into product(pno1,pno,pname,prodpack,unit,gstProdCategory,itc,producttype,SaleTax,PURCHASETAX) values(1,'P1','Widget','8471',1,1,1,'G',18,18)",
+        "insert into ProductServe(itemno,itemname,gstProdCategory,ITC,ProdPack) values('S1','Freight',1,'1','9965')",
+        "insert into parameter2(fieldname1,FieldValue1) values('GSTREVERSEAPPLYGROSSLIMIT',0)",
+        "insert into parameter2(fieldname1,FieldValue1) values('GSTCREDITLESSREGPARTY',1)",
+        "insert into parameter2(fieldname1,FieldValue1) values('GSTCREDITLESSUNREGPARTY',1)",
+        "insert into purchase(sno,invno,invdate,sdate,pcode,gross,total,ReverseChargeBasis,actualrate,orgmrp,Excise,CstSuffered) values('1','A-11',#2024/04/05#,#2024/04/05#,1,1180,1180,0,0,0,'0','0')",
+        "insert into purchasedetail(sno,pno1,batchno,taxper,qtybilled,qtyfree,qtyrepl,purchaserate,mrp,discountper,productpos) values('1',1,'B1','GST18%',10,0,0,100,150,0,1)",
+        "insert into purchase(sno,invno,invdate,sdate,pcode,gross,total,ReverseChargeBasis,actualrate,orgmrp,Excise,CstSuffered) values('2','G-7',#2024/04/10#,#2024/04/10#,2,2360,2360,0,0,0,'0','0')",
+        "insert into purchasedetail(sno,pno1,batchno,taxper,qtybilled,qtyfree,qtyrepl,purchaserate,mrp,discountper,productpos) values('2',1,'B2','IGST18%',20,0,0,100,150,0,1)",
+        "insert into Debit(creditno,creditdate,pcode,gross,amount,prodtax) values('D1',#2024/04/12#,1,118,118,18)",
+        "insert into DebitDETAIL(creditno,pno1,batchno,taxtype,quantity,quantityfree,rate1,mrp,discountper,amount,taxamount,retinvno,retinvdate) values('D1',1,'B1','GST18%',1,0,100,150,0,100,18,'1',#2024/04/05#)",
+        "insert into voucher(mno,mdate,voucherstate,ReverseChargeBasis,isAdvancePayment,TotalAmt) values('V1',#2024/04/15#,2,1,0,500)",
+        "insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate) values('V1',3,'Dr',500,0,#2024/04/15#)",
+        "insert into voucherrevchargedetail(sno,pno1,taxplan,quantity,freequantity,purchaserate,mrp,discountper,discountamount,total,invtype,gstProdCategory) values('V1','S1','GST18%',1,0,500,0,0,0,500,'VHR',1)",
+        "insert into voucher(mno,mdate,voucherstate,isAdvancePayment,ProductCode,AdvanceAmount,AdvanceTaxAmount,AdvanceTaxOnAmount,TaxPlanAdvance) values('V2',#2024/04/18#,2,1,1,1180,180,1000,'GST18%')",
+        "insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate) values('V2',3,'Dr',1180,0,#2024/04/18#)",
+        "insert into advancetax(mno,accountno,invtype) values('V2',101,2)",
+        "insert into money(mno,mdate,isAdvancePayment,ProductCode,AdvanceAmount,AdvanceTaxAmount,AdvanceTaxOnAmount,TaxPlanAdvance) values('M1',#2024/04/20#,1,1,2360,360,2000,'IGST18%')",
+        "insert into moneydetail(mno,pcode,acctype,cramount,dramount,mdate) values('M1',4,'Cr',2360,0,#2024/04/20#)",
+        "insert into sale(invno,seriesname,csno,invdate,pcode,gross,total,TAXPLAN,TotalPks) values('S1','A','1',#2024/04/22#,4,3540,3540,'IGST18%',30)",
+        "insert into SALEDETAIL(invno,pno1,batchno,TAXPER,quantity,freequantity,rate,mrp,discountper,discountrs,DisForNet,amount,netamount,productpos) values('S1',1,'B2','IGST18%',30,0,100,150,0,0,0,3000,3000,1)"}
+
+    Private Shared Function NewDatabase() As String
+        Dim dbPath As String = Path.Combine(Path.GetTempPath(), "gstr2_" & Guid.NewGuid().ToString("N") & ".db")
+        mdlCommon.pmsCreateDatabase(dbPath)
+        mdlCommon.pmsConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & dbPath
+        For Each s As String In Seed
+            mdlCommon.pmsFillTable(s, mdlCommon.pmsConnectionString)
+        Next
+        JK_ModCommonForAll.cdt1 = D1 : JK_ModCommonForAll.cdt2 = D2
+        JK_ModCommonForAll.P_Dt1 = Format(D1, "yyyy/MM/dd") : JK_ModCommonForAll.P_Dt2 = Format(D2, "yyyy/MM/dd")
+        Return dbPath
+    End Function
+
+    Private Shared Function Query(sql As String) As DataTable
+        Return mdlCommon.pmsFillTable(sql, mdlCommon.pmsConnectionString)
+    End Function
+
+    ''' <summary>
+    ''' Runs job with a job window, answering every modal dialog: the period dialog with April
+    ''' 2024, the picker with its defaults (or pick(grid) first), the style popup with New.
+    ''' </summary>
+    Private Shared Function RunJob(job As Action(Of frmGSTNew), Optional pick As Action(Of JK_FrmCusparty) = Nothing) As frmGSTNew
+        Dim frm As New frmGSTNew
+        frm.Show()
+        Dim answered As New HashSet(Of Form)
+        Dim t As New Timer With {.Interval = 50}
+        AddHandler t.Tick, Sub()
+                               For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                                   If Not f.Visible OrElse Not f.Modal OrElse answered.Contains(f) Then Continue For
+                                   answered.Add(f)
+                                   If TypeOf f Is Sk_FrmDateDialog Then
+                                       Dim dd = DirectCast(f, Sk_FrmDateDialog)
+                                       dd.dtpFrom.Value = D1 : dd.dtpTo.Value = D2
+                                       dd.btnOK.PerformClick()
+                                   ElseIf TypeOf f Is JK_FrmCusparty Then
+                                       If pick IsNot Nothing Then pick(DirectCast(f, JK_FrmCusparty))
+                                       DirectCast(f, JK_FrmCusparty).btnOK.PerformClick()
+                                   Else
+                                       Dim b = f.Controls.Find("btnOption2", True).FirstOrDefault()
+                                       If b IsNot Nothing Then DirectCast(b, Button).PerformClick() Else f.Close()
+                                   End If
+                               Next
+                           End Sub
+        t.Start()
+        Try
+            job(frm)
+        Finally
+            t.Stop()
+        End Try
+        Return frm
+    End Function
+
+    Private Shared Function GridTable(frm As frmGSTNew) As DataTable
+        Return DirectCast(frm.dg.DataSource, DataTable)
+    End Function
+
+    <Fact>
+    Public Sub Gstr2DataPreparation_All_FillsPurchasesDebitNoteAndReverseCharge()
+        NewDatabase()
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR2_All(f, "All", "ALL"))
+            Dim dt As DataTable = GridTable(frm)
+            Assert.NotNull(dt)
+            Dim docs = dt.Rows.Cast(Of DataRow)().Select(Function(r) r("DocumentType").ToString).Distinct().ToList()
+            Assert.Contains("PUR", docs)
+            Assert.Contains("DEBIT", docs)
+            Assert.Equal("GSTR2", frm.btnCRReport.Tag)
+            Assert.StartsWith("GSTR-2 (All)", frm.lblGSTR.Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Gstr2WindowReports_B2B_ListsRegisteredSupplierInvoices()
+        NewDatabase()
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR2_WindowReports(f))
+            Dim dt As DataTable = GridTable(frm)
+            Dim text As String = String.Join("|", dt.Rows.Cast(Of DataRow)().Select(Function(r) String.Join(";", r.ItemArray)))
+            Assert.Contains("A-11", text)
+            Assert.Contains("G-7", text)
+            Assert.Contains("B2B", frm.lblGSTR.Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Gstr3BTables_NetDebitNoteOutOfItc_AndListInterStateSalesPerState()
+        NewDatabase()
+        Dim ld As ListDictionary = Nothing
+        Using frm = RunJob(Sub(f) ld = pmsMdlGSTReports.MR_GSTR3B(f, f.dg, f.lblGSTR, 2, New GSTR3BAutoGenerateOptions With {.FromDate = D1, .ToDate = D2}))
+            Assert.False(CBool(ld("3")))
+            Dim box As DataTable = ld("1")
+            ' Sale S1 to Gujarat: 3000 at IGST 18% = 540.
+            Assert.Equal("3000|540|0|0|0", box.Rows(0)("3-1A"))
+            ' ITC: IGST 360 on G-7; CGST/SGST 90 each on A-11 less 9 each on debit note D1.
+            Assert.Equal("360|81|81|0", box.Rows(0)("4-A5"))
+            Dim st As DataTable = ld("2")
+            Assert.Equal({"a", "Gujarat 24", "3000", "540"}, st.Rows(0).ItemArray.Select(Function(v) v.ToString).ToArray())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub GstInputOutputReport_ShowsTaxPerAccountAndNet()
+        NewDatabase()
+        Using frm = RunJob(Sub(f) mdlGSTR.GstR_InputOutputReport(f))
+            Dim dt As DataTable = GridTable(frm)
+            Dim row = Function(t As String, a As String) dt.Select("Type='" & t & "' and [Tax Account]='" & a & "'").Single()
+            Assert.Equal(360.0, row("INPUT", "IGST")("Tax Amount"))
+            Assert.Equal(540.0, row("OUTPUT", "IGST")("Tax Amount"))
+        End Using
+    End Sub
+End Class
