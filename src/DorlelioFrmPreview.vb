@@ -149,6 +149,7 @@ Partial Public Class DorlelioFrmPreview
             lblPage.Text = "Page 0 of 0"
         Else
             txtPage.Text = mPages(mPage)
+            txtPage.Select(0, 0)
             lblPage.Text = "Page " & (mPage + 1) & " of " & mPages.Count
         End If
         btnPrev.Enabled = mPage > 0

@@ -555,7 +555,7 @@ Partial Module ModPrintDailogDataGridView
                     temp1 = temp1 + 1
                     If signComp = 0 Or ColorList(col) = "RED" Then
 
-                        MonStr12 = LTrim(RTrim(P_Tgt.Item(col, k).Value.ToString))
+                        MonStr12 = LTrim(RTrim(Convert.ToString(P_Tgt.Item(col, k).Value)))
                         TxtLen = Len(Trim(MonStr12))
 
                         If Val(P_VLine) > 0 Then

@@ -108,7 +108,7 @@ Partial Class asFrmGST
         '
         'Column1
         '
-        Me.Column1.FlatStyle = System.Windows.Forms.FlatStyle.Popup
+        Me.Column1.FlatStyle = System.Windows.Forms.FlatStyle.Flat
         Me.Column1.HeaderText = ""
         Me.Column1.Name = "Column1"
         Me.Column1.Width = 30

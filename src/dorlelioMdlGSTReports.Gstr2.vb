@@ -82,8 +82,8 @@ Partial Module dorlelioMdlGSTReports
 
     ''' <summary>
     ''' E-invoice FORM B: the invoice sheet (MRV_EINVOICING_MAIN) and the item sheet
-    ''' (MRV_EINVOICINGITEMS_MAIN) of the registered-party bills of SDT..EDT, written to a copy
-    ''' of E-Invoice_Form_B.xlsx.
+    ''' (MRV_EINVOICINGITEMS_MAIN) of the registered-party bills of SDT..EDT, exported with the
+    ''' grid writer asCopyToExcel to OPERATION\GSTUPDATE\EInvoice_FormB_(Month)(Year).xls.
     ''' </summary>
     Public Function MRV_FormBEInvoiceSystem_20042021(ByVal frm As Object, ByVal dg As DataGridView, ByVal lbl As Label, ByVal SDT As Date, ByVal EDT As Date, ByVal STTRANS As Integer, ByVal M_STTrans As String) As String
         On Error Resume Next
@@ -92,26 +92,25 @@ Partial Module dorlelioMdlGSTReports
         P_Dt1 = Format(SDT, "yyyy/MM/dd") : P_Dt2 = Format(EDT, "yyyy/MM/dd")
         Dim bill_no As String = MRV_BillListForPeriod(cn, SDT, EDT)
         Dim dtMn As DataTable = MRV_ToolOptions()
+        Dim title As String = "E-INVOICE SYSTEM > FORM B [" & Format(SDT, "dd/MM/yyyy") & " To " & Format(EDT, "dd/MM/yyyy") & "]"
 
-        MRV_EINVOICING_MAIN(dg, M_STTrans, bill_no, dtMn, 1, , , , , , , , , , False, M_STTrans)
-        Dim dtInv As DataTable = MRV_GridTable(dg)
-        MRV_EINVOICINGITEMS_MAIN(dg, M_STTrans, bill_no, dtMn, 1, , , , , , , , , , False, M_STTrans)
-        Dim dtItems As DataTable = MRV_GridTable(dg)
-
-        Dim lstrfile As String = MRV_PrepareToolWorkbook("E-Invoice_Form_B.xlsx", "EInvoice_FormB_", EDT)
-        If lstrfile <> "" Then
-            Dim lobjExcel As Object = CreateObject("Excel.Application")
-            lobjExcel.Workbooks.Open(lstrfile)
-            MR_CopyToeWayBill(dg, "Invoice", "", lobjExcel, False, 1, dtInv, "", "", "E-Invoice_Form_B")
-            MR_CopyToeWayBill(dg, "Items", "", lobjExcel, True, 2, dtItems, "", lstrfile, "E-Invoice_Form_B")
-            Marshal.ReleaseComObject(lobjExcel)
-            lobjExcel = Nothing
+        If Not Directory.Exists(Application.StartupPath & "\OPERATION\GSTUPDATE") Then
+            Directory.CreateDirectory(Application.StartupPath & "\OPERATION\GSTUPDATE")
         End If
-        dg.DataSource = Nothing
-        dg.Rows.Clear()
-        dg.Columns.Clear()
-        dg.DataSource = dtInv
-        lbl.Text = "E-INVOICE SYSTEM > FORM B [" & Format(SDT, "dd/MM/yyyy") & " To " & Format(EDT, "dd/MM/yyyy") & "]"
+        Dim lstrfile As String = Application.StartupPath & "\OPERATION\GSTUPDATE\EInvoice_FormB_" & MonthName(EDT.Month) & EDT.Year & ".xls"
+        If File.Exists(lstrfile) Then
+            If MessageBox.Show(" EInvoice_FormB all ready exist." & vbNewLine & "Do you want to replace?", "PMS", MessageBoxButtons.YesNo, MessageBoxIcon.Warning) = DialogResult.No Then
+                cn.Close()
+                Return ""
+            End If
+            File.Delete(lstrfile)
+        End If
+
+        MRV_EINVOICINGITEMS_MAIN(dg, M_STTrans, bill_no, dtMn, 1, , , , , , , , , , False, M_STTrans)
+        asCopyToExcel(dg, "Items", title, lstrfile)
+        MRV_EINVOICING_MAIN(dg, M_STTrans, bill_no, dtMn, 1, , , , , , , , , , False, M_STTrans)
+        asCopyToExcel(dg, "Invoice", title, lstrfile)
+        lbl.Text = title
         cn.Close()
         Return ""
     End Function

@@ -253,7 +253,6 @@ Partial Public Class pmsFrmMDI
     Private Sub AboutToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles AboutToolStripMenuItem.Click
         MessageBox.Show(Me, "PMS GST Service" & vbCrLf &
             "GSTR-1/2/3B/4/9 returns, e-Invoice, e-Way Bill and GST reports." & vbCrLf & vbCrLf &
-            "Version " & My.Application.Info.Version.ToString() & vbCrLf &
             ToolStripStatusLabel.Text & vbCrLf & tssRegNo.Text,
             "About PMS GST Service", MessageBoxButtons.OK, MessageBoxIcon.Information)
     End Sub

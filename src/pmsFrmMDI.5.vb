@@ -102,9 +102,12 @@ Partial Public Class pmsFrmMDI
         If gstrDashboardPanel Is Nothing Then Exit Sub
         Dim top As Integer = MenuStrip.Bottom
         gstrDashboardPanel.Bounds = New Rectangle(0, top, ClientSize.Width, Math.Max(0, StatusStrip.Top - top))
+        ' A window smaller than the 616 px session column scrolls.
+        gstrDashboardPanel.AutoScroll = True
 
         Dim rightLeft As Integer = 302
-        Dim rightWidth As Integer = Math.Max(360, gstrDashboardPanel.Width - rightLeft - 10)
+        ' Room is left for the vertical scroll bar.
+        Dim rightWidth As Integer = Math.Max(360, gstrDashboardPanel.Width - rightLeft - 10 - SystemInformation.VerticalScrollBarWidth)
         gstrLeftPanel.Bounds = New Rectangle(10, 10, 282, 596)
         gstrHeaderPanel.Bounds = New Rectangle(rightLeft, 10, rightWidth, 90)
         gstrQuickPanel.Bounds = New Rectangle(rightLeft, 110, rightWidth, 100)

@@ -378,8 +378,9 @@ Partial Module pmsMdlGSTReports
                     End If
                 End If
                 ' Serial 28 is read on every picker run, matching the title that is always
-                ' appended to Validate.
-                col_val = 28
+                ' appended to Validate. Without the e-invoice titles it is not at row 27, so its
+                ' row is looked up by its serial.
+                col_val = 1 + JK_FrmCusparty.DataGridView1.Rows.Cast(Of DataGridViewRow).ToList.FindIndex(Function(r) CStr(r.Cells(1).Value).StartsWith("28."))
                 If JK_FrmCusparty.DataGridView1.Rows(col_val - 1).Cells(0).Value = True Then
                     _2_4_LIST_OF_TRASPORTATION_ID_IS_EMPTY = JK_FrmCusparty.DataGridView1.Rows(col_val - 1).Cells(1).Value
                 End If

@@ -14,7 +14,7 @@ Partial Module pmsMdlGSTReports
         On Error Resume Next
         asAddColumns(dt, "Documenttype:S,OPERATOR:I,ReverseCharge:I,InvMode:S,InvNo:S,InvDate:T,PartyCode:D,PartyName:S,GSTIN:S,InvoiceType:S," &
                          "STATECODE:S,StateName:S,GROSS:D,ProductCode:S,ProductName:S,HSNCode:S,ProductType:S,PRODUCTCATEGORY:I,ProductCategoryName:S," &
-                         "BatchNo:S,Quantity:D,FreeQuantity:D,ReplaceQuantity:D,TaxPlan:S,Tax:D,TaxableAmount:D,TAXPERCENT:D")
+                         "BatchNo:S,Quantity:D,FreeQuantity:D,ReplaceQuantity:D,TaxPlan:S,Tax:D,TAXPERCENT:D,TaxableAmount:D")
         asAddTaxColumns(dt)
         asAddColumns(dt, "RetInvNo:S,RetInvDate:T,CRPARTYCODE:D,CRPARTYNAME:S,CRPARTYGSTIN:S,OrderNo:S,OrderDate:T,StateType:I,Rate:D,MRP:D," &
                          "NetRate:D,NetAmount:D,partytaxnature:D,PanCardNo:S,AadhaarNo:S,UQC:S,ITC:D")
@@ -27,7 +27,7 @@ Partial Module pmsMdlGSTReports
         On Error Resume Next
         asAddColumns(dt, "Documenttype:S,OPERATOR:I,ReverseCharge:I,InvMode:S,SNo:S,SDate:T,InvNo:S,InvDate:T,PartyCode:D,PartyName:S,GSTIN:S,InvoiceType:S," &
                          "STATECODE:S,StateName:S,GROSS:D,ProductCode:S,ProductName:S,HSNCode:S,ProductType:S,PRODUCTCATEGORY:I,ProductCategoryName:S," &
-                         "BatchNo:S,Quantity:D,FreeQuantity:D,ReplaceQuantity:D,TaxPlan:S,Tax:D,TaxableAmount:D,TAXPERCENT:D")
+                         "BatchNo:S,Quantity:D,FreeQuantity:D,ReplaceQuantity:D,TaxPlan:S,Tax:D,TAXPERCENT:D,TaxableAmount:D")
         asAddTaxColumns(dt)
         asAddColumns(dt, "RetInvNo:S,RetInvDate:T,CRPARTYCODE:D,CRPARTYNAME:S,CRPARTYGSTIN:S,OrderNo:S,OrderDate:T,StateType:I,Rate:D,MRP:D," &
                          "NetRate:D,NetAmount:D,partytaxnature:D,PanCardNo:S,AadhaarNo:S,UQC:S,UIDNo:S,SeriesName:S,ITC:D")
@@ -55,11 +55,12 @@ Partial Module pmsMdlGSTReports
         asAddTaxColumns(dt)
     End Sub
 
-    ' Six columns per tax role, in the order the preparation routines write them:
-    ' structure name, account, account name, on-amount, percent, amount.
+    ' Six columns per tax role, in the order the preparation routines write them from a
+    ' pmsCalTaxAmt breakup: structure name, account, account name, percent (field 1), taxable
+    ' value (field 0), amount. Before them, the line's total percent and its taxable value.
     Private Sub asAddTaxColumns(ByVal dt As DataTable)
         For Each t As String In New String() {"Integrated", "Central", "State", "Cess"}
-            asAddColumns(dt, t & "TaxStructureName:S," & t & "TaxAccount:D," & t & "TaxAccountName:S," & t & "TaxOnAmount:D," & t & "TaxPercent:D," & t & "TaxAmount:D")
+            asAddColumns(dt, t & "TaxStructureName:S," & t & "TaxAccount:D," & t & "TaxAccountName:S," & t & "TaxPercent:D," & t & "TaxOnAmount:D," & t & "TaxAmount:D")
         Next
     End Sub
 

@@ -87,15 +87,18 @@ Partial Module pmsMdlGSTReports
         End If
 
         If lbl IsNot Nothing Then lbl.Text = "Preparing GSTR-3B ..."
+        ' The inward routine empties the shared dtMain that dsGSTR1 holds as SaleTable, so the
+        ' outward rows are copied before it runs.
+        Dim dtSale As DataTable = Nothing
         If oldnew = 2 Or AutoOptions IsNot Nothing Then
             frm1.MR_GSTR3BOut("ALL", 1, Nothing, lpCreditLess)
+            dtSale = mdlGSTR.dsGSTR1.Tables("SaleTable").Copy
             frm1.MR_GSTR3BIn("INVOICES+DEBIT", 1, Nothing, FlgRcmIn, lpCreditLess)
         Else
             frm1.dorlelioGSTR3Out("ALL", 1, Nothing, lpCreditLess)
+            dtSale = mdlGSTR.dsGSTR1.Tables("SaleTable").Copy
             frm1.dorlelioGSTR3In("INVOICES+DEBIT", 1, Nothing, FlgRcmIn)
         End If
-
-        Dim dtSale As DataTable = mdlGSTR.dsGSTR1.Tables("SaleTable")
         Dim dtPur As DataTable = mdlGSTR.dsGSTR2.Tables("PurchaseTable")
         If dtSale Is Nothing Then dtSale = New DataTable
         If dtPur Is Nothing Then dtPur = New DataTable
@@ -477,9 +480,10 @@ Partial Module pmsMdlGSTReports
         cdt1 = fromdate : cdt2 = todate
         P_Dt1 = Format(fromdate, "yyyy/MM/dd") : P_Dt2 = Format(todate, "yyyy/MM/dd")
 
+        ' The sale rows are copied before the inward routine empties the shared dtMain.
         frm1.MR_GSTR3BOut("ALL", 1, Nothing, 3)
+        Dim dtSale As DataTable = mdlGSTR.dsGSTR1.Tables("SaleTable").Copy
         frm1.MR_GSTR3BIn("INVOICES+DEBIT", 1, Nothing, False, 3)
-        Dim dtSale As DataTable = mdlGSTR.dsGSTR1.Tables("SaleTable")
         Dim dtPur As DataTable = mdlGSTR.dsGSTR2.Tables("PurchaseTable")
         If dtSale Is Nothing Then dtSale = New DataTable
         If dtPur Is Nothing Then dtPur = New DataTable

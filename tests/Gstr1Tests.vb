@@ -32,14 +32,17 @@ Public Class Gstr1Tests
         "insert into taxplan(taxname,applicablefor,account,percent,taxsur,afterbefore,orderby,printname,TaxOnRate,TaxOnFree,CalculateOn,LessPerOnAmt,TAXINQTY,schemewisetaxplan) values('IGST18%',1,103,18,1,1,1,'18%',1,0,2,0,0,0)",
         "insert into unit(unitno,unitname) values(1,'NOS')",
         "insert into product(pno1,pno,pname,prodpack,unit,gstProdCategory,itc,producttype,SaleTax,PURCHASETAX) values(1,'P1','Widget','8471',1,1,1,'G',18,18)",
-        "insert into sale(invno,seriesname,csno,invdate,pcode,gross,total,taxper,TAXPLAN,invtype) values('S1','A','1',#2024/04/05#,1,11800,11800,18,'IGST18%',2)",
+        "insert into sale(invno,seriesname,csno,invdate,pcode,gross,total,TAXPLAN,invtype) values('S1','A','1',#2024/04/05#,1,11800,11800,'IGST18%',2)",
         "insert into SALEDETAIL(invno,pno1,batchno,TAXPER,quantity,freequantity,rate,mrp,discountper,discountrs,DisForNet,amount,netamount,productpos,repqty) values('S1',1,'B1','IGST18%',10,0,1000,1500,0,0,0,10000,11800,1,0)",
-        "insert into sale(invno,seriesname,csno,invdate,pcode,gross,total,taxper,TAXPLAN,invtype) values('S2','A','2',#2024/04/10#,2,354000,354000,18,'IGST18%',2)",
+        "insert into sale(invno,seriesname,csno,invdate,pcode,gross,total,TAXPLAN,invtype) values('S2','A','2',#2024/04/10#,2,354000,354000,'IGST18%',2)",
         "insert into SALEDETAIL(invno,pno1,batchno,TAXPER,quantity,freequantity,rate,mrp,discountper,discountrs,DisForNet,amount,netamount,productpos,repqty) values('S2',1,'B1','IGST18%',300,0,1000,1500,0,0,0,300000,354000,1,0)",
-        "insert into sale(invno,seriesname,csno,invdate,pcode,gross,total,taxper,TAXPLAN,invtype) values('S3','A','3',#2024/04/12#,3,590,590,18,'GST18%',1)",
+        "insert into sale(invno,seriesname,csno,invdate,pcode,gross,total,TAXPLAN,invtype) values('S3','A','3',#2024/04/12#,3,590,590,'GST18%',1)",
         "insert into SALEDETAIL(invno,pno1,batchno,TAXPER,quantity,freequantity,rate,mrp,discountper,discountrs,DisForNet,amount,netamount,productpos,repqty) values('S3',1,'B1','GST18%',5,0,100,150,0,0,0,500,590,1,0)",
         "insert into Credit(creditno,csno,creditdate,pcode,gross,amount,postinginaccount) values('C1','1',#2024/04/15#,1,1180,1180,-1)",
         "insert into CreditDETAIL(creditno,pno1,batchno,taxtype,quantity,quantityfree,qtyrepl,rate1,rate2,orgrate,mrp,discountper,discount,amount,taxamount,retinvno,retinvdate,status,scheme) values('C1',1,'B1','IGST18%',1,0,0,1000,0,0,1500,0,0,1000,180,'S1',#2024/04/05#,0,'')",
+        "insert into party(pcode,pname,bstno,STATECODE,accounttype,partytype,address1,city,phone1,pincode) values(5,'Transport Co','','27',2,0,'Depot','Pune','5','411002')",
+        "insert into purchase(sno,invno,invdate,sdate,pcode,gross,total,ReverseChargeBasis,ReverseChargeBasisAmount,autoinc) values('P1','T-1',#2024/04/18#,#2024/04/18#,5,1000,1000,1,1000,1)",
+        "insert into purrevchargedetail(sno,pno1,batchno,taxplan,quantity,freequantity,purchaserate,mrp,discountper,taxamt,total) values('P1',1,'R1','GST18%',1,0,1000,0,0,180,1000)",
         "insert into money(mno,csno,mdate,isAdvancePayment,ProductCode,AdvanceAmount,AdvanceTaxAmount,AdvanceTaxOnAmount,TaxPlanAdvance) values('M1','1',#2024/04/20#,1,1,1180,180,1000,'GST18%')",
         "insert into moneydetail(mno,pcode,acctype,cramount,dramount,mdate,paid) values('M1',3,'Cr',1180,0,#2024/04/20#,1180)"}
 
@@ -160,10 +163,12 @@ Public Class Gstr1Tests
     End Sub
 
     <Fact>
-    Public Sub Gstr1ReverseTaxInput_RunsOnRtiQuery()
+    Public Sub Gstr1ReverseTaxInput_ListsReverseChargePurchase()
         NewDatabase()
         Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_All(f, "Reverse Tax Input", Nothing))
-            Assert.Equal(0, DirectCast(frm.dg.DataSource, DataTable).Rows.Count)
+            Dim r = DirectCast(frm.dg.DataSource, DataTable).Rows.Cast(Of DataRow)().Single()
+            Assert.Equal("PURREVERCE", r("Documenttype"))
+            Assert.Equal(90.0, r("StateTaxAmount"))
             Assert.Equal("GSTR1", frm.btnCRReport.Tag)
         End Using
     End Sub

@@ -40,10 +40,10 @@ Public Class Gstr2Tests
         "insert into purchase(sno,invno,invdate,sdate,pcode,gross,total,ReverseChargeBasis,actualrate,orgmrp,Excise,CstSuffered) values('2','G-7',#2024/04/10#,#2024/04/10#,2,2360,2360,0,0,0,'0','0')",
         "insert into purchasedetail(sno,pno1,batchno,taxper,qtybilled,qtyfree,qtyrepl,purchaserate,mrp,discountper,productpos) values('2',1,'B2','IGST18%',20,0,0,100,150,0,1)",
         "insert into Debit(creditno,creditdate,pcode,gross,amount,prodtax) values('D1',#2024/04/12#,1,118,118,18)",
-        "insert into DebitDETAIL(creditno,pno1,batchno,taxtype,quantity,quantityfree,rate1,mrp,discountper,amount,taxamount,retinvno,retinvdate) values('D1',1,'B1','GST18%',1,0,100,150,0,100,18,'1',#2024/04/05#)",
+        "insert into DebitDETAIL(creditno,pno1,batchno,taxtype,quantity,quantityfree,rate1,mrp,discountper,amount,taxamount,retinvno,retinvdate,productpos) values('D1',1,'B1','GST18%',1,0,100,150,0,100,18,'1',#2024/04/05#,1)",
         "insert into voucher(mno,mdate,voucherstate,ReverseChargeBasis,isAdvancePayment,TotalAmt) values('V1',#2024/04/15#,2,1,0,500)",
         "insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate) values('V1',3,'Dr',500,0,#2024/04/15#)",
-        "insert into voucherrevchargedetail(sno,pno1,taxplan,quantity,freequantity,purchaserate,mrp,discountper,discountamount,total,invtype,gstProdCategory) values('V1','S1','GST18%',1,0,500,0,0,0,500,'VHR',1)",
+        "insert into voucherrevchargedetail(sno,pno1,batchno,productpos,taxplan,quantity,freequantity,purchaserate,mrp,discountper,discountamount,total,taxamt,invtype,gstProdCategory) values('V1','S1','R1',1,'GST18%',1,0,500,0,0,0,500,90,'VHR',1)",
         "insert into voucher(mno,mdate,voucherstate,isAdvancePayment,ProductCode,AdvanceAmount,AdvanceTaxAmount,AdvanceTaxOnAmount,TaxPlanAdvance) values('V2',#2024/04/18#,2,1,1,1180,180,1000,'GST18%')",
         "insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate) values('V2',3,'Dr',1180,0,#2024/04/18#)",
         "insert into advancetax(mno,accountno,invtype) values('V2',101,2)",
@@ -52,11 +52,29 @@ Public Class Gstr2Tests
         "insert into sale(invno,seriesname,csno,invdate,pcode,gross,total,TAXPLAN,TotalPks) values('S1','A','1',#2024/04/22#,4,3540,3540,'IGST18%',30)",
         "insert into SALEDETAIL(invno,pno1,batchno,TAXPER,quantity,freequantity,rate,mrp,discountper,discountrs,DisForNet,amount,netamount,productpos) values('S1',1,'B2','IGST18%',30,0,100,150,0,0,0,3000,3000,1)"}
 
+    Private Shared ReadOnly TaxAc As String() = {
+        "insert into Sale_TaxAc(invno,PNO1,BATCHNO,prodpos,[103_IGST],[103_ON_AMT_IGST]) values('S1',1,'B2',1,540,3000)",
+        "insert into pur_TaxAc(invno,PNO1,BATCHNO,prodpos,[101_SGST],[101_ON_AMT_SGST],[102_CGST],[102_ON_AMT_CGST]) values('1',1,'B1',1,90,1000,90,1000)",
+        "insert into pur_TaxAc(invno,PNO1,BATCHNO,prodpos,[103_IGST],[103_ON_AMT_IGST]) values('2',1,'B2',1,360,2000)",
+        "insert into Debit_TaxAc(invno,PNO1,BATCHNO,prodpos,[101_SGST],[101_ON_AMT_SGST],[102_CGST],[102_ON_AMT_CGST]) values('D1',1,'B1',1,9,100,9,100)",
+        "insert into VOUCHERREV_TaxAc(INVNO,PNO1,BATCHNO,prodpos,[101_SGST],[101_ON_AMT_SGST],[102_CGST],[102_ON_AMT_CGST]) values('V1','S1','R1',1,45,500,45,500)"}
+
     Private Shared Function NewDatabase() As String
         Dim dbPath As String = Path.Combine(Path.GetTempPath(), "gstr2_" & Guid.NewGuid().ToString("N") & ".db")
         mdlCommon.pmsCreateDatabase(dbPath)
         mdlCommon.pmsConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & dbPath
         For Each s As String In Seed
+            mdlCommon.pmsFillTable(s, mdlCommon.pmsConnectionString)
+        Next
+        ' Tax preparation: the *_TaxAc tables carry, per tax account, "<pcode>_<name>" (tax) and
+        ' "<pcode>_ON_AMT_<name>" (taxable) for each document line.
+        For Each t As String In {"Sale_TaxAc", "Credit_TaxAc", "pur_TaxAc", "Debit_TaxAc", "Purrev_TaxAc", "VOUCHERREV_TaxAc"}
+            For Each a As String In {"101_SGST", "102_CGST", "103_IGST"}
+                mdlCommon.pmsFillTable("alter table " & t & " add column [" & a & "] double", mdlCommon.pmsConnectionString)
+                mdlCommon.pmsFillTable("alter table " & t & " add column [" & a.Replace("_", "_ON_AMT_") & "] double", mdlCommon.pmsConnectionString)
+            Next
+        Next
+        For Each s As String In TaxAc
             mdlCommon.pmsFillTable(s, mdlCommon.pmsConnectionString)
         Next
         JK_ModCommonForAll.cdt1 = D1 : JK_ModCommonForAll.cdt2 = D2
@@ -156,7 +174,8 @@ Public Class Gstr2Tests
             Dim dt As DataTable = GridTable(frm)
             Dim row = Function(t As String, a As String) dt.Select("Type='" & t & "' and [Tax Account]='" & a & "'").Single()
             Assert.Equal(360.0, row("INPUT", "IGST")("Tax Amount"))
-            Assert.Equal(540.0, row("OUTPUT", "IGST")("Tax Amount"))
+            ' Sale S1 (540) and the receipt advance M1 (18% of 2000).
+            Assert.Equal(900.0, row("OUTPUT", "IGST")("Tax Amount"))
         End Using
     End Sub
 End Class

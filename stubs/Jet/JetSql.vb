@@ -13,6 +13,9 @@ Namespace Global.System.Data.OleDb
     ''' <summary>The Jet stand-in engine shared by OleDbConnection/OleDbCommand and ADODB.</summary>
     Friend Module JetEngine
 
+        ' The first error raised inside a Jet function during the running statement.
+        <ThreadStatic> Friend PendingError As Exception
+
         Private ReadOnly Pool As New Dictionary(Of String, SqliteConnection)(StringComparer.OrdinalIgnoreCase)
 
         ''' <summary>Value of one key of a connection string, as written (e.g. "Data Source").</summary>
@@ -54,22 +57,30 @@ Namespace Global.System.Data.OleDb
             Dim c = Open(cs)
             SyncLock c
                 Dim text = Translate(sql, ColumnNames(c))
-                If Regex.IsMatch(text, "^\s*(CREATE|ALTER|DROP)\b", RegexOptions.IgnoreCase) Then ColumnCache.Remove(c)
+                If Regex.IsMatch(text, "^\s*(CREATE|ALTER|DROP)\b", RegexOptions.IgnoreCase) Then
+                    SyncLock ColumnCache
+                        ColumnCache.Remove(c)
+                    End SyncLock
+                End If
                 Using cmd As New SqliteCommand(text, c)
                     If params IsNot Nothing Then
                         For Each v In params
                             cmd.Parameters.Add(New SqliteParameter With {.Value = ToDb(v)})
                         Next
                     End If
+                    PendingError = Nothing
                     Try
                         Using r = cmd.ExecuteReader()
                             Dim dt = ReadTable(r)
                             r.Close()
                             affected = r.RecordsAffected
+                            If PendingError IsNot Nothing Then Throw New OleDbException(PendingError.Message, PendingError)
                             Return dt
                         End Using
                     Catch ex As SqliteException
                         Throw New OleDbException(ex.Message & " [" & text & "]", ex)
+                    Finally
+                        PendingError = Nothing
                     End Try
                 End Using
             End SyncLock
@@ -108,9 +119,12 @@ Namespace Global.System.Data.OleDb
                     End Using
                 Next
                 Try
+                    PendingError = Nothing
                     Using cmd As New SqliteCommand(Translate(sql), c)
                         Using rd = cmd.ExecuteReader()
-                            Return ReadTable(rd)
+                            Dim dt = ReadTable(rd)
+                            If PendingError IsNot Nothing Then Throw New OleDbException(PendingError.Message, PendingError)
+                            Return dt
                         End Using
                     End Using
                 Catch ex As SqliteException
@@ -199,7 +213,7 @@ Namespace Global.System.Data.OleDb
 
         ''' <summary>Declared type where the values fit it, else the type the values share.</summary>
         Private Function ColumnType(decl As Type, rows As List(Of Object()), i As Integer) As Type
-            Dim allNum = True, allDate = True, allBool = True, any = False
+            Dim allNum = True, allDate = True, allBool = True, any = False, allJetDate = True
             For Each vals In rows
                 Dim v = vals(i)
                 If v Is Nothing OrElse TypeOf v Is DBNull Then Continue For
@@ -208,19 +222,21 @@ Namespace Global.System.Data.OleDb
                 If TypeOf v Is String Then
                     allNum = False : allBool = False
                     If Not TryIso(CStr(v), d) Then allDate = False
+                    If Not ParseJetDate(CStr(v), d) Then allJetDate = False
                 ElseIf TypeOf v Is Date Then
                     allNum = False : allBool = False
                 ElseIf TypeOf v Is Boolean Then
-                    allNum = False : allDate = False
+                    allNum = False : allDate = False : allJetDate = False
                 ElseIf TypeOf v Is Double OrElse TypeOf v Is Long OrElse TypeOf v Is Integer OrElse TypeOf v Is Decimal OrElse TypeOf v Is Single Then
-                    allDate = False : allBool = False
+                    allDate = False : allBool = False : allJetDate = False
                 Else
-                    allNum = False : allDate = False : allBool = False
+                    allNum = False : allDate = False : allBool = False : allJetDate = False
                 End If
             Next
             If decl IsNot Nothing Then
                 If Not any Then Return decl
-                If decl Is GetType(Date) AndAlso allDate Then Return decl
+                ' a date column holding text a program wrote there still reads as dates, as Jet stores them
+                If decl Is GetType(Date) AndAlso allJetDate Then Return decl
                 If decl Is GetType(Boolean) AndAlso (allNum OrElse allBool) Then Return decl
                 If decl Is GetType(Double) AndAlso allNum Then Return decl
                 If decl Is GetType(String) Then Return decl
@@ -237,7 +253,7 @@ Namespace Global.System.Data.OleDb
             If t Is GetType(Date) Then
                 If TypeOf v Is Date Then Return v
                 Dim d As Date
-                TryIso(CStr(v), d)
+                ParseJetDate(CStr(v), d)
                 Return d
             End If
             If t Is GetType(Boolean) Then
@@ -464,7 +480,10 @@ Namespace Global.System.Data.OleDb
                 For Each it In items
                     If it.Count >= 3 AndAlso it(it.Count - 2).Is_("as") AndAlso it(it.Count - 1).Kind = TK.Word Then
                         Dim nm = it(it.Count - 1).Text
-                        If Not columns.Contains(nm) AndAlso Not aliases.ContainsKey(nm) Then aliases(nm) = it.GetRange(0, it.Count - 2)
+                        Dim st = 0
+                        If st < it.Count AndAlso it(st).Is_("distinct") Then st += 1
+                        If st + 1 < it.Count AndAlso it(st).Is_("top") Then st += 2
+                        If Not columns.Contains(nm) AndAlso Not aliases.ContainsKey(nm) AndAlso it.Count - 2 > st Then aliases(nm) = it.GetRange(st, it.Count - 2 - st)
                     End If
                 Next
                 If aliases.Count = 0 Then Continue For
@@ -485,7 +504,7 @@ Namespace Global.System.Data.OleDb
                             nw.Add(t)
                         End If
                     Next
-                    If own IsNot Nothing AndAlso aliases.ContainsKey(own) Then aliases(own) = nw.GetRange(0, nw.Count - 2)
+                    If own IsNot Nothing AndAlso aliases.ContainsKey(own) AndAlso k > 0 Then aliases(own) = nw.GetRange(0, nw.Count - 2)
                     If k > 0 Then rebuilt.Add(MkO(","))
                     rebuilt.AddRange(nw)
                 Next
@@ -518,7 +537,9 @@ Namespace Global.System.Data.OleDb
 
         Private Function ColumnNames(c As SqliteConnection) As Dictionary(Of String, HashSet(Of String))
             Dim h As Dictionary(Of String, HashSet(Of String)) = Nothing
-            If ColumnCache.TryGetValue(c, h) Then Return h
+            SyncLock ColumnCache
+                If ColumnCache.TryGetValue(c, h) Then Return h
+            End SyncLock
             h = New Dictionary(Of String, HashSet(Of String))(StringComparer.OrdinalIgnoreCase)
             Using cmd As New SqliteCommand("SELECT m.name, p.name FROM sqlite_master m, pragma_table_info(m.name) p WHERE m.type='table'", c)
                 Using r = cmd.ExecuteReader()
@@ -528,7 +549,9 @@ Namespace Global.System.Data.OleDb
                     End While
                 End Using
             End Using
-            ColumnCache(c) = h
+            SyncLock ColumnCache
+                ColumnCache(c) = h
+            End SyncLock
             Return h
         End Function
 
@@ -711,10 +734,25 @@ Namespace Global.System.Data.OleDb
 
     End Module
 
+    ''' <summary>A Jet function: an error in it (Jet's "Invalid procedure call", "Data type mismatch")
+    ''' fails the statement once SQLite is done with it, as .NET exceptions may not cross SQLite.</summary>
+    Friend MustInherit Class JetScalar
+        Inherits SqliteFunction
+        Public NotOverridable Overrides Function Invoke(args() As Object) As Object
+            Try
+                Return Calc(args)
+            Catch ex As Exception
+                If PendingError Is Nothing Then PendingError = ex
+                Return DBNull.Value
+            End Try
+        End Function
+        Protected MustOverride Function Calc(args() As Object) As Object
+    End Class
+
     <SqliteFunction(Name:="val", Arguments:=1, FuncType:=FunctionType.Scalar)>
     Friend Class JetValFunction
-        Inherits SqliteFunction
-        Public Overrides Function Invoke(args() As Object) As Object
+        Inherits JetScalar
+        Protected Overrides Function Calc(args() As Object) As Object
             If IsNull_(args(0)) Then Return DBNull.Value
             Return If(TypeOf args(0) Is String, JetVal(CStr(args(0))), Num(args(0)))
         End Function
@@ -722,24 +760,24 @@ Namespace Global.System.Data.OleDb
 
     <SqliteFunction(Name:="iif", Arguments:=2, FuncType:=FunctionType.Scalar)>
     Friend Class JetIifFunction
-        Inherits SqliteFunction
-        Public Overrides Function Invoke(args() As Object) As Object
+        Inherits JetScalar
+        Protected Overrides Function Calc(args() As Object) As Object
             Return If(Truth(args(0)), args(1), DBNull.Value)
         End Function
     End Class
 
     <SqliteFunction(Name:="jet_isnull", Arguments:=1, FuncType:=FunctionType.Scalar)>
     Friend Class JetIsNullFunction
-        Inherits SqliteFunction
-        Public Overrides Function Invoke(args() As Object) As Object
+        Inherits JetScalar
+        Protected Overrides Function Calc(args() As Object) As Object
             Return If(IsNull_(args(0)), -1L, 0L)
         End Function
     End Class
 
     <SqliteFunction(Name:="format", Arguments:=2, FuncType:=FunctionType.Scalar)>
     Friend Class JetFormatFunction
-        Inherits SqliteFunction
-        Public Overrides Function Invoke(args() As Object) As Object
+        Inherits JetScalar
+        Protected Overrides Function Calc(args() As Object) As Object
             Dim v = args(0)
             If IsNull_(v) Then Return DBNull.Value
             Dim f = If(IsNull_(args(1)), "", CStr(args(1)))
@@ -756,8 +794,8 @@ Namespace Global.System.Data.OleDb
 
     <SqliteFunction(Name:="ucase", Arguments:=1, FuncType:=FunctionType.Scalar)>
     Friend Class JetUCaseFunction
-        Inherits SqliteFunction
-        Public Overrides Function Invoke(args() As Object) As Object
+        Inherits JetScalar
+        Protected Overrides Function Calc(args() As Object) As Object
             If IsNull_(args(0)) Then Return DBNull.Value
             Return Str_(args(0)).ToUpperInvariant()
         End Function
@@ -765,8 +803,8 @@ Namespace Global.System.Data.OleDb
 
     <SqliteFunction(Name:="lcase", Arguments:=1, FuncType:=FunctionType.Scalar)>
     Friend Class JetLCaseFunction
-        Inherits SqliteFunction
-        Public Overrides Function Invoke(args() As Object) As Object
+        Inherits JetScalar
+        Protected Overrides Function Calc(args() As Object) As Object
             If IsNull_(args(0)) Then Return DBNull.Value
             Return Str_(args(0)).ToLowerInvariant()
         End Function
@@ -774,8 +812,8 @@ Namespace Global.System.Data.OleDb
 
     <SqliteFunction(Name:="mid", Arguments:=-1, FuncType:=FunctionType.Scalar)>
     Friend Class JetMidFunction
-        Inherits SqliteFunction
-        Public Overrides Function Invoke(args() As Object) As Object
+        Inherits JetScalar
+        Protected Overrides Function Calc(args() As Object) As Object
             If IsNull_(args(0)) Then Return DBNull.Value
             Dim s = Str_(args(0))
             Dim st = CInt(Num(args(1)))
@@ -786,8 +824,8 @@ Namespace Global.System.Data.OleDb
 
     <SqliteFunction(Name:="jet_left", Arguments:=2, FuncType:=FunctionType.Scalar)>
     Friend Class JetLeftFunction
-        Inherits SqliteFunction
-        Public Overrides Function Invoke(args() As Object) As Object
+        Inherits JetScalar
+        Protected Overrides Function Calc(args() As Object) As Object
             If IsNull_(args(0)) Then Return DBNull.Value
             Return Strings.Left(Str_(args(0)), CInt(Num(args(1))))
         End Function
@@ -795,8 +833,8 @@ Namespace Global.System.Data.OleDb
 
     <SqliteFunction(Name:="len", Arguments:=1, FuncType:=FunctionType.Scalar)>
     Friend Class JetLenFunction
-        Inherits SqliteFunction
-        Public Overrides Function Invoke(args() As Object) As Object
+        Inherits JetScalar
+        Protected Overrides Function Calc(args() As Object) As Object
             If IsNull_(args(0)) Then Return DBNull.Value
             Return CLng(Str_(args(0)).Length)
         End Function
@@ -804,8 +842,8 @@ Namespace Global.System.Data.OleDb
 
     <SqliteFunction(Name:="instr", Arguments:=2, FuncType:=FunctionType.Scalar)>
     Friend Class JetInStrFunction
-        Inherits SqliteFunction
-        Public Overrides Function Invoke(args() As Object) As Object
+        Inherits JetScalar
+        Protected Overrides Function Calc(args() As Object) As Object
             If IsNull_(args(0)) OrElse IsNull_(args(1)) Then Return DBNull.Value
             Return CLng(Str_(args(0)).IndexOf(Str_(args(1)), StringComparison.OrdinalIgnoreCase) + 1)
         End Function
@@ -813,8 +851,8 @@ Namespace Global.System.Data.OleDb
 
     <SqliteFunction(Name:="cdate", Arguments:=1, FuncType:=FunctionType.Scalar)>
     Friend Class JetCDateFunction
-        Inherits SqliteFunction
-        Public Overrides Function Invoke(args() As Object) As Object
+        Inherits JetScalar
+        Protected Overrides Function Calc(args() As Object) As Object
             If IsNull_(args(0)) Then Return DBNull.Value
             Dim d As Date
             If Not AsDate(args(0), d) Then Throw New InvalidCastException("Data type mismatch in criteria expression.")
@@ -824,8 +862,8 @@ Namespace Global.System.Data.OleDb
 
     <SqliteFunction(Name:="year", Arguments:=1, FuncType:=FunctionType.Scalar)>
     Friend Class JetYearFunction
-        Inherits SqliteFunction
-        Public Overrides Function Invoke(args() As Object) As Object
+        Inherits JetScalar
+        Protected Overrides Function Calc(args() As Object) As Object
             Dim d As Date
             If IsNull_(args(0)) OrElse Not AsDate(args(0), d) Then Return DBNull.Value
             Return CLng(d.Year)
@@ -834,8 +872,8 @@ Namespace Global.System.Data.OleDb
 
     <SqliteFunction(Name:="month", Arguments:=1, FuncType:=FunctionType.Scalar)>
     Friend Class JetMonthFunction
-        Inherits SqliteFunction
-        Public Overrides Function Invoke(args() As Object) As Object
+        Inherits JetScalar
+        Protected Overrides Function Calc(args() As Object) As Object
             Dim d As Date
             If IsNull_(args(0)) OrElse Not AsDate(args(0), d) Then Return DBNull.Value
             Return CLng(d.Month)
