@@ -37,8 +37,6 @@ Partial Public Class ChartForm
 
     <System.Diagnostics.DebuggerStepThrough()>
     Private Sub InitializeComponent()
-        Dim ChartArea1 As New ChartArea()
-        Dim Legend1 As New Legend()
         Me.PanelTop = New System.Windows.Forms.Panel()
         Me.Label1 = New System.Windows.Forms.Label()
         Me.cmbBasis = New System.Windows.Forms.ComboBox()
@@ -51,7 +49,6 @@ Partial Public Class ChartForm
         Me.Chart1 = New System.Windows.Forms.DataVisualization.Charting.Chart()
         Me.dgTotals = New System.Windows.Forms.DataGridView()
         Me.PanelTop.SuspendLayout()
-        CType(Me.Chart1, System.ComponentModel.ISupportInitialize).BeginInit()
         CType(Me.dgTotals, System.ComponentModel.ISupportInitialize).BeginInit()
         Me.SuspendLayout()
         '
@@ -120,10 +117,6 @@ Partial Public Class ChartForm
         '
         'Chart1
         '
-        ChartArea1.Name = "ChartArea1"
-        Me.Chart1.ChartAreas.Add(ChartArea1)
-        Legend1.Name = "Legend1"
-        Me.Chart1.Legends.Add(Legend1)
         Me.Chart1.Dock = System.Windows.Forms.DockStyle.Fill
         Me.Chart1.Name = "Chart1"
         '
@@ -151,7 +144,6 @@ Partial Public Class ChartForm
         Me.Text = "Sale Graph"
         Me.PanelTop.ResumeLayout(False)
         Me.PanelTop.PerformLayout()
-        CType(Me.Chart1, System.ComponentModel.ISupportInitialize).EndInit()
         CType(Me.dgTotals, System.ComponentModel.ISupportInitialize).EndInit()
         Me.ResumeLayout(False)
     End Sub
@@ -191,6 +183,20 @@ Partial Public Class ChartForm
     Private Sub ShowChart()
         Dim dt As DataTable = SaleTotals(dtpFrom.Value.Date, dtpTo.Value.Date, cmbBasis.Text)
         dgTotals.DataSource = dt
+        Try
+            DrawChart(dt)
+        Catch ex As Exception When TypeOf ex Is NotImplementedException OrElse TypeOf ex Is MissingMemberException
+            ' Mono's chart control can hold no chart area or series; the figures then fill the window.
+            Chart1.Visible = False
+            dgTotals.Dock = DockStyle.Fill
+        End Try
+    End Sub
+
+    Private Sub DrawChart(ByVal dt As DataTable)
+        If Chart1.ChartAreas.Count = 0 Then
+            Chart1.ChartAreas.Add(New ChartArea("ChartArea1"))
+            Chart1.Legends.Add(New Legend("Legend1"))
+        End If
         Chart1.Series.Clear()
         For Each col As String In {"CASH", "CREDIT", "TOT SALE"}
             Dim s As New Series(col)
@@ -202,7 +208,7 @@ Partial Public Class ChartForm
             Chart1.Series.Add(s)
         Next
         Chart1.Titles.Clear()
-        Chart1.Titles.Add("Sale " & cmbBasis.Text & " " & Format(dtpFrom.Value, "dd/MM/yyyy") & " To " & Format(dtpTo.Value, "dd/MM/yyyy"))
+        Chart1.Titles.Add(New Title("Sale " & cmbBasis.Text & " " & Format(dtpFrom.Value, "dd/MM/yyyy") & " To " & Format(dtpTo.Value, "dd/MM/yyyy")))
     End Sub
 
     ''' <summary>

@@ -1,7 +1,7 @@
 Imports System.Windows.Forms.DataVisualization.Charting
 
 ' GSTR-4 > Archive > Dashboard: the sale dashboard for a period: cash, credit and total sale,
-' month-wise sale as columns and the cash / credit share as a pie. The figures are those of the
+' month-wise sale as columns and in a table, and the cash / credit share as a pie. The figures are those of the
 ' graph jobs (ChartForm.SaleTotals).
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()>
 Partial Public Class SaleDas1
@@ -20,6 +20,7 @@ Partial Public Class SaleDas1
     Friend WithEvents lblCredit As System.Windows.Forms.Label
     Friend WithEvents lblTotal As System.Windows.Forms.Label
     Friend WithEvents Chart1 As System.Windows.Forms.DataVisualization.Charting.Chart
+    Friend WithEvents dgMonths As System.Windows.Forms.DataGridView
 
     Public Sub New()
         InitializeComponent()
@@ -37,9 +38,6 @@ Partial Public Class SaleDas1
 
     <System.Diagnostics.DebuggerStepThrough()>
     Private Sub InitializeComponent()
-        Dim ChartArea1 As New ChartArea()
-        Dim ChartArea2 As New ChartArea()
-        Dim Legend1 As New Legend()
         Me.PanelTop = New System.Windows.Forms.Panel()
         Me.Label1 = New System.Windows.Forms.Label()
         Me.dtpFrom = New System.Windows.Forms.DateTimePicker()
@@ -52,9 +50,10 @@ Partial Public Class SaleDas1
         Me.lblCredit = New System.Windows.Forms.Label()
         Me.lblTotal = New System.Windows.Forms.Label()
         Me.Chart1 = New System.Windows.Forms.DataVisualization.Charting.Chart()
+        Me.dgMonths = New System.Windows.Forms.DataGridView()
         Me.PanelTop.SuspendLayout()
+        CType(Me.dgMonths, System.ComponentModel.ISupportInitialize).BeginInit()
         Me.PanelTotals.SuspendLayout()
-        CType(Me.Chart1, System.ComponentModel.ISupportInitialize).BeginInit()
         Me.SuspendLayout()
         '
         'PanelTop
@@ -139,14 +138,19 @@ Partial Public Class SaleDas1
         '
         'Chart1
         '
-        ChartArea1.Name = "Month"
-        ChartArea2.Name = "Share"
-        Me.Chart1.ChartAreas.Add(ChartArea1)
-        Me.Chart1.ChartAreas.Add(ChartArea2)
-        Legend1.Name = "Legend1"
-        Me.Chart1.Legends.Add(Legend1)
         Me.Chart1.Dock = System.Windows.Forms.DockStyle.Fill
         Me.Chart1.Name = "Chart1"
+        '
+        'dgMonths
+        '
+        Me.dgMonths.AllowUserToAddRows = False
+        Me.dgMonths.AllowUserToDeleteRows = False
+        Me.dgMonths.BackgroundColor = System.Drawing.Color.White
+        Me.dgMonths.Dock = System.Windows.Forms.DockStyle.Bottom
+        Me.dgMonths.Name = "dgMonths"
+        Me.dgMonths.ReadOnly = True
+        Me.dgMonths.RowHeadersVisible = False
+        Me.dgMonths.Size = New System.Drawing.Size(900, 160)
         '
         'SaleDas1
         '
@@ -154,6 +158,7 @@ Partial Public Class SaleDas1
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
         Me.ClientSize = New System.Drawing.Size(900, 600)
         Me.Controls.Add(Me.Chart1)
+        Me.Controls.Add(Me.dgMonths)
         Me.Controls.Add(Me.PanelTotals)
         Me.Controls.Add(Me.PanelTop)
         Me.Name = "SaleDas1"
@@ -162,7 +167,7 @@ Partial Public Class SaleDas1
         Me.PanelTop.ResumeLayout(False)
         Me.PanelTop.PerformLayout()
         Me.PanelTotals.ResumeLayout(False)
-        CType(Me.Chart1, System.ComponentModel.ISupportInitialize).EndInit()
+        CType(Me.dgMonths, System.ComponentModel.ISupportInitialize).EndInit()
         Me.ResumeLayout(False)
     End Sub
 
@@ -193,6 +198,22 @@ Partial Public Class SaleDas1
         lblCredit.Text = "Credit Sale: " & Format(credit, "0.00")
         lblTotal.Text = "Total Sale: " & Format(cash + credit, "0.00")
 
+        dgMonths.DataSource = dt
+        Try
+            DrawChart(dt, cash, credit)
+        Catch ex As Exception When TypeOf ex Is NotImplementedException OrElse TypeOf ex Is MissingMemberException
+            ' Mono's chart control can hold no chart area or series; the figures then fill the window.
+            Chart1.Visible = False
+            dgMonths.Dock = DockStyle.Fill
+        End Try
+    End Sub
+
+    Private Sub DrawChart(ByVal dt As DataTable, ByVal cash As Double, ByVal credit As Double)
+        If Chart1.ChartAreas.Count = 0 Then
+            Chart1.ChartAreas.Add(New ChartArea("Month"))
+            Chart1.ChartAreas.Add(New ChartArea("Share"))
+            Chart1.Legends.Add(New Legend("Legend1"))
+        End If
         Chart1.Series.Clear()
         Dim month As New Series("Sale")
         month.ChartArea = "Month"

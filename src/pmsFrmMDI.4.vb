@@ -21,14 +21,15 @@ Partial Public Class pmsFrmMDI
     End Sub
 
     ''' <summary>
-    ''' Opens the database named by My.Settings.DatabasePath (relative paths are taken from the
-    ''' program folder), creating it when missing, fills the status labels and builds the home
-    ''' dashboard, which reads the user label and the connection.
+    ''' Opens the database named by My.Settings.DatabasePath (a relative path is taken from the
+    ''' application base folder, which is the program folder, and a test run's own folder),
+    ''' creating it when missing, fills the status labels and builds the home dashboard, which
+    ''' reads the user label and the connection.
     ''' </summary>
     Private Sub pmsFrmMDI_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         MdiForm = Me
         Dim dbPath As String = My.Settings.DatabasePath
-        If Not Path.IsPathRooted(dbPath) Then dbPath = Path.Combine(Application.StartupPath, dbPath)
+        If Not Path.IsPathRooted(dbPath) Then dbPath = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, dbPath)
         If Not File.Exists(dbPath) Then mdlCommon.pmsCreateDatabase(dbPath)
         mdlCommon.pmsConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & dbPath
 

@@ -74,10 +74,10 @@ Partial Friend Class pmsFrmPrintDialogDataGridView
 	Private Sub Command1_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles Command1.Click
         On Error Resume Next
 
-        ' Hide keeps the form and its controls alive, so the caller can still read this flag and
-        ' the chosen settings.
+        ' Ending the dialog through DialogResult hides it and keeps the form and its controls
+        ' alive, so the caller can still read this flag and the chosen settings.
         lblPrintOrClose.Text = 1
-        Me.Hide()
+        Me.DialogResult = DialogResult.OK
 
     End Sub
     ''' <summary>

@@ -256,6 +256,7 @@ Partial Module pmsMdlGSTReports
         s = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (" & strPro & ") and percent > 0 order by per1,taxname"
 
         dtTemp2 = pmsFillTable(a & " union all " & s, asCon)
+        pmsOpenConnection(asCon) ' pmsLoadGrossGSTR1 closed it; the commands below need it open
         For i = 0 To dtTemp2.Rows.Count - 1
             ' Rate rows use dstring, ddouble and dinteger. The adjustment rows further down use
             ' dstring1 and ddouble1 in the same table, and each join reads only its own columns.

@@ -58,6 +58,7 @@ Partial Module pmsMdlGSTReports
         ' The temp and temp1 tables are scratch tables joined by the advance query below, so they
         ' must be emptied first or rows from an earlier run would be counted again.
         streval = "delete * from temp"
+        pmsOpenConnection(asCon) ' pmsLoadGrossGSTR1 closed it; the commands below need it open
         objcmd.CommandText = streval
         objcmd.Connection = asCon
         objcmd.ExecuteNonQuery()

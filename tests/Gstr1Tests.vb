@@ -33,16 +33,51 @@ Public Class Gstr1Tests
         "insert into unit(unitno,unitname) values(1,'NOS')",
         "insert into product(pno1,pno,pname,prodpack,unit,gstProdCategory,itc,producttype,SaleTax,PURCHASETAX) values(1,'P1','Widget','8471',1,1,1,'G',18,18)",
         "insert into sale(invno,seriesname,csno,invdate,pcode,gross,total,TAXPLAN,invtype) values('S1','A','1',#2024/04/05#,1,11800,11800,'IGST18%',2)",
-        "insert into SALEDETAIL(invno,pno1,batchno,TAXPER,quantity,freequantity,rate,mrp,discountper,discountrs,DisForNet,amount,netamount,productpos,repqty) values('S1',1,'B1','IGST18%',10,0,1000,1500,0,0,0,10000,11800,1,0)",
+        "insert into SALEDETAIL(invno,pno1,batchno,TAXPER,quantity,freequantity,rate,mrp,discountper,discount,discountrs,DisForNet,amount,netamount,productpos,repqty,orgrate) values('S1',1,'B1','IGST18%',10,0,1000,1500,0,0,0,0,10000,11800,1,0,0)",
         "insert into sale(invno,seriesname,csno,invdate,pcode,gross,total,TAXPLAN,invtype) values('S2','A','2',#2024/04/10#,2,354000,354000,'IGST18%',2)",
-        "insert into SALEDETAIL(invno,pno1,batchno,TAXPER,quantity,freequantity,rate,mrp,discountper,discountrs,DisForNet,amount,netamount,productpos,repqty) values('S2',1,'B1','IGST18%',300,0,1000,1500,0,0,0,300000,354000,1,0)",
+        "insert into SALEDETAIL(invno,pno1,batchno,TAXPER,quantity,freequantity,rate,mrp,discountper,discount,discountrs,DisForNet,amount,netamount,productpos,repqty,orgrate) values('S2',1,'B1','IGST18%',300,0,1000,1500,0,0,0,0,300000,354000,1,0,0)",
         "insert into sale(invno,seriesname,csno,invdate,pcode,gross,total,TAXPLAN,invtype) values('S3','A','3',#2024/04/12#,3,590,590,'GST18%',1)",
-        "insert into SALEDETAIL(invno,pno1,batchno,TAXPER,quantity,freequantity,rate,mrp,discountper,discountrs,DisForNet,amount,netamount,productpos,repqty) values('S3',1,'B1','GST18%',5,0,100,150,0,0,0,500,590,1,0)",
+        "insert into SALEDETAIL(invno,pno1,batchno,TAXPER,quantity,freequantity,rate,mrp,discountper,discount,discountrs,DisForNet,amount,netamount,productpos,repqty,orgrate) values('S3',1,'B1','GST18%',5,0,100,150,0,0,0,0,500,590,1,0,0)",
         "insert into Credit(creditno,csno,creditdate,pcode,gross,amount,postinginaccount) values('C1','1',#2024/04/15#,1,1180,1180,-1)",
         "insert into CreditDETAIL(creditno,pno1,batchno,taxtype,quantity,quantityfree,qtyrepl,rate1,rate2,orgrate,mrp,discountper,discount,amount,taxamount,retinvno,retinvdate,status,scheme) values('C1',1,'B1','IGST18%',1,0,0,1000,0,0,1500,0,0,1000,180,'S1',#2024/04/05#,0,'')",
         "insert into party(pcode,pname,bstno,STATECODE,accounttype,partytype,address1,city,phone1,pincode) values(5,'Transport Co','','27',2,0,'Depot','Pune','5','411002')",
         "insert into purchase(sno,invno,invdate,sdate,pcode,gross,total,ReverseChargeBasis,ReverseChargeBasisAmount,autoinc) values('P1','T-1',#2024/04/18#,#2024/04/18#,5,1000,1000,1,1000,1)",
         "insert into purrevchargedetail(sno,pno1,batchno,taxplan,quantity,freequantity,purchaserate,mrp,discountper,taxamt,total) values('P1',1,'R1','GST18%',1,0,1000,0,0,180,1000)",
+        "update SALEDETAIL set recpos=1 where invno='S1'", "update SALEDETAIL set recpos=2 where invno='S2'", "update SALEDETAIL set recpos=3 where invno='S3'",
+        "update CreditDETAIL set AutoInc=1 where creditno='C1'",
+        ' What the program's tax account preparation leaves: one column per tax account and
+        ' pattern on the *_TaxAc tables, and one row per bill line.
+        "alter table Sale_TaxAc add column [101_SGST] REAL",
+        "alter table Sale_TaxAc add column [101_ON_AMT_SGST] REAL",
+        "alter table Sale_TaxAc add column [101_NET_SALE_SGST] REAL",
+        "alter table Sale_TaxAc add column [102_CGST] REAL",
+        "alter table Sale_TaxAc add column [102_ON_AMT_CGST] REAL",
+        "alter table Sale_TaxAc add column [102_NET_SALE_CGST] REAL",
+        "alter table Sale_TaxAc add column [103_IGST] REAL",
+        "alter table Sale_TaxAc add column [103_ON_AMT_IGST] REAL",
+        "alter table Sale_TaxAc add column [103_NET_SALE_IGST] REAL",
+        "alter table Credit_TaxAc add column [101_SGST] REAL",
+        "alter table Credit_TaxAc add column [101_ON_AMT_SGST] REAL",
+        "alter table Credit_TaxAc add column [101_NET_SALE_SGST] REAL",
+        "alter table Credit_TaxAc add column [102_CGST] REAL",
+        "alter table Credit_TaxAc add column [102_ON_AMT_CGST] REAL",
+        "alter table Credit_TaxAc add column [102_NET_SALE_CGST] REAL",
+        "alter table Credit_TaxAc add column [103_IGST] REAL",
+        "alter table Credit_TaxAc add column [103_ON_AMT_IGST] REAL",
+        "alter table Credit_TaxAc add column [103_NET_SALE_IGST] REAL",
+        "alter table Tout_TaxAc add column [101_SGST] REAL",
+        "alter table Tout_TaxAc add column [101_ON_AMT_SGST] REAL",
+        "alter table Tout_TaxAc add column [101_NET_SALE_SGST] REAL",
+        "alter table Tout_TaxAc add column [102_CGST] REAL",
+        "alter table Tout_TaxAc add column [102_ON_AMT_CGST] REAL",
+        "alter table Tout_TaxAc add column [102_NET_SALE_CGST] REAL",
+        "alter table Tout_TaxAc add column [103_IGST] REAL",
+        "alter table Tout_TaxAc add column [103_ON_AMT_IGST] REAL",
+        "alter table Tout_TaxAc add column [103_NET_SALE_IGST] REAL",
+        "insert into Sale_TaxAc(invno,PNO1,BATCHNO,prodpos,RecPos,[103_IGST],[103_ON_AMT_IGST],[103_NET_SALE_IGST]) values('S1',1,'B1',1,1,1800,10000,11800)",
+        "insert into Sale_TaxAc(invno,PNO1,BATCHNO,prodpos,RecPos,[103_IGST],[103_ON_AMT_IGST],[103_NET_SALE_IGST]) values('S2',1,'B1',1,2,54000,300000,354000)",
+        "insert into Sale_TaxAc(invno,PNO1,BATCHNO,prodpos,RecPos,[101_SGST],[101_ON_AMT_SGST],[101_NET_SALE_SGST],[102_CGST],[102_ON_AMT_CGST],[102_NET_SALE_CGST]) values('S3',1,'B1',1,3,45,500,545,45,500,545)",
+        "insert into Credit_TaxAc(invno,PNO1,BATCHNO,prodpos,RecPos,[103_IGST],[103_ON_AMT_IGST],[103_NET_SALE_IGST]) values('C1',1,'B1',1,1,180,1000,1180)",
         "insert into money(mno,csno,mdate,isAdvancePayment,ProductCode,AdvanceAmount,AdvanceTaxAmount,AdvanceTaxOnAmount,TaxPlanAdvance) values('M1','1',#2024/04/20#,1,1,1180,180,1000,'GST18%')",
         "insert into moneydetail(mno,pcode,acctype,cramount,dramount,mdate,paid) values('M1',3,'Cr',1180,0,#2024/04/20#,1180)"}
 
@@ -71,12 +106,15 @@ Public Class Gstr1Tests
     Private Shared Function RunJob(job As Action(Of frmGSTNew), Optional pick As Action(Of JK_FrmCusparty) = Nothing) As frmGSTNew
         Dim frm As New frmGSTNew
         frm.Show()
-        Dim answered As New HashSet(Of Form)
+        ' A picker form is shown again by the next picker, so a form is answered again once its
+        ' last answer is past.
+        Dim answered As New Dictionary(Of Form, Date)
         Dim t As New Timer With {.Interval = 50}
         AddHandler t.Tick, Sub()
                                For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
-                                   If Not f.Visible OrElse Not f.Modal OrElse answered.Contains(f) Then Continue For
-                                   answered.Add(f)
+                                   If Not f.Visible OrElse Not f.Modal Then Continue For
+                                   If answered.ContainsKey(f) AndAlso (Now - answered(f)).TotalMilliseconds < 400 Then Continue For
+                                   answered(f) = Now
                                    If TypeOf f Is Sk_FrmDateDialog Then
                                        Dim dd = DirectCast(f, Sk_FrmDateDialog)
                                        dd.dtpFrom.Value = D1 : dd.dtpTo.Value = D2

@@ -53,11 +53,11 @@ Public Class Gstr2Tests
         "insert into SALEDETAIL(invno,pno1,batchno,TAXPER,quantity,freequantity,rate,mrp,discountper,discountrs,DisForNet,amount,netamount,productpos) values('S1',1,'B2','IGST18%',30,0,100,150,0,0,0,3000,3000,1)"}
 
     Private Shared ReadOnly TaxAc As String() = {
-        "insert into Sale_TaxAc(invno,PNO1,BATCHNO,prodpos,[103_IGST],[103_ON_AMT_IGST]) values('S1',1,'B2',1,540,3000)",
-        "insert into pur_TaxAc(invno,PNO1,BATCHNO,prodpos,[101_SGST],[101_ON_AMT_SGST],[102_CGST],[102_ON_AMT_CGST]) values('1',1,'B1',1,90,1000,90,1000)",
-        "insert into pur_TaxAc(invno,PNO1,BATCHNO,prodpos,[103_IGST],[103_ON_AMT_IGST]) values('2',1,'B2',1,360,2000)",
-        "insert into Debit_TaxAc(invno,PNO1,BATCHNO,prodpos,[101_SGST],[101_ON_AMT_SGST],[102_CGST],[102_ON_AMT_CGST]) values('D1',1,'B1',1,9,100,9,100)",
-        "insert into VOUCHERREV_TaxAc(INVNO,PNO1,BATCHNO,prodpos,[101_SGST],[101_ON_AMT_SGST],[102_CGST],[102_ON_AMT_CGST]) values('V1','S1','R1',1,45,500,45,500)"}
+        "insert into Sale_TaxAc(invno,PNO1,BATCHNO,prodpos,[103_IGST],[103_ON_AMT_IGST],[103_NET_SALE_IGST]) values('S1',1,'B2',1,540,3000,3540)",
+        "insert into pur_TaxAc(invno,PNO1,BATCHNO,prodpos,[101_SGST],[101_ON_AMT_SGST],[101_NET_SALE_SGST],[102_CGST],[102_ON_AMT_CGST],[102_NET_SALE_CGST]) values('1',1,'B1',1,90,1000,1090,90,1000,1090)",
+        "insert into pur_TaxAc(invno,PNO1,BATCHNO,prodpos,[103_IGST],[103_ON_AMT_IGST],[103_NET_SALE_IGST]) values('2',1,'B2',1,360,2000,2360)",
+        "insert into Debit_TaxAc(invno,PNO1,BATCHNO,prodpos,[101_SGST],[101_ON_AMT_SGST],[101_NET_SALE_SGST],[102_CGST],[102_ON_AMT_CGST],[102_NET_SALE_CGST]) values('D1',1,'B1',1,9,100,109,9,100,109)",
+        "insert into VOUCHERREV_TaxAc(INVNO,PNO1,BATCHNO,prodpos,[101_SGST],[101_ON_AMT_SGST],[101_NET_SALE_SGST],[102_CGST],[102_ON_AMT_CGST],[102_NET_SALE_CGST]) values('V1','S1','R1',1,45,500,545,45,500,545)"}
 
     Private Shared Function NewDatabase() As String
         Dim dbPath As String = Path.Combine(Path.GetTempPath(), "gstr2_" & Guid.NewGuid().ToString("N") & ".db")
@@ -66,12 +66,13 @@ Public Class Gstr2Tests
         For Each s As String In Seed
             mdlCommon.pmsFillTable(s, mdlCommon.pmsConnectionString)
         Next
-        ' Tax preparation: the *_TaxAc tables carry, per tax account, "<pcode>_<name>" (tax) and
-        ' "<pcode>_ON_AMT_<name>" (taxable) for each document line.
+        ' Tax preparation: the *_TaxAc tables carry, per tax account, "<pcode>_<name>" (tax),
+        ' "<pcode>_ON_AMT_<name>" (taxable) and "<pcode>_NET_SALE_<name>" for each document line.
         For Each t As String In {"Sale_TaxAc", "Credit_TaxAc", "pur_TaxAc", "Debit_TaxAc", "Purrev_TaxAc", "VOUCHERREV_TaxAc"}
             For Each a As String In {"101_SGST", "102_CGST", "103_IGST"}
                 mdlCommon.pmsFillTable("alter table " & t & " add column [" & a & "] double", mdlCommon.pmsConnectionString)
                 mdlCommon.pmsFillTable("alter table " & t & " add column [" & a.Replace("_", "_ON_AMT_") & "] double", mdlCommon.pmsConnectionString)
+                mdlCommon.pmsFillTable("alter table " & t & " add column [" & a.Replace("_", "_NET_SALE_") & "] double", mdlCommon.pmsConnectionString)
             Next
         Next
         For Each s As String In TaxAc

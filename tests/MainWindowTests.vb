@@ -15,7 +15,19 @@ Public Class MainWindowTests
     End Function
 
     Private Shared Function MenuItem(mdi As Form, name As String) As ToolStripItem
-        Return mdi.MainMenuStrip.Items.Find(name, True).Single()
+        Return AllItems(mdi.MainMenuStrip.Items).Single(Function(i) i.Name = name)
+    End Function
+
+    Private Shared Iterator Function AllItems(items As ToolStripItemCollection) As IEnumerable(Of ToolStripItem)
+        For Each item As ToolStripItem In items
+            Yield item
+            Dim menu = TryCast(item, ToolStripMenuItem)
+            If menu IsNot Nothing Then
+                For Each child In AllItems(menu.DropDownItems)
+                    Yield child
+                Next
+            End If
+        Next
     End Function
 
     Private Shared Function HomeButton(mdi As Form) As Control
