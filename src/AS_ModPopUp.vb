@@ -43,6 +43,10 @@ Public Class AS_FrmPopUp
     Public Choice As Integer = 0
 
     Public Sub New()
+        Me.Name = "AS_FrmPopUp"
+        lblCaption.Name = "lblCaption"
+        btnOption1.Name = "btnOption1"
+        btnOption2.Name = "btnOption2"
         Me.FormBorderStyle = FormBorderStyle.FixedDialog
         Me.MaximizeBox = False
         Me.MinimizeBox = False

@@ -21,6 +21,16 @@ Public Class JK_FrmCusparty
     Private Const JK_MaxVisibleRows As Integer = 16
 
     Public Sub New()
+        Me.Name = "JK_FrmCusparty"
+        DataGridView1.Name = "DataGridView1"
+        DataGridView2.Name = "DataGridView2"
+        DataGridView3.Name = "DataGridView3"
+        DataGridView4.Name = "DataGridView4"
+        Check1.Name = "Check1"
+        Text1.Name = "Text1"
+        Label1.Name = "Label1"
+        btnOK.Name = "btnOK"
+        btnCancel.Name = "btnCancel"
         Me.Text = "Select"
         Me.FormBorderStyle = FormBorderStyle.FixedDialog
         Me.MaximizeBox = False

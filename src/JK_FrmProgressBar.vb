@@ -28,6 +28,12 @@ Public Class JK_FrmProgressBar
     Private JK_ClosingByCode As Boolean = False
 
     Public Sub New()
+        Me.Name = "JK_FrmProgressBar"
+        ProgressBar1.Name = "ProgressBar1"
+        LabHead.Name = "LabHead"
+        LabMsg.Name = "LabMsg"
+        LabMsgDetail.Name = "LabMsgDetail"
+        LabPercent.Name = "LabPercent"
         Me.Text = "Please Wait..."
         Me.FormBorderStyle = FormBorderStyle.FixedDialog
         Me.MaximizeBox = False
@@ -85,5 +91,20 @@ Public Class JK_FrmProgressBar
             LabMsgDetail.Visible = True
             LabMsgDetail.Text = "Stopping..."
         End If
+    End Sub
+
+    ''' <summary>
+    ''' The dialog has its own message loop (Application.Run on the thread JK_ShowProgressbar
+    ''' starts); closing the dialog ends that loop, so the thread ends with it. A thread that has
+    ''' other forms open (the main window's) keeps its loop.
+    ''' </summary>
+    Private Sub JK_FrmProgressBar_FormClosed(ByVal sender As Object, ByVal e As FormClosedEventArgs) Handles Me.FormClosed
+        Try
+            For Each frm As Form In Application.OpenForms
+                If frm IsNot Me AndAlso Not frm.InvokeRequired Then Exit Sub
+            Next
+            Application.ExitThread()
+        Catch ex As Exception
+        End Try
     End Sub
 End Class

@@ -54,6 +54,13 @@ Public Class Sk_FrmDateDialog
     Friend WithEvents btnCancel As New Button
 
     Public Sub New()
+        Me.Name = "Sk_FrmDateDialog"
+        lblFrom.Name = "lblFrom"
+        lblTo.Name = "lblTo"
+        dtpFrom.Name = "dtpFrom"
+        dtpTo.Name = "dtpTo"
+        btnOK.Name = "btnOK"
+        btnCancel.Name = "btnCancel"
         Me.Text = "Select Period"
         Me.FormBorderStyle = FormBorderStyle.FixedDialog
         Me.MaximizeBox = False

@@ -40,6 +40,12 @@ Public Class JK_FrmCustomeMsgBox
     Public ButtonPressed As Integer = 0
 
     Public Sub New()
+        Me.Name = "JK_FrmCustomeMsgBox"
+        picIcon.Name = "picIcon"
+        lblTitle.Name = "lblTitle"
+        lblDescription.Name = "lblDescription"
+        lblMessage.Name = "lblMessage"
+        pnlButtons.Name = "pnlButtons"
         Me.FormBorderStyle = FormBorderStyle.FixedDialog
         Me.MaximizeBox = False
         Me.MinimizeBox = False
@@ -87,11 +93,15 @@ Public Class JK_FrmCustomeMsgBox
             Dim btn As New Button
             btn.Text = captions(i).Trim
             btn.Tag = i + 1
+            btn.TabIndex = i
             btn.AutoSize = True
             btn.MinimumSize = New Size(90, 28)
             AddHandler btn.Click, AddressOf ButtonClick
             pnlButtons.Controls.Add(btn)
-            If i + 1 = DefaultButton Then Me.AcceptButton = btn
+            If i + 1 = DefaultButton Then
+                Me.AcceptButton = btn
+                Me.ActiveControl = btn
+            End If
         Next
 
         ' Layout: icon and title on top, description and message under them, buttons at the

@@ -946,13 +946,13 @@ Public Class dorlelioClsGSTFileUpload
         ' ttl is written with the same two-decimal value as gt.
         objDictionary.Add("ttl", Format(gt, "0.00"))
 
-        ' The section keys are added only when a table with that name exists.
-        If ds.Tables.Contains("PUR") Then
+        ' The section keys are added only when a table with that name exists and has rows.
+        If ds.Tables.Contains("PUR") AndAlso ds.Tables("PUR").Rows.Count > 0 Then
             b2b = New Object
             b2b = dmSaveGSTR_2_B2B(ds)
             objDictionary.Add("b2b", b2b)
         End If
-        If ds.Tables.Contains("DEBIT") Then
+        If ds.Tables.Contains("DEBIT") AndAlso ds.Tables("DEBIT").Rows.Count > 0 Then
             b2b = New Object
             b2b = dmSaveGSTR_2_CDN(ds)
             objDictionary.Add("cdn", b2b)

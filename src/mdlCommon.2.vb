@@ -182,12 +182,12 @@ Partial Module mdlCommon
 
     Private ReadOnly txcUqcAlias As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase) From {
         {"KG", "KGS"}, {"KILO", "KGS"}, {"KILOGRAM", "KGS"}, {"GM", "GMS"}, {"GRAM", "GMS"}, {"GRAMS", "GMS"},
-        {"GMS", "GMS"}, {"LT", "LTR"}, {"LTRS", "LTR"}, {"LITRE", "LTR"}, {"LITER", "LTR"}, {"ML", "MLT"},
+        {"LT", "LTR"}, {"LTRS", "LTR"}, {"LITRE", "LTR"}, {"LITER", "LTR"}, {"ML", "MLT"},
         {"MT", "MTR"}, {"METER", "MTR"}, {"METRE", "MTR"}, {"MTRS", "MTR"}, {"NO", "NOS"}, {"NUMBER", "NOS"},
         {"PC", "PCS"}, {"PIECE", "PCS"}, {"PAIR", "PRS"}, {"DOZEN", "DOZ"}, {"DZN", "DOZ"}, {"BOXES", "BOX"},
-        {"BTL", "BTL"}, {"BOTTLE", "BTL"}, {"PKT", "PAC"}, {"PACK", "PAC"}, {"PACKET", "PAC"}, {"SET", "SET"},
-        {"ROLL", "ROL"}, {"TONNE", "TON"}, {"TONS", "TON"}, {"QUINTAL", "QTL"}, {"UNIT", "UNT"}, {"CTN", "CTN"},
-        {"CARTON", "CTN"}, {"BAG", "BAG"}, {"CAN", "CAN"}, {"TAB", "TBS"}, {"TABLET", "TBS"}, {"TUBE", "TUB"},
+        {"BOTTLE", "BTL"}, {"PKT", "PAC"}, {"PACK", "PAC"}, {"PACKET", "PAC"}, 
+        {"ROLL", "ROL"}, {"TONNE", "TON"}, {"TONS", "TON"}, {"QUINTAL", "QTL"}, {"UNIT", "UNT"}, 
+        {"CARTON", "CTN"}, {"TAB", "TBS"}, {"TABLET", "TBS"}, {"TUBE", "TUB"},
         {"SQFT", "SQF"}, {"SQMT", "SQM"}, {"CM", "CMS"}, {"YARD", "YDS"}, {"DRUM", "DRM"}}
 
     ''' <summary>The GST UQC entry ("CODE-DESCRIPTION") for a unit name; OTH-OTHERS when unknown.</summary>

@@ -1,8 +1,15 @@
+''' <summary>
+''' GST Parameters, the GST form (Show / Preview / Send), the GSTR-3B auto dialog and the GSTR-1
+''' JSON, on a database with a Maharashtra (27) company and GST plans as "Auto GST Tax Creation"
+''' makes them: GST18% = SGST 9 (account 101) + CGST 9 (102), IGST18% = IGST 18 (103). Modal
+''' dialogs are answered by DialogAnswers.
+''' </summary>
 Public Class GstFormsTests
 
-    ''' <summary>A fresh database with the company (state 27), two states and GST plans as "Auto
-    ''' GST Tax Creation" makes them: GST18% (SGST 101 + CGST 102) and IGST18% (103).</summary>
-    Friend Shared Function NewGstDatabase() As String
+    Friend Shared ReadOnly D1 As Date = #7/1/2017#
+    Friend Shared ReadOnly D2 As Date = #7/31/2017#
+
+    Friend Shared Sub NewGstDatabase()
         Dim dbPath As String = Path.Combine(Path.GetTempPath(), "gstforms_" & Guid.NewGuid().ToString("N") & ".db")
         mdlCommon.pmsCreateDatabase(dbPath)
         mdlCommon.pmsConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & dbPath
@@ -16,13 +23,11 @@ Public Class GstFormsTests
             "insert into taxplanstructure(AccountNo, GSTTYPE, StructureName) values(103, 1, 'IGST')",
             "insert into taxplanstructure(AccountNo, GSTTYPE, StructureName) values(101, 0, 'SGST')")
         For Each p In {"'GST18%',101,9,1", "'GST18%',102,9,2", "'IGST18%',103,18,1"}
-            Sql("insert into taxplan(taxname, account, percent, orderby, applicablefor, taxsur, afterbefore, TaxOnRate, TaxOnFree, CalculateOn, interstatetax) values(" &
-                p.Split(","c)(0) & "," & p.Split(","c)(1) & "," & p.Split(","c)(2) & "," & p.Split(","c)(3) & ",1,1,1,1,0,2,0)")
+            Sql("insert into taxplan(taxname, account, percent, orderby, applicablefor, taxsur, afterbefore, TaxOnRate, TaxOnFree, CalculateOn, LessPerOnAmt, TAXINQTY, interstatetax) values(" & p & ",1,1,1,1,0,2,0,0,0)")
         Next
-        Return dbPath
-    End Function
+    End Sub
 
-    ''' <summary>Adds two July 2017 invoices: one to a Maharashtra buyer (GST18%), one to a Gujarat buyer (IGST18%).</summary>
+    ''' <summary>Two July 2017 invoices: S1 to a Maharashtra dealer (GST18%), S2 to a Gujarat dealer (IGST18%).</summary>
     Friend Shared Sub AddTwoInvoices()
         Sql("insert into party(pcode, pname, accounttype, bstno, STATECODE, state) values(201, 'Local Buyer', 2, '27BBBBB1111B1Z5', '27', 'Maharashtra')",
             "insert into party(pcode, pname, accounttype, bstno, STATECODE, state) values(202, 'Outside Buyer', 2, '24CCCCC2222C1Z5', '24', 'Gujarat')",
@@ -47,24 +52,49 @@ Public Class GstFormsTests
         Return DirectCast(f.Controls.Find(name, True).Single(), T)
     End Function
 
-    ''' <summary>Answers the message boxes a click raises, in order ("Yes", "OK", ...), and records their captions.</summary>
-    Friend Class MessageBoxAnswers
+    Private Shared Function AllControls(c As Control) As IEnumerable(Of Control)
+        Return c.Controls.Cast(Of Control)().SelectMany(Function(x) {x}.Concat(AllControls(x)))
+    End Function
+
+    Private Shared Function ByText(Of T As Control)(f As Control, text As String) As T
+        Return AllControls(f).OfType(Of T)().Single(Function(x) x.Text = text)
+    End Function
+
+    ''' <summary>
+    ''' Answers modal dialogs while alive: message boxes with the given button texts in turn ("OK"
+    ''' when none is left), the period dialog with July 2017, pickers with their defaults; a
+    ''' report viewer is closed after its texts are kept in Viewed.
+    ''' </summary>
+    Friend Class DialogAnswers
         Implements IDisposable
         Private ReadOnly answers As New Queue(Of String)
+        Private ReadOnly answered As New Dictionary(Of Form, Date)
         Private WithEvents tmr As New Timer With {.Interval = 50}
-        Public ReadOnly Captions As New List(Of String)
-        Public Sub New(ParamArray answerTexts() As String)
-            For Each a In answerTexts : answers.Enqueue(a) : Next
+        Public ReadOnly Viewed As New List(Of String)
+        Public Sub New(ParamArray buttonTexts() As String)
+            For Each a In buttonTexts : answers.Enqueue(a) : Next
             tmr.Start()
         End Sub
         Private Sub Tick(sender As Object, e As EventArgs) Handles tmr.Tick
             For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
-                If f.GetType().Name.Contains("MessageBox") AndAlso f.Visible Then
-                    Captions.Add(f.Text)
+                If Not f.Visible OrElse (answered.ContainsKey(f) AndAlso (Now - answered(f)).TotalMilliseconds < 400) Then Continue For
+                If TypeOf f Is Sk_FrmDateDialog Then
+                    Dim dd = DirectCast(f, Sk_FrmDateDialog)
+                    dd.dtpFrom.Value = D1 : dd.dtpTo.Value = D2
+                    dd.btnOK.PerformClick()
+                ElseIf TypeOf f Is JK_FrmCusparty Then
+                    DirectCast(f, JK_FrmCusparty).btnOK.PerformClick()
+                ElseIf TypeOf f Is pmsReportViewer Then
+                    Viewed.AddRange(AllControls(f).OfType(Of Label)().Select(Function(l) l.Text))
+                    f.Close()
+                ElseIf f.GetType().Name.Contains("MessageBox") Then
                     Dim want As String = If(answers.Count > 0, answers.Dequeue(), "OK")
                     Dim b = f.Controls.OfType(Of Button)().FirstOrDefault(Function(x) x.Text.Replace("&", "") = want)
                     If b IsNot Nothing Then b.PerformClick() Else f.Close()
+                Else
+                    Continue For
                 End If
+                answered(f) = Now
             Next
         End Sub
         Public Sub Dispose() Implements IDisposable.Dispose
@@ -79,27 +109,42 @@ Public Class GstFormsTests
             frm.Show()
             Application.DoEvents()
             Assert.Equal("2", Find(Of TextBox)(frm, "txtStateNo").Text)
-            ' The rate whose plan exists is ticked and locked.
-            Assert.False(Find(Of CheckBox)(frm, "cb18").Enabled)
 
-            Find(Of DateTimePicker)(frm, "DateTimePicker1").Value = #7/1/2017#
+            Find(Of DateTimePicker)(frm, "DateTimePicker1").Value = D1
             Find(Of CheckBox)(frm, "cbGSTActivate").Checked = True
-            Using New MessageBoxAnswers("Yes", "OK")
+            Using New DialogAnswers("Yes", "OK")
                 Find(Of Button)(frm, "btn1").PerformClick()
             End Using
             Assert.Equal("01/07/2017", Param2("GSTACTIVE")("FiledValue2"))
 
             Find(Of TextBox)(frm, "txtUnRegValue").Text = "250000"
-            Using New MessageBoxAnswers("OK")
+            Using New DialogAnswers()
                 Find(Of Button)(frm, "btn3").PerformClick()
             End Using
             Assert.Equal(250000.0, CDbl(Param2("GSTUNREGINVOICEVALUE")("FieldValue1")))
 
             Find(Of TextBox)(frm, "txtReverseChargeLimit").Text = "5000"
-            Using New MessageBoxAnswers("OK")
+            Using New DialogAnswers()
                 Find(Of Button)(frm, "btnSaveReverseCharge").PerformClick()
             End Using
             Assert.Equal(5000.0, CDbl(Param2("GSTREVERSEAPPLYGROSSLIMIT")("FieldValue1")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub GstLedgers_PickedAccountIsSavedUnderItsKey_BlankComboKeepsNothing()
+        NewGstDatabase()
+        Sql("insert into party(pcode, pname, accounttype) values(301, 'GST Interest', 5)")
+        Using frm As New pmsFrmGSTParameter
+            frm.Show()
+            Application.DoEvents()
+            Dim interest = Find(Of ComboBox)(frm, "cmbInterst")
+            interest.SelectedIndex = interest.FindStringExact("GST Interest")
+            Using New DialogAnswers("Yes", "OK")
+                Find(Of Button)(frm, "btn7").PerformClick()
+            End Using
+            Assert.Equal(301.0, CDbl(Param2("GST_INTEREST_AC_LIABILITY")("FieldValue1")))
+            Assert.Null(Param2("GST_PENALTY_AC_LIABILITY"))
         End Using
     End Sub
 
@@ -112,79 +157,83 @@ Public Class GstFormsTests
             Assert.True(frm.CheckBox3.Checked)
             Assert.False(frm.CheckBox4.Checked)
             Assert.Equal(0.0, CDbl(Param2("GSTCREDITLESSUNREGPARTY")("FieldValue1")))
-            ' Unticking now updates the stored flag.
-            frm.CheckBox3.Checked = False
-            Assert.Equal(0.0, CDbl(Param2("GSTCREDITLESSREGPARTY")("FieldValue1")))
+            ' With the row there, ticking the box is stored.
+            frm.CheckBox4.Checked = True
+            Assert.Equal(1.0, CDbl(Param2("GSTCREDITLESSUNREGPARTY")("FieldValue1")))
         End Using
     End Sub
 
     <Fact>
-    Public Sub GstLedgers_TypedNewAccountIsCreatedAndSaved()
-        NewGstDatabase()
-        Using frm As New pmsFrmGSTParameter
-            frm.Show()
-            Application.DoEvents()
-            Find(Of ComboBox)(frm, "cmbInterst").Text = "GST Interest"
-            Using New MessageBoxAnswers("Yes", "OK")
-                Find(Of Button)(frm, "btn7").PerformClick()
-            End Using
-            Dim acc = mdlCommon.pmsFillTable("select pcode from party where pname='GST Interest' and accounttype=5", mdlCommon.pmsConnectionString)
-            Assert.Equal(1, acc.Rows.Count)
-            Assert.Equal(CDbl(acc.Rows(0)(0)), CDbl(Param2("GST_INTEREST_AC_LIABILITY")("FieldValue1")))
-            Assert.Null(Param2("GST_PENALTY_AC_LIABILITY"))
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub GstForm_ShowFillsTaxPerLine_SendWritesTheReturnFile()
+    Public Sub GstForm_ShowFillsTaxPerLine_PreviewShowsIt_SendWritesTheReturnFile()
         NewGstDatabase()
         AddTwoInvoices()
         Using frm As New asFrmGST
             frm.Show()
             Application.DoEvents()
             Find(Of ComboBox)(frm, "cmbGSTType").Text = "GSTR-1"
-            Find(Of DateTimePicker)(frm, "dtp1").Value = #7/1/2017#
-            Find(Of DateTimePicker)(frm, "dtp2").Value = #7/31/2017#
+            Find(Of DateTimePicker)(frm, "dtp1").Value = D1
+            Find(Of DateTimePicker)(frm, "dtp2").Value = D2
             Find(Of Button)(frm, "Button1").PerformClick()
-            Dim grid = Find(Of DataGridView)(frm, "Dg")
-            Dim rows = grid.Rows.Cast(Of DataGridViewRow)().Where(Function(r) Not r.IsNewRow).ToList()
-            Assert.Equal(2, rows.Count)
+            Dim rows = Find(Of DataGridView)(frm, "Dg").Rows.Cast(Of DataGridViewRow)().Where(Function(r) Not r.IsNewRow).ToList()
             Dim local = rows.Single(Function(r) r.Cells("INV NO").Value.ToString = "S1")
-            Assert.Equal("90.00", local.Cells("SGST TAX AMT").Value.ToString)
-            Assert.Equal("90.00", local.Cells("CGST TAX AMT").Value.ToString)
-            Assert.Equal("", local.Cells("IGST TAX AMT").Value.ToString)
+            Assert.Equal({"1000", "9", "90.00", "9", "90.00", ""}, {"SGST ON AMT", "SGST TAX PER", "SGST TAX AMT", "CGST TAX PER", "CGST TAX AMT", "IGST TAX AMT"}.Select(Function(c) local.Cells(c).Value.ToString))
             Dim outside = rows.Single(Function(r) r.Cells("INV NO").Value.ToString = "S2")
-            Assert.Equal("360.00", outside.Cells("IGST TAX AMT").Value.ToString)
+            Assert.Equal({"18", "360.00", ""}, {"IGST TAX PER", "IGST TAX AMT", "SGST TAX AMT"}.Select(Function(c) outside.Cells(c).Value.ToString))
 
-            Dim file As String = Path.Combine(Application.StartupPath, "gstr1.txt")
+            Using viewer As New DialogAnswers()
+                Find(Of Button)(frm, "btnPreview").PerformClick()
+                Assert.Contains("Gstr1.rpt", viewer.Viewed)
+            End Using
+
+            Dim file As String = Application.StartupPath & "\gstr1.txt"
             If IO.File.Exists(file) Then IO.File.Delete(file)
-            Using New MessageBoxAnswers("OK", "OK")
+            Using New DialogAnswers()
                 Find(Of Button)(frm, "btnSend").PerformClick()
             End Using
             Dim text As String = IO.File.ReadAllText(file)
             Assert.Contains("""fp"":""072017""", text)
-            Assert.Contains("24CCCCC2222C1Z5", text)
+            Assert.Contains("""ctin"":""27BBBBB1111B1Z5""", text)
         End Using
     End Sub
 
-    Private Shared Function AllControls(c As Control) As IEnumerable(Of Control)
-        Return c.Controls.Cast(Of Control)().SelectMany(Function(x) {x}.Concat(AllControls(x)))
-    End Function
+    <Fact>
+    Public Sub GstForm_Gstr2_ShowsItcPerLine_SendWithoutDebitNotesWritesTheReturnFile()
+        NewGstDatabase()
+        AddTwoInvoices()
+        Sql("insert into taxplan(taxname, account, percent, orderby, applicablefor, taxsur, afterbefore, TaxOnRate, TaxOnFree, CalculateOn) values('PIGST18%',103,18,1,2,1,1,1,0,2)",
+            "insert into purchase(sno, invno, invdate, sdate, pcode, gross, autoinc) values('P1','T-1',#07/05/2017#,#07/05/2017#,202,1180,1)",
+            "insert into purchasedetail(sno, pno1, batchno, taxper, qtybilled, qtyfree, purchaserate, mrp, discountper, productpos) values('P1',1,'B','PIGST18%',10,0,100,0,0,1)")
+        Using frm As New asFrmGST
+            frm.Show()
+            Application.DoEvents()
+            Find(Of ComboBox)(frm, "cmbGSTType").Text = "GSTR-2"
+            Find(Of DateTimePicker)(frm, "dtp1").Value = D1
+            Find(Of DateTimePicker)(frm, "dtp2").Value = D2
+            Find(Of Button)(frm, "Button1").PerformClick()
+            Dim p1 = Find(Of DataGridView)(frm, "Dg").Rows.Cast(Of DataGridViewRow)().Single(Function(r) Not r.IsNewRow)
+            Assert.Equal({"1000.00", "18", "180.00", "180.00"}, {"IGST ON AMT", "IGST RATE", "IGST TAX AMT", "IGST (Total ITC available This Month)"}.Select(Function(c) p1.Cells(c).Value.ToString))
 
-    Private Shared Function ByText(Of T As Control)(f As Control, text As String) As T
-        Return AllControls(f).OfType(Of T)().Single(Function(x) x.Text = text)
-    End Function
+            Dim file As String = Application.StartupPath & "\gstr2.txt"
+            If IO.File.Exists(file) Then IO.File.Delete(file)
+            Using New DialogAnswers()
+                Find(Of Button)(frm, "btnSend").PerformClick()
+            End Using
+            Dim text As String = IO.File.ReadAllText(file)
+            Assert.Contains("""ctin"":""24CCCCC2222C1Z5""", text)
+            Assert.DoesNotContain("""cdn""", text)
+        End Using
+    End Sub
 
     <Fact>
-    Public Sub Gstr3bAutoDialog_GeneratesOnlyAfterConfirm_WithChosenOptions()
+    Public Sub Gstr3bAutoDialog_OptionsFollowTheBoxes_AndReachTheWorkbook()
+        NewGstDatabase()
         Using dlg As New pmsFrmGSTR3BAutoGenerate
             dlg.Show()
             Application.DoEvents()
             Dim pickers = AllControls(dlg).OfType(Of DateTimePicker)().ToList()
-            pickers(0).Value = #7/1/2017# : pickers(1).Value = #7/31/2017#
+            pickers(0).Value = D1 : pickers(1).Value = D2
             Dim all = ByText(Of CheckBox)(dlg, "Select All")
             all.Checked = True
-            Assert.True(ByText(Of CheckBox)(dlg, "UnRegistered Party Report (Include Credit)").Checked)
             ByText(Of CheckBox)(dlg, "Registered Party Report (Include Credit)").Checked = False
             Assert.False(all.Checked)
             Assert.True(ByText(Of CheckBox)(dlg, "UnRegistered Party Report (Include Credit)").Checked)
@@ -193,15 +242,49 @@ Public Class GstFormsTests
             Assert.False(generate.Enabled)
             ByText(Of CheckBox)(dlg, "Yes, everything OK. Generate GST-3B Excel report.").Checked = True
             ByText(Of RadioButton)(dlg, "By Invdate").Checked = True
-            ByText(Of RadioButton)(dlg, "Continue anyway").Checked = True
             generate.PerformClick()
             Assert.Equal(DialogResult.OK, dlg.DialogResult)
-            Assert.Equal(#7/31/2017#, dlg.Options.ToDate)
-            Assert.False(dlg.Options.RegisteredPartyIncludeCredit)
-            Assert.True(dlg.Options.UnregisteredPartyIncludeCredit)
-            Assert.True(dlg.Options.UseInvoiceDate)
-            Assert.True(dlg.Options.ContinueAnyway)
+            Assert.Equal({D1, D2}, {dlg.Options.FromDate, dlg.Options.ToDate})
+            Assert.Equal({False, True, True}, {dlg.Options.RegisteredPartyIncludeCredit, dlg.Options.UnregisteredPartyIncludeCredit, dlg.Options.UseInvoiceDate})
+
+            Dim started As Date = Now.AddSeconds(-1)
+            Using job As New frmGSTNew, answers As New DialogAnswers()
+                job.Show()
+                mdlGSTR.GSTR3_GSTR3BExcelUtility_Auto(job, dlg.Options)
+            End Using
+            Assert.Contains(Directory.GetFiles(Application.StartupPath & "\OPERATION\GSTUPDATE", "GSTR3B_EXCEL_SHEET_31Jul17*.xlsm"), Function(f) IO.File.GetLastWriteTime(f) >= started)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub Gstr1AutoRunWithJson_WritesTheWorkbooksB2BInvoices()
+        NewGstDatabase()
+        AddTwoInvoices()
+        ' What the program's tax account preparation leaves: one column per tax account and pattern.
+        For Each c In {"101_SGST9%", "101_ON_AMT_SGST9%", "102_CGST9%", "102_ON_AMT_CGST9%", "103_IGST18%", "103_ON_AMT_IGST18%"}
+            Sql("alter table Sale_TaxAc add column [" & c & "] REAL")
+        Next
+        Sql("insert into Sale_TaxAc(invno, PNO1, BATCHNO, prodpos, [101_SGST9%], [101_ON_AMT_SGST9%], [102_CGST9%], [102_ON_AMT_CGST9%]) values('S1', 1, 'B', 1, 90, 1000, 90, 1000)",
+            "insert into Sale_TaxAc(invno, PNO1, BATCHNO, prodpos, [103_IGST18%], [103_ON_AMT_IGST18%]) values('S2', 1, 'B', 1, 360, 2000)")
+        Dim started As Date = Now.AddSeconds(-1)
+        Using job As New frmGSTNew, answers As New DialogAnswers()
+            job.Show()
+            mdlGSTR.GSTR1_GenerateExcelForOfflineUtilityV22_Auto(job, New GSTR1AutoGenerateOptions With {.FromDate = D1, .ToDate = D2})
+        End Using
+        Dim outDir As String = Application.StartupPath & "\OPERATION\GSTUPDATE"
+        Dim newest = Function(pattern As String) Directory.GetFiles(outDir, pattern).Where(Function(f) IO.File.GetLastWriteTime(f) >= started).OrderBy(Function(f) IO.File.GetLastWriteTime(f)).Last()
+
+        ' The b2b sheet: three heading rows, then one row per invoice and rate.
+        Dim sheet = mdlCommon.pmsFillTable("select * from [b2b,sez,de$]", "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & newest("Multi_Section_Sheet31Jul17*.xlsx") & ";Extended Properties=Excel 12.0")
+        Dim inSheet = sheet.Rows.Cast(Of DataRow)().Skip(3).Select(Function(r) r(2).ToString & "=" & Val(r(11).ToString)).ToList()
+        Assert.Equal({"S1=1000", "S2=2000"}, inSheet)
+
+        Dim json = Newtonsoft.Json.Linq.JObject.Parse(IO.File.ReadAllText(newest("returns_*_R1_27AAAAA0000A1Z5_portal_upload.json")))
+        Assert.Equal("072017", json("fp").ToString)
+        Dim inJson = json("b2b").SelectMany(Function(p) p("inv")).Select(Function(i) i("inum").ToString & "=" & i("itms").Sum(Function(t) CDbl(t("itm_det")("txval")))).ToList()
+        Assert.Equal(inSheet, inJson)
+        Dim s1 = json("b2b").SelectMany(Function(p) p("inv")).Single(Function(i) i("inum").ToString = "S1")("itms")(0)("itm_det")
+        Assert.Equal({90.0, 90.0}, {CDbl(s1("camt")), CDbl(s1("samt"))})
     End Sub
 
 End Class

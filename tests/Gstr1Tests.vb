@@ -1,5 +1,3 @@
-Imports System.Data.OleDb
-
 ''' <summary>
 ''' GSTR-1 jobs on a database with one period (April 2024): a B2B invoice to a Gujarat dealer,
 ''' a B2C large invoice to an unregistered Delhi buyer, a B2C small local invoice, a credit note
@@ -45,35 +43,6 @@ Public Class Gstr1Tests
         "insert into purrevchargedetail(sno,pno1,batchno,taxplan,quantity,freequantity,purchaserate,mrp,discountper,taxamt,total) values('P1',1,'R1','GST18%',1,0,1000,0,0,180,1000)",
         "update SALEDETAIL set recpos=1 where invno='S1'", "update SALEDETAIL set recpos=2 where invno='S2'", "update SALEDETAIL set recpos=3 where invno='S3'",
         "update CreditDETAIL set AutoInc=1 where creditno='C1'",
-        ' What the program's tax account preparation leaves: one column per tax account and
-        ' pattern on the *_TaxAc tables, and one row per bill line.
-        "alter table Sale_TaxAc add column [101_SGST] REAL",
-        "alter table Sale_TaxAc add column [101_ON_AMT_SGST] REAL",
-        "alter table Sale_TaxAc add column [101_NET_SALE_SGST] REAL",
-        "alter table Sale_TaxAc add column [102_CGST] REAL",
-        "alter table Sale_TaxAc add column [102_ON_AMT_CGST] REAL",
-        "alter table Sale_TaxAc add column [102_NET_SALE_CGST] REAL",
-        "alter table Sale_TaxAc add column [103_IGST] REAL",
-        "alter table Sale_TaxAc add column [103_ON_AMT_IGST] REAL",
-        "alter table Sale_TaxAc add column [103_NET_SALE_IGST] REAL",
-        "alter table Credit_TaxAc add column [101_SGST] REAL",
-        "alter table Credit_TaxAc add column [101_ON_AMT_SGST] REAL",
-        "alter table Credit_TaxAc add column [101_NET_SALE_SGST] REAL",
-        "alter table Credit_TaxAc add column [102_CGST] REAL",
-        "alter table Credit_TaxAc add column [102_ON_AMT_CGST] REAL",
-        "alter table Credit_TaxAc add column [102_NET_SALE_CGST] REAL",
-        "alter table Credit_TaxAc add column [103_IGST] REAL",
-        "alter table Credit_TaxAc add column [103_ON_AMT_IGST] REAL",
-        "alter table Credit_TaxAc add column [103_NET_SALE_IGST] REAL",
-        "alter table Tout_TaxAc add column [101_SGST] REAL",
-        "alter table Tout_TaxAc add column [101_ON_AMT_SGST] REAL",
-        "alter table Tout_TaxAc add column [101_NET_SALE_SGST] REAL",
-        "alter table Tout_TaxAc add column [102_CGST] REAL",
-        "alter table Tout_TaxAc add column [102_ON_AMT_CGST] REAL",
-        "alter table Tout_TaxAc add column [102_NET_SALE_CGST] REAL",
-        "alter table Tout_TaxAc add column [103_IGST] REAL",
-        "alter table Tout_TaxAc add column [103_ON_AMT_IGST] REAL",
-        "alter table Tout_TaxAc add column [103_NET_SALE_IGST] REAL",
         "insert into Sale_TaxAc(invno,PNO1,BATCHNO,prodpos,RecPos,[103_IGST],[103_ON_AMT_IGST],[103_NET_SALE_IGST]) values('S1',1,'B1',1,1,1800,10000,11800)",
         "insert into Sale_TaxAc(invno,PNO1,BATCHNO,prodpos,RecPos,[103_IGST],[103_ON_AMT_IGST],[103_NET_SALE_IGST]) values('S2',1,'B1',1,2,54000,300000,354000)",
         "insert into Sale_TaxAc(invno,PNO1,BATCHNO,prodpos,RecPos,[101_SGST],[101_ON_AMT_SGST],[101_NET_SALE_SGST],[102_CGST],[102_ON_AMT_CGST],[102_NET_SALE_CGST]) values('S3',1,'B1',1,3,45,500,545,45,500,545)",
@@ -85,14 +54,13 @@ Public Class Gstr1Tests
         Dim dbPath As String = Path.Combine(Path.GetTempPath(), "gstr1_" & Guid.NewGuid().ToString("N") & ".db")
         mdlCommon.pmsCreateDatabase(dbPath)
         mdlCommon.pmsConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & dbPath
-        Using cn As New OleDbConnection(mdlCommon.pmsConnectionString)
-            cn.Open()
-            For Each s As String In Seed.Concat(extra)
-                Using cmd As New OleDbCommand(s, cn)
-                    cmd.ExecuteNonQuery()
-                End Using
-            Next
-        End Using
+        ' What the program's tax account preparation leaves: one column per tax account and
+        ' pattern on the *_TaxAc tables (and one row per bill line, in Seed).
+        Dim taxCols = From t In {"Sale_TaxAc", "Credit_TaxAc", "Tout_TaxAc"}, a In {"101_?SGST", "102_?CGST", "103_?IGST"}, p In {"", "ON_AMT_", "NET_SALE_"}
+                      Select "alter table " & t & " add column [" & a.Replace("?", p) & "] REAL"
+        For Each s As String In taxCols.Concat(Seed).Concat(extra)
+            mdlCommon.pmsFillTable(s, mdlCommon.pmsConnectionString)
+        Next
         JK_ModCommonForAll.cdt1 = D1 : JK_ModCommonForAll.cdt2 = D2
         JK_ModCommonForAll.P_Dt1 = Format(D1, "yyyy/MM/dd") : JK_ModCommonForAll.P_Dt2 = Format(D2, "yyyy/MM/dd")
         Return dbPath
@@ -162,7 +130,7 @@ Public Class Gstr1Tests
         NewDatabase()
         Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_All(f, "All", Nothing))
             Dim dt As DataTable = DirectCast(frm.dg.DataSource, DataTable)
-            Assert.Equal({"CREDIT", "SALE", "SALE", "SALE"}, dt.Rows.Cast(Of DataRow)().Select(Function(r) r("Documenttype").ToString).OrderBy(Function(s) s).ToArray())
+            Assert.Equal({"CREDIT", "PURREVERCE", "SALE", "SALE", "SALE"}, dt.Rows.Cast(Of DataRow)().Select(Function(r) r("Documenttype").ToString).OrderBy(Function(s) s).ToArray())
             ' B2B S1: 10000 at IGST 18%.
             Dim s1 = dt.Select("InvNo='S1'").Single()
             Assert.Equal("B2B", s1("InvoiceType"))
@@ -252,6 +220,28 @@ Public Class Gstr1Tests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub Gstr1ExcelV22Auto_WritesWorkbookAndJson()
+        NewDatabase()
+        Dim outDir As String = Path.Combine(Application.StartupPath, "OPERATION", "GSTUPDATE")
+        Dim since As Date = Now.AddSeconds(-2)
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_GenerateExcelForOfflineUtilityV22_Auto(f, New GSTR1AutoGenerateOptions With {.FromDate = D1, .ToDate = D2, .GenerateJson = True}))
+        End Using
+        Dim made = Directory.GetFiles(outDir).Where(Function(p) File.GetLastWriteTime(p) >= since).ToList()
+        Assert.Contains(made, Function(p) Path.GetFileName(p).StartsWith("Multi_Section_Sheet"))
+        Assert.Contains("""inum"":""S1""", File.ReadAllText(made.Single(Function(p) p.EndsWith("_portal_upload.json"))))
+    End Sub
+
+    <Fact>
+    Public Sub GenerateExcelForEWayBill_WritesMonthWorkbook()
+        NewDatabase()
+        Dim file As String = Path.Combine(Application.StartupPath, "OPERATION", "GSTUPDATE", "eWayBillForm_Offline_UtilityApril2024.xlsm")
+        Dim since As Date = Now.AddSeconds(-2)
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_GenerateExcelForEWayBill(f))
+        End Using
+        Assert.True(IO.File.GetLastWriteTime(file) >= since)
+    End Sub
+
     ' ---- rules and branches ----
 
     <Fact>
@@ -298,7 +288,9 @@ Public Class Gstr1Tests
         NewDatabase("insert into CreditDETAIL(creditno,pno1,batchno,taxtype,quantity,rate1,amount,taxamount,retinvno) values('C1',1,'B1','IGST18%',1,1000,1000,180,'S2')",
                     "insert into Credit(creditno,creditdate,pcode,gross,postinginaccount) values('C2',#2024/04/16#,3,590,0)",
                     "insert into CreditDETAIL(creditno,pno1,batchno,taxtype,quantity,rate1,amount,taxamount,retinvno) values('C2',1,'B1','GST18%',5,100,500,90,'')")
-        Dim d As New pmsMdlGSTReports.ZenValidationData(New OleDbConnection(mdlCommon.pmsConnectionString), D1, D2, "")
+        ' The program's OleDb stand-in shares System.Data's type names, so it is created late bound.
+        Dim cn As Object = Activator.CreateInstance(GetType(mdlCommon).Assembly.GetType("System.Data.OleDb.OleDbConnection"), mdlCommon.pmsConnectionString)
+        Dim d As New pmsMdlGSTReports.ZenValidationData(cn, D1, D2, "")
         Assert.Equal("C1", pmsMdlGSTReports.ZenRunValidation(14, d).Single()(0))
         Assert.Equal("C2", pmsMdlGSTReports.ZenRunValidation(15, d).Single()(0))
         Assert.Equal("C2", pmsMdlGSTReports.ZenRunValidation(4, d).Single()(0))

@@ -11,7 +11,8 @@ Public Class Gstr2Tests
     Private Shared ReadOnly D1 As Date = #4/1/2024#
     Private Shared ReadOnly D2 As Date = #4/30/2024#
 
-    ' Maharashtra (27) company; SGST 101 / CGST 102 / IGST 103 are the GST tax accounts.
+    ' Maharashtra (27) company. Output tax accounts SGST 101 / CGST 102 / IGST 103 (sale plans,
+    ' applicablefor 1), input tax accounts ISGST 104 / ICGST 105 / IIGST 106 (purchase plans).
     Private Shared ReadOnly Seed As String() = {
         "insert into Company(STATECODE,name,bstno,address1,city,pincode,STATE,partytype,yearfrom,yearto) values('27','Test Traders','27AAAAA0000A1Z5','Road 1','Pune','411001','Maharashtra',1,#2024/04/01#,#2025/03/31#)",
         "insert into StateMaster(StateCode,StateName) values('27','Maharashtra')",
@@ -23,12 +24,21 @@ Public Class Gstr2Tests
         "insert into party(pcode,pname,accounttype) values(101,'SGST',20)",
         "insert into party(pcode,pname,accounttype) values(102,'CGST',20)",
         "insert into party(pcode,pname,accounttype) values(103,'IGST',20)",
+        "insert into party(pcode,pname,accounttype) values(104,'ISGST',20)",
+        "insert into party(pcode,pname,accounttype) values(105,'ICGST',20)",
+        "insert into party(pcode,pname,accounttype) values(106,'IIGST',20)",
         "insert into taxplanstructure(AccountNo,GSTTYPE,StructureName) values(101,0,'SGST')",
         "insert into taxplanstructure(AccountNo,GSTTYPE,StructureName) values(102,2,'CGST')",
         "insert into taxplanstructure(AccountNo,GSTTYPE,StructureName) values(103,1,'IGST')",
+        "insert into taxplanstructure(AccountNo,GSTTYPE,StructureName) values(104,0,'SGST')",
+        "insert into taxplanstructure(AccountNo,GSTTYPE,StructureName) values(105,2,'CGST')",
+        "insert into taxplanstructure(AccountNo,GSTTYPE,StructureName) values(106,1,'IGST')",
         "insert into taxplan(taxname,applicablefor,account,percent,taxsur,afterbefore,orderby,printname,TaxOnRate,TaxOnFree,CalculateOn,LessPerOnAmt,TAXINQTY,schemewisetaxplan) values('GST18%',1,101,9,1,1,1,'18%',1,0,2,0,0,0)",
         "insert into taxplan(taxname,applicablefor,account,percent,taxsur,afterbefore,orderby,printname,TaxOnRate,TaxOnFree,CalculateOn,LessPerOnAmt,TAXINQTY,schemewisetaxplan) values('GST18%',1,102,9,1,1,2,'18%',1,0,2,0,0,0)",
         "insert into taxplan(taxname,applicablefor,account,percent,taxsur,afterbefore,orderby,printname,TaxOnRate,TaxOnFree,CalculateOn,LessPerOnAmt,TAXINQTY,schemewisetaxplan) values('IGST18%',1,103,18,1,1,1,'18%',1,0,2,0,0,0)",
+        "insert into taxplan(taxname,applicablefor,account,percent,taxsur,afterbefore,orderby,printname,TaxOnRate,TaxOnFree,CalculateOn,LessPerOnAmt,TAXINQTY,schemewisetaxplan) values('PGST18%',2,104,9,1,1,1,'18%',1,0,2,0,0,0)",
+        "insert into taxplan(taxname,applicablefor,account,percent,taxsur,afterbefore,orderby,printname,TaxOnRate,TaxOnFree,CalculateOn,LessPerOnAmt,TAXINQTY,schemewisetaxplan) values('PGST18%',2,105,9,1,1,2,'18%',1,0,2,0,0,0)",
+        "insert into taxplan(taxname,applicablefor,account,percent,taxsur,afterbefore,orderby,printname,TaxOnRate,TaxOnFree,CalculateOn,LessPerOnAmt,TAXINQTY,schemewisetaxplan) values('PIGST18%',2,106,18,1,1,1,'18%',1,0,2,0,0,0)",
         "insert into unit(unitno,unitname) values(1,'NOS')",
         "insert into product(pno1,pno,pname,prodpack,unit,gstProdCategory,itc,producttype,SaleTax,PURCHASETAX) values(1,'P1','Widget','8471',1,1,1,'G',18,18)",
         "insert into ProductServe(itemno,itemname,gstProdCategory,ITC,ProdPack) values('S1','Freight',1,'1','9965')",
@@ -36,17 +46,17 @@ Public Class Gstr2Tests
         "insert into parameter2(fieldname1,FieldValue1) values('GSTCREDITLESSREGPARTY',1)",
         "insert into parameter2(fieldname1,FieldValue1) values('GSTCREDITLESSUNREGPARTY',1)",
         "insert into purchase(sno,invno,invdate,sdate,pcode,gross,total,ReverseChargeBasis,actualrate,orgmrp,Excise,CstSuffered) values('1','A-11',#2024/04/05#,#2024/04/05#,1,1180,1180,0,0,0,'0','0')",
-        "insert into purchasedetail(sno,pno1,batchno,taxper,qtybilled,qtyfree,qtyrepl,purchaserate,mrp,discountper,productpos) values('1',1,'B1','GST18%',10,0,0,100,150,0,1)",
+        "insert into purchasedetail(sno,pno1,batchno,taxper,qtybilled,qtyfree,qtyrepl,purchaserate,mrp,discountper,productpos) values('1',1,'B1','PGST18%',10,0,0,100,150,0,1)",
         "insert into purchase(sno,invno,invdate,sdate,pcode,gross,total,ReverseChargeBasis,actualrate,orgmrp,Excise,CstSuffered) values('2','G-7',#2024/04/10#,#2024/04/10#,2,2360,2360,0,0,0,'0','0')",
-        "insert into purchasedetail(sno,pno1,batchno,taxper,qtybilled,qtyfree,qtyrepl,purchaserate,mrp,discountper,productpos) values('2',1,'B2','IGST18%',20,0,0,100,150,0,1)",
+        "insert into purchasedetail(sno,pno1,batchno,taxper,qtybilled,qtyfree,qtyrepl,purchaserate,mrp,discountper,productpos) values('2',1,'B2','PIGST18%',20,0,0,100,150,0,1)",
         "insert into Debit(creditno,creditdate,pcode,gross,amount,prodtax) values('D1',#2024/04/12#,1,118,118,18)",
-        "insert into DebitDETAIL(creditno,pno1,batchno,taxtype,quantity,quantityfree,rate1,mrp,discountper,amount,taxamount,retinvno,retinvdate,productpos) values('D1',1,'B1','GST18%',1,0,100,150,0,100,18,'1',#2024/04/05#,1)",
+        "insert into DebitDETAIL(creditno,pno1,batchno,taxtype,quantity,quantityfree,rate1,mrp,discountper,amount,taxamount,retinvno,retinvdate,productpos) values('D1',1,'B1','PGST18%',1,0,100,150,0,100,18,'1',#2024/04/05#,1)",
         "insert into voucher(mno,mdate,voucherstate,ReverseChargeBasis,isAdvancePayment,TotalAmt) values('V1',#2024/04/15#,2,1,0,500)",
         "insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate) values('V1',3,'Dr',500,0,#2024/04/15#)",
-        "insert into voucherrevchargedetail(sno,pno1,batchno,productpos,taxplan,quantity,freequantity,purchaserate,mrp,discountper,discountamount,total,taxamt,invtype,gstProdCategory) values('V1','S1','R1',1,'GST18%',1,0,500,0,0,0,500,90,'VHR',1)",
-        "insert into voucher(mno,mdate,voucherstate,isAdvancePayment,ProductCode,AdvanceAmount,AdvanceTaxAmount,AdvanceTaxOnAmount,TaxPlanAdvance) values('V2',#2024/04/18#,2,1,1,1180,180,1000,'GST18%')",
+        "insert into voucherrevchargedetail(sno,pno1,batchno,productpos,taxplan,quantity,freequantity,purchaserate,mrp,discountper,discountamount,total,taxamt,invtype,gstProdCategory) values('V1','S1','R1',1,'PGST18%',1,0,500,0,0,0,500,90,'VHR',1)",
+        "insert into voucher(mno,mdate,voucherstate,isAdvancePayment,ProductCode,AdvanceAmount,AdvanceTaxAmount,AdvanceTaxOnAmount,TaxPlanAdvance) values('V2',#2024/04/18#,2,1,1,1180,180,1000,'PGST18%')",
         "insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate) values('V2',3,'Dr',1180,0,#2024/04/18#)",
-        "insert into advancetax(mno,accountno,invtype) values('V2',101,2)",
+        "insert into advancetax(mno,accountno,invtype) values('V2',104,2)",
         "insert into money(mno,mdate,isAdvancePayment,ProductCode,AdvanceAmount,AdvanceTaxAmount,AdvanceTaxOnAmount,TaxPlanAdvance) values('M1',#2024/04/20#,1,1,2360,360,2000,'IGST18%')",
         "insert into moneydetail(mno,pcode,acctype,cramount,dramount,mdate) values('M1',4,'Cr',2360,0,#2024/04/20#)",
         "insert into sale(invno,seriesname,csno,invdate,pcode,gross,total,TAXPLAN,TotalPks) values('S1','A','1',#2024/04/22#,4,3540,3540,'IGST18%',30)",
@@ -54,10 +64,10 @@ Public Class Gstr2Tests
 
     Private Shared ReadOnly TaxAc As String() = {
         "insert into Sale_TaxAc(invno,PNO1,BATCHNO,prodpos,[103_IGST],[103_ON_AMT_IGST],[103_NET_SALE_IGST]) values('S1',1,'B2',1,540,3000,3540)",
-        "insert into pur_TaxAc(invno,PNO1,BATCHNO,prodpos,[101_SGST],[101_ON_AMT_SGST],[101_NET_SALE_SGST],[102_CGST],[102_ON_AMT_CGST],[102_NET_SALE_CGST]) values('1',1,'B1',1,90,1000,1090,90,1000,1090)",
-        "insert into pur_TaxAc(invno,PNO1,BATCHNO,prodpos,[103_IGST],[103_ON_AMT_IGST],[103_NET_SALE_IGST]) values('2',1,'B2',1,360,2000,2360)",
-        "insert into Debit_TaxAc(invno,PNO1,BATCHNO,prodpos,[101_SGST],[101_ON_AMT_SGST],[101_NET_SALE_SGST],[102_CGST],[102_ON_AMT_CGST],[102_NET_SALE_CGST]) values('D1',1,'B1',1,9,100,109,9,100,109)",
-        "insert into VOUCHERREV_TaxAc(INVNO,PNO1,BATCHNO,prodpos,[101_SGST],[101_ON_AMT_SGST],[101_NET_SALE_SGST],[102_CGST],[102_ON_AMT_CGST],[102_NET_SALE_CGST]) values('V1','S1','R1',1,45,500,545,45,500,545)"}
+        "insert into pur_TaxAc(invno,PNO1,BATCHNO,prodpos,[104_ISGST],[104_ON_AMT_ISGST],[104_NET_SALE_ISGST],[105_ICGST],[105_ON_AMT_ICGST],[105_NET_SALE_ICGST]) values('1',1,'B1',1,90,1000,1090,90,1000,1090)",
+        "insert into pur_TaxAc(invno,PNO1,BATCHNO,prodpos,[106_IIGST],[106_ON_AMT_IIGST],[106_NET_SALE_IIGST]) values('2',1,'B2',1,360,2000,2360)",
+        "insert into Debit_TaxAc(invno,PNO1,BATCHNO,prodpos,[104_ISGST],[104_ON_AMT_ISGST],[104_NET_SALE_ISGST],[105_ICGST],[105_ON_AMT_ICGST],[105_NET_SALE_ICGST]) values('D1',1,'B1',1,9,100,109,9,100,109)",
+        "insert into VOUCHERREV_TaxAc(INVNO,PNO1,BATCHNO,prodpos,[104_ISGST],[104_ON_AMT_ISGST],[104_NET_SALE_ISGST],[105_ICGST],[105_ON_AMT_ICGST],[105_NET_SALE_ICGST]) values('V1','S1','R1',1,45,500,545,45,500,545)"}
 
     Private Shared Function NewDatabase() As String
         Dim dbPath As String = Path.Combine(Path.GetTempPath(), "gstr2_" & Guid.NewGuid().ToString("N") & ".db")
@@ -69,7 +79,7 @@ Public Class Gstr2Tests
         ' Tax preparation: the *_TaxAc tables carry, per tax account, "<pcode>_<name>" (tax),
         ' "<pcode>_ON_AMT_<name>" (taxable) and "<pcode>_NET_SALE_<name>" for each document line.
         For Each t As String In {"Sale_TaxAc", "Credit_TaxAc", "pur_TaxAc", "Debit_TaxAc", "Purrev_TaxAc", "VOUCHERREV_TaxAc"}
-            For Each a As String In {"101_SGST", "102_CGST", "103_IGST"}
+            For Each a As String In {"101_SGST", "102_CGST", "103_IGST", "104_ISGST", "105_ICGST", "106_IIGST"}
                 mdlCommon.pmsFillTable("alter table " & t & " add column [" & a & "] double", mdlCommon.pmsConnectionString)
                 mdlCommon.pmsFillTable("alter table " & t & " add column [" & a.Replace("_", "_ON_AMT_") & "] double", mdlCommon.pmsConnectionString)
                 mdlCommon.pmsFillTable("alter table " & t & " add column [" & a.Replace("_", "_NET_SALE_") & "] double", mdlCommon.pmsConnectionString)
@@ -107,9 +117,12 @@ Public Class Gstr2Tests
                                    ElseIf TypeOf f Is JK_FrmCusparty Then
                                        If pick IsNot Nothing Then pick(DirectCast(f, JK_FrmCusparty))
                                        DirectCast(f, JK_FrmCusparty).btnOK.PerformClick()
+                                   ElseIf f.Controls.Find("btnOption2", True).Any() Then
+                                       DirectCast(f.Controls.Find("btnOption2", True).First(), Button).PerformClick()
+                                   ElseIf f.GetType().Name.Contains("MessageBox") Then
+                                       f.Close()
                                    Else
-                                       Dim b = f.Controls.Find("btnOption2", True).FirstOrDefault()
-                                       If b IsNot Nothing Then DirectCast(b, Button).PerformClick() Else f.Close()
+                                       answered.Remove(f)
                                    End If
                                Next
                            End Sub
@@ -174,7 +187,7 @@ Public Class Gstr2Tests
         Using frm = RunJob(Sub(f) mdlGSTR.GstR_InputOutputReport(f))
             Dim dt As DataTable = GridTable(frm)
             Dim row = Function(t As String, a As String) dt.Select("Type='" & t & "' and [Tax Account]='" & a & "'").Single()
-            Assert.Equal(360.0, row("INPUT", "IGST")("Tax Amount"))
+            Assert.Equal(360.0, row("INPUT", "IIGST")("Tax Amount"))
             ' Sale S1 (540) and the receipt advance M1 (18% of 2000).
             Assert.Equal(900.0, row("OUTPUT", "IGST")("Tax Amount"))
         End Using

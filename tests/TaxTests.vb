@@ -108,4 +108,18 @@ Public Class TaxTests
         Assert.Equal(120.0, mdlCommon.RG_GetSaleRate(Nothing, 120, 100, plan))
     End Sub
 
+    <Fact>
+    Public Sub HsnBillWise_ShowsTaxPerLine_ForIntraAndInterStatePlans()
+        GstFormsTests.NewGstDatabase()
+        GstFormsTests.AddTwoInvoices()
+        Using frm As New frmGSTNew, answers As New GstFormsTests.DialogAnswers()
+            frm.Show()
+            mdlGSTR.GSTR1_HSNBILLWISE(frm)
+            Dim lines = frm.dg.Rows.Cast(Of DataGridViewRow)().Where(Function(r) Not r.IsNewRow).Select(Function(r) String.Join("|", r.Cells.Cast(Of DataGridViewCell)().Skip(1).Select(Function(c) c.Value & ""))).ToList()
+            ' INV NO | PARTY | QTY | TAXABLE | IGST | CGST | SGST | CESS
+            Assert.Contains("S1|Local Buyer|10|1000||90|90|", lines)
+            Assert.Contains("S2|Outside Buyer|20|2000|360|||", lines)
+        End Using
+    End Sub
+
 End Class

@@ -181,7 +181,7 @@ Namespace Global.CrystalDecisions.Windows.Forms
             Dim rpt As Global.CrystalDecisions.CrystalReports.Engine.ReportDocument = TryCast(mSource, Global.CrystalDecisions.CrystalReports.Engine.ReportDocument)
             If rpt IsNot Nothing Then
                 Dim top As Integer = 8
-                Dim fontSize As Single = 9.0F * mZoom / 100.0F
+                Dim fontSize As Single = 10.0F * mZoom / 100.0F
                 If fontSize < 6 Then fontSize = 6
                 AddLine(rpt.SummaryInfo.ReportTitle, fontSize + 3, True, top)
                 If rpt.FileName <> "" Then AddLine(System.IO.Path.GetFileName(rpt.FileName.Replace("\", "/")), fontSize, False, top)
@@ -248,6 +248,18 @@ Namespace Global.CrystalDecisions.Windows.Forms
             top += l.PreferredHeight + 4
         End Sub
 
+        ' Each column is as wide as its header and its widest value among the first rows.
+        Private Shared Sub SizeColumns(sender As Object, e As System.Windows.Forms.DataGridViewBindingCompleteEventArgs)
+            Dim g = DirectCast(sender, System.Windows.Forms.DataGridView)
+            For Each c As System.Windows.Forms.DataGridViewColumn In g.Columns
+                Dim w As Integer = System.Windows.Forms.TextRenderer.MeasureText(c.HeaderText, g.Font).Width
+                For r As Integer = 0 To Math.Min(g.Rows.Count, 200) - 1
+                    w = Math.Max(w, System.Windows.Forms.TextRenderer.MeasureText(Convert.ToString(g.Rows(r).Cells(c.Index).Value), g.Font).Width)
+                Next
+                c.Width = Math.Min(400, CInt(w * 1.25) + 12)
+            Next
+        End Sub
+
         Private Sub AddGrid(dt As DataTable, size As Single, ByRef top As Integer)
             Dim g As New System.Windows.Forms.DataGridView
             g.ReadOnly = True
@@ -255,8 +267,9 @@ Namespace Global.CrystalDecisions.Windows.Forms
             g.AllowUserToDeleteRows = False
             g.RowHeadersVisible = False
             g.BackgroundColor = System.Drawing.Color.White
+            g.DefaultCellStyle.SelectionBackColor = System.Drawing.Color.White
+            g.DefaultCellStyle.SelectionForeColor = System.Drawing.Color.Black
             g.Font = New System.Drawing.Font("Arial", size)
-            g.AutoSizeColumnsMode = System.Windows.Forms.DataGridViewAutoSizeColumnsMode.DisplayedCells
             g.Location = New System.Drawing.Point(8, top + AutoScrollPosition.Y)
             g.Width = Math.Max(200, ClientSize.Width - 30)
             g.Anchor = System.Windows.Forms.AnchorStyles.Left Or System.Windows.Forms.AnchorStyles.Top Or System.Windows.Forms.AnchorStyles.Right
@@ -264,8 +277,9 @@ Namespace Global.CrystalDecisions.Windows.Forms
             g.RowTemplate.Height = rowH
             g.ColumnHeadersHeight = rowH + 4
             g.Height = Math.Min(400, g.ColumnHeadersHeight + rowH * Math.Max(1, dt.Rows.Count) + 20)
-            g.DataSource = dt
+            AddHandler g.DataBindingComplete, AddressOf SizeColumns
             Controls.Add(g)
+            g.DataSource = dt
             top += g.Height + 12
         End Sub
     End Class

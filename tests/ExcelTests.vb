@@ -1,0 +1,131 @@
+''' <summary>
+''' The "Generate Excel" jobs on a July 2017 database (GstFormsTests' company, tax plans and two B2B
+''' sales, plus two purchases, and the tax account rows the program keeps beside them): each job
+''' fills its template copy, and the written workbook is read back.
+''' </summary>
+Public Class ExcelTests
+
+    Private Shared ReadOnly D1 As Date = #7/1/2017#
+    Private Shared ReadOnly D2 As Date = #7/31/2017#
+
+    Private Shared Sub NewDatabase()
+        GstFormsTests.NewGstDatabase()
+        GstFormsTests.AddTwoInvoices()
+        Dim sql As New List(Of String) From {
+            "update company set partytype=1",
+            "update product set itc=1",
+            "insert into party(pcode, pname, accounttype, bstno, STATECODE, state) values(301, 'Local Supplier', 2, '27EEEEE4444E1Z5', '27', 'Maharashtra')",
+            "insert into party(pcode, pname, accounttype, bstno, STATECODE, state) values(302, 'Gujarat Supplier', 2, '24FFFFF5555F1Z5', '24', 'Gujarat')",
+            "insert into purchase(sno,invno,invdate,sdate,pcode,gross,total,ReverseChargeBasis,actualrate,orgmrp,Excise,CstSuffered) values('1','A-11',#07/05/2017#,#07/05/2017#,301,1180,1180,0,0,0,'0','0')",
+            "insert into purchase(sno,invno,invdate,sdate,pcode,gross,total,ReverseChargeBasis,actualrate,orgmrp,Excise,CstSuffered) values('2','G-7',#07/10/2017#,#07/10/2017#,302,2360,2360,0,0,0,'0','0')",
+            "insert into purchasedetail(sno,pno1,batchno,taxper,qtybilled,qtyfree,qtyrepl,purchaserate,mrp,discountper,productpos) values('1',1,'B','GST18%',10,0,0,100,150,0,1)",
+            "insert into purchasedetail(sno,pno1,batchno,taxper,qtybilled,qtyfree,qtyrepl,purchaserate,mrp,discountper,productpos) values('2',1,'B','IGST18%',20,0,0,100,150,0,1)"}
+        ' One column per tax account and pattern, as the program's tax account preparation leaves them.
+        For Each t In {"Sale_TaxAc", "pur_TaxAc"}
+            For Each c In {"101_SGST9%", "101_ON_AMT_SGST9%", "102_CGST9%", "102_ON_AMT_CGST9%", "103_IGST18%", "103_ON_AMT_IGST18%"}
+                sql.Add("alter table " & t & " add column [" & c & "] REAL")
+            Next
+        Next
+        For Each k In {"Sale_TaxAc('S1'", "Sale_TaxAc('S2'", "pur_TaxAc('1'", "pur_TaxAc('2'"}
+            Dim local As Boolean = k.EndsWith("1'")
+            sql.Add("insert into " & k.Split("("c)(0) & "(invno, PNO1, BATCHNO, prodpos, " &
+                    If(local, "[101_SGST9%], [101_ON_AMT_SGST9%], [102_CGST9%], [102_ON_AMT_CGST9%]) values(", "[103_IGST18%], [103_ON_AMT_IGST18%]) values(") &
+                    k.Split("("c)(1) & ", 1, 'B', 1, " & If(local, "90, 1000, 90, 1000)", "360, 2000)"))
+        Next
+        GstFormsTests.Sql(sql.ToArray())
+    End Sub
+
+    ''' <summary>
+    ''' Runs a menu job in a job window and answers its dialogs: the period gets July 2017, pickers
+    ''' and two-button boxes their defaults, message boxes are closed. Returns the files the job
+    ''' wrote under OPERATION\GSTUPDATE.
+    ''' </summary>
+    Private Shared Function RunJob(job As Action(Of frmGSTNew), Optional afterJob As Action(Of frmGSTNew) = Nothing) As List(Of String)
+        Dim outDir As String = Path.Combine(Application.StartupPath, "OPERATION", "GSTUPDATE")
+        If Directory.Exists(outDir) Then Directory.Delete(outDir, True)
+        ' Under the test host the program's folder is the host's: the templates go there first.
+        Directory.CreateDirectory(outDir)
+        For Each tpl In Directory.GetFiles(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "OPERATION"))
+            File.Copy(tpl, Path.Combine(Application.StartupPath, "OPERATION", Path.GetFileName(tpl)), True)
+        Next
+        Dim t As New Timer With {.Interval = 50}
+        AddHandler t.Tick, Sub()
+                               For Each f As Form In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.Visible AndAlso x.Modal).ToList()
+                                   If TypeOf f Is Sk_FrmDateDialog Then
+                                       Dim dd = DirectCast(f, Sk_FrmDateDialog)
+                                       dd.dtpFrom.Value = D1 : dd.dtpTo.Value = D2
+                                       dd.btnOK.PerformClick()
+                                   ElseIf TypeOf f Is JK_FrmCusparty Then
+                                       DirectCast(f, JK_FrmCusparty).btnOK.PerformClick()
+                                   Else
+                                       Dim b = f.Controls.Find("btnOption2", True).FirstOrDefault()
+                                       If b IsNot Nothing Then DirectCast(b, Button).PerformClick() Else f.Close()
+                                   End If
+                               Next
+                           End Sub
+        t.Start()
+        Try
+            Using frm As New frmGSTNew
+                frm.Show()
+                job(frm)
+                If afterJob IsNot Nothing Then afterJob(frm)
+            End Using
+        Finally
+            t.Stop()
+        End Try
+        Return Directory.GetFiles(outDir).ToList()
+    End Function
+
+    ''' <summary>The sheet as the program reads it back (row 1 gives the column names).</summary>
+    Private Shared Function Sheet(file As String, name As String) As List(Of String)
+        Return Microsoft.Office.Interop.Excel.ExcelStandInReader.ReadSheetAsTable(file, name).Rows.Cast(Of DataRow)() _
+            .Select(Function(r) String.Join("|", r.ItemArray.Select(Function(v) v.ToString()))).ToList()
+    End Function
+
+    <Fact>
+    Public Sub Gstr1ExcelVr22Old_WritesTheB2BInvoicesBelowTheSectionHeadings()
+        NewDatabase()
+        Dim files = RunJob(Sub(f) mdlGSTR.GSTR1_GenerateExcelForOfflineUtilityV22(f))
+        Dim rows = Sheet(files.Single(Function(f) Path.GetFileName(f).StartsWith("Multi_Section_Sheet31Jul17")), "b2b,sez,de")
+        Assert.StartsWith("GSTIN/UIN of Recipient|Receiver Name|Invoice Number", rows(2))
+        Assert.Equal({"27BBBBB1111B1Z5|Local Buyer|S1", "24CCCCC2222C1Z5|Outside Buyer|S2"}, rows.Skip(3).Select(Function(r) String.Join("|", r.Split("|"c).Take(3))))
+    End Sub
+
+    <Fact>
+    Public Sub Gstr2OfflineUtility_WritesTheSupplierInvoicesOnB2B()
+        NewDatabase()
+        Dim files = RunJob(Sub(f) mdlGSTR.GSTR2_GenerateGSTR2OfflineUtility(f))
+        Dim rows = Sheet(files.Single(Function(f) Path.GetFileName(f).StartsWith("Multi_Section_SheetGstr2")), "b2b")
+        Assert.Equal({"27EEEEE4444E1Z5", "24FFFFF5555F1Z5"}, rows.Skip(3).Select(Function(r) r.Split("|"c)(0)))
+        Assert.Equal({"1000", "2000"}, rows.Skip(3).Select(Function(r) r.Split("|"c)(8)))
+    End Sub
+
+    <Fact>
+    Public Sub Gstr4OfflineUtility_FillsTheXlsUtilityWithThePurchases()
+        NewDatabase()
+        Dim files = RunJob(Sub(f) mdlGSTR.GSTR4_GSTR4OfflineUtility(f))
+        Dim xls = files.Single(Function(f) Path.GetFileName(f).StartsWith("GSTR_4_Excel_Utility31Jul17") AndAlso f.EndsWith(".xls"))
+        Assert.Equal({"A-11", "G-7"}, Sheet(xls, "4-A&B(B2B)").Skip(3).Select(Function(r) r.Split("|"c)(1)))
+    End Sub
+
+    <Fact>
+    Public Sub GridExportToExcel_AddsEachGridAsASheetOfTheOneWorkbook()
+        NewDatabase()
+        Dim files = RunJob(Sub(f)
+                               For Each sheetName In {"B2B", "HSN"}
+                                   Dim t As New DataTable
+                                   t.Columns.Add("Invoice") : t.Columns.Add("Value", GetType(Double))
+                                   t.Rows.Add(sheetName & "-1", 1180) : t.Rows.Add(sheetName & "-2", 2360)
+                                   f.dg.DataSource = t
+                                   f.lblSheetName.Text = sheetName
+                                   f.lblGSTR.Text = "Report: " & sheetName
+                                   Application.DoEvents()
+                                   f.ExportToExcelToolStripMenuItem.PerformClick()
+                               Next
+                           End Sub)
+        Dim xls = files.Single(Function(f) Path.GetFileName(f) = "Multi_section_sheet.xls")
+        Assert.Equal({"Invoice|Value", "B2B-1|1180", "B2B-2|2360"}, Sheet(xls, "B2B"))
+        Assert.Equal({"Invoice|Value", "HSN-1|1180", "HSN-2|2360"}, Sheet(xls, "HSN"))
+    End Sub
+
+End Class

@@ -1,0 +1,105 @@
+Public Class PrintTests
+
+    ''' <summary>
+    ''' A report window whose grid holds n numbered rows and, after the first, one empty row, under
+    ''' the title "TEST REPORT".
+    ''' </summary>
+    Private Shared Function ReportWindow(n As Integer) As frmGSTNew
+        ReportsTests.NewDatabase()
+        Dim dt As New DataTable
+        dt.Columns.Add("INVNO") : dt.Columns.Add("PARTY") : dt.Columns.Add("AMOUNT")
+        For i As Integer = 1 To n
+            dt.Rows.Add("B" & i, "Party " & i, CStr(i * 100))
+            If i = 1 Then dt.Rows.Add(DBNull.Value, DBNull.Value, DBNull.Value)
+        Next
+        Dim frm As New frmGSTNew
+        frm.Show()
+        frm.dg.DataSource = dt
+        frm.lblGSTR.Text = "TEST REPORT"
+        Return frm
+    End Function
+
+    ''' <summary>Runs Print/Preview with the given destination ticked and the given handler for the windows that follow.</summary>
+    Private Shared Sub PrintTo(frm As frmGSTNew, destination As Func(Of pmsFrmPrintDialogDataGridView, RadioButton), other As Func(Of Form, Boolean))
+        Using New ReportsTests.DialogAnswers(Function(f)
+                                                 If TypeOf f Is pmsFrmPrintDialogDataGridView Then
+                                                     Dim pd = DirectCast(f, pmsFrmPrintDialogDataGridView)
+                                                     destination(pd).Checked = True
+                                                     pd.Command1.PerformClick()
+                                                     Return True
+                                                 End If
+                                                 Return other(f)
+                                             End Function)
+            frm.btnPrintPreView.PerformClick()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Preview_ShowsTheGridRowsAsPages_AndAnEmptyRowStaysEmpty()
+        Dim pages As New List(Of String)
+        Using frm = ReportWindow(80)
+            PrintTo(frm, Function(pd) pd.Option10,
+                    Function(f)
+                        If TypeOf f IsNot DorlelioFrmPreview Then Return False
+                        Dim pv = DirectCast(f, DorlelioFrmPreview)
+                        Do
+                            pages.Add(pv.txtPage.Text)
+                            If Not pv.btnNext.Enabled Then Exit Do
+                            pv.btnNext.PerformClick()
+                        Loop
+                        Assert.Equal("Page " & pages.Count & " of " & pages.Count, pv.lblPage.Text)
+                        pv.Close()
+                        Return True
+                    End Function)
+        End Using
+        Assert.Equal(2, pages.Count)
+        Assert.Contains("Demo Traders", pages(0))
+        Assert.Contains("TEST REPORT", pages(0))
+        Dim lines = pages(0).Split({vbCrLf}, StringSplitOptions.None).ToList()
+        Dim first = lines.FindIndex(Function(l) l.StartsWith("B1 "))
+        Assert.Equal("", lines(first + 1).Trim())
+        Assert.StartsWith("B2 ", lines(first + 2))
+        Assert.Contains("B80 ", pages(1))
+        Assert.DoesNotContain(ChrW(27).ToString(), pages(0))
+    End Sub
+
+    <Fact>
+    Public Sub PrintToFile_SavesThePagesAsTheChosenFile()
+        Dim target As String = Path.Combine(Path.GetTempPath(), "rpsave_" & Guid.NewGuid().ToString("N") & ".txt")
+        Using frm = ReportWindow(3)
+            PrintTo(frm, Function(pd) pd.Option7,
+                    Function(f)
+                        ' Mono's save dialog is a window holding its FileDialog: type the name, press Save.
+                        Dim flags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+                        Dim owner = f.GetType().GetField("owner", flags)
+                        Dim dlg = TryCast(owner?.GetValue(f), FileDialog)
+                        If dlg Is Nothing Then Return False
+                        DirectCast(GetType(FileDialog).GetField("fileNameComboBox", flags).GetValue(dlg), ComboBox).Text = target
+                        DirectCast(GetType(FileDialog).GetField("openSaveButton", flags).GetValue(dlg), Button).PerformClick()
+                        Return True
+                    End Function)
+        End Using
+        Dim text = File.ReadAllText(target)
+        Assert.Contains("TEST REPORT", text)
+        Assert.Contains("Party 3", text)
+    End Sub
+
+    <Fact>
+    Public Sub ReportWindow_MarksCellsByKey_AndPaintsTotalRowsYellow()
+        Using frm = ReportWindow(2)
+            frm.dg.Tag = "HSNSMRYOUT"
+            DirectCast(frm.dg.DataSource, DataTable).Rows.Add("GRAND TOTAL", "", "300")
+            frm.dg.CurrentCell = frm.dg.Rows(0).Cells(1)
+            Dim press = Sub(k As Keys) frm.GetType().GetMethod("dg_KeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(frm, {frm.dg, New KeyEventArgs(k)})
+            press(Keys.Return)
+            Assert.Equal(Color.Red, frm.dg.CurrentCell.Style.BackColor)
+            press(Keys.Space)
+            Assert.Equal(Color.Magenta, frm.dg.CurrentCell.Style.BackColor)
+            press(Keys.Space)
+            Assert.Equal(Color.White, frm.dg.CurrentCell.Style.BackColor)
+            frm.dg.Refresh() : Application.DoEvents()
+            Assert.Equal(Color.Yellow, frm.dg.Rows(3).DefaultCellStyle.BackColor)
+            Assert.NotEqual(Color.Yellow, frm.dg.Rows(0).DefaultCellStyle.BackColor)
+        End Using
+    End Sub
+End Class
