@@ -6,10 +6,10 @@ Module AS_ModPopUp
     ''' <summary>
     ''' The two-choice popup (e.g. "&amp;Old GSTR-1" / "&amp;New GSTR-1" under "GST REPORT STYLE").
     ''' Returns 1 for the first button, 2 for the second, and 0 when the popup is closed by Esc
-    ''' or its close box. DefaultChoice (1 or 2) is the button Enter presses. The Boolean and
-    ''' number arguments after it are taken as the callers pass them and change nothing here.
+    ''' or its close box. DefaultChoice (1 or 2) is the button Enter presses. The flags (all
+    ''' callers pass True, True, then True, 0) change nothing here.
     ''' </summary>
-    Public Function AS_LoadPopUp_081011(ByVal PopUpOption As AS_enmPopUpOption, ByVal Title As String, ByVal Caption As String, ByVal Option1Text As String, ByVal Option2Text As String, Optional ByVal Option1Visible As Boolean = True, Optional ByVal Option2Visible As Boolean = True, Optional ByVal DefaultChoice As Integer = 1, Optional ByVal ShowCaption As Boolean = True, Optional ByVal Reserved As Integer = 0) As Integer
+    Public Function AS_LoadPopUp_081011(ByVal PopUpOption As AS_enmPopUpOption, ByVal Title As String, ByVal Caption As String, ByVal Option1Text As String, ByVal Option2Text As String, Optional ByVal Flag1 As Boolean = True, Optional ByVal Flag2 As Boolean = True, Optional ByVal DefaultChoice As Integer = 1, Optional ByVal Flag3 As Boolean = True, Optional ByVal Flag4 As Integer = 0) As Integer
         Dim frmPop As New AS_FrmPopUp
         Dim result As Integer
         frmPop.Text = Title

@@ -67,6 +67,7 @@ Public Class JK_FrmCusparty
         btnCancel.Size = New Size(85, 28)
         btnCancel.DialogResult = DialogResult.Cancel
         Me.Controls.AddRange(New Control() {Check1, Label1, Text1, btnOK, btnCancel})
+        Me.AcceptButton = btnOK
         Me.CancelButton = btnCancel
     End Sub
 

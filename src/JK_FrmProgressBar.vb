@@ -77,7 +77,6 @@ Public Class JK_FrmProgressBar
     ''' </summary>
     Public Sub JK_FrmProgressBar_Closing()
         JK_ClosingByCode = True
-        CloseProgressBarjk = False
     End Sub
 
     ''' <summary>

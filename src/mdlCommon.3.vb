@@ -71,7 +71,6 @@ Partial Module mdlCommon
             End If
         Catch ex As Exception
         Finally
-            obj = Nothing
             GC.Collect()
             GC.WaitForPendingFinalizers()
         End Try

@@ -248,6 +248,7 @@ Partial Public Class pmsFrmMDI
     Private Sub GSTParametersToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles GSTParametersToolStripMenuItem.Click
         Dim GSTSetting As New pmsFrmGSTParameter
         GSTSetting.MdiParent = Me
+        MRV_CreditSetting4regunregparty(GSTSetting, pmsConnectionString)
         GSTSetting.Show()
     End Sub
 

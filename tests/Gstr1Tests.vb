@@ -1,9 +1,10 @@
 ''' <summary>
 ''' GSTR-1 jobs on a database with one period (April 2024): a B2B invoice to a Gujarat dealer,
 ''' a B2C large invoice to an unregistered Delhi buyer, a B2C small local invoice, a credit note
-''' against the B2B invoice and an advance receipt. Modal dialogs are answered by a timer: the
-''' period dialog gets April 2024, pickers keep their default ticks (or pick(grid) first), popups
-''' take their second option (New style / Continue).
+''' against the B2B invoice, a reverse-charge purchase and an advance receipt, with the rows the
+''' program's tax account preparation leaves in the *_TaxAc tables. Modal dialogs are answered by
+''' a timer: the period dialog gets April 2024, pickers keep their default ticks (or pick(grid)
+''' first), popups take their second option (New style / Continue).
 ''' </summary>
 Public Class Gstr1Tests
 

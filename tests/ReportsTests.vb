@@ -15,7 +15,7 @@ Public Class ReportsTests
         Using cn As New SqliteConnection("Data Source=" & dbPath)
             cn.Open()
             Dim sql As New List(Of String) From {"insert into company(name,address1,city,bstno,STATECODE) values ('Demo Traders','1 Main Road','Pune','27AAAAA0000A1Z5','27')",
-                                                 "insert into parameter(CustomHeadReport,PageEjectReport,tearoff) values (0,0,0)"}
+                                                 "insert into parameter(CustomHeadReport,PageEjectReport,tearoff,defaultprintmode,defaultprintdestination) values (0,0,0,'1','1')"}
             For Each b In {"1,'2026-04-05',1,1000", "2,'2026-04-05',2,2500", "3,'2026-04-20',1,700", "4,'2026-05-02',2,1200",
                            "5,'2026-06-15',1,300", "6,'2026-06-16',2,4000", "7,'2026-06-16',3,999"}
                 sql.Add("insert into sale(invno,invdate,invoicetype,gross) values (" & b & ")")
@@ -119,7 +119,7 @@ Public Class ReportsTests
             Assert.Empty(ViewerOf(Sub() frm.btnCRReport.PerformClick()).Tables)
             frm.btnCRReport.Tag = "GSTR1"
             Dim seen = ViewerOf(Sub() frm.btnCRReport.PerformClick())
-            Assert.Equal({"Company", "Header", "tblGSTR1_4A", "SREPORT1 - tblGSTR1_4B", "SREPORT13 - HSN"}, seen.Tables.Keys)
+            Assert.Equal({"Company", "Header", "tblGSTR1_4A", "SREPORT1 - tblGSTR1_4B", "SREPORT6 - Company", "SREPORT13 - HSN"}, seen.Tables.Keys)
             Assert.Equal({"HSN value"}, seen.Tables("SREPORT13 - HSN"))
         End Using
     End Sub

@@ -64,7 +64,8 @@ Namespace Global.CrystalDecisions.CrystalReports.Engine
         Public ReadOnly Property Tables As New Tables
     End Class
 
-    ' The layout would fix the tables; here table i exists once the program uses it.
+    ' The layout would fix the tables; here table i exists once the program uses it, and a report
+    ' has at least one table.
     Public Class Tables
         Private ReadOnly mItems As New List(Of Table)
 
@@ -79,18 +80,48 @@ Namespace Global.CrystalDecisions.CrystalReports.Engine
 
         Public ReadOnly Property Count As Integer
             Get
-                Return mItems.Count
+                Return Math.Max(1, mItems.Count)
             End Get
         End Property
     End Class
 
     Public Class Table
-        ' The DataTable, DataSet or recordset bound to this report table.
-        Friend DataSource As Object
+        ' The rows bound to this report table, read when they are bound, as the engine does.
+        Friend DataSource As DataTable
 
         Public Sub SetDataSource(val As Object)
-            DataSource = val
+            DataSource = AsTable(val)
         End Sub
+
+        ' A recordset is read once, through its Fields, row by row from where it stands.
+        Private Shared Function AsTable(src As Object) As DataTable
+            If src Is Nothing Then Return Nothing
+            If TypeOf src Is DataTable Then Return DirectCast(src, DataTable)
+            If TypeOf src Is DataSet Then
+                Dim ds As DataSet = DirectCast(src, DataSet)
+                Return If(ds.Tables.Count > 0, ds.Tables(0), Nothing)
+            End If
+            If TypeOf src Is DataView Then Return DirectCast(src, DataView).ToTable()
+            Try
+                Dim dt As New DataTable
+                Dim flds As Object = src.Fields
+                For f As Integer = 0 To flds.Count - 1
+                    dt.Columns.Add(CStr(flds(f).Name), GetType(Object))
+                Next
+                If dt.Columns.Count = 0 Then Return Nothing
+                Do While Not CBool(src.EOF)
+                    Dim r As DataRow = dt.NewRow()
+                    For f As Integer = 0 To dt.Columns.Count - 1
+                        r(f) = flds(f).Value
+                    Next
+                    dt.Rows.Add(r)
+                    src.MoveNext()
+                Loop
+                Return dt
+            Catch
+                Return Nothing
+            End Try
+        End Function
     End Class
 
     Public Class SummaryInfo
@@ -196,7 +227,7 @@ Namespace Global.CrystalDecisions.Windows.Forms
                 If t IsNot Nothing Then AddLine(t.Text, fontSize + 1, True, top)
             Next
             For i As Integer = 0 To rpt.Database.Tables.Count - 1
-                Dim dt As DataTable = AsTable(rpt.Database.Tables(i).DataSource)
+                Dim dt As DataTable = rpt.Database.Tables(i).DataSource
                 If dt Is Nothing Then Continue For
                 Dim name As String = If(dt.TableName = "", "Table " & (i + 1), dt.TableName)
                 AddLine(If(caption = "", name, caption & " - " & name), fontSize, True, top)
@@ -207,35 +238,6 @@ Namespace Global.CrystalDecisions.Windows.Forms
             Next
         End Sub
 
-        ' A recordset is read through its Fields, row by row, from where it stands.
-        Private Shared Function AsTable(src As Object) As DataTable
-            If src Is Nothing Then Return Nothing
-            If TypeOf src Is DataTable Then Return DirectCast(src, DataTable)
-            If TypeOf src Is DataSet Then
-                Dim ds As DataSet = DirectCast(src, DataSet)
-                Return If(ds.Tables.Count > 0, ds.Tables(0), Nothing)
-            End If
-            If TypeOf src Is DataView Then Return DirectCast(src, DataView).ToTable()
-            Try
-                Dim dt As New DataTable
-                Dim flds As Object = src.Fields
-                For f As Integer = 0 To flds.Count - 1
-                    dt.Columns.Add(CStr(flds(f).Name), GetType(Object))
-                Next
-                If dt.Columns.Count = 0 Then Return Nothing
-                Do While Not CBool(src.EOF)
-                    Dim r As DataRow = dt.NewRow()
-                    For f As Integer = 0 To dt.Columns.Count - 1
-                        r(f) = flds(f).Value
-                    Next
-                    dt.Rows.Add(r)
-                    src.MoveNext()
-                Loop
-                Return dt
-            Catch
-                Return Nothing
-            End Try
-        End Function
 
         Private Sub AddLine(text As String, size As Single, bold As Boolean, ByRef top As Integer)
             If String.IsNullOrEmpty(text) Then Return
