@@ -104,25 +104,24 @@ Public Class Gstr2Tests
     Private Shared Function RunJob(job As Action(Of frmGSTNew), Optional pick As Action(Of JK_FrmCusparty) = Nothing) As frmGSTNew
         Dim frm As New frmGSTNew
         frm.Show()
-        Dim answered As New HashSet(Of Form)
+        Dim picked As New HashSet(Of Form)
         Dim t As New Timer With {.Interval = 50}
+        ' A dialog is answered on every tick until it closes (a click that comes before the dialog
+        ' can take it is ignored).
         AddHandler t.Tick, Sub()
                                For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
-                                   If Not f.Visible OrElse Not f.Modal OrElse answered.Contains(f) Then Continue For
-                                   answered.Add(f)
+                                   If Not f.Visible OrElse Not f.Modal Then Continue For
                                    If TypeOf f Is Sk_FrmDateDialog Then
                                        Dim dd = DirectCast(f, Sk_FrmDateDialog)
                                        dd.dtpFrom.Value = D1 : dd.dtpTo.Value = D2
                                        dd.btnOK.PerformClick()
                                    ElseIf TypeOf f Is JK_FrmCusparty Then
-                                       If pick IsNot Nothing Then pick(DirectCast(f, JK_FrmCusparty))
+                                       If pick IsNot Nothing AndAlso picked.Add(f) Then pick(DirectCast(f, JK_FrmCusparty))
                                        DirectCast(f, JK_FrmCusparty).btnOK.PerformClick()
-                                   ElseIf f.Controls.Find("btnOption2", True).Any() Then
-                                       DirectCast(f.Controls.Find("btnOption2", True).First(), Button).PerformClick()
+                                   ElseIf TypeOf f Is AS_FrmPopUp Then
+                                       DirectCast(f, AS_FrmPopUp).btnOption2.PerformClick()
                                    ElseIf f.GetType().Name.Contains("MessageBox") Then
                                        f.Close()
-                                   Else
-                                       answered.Remove(f)
                                    End If
                                Next
                            End Sub

@@ -85,6 +85,27 @@ Public Class PrintTests
     End Sub
 
     <Fact>
+    Public Sub WindowsPrintFormatted_PreviewsTheGridRowsUnderTheTitle()
+        Dim seen As New ReportsTests.Shown
+        Using frm = ReportWindow(2)
+            PrintTo(frm, Function(pd)
+                             pd.Check9.Checked = True
+                             Return pd.Option14
+                         End Function,
+                    Function(f)
+                        If TypeOf f IsNot Sk_FrmReport Then Return False
+                        seen.Keep(DirectCast(f, Sk_FrmReport).Sk_CViewer)
+                        f.Close()
+                        Return True
+                    End Function)
+        End Using
+        Assert.Contains("TEST REPORT", seen.Lines)
+        Dim rows = seen.Tables.Values.Single()
+        Assert.StartsWith("1|B1&nbsp;", rows(0))
+        Assert.Contains(rows, Function(r) r.Contains("|B2&nbsp;"))
+    End Sub
+
+    <Fact>
     Public Sub ReportWindow_MarksCellsByKey_AndPaintsTotalRowsYellow()
         Using frm = ReportWindow(2)
             frm.dg.Tag = "HSNSMRYOUT"
