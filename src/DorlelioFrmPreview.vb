@@ -115,7 +115,6 @@ Partial Public Class DorlelioFrmPreview
     Private Sub DorlelioFrmPreview_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         On Error Resume Next
         Dim lsFile As String = WAreaAppPath & "\OPERATION\PRINTING" & PFile
-        If Not System.IO.File.Exists(lsFile) Then lsFile = lsFile.Replace("\", "/")
         mPages = SplitPages(System.IO.File.ReadAllText(lsFile, System.Text.Encoding.Default))
         mPage = 0
         ShowPage()
@@ -125,7 +124,7 @@ Partial Public Class DorlelioFrmPreview
     ''' Splits the print file into pages at form feeds, and every PageLines lines within them. ESC
     ''' and the code after it, and the other control characters, are left out.
     ''' </summary>
-    Friend Shared Function SplitPages(ByVal text As String) As List(Of String)
+    Private Shared Function SplitPages(ByVal text As String) As List(Of String)
         Dim pages As New List(Of String)
         text = System.Text.RegularExpressions.Regex.Replace(text, "\x1B.", "")
         For Each part As String In text.Split(Chr(12))

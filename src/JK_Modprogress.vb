@@ -105,12 +105,10 @@ Module JK_Modprogress
 
             If Not bgw.IsBusy Then
 
-                ' The dialog runs its own message loop on a separate STA thread, which Windows
-                ' Forms needs. The calling thread stays free to do the work and call
-                ' JK_ReSetProgressbar.
-                progressThread = New Thread(AddressOf ShowWait)
-                progressThread.SetApartmentState(ApartmentState.STA)
-                progressThread.Start()
+                ' The dialog shows on the calling thread: under Mono a second thread running its own
+                ' message loop (ShowWait) crashes in GDI+ painting. The Application.DoEvents calls of
+                ' JK_ReSetProgressbar keep it painted while the calling thread does the work.
+                JK_FrmProgress.Show()
                 ' The worker gets a snapshot of the totals, so it never reads the form itself.
                 MaxPrgLenth1 = JK_FrmProgress.MaxPrgLenthjk
                 CurrPrgCount1 = JK_FrmProgress.CurentPrgLenthjk

@@ -52,7 +52,7 @@ Namespace Global.CrystalDecisions.CrystalReports.Engine
             Return sr
         End Function
 
-        ' The data is read when it is shown, so there is nothing to refresh or verify.
+        ' The tables are read when they are bound, so there is nothing to refresh or verify.
         Public Sub Refresh()
         End Sub
 
@@ -237,7 +237,6 @@ Namespace Global.CrystalDecisions.Windows.Forms
                 ShowParts(sr, sr.Name, fontSize, top)
             Next
         End Sub
-
 
         Private Sub AddLine(text As String, size As Single, bold As Boolean, ByRef top As Integer)
             If String.IsNullOrEmpty(text) Then Return
