@@ -414,7 +414,7 @@ Partial Module ModPrintDailogDataGridView
                         ' be indented by it.
                         restr = temp1
 
-                        MonStr12 = LTrim(RTrim(P_Tgt.Columns(k).Name))
+                        MonStr12 = LTrim(RTrim(P_Tgt.Columns(k).HeaderText))
                         TxtLen = Len(MonStr12)
                         If MonStr = "" Then
                             MonStr = New String("-"c, Val(temp1))

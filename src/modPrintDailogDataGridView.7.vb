@@ -160,7 +160,7 @@ Partial Module ModPrintDailogDataGridView
                     ' For example, width 100 with GridWidth 0 gives 10 characters.
                     FormatTotalWidth = FormatCellFixedSpace / 10
                     FormatTotalWidth = Fix(Val(FormatTotalWidth))
-                    ColumnVal = LTrim(RTrim(P_Tgt.Columns(i).Name))
+                    ColumnVal = LTrim(RTrim(P_Tgt.Columns(i).HeaderText))
 
                     FormatColumnLen = Len(Trim(ColumnVal))
                     ' Every cell is padded to exactly FormatTotalWidth characters. Right-aligned

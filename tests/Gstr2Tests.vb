@@ -104,6 +104,7 @@ Public Class Gstr2Tests
     Private Shared Function RunJob(job As Action(Of frmGSTNew), Optional pick As Action(Of JK_FrmCusparty) = Nothing) As frmGSTNew
         Dim frm As New frmGSTNew
         frm.Show()
+        Previewed = New List(Of DataTable)
         Dim picked As New HashSet(Of Form)
         Dim t As New Timer With {.Interval = 50}
         ' A dialog is answered on every tick until it closes (a click that comes before the dialog
@@ -120,6 +121,10 @@ Public Class Gstr2Tests
                                        DirectCast(f, JK_FrmCusparty).btnOK.PerformClick()
                                    ElseIf TypeOf f Is AS_FrmPopUp Then
                                        DirectCast(f, AS_FrmPopUp).btnOption2.PerformClick()
+                                   ElseIf TypeOf f Is pmsReportViewer Then
+                                       ' The preview's tables, as its grids show them.
+                                       Previewed = AllControls(f).OfType(Of DataGridView)().Select(Function(g) TryCast(g.DataSource, DataTable)).Where(Function(x) x IsNot Nothing).ToList()
+                                       f.Close()
                                    ElseIf f.GetType().Name.Contains("MessageBox") Then
                                        f.Close()
                                    End If
@@ -132,6 +137,13 @@ Public Class Gstr2Tests
             t.Stop()
         End Try
         Return frm
+    End Function
+
+    ''' <summary>The tables of the last report preview RunJob closed.</summary>
+    Private Shared Previewed As New List(Of DataTable)
+
+    Private Shared Function AllControls(c As Control) As IEnumerable(Of Control)
+        Return c.Controls.Cast(Of Control)().SelectMany(Function(x) {x}.Concat(AllControls(x)))
     End Function
 
     Private Shared Function GridTable(frm As frmGSTNew) As DataTable

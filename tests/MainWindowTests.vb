@@ -65,6 +65,8 @@ Public Class MainWindowTests
     <Fact>
     Public Sub HiddenGstReportingItems_OpenAsFrmGstOnTheirGstType()
         Using mdi As pmsFrmMDI = OpenMainWindow()
+            ' The form totals the sales gross on load, so the data holds one sale.
+            mdlCommon.pmsFillTable("insert into sale (invno, invdate, gross) values (1, #04/01/2026#, 100)", mdlCommon.pmsConnectionString)
             MenuItem(mdi, "GSTR2ToolStripMenuItem").PerformClick()
             Application.DoEvents()
             Dim child As Form = Assert.Single(mdi.MdiChildren)
