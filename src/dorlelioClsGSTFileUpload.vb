@@ -554,7 +554,7 @@ Public Class dorlelioClsGSTFileUpload
 
                         ' The party group is closed only when the look-ahead row names a
                         ' different, non-blank party. On the last row the look-ahead is dr
-                        ' itself, so the parties compare equal there.
+                        ' itself, so the parties compare equal there and the group is closed after the loop.
                         If dr("PARTY CSTIN").ToString.Trim <> dt.Rows(cnt)("PARTY CSTIN").ToString.Trim Then
                             addb2bInv = True
                         End If
@@ -570,6 +570,9 @@ Public Class dorlelioClsGSTFileUpload
                 End If
             End If
         Next
+        ' The look-ahead never closes the last invoice or the last party group, so they are closed here.
+        If dtInvItm.Rows.Count > 0 Then dtInv.Rows.Add(PartyCstin, "", "", tempInv, Format(invDate, "dd-MM-yyyy"), invTotVal, InvPos, InvRev, "Y", dtInvItm.Copy)
+        If dtInv.Rows.Count > 0 Then dtb2b.Rows.Add(PartyCstin, dtInv.Copy)
 
         dsNew.Tables.Add(dtb2b)
 

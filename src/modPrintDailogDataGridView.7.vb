@@ -221,7 +221,7 @@ Partial Module ModPrintDailogDataGridView
                         FormatTotalWidth = Fix(Val(FormatTotalWidth))
                         If P_Tgt.CurrentCell.Style.BackColor = Color.Yellow Then
                             If PrintStartCol = 0 Then
-                                ColumnVal = LTrim(RTrim(CStr(P_Tgt.Item(x, i).Value)))
+                                ColumnVal = LTrim(RTrim(Convert.ToString(P_Tgt.Item(x, i).Value)))
                                 FormatColumnLen = Len(Trim(ColumnVal))
                                 If P_Tgt.Columns(x).DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleRight Then
                                     If FormatColumnLen >= FormatTotalWidth Then
@@ -245,7 +245,7 @@ Partial Module ModPrintDailogDataGridView
                                 PrintTotalWidth = FormatTotalWidth
                             Else
                                 If (PrintStartCol <> 0 And P_Tgt.Item(x, 0).Style.BackColor = Color.Red) Or (P_Tgt.Columns(x).Width > 0 And PrintStartCol = 6) Then
-                                    ColumnVal = LTrim(RTrim(CStr(P_Tgt.Item(x, i).Value)))
+                                    ColumnVal = LTrim(RTrim(Convert.ToString(P_Tgt.Item(x, i).Value)))
                                     FormatColumnLen = Len(Trim(ColumnVal))
                                     If P_Tgt.Columns(x).DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleRight Then
                                         If FormatColumnLen >= FormatTotalWidth Then
@@ -271,7 +271,7 @@ Partial Module ModPrintDailogDataGridView
                             End If
                         Else
                             If P_Tgt.Item(x, 0).Style.BackColor = Color.Red Or (P_Tgt.Columns(x).Width > 0 And PrintStartCol = 6) Then
-                                ColumnVal = LTrim(RTrim(CStr(P_Tgt.Item(x, i).Value)))
+                                ColumnVal = LTrim(RTrim(Convert.ToString(P_Tgt.Item(x, i).Value)))
                                 ' Replace swaps each pair of spaces once, so four spaces become
                                 ' two, not one. Only rows that are not bold get this.
                                 If InStr(ColumnVal, Space(2)) > 0 Then
@@ -303,7 +303,7 @@ Partial Module ModPrintDailogDataGridView
                                     ' so a magenta column belongs after a printed column; MP is 0
                                     ' when none has been printed yet in this row.
                                     MP = PrintTotalWidth
-                                    ColumnVal = LTrim(RTrim(CStr(P_Tgt.Item(x, i).Value)))
+                                    ColumnVal = LTrim(RTrim(Convert.ToString(P_Tgt.Item(x, i).Value)))
                                     FormatColumnLen = Len(Trim(ColumnVal))
                                     ' Only a value longer than MP is cut, to MP-1 characters plus
                                     ' a space. A value of exactly MP characters fills the slot

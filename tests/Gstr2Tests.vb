@@ -120,7 +120,7 @@ Public Class Gstr2Tests
                                        If pick IsNot Nothing AndAlso picked.Add(f) Then pick(DirectCast(f, JK_FrmCusparty))
                                        DirectCast(f, JK_FrmCusparty).btnOK.PerformClick()
                                    ElseIf TypeOf f Is AS_FrmPopUp Then
-                                       DirectCast(f, AS_FrmPopUp).btnOption2.PerformClick()
+                                       If PopupChoice = 1 Then DirectCast(f, AS_FrmPopUp).btnOption1.PerformClick() Else DirectCast(f, AS_FrmPopUp).btnOption2.PerformClick()
                                    ElseIf TypeOf f Is pmsReportViewer Then
                                        ' The preview's tables, as its grids show them.
                                        Previewed = AllControls(f).OfType(Of DataGridView)().Select(Function(g) TryCast(g.DataSource, DataTable)).Where(Function(x) x IsNot Nothing).ToList()
@@ -141,6 +141,8 @@ Public Class Gstr2Tests
 
     ''' <summary>The tables of the last report preview RunJob closed.</summary>
     Private Shared Previewed As New List(Of DataTable)
+    ''' <summary>The Old (1) / New (2) style RunJob picks.</summary>
+    Private Shared PopupChoice As Integer = 2
 
     Private Shared Function AllControls(c As Control) As IEnumerable(Of Control)
         Return c.Controls.Cast(Of Control)().SelectMany(Function(x) {x}.Concat(AllControls(x)))

@@ -6,15 +6,14 @@ Public Class PrintTests
     ''' </summary>
     Private Shared Function ReportWindow(n As Integer) As frmGSTNew
         ReportsTests.NewDatabase()
-        Dim dt As New DataTable
-        dt.Columns.Add("INVNO") : dt.Columns.Add("PARTY") : dt.Columns.Add("AMOUNT")
-        For i As Integer = 1 To n
-            dt.Rows.Add("B" & i, "Party " & i, CStr(i * 100))
-            If i = 1 Then dt.Rows.Add(DBNull.Value, DBNull.Value, DBNull.Value)
-        Next
         Dim frm As New frmGSTNew
         frm.Show()
-        frm.dg.DataSource = dt
+        ' As the jobs do, the columns are named by position and carry their headings.
+        frm.dg.Columns.Add("0", "INVNO") : frm.dg.Columns.Add("1", "PARTY") : frm.dg.Columns.Add("2", "AMOUNT")
+        For i As Integer = 1 To n
+            frm.dg.Rows.Add("B" & i, "Party " & i, CStr(i * 100))
+            If i = 1 Then frm.dg.Rows.Add(DBNull.Value, Nothing, DBNull.Value)
+        Next
         frm.lblGSTR.Text = "TEST REPORT"
         Return frm
     End Function
@@ -35,7 +34,7 @@ Public Class PrintTests
     End Sub
 
     <Fact>
-    Public Sub Preview_ShowsTheGridRowsAsPages_AndAnEmptyRowStaysEmpty()
+    Public Sub Preview_ShowsTheGridRowsAsPagesUnderTheirHeadings_AndAnEmptyRowStaysEmpty()
         Dim pages As New List(Of String)
         Using frm = ReportWindow(80)
             PrintTo(frm, Function(pd) pd.Option10,
@@ -55,6 +54,7 @@ Public Class PrintTests
         Assert.Equal(2, pages.Count)
         Assert.Contains("Demo Traders", pages(0))
         Assert.Contains("TEST REPORT", pages(0))
+        Assert.Matches("INVNO +PARTY +AMOUNT", pages(0))
         Dim lines = pages(0).Split({vbCrLf}, StringSplitOptions.None).ToList()
         Dim first = lines.FindIndex(Function(l) l.StartsWith("B1 "))
         Assert.Equal("", lines(first + 1).Trim())
@@ -102,14 +102,19 @@ Public Class PrintTests
         Assert.Contains("TEST REPORT", seen.Lines)
         Dim rows = seen.Tables.Values.Single()
         Assert.StartsWith("1|B1&nbsp;", rows(0))
+        Assert.DoesNotContain("B1", rows(1))
         Assert.Contains(rows, Function(r) r.Contains("|B2&nbsp;"))
     End Sub
 
     <Fact>
-    Public Sub ReportWindow_MarksCellsByKey_AndPaintsTotalRowsYellow()
-        Using frm = ReportWindow(2)
+    Public Sub ReportWindow_MarksCellsByKey_AndShowsHsnSummaryTotalsInYellow()
+        Using frm As New frmGSTNew
+            frm.Show()
+            Dim dt As New DataTable
+            dt.Columns.Add("PMSHSN@CODE") : dt.Columns.Add("AMOUNT")
+            dt.Rows.Add("1001", "100") : dt.Rows.Add(DBNull.Value, DBNull.Value) : dt.Rows.Add("GRAND TOTAL", "100")
             frm.dg.Tag = "HSNSMRYOUT"
-            DirectCast(frm.dg.DataSource, DataTable).Rows.Add("GRAND TOTAL", "", "300")
+            frm.dg.DataSource = dt
             frm.dg.CurrentCell = frm.dg.Rows(0).Cells(1)
             Dim press = Sub(k As Keys) frm.GetType().GetMethod("dg_KeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(frm, {frm.dg, New KeyEventArgs(k)})
             press(Keys.Return)
@@ -119,8 +124,9 @@ Public Class PrintTests
             press(Keys.Space)
             Assert.Equal(Color.White, frm.dg.CurrentCell.Style.BackColor)
             frm.dg.Refresh() : Application.DoEvents()
-            Assert.Equal(Color.Yellow, frm.dg.Rows(3).DefaultCellStyle.BackColor)
+            Assert.Equal(Color.Yellow, frm.dg.Rows(2).DefaultCellStyle.BackColor)
             Assert.NotEqual(Color.Yellow, frm.dg.Rows(0).DefaultCellStyle.BackColor)
+            Assert.Equal("HSN.CODE", frm.dg.Columns(0).HeaderText)
         End Using
     End Sub
 End Class

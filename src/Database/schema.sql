@@ -148,7 +148,7 @@ CREATE TABLE "CreditDETAIL" (
   "rate2" NUMBER,
   "RetInvDate" DATETIME,
   "scheme" TEXT COLLATE NOCASE,
-  "status" NUMBER,
+  "status" TEXT COLLATE NOCASE,
   "taxamount" NUMBER
 );
 
