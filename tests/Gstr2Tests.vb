@@ -21,6 +21,7 @@ Public Class Gstr2Tests
         "insert into party(pcode,pname,bstno,STATECODE,accounttype,partytype) values(2,'Gujarat Supplier','24CCCCC2222C1Z5','24',2,0)",
         "insert into party(pcode,pname,bstno,STATECODE,accounttype,partytype) values(3,'Cash Supplier','','27',2,0)",
         "insert into party(pcode,pname,bstno,STATECODE,accounttype,partytype) values(4,'Gujarat Customer','','24',1,0)",
+        "insert into party(pcode,pname,bstno,STATECODE,accounttype,partytype,address1,city,pincode) values(5,'Local Customer','27DDDDD3333D1Z5','27',1,0,'Lane 2','Pune','411002')",
         "insert into party(pcode,pname,accounttype) values(101,'SGST',20)",
         "insert into party(pcode,pname,accounttype) values(102,'CGST',20)",
         "insert into party(pcode,pname,accounttype) values(103,'IGST',20)",
@@ -43,6 +44,12 @@ Public Class Gstr2Tests
         "insert into product(pno1,pno,pname,prodpack,unit,gstProdCategory,itc,producttype,SaleTax,PURCHASETAX) values(1,'P1','Widget','8471',1,1,1,'G',18,18)",
         "insert into ProductServe(itemno,itemname,gstProdCategory,ITC,ProdPack) values('S1','Freight',1,'1','9965')",
         "insert into parameter2(fieldname1,FieldValue1) values('GSTREVERSEAPPLYGROSSLIMIT',0)",
+        "insert into parameter2(fieldname1,FieldValue1) values('GST_ELCASHLEDGER_AC',107)",
+        "insert into party(pcode,pname,accounttype) values(107,'Electronic Cash Ledger',3)",
+        "insert into party(pcode,pname,accounttype) values(108,'Bank',3)",
+        "insert into voucher(mno,mdate,voucherstate,narration,MOP) values('V3',#2024/04/28#,1,'GST deposit','Bank')",
+        "insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate) values('V3',107,'Dr',1000,0,#2024/04/28#)",
+        "insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate) values('V3',108,'Cr',0,1000,#2024/04/28#)",
         "insert into parameter2(fieldname1,FieldValue1) values('GSTCREDITLESSREGPARTY',1)",
         "insert into parameter2(fieldname1,FieldValue1) values('GSTCREDITLESSUNREGPARTY',1)",
         "insert into purchase(sno,invno,invdate,sdate,pcode,gross,total,ReverseChargeBasis,actualrate,orgmrp,Excise,CstSuffered) values('1','A-11',#2024/04/05#,#2024/04/05#,1,1180,1180,0,0,0,'0','0')",
@@ -60,10 +67,13 @@ Public Class Gstr2Tests
         "insert into money(mno,mdate,isAdvancePayment,ProductCode,AdvanceAmount,AdvanceTaxAmount,AdvanceTaxOnAmount,TaxPlanAdvance) values('M1',#2024/04/20#,1,1,2360,360,2000,'IGST18%')",
         "insert into moneydetail(mno,pcode,acctype,cramount,dramount,mdate) values('M1',4,'Cr',2360,0,#2024/04/20#)",
         "insert into sale(invno,seriesname,csno,invdate,pcode,gross,total,TAXPLAN,TotalPks) values('S1','A','1',#2024/04/22#,4,3540,3540,'IGST18%',30)",
-        "insert into SALEDETAIL(invno,pno1,batchno,TAXPER,quantity,freequantity,rate,mrp,discountper,discountrs,DisForNet,amount,netamount,productpos) values('S1',1,'B2','IGST18%',30,0,100,150,0,0,0,3000,3000,1)"}
+        "insert into SALEDETAIL(invno,pno1,batchno,TAXPER,quantity,freequantity,rate,mrp,discountper,discountrs,DisForNet,amount,netamount,productpos) values('S1',1,'B2','IGST18%',30,0,100,150,0,0,0,3000,3000,1)",
+        "insert into sale(invno,seriesname,csno,invdate,pcode,gross,total,TAXPLAN,TotalPks) values('S2','A','2',#2024/04/25#,5,1180,1180,'GST18%',10)",
+        "insert into SALEDETAIL(invno,pno1,batchno,TAXPER,quantity,freequantity,rate,mrp,discountper,discountrs,DisForNet,amount,netamount,productpos) values('S2',1,'B1','GST18%',10,0,100,150,0,0,0,1000,1000,1)"}
 
     Private Shared ReadOnly TaxAc As String() = {
         "insert into Sale_TaxAc(invno,PNO1,BATCHNO,prodpos,[103_IGST],[103_ON_AMT_IGST],[103_NET_SALE_IGST]) values('S1',1,'B2',1,540,3000,3540)",
+        "insert into Sale_TaxAc(invno,PNO1,BATCHNO,prodpos,[101_SGST],[101_ON_AMT_SGST],[101_NET_SALE_SGST],[102_CGST],[102_ON_AMT_CGST],[102_NET_SALE_CGST]) values('S2',1,'B1',1,90,1000,1090,90,1000,1090)",
         "insert into pur_TaxAc(invno,PNO1,BATCHNO,prodpos,[104_ISGST],[104_ON_AMT_ISGST],[104_NET_SALE_ISGST],[105_ICGST],[105_ON_AMT_ICGST],[105_NET_SALE_ICGST]) values('1',1,'B1',1,90,1000,1090,90,1000,1090)",
         "insert into pur_TaxAc(invno,PNO1,BATCHNO,prodpos,[106_IIGST],[106_ON_AMT_IIGST],[106_NET_SALE_IIGST]) values('2',1,'B2',1,360,2000,2360)",
         "insert into Debit_TaxAc(invno,PNO1,BATCHNO,prodpos,[104_ISGST],[104_ON_AMT_ISGST],[104_NET_SALE_ISGST],[105_ICGST],[105_ON_AMT_ICGST],[105_NET_SALE_ICGST]) values('D1',1,'B1',1,9,100,109,9,100,109)",
@@ -148,6 +158,11 @@ Public Class Gstr2Tests
         Return c.Controls.Cast(Of Control)().SelectMany(Function(x) {x}.Concat(AllControls(x)))
     End Function
 
+    ''' <summary>The grid's cells, row by row, "|" between cells.</summary>
+    Private Shared Function GridRows(frm As frmGSTNew) As List(Of String)
+        Return frm.dg.Rows.Cast(Of DataGridViewRow)().Select(Function(r) String.Join("|", r.Cells.Cast(Of DataGridViewCell)().Select(Function(c) If(c.Value, "").ToString))).ToList()
+    End Function
+
     Private Shared Function GridTable(frm As frmGSTNew) As DataTable
         Return DirectCast(frm.dg.DataSource, DataTable)
     End Function
@@ -185,8 +200,8 @@ Public Class Gstr2Tests
         Using frm = RunJob(Sub(f) ld = pmsMdlGSTReports.MR_GSTR3B(f, f.dg, f.lblGSTR, 2, New GSTR3BAutoGenerateOptions With {.FromDate = D1, .ToDate = D2}))
             Assert.False(CBool(ld("3")))
             Dim box As DataTable = ld("1")
-            ' Sale S1 to Gujarat: 3000 at IGST 18% = 540.
-            Assert.Equal("3000|540|0|0|0", box.Rows(0)("3-1A"))
+            ' Sales: S1 to Gujarat 3000 at IGST 18% (540), S2 local 1000 at CGST 9% + SGST 9%.
+            Assert.Equal("4000|540|90|90|0", box.Rows(0)("3-1A"))
             ' ITC: IGST 360 on G-7; CGST/SGST 90 each on A-11 less 9 each on debit note D1.
             Assert.Equal("360|81|81|0", box.Rows(0)("4-A5"))
             Dim st As DataTable = ld("2")
@@ -205,4 +220,79 @@ Public Class Gstr2Tests
             Assert.Equal(900.0, row("OUTPUT", "IGST")("Tax Amount"))
         End Using
     End Sub
+    <Fact>
+    Public Sub Gstr3BReport_PreviewsTheBoxesAndTheInterStateTable()
+        NewDatabase()
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR3_GSTR3BReport(f, "All"))
+            Dim box As DataTable = Previewed.Single(Function(t) t.Columns.Contains("3-1A"))
+            Assert.Equal("4000|540|90|90|0", box.Rows(0)("3-1A"))
+            Assert.Equal("a", Previewed.Single(Function(t) t.Columns.Contains("3-2A")).Rows(0)("_TYPE"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Gstr3AndGstr4_PreviewSalesAndPurchases()
+        NewDatabase()
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR3_GSTR3T(f))
+            Dim docs = Previewed.Where(Function(t) t.Columns.Contains("Documenttype")).SelectMany(Function(t) t.Rows.Cast(Of DataRow)()).Select(Function(r) r("Documenttype") & ":" & r("InvNo")).ToList()
+            Assert.Contains("SALE:S1", docs)
+            Assert.Contains("PUR:A-11", docs)
+        End Using
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR4_GSTR4(f))
+            Assert.Contains(Previewed.SelectMany(Function(t) t.Rows.Cast(Of DataRow)()), Function(r) r.Table.Columns.Contains("InvNo") AndAlso r("InvNo").ToString = "G-7")
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Gstr4B2B_OneRowPerRegisteredSupplierInvoiceWithTotals()
+        NewDatabase()
+        Using frm = RunJob(Sub(f) pmsMdlGSTReports.MR_PGST4(f.dg, "PMS"))
+            Dim dt As DataTable = GridTable(frm)
+            ' Row 1: suppliers, invoices, value, taxable, IGST, CGST, SGST.
+            Assert.Equal({"2", "2", "3540.00", "3000.00", "360.00", "90.00", "90.00"}, {0, 1, 3, 8, 9, 10, 11}.Select(Function(c) dt.Rows(1)(c).ToString).ToArray())
+            Assert.Equal({"27BBBBB1111B1Z5", "A-11", "N", "18.00", "1000.00"}, {0, 1, 5, 7, 8}.Select(Function(c) dt.Rows(3)(c).ToString).ToArray())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Gstr9_SummaryOfOutwardInwardAndTaxPayable()
+        NewDatabase()
+        Dim ld As ListDictionary = Nothing
+        Using frm = RunJob(Sub(f) ld = pmsMdlGSTReports.MR_GSTR9FinancialYear(f.dg, D1, D2))
+            Assert.False(CBool(ld("4")))
+            Dim sum As DataTable = ld("1")
+            Dim row = Function(pt As String) sum.Select("Pt='" & pt & "'").Single()
+            Assert.Equal(3000.0, row("4A")("Taxable Value"))
+            Assert.Equal(90.0, row("4B")("Central Tax"))
+            ' ITC 6B: CGST 90 on A-11; 9 Tax Payable: IGST 540.
+            Assert.Equal(90.0, row("6B")("Central Tax"))
+            Assert.Equal(540.0, row("9")("Integrated Tax"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub GstReport_TaxStructureAdvancePaymentAndInterStateGrids()
+        NewDatabase()
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR_TaxStructureListReport(f))
+            Assert.Contains("106|IIGST|18", GridRows(frm))
+        End Using
+        Using frm = RunJob(Sub(f) mdlGSTR.GstR_AdvPaymentReportAll(f))
+            Assert.StartsWith("04/20/2024 00:00:00|Gujarat Customer|", GridRows(frm)(0))
+        End Using
+        Using frm = RunJob(Sub(f) mdlGSTR.GstR_InterstateInOut(f))
+            Assert.StartsWith("G-7|", GridRows(frm)(0))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ElectronicCreditLedger_CreditsItcAndDebitsSetOffPerAccount()
+        NewDatabase()
+        Using frm = RunJob(Sub(f) mdlGSTR.GstR_ElectronicCreditLedgerOfRegisteredPerson(f))
+            Dim t4 As DataTable = Query("select string2, string3, string4, double1, double5 from temp4 order by val(InvNo)")
+            Dim first As DataRow = t4.Select("string3='IIGST'").First()
+            Assert.Equal({"ITC Availed", "Cr", "360"}, {first("string2"), first("string4"), first("double5")}.Select(Function(v) v.ToString).ToArray())
+            Assert.Contains(t4.Rows.Cast(Of DataRow)(), Function(r) r("string2").ToString = "Tax Set Off" And r("string3").ToString = "IGST" And Val(r("double1").ToString) = 540)
+        End Using
+    End Sub
+
 End Class

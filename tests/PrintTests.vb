@@ -102,7 +102,7 @@ Public Class PrintTests
         Assert.Contains("TEST REPORT", seen.Lines)
         Dim rows = seen.Tables.Values.Single()
         Assert.StartsWith("1|B1&nbsp;", rows(0))
-        Assert.DoesNotContain("B1", rows(1))
+        Assert.DoesNotMatch("[0-9]", rows(1).Split("|"c)(1))
         Assert.Contains(rows, Function(r) r.Contains("|B2&nbsp;"))
     End Sub
 
