@@ -4,8 +4,8 @@ Partial Module mdlGSTR
 
     ''' <summary>
     ''' frm is late-bound, so lblProcess, btnCRReport, btnSync, lblSheetName, lblGSTR, dtp1,
-    ''' dorlelioGSTR3Out and dorlelioGSTR3In are resolved at run time. A missing member only surfaces when
-    ''' that line executes.
+    ''' dorlelioGSTR3Out and dorlelioGSTR3In are resolved at run time. A missing member only
+    ''' surfaces when that line executes.
     ''' </summary>
     Public Sub GSTR3_GSTR3BReport_g26112019(ByVal frm As Object, ByVal Rptname As String)
         ' With this in effect, a statement that raises an error is skipped and the next one runs,

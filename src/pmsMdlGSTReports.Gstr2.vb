@@ -618,7 +618,8 @@ Partial Module pmsMdlGSTReports
         Dim dtc As DataTable = pmsFillTable("select yearfrom from company", cn)
         If OpDate <> "" And dtc.Rows.Count > 0 Then
             Dim yf As Date = CDate(dtc.Rows(0)("yearfrom"))
-            If yf <= CDate(OpDate) Then
+            ' OpDate comes as MM/dd/yyyy whatever the machine's culture.
+            If yf <= Date.ParseExact(OpDate, "MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture) Then
                 RG_PrepareInputTax(Format(yf, "MM/dd/yyyy"), OpDate)
                 RG_PrepareOutputTax(dgWork, Format(yf, "MM/dd/yyyy"), OpDate)
                 Dim dtOp As DataTable = pmsFillTable("select string2, double4, sum(double3) as tax from temp4 group by string2, double4", cn)

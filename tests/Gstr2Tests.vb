@@ -4,7 +4,8 @@ Imports System.Collections.Specialized
 ''' GSTR-2 / 3B / 4 / 9, e-way bill and GST Report jobs on a database with one period (April
 ''' 2024) of purchases, a debit note, a reverse-charge voucher, an advance payment and a receipt.
 ''' Modal dialogs are answered by a timer: the period dialog gets April 2024, pickers keep their
-''' default ticks, the Old/New style popup takes New.
+''' default ticks, the Old/New style popup takes New (PopupChoice), report previews are closed and
+''' their tables kept (Previewed).
 ''' </summary>
 Public Class Gstr2Tests
 
@@ -48,8 +49,8 @@ Public Class Gstr2Tests
         "insert into party(pcode,pname,accounttype) values(107,'Electronic Cash Ledger',3)",
         "insert into party(pcode,pname,accounttype) values(108,'Bank',3)",
         "insert into voucher(mno,mdate,voucherstate,narration,MOP) values('V3',#2024/04/28#,1,'GST deposit','Bank')",
-        "insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate) values('V3',107,'Dr',1000,0,#2024/04/28#)",
-        "insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate) values('V3',108,'Cr',0,1000,#2024/04/28#)",
+        "insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate,paid) values('V3',107,'Dr',1000,0,#2024/04/28#,0)",
+        "insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate,paid) values('V3',108,'Cr',0,1000,#2024/04/28#,0)",
         "insert into parameter2(fieldname1,FieldValue1) values('GSTCREDITLESSREGPARTY',1)",
         "insert into parameter2(fieldname1,FieldValue1) values('GSTCREDITLESSUNREGPARTY',1)",
         "insert into purchase(sno,invno,invdate,sdate,pcode,gross,total,ReverseChargeBasis,actualrate,orgmrp,Excise,CstSuffered) values('1','A-11',#2024/04/05#,#2024/04/05#,1,1180,1180,0,0,0,'0','0')",
@@ -59,13 +60,13 @@ Public Class Gstr2Tests
         "insert into Debit(creditno,creditdate,pcode,gross,amount,prodtax) values('D1',#2024/04/12#,1,118,118,18)",
         "insert into DebitDETAIL(creditno,pno1,batchno,taxtype,quantity,quantityfree,rate1,mrp,discountper,amount,taxamount,retinvno,retinvdate,productpos) values('D1',1,'B1','PGST18%',1,0,100,150,0,100,18,'1',#2024/04/05#,1)",
         "insert into voucher(mno,mdate,voucherstate,ReverseChargeBasis,isAdvancePayment,TotalAmt) values('V1',#2024/04/15#,2,1,0,500)",
-        "insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate) values('V1',3,'Dr',500,0,#2024/04/15#)",
+        "insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate,paid) values('V1',3,'Dr',500,0,#2024/04/15#,0)",
         "insert into voucherrevchargedetail(sno,pno1,batchno,productpos,taxplan,quantity,freequantity,purchaserate,mrp,discountper,discountamount,total,taxamt,invtype,gstProdCategory) values('V1','S1','R1',1,'PGST18%',1,0,500,0,0,0,500,90,'VHR',1)",
         "insert into voucher(mno,mdate,voucherstate,isAdvancePayment,ProductCode,AdvanceAmount,AdvanceTaxAmount,AdvanceTaxOnAmount,TaxPlanAdvance) values('V2',#2024/04/18#,2,1,1,1180,180,1000,'PGST18%')",
-        "insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate) values('V2',3,'Dr',1180,0,#2024/04/18#)",
+        "insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate,paid) values('V2',3,'Dr',1180,0,#2024/04/18#,0)",
         "insert into advancetax(mno,accountno,invtype) values('V2',104,2)",
         "insert into money(mno,mdate,isAdvancePayment,ProductCode,AdvanceAmount,AdvanceTaxAmount,AdvanceTaxOnAmount,TaxPlanAdvance) values('M1',#2024/04/20#,1,1,2360,360,2000,'IGST18%')",
-        "insert into moneydetail(mno,pcode,acctype,cramount,dramount,mdate) values('M1',4,'Cr',2360,0,#2024/04/20#)",
+        "insert into moneydetail(mno,pcode,acctype,cramount,dramount,mdate,paid) values('M1',4,'Cr',2360,0,#2024/04/20#,0)",
         "insert into sale(invno,seriesname,csno,invdate,pcode,gross,total,TAXPLAN,TotalPks) values('S1','A','1',#2024/04/22#,4,3540,3540,'IGST18%',30)",
         "insert into SALEDETAIL(invno,pno1,batchno,TAXPER,quantity,freequantity,rate,mrp,discountper,discountrs,DisForNet,amount,netamount,productpos) values('S1',1,'B2','IGST18%',30,0,100,150,0,0,0,3000,3000,1)",
         "insert into sale(invno,seriesname,csno,invdate,pcode,gross,total,TAXPLAN,TotalPks) values('S2','A','2',#2024/04/25#,5,1180,1180,'GST18%',10)",
@@ -163,12 +164,32 @@ Public Class Gstr2Tests
         Return frm.dg.Rows.Cast(Of DataGridViewRow)().Select(Function(r) String.Join("|", r.Cells.Cast(Of DataGridViewCell)().Select(Function(c) If(c.Value, "").ToString))).ToList()
     End Function
 
+    ''' <summary>
+    ''' Runs job (as RunJob) with the workbook templates in the program folder's OPERATION (under the
+    ''' test host that is the host's folder) and returns the files it wrote under OPERATION\GSTUPDATE.
+    ''' </summary>
+    Private Shared Function WrittenFiles(job As Action(Of frmGSTNew)) As List(Of String)
+        Dim outDir As String = Path.Combine(Application.StartupPath, "OPERATION", "GSTUPDATE")
+        If Directory.Exists(outDir) Then Directory.Delete(outDir, True)
+        Directory.CreateDirectory(outDir)
+        For Each tpl In Directory.GetFiles(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "OPERATION"))
+            File.Copy(tpl, Path.Combine(Application.StartupPath, "OPERATION", Path.GetFileName(tpl)), True)
+        Next
+        RunJob(job).Dispose()
+        Return Directory.GetFiles(outDir).ToList()
+    End Function
+
+    Private Shared Function Sheet(file As String, name As String) As List(Of String)
+        Return Microsoft.Office.Interop.Excel.ExcelStandInReader.ReadSheetAsTable(file, name).Rows.Cast(Of DataRow)() _
+            .Select(Function(r) String.Join("|", r.ItemArray.Select(Function(v) v.ToString()))).ToList()
+    End Function
+
     Private Shared Function GridTable(frm As frmGSTNew) As DataTable
         Return DirectCast(frm.dg.DataSource, DataTable)
     End Function
 
     <Fact>
-    Public Sub Gstr2DataPreparation_All_FillsPurchasesDebitNoteAndReverseCharge()
+    Public Sub Gstr2DataPreparation_All_FillsPurchasesAndDebitNote()
         NewDatabase()
         Using frm = RunJob(Sub(f) mdlGSTR.GSTR2_All(f, "All", "ALL"))
             Dim dt As DataTable = GridTable(frm)
@@ -271,10 +292,17 @@ Public Class Gstr2Tests
     End Sub
 
     <Fact>
-    Public Sub GstReport_TaxStructureAdvancePaymentAndInterStateGrids()
+    Public Sub GstReport_TaxStructureHsnAdvancePaymentAndInterStateGrids()
         NewDatabase()
         Using frm = RunJob(Sub(f) mdlGSTR.GSTR_TaxStructureListReport(f))
             Assert.Contains("106|IIGST|18", GridRows(frm))
+        End Using
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR_HSNSUMMARYOUTREPORT(f))
+            ' HSN 8471 out: 40 units, taxable 4000.
+            Assert.StartsWith("8471|0.00|0.00|40.00|0.00||4000.00|", GridRows(frm)(0))
+        End Using
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR_HSNBILLCOPYINREPORT(f))
+            Assert.StartsWith("1|05/04/24|A-11|05/04/24|Local Supplier|", GridRows(frm)(0))
         End Using
         Using frm = RunJob(Sub(f) mdlGSTR.GstR_AdvPaymentReportAll(f))
             Assert.StartsWith("04/20/2024 00:00:00|Gujarat Customer|", GridRows(frm)(0))
@@ -293,6 +321,40 @@ Public Class Gstr2Tests
             Assert.Equal({"ITC Availed", "Cr", "360"}, {first("string2"), first("string4"), first("double5")}.Select(Function(v) v.ToString).ToArray())
             Assert.Contains(t4.Rows.Cast(Of DataRow)(), Function(r) r("string2").ToString = "Tax Set Off" And r("string3").ToString = "IGST" And Val(r("double1").ToString) = 540)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub Gstr3BExcelUtilityAuto_WritesTheBoxesOnTheGstr3BSheet()
+        NewDatabase()
+        Dim files = WrittenFiles(Sub(f) mdlGSTR.GSTR3_GSTR3BExcelUtility_Auto(f, New GSTR3BAutoGenerateOptions With {.FromDate = D1, .ToDate = D2}))
+        Dim rows = Sheet(files.Single(Function(f) Path.GetFileName(f).StartsWith("GSTR3B_EXCEL_SHEET_30Apr24")), "GSTR-3B")
+        Assert.Contains(rows, Function(r) r.StartsWith("4000|540|90|90|0|"))
+        Assert.Contains(rows, Function(r) r.StartsWith("a|Gujarat 24|3000|540|"))
+    End Sub
+
+    <Fact>
+    Public Sub Gstr9GenerateExcel_OldStyle_WritesOutwardItcAndHsnSheets()
+        NewDatabase()
+        PopupChoice = 1
+        Try
+            Dim file = WrittenFiles(Sub(f) mdlGSTR.GSTR9_GenerateExcelForOfflineUtility(f)).Single(Function(f) Path.GetFileName(f) = "PMSGstr9_April2024.xlsm")
+            Assert.Contains(Sheet(file, "4 Outward"), Function(r) r.StartsWith("4B|") And r.Contains("|1000|90|90|"))
+            Assert.Contains(Sheet(file, "6 ITC availed"), Function(r) r.StartsWith("6B|"))
+            Assert.Contains(Sheet(file, "17 HSN Outward"), Function(r) r.StartsWith("8471|"))
+        Finally
+            PopupChoice = 2
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub EInvoiceFormBAndEWayBillTools_WriteTheirWorkbooks()
+        NewDatabase()
+        Dim files = WrittenFiles(Sub(f) mdlGSTR.MRV_EInvoicingSystemFormB(f)).Select(Function(f) Path.GetFileName(f)).ToList()
+        Assert.Equal({"EInvoice_FormB_April2024.xls"}, files)
+        For Each tool In {1, 2, 3}
+            Dim n As String = Path.GetFileName(WrittenFiles(Sub(f) mdlGSTR.MRV_EWAYBILLSYSTEM(f, tool)).Single())
+            Assert.Equal({"EWB_Preparation_Tool_April2024.xlsm", "CEWB_Preparation_Tool_April2024.xlsm", "Masters_Preparation_Tool_April2024.xlsm"}(tool - 1), n)
+        Next
     End Sub
 
 End Class
