@@ -258,35 +258,35 @@ Partial Module pmsMdlGSTReports
         Dim EDLG_Grid As String = "1"
 
         JK_LoadCusparty(EDLG_Title, 1, "SELECT TYPE", "3000", "1", 1, Cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0)
-        ' A true value in row 0, column 0 of the selection grid stops the report here; the same
-        ' check is repeated after the second dialog.
-        If JK_FrmCusparty.DataGridView1.Rows(0).Cells(0).Value = True Then Exit Sub
+        ' A cancelled picker (JK_Close) stops the report here; the same check is repeated after
+        ' the second dialog.
+        If JK_FrmCusparty.JK_Close Then Exit Sub
         stockon = 1
-        ' stockon packs the ticks in rows 1 to 3 as 4, 2 and 1. For example, rows 1 and 3 ticked
+        ' stockon packs the ticks in rows 0 to 2 as 4, 2 and 1. For example, rows 0 and 2 ticked
         ' gives 4 + 1 = 5. With no row ticked the value is 7, the same as all three ticked.
-        If JK_FrmCusparty.DataGridView1.Rows(1).Cells(1).Value = True Then
-            If JK_FrmCusparty.DataGridView1.Rows(2).Cells(1).Value = True Then
-                If JK_FrmCusparty.DataGridView1.Rows(3).Cells(1).Value = True Then
+        If JK_FrmCusparty.DataGridView1.Rows(0).Cells(0).Value = True Then
+            If JK_FrmCusparty.DataGridView1.Rows(1).Cells(0).Value = True Then
+                If JK_FrmCusparty.DataGridView1.Rows(2).Cells(0).Value = True Then
                     stockon = 7
                 Else
                     stockon = 6
                 End If
             Else
-                If JK_FrmCusparty.DataGridView1.Rows(3).Cells(1).Value = True Then
+                If JK_FrmCusparty.DataGridView1.Rows(2).Cells(0).Value = True Then
                     stockon = 5
                 Else
                     stockon = 4
                 End If
             End If
         Else
-            If JK_FrmCusparty.DataGridView1.Rows(2).Cells(1).Value = True Then
-                If JK_FrmCusparty.DataGridView1.Rows(3).Cells(1).Value = True Then
+            If JK_FrmCusparty.DataGridView1.Rows(1).Cells(0).Value = True Then
+                If JK_FrmCusparty.DataGridView1.Rows(2).Cells(0).Value = True Then
                     stockon = 3
                 Else
                     stockon = 2
                 End If
             Else
-                If JK_FrmCusparty.DataGridView1.Rows(3).Cells(1).Value = True Then
+                If JK_FrmCusparty.DataGridView1.Rows(2).Cells(0).Value = True Then
                     stockon = 1
                 Else
                     stockon = 7
@@ -306,16 +306,16 @@ Partial Module pmsMdlGSTReports
         Dim nu As Integer, ouratedayslimit As Double, T1 As Date, sysT1 As Date, rpath As String, P() As String, PP() As String
         Dim sysdir1 As String, frepath As String, ipath As String, CnCompany As OleDbConnection, strSql As String, dtser As DataTable
         cnt11 = 0
-        If JK_FrmCusparty.DataGridView1.Rows(0).Cells(0).Value = True Then Exit Sub
+        If JK_FrmCusparty.JK_Close Then Exit Sub
 
-        ' Row 0 holds the stop flag, so only rows from 1 on are read. Cell 3 of each ticked row
-        ' adds its code to a comma-separated list.
+        ' Row 0 holds the column titles, so only rows from 1 on are read. Cell 2 (the code) of
+        ' each ticked row adds its code to a comma-separated list.
         For i = 1 To JK_FrmCusparty.DataGridView1.Rows.Count - 1
-            If JK_FrmCusparty.DataGridView1.Rows(i).Cells(1).Value = True Then
+            If JK_FrmCusparty.DataGridView1.Rows(i).Cells(0).Value = True Then
                 If usrstr1 = "" Then
-                    usrstr1 = JK_FrmCusparty.DataGridView1.Rows(i).Cells(3).Value
+                    usrstr1 = JK_FrmCusparty.DataGridView1.Rows(i).Cells(2).Value
                 Else
-                    usrstr1 = usrstr1 & "," & JK_FrmCusparty.DataGridView1.Rows(i).Cells(3).Value
+                    usrstr1 = usrstr1 & "," & JK_FrmCusparty.DataGridView1.Rows(i).Cells(2).Value
                 End If
                 cnt1 = cnt1 + 1
                 cnt11 = cnt11 + 1
@@ -327,9 +327,9 @@ Partial Module pmsMdlGSTReports
         If cnt11 = 0 Then
             For i = 1 To JK_FrmCusparty.DataGridView1.Rows.Count - 1
                 If usrstr1 = "" Then
-                    usrstr1 = JK_FrmCusparty.DataGridView1.Rows(i).Cells(3).Value
+                    usrstr1 = JK_FrmCusparty.DataGridView1.Rows(i).Cells(2).Value
                 Else
-                    usrstr1 = usrstr1 & "," & JK_FrmCusparty.DataGridView1.Rows(i).Cells(3).Value
+                    usrstr1 = usrstr1 & "," & JK_FrmCusparty.DataGridView1.Rows(i).Cells(2).Value
                 End If
                 cnt1 = cnt1 + 1
             Next
@@ -337,7 +337,7 @@ Partial Module pmsMdlGSTReports
         Dim FiltStr3 As Boolean = False
         ' This flag comes from the second grid of the same form and is passed to the report as
         ' FiltStr3.
-        If JK_FrmCusparty.DataGridView2.Rows(1).Cells(1).Value = True Then FiltStr3 = True
+        If JK_FrmCusparty.DataGridView2.Rows(0).Cells(0).Value = True Then FiltStr3 = True
 
         ' The form is closed only after both of its grids have been read, since all choices come
         ' from them.

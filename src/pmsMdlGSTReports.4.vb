@@ -75,7 +75,7 @@ Partial Module pmsMdlGSTReports
             MR_PRGST4(dg, Nothing, False)
             lbl.Text = "Report: GSTR-2 > CREDIT/DEBIT NOTES/REFUND VOUCHERS ISSUED BY THE REGISTERED SUPPLIER [" & Format(cdt1, "dd/MM/yyyy") & " To " & Format(cdt2, "dd/MM/yyyy") & "]"
         ElseIf RepName = "CDNUR" Then
-            MR_PURGST4(dg, Nothing, False)
+            dorlelioMdlGSTReports.MR_PURGST4(dg, Nothing, False)
             lbl.Text = "Report: GSTR-2 > CREDIT/DEBIT NOTES/REFUND VOUCHERS ISSUED BY THE UNREGISTERED SUPPLIER [" & Format(cdt1, "dd/MM/yyyy") & " To " & Format(cdt2, "dd/MM/yyyy") & "]"
         ElseIf RepName = "HSNSUM" Then
             MR_HSNSUMMARYGSTR2(dg, 0, 0, 0)

@@ -313,6 +313,45 @@ Public Class Gstr2Tests
     End Sub
 
     <Fact>
+    Public Sub ReverseChargeReport_ListsReverseChargePurchaseLine()
+        NewDatabase()
+        Query("insert into purchase(sno,invno,invdate,sdate,pcode,gross,total,ReverseChargeBasis,ReverseChargeBasisAmount) values('3','RC-1',#2024/04/08#,#2024/04/08#,3,500,500,1,500)")
+        Query("insert into purrevchargedetail(sno,UIDNO,revdate,pno1,batchno,productpos,taxplan,quantity,freequantity,purchaserate,mrp,discountper,discountamount,total,taxamt) values('3','RC/1',#2024/04/08#,1,'RB',1,'PGST18%',5,0,100,0,0,0,500,90)")
+        Using frm = RunJob(Sub(f) mdlGSTR.GstR_ReverseChargeReport(f))
+            IO.File.WriteAllLines("/tmp/rptfix_rc.txt", GridRows(frm).Prepend(String.Join("|", frm.dg.Columns.Cast(Of DataGridViewColumn)().Select(Function(c) c.HeaderText))).Append(frm.lblGSTR.Text))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AdvanceReports_ScratchDump()
+        NewDatabase()
+        For Each q In {"insert into party(pcode,pname,accounttype) values(109,'Cash',16)",
+                       "update voucher set MOP='C' where mno='V2'",
+                       "insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate,paid) values('V2',109,'Cr',0,1180,#2024/04/18#,0)",
+                       "insert into voucher(mno,mdate,voucherstate,isAdvancePayment,MOP,narration) values('V4',#2024/04/19#,2,1,'C','adv V4')",
+                       "insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate,paid) values('V4',1,'Dr',1000,0,#2024/04/19#,600)",
+                       "insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate,paid) values('V4',109,'Cr',0,1000,#2024/04/19#,0)",
+                       "insert into adjustvalue(tono,type,fromno,totype,amount,orderby) values('V4',7,'1','Purchase',600,1)",
+                       "update [money] set MOP='C' where mno='M1'",
+                       "insert into moneydetail(mno,pcode,acctype,cramount,dramount,mdate,paid) values('M1',109,'Dr',0,2360,#2024/04/20#,0)",
+                       "insert into [money](mno,mdate,isAdvancePayment,MOP,narration) values('M2',#2024/04/21#,1,'C','adv M2')",
+                       "insert into moneydetail(mno,pcode,acctype,cramount,dramount,mdate,paid) values('M2',5,'Cr',1180,0,#2024/04/21#,1000)",
+                       "insert into moneydetail(mno,pcode,acctype,cramount,dramount,mdate,paid) values('M2',109,'Dr',0,1180,#2024/04/21#,0)",
+                       "insert into adjustvalue(tono,type,fromno,totype,amount,orderby) values('M2',11,'S2','Distribution',1000,1)"}
+            Query(q)
+        Next
+        Dim out As New List(Of String)
+        For Each job As Action(Of frmGSTNew) In {Sub(f) mdlGSTR.GstR_AdvanceReceiptReportAdjusted(f), Sub(f) mdlGSTR.GstR_AdvanceReceiptReportUnAdjusted(f), Sub(f) mdlGSTR.GstR_AdvanceReceiptReportAll(f),
+                                                  Sub(f) mdlGSTR.GstR_AdvPaymentReportAdjusted(f), Sub(f) mdlGSTR.GstR_AdvPaymentReportUnAdjusted(f), Sub(f) mdlGSTR.GstR_AdvPaymentReportAll(f)}
+            Using frm = RunJob(job)
+                out.Add("=== " & frm.lblGSTR.Text)
+                out.AddRange(GridRows(frm))
+            End Using
+        Next
+        IO.File.WriteAllLines("/tmp/rptfix_adv.txt", out)
+    End Sub
+
+    <Fact>
     Public Sub ElectronicCreditLedger_CreditsItcAndDebitsSetOffPerAccount()
         NewDatabase()
         Using frm = RunJob(Sub(f) mdlGSTR.GstR_ElectronicCreditLedgerOfRegisteredPerson(f))

@@ -581,7 +581,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
     ''' <summary>
     ''' For the OleDb stand-in's Excel provider ("select * from [sheet$]"): the sheet as a table whose
     ''' first row gives the column names (a blank or repeated name becomes F1, F2... by position, as
-    ''' Jet names them); every later row that holds a value is a row, empty cells are DBNull.
+    ''' Jet names them); every later row up to the last one used is a row, empty cells are DBNull.
     ''' </summary>
     Public Module ExcelStandInReader
         Public Function ReadSheetAsTable(path As String, sheetName As String) As DataTable
@@ -602,6 +602,7 @@ Namespace Global.Microsoft.Office.Interop.Excel
                 If name = "" OrElse table.Columns.Contains(name) Then name = "F" & c
                 table.Columns.Add(name, GetType(String))
             Next
+            Dim lastUsed As Integer = 0
             For r As Integer = 2 To sheet.LastRowNum + 1
                 Dim values(lastCol - 1) As Object
                 Dim any As Boolean = False
@@ -614,8 +615,13 @@ Namespace Global.Microsoft.Office.Interop.Excel
                         any = True
                     End If
                 Next
-                If any Then table.Rows.Add(values)
+                table.Rows.Add(values)
+                If any Then lastUsed = table.Rows.Count
             Next
+            ' Empty rows inside the used range stay (Jet returns them as rows of nulls); those after it go.
+            Do While table.Rows.Count > lastUsed
+                table.Rows.RemoveAt(table.Rows.Count - 1)
+            Loop
             Return table
         End Function
     End Module

@@ -62,27 +62,35 @@ Namespace Global.System.Data.OleDb
                         ColumnCache.Remove(c)
                     End SyncLock
                 End If
-                Using cmd As New SqliteCommand(text, c)
-                    If params IsNot Nothing Then
-                        For Each v In params
-                            cmd.Parameters.Add(New SqliteParameter With {.Value = ToDb(v)})
-                        Next
-                    End If
-                    PendingError = Nothing
-                    Try
-                        Using r = cmd.ExecuteReader()
-                            Dim dt = ReadTable(r)
-                            r.Close()
-                            affected = r.RecordsAffected
-                            If PendingError IsNot Nothing Then Throw New OleDbException(PendingError.Message, PendingError)
-                            Return dt
-                        End Using
-                    Catch ex As SqliteException
-                        Throw New OleDbException(ex.Message & " [" & text & "]", ex)
-                    Finally
+                Do
+                    Using cmd As New SqliteCommand(text, c)
+                        If params IsNot Nothing Then
+                            For Each v In params
+                                cmd.Parameters.Add(New SqliteParameter With {.Value = ToDb(v)})
+                            Next
+                        End If
                         PendingError = Nothing
-                    End Try
-                End Using
+                        Try
+                            Using r = cmd.ExecuteReader()
+                                Dim dt = ReadTable(r)
+                                r.Close()
+                                affected = r.RecordsAffected
+                                If PendingError IsNot Nothing AndAlso Environment.GetEnvironmentVariable("DBFIX_TRACE") <> "" Then IO.File.AppendAllText(Environment.GetEnvironmentVariable("DBFIX_TRACE"), "FNERR " & PendingError.Message & vbLf & "SQL " & sql.Replace(vbLf, " ") & vbLf & Environment.StackTrace & vbLf & vbLf) 'DBFIXTRACE
+                                If PendingError IsNot Nothing Then Throw New OleDbException(PendingError.Message, PendingError)
+                                Return dt
+                            End Using
+                        Catch ex As SqliteException
+                            ' Jet reads X.Y, X no table of its query, as column Y of a derived table
+                            Dim again = DerivedColumns(text, ex.Message)
+                            If again Is Nothing AndAlso Environment.GetEnvironmentVariable("DBFIX_TRACE") <> "" Then IO.File.AppendAllText(Environment.GetEnvironmentVariable("DBFIX_TRACE"), "ERR " & ex.Message.Replace(vbLf, " ") & vbLf & "SQL " & sql.Replace(vbLf, " ") & vbLf & "TXT " & text & vbLf & Environment.StackTrace & vbLf & vbLf) 'DBFIXTRACE
+                            If again Is Nothing Then Throw New OleDbException(ex.Message & " [" & text & "]", ex)
+                            If Environment.GetEnvironmentVariable("DBFIX_TRACE") <> "" Then IO.File.AppendAllText(Environment.GetEnvironmentVariable("DBFIX_TRACE"), "REWRITE " & ex.Message.Replace(vbLf, " ") & vbLf) 'DBFIXTRACE
+                            text = again
+                        Finally
+                            PendingError = Nothing
+                        End Try
+                    End Using
+                Loop
             End SyncLock
         End Function
 
@@ -487,6 +495,21 @@ Namespace Global.System.Data.OleDb
                     End If
                 Next
                 If aliases.Count = 0 Then Continue For
+                ' an alias may name aliases of items before or after it: their expressions first
+                For pass = 1 To 4
+                    For Each nm In aliases.Keys.ToList()
+                        Dim body = aliases(nm), nb As New List(Of Tok)
+                        For j = 0 To body.Count - 1
+                            If body(j).Kind = TK.Word AndAlso aliases.ContainsKey(body(j).Text) AndAlso Not String.Equals(body(j).Text, nm, StringComparison.OrdinalIgnoreCase) AndAlso
+                               Not (j + 1 < body.Count AndAlso body(j + 1).Is_("(")) Then
+                                nb.Add(MkO("(")) : nb.AddRange(aliases(body(j).Text)) : nb.Add(MkO(")"))
+                            Else
+                                nb.Add(body(j))
+                            End If
+                        Next
+                        aliases(nm) = nb
+                    Next
+                Next
                 Dim changed = False
                 Dim rebuilt As New List(Of Tok)
                 For k = 0 To items.Count - 1
@@ -504,7 +527,6 @@ Namespace Global.System.Data.OleDb
                             nw.Add(t)
                         End If
                     Next
-                    If own IsNot Nothing AndAlso aliases.ContainsKey(own) AndAlso k > 0 Then aliases(own) = nw.GetRange(0, nw.Count - 2)
                     If k > 0 Then rebuilt.Add(MkO(","))
                     rebuilt.AddRange(nw)
                 Next
@@ -553,6 +575,58 @@ Namespace Global.System.Data.OleDb
                 ColumnCache(c) = h
             End SyncLock
             Return h
+        End Function
+
+        ''' <summary>After SQLite's "no such column: X.Y": each X.Y in a query whose FROM (or an
+        ''' enclosing query's) names no X becomes Y, the column of the derived table, as Jet reads it.
+        ''' Nothing when there is none to change.</summary>
+        Private Function DerivedColumns(text As String, message As String) As String
+            Dim m = Regex.Match(message, "no such column: ([^.\s]+)\.(\S+)")
+            If Not m.Success Then Return Nothing
+            Dim l = Tokenize(text)
+            Dim target = m.Groups(1).Value & "." & m.Groups(2).Value
+            Dim changed = False
+            For p = 0 To l.Count - 1
+                If l(p).Kind <> TK.Word OrElse Not String.Equals(l(p).Text.Replace("[", "").Replace("]", ""), target, StringComparison.OrdinalIgnoreCase) Then Continue For
+                Dim known = False, j = p
+                While j >= 0 AndAlso Not known
+                    ' the SELECT of the query holding position j, then the names its FROM gives
+                    Dim dep = 0, s = -1
+                    For k = j - 1 To 0 Step -1
+                        If l(k).Is_(")") Then dep += 1
+                        If l(k).Is_("(") AndAlso dep > 0 Then dep -= 1
+                        If dep = 0 AndAlso l(k).Is_("select") Then s = k : Exit For
+                    Next
+                    If s < 0 Then Exit While
+                    Dim e = LevelEnd(l, s + 1), inFrom = False
+                    dep = 0
+                    Dim k2 = s + 1
+                    While k2 < e AndAlso Not known
+                        If l(k2).Is_("(") AndAlso inFrom AndAlso k2 + 1 < l.Count AndAlso l(k2 + 1).Is_("select") Then
+                            k2 = Close(l, k2)
+                        ElseIf l(k2).Is_("(") Then
+                            dep += 1
+                        ElseIf l(k2).Is_(")") Then
+                            dep -= 1
+                        ElseIf dep = 0 AndAlso l(k2).Is_("from") Then
+                            inFrom = True
+                        ElseIf dep = 0 AndAlso l(k2).Is_("where", "group", "order", "having") Then
+                            inFrom = False
+                        ElseIf inFrom AndAlso (l(k2).Kind = TK.Word OrElse l(k2).Kind = TK.Brk) AndAlso
+                               String.Equals(l(k2).Text.Replace("[", "").Replace("]", ""), m.Groups(1).Value, StringComparison.OrdinalIgnoreCase) Then
+                            known = True
+                        End If
+                        k2 += 1
+                    End While
+                    j = s - 1
+                End While
+                If Not known Then
+                    l(p) = MkW(l(p).Text.Substring(l(p).Text.IndexOf("."c) + 1))
+                    changed = True
+                End If
+            Next
+            If Not changed Then Return Nothing
+            Return String.Join(" ", l.Select(Function(t) t.Text))
         End Function
 
         ''' <summary>Rewrites Jet SQL where SQLite's syntax differs; Jet functions are user functions.</summary>
@@ -671,6 +745,53 @@ Namespace Global.System.Data.OleDb
                     If e < l.Count AndAlso l(e).Is_("union") Then
                         l.RemoveRange(i, e - i)
                         Continue While
+                    End If
+                End If
+                i += 1
+            End While
+            ' ORDER BY after a UNION names the first branch's columns (Jet); SQLite wants their positions
+            i = 0
+            While i < l.Count
+                If l(i).Is_("order") AndAlso i + 1 < l.Count AndAlso l(i + 1).Is_("by") Then
+                    Dim st = i - 1, dep = 0, compound = False
+                    While st >= 0
+                        If l(st).Is_(")") Then dep += 1
+                        If l(st).Is_("(") Then
+                            If dep = 0 Then Exit While
+                            dep -= 1
+                        End If
+                        If dep = 0 AndAlso l(st).Is_("union") Then compound = True
+                        st -= 1
+                    End While
+                    If compound Then
+                        ' output names of the first branch's select list
+                        Dim names As New List(Of String), cur As New List(Of Tok), j = st + 2
+                        dep = 0
+                        While j < l.Count
+                            If l(j).Is_("(") Then dep += 1
+                            If l(j).Is_(")") Then dep -= 1
+                            If dep = 0 AndAlso (l(j).Is_(",") OrElse l(j).Is_("from")) Then
+                                Dim nm = ""
+                                If cur.Count >= 2 AndAlso cur(cur.Count - 2).Is_("as") Then
+                                    nm = cur(cur.Count - 1).Text
+                                ElseIf cur.Count >= 1 AndAlso (cur(cur.Count - 1).Kind = TK.Word OrElse cur(cur.Count - 1).Kind = TK.Brk) Then
+                                    nm = cur(cur.Count - 1).Text.Substring(cur(cur.Count - 1).Text.LastIndexOf("."c) + 1)
+                                End If
+                                names.Add(nm.Replace("[", "").Replace("]", "").ToLowerInvariant())
+                                cur.Clear()
+                                If l(j).Is_("from") Then Exit While
+                            Else
+                                cur.Add(l(j))
+                            End If
+                            j += 1
+                        End While
+                        Dim e = LevelEnd(l, i)
+                        For k = i + 2 To e - 1
+                            If (l(k).Kind = TK.Word OrElse l(k).Kind = TK.Brk) AndAlso l(k - 1).Is_(",", "by") AndAlso (k + 1 >= e OrElse l(k + 1).Is_(",", "asc", "desc")) Then
+                                Dim p = names.IndexOf(l(k).Text.Replace("[", "").Replace("]", "").ToLowerInvariant())
+                                If p >= 0 Then l(k) = New Tok(TK.Num, CStr(p + 1))
+                            End If
+                        Next
                     End If
                 End If
                 i += 1
