@@ -92,7 +92,7 @@ Partial Module dorlelioMdlGSTReports
         dorlelioOpenConnection(Acpt)
         Dim str As String
         Dim i, j, qcount As Integer
-        Dim dt, dt1 As DataTable
+        Dim dt, dt1, dta, dtd As DataTable
 
         ' DataSource must be cleared first, because a bound DataGridView refuses Rows.Add and
         ' Rows.Clear.
@@ -191,12 +191,12 @@ Partial Module dorlelioMdlGSTReports
                 ' Sums Cramount on the credit side of this same voucher number, for parties whose
                 ' accounttype is 16 or 17, within the period.
                 str = "select sum(Cramount) as qa from VOUCHERdetail where  (mdate between # " & JK_ModCommonForAll.P_Dt1 & "# and # " & JK_ModCommonForAll.P_Dt2 & "#  and (pcode in (select party.pcode from party where (accounttype=16 or accounttype=17)) and mno='" & LTrim(RTrim(NARR)) & "')) AND VOUCHERDETAIL.acctype='Cr'"
-                dt = dorlelioFillTable(str, Acpt)
+                dt1 = dorlelioFillTable(str, Acpt)
                 dg.Rows.Add()
-                If dt.Rows(i).Item("QA") = False Then
-                    dg.Rows(i).Cells(3).Value = dt.Rows(i).Item("qa").ToString
-                    cashamt = cashamt + dt.Rows(i).Item("qa").ToString
-                    Amount1 = Amount1 + dt.Rows(i).Item("qa").ToString
+                If dt1.Rows(0).Item("QA") = False Then
+                    dg.Rows(i).Cells(3).Value = dt1.Rows(0).Item("qa").ToString
+                    cashamt = cashamt + dt1.Rows(0).Item("qa").ToString
+                    Amount1 = Amount1 + dt1.Rows(0).Item("qa").ToString
                 End If
 
             End If
@@ -241,10 +241,10 @@ Partial Module dorlelioMdlGSTReports
                 ' as source (fromno with type 4), in orderby order. For type 7 the linked document
                 ' is in fromno; for type 4 it is in tono.
                 str = "select adjustvalue.* from adjustvalue where ((tono ='" & LTrim(RTrim(NARR)) & "' and type=7) or (fromno ='" & LTrim(RTrim(NARR)) & "' and type=4)) order by orderby"
-                dt = dorlelioFillTable(str, Acpt)
+                dta = dorlelioFillTable(str, Acpt)
                 dg.Rows.Add()
-                For k = 0 To dt.Rows.Count - 1
-                    If dt.Rows(i).Item("Type").ToString = 7 Then
+                For k = 0 To dta.Rows.Count - 1
+                    If dta.Rows(k).Item("Type").ToString = 7 Then
                         ' A comma is added only when the list already has text, so the joined
                         ' lists never start with a comma.
                         If Len(LTrim(RTrim(fromVouch))) > 0 Then
@@ -253,63 +253,63 @@ Partial Module dorlelioMdlGSTReports
                         If Len(LTrim(RTrim(invDate))) > 0 Then
                             invDate = invDate & ","
                         End If
-                        If dt.Rows(i).Item("totype").ToString = "Opening" Then
+                        If dta.Rows(k).Item("totype").ToString = "Opening" Then
                             ' An "O" prefix marks an opening-balance document, looked up in
                             ' openingbalance with type 'Purchase'. A "D" prefix marks a document
                             ' looked up by PURCHASE.SNO. Two links give fromVouch "O12,D45" with
                             ' fAmt "500,1200", in the same order.
-                            fromVouch = fromVouch & "O" & LTrim(RTrim(dt.Rows(i).Item("fromno").ToString))
-                            fno = dt.Rows(i).Item("fromno").ToString
+                            fromVouch = fromVouch & "O" & LTrim(RTrim(dta.Rows(k).Item("fromno").ToString))
+                            fno = dta.Rows(k).Item("fromno").ToString
                             str = "select openingbalance.* from openingbalance where no1='" & LTrim(RTrim(fno)) & "' and type='Purchase'"
-                            dt = dorlelioFillTable(str, Acpt)
+                            dtd = dorlelioFillTable(str, Acpt)
                             dg.Rows.Add()
-                            invDate = invDate & Format(CDate(dt.Rows(i).Item("date")), "")
-                        ElseIf dt.Rows(i).Item("totype").ToString = "" Or dt.Rows(i).Item("totype").ToString Then
-                            fromVouch = fromVouch & "D" & LTrim(RTrim(dt.Rows(i).Item("fromno").ToString))
-                            str = "SELECT * FROM PURCHASE WHERE PURCHASE.SNO='" & dt.Rows(i).Item("fromno").ToString & "'"
-                            dt = dorlelioFillTable(str, Acpt)
+                            invDate = invDate & Format(CDate(dtd.Rows(0).Item("date")), "")
+                        ElseIf dta.Rows(k).Item("totype").ToString = "" Or dta.Rows(k).Item("totype").ToString Then
+                            fromVouch = fromVouch & "D" & LTrim(RTrim(dta.Rows(k).Item("fromno").ToString))
+                            str = "SELECT * FROM PURCHASE WHERE PURCHASE.SNO='" & dta.Rows(k).Item("fromno").ToString & "'"
+                            dtd = dorlelioFillTable(str, Acpt)
                             dg.Rows.Add()
-                            invDate = invDate & Format(CDate(dt.Rows(i).Item("sdate")), "")
+                            invDate = invDate & Format(CDate(dtd.Rows(0).Item("sdate")), "")
 
                         Else
-                            fromVouch = fromVouch & LTrim(RTrim(dt.Rows(i).Item("fromno").ToString))
+                            fromVouch = fromVouch & LTrim(RTrim(dta.Rows(k).Item("fromno").ToString))
                         End If
                         If Len(LTrim(RTrim(fAmt))) > 0 Then
                             fAmt = fAmt & ","
                         End If
-                        fAmt = fAmt & dt.Rows(i).Item("amount").ToString
-                    ElseIf dt.Rows(i).Item("Type").ToString = 4 Then
+                        fAmt = fAmt & dta.Rows(k).Item("amount").ToString
+                    ElseIf dta.Rows(k).Item("Type").ToString = 4 Then
                         If Len(LTrim(RTrim(fromVouch))) > 0 Then
                             fromVouch = fromVouch & ","
                         End If
                         If Len(LTrim(RTrim(invDate))) > 0 Then
                             invDate = invDate & ","
                         End If
-                        If dt.Rows(i).Item("totype").ToString = "opening" Then
-                            fromVouch = fromVouch & "O" & LTrim(RTrim(dt.Rows(i).Item("tono").ToString))
-                            fno = dt.Rows(i).Item("tono").ToString
+                        If dta.Rows(k).Item("totype").ToString = "opening" Then
+                            fromVouch = fromVouch & "O" & LTrim(RTrim(dta.Rows(k).Item("tono").ToString))
+                            fno = dta.Rows(k).Item("tono").ToString
                             str = "select openingbalance.* from openingbalance where no1='" & LTrim(RTrim(fno)) & "' and type='Purchase'"
-                            dt = dorlelioFillTable(str, Acpt)
+                            dtd = dorlelioFillTable(str, Acpt)
                             dg.Rows.Add()
-                            invDate = invDate & Format(CDate(dt.Rows(i).Item("date").ToString), "")
-                        ElseIf dt.Rows(i).Item("totype").ToString = "Purchase" Then
-                            fromVouch = fromVouch & "D" & LTrim(RTrim(dt.Rows(i).Item("tono").ToString))
-                            str = "SELECT * FROM PURCHASE WHERE PURCHASE.SNO ='" & dt.Rows(i).Item("tono").ToString & "'"
-                            dt = dorlelioFillTable(str, Acpt)
+                            invDate = invDate & Format(CDate(dtd.Rows(0).Item("date").ToString), "")
+                        ElseIf dta.Rows(k).Item("totype").ToString = "Purchase" Then
+                            fromVouch = fromVouch & "D" & LTrim(RTrim(dta.Rows(k).Item("tono").ToString))
+                            str = "SELECT * FROM PURCHASE WHERE PURCHASE.SNO ='" & dta.Rows(k).Item("tono").ToString & "'"
+                            dtd = dorlelioFillTable(str, Acpt)
                             dg.Rows.Add()
-                            invDate = invDate & Format(CDate(dt.Rows(i).Item("sdate").ToString), "")
+                            invDate = invDate & Format(CDate(dtd.Rows(0).Item("sdate").ToString), "")
                         Else
-                            fromVouch = fromVouch & LTrim(RTrim(dt.Rows(i).Item("tono").ToString))
+                            fromVouch = fromVouch & LTrim(RTrim(dta.Rows(k).Item("tono").ToString))
                         End If
                         If Len(LTrim(RTrim(fAmt))) > 0 Then
                             fAmt = fAmt & ","
                         End If
-                        fAmt = fAmt & Format(Val(dt.Rows(i).Item("amount").ToString), "")
+                        fAmt = fAmt & Format(Val(dta.Rows(k).Item("amount").ToString), "")
                     End If
                 Next k
-                dg.Rows(i).Cells(7).Value = dt.Rows(i).Item(fromVouch).ToString
-                dg.Rows(i).Cells(8).Value = dt.Rows(i).Item(invDate).ToString
-                dg.Rows(i).Cells(9).Value = dt.Rows(i).Item(fAmt).ToString
+                dg.Rows(i).Cells(7).Value = fromVouch
+                dg.Rows(i).Cells(8).Value = invDate
+                dg.Rows(i).Cells(9).Value = fAmt
 
             End If
 
@@ -320,12 +320,11 @@ Partial Module dorlelioMdlGSTReports
             ' lines of the voucher both count. This result replaces the amount already written in
             ' column 3.
             str = "select sum(Cramount) as qa from VOUCHERdetail where (mdate between # " & JK_ModCommonForAll.P_Dt1 & "# and # " & JK_ModCommonForAll.P_Dt2 & "#  and (pcode in (select party.pcode from party where (accounttype=16 or accounttype=17)) and mno='" & LTrim(RTrim(NARR)) & "'))"
-            dt = dorlelioFillTable(str, Acpt)
+            dt1 = dorlelioFillTable(str, Acpt)
             dg.Rows.Add()
-            dg.Rows(i).Cells(3).Value = dt.Rows(i).Item("qa").ToString
+            dg.Rows(i).Cells(3).Value = dt1.Rows(0).Item("qa").ToString
             dg.Rows(i).Cells(12).Value = IIf(IsDBNull(dt.Rows(i).Item("mrecno").ToString), "", dt.Rows(i).Item("mrecno").ToString)
 
-            i = i + 1
             CNT = CNT + 1
 
         Next i
@@ -343,21 +342,21 @@ Partial Module dorlelioMdlGSTReports
         ' the running sums and then resets them, so each total row covers only the rows since the
         ' previous total. For example, cash rows of 100 and 250 followed by a total row give CASH
         ' AMT 350.
-        For i = 1 To dt.Rows.Count - 1
+        For i = 0 To dg.Rows.Count - 1
             If dg.Rows(i).Cells(4).Value = "Cash" Then
-                dg.Rows(i).Cells(13).Value = dt.Rows(i).Item(3)
-                cashamt = cashamt + dt.Rows(i).Item(3)
+                dg.Rows(i).Cells(13).Value = dg.Rows(i).Cells(3).Value
+                cashamt = cashamt + dg.Rows(i).Cells(3).Value
             ElseIf dg.Rows(i).Cells(4).Value = "Card" Then
-                dg.Rows(i).Cells(15).Value = dt.Rows(i).Item(3)
-                Discount = Discount + dt.Rows(i).Item(3)
+                dg.Rows(i).Cells(15).Value = dg.Rows(i).Cells(3).Value
+                Discount = Discount + dg.Rows(i).Cells(3).Value
             ElseIf dg.Rows(i).Cells(4).Value = "ECS" Then
-                dg.Rows(i).Cells(16).Value = dt.Rows(i).Item(3)
-                echqamt = echqamt + dt.Rows(i).Item(3)
+                dg.Rows(i).Cells(16).Value = dg.Rows(i).Cells(3).Value
+                echqamt = echqamt + dg.Rows(i).Cells(3).Value
             ElseIf dg.Rows(i).Cells(4).Value = "Draft" Then
-                dg.Rows(i).Cells(17).Value = dt.Rows(i).Item(3)
-                dftamt = dftamt + dt.Rows(i).Item(3)
+                dg.Rows(i).Cells(17).Value = dg.Rows(i).Cells(3).Value
+                dftamt = dftamt + dg.Rows(i).Cells(3).Value
 
-            ElseIf Left(dt.Rows(i).Item(1), 6) = "Total-" Then
+            ElseIf Left(dg.Rows(i).Cells(1).Value, 6) = "Total-" Then
                 dg.Rows(i).Cells(13).Value = cashamt.ToString
                 dg.Rows(i).Cells(14).Value = invamt.ToString
                 dg.Rows(i).Cells(15).Value = Discount.ToString

@@ -28,7 +28,7 @@ Partial Module pmsMdlGSTReports
         Dim cols As Integer
         Dim dt As New DataTable
         str = ""
-        Dim rsnet As New DataTable
+        Dim rsnet, rsq, rsa, rsd As New DataTable
         Dim salesmanname As String
         Dim stot, dyat As Double
         Dim cardamount As Double
@@ -124,12 +124,12 @@ Partial Module pmsMdlGSTReports
                 ' type 16 or 17. Replace doubles any single quote so a voucher number containing '
                 ' stays inside the SQL string.
                 str = "select sum(Cramount) as qa from VOUCHERdetail where  (mdate between # " & JK_ModCommonForAll.P_Dt1 & "# and # " & JK_ModCommonForAll.P_Dt2 & "# " & " and (pcode in (select party.pcode from party where (accounttype=16 or accounttype=17)) and mno='" & Replace(LTrim(RTrim(m)), "'", "''") & "')) AND VOUCHERDETAIL.acctype='Cr'"
-                rsnet = mdlCommon.pmsFillTable(str, conn)
+                rsq = mdlCommon.pmsFillTable(str, conn)
                 dg.Rows.Add()
-                If (rsnet.Rows(i)("QA") = False) Then
-                    dg.Rows(i).Cells(3).Value = rsnet.Rows(i)("qa").ToString
-                    stot = stot + rsnet.Rows(i)("qa").ToString
-                    dyat = dyat + rsnet.Rows(i)("qa").ToString
+                If (rsq.Rows(0)("QA") = False) Then
+                    dg.Rows(i).Cells(3).Value = rsq.Rows(0)("qa").ToString
+                    stot = stot + rsq.Rows(0)("qa").ToString
+                    dyat = dyat + rsq.Rows(0)("qa").ToString
                 End If
             End If
             dg.Rows(i).Cells(2).Value = rsnet.Rows(i)("mno").ToString
@@ -163,15 +163,15 @@ Partial Module pmsMdlGSTReports
                 gst = ""
                 ' any adjustment which is done earlier for this invoice from other voucher which is recived later....
                 str = "select adjustvalue.* from adjustvalue where ((tono ='" & Replace(LTrim(RTrim(m)), "'", "''") & "' and type=7) or (fromno ='" & Replace(LTrim(RTrim(m)), "'", "''") & "' and type=4)) order by orderby"
-                rsnet = mdlCommon.pmsFillTable(str, conn)
+                rsa = mdlCommon.pmsFillTable(str, conn)
                 dg.Rows.Add()
                 ' Type 7 rows point at this voucher through tono and name the other document in
                 ' fromno. Type 4 rows point at it through fromno and name it in tono. Numbers,
                 ' dates and amounts build up in three parallel comma lists. For example, an
                 ' opening entry 12 then a purchase 45 give r = "O12,D45".
-                For n = 0 To (rsnet.Rows.Count - 1)
+                For n = 0 To (rsa.Rows.Count - 1)
 
-                    If CDbl(rsnet.Rows(i).Item("Type").ToString) = 7 Then
+                    If CDbl(rsa.Rows(n).Item("Type").ToString) = 7 Then
                         ' A comma is added only when the list already has text, so no list starts
                         ' with a comma.
                         If Len(LTrim(RTrim(r))) > 0 Then
@@ -182,64 +182,64 @@ Partial Module pmsMdlGSTReports
                         End If
                         ' String "=" here is case-sensitive, so type 7 matches "Opening" while
                         ' type 4 matches "opening".
-                        If rsnet.Rows(i).Item("totype").ToString = "Opening" Then     ' 1 Advanced amount pending for this invoice means no more outstanding
-                            r = r & "O" & LTrim(RTrim(rsnet.Rows(i).Item("fromno").ToString))
-                            sno = rsnet.Rows(i).Item("fromno").ToString
+                        If rsa.Rows(n).Item("totype").ToString = "Opening" Then     ' 1 Advanced amount pending for this invoice means no more outstanding
+                            r = r & "O" & LTrim(RTrim(rsa.Rows(n).Item("fromno").ToString))
+                            sno = rsa.Rows(n).Item("fromno").ToString
                             str = "select openingbalance.* from openingbalance where no1='" & Replace(LTrim(RTrim(sno)), "'", "''") & "' and type='Purchase'"
-                            rsnet = mdlCommon.pmsFillTable(str, conn)
+                            rsd = mdlCommon.pmsFillTable(str, conn)
                             dg.Rows.Add()
-                            v = v & Format(CDate(rsnet.Rows(i).Item("date")), "")
-                        ElseIf rsnet.Rows(i).Item("totype").ToString = "" Or (rsnet.Rows(i).Item("totype").ToString) Then
+                            v = v & Format(CDate(rsd.Rows(0).Item("date")), "")
+                        ElseIf rsa.Rows(n).Item("totype").ToString = "" Or (rsa.Rows(n).Item("totype").ToString) Then
 
-                            r = r & "D" & LTrim(RTrim(rsnet.Rows(i).Item("fromno").ToString))
-                            str = "SELECT * FROM PURCHASE WHERE PURCHASE.SNO='" & Replace(rsnet.Rows(i)("fromno").ToString, "'", "''") & "'"
-                            rsnet = mdlCommon.pmsFillTable(str, conn)
+                            r = r & "D" & LTrim(RTrim(rsa.Rows(n).Item("fromno").ToString))
+                            str = "SELECT * FROM PURCHASE WHERE PURCHASE.SNO='" & Replace(rsa.Rows(n)("fromno").ToString, "'", "''") & "'"
+                            rsd = mdlCommon.pmsFillTable(str, conn)
                             dg.Rows.Add()
-                            v = v & Format(CDate(rsnet.Rows(i).Item("sdate")), "")
+                            v = v & Format(CDate(rsd.Rows(0).Item("sdate")), "")
                         Else
-                            r = r & LTrim(RTrim(rsnet.Rows(i).Item("fromno").ToString))
+                            r = r & LTrim(RTrim(rsa.Rows(n).Item("fromno").ToString))
                         End If
                         If Len(LTrim(RTrim(gst))) > 0 Then
                             gst = gst & ","
                         End If
-                        gst = gst & rsnet.Rows(i).Item("amount").ToString
+                        gst = gst & rsa.Rows(n).Item("amount").ToString
 
-                    ElseIf CDbl(rsnet.Rows(i).Item("Type").ToString) = 4 Then
+                    ElseIf CDbl(rsa.Rows(n).Item("Type").ToString) = 4 Then
                         If Len(LTrim(RTrim(r))) > 0 Then
                             r = r & ","
                         End If
                         If Len(LTrim(RTrim(v))) > 0 Then
                             v = v & ","
                         End If
-                        If rsnet.Rows(i).Item("totype").ToString = "opening" Then
-                            r = r & "O" & LTrim(RTrim(rsnet.Rows(i).Item("tono").ToString))
-                            sno = rsnet.Rows(i).Item("tono").ToString
+                        If rsa.Rows(n).Item("totype").ToString = "opening" Then
+                            r = r & "O" & LTrim(RTrim(rsa.Rows(n).Item("tono").ToString))
+                            sno = rsa.Rows(n).Item("tono").ToString
                             str = "select openingbalance.* from openingbalance where no1='" & Replace(LTrim(RTrim(sno)), "'", "''") & "' and type='Purchase'"
-                            rsnet = mdlCommon.pmsFillTable(str, conn)
+                            rsd = mdlCommon.pmsFillTable(str, conn)
                             dg.Rows.Add()
-                            v = v & Format(CDate(rsnet.Rows(i).Item("date").ToString), "")
-                        ElseIf rsnet.Rows(i).Item("totype").ToString = "Purchase" Then
-                            r = r & "D" & LTrim(RTrim(rsnet.Rows(i).Item("tono").ToString))
+                            v = v & Format(CDate(rsd.Rows(0).Item("date").ToString), "")
+                        ElseIf rsa.Rows(n).Item("totype").ToString = "Purchase" Then
+                            r = r & "D" & LTrim(RTrim(rsa.Rows(n).Item("tono").ToString))
 
-                            str = "SELECT * FROM PURCHASE WHERE PURCHASE.SNO ='" & Replace(rsnet.Rows(i)("tono").ToString, "'", "''") & "'"
-                            rsnet = mdlCommon.pmsFillTable(str, conn)
+                            str = "SELECT * FROM PURCHASE WHERE PURCHASE.SNO ='" & Replace(rsa.Rows(n)("tono").ToString, "'", "''") & "'"
+                            rsd = mdlCommon.pmsFillTable(str, conn)
                             dg.Rows.Add()
-                            v = v & Format(CDate(rsnet.Rows(i).Item("sdate").ToString), "")
+                            v = v & Format(CDate(rsd.Rows(0).Item("sdate").ToString), "")
                         Else
-                            r = r & LTrim(RTrim(rsnet.Rows(i).Item("tono").ToString))
+                            r = r & LTrim(RTrim(rsa.Rows(n).Item("tono").ToString))
                         End If
 
                         If Len(LTrim(RTrim(gst))) > 0 Then
                             gst = gst & ","
                         End If
-                        gst = gst & Format(Val(rsnet.Rows(i).Item("amount").ToString), "")
+                        gst = gst & Format(Val(rsa.Rows(n).Item("amount").ToString), "")
                     End If
 
                 Next n
 
-                dg.Rows(i).Cells(7).Value = rsnet.Rows(i)(r).ToString
-                dg.Rows(i).Cells(8).Value = rsnet.Rows(i)(v).ToString
-                dg.Rows(i).Cells(9).Value = rsnet.Rows(i)(gst).ToString
+                dg.Rows(i).Cells(7).Value = r
+                dg.Rows(i).Cells(8).Value = v
+                dg.Rows(i).Cells(9).Value = gst
             End If
             If (Not IsDBNull(rsnet.Rows(i)("Narration").ToString)) Then
                 dg.Rows(i).Cells(10).Value = rsnet.Rows(i)("narration").ToString
@@ -248,14 +248,13 @@ Partial Module pmsMdlGSTReports
             ' Unlike the sum above, this one has no acctype filter. It adds Cramount over every
             ' row of the voucher for account types 16 and 17.
             str = "select sum(Cramount) as qa from VOUCHERdetail where (mdate between # " & JK_ModCommonForAll.P_Dt1 & "# and # " & JK_ModCommonForAll.P_Dt2 & "# " & " and (pcode in (select party.pcode from party where (accounttype=16 or accounttype=17)) and mno='" & Replace(LTrim(RTrim(m)), "'", "''") & "'))"
-            rsnet = mdlCommon.pmsFillTable(str, conn)
+            rsq = mdlCommon.pmsFillTable(str, conn)
             dg.Rows.Add()
-            dg.Rows(i).Cells(3).Value = rsnet.Rows(i)("qa").ToString
+            dg.Rows(i).Cells(3).Value = rsq.Rows(0)("qa").ToString
             ' MRECNO is selected as '' in the main query, so this column stays empty unless a
             ' later table supplies the field.
             dg.Rows(i).Cells(12).Value = IIf(IsDBNull(rsnet.Rows(i)("mrecno").ToString), "", rsnet.Rows(i)("mrecno").ToString)
 
-            i = i + 1
             vamt = vamt + 1
         Next i
 
@@ -269,25 +268,25 @@ Partial Module pmsMdlGSTReports
 
         Dim ifcount As Integer
 
-        ' Starts at 1 to skip the column-number row. Cash, card, ECS and draft amounts go to
+        ' Walks every grid row. Cash, card, ECS and draft amounts go to
         ' columns 13, 15, 16 and 17. Any other non-blank mode, such as "Chq.", goes to column 14
         ' and adds to stot.
-        For ifcount = 1 To (rsnet.Rows.Count - 1)
+        For ifcount = 0 To (dg.Rows.Count - 1)
             If (dg.Rows(ifcount).Cells(4).Value = "Cash") Then
-                dg.Rows(ifcount).Cells(13).Value = rsnet.Rows(ifcount)(3)
-                cashamount = cashamount + rsnet.Rows(ifcount)(3)
+                dg.Rows(ifcount).Cells(13).Value = dg.Rows(ifcount).Cells(3).Value
+                cashamount = cashamount + dg.Rows(ifcount).Cells(3).Value
             ElseIf (dg.Rows(ifcount).Cells(4).Value = "Card") Then
-                dg.Rows(ifcount).Cells(15).Value = rsnet.Rows(ifcount)(3)
-                cardamount = cardamount + rsnet.Rows(ifcount)(3)
+                dg.Rows(ifcount).Cells(15).Value = dg.Rows(ifcount).Cells(3).Value
+                cardamount = cardamount + dg.Rows(ifcount).Cells(3).Value
             ElseIf (dg.Rows(ifcount).Cells(4).Value = "ECS") Then
-                dg.Rows(ifcount).Cells(16).Value = rsnet.Rows(ifcount)(3)
+                dg.Rows(ifcount).Cells(16).Value = dg.Rows(ifcount).Cells(3).Value
                 ' escamount and draftamount are Integer, so each running total is rounded to a
                 ' whole number after every addition. With banker's rounding, 2.5 becomes 2.
-                escamount = escamount + rsnet.Rows(ifcount)(3)
+                escamount = escamount + dg.Rows(ifcount).Cells(3).Value
             ElseIf (dg.Rows(ifcount).Cells(4).Value = "Draft") Then
-                dg.Rows(ifcount).Cells(17).Value = rsnet.Rows(ifcount)(3)
-                draftamount = draftamount + rsnet.Rows(ifcount)(3)
-            ElseIf (Left(rsnet.Rows(ifcount)(1), 6)) = "Total-" Then
+                dg.Rows(ifcount).Cells(17).Value = dg.Rows(ifcount).Cells(3).Value
+                draftamount = draftamount + dg.Rows(ifcount).Cells(3).Value
+            ElseIf (Left(dg.Rows(ifcount).Cells(1).Value, 6)) = "Total-" Then
                 dg.Rows(ifcount).Cells(13).Value = cashamount.ToString
                 dg.Rows(ifcount).Cells(14).Value = stot.ToString
                 dg.Rows(ifcount).Cells(15).Value = cardamount.ToString

@@ -29,7 +29,7 @@ Partial Module pmsMdlGSTReports
         Dim incrP As Integer = 0
         Dim ssalesInvNo, sLrNo As String
         Dim dtSales, dtPurchase, dtExem As Date
-        Dim dtMain1, dtRate As DataTable
+        Dim dtMain1, dtRate, dtq, dta, dtd As DataTable
         Dim Doubletotal As Double = 0
         Dim CtmpTot As Double
         ' The grid must be unbound before Rows.Clear and Columns.Clear. A bound DataGridView
@@ -206,12 +206,12 @@ Partial Module pmsMdlGSTReports
                 ' escapes it inside the SQL literal, and trimming drops stray spaces from the
                 ' voucher number.
                 str = "select sum(Cramount) as qa from VOUCHERdetail where  (mdate between # " & P_Dt1 & "# and # " & P_Dt2 & "#  and (pcode in (select party.pcode from party where (accounttype=16 or accounttype=17)) and mno='" & Replace(LTrim(RTrim(smno)), "'", "''") & "')) AND VOUCHERDETAIL.acctype='Cr'"
-                dtMain1 = pmsFillTable(str, cnAdo)
+                dtq = pmsFillTable(str, cnAdo)
                 dg.Rows.Add()
-                If dtMain1.Rows(j)("QA") = False Then
-                    dg.Rows(j).Cells(3).Value = dtMain1.Rows(j)("qa").ToString
-                    sptotal = sptotal + dtMain1.Rows(j)("qa").ToString
-                    sstot = sstot + dtMain1.Rows(j)("qa").ToString
+                If dtq.Rows(0)("QA") = False Then
+                    dg.Rows(j).Cells(3).Value = dtq.Rows(0)("qa").ToString
+                    sptotal = sptotal + dtq.Rows(0)("qa").ToString
+                    sstot = sstot + dtq.Rows(0)("qa").ToString
                 End If
             End If
             dg.Rows(j).Cells(2).Value = dtMain1.Rows(j)("mno").ToString
@@ -246,11 +246,11 @@ Partial Module pmsMdlGSTReports
                 ' as type 4 with it in fromno. Sorting by orderby keeps the listed invoices in the
                 ' order they were adjusted.
                 str = "select adjustvalue.* from adjustvalue where ((tono ='" & Replace(LTrim(RTrim(smno)), "'", "''") & "' and type=7) or (fromno ='" & Replace(LTrim(RTrim(smno)), "'", "''") & "' and type=4)) order by orderby"
-                dtMain1 = pmsFillTable(str, cnAdo)
+                dta = pmsFillTable(str, cnAdo)
                 dg.Rows.Add()
 
-                For j1 = 0 To dtMain1.Rows.Count - 1
-                    If dtMain1.Rows(j)("Type").ToString = 7 Then
+                For j1 = 0 To dta.Rows.Count - 1
+                    If dta.Rows(j1)("Type").ToString = 7 Then
 
                         ' A separator is added only once the list already holds text, so there is
                         ' never a leading comma. For example, two entries give "D12,O5".
@@ -260,23 +260,23 @@ Partial Module pmsMdlGSTReports
                         If Len(LTrim(RTrim(sfdt))) > 0 Then
                             sfdt = sfdt + ","
                         End If
-                        If dtMain1.Rows(j)("totype").ToString = "Opening" Then
+                        If dta.Rows(j1)("totype").ToString = "Opening" Then
                             ' The prefix O marks an opening-balance entry and D marks a purchase
                             ' document. Entries of any other type get no prefix.
-                            m1 = m1 + "O" + LTrim(RTrim(dtMain1.Rows(j)("fromno").ToString))
-                            sfrom = dtMain1.Rows(j)("fromno").ToString
+                            m1 = m1 + "O" + LTrim(RTrim(dta.Rows(j1)("fromno").ToString))
+                            sfrom = dta.Rows(j1)("fromno").ToString
                             str = "select openingbalance.* from openingbalance where no1='" + Replace(LTrim(RTrim(sfrom)), "'", "''") + "' and type='Purchase'"
-                            dtMain1 = pmsFillTable(str, cnAdo)
+                            dtd = pmsFillTable(str, cnAdo)
                             dg.Rows.Add()
-                            sfdt = sfdt + Format(CDate(dtMain1.Rows(j)("date")), "")
-                        ElseIf dtMain1.Rows(j)("totype").ToString = "" Or dtMain1.Rows(j)("totype").ToString Then
-                            m1 = m1 + "D" + LTrim(RTrim(dtMain1.Rows(j)("fromno").ToString))
-                            str = "SELECT * FROM PURCHASE WHERE PURCHASE.SNO='" & Replace(dtMain1.Rows(j)("fromno").ToString, "'", "''") & "'"
-                            dtMain1 = pmsFillTable(str, cnAdo)
+                            sfdt = sfdt + Format(CDate(dtd.Rows(0)("date")), "")
+                        ElseIf dta.Rows(j1)("totype").ToString = "" Or dta.Rows(j1)("totype").ToString Then
+                            m1 = m1 + "D" + LTrim(RTrim(dta.Rows(j1)("fromno").ToString))
+                            str = "SELECT * FROM PURCHASE WHERE PURCHASE.SNO='" & Replace(dta.Rows(j1)("fromno").ToString, "'", "''") & "'"
+                            dtd = pmsFillTable(str, cnAdo)
                             dg.Rows.Add()
-                            sfdt = sfdt + Format(CDate(dtMain1.Rows(j)("sdate")), "")
+                            sfdt = sfdt + Format(CDate(dtd.Rows(0)("sdate")), "")
                         Else
-                            m1 = m1 + LTrim(RTrim(dtMain1.Rows(j)("fromno").ToString))
+                            m1 = m1 + LTrim(RTrim(dta.Rows(j1)("fromno").ToString))
                         End If
 
 
@@ -285,8 +285,8 @@ Partial Module pmsMdlGSTReports
                         If Len(LTrim(RTrim(m2))) > 0 Then
                             m2 = m2 + ","
                         End If
-                        m2 = m2 + dtMain1.Rows(j)("amount").ToString
-                    ElseIf dtMain1.Rows(j)("Type").ToString = 4 Then
+                        m2 = m2 + dta.Rows(j1)("amount").ToString
+                    ElseIf dta.Rows(j1)("Type").ToString = 4 Then
 
                         If Len(LTrim(RTrim(m1))) > 0 Then
                             m1 = m1 + ","
@@ -294,36 +294,36 @@ Partial Module pmsMdlGSTReports
                         If Len(LTrim(RTrim(sfdt))) > 0 Then
                             sfdt = sfdt + ","
                         End If
-                        If dtMain1.Rows(j)("totype").ToString = "opening" Then
-                            m1 = m1 + "O" + LTrim(RTrim(dtMain1.Rows(j)("tono").ToString))
-                            sfrom = dtMain1.Rows(j)("tono").ToString
+                        If dta.Rows(j1)("totype").ToString = "opening" Then
+                            m1 = m1 + "O" + LTrim(RTrim(dta.Rows(j1)("tono").ToString))
+                            sfrom = dta.Rows(j1)("tono").ToString
                             str = "select openingbalance.* from openingbalance where no1='" + Replace(LTrim(RTrim(sfrom)), "'", "''") + "' and type='Purchase'"
-                            dtMain1 = pmsFillTable(str, cnAdo)
+                            dtd = pmsFillTable(str, cnAdo)
                             dg.Rows.Add()
-                            sfdt = sfdt + Format(CDate(dtMain1.Rows(j)("date").ToString), "")
-                        ElseIf dtMain1.Rows(j)("totype").ToString = "Purchase" Then
-                            m1 = m1 + "D" + LTrim(RTrim(dtMain1.Rows(j)("tono").ToString))
-                            str = "SELECT * FROM PURCHASE WHERE PURCHASE.SNO ='" & Replace(dtMain1.Rows(j)("tono").ToString, "'", "''") & "'"
-                            dtMain1 = pmsFillTable(str, cnAdo)
+                            sfdt = sfdt + Format(CDate(dtd.Rows(0)("date").ToString), "")
+                        ElseIf dta.Rows(j1)("totype").ToString = "Purchase" Then
+                            m1 = m1 + "D" + LTrim(RTrim(dta.Rows(j1)("tono").ToString))
+                            str = "SELECT * FROM PURCHASE WHERE PURCHASE.SNO ='" & Replace(dta.Rows(j1)("tono").ToString, "'", "''") & "'"
+                            dtd = pmsFillTable(str, cnAdo)
                             dg.Rows.Add()
-                            sfdt = sfdt + Format(CDate(dtMain1.Rows(j)("sdate").ToString), "")
+                            sfdt = sfdt + Format(CDate(dtd.Rows(0)("sdate").ToString), "")
                         Else
-                            m1 = m1 + LTrim(RTrim(dtMain1.Rows(j)("tono").ToString))
+                            m1 = m1 + LTrim(RTrim(dta.Rows(j1)("tono").ToString))
                         End If
 
 
                         If Len(LTrim(RTrim(m2))) > 0 Then
                             m2 = m2 + ","
                         End If
-                        m2 = m2 & Format(Val(dtMain1.Rows(j)("amount").ToString), "")
+                        m2 = m2 & Format(Val(dta.Rows(j1)("amount").ToString), "")
                     End If
 
                 Next
 
-                dg.Rows(j).Cells(7).Value = dtMain1.Rows(j)(m1).ToString
-                dg.Rows(j).Cells(8).Value = dtMain1.Rows(j)(sfdt).ToString
+                dg.Rows(j).Cells(7).Value = m1
+                dg.Rows(j).Cells(8).Value = sfdt
 
-                dg.Rows(j).Cells(9).Value = dtMain1.Rows(j)(m2).ToString
+                dg.Rows(j).Cells(9).Value = m2
 
             End If
             If Not IsDBNull(dtMain1.Rows(j)("Narration").ToString) Then
@@ -331,12 +331,11 @@ Partial Module pmsMdlGSTReports
             End If
 
             str = "select sum(Cramount) as qa from VOUCHERdetail where (mdate between # " & P_Dt1 & "# and # " & P_Dt2 & "#  and (pcode in (select party.pcode from party where (accounttype=16 or accounttype=17)) and mno='" & Replace(LTrim(RTrim(smno)), "'", "''") & "'))"
-            dtMain1 = pmsFillTable(str, cnAdo)
+            dtq = pmsFillTable(str, cnAdo)
             dg.Rows.Add()
-            dg.Rows(j).Cells(3).Value = dtMain1.Rows(j)("qa").ToString
+            dg.Rows(j).Cells(3).Value = dtq.Rows(0)("qa").ToString
             dg.Rows(j).Cells(12).Value = IIf(IsDBNull(dtMain1.Rows(j)("mrecno").ToString), "", dtMain1.Rows(j)("mrecno").ToString)
 
-            j = j + 1
             scount = scount + 1
 
 
@@ -356,24 +355,24 @@ Partial Module pmsMdlGSTReports
         ' running totals. A row whose particulars start with "Total-" receives the totals so far,
         ' and then they reset, so each block gets its own subtotal. For example, Cash 100 and Card
         ' 50 above a Total- row put 100 in CASH AMT and 50 in CARD AMT on that row.
-        For j1 = 1 To dtMain1.Rows.Count - 1
+        For j1 = 0 To dg.Rows.Count - 1
             If dg.Rows(j1).Cells(4).Value = "Cash" Then
-                dg.Rows(j1).Cells(13).Value = dtMain1.Rows(j1).Item(3)
-                TotcashAmount = TotcashAmount + dtMain1.Rows(j1).Item(3)
+                dg.Rows(j1).Cells(13).Value = dg.Rows(j1).Cells(3).Value
+                TotcashAmount = TotcashAmount + dg.Rows(j1).Cells(3).Value
 
             ElseIf dg.Rows(j1).Cells(4).Value = "Card" Then
-                dg.Rows(j1).Cells(15).Value = dtMain1.Rows(j1).Item(3)
-                TotcardAmount = TotcardAmount + dtMain1.Rows(j1).Item(3)
+                dg.Rows(j1).Cells(15).Value = dg.Rows(j1).Cells(3).Value
+                TotcardAmount = TotcardAmount + dg.Rows(j1).Cells(3).Value
 
             ElseIf dg.Rows(j1).Cells(4).Value = "ECS" Then
-                dg.Rows(j1).Cells(16).Value = dtMain1.Rows(j1).Item(3)
-                k = k + dtMain1.Rows(j1).Item(3)
+                dg.Rows(j1).Cells(16).Value = dg.Rows(j1).Cells(3).Value
+                k = k + dg.Rows(j1).Cells(3).Value
 
             ElseIf dg.Rows(j1).Cells(4).Value = "Draft" Then
-                dg.Rows(j1).Cells(17).Value = dtMain1.Rows(j1).Item(3)
-                k1 = k1 + dtMain1.Rows(j1).Item(3)
+                dg.Rows(j1).Cells(17).Value = dg.Rows(j1).Cells(3).Value
+                k1 = k1 + dg.Rows(j1).Cells(3).Value
 
-            ElseIf Microsoft.VisualBasic.Left(dtMain1.Rows(j1).Item(1), 6) = "Total-" Then
+            ElseIf Microsoft.VisualBasic.Left(dg.Rows(j1).Cells(1).Value, 6) = "Total-" Then
                 dg.Rows(j1).Cells(13).Value = TotcashAmount.ToString
                 dg.Rows(j1).Cells(14).Value = ChqAmount.ToString
                 dg.Rows(j1).Cells(15).Value = TotcardAmount.ToString

@@ -18,7 +18,7 @@ Partial Module pmsMdlGSTReports
 
         Dim strSql As String
         Dim i As Integer
-        Dim dRow1 As DataTable
+        Dim dRow1, dRq, dRa, dRd As DataTable
         Dim t1, t2 As Double
 
         strSql = ""
@@ -106,12 +106,12 @@ Partial Module pmsMdlGSTReports
                 ' posted to parties of account type 16 or 17 within the period. For example, lines
                 ' of 500 and 1500 give 2000.
                 strSql = "select sum(dramount) as qa from moneydetail where  (mdate between # " & P_Dt1 & "# and # " & P_Dt2 & "#  and (pcode in (select party.pcode from party where (accounttype=16 or accounttype=17)) and mno='" & LTrim(RTrim(mn)) & "'))"
-                dRow1 = pmsFillTable(strSql, cn1)
+                dRq = pmsFillTable(strSql, cn1)
                 dg.Rows.Add()
-                If dRow1.Rows(ro).Item("QA") = False Then
-                    dg.Rows(ro).Cells(3).Value = dRow1.Rows(ro).Item("qa").ToString
-                    t1 = t1 + dRow1.Rows(ro).Item("qa").ToString
-                    stot = stot + dRow1.Rows(ro).Item("qa").ToString
+                If dRq.Rows(0).Item("QA") = False Then
+                    dg.Rows(ro).Cells(3).Value = dRq.Rows(0).Item("qa").ToString
+                    t1 = t1 + dRq.Rows(0).Item("qa").ToString
+                    stot = stot + dRq.Rows(0).Item("qa").ToString
                 End If
             End If
             ' CInt drops leading zeros, so receipt "007" shows as "MRT-7".
@@ -150,45 +150,45 @@ Partial Module pmsMdlGSTReports
                 ' adjustment order.
                 strSql = "select adjustvalue.* from adjustvalue where ((tono ='" & LTrim(RTrim(mn)) & "' and type=11) or (fromno ='" & LTrim(RTrim(mn)) & "' and type=15)) order by orderby"
 
-                dRow1 = pmsFillTable(strSql, cn1)
+                dRa = pmsFillTable(strSql, cn1)
                 dg.Rows.Add()
                 ' aa, ab and ac are parallel comma-separated lists of reference, amount and date.
                 ' A comma is added only when the list is already non-empty, so no list starts with
                 ' one. For example, aa "O12,D45" pairs with ab "1000,2500". Rows whose type is
                 ' neither 11 nor 4 add nothing.
-                For j1 = 0 To dRow1.Rows.Count - 1
-                    If CDbl(dRow1.Rows(ro).Item("Type").ToString) = 11 Then
+                For j1 = 0 To dRa.Rows.Count - 1
+                    If CDbl(dRa.Rows(j1).Item("Type").ToString) = 11 Then
                         If Len(LTrim(RTrim(aa))) > 0 Then
                             aa = aa & ","
                         End If
                         If Len(LTrim(RTrim(ac))) > 0 Then
                             ac = ac & ","
                         End If
-                        If dRow1.Rows(ro).Item("totype").ToString = "Opening" Then
+                        If dRa.Rows(j1).Item("totype").ToString = "Opening" Then
                             ' The prefix "O" marks an opening-balance reference and "D" marks a
                             ' sale invoice. Any other totype is listed without a prefix.
-                            aa = aa & "O" & LTrim(RTrim(dRow1.Rows(ro).Item("fromno").ToString))
-                            smbal = dRow1.Rows(ro).Item("fromno").ToString
+                            aa = aa & "O" & LTrim(RTrim(dRa.Rows(j1).Item("fromno").ToString))
+                            smbal = dRa.Rows(j1).Item("fromno").ToString
                             strSql = "select openingbalance.* from openingbalance where no1='" & LTrim(RTrim(smbal)) & "' and type='Distribution'"
-                            dRow1 = pmsFillTable(strSql, cn1)
+                            dRd = pmsFillTable(strSql, cn1)
                             dg.Rows.Add()
-                            ac = ac & Format(CDate(dRow1.Rows(ro).Item("date")), "")
-                        ElseIf dRow1.Rows(ro).Item("totype").ToString = "" Or CBool(dRow1.Rows(ro).Item("totype").ToString) Then
-                            aa = aa & "D" & LTrim(RTrim(dRow1.Rows(ro).Item("fromno").ToString))
-                            strSql = "SELECT * FROM SALE WHERE SALE.INVNO='" & dRow1.Rows(ro).Item("fromno").ToString & "'"
-                            dRow1 = pmsFillTable(strSql, cn1)
+                            ac = ac & Format(CDate(dRd.Rows(0).Item("date")), "")
+                        ElseIf dRa.Rows(j1).Item("totype").ToString = "" Or CBool(dRa.Rows(j1).Item("totype").ToString) Then
+                            aa = aa & "D" & LTrim(RTrim(dRa.Rows(j1).Item("fromno").ToString))
+                            strSql = "SELECT * FROM SALE WHERE SALE.INVNO='" & dRa.Rows(j1).Item("fromno").ToString & "'"
+                            dRd = pmsFillTable(strSql, cn1)
                             dg.Rows.Add()
-                            ac = ac & Format(CDate(dRow1.Rows(ro).Item("sdate")), "")
+                            ac = ac & Format(CDate(dRd.Rows(0).Item("invdate")), "")
                         Else
 
-                            aa = aa & LTrim(RTrim(dRow1.Rows(ro).Item("fromno").ToString))
+                            aa = aa & LTrim(RTrim(dRa.Rows(j1).Item("fromno").ToString))
                         End If
                         If Len(LTrim(RTrim(ab))) > 0 Then
                             ab = ab & ","
                         End If
 
-                        ab = ab & dRow1.Rows(ro).Item("amount").ToString
-                    ElseIf CDbl(dRow1.Rows(ro).Item("Type").ToString) = 4 Then
+                        ab = ab & dRa.Rows(j1).Item("amount").ToString
+                    ElseIf CDbl(dRa.Rows(j1).Item("Type").ToString) = 4 Then
                         If Len(LTrim(RTrim(aa))) > 0 Then
                             aa = aa & ","
                         End If
@@ -196,36 +196,36 @@ Partial Module pmsMdlGSTReports
                             ac = ac & ","
                         End If
 
-                        If dRow1.Rows(ro).Item("totype").ToString = "opening" Then
-                            aa = aa & "O" & LTrim(RTrim(dRow1.Rows(ro).Item("tono").ToString))
-                            smbal = dRow1.Rows(ro).Item("tono").ToString
+                        If dRa.Rows(j1).Item("totype").ToString = "opening" Then
+                            aa = aa & "O" & LTrim(RTrim(dRa.Rows(j1).Item("tono").ToString))
+                            smbal = dRa.Rows(j1).Item("tono").ToString
                             strSql = "select openingbalance.* from openingbalance where no1='" & LTrim(RTrim(smbal)) & "' and type='Distribution'"
 
-                            dRow1 = pmsFillTable(strSql, cn1)
+                            dRd = pmsFillTable(strSql, cn1)
                             dg.Rows.Add()
-                            ac = ac & Format(CDate(dRow1.Rows(ro).Item("date").ToString), "")
-                        ElseIf dRow1.Rows(ro).Item("totype").ToString = "Distribution" Then
-                            aa = aa & "D" & LTrim(RTrim(dRow1.Rows(ro).Item("tono").ToString))
-                            strSql = "SELECT * FROM SALE WHERE SALE.INVNO ='" & dRow1.Rows(ro).Item("tono").ToString & "'"
-                            dRow1 = pmsFillTable(strSql, cn1)
+                            ac = ac & Format(CDate(dRd.Rows(0).Item("date").ToString), "")
+                        ElseIf dRa.Rows(j1).Item("totype").ToString = "Distribution" Then
+                            aa = aa & "D" & LTrim(RTrim(dRa.Rows(j1).Item("tono").ToString))
+                            strSql = "SELECT * FROM SALE WHERE SALE.INVNO ='" & dRa.Rows(j1).Item("tono").ToString & "'"
+                            dRd = pmsFillTable(strSql, cn1)
                             dg.Rows.Add()
-                            ac = ac & Format(CDate(dRow1.Rows(ro).Item("invdate").ToString), "")
+                            ac = ac & Format(CDate(dRd.Rows(0).Item("invdate").ToString), "")
                         Else
 
-                            aa = aa & LTrim(RTrim(dRow1.Rows(ro).Item("tono").ToString))
+                            aa = aa & LTrim(RTrim(dRa.Rows(j1).Item("tono").ToString))
                         End If
                         If Len(LTrim(RTrim(ab))) > 0 Then
                             ab = ab & ","
                         End If
 
-                        ab = ab & Format(Val(dRow1.Rows(ro).Item("amount").ToString), "")
+                        ab = ab & Format(Val(dRa.Rows(j1).Item("amount").ToString), "")
                     End If
                 Next
 
 
-                dg.Rows(ro).Cells(7).Value = dRow1.Rows(ro)(aa).ToString
-                dg.Rows(ro).Cells(8).Value = dRow1.Rows(ro)(ac).ToString
-                dg.Rows(ro).Cells(9).Value = dRow1.Rows(ro)(ab).ToString
+                dg.Rows(ro).Cells(7).Value = aa
+                dg.Rows(ro).Cells(8).Value = ac
+                dg.Rows(ro).Cells(9).Value = ab
 
             End If
             If Not IsDBNull(dRow1.Rows(ro)("Narration").ToString) Then
@@ -233,11 +233,10 @@ Partial Module pmsMdlGSTReports
             End If
 
             strSql = "select sum(dramount) as qa from moneydetail where  (mdate between # " & P_Dt1 & "# and # " & P_Dt2 & "#  and (pcode in (select party.pcode from party where (accounttype=16 or accounttype=17)) and mno='" & LTrim(RTrim(mn)) & "'))"
-            dRow1 = pmsFillTable(strSql, cn1)
+            dRq = pmsFillTable(strSql, cn1)
             dg.Rows.Add()
-            dg.Rows(ro).Cells(3).Value = dRow1.Rows(ro).Item("qa").ToString
+            dg.Rows(ro).Cells(3).Value = dRq.Rows(0).Item("qa").ToString
             dg.Rows(ro).Cells(12).Value = IIf(IsDBNull(dRow1.Rows(ro).Item("mrecno").ToString), "", dRow1.Rows(ro).Item("mrecno").ToString)
-            ro = ro + 1
             tco = tco + 1
         Next
         ' Second pass. Each row's AMT is copied into the column for its pay mode and added to that
@@ -248,21 +247,20 @@ Partial Module pmsMdlGSTReports
         t2 = 0
         esctot = 0
         drb = 0
-        ' The count starts at 1, so row 0 never takes part in the per-mode totals.
-        For j1 = 1 To dRow1.Rows.Count - 1
+        For j1 = 0 To dg.Rows.Count - 1
             If dg.Rows(j1).Cells(4).Value = "Cash" Then
-                dg.Rows(j1).Cells(13).Value = dRow1.Rows(j1).Item(3)
-                t1 = t1 + dRow1.Rows(j1).Item(3)
+                dg.Rows(j1).Cells(13).Value = dg.Rows(j1).Cells(3).Value
+                t1 = t1 + dg.Rows(j1).Cells(3).Value
             ElseIf dg.Rows(j1).Cells(4).Value = "Card" Then
-                dg.Rows(j1).Cells(15).Value = dRow1.Rows(j1).Item(3)
-                cardb = cardb + dRow1.Rows(j1).Item(3)
+                dg.Rows(j1).Cells(15).Value = dg.Rows(j1).Cells(3).Value
+                cardb = cardb + dg.Rows(j1).Cells(3).Value
             ElseIf dg.Rows(j1).Cells(4).Value = "ECS" Then
-                dg.Rows(j1).Cells(16).Value = dRow1.Rows(j1).Item(3)
-                esctot = esctot + dRow1.Rows(j1).Item(3)
+                dg.Rows(j1).Cells(16).Value = dg.Rows(j1).Cells(3).Value
+                esctot = esctot + dg.Rows(j1).Cells(3).Value
             ElseIf dg.Rows(j1).Cells(4).Value = "Draft" Then
-                dg.Rows(j1).Cells(17).Value = dRow1.Rows(j1).Item(3)
-                drb = drb + dRow1.Rows(j1).Item(3)
-            ElseIf Left(dRow1.Rows(j1).Item(1), 6) = "Total-" Then
+                dg.Rows(j1).Cells(17).Value = dg.Rows(j1).Cells(3).Value
+                drb = drb + dg.Rows(j1).Cells(3).Value
+            ElseIf Left(dg.Rows(j1).Cells(1).Value, 6) = "Total-" Then
                 dg.Rows(j1).Cells(13).Value = t1.ToString
                 dg.Rows(j1).Cells(14).Value = t2.ToString
                 dg.Rows(j1).Cells(15).Value = cardb.ToString

@@ -27,7 +27,7 @@ Partial Module pmsMdlGSTReports
         Dim colcount As Integer
         Dim dt As New DataTable
         qrystr = ""
-        Dim dt1 As DataTable = New DataTable
+        Dim dt1 As DataTable = New DataTable, dtq, dta, dtd As DataTable
         Dim PayCashAmt As Double
         Dim PayChqamt As Double
         Dim PayCardAmt As Double
@@ -117,13 +117,13 @@ Partial Module pmsMdlGSTReports
                 ' Sums dramount for the same receipt number within the period, counting only
                 ' parties with ACCOUNTTYPE 16 or 17.
                 qrystr = "select sum(dramount) as qa from moneydetail where  (mdate between # " & P_Dt1 & "# and # " & P_Dt2 & "#  and (pcode in (select party.pcode from party where (accounttype=16 or accounttype=17)) and mno='" & LTrim(RTrim(acctype)) & "'))"
-                dt1 = pmsFillTable(qrystr, cn)
+                dtq = pmsFillTable(qrystr, cn)
                 dg.Rows.Add()
 
-                If dt1.Rows(i)("QA") = False Then
-                    dg.Rows(i).Cells(3).Value = dt1.Rows(i)("qa").ToString
-                    PayCashAmt += dt1.Rows(i)("qa").ToString
-                    totalsaler += dt1.Rows(i)("qa").ToString
+                If dtq.Rows(0)("QA") = False Then
+                    dg.Rows(i).Cells(3).Value = dtq.Rows(0)("qa").ToString
+                    PayCashAmt += dtq.Rows(0)("qa").ToString
+                    totalsaler += dtq.Rows(0)("qa").ToString
                 End If
             End If
 
@@ -161,11 +161,11 @@ Partial Module pmsMdlGSTReports
                 ' order.
                 qrystr = "select adjustvalue.* from adjustvalue where ((tono ='" & LTrim(RTrim(acctype)) & "' and type=11) or " & _
                          "(fromno ='" & LTrim(RTrim(acctype)) & "' and type=15)) order by orderby"
-                dt1 = pmsFillTable(qrystr, cn)
+                dta = pmsFillTable(qrystr, cn)
                 dg.Rows.Add()
                 Dim itm As Integer
-                For itm = 0 To dt1.Rows.Count - 1
-                    If dt1.Rows(i)("Type").ToString = 11 Then
+                For itm = 0 To dta.Rows.Count - 1
+                    If dta.Rows(itm)("Type").ToString = 11 Then
                         ' The three lists are built as parallel comma-joined strings. Two sale
                         ' invoices give "D101,D102" in AGT INV with dates and amounts in the same
                         ' positions, and opening-balance entries take the "O" prefix instead of
@@ -176,70 +176,70 @@ Partial Module pmsMdlGSTReports
                         If Len(LTrim(RTrim(strName))) > 0 Then
                             strName = strName & ","
                         End If
-                        If dt1.Rows(i)("totype").ToString = "Opening" Then
-                            straginv = straginv & "O" & LTrim(RTrim(dt1.Rows(i)("fromno").ToString))
+                        If dta.Rows(itm)("totype").ToString = "Opening" Then
+                            straginv = straginv & "O" & LTrim(RTrim(dta.Rows(itm)("fromno").ToString))
 
 
-                            aname = dt1.Rows(i)("fromno").ToString
+                            aname = dta.Rows(itm)("fromno").ToString
                             qrystr = "select openingbalance.* from openingbalance where no1='" & LTrim(RTrim(aname)) & "' and type='Distribution'"
-                            dt1 = pmsFillTable(qrystr, cn)
+                            dtd = pmsFillTable(qrystr, cn)
                             dg.Rows.Add()
 
-                            strName = strName & Format(CDate(dt1.Rows(i)("date")), "")
+                            strName = strName & Format(CDate(dtd.Rows(0)("date")), "")
 
-                        ElseIf dt1.Rows(i)("totype").ToString = "" Or dt1.Rows(i)("totype").ToString Then
-                            straginv = straginv & "D" & LTrim(RTrim(dt1.Rows(i)("fromno").ToString))
+                        ElseIf dta.Rows(itm)("totype").ToString = "" Or dta.Rows(itm)("totype").ToString Then
+                            straginv = straginv & "D" & LTrim(RTrim(dta.Rows(itm)("fromno").ToString))
 
-                            qrystr = "SELECT * FROM SALE WHERE SALE.INVNO='" & dt1.Rows(i)("fromno").ToString & "'"
+                            qrystr = "SELECT * FROM SALE WHERE SALE.INVNO='" & dta.Rows(itm)("fromno").ToString & "'"
 
-                            dt1 = pmsFillTable(qrystr, cn)
+                            dtd = pmsFillTable(qrystr, cn)
                             dg.Rows.Add()
-                            strName = strName & Format(CDate(dt1.Rows(i)("sdate")), "")
+                            strName = strName & Format(CDate(dtd.Rows(0)("invdate")), "")
 
                         Else
-                            straginv = straginv & LTrim(RTrim(dt1.Rows(i)("fromno").ToString))
+                            straginv = straginv & LTrim(RTrim(dta.Rows(itm)("fromno").ToString))
                         End If
                         If Len(LTrim(RTrim(strtype))) > 0 Then
                             strtype = strtype & ","
                         End If
-                        strtype = strtype & dt1.Rows(i)("amount").ToString
+                        strtype = strtype & dta.Rows(itm)("amount").ToString
 
-                    ElseIf dt1.Rows(i)("Type").ToString = 4 Then
+                    ElseIf dta.Rows(itm)("Type").ToString = 4 Then
                         If Len(LTrim(RTrim(straginv))) > 0 Then
                             straginv = straginv & ","
                         End If
                         If Len(LTrim(RTrim(strName))) > 0 Then
                             strName = strName & ","
                         End If
-                        If dt1.Rows(i)("totype").ToString = "opening" Then
-                            straginv = straginv & "O" & LTrim(RTrim(dt1.Rows(i)("tono").ToString))
-                            aname = dt1.Rows(i)("tono").ToString
+                        If dta.Rows(itm)("totype").ToString = "opening" Then
+                            straginv = straginv & "O" & LTrim(RTrim(dta.Rows(itm)("tono").ToString))
+                            aname = dta.Rows(itm)("tono").ToString
                             qrystr = "select openingbalance.* from openingbalance where no1='" & LTrim(RTrim(aname)) & "' and type='Distribution'"
 
-                            dt1 = pmsFillTable(qrystr, cn)
+                            dtd = pmsFillTable(qrystr, cn)
                             dg.Rows.Add()
-                            strName = strName & Format(CDate(dt1.Rows(i)("date").ToString), "")
+                            strName = strName & Format(CDate(dtd.Rows(0)("date").ToString), "")
 
-                        ElseIf dt1.Rows(i)("totype").ToString = "Distribution" Then
-                            straginv = straginv & "D" & LTrim(RTrim(dt1.Rows(i)("tono").ToString))
+                        ElseIf dta.Rows(itm)("totype").ToString = "Distribution" Then
+                            straginv = straginv & "D" & LTrim(RTrim(dta.Rows(itm)("tono").ToString))
 
-                            qrystr = "SELECT * FROM SALE WHERE SALE.INVNO ='" & dt1.Rows(i)("tono").ToString & "'"
+                            qrystr = "SELECT * FROM SALE WHERE SALE.INVNO ='" & dta.Rows(itm)("tono").ToString & "'"
 
-                            dt1 = pmsFillTable(qrystr, cn)
+                            dtd = pmsFillTable(qrystr, cn)
                             dg.Rows.Add()
-                            strName = strName & Format(CDate(dt1.Rows(i)("invdate").ToString), "")
+                            strName = strName & Format(CDate(dtd.Rows(0)("invdate").ToString), "")
                         Else
-                            straginv = straginv & LTrim(RTrim(dt1.Rows(i)("tono").ToString))
+                            straginv = straginv & LTrim(RTrim(dta.Rows(itm)("tono").ToString))
                         End If
                         If Len(LTrim(RTrim(strtype))) > 0 Then
                             strtype = strtype & ","
                         End If
-                        strtype = strtype & Format(Val(dt1.Rows(i)("amount").ToString), "")
+                        strtype = strtype & Format(Val(dta.Rows(itm)("amount").ToString), "")
                     End If
                 Next
-                dg.Rows(i).Cells(7).Value = dt1.Rows(i)(straginv).ToString
-                dg.Rows(i).Cells(8).Value = dt1.Rows(i)(strName).ToString
-                dg.Rows(i).Cells(9).Value = dt1.Rows(i)(strtype).ToString
+                dg.Rows(i).Cells(7).Value = straginv
+                dg.Rows(i).Cells(8).Value = strName
+                dg.Rows(i).Cells(9).Value = strtype
 
             End If
             If IsDBNull(dt1.Rows(i)("Narration").ToString) = False Then
@@ -247,13 +247,12 @@ Partial Module pmsMdlGSTReports
             End If
             qrystr = "select sum(dramount) as qa from moneydetail where  (mdate between # " & P_Dt1 & "# and # " & P_Dt2 & "#  and (pcode in (select party.pcode from party where (accounttype=16 or accounttype=17)) and mno='" & LTrim(RTrim(acctype)) & "'))"
 
-            dt1 = pmsFillTable(qrystr, cn)
+            dtq = pmsFillTable(qrystr, cn)
             dg.Rows.Add()
 
 
-            dg.Rows(i).Cells(3).Value = dt1.Rows(i)("qa").ToString
+            dg.Rows(i).Cells(3).Value = dtq.Rows(0)("qa").ToString
             dg.Rows(i).Cells(12).Value = IIf(IsDBNull(dt1.Rows(i)("mrecno").ToString), "", dt1.Rows(i)("mrecno").ToString)
-            i = i + 1
             totalbill = totalbill + 1
 
 
@@ -264,26 +263,26 @@ Partial Module pmsMdlGSTReports
         PayChqamt = 0
         PayEscAmt = 0
         PayDraftAmt = 0
-        ' This second pass starts at row 1 and copies AMT into the column for its mode. Cheque
+        ' This second pass walks the grid rows and copies AMT into the column for its mode. Cheque
         ' rows and any other non-blank mode go to CHQ AMT.
-        For i As Integer = 1 To dt1.Rows.Count - 1
+        For i As Integer = 0 To dg.Rows.Count - 1
             If dg.Rows(i).Cells(4).Value = "Cash" Then
-                dg.Rows(i).Cells(13).Value = dt1.Rows(i)(3)
-                PayCashAmt = PayCashAmt + dt1.Rows(i)(3)
+                dg.Rows(i).Cells(13).Value = dg.Rows(i).Cells(3).Value
+                PayCashAmt = PayCashAmt + dg.Rows(i).Cells(3).Value
             ElseIf dg.Rows(i).Cells(4).Value = "Card" Then
-                dg.Rows(i).Cells(15).Value = dt1.Rows(i)(3)
-                PayCardAmt = PayCardAmt + dt1.Rows(i)(3)
+                dg.Rows(i).Cells(15).Value = dg.Rows(i).Cells(3).Value
+                PayCardAmt = PayCardAmt + dg.Rows(i).Cells(3).Value
             ElseIf dg.Rows(i).Cells(4).Value = "ECS" Then
-                dg.Rows(i).Cells(16).Value = dt1.Rows(i)(3)
-                PayEscAmt = PayEscAmt + dt1.Rows(i)(3)
+                dg.Rows(i).Cells(16).Value = dg.Rows(i).Cells(3).Value
+                PayEscAmt = PayEscAmt + dg.Rows(i).Cells(3).Value
             ElseIf dg.Rows(i).Cells(4).Value = "Draft" Then
-                dg.Rows(i).Cells(17).Value = dt1.Rows(i)(3)
-                PayDraftAmt = PayDraftAmt + dt1.Rows(i)(3)
+                dg.Rows(i).Cells(17).Value = dg.Rows(i).Cells(3).Value
+                PayDraftAmt = PayDraftAmt + dg.Rows(i).Cells(3).Value
             Else
                 ' A row whose PARTICULARS starts with "Total-" gets the per-mode sums gathered
                 ' since the previous total row, and the sums are then reset. Each total covers
                 ' only its own block.
-                If Left(dt1.Rows(i)(1), 6) = "Total-" Then
+                If Left(dg.Rows(i).Cells(1).Value, 6) = "Total-" Then
 
                     dg.Rows(i).Cells(13).Value = PayCashAmt.ToString
                     dg.Rows(i).Cells(14).Value = PayChqamt.ToString

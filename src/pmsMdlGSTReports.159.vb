@@ -27,7 +27,7 @@ Partial Module pmsMdlGSTReports
         Dim tc As Integer
         Dim dt As New DataTable
         str = ""
-        Dim dtBalData As New DataTable
+        Dim dtBalData, dtq, dta, dtd As New DataTable
         Dim itmqty As Double
         Dim inv1 As String
         Dim rbank As String
@@ -180,12 +180,12 @@ Partial Module pmsMdlGSTReports
                 str = "select sum(dramount) as qa from moneydetail where  (mdate between # " & P_Dt1 & "# and # " & P_Dt2 & "#  and (pcode in (select party.pcode from party where (accounttype=16 or accounttype=17)) and mno=?))"
 
 
-                dtBalData = FillTableWithValues(str, ocn, LTrim(RTrim(strToAccount)))
+                dtq = FillTableWithValues(str, ocn, LTrim(RTrim(strToAccount)))
                 dg.Rows.Add()
-                If dtBalData.Rows(i)("QA") = False Then
-                    dg.Rows(i).Cells(3).Value = dtBalData.Rows(i)("qa").ToString
-                    lngTCashAmt = lngTCashAmt + dtBalData.Rows(i)("qa").ToString
-                    tbankamt = tbankamt + dtBalData.Rows(i)("qa").ToString
+                If dtq.Rows(0)("QA") = False Then
+                    dg.Rows(i).Cells(3).Value = dtq.Rows(0)("qa").ToString
+                    lngTCashAmt = lngTCashAmt + dtq.Rows(0)("qa").ToString
+                    tbankamt = tbankamt + dtq.Rows(0)("qa").ToString
                 End If
             End If
             ' Receipt 25 is shown as "MRT-25".
@@ -224,10 +224,10 @@ Partial Module pmsMdlGSTReports
                 ' type 11 and as fromno for type 15. Results follow orderby, so the lists keep
                 ' that order.
                 str = "select adjustvalue.* from adjustvalue where ((tono =? and type=11) or (fromno =? and type=15)) order by orderby"
-                dtBalData = FillTableWithValues(str, ocn, LTrim(RTrim(strToAccount)), LTrim(RTrim(strToAccount)))
+                dta = FillTableWithValues(str, ocn, LTrim(RTrim(strToAccount)), LTrim(RTrim(strToAccount)))
                 dg.Rows.Add()
-                For j = 0 To dtBalData.Rows.Count - 1
-                    If dtBalData.Rows(i)("Type").ToString = 11 Then
+                For j = 0 To dta.Rows.Count - 1
+                    If dta.Rows(j)("Type").ToString = 11 Then
                         ' Each of the three lists gains a comma only after its first entry.
                         ' Adjustments against opening item 7 and sale 12 give "O7,D12", with dates
                         ' and amounts in the same order.
@@ -237,58 +237,58 @@ Partial Module pmsMdlGSTReports
                         If Len(LTrim(RTrim(invd))) > 0 Then
                             invd = invd & ","
                         End If
-                        If dtBalData.Rows(i)("totype").ToString = "Opening" Then
-                            inv = inv & "O" & LTrim(RTrim(dtBalData.Rows(i)("fromno").ToString))
-                            inv1 = dtBalData.Rows(i)("fromno").ToString
+                        If dta.Rows(j)("totype").ToString = "Opening" Then
+                            inv = inv & "O" & LTrim(RTrim(dta.Rows(j)("fromno").ToString))
+                            inv1 = dta.Rows(j)("fromno").ToString
                             str = "select openingbalance.* from openingbalance where no1=? and type='Distribution'"
-                            dtBalData = FillTableWithValues(str, ocn, LTrim(RTrim(inv1)))
+                            dtd = FillTableWithValues(str, ocn, LTrim(RTrim(inv1)))
                             dg.Rows.Add()
-                            invd = invd & Format(CDate(dtBalData.Rows(i)("date")), "")
-                        ElseIf dtBalData.Rows(i)("totype").ToString = "" Or dtBalData.Rows(i)("totype").ToString Then
-                            inv = inv & "D" & LTrim(RTrim(dtBalData.Rows(i)("fromno").ToString))
+                            invd = invd & Format(CDate(dtd.Rows(0)("date")), "")
+                        ElseIf dta.Rows(j)("totype").ToString = "" Or dta.Rows(j)("totype").ToString Then
+                            inv = inv & "D" & LTrim(RTrim(dta.Rows(j)("fromno").ToString))
                             str = "SELECT * FROM SALE WHERE SALE.INVNO=?"
-                            dtBalData = FillTableWithValues(str, ocn, dtBalData.Rows(i)("fromno").ToString)
+                            dtd = FillTableWithValues(str, ocn, dta.Rows(j)("fromno").ToString)
                             dg.Rows.Add()
-                            invd = invd & Format(CDate(dtBalData.Rows(i)("sdate")), "")
+                            invd = invd & Format(CDate(dtd.Rows(0)("invdate")), "")
                         Else
-                            inv = inv & LTrim(RTrim(dtBalData.Rows(i)("fromno").ToString))
+                            inv = inv & LTrim(RTrim(dta.Rows(j)("fromno").ToString))
                         End If
                         If Len(LTrim(RTrim(amt))) > 0 Then
                             amt = amt & ","
                         End If
-                        amt = amt & dtBalData.Rows(i)("amount").ToString
-                    ElseIf dtBalData.Rows(i)("Type").ToString = 4 Then
+                        amt = amt & dta.Rows(j)("amount").ToString
+                    ElseIf dta.Rows(j)("Type").ToString = 4 Then
                         If Len(LTrim(RTrim(inv))) > 0 Then
                             inv = inv & ","
                         End If
                         If Len(LTrim(RTrim(invd))) > 0 Then
                             invd = invd & ","
                         End If
-                        If dtBalData.Rows(i)("totype").ToString = "opening" Then
-                            inv = inv & "O" & LTrim(RTrim(dtBalData.Rows(i)("tono").ToString))
-                            inv1 = dtBalData.Rows(i)("tono").ToString
+                        If dta.Rows(j)("totype").ToString = "opening" Then
+                            inv = inv & "O" & LTrim(RTrim(dta.Rows(j)("tono").ToString))
+                            inv1 = dta.Rows(j)("tono").ToString
                             str = "select openingbalance.* from openingbalance where no1=? and type='Distribution'"
-                            dtBalData = FillTableWithValues(str, ocn, LTrim(RTrim(inv1)))
+                            dtd = FillTableWithValues(str, ocn, LTrim(RTrim(inv1)))
                             dg.Rows.Add()
-                            invd = invd & Format(CDate(dtBalData.Rows(i)("date").ToString), "")
-                        ElseIf dtBalData.Rows(i)("totype").ToString = "Distribution" Then
-                            inv = inv & "D" & LTrim(RTrim(dtBalData.Rows(i)("tono").ToString))
+                            invd = invd & Format(CDate(dtd.Rows(0)("date").ToString), "")
+                        ElseIf dta.Rows(j)("totype").ToString = "Distribution" Then
+                            inv = inv & "D" & LTrim(RTrim(dta.Rows(j)("tono").ToString))
                             str = "SELECT * FROM SALE WHERE SALE.INVNO =?"
-                            dtBalData = FillTableWithValues(str, ocn, dtBalData.Rows(i)("tono").ToString)
+                            dtd = FillTableWithValues(str, ocn, dta.Rows(j)("tono").ToString)
                             dg.Rows.Add()
-                            invd = invd & Format(CDate(dtBalData.Rows(i)("invdate").ToString), "")
+                            invd = invd & Format(CDate(dtd.Rows(0)("invdate").ToString), "")
                         Else
-                            inv = inv & LTrim(RTrim(dtBalData.Rows(i)("tono").ToString))
+                            inv = inv & LTrim(RTrim(dta.Rows(j)("tono").ToString))
                         End If
                         If Len(LTrim(RTrim(amt))) > 0 Then
                             amt = amt & ","
                         End If
-                        amt = amt & Format(Val(dtBalData.Rows(i)("amount").ToString), "")
+                        amt = amt & Format(Val(dta.Rows(j)("amount").ToString), "")
                     End If
                 Next
-                dg.Rows(i).Cells(7).Value = dtBalData.Rows(i)(inv).ToString
-                dg.Rows(i).Cells(8).Value = dtBalData.Rows(i)(invd).ToString
-                dg.Rows(i).Cells(9).Value = dtBalData.Rows(i)(amt).ToString
+                dg.Rows(i).Cells(7).Value = inv
+                dg.Rows(i).Cells(8).Value = invd
+                dg.Rows(i).Cells(9).Value = amt
             End If
             If Not IsDBNull(dtBalData.Rows(i)("Narration").ToString) Then
                 dg.Rows(i).Cells(10).Value = dtBalData.Rows(i)("narration").ToString
@@ -296,14 +296,13 @@ Partial Module pmsMdlGSTReports
             str = "select sum(dramount) as qa from moneydetail where  (mdate between # " & P_Dt1 & "# and # " & P_Dt2 & "#  and (pcode in (select party.pcode from party where (accounttype=16 or accounttype=17)) and mno=?))"
 
 
-            dtBalData = FillTableWithValues(str, ocn, LTrim(RTrim(strToAccount)))
+            dtq = FillTableWithValues(str, ocn, LTrim(RTrim(strToAccount)))
             dg.Rows.Add()
 
-            dg.Rows(i).Cells(3).Value = dtBalData.Rows(i)("qa").ToString
+            dg.Rows(i).Cells(3).Value = dtq.Rows(0)("qa").ToString
             dg.Rows(i).Cells(12).Value = IIf(IsDBNull(dtBalData.Rows(i)("mrecno").ToString), "", dtBalData.Rows(i)("mrecno").ToString)
 
 
-            i = i + 1
             lngSalesmanCount = lngSalesmanCount + 1
         Next
 
@@ -316,27 +315,26 @@ Partial Module pmsMdlGSTReports
         intTDraftAmt = 0
 
         Dim intNoOfRows As Integer = 0
-        intNoOfRows = dtBalData.Rows.Count - 1
+        intNoOfRows = dg.Rows.Count - 1
         Dim lngcashnarration As String = ""
-        ' Row 0 is left out of the split. Grid row n is paired with table row n, so both must stay
-        ' in the same order.
-        For n = 1 To intNoOfRows
+        ' Each grid row's AMT (column 3) is split by its mode.
+        For n = 0 To intNoOfRows
 
             ' Each amount goes into exactly one mode column. For 500 and 300 in cash, a following
             ' "Total-" row shows 800 in column 13.
             If dg.Rows(n).Cells(4).Value = "Cash" Then
-                dg.Rows(n).Cells(13).Value = dtBalData.Rows(n)(3)
-                lngTCashAmt = lngTCashAmt + dtBalData.Rows(n)(3)
+                dg.Rows(n).Cells(13).Value = dg.Rows(n).Cells(3).Value
+                lngTCashAmt = lngTCashAmt + dg.Rows(n).Cells(3).Value
             ElseIf dg.Rows(n).Cells(4).Value = "Card" Then
-                dg.Rows(n).Cells(15).Value = dtBalData.Rows(n)(3)
-                lngTCardAmt = lngTCardAmt + dtBalData.Rows(n)(3)
+                dg.Rows(n).Cells(15).Value = dg.Rows(n).Cells(3).Value
+                lngTCardAmt = lngTCardAmt + dg.Rows(n).Cells(3).Value
             ElseIf dg.Rows(n).Cells(4).Value = "ECS" Then
-                dg.Rows(n).Cells(16).Value = dtBalData.Rows(n)(3)
-                intTECSAmt = intTECSAmt + dtBalData.Rows(n)(3)
+                dg.Rows(n).Cells(16).Value = dg.Rows(n).Cells(3).Value
+                intTECSAmt = intTECSAmt + dg.Rows(n).Cells(3).Value
             ElseIf dg.Rows(n).Cells(4).Value = "Draft" Then
-                dg.Rows(n).Cells(17).Value = dtBalData.Rows(n)(3)
-                intTDraftAmt = intTDraftAmt + dtBalData.Rows(n)(3)
-            ElseIf Left(dtBalData.Rows(n)(1), 6) = "Total-" Then
+                dg.Rows(n).Cells(17).Value = dg.Rows(n).Cells(3).Value
+                intTDraftAmt = intTDraftAmt + dg.Rows(n).Cells(3).Value
+            ElseIf Left(dg.Rows(n).Cells(1).Value, 6) = "Total-" Then
                 dg.Rows(n).Cells(13).Value = lngTCashAmt.ToString
                 dg.Rows(n).Cells(14).Value = lngTOtherAmt.ToString
                 dg.Rows(n).Cells(15).Value = lngTCardAmt.ToString

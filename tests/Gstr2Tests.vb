@@ -313,42 +313,77 @@ Public Class Gstr2Tests
     End Sub
 
     <Fact>
-    Public Sub ReverseChargeReport_ListsReverseChargePurchaseLine()
+    Public Sub Gstr2WindowReports_Cdnur_ListsUnregisteredSupplierDebitNote()
         NewDatabase()
-        Query("insert into purchase(sno,invno,invdate,sdate,pcode,gross,total,ReverseChargeBasis,ReverseChargeBasisAmount) values('3','RC-1',#2024/04/08#,#2024/04/08#,3,500,500,1,500)")
-        Query("insert into purrevchargedetail(sno,UIDNO,revdate,pno1,batchno,productpos,taxplan,quantity,freequantity,purchaserate,mrp,discountper,discountamount,total,taxamt) values('3','RC/1',#2024/04/08#,1,'RB',1,'PGST18%',5,0,100,0,0,0,500,90)")
-        Using frm = RunJob(Sub(f) mdlGSTR.GstR_ReverseChargeReport(f))
-            IO.File.WriteAllLines("/tmp/rptfix_rc.txt", GridRows(frm).Prepend(String.Join("|", frm.dg.Columns.Cast(Of DataGridViewColumn)().Select(Function(c) c.HeaderText))).Append(frm.lblGSTR.Text))
+        Query("insert into Debit(creditno,creditdate,pcode,gross,amount,prodtax,GSTUPLOADED) values('D2',#2024/04/14#,3,118,118,18,0)")
+        Query("insert into DebitDETAIL(creditno,pno1,batchno,taxtype,quantity,quantityfree,rate1,mrp,discountper,amount,taxamount,retinvno,retinvdate,productpos) values('D2',1,'B1','PGST18%',1,0,100,150,0,100,18,'1',#2024/04/05#,1)")
+        ' Row 3 of the report list is CDNUR.
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR2_WindowReports(f), Sub(p) p.DataGridView1.Rows.Cast(Of DataGridViewRow)().ToList().ForEach(Sub(r) r.Cells(0).Value = (r.Index = 3)))
+            Dim rows = GridTable(frm).Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", r.ItemArray)).ToList()
+            Assert.Contains(rows, Function(r) r.StartsWith("D2|14-Apr-2024|1|05-Apr-2024|DEBIT NOTE|Intra State|B2BUR|118.00|18.00|100.00||9.00|9.00|"))
         End Using
     End Sub
 
     <Fact>
-    Public Sub AdvanceReports_ScratchDump()
+    Public Sub ReverseChargeReport_ListsReverseChargePurchaseLine()
         NewDatabase()
-        For Each q In {"insert into party(pcode,pname,accounttype) values(109,'Cash',16)",
-                       "update voucher set MOP='C' where mno='V2'",
-                       "insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate,paid) values('V2',109,'Cr',0,1180,#2024/04/18#,0)",
-                       "insert into voucher(mno,mdate,voucherstate,isAdvancePayment,MOP,narration) values('V4',#2024/04/19#,2,1,'C','adv V4')",
-                       "insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate,paid) values('V4',1,'Dr',1000,0,#2024/04/19#,600)",
-                       "insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate,paid) values('V4',109,'Cr',0,1000,#2024/04/19#,0)",
-                       "insert into adjustvalue(tono,type,fromno,totype,amount,orderby) values('V4',7,'1','Purchase',600,1)",
-                       "update [money] set MOP='C' where mno='M1'",
-                       "insert into moneydetail(mno,pcode,acctype,cramount,dramount,mdate,paid) values('M1',109,'Dr',0,2360,#2024/04/20#,0)",
-                       "insert into [money](mno,mdate,isAdvancePayment,MOP,narration) values('M2',#2024/04/21#,1,'C','adv M2')",
-                       "insert into moneydetail(mno,pcode,acctype,cramount,dramount,mdate,paid) values('M2',5,'Cr',1180,0,#2024/04/21#,1000)",
-                       "insert into moneydetail(mno,pcode,acctype,cramount,dramount,mdate,paid) values('M2',109,'Dr',0,1180,#2024/04/21#,0)",
-                       "insert into adjustvalue(tono,type,fromno,totype,amount,orderby) values('M2',11,'S2','Distribution',1000,1)"}
+        Query("insert into purchase(sno,invno,invdate,sdate,pcode,gross,total,ReverseChargeBasis,ReverseChargeBasisAmount) values('3','RC-1',#2024/04/08#,#2024/04/08#,3,500,500,1,500)")
+        Query("insert into purrevchargedetail(sno,UIDNO,revdate,pno1,batchno,productpos,taxplan,quantity,freequantity,purchaserate,mrp,discountper,discountamount,total,taxamt) values('3','RC/1',#2024/04/08#,1,'RB',1,'PGST18%',5,0,100,0,0,0,500,90)")
+        ' The picker keeps its preset PURCHASE tick and all tax accounts.
+        Using frm = RunJob(Sub(f) mdlGSTR.GstR_ReverseChargeReport(f))
+            Assert.StartsWith("RC/1|RC-1|", GridRows(frm)(0))
+            Assert.Equal("PUR-3", frm.dg.Rows(0).Cells(3).Value)
+        End Using
+    End Sub
+
+    ' Advances with a cash (accounttype 16) line: voucher V2 (open) and V4 (600 adjusted against
+    ' purchase 1), receipt M1 (open) and 12 (1000 adjusted against sale S2).
+    Private Shared ReadOnly AdvanceSeed As String() = {
+        "insert into party(pcode,pname,accounttype) values(109,'Cash',16)",
+        "update voucher set MOP='C' where mno='V2'",
+        "insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate,paid) values('V2',109,'Cr',0,1180,#2024/04/18#,0)",
+        "insert into voucher(mno,mdate,voucherstate,isAdvancePayment,MOP,narration) values('V4',#2024/04/19#,2,1,'C','adv V4')",
+        "insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate,paid) values('V4',1,'Dr',1000,0,#2024/04/19#,600)",
+        "insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate,paid) values('V4',109,'Cr',0,1000,#2024/04/19#,0)",
+        "insert into adjustvalue(tono,type,fromno,totype,amount,orderby) values('V4',7,'1','Purchase',600,1)",
+        "update [money] set MOP='C' where mno='M1'",
+        "insert into moneydetail(mno,pcode,acctype,cramount,dramount,mdate,paid) values('M1',109,'Dr',0,2360,#2024/04/20#,0)",
+        "insert into [money](mno,mdate,isAdvancePayment,MOP,narration) values('12',#2024/04/21#,1,'C','adv 12')",
+        "insert into moneydetail(mno,pcode,acctype,cramount,dramount,mdate,paid) values('12',5,'Cr',1180,0,#2024/04/21#,1000)",
+        "insert into moneydetail(mno,pcode,acctype,cramount,dramount,mdate,paid) values('12',109,'Dr',0,1180,#2024/04/21#,0)",
+        "insert into adjustvalue(tono,type,fromno,totype,amount,orderby) values('12',11,'S2','Distribution',1000,1)"}
+
+    ''' <summary>The non-blank grid rows of each job, in order, on the advance data.</summary>
+    Private Shared Function AdvanceRows(ParamArray jobs As Action(Of frmGSTNew)()) As List(Of List(Of String))
+        NewDatabase()
+        For Each q In AdvanceSeed
             Query(q)
         Next
-        Dim out As New List(Of String)
-        For Each job As Action(Of frmGSTNew) In {Sub(f) mdlGSTR.GstR_AdvanceReceiptReportAdjusted(f), Sub(f) mdlGSTR.GstR_AdvanceReceiptReportUnAdjusted(f), Sub(f) mdlGSTR.GstR_AdvanceReceiptReportAll(f),
-                                                  Sub(f) mdlGSTR.GstR_AdvPaymentReportAdjusted(f), Sub(f) mdlGSTR.GstR_AdvPaymentReportUnAdjusted(f), Sub(f) mdlGSTR.GstR_AdvPaymentReportAll(f)}
-            Using frm = RunJob(job)
-                out.Add("=== " & frm.lblGSTR.Text)
-                out.AddRange(GridRows(frm))
-            End Using
-        Next
-        IO.File.WriteAllLines("/tmp/rptfix_adv.txt", out)
+        Return jobs.Select(Function(job)
+                               Using frm = RunJob(job)
+                                   Return GridRows(frm).Where(Function(r) r.Trim("|"c) <> "").ToList()
+                               End Using
+                           End Function).ToList()
+    End Function
+
+    <Fact>
+    Public Sub AdvanceReceiptReports_ShowAdvanceAdjustmentAndModeAmount()
+        Dim g = AdvanceRows(Sub(f) mdlGSTR.GstR_AdvanceReceiptReportAdjusted(f), Sub(f) mdlGSTR.GstR_AdvanceReceiptReportUnAdjusted(f), Sub(f) mdlGSTR.GstR_AdvanceReceiptReportAll(f))
+        Dim v2 As String = "04/18/2024 00:00:00|Cash Supplier|V2|1180|Cash|||||||||1180||||"
+        Dim v4 As String = "04/19/2024 00:00:00|Local Supplier|V4|1000|Cash|||D1|04/05/2024|600|adv V4|||1000||||"
+        Assert.Equal({v4}, g(0))
+        Assert.Equal({v2}, g(1))
+        Assert.Equal({v2, v4}, g(2))
+    End Sub
+
+    <Fact>
+    Public Sub AdvancePaymentReports_ShowAdvanceAdjustmentAndModeAmount()
+        Dim g = AdvanceRows(Sub(f) mdlGSTR.GstR_AdvPaymentReportAdjusted(f), Sub(f) mdlGSTR.GstR_AdvPaymentReportUnAdjusted(f), Sub(f) mdlGSTR.GstR_AdvPaymentReportAll(f))
+        Dim m1 As String = "04/20/2024 00:00:00|Gujarat Customer|MRT-M1|2360|Cash|||||||||2360||||"
+        Dim m12 As String = "04/21/2024 00:00:00|Local Customer|MRT-12|1180|Cash|||DS2|04/25/2024|1000|adv 12|||1180||||"
+        Assert.Equal({m12}, g(0))
+        Assert.Equal({m1}, g(1))
+        Assert.Equal({m1, m12}, g(2))
     End Sub
 
     <Fact>
