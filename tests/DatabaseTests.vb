@@ -90,6 +90,22 @@ Public Class DatabaseTests
         Assert.Equal({"0.00", "x"}, Fill("select ('0.00' AS a) AS a, iif(gross>100,'y','x') as b from sale where invno='3'").Rows(0).ItemArray.Select(Function(v) CStr(v)))
         ' an alias used again in the same select list (GSTR-3B 4-B2 does so)
         Assert.Equal(2.5, Fill("select gross/2 as half, iif(len(half)>0,half,0) as h from sale where invno='3'").Rows(0)("h"))
+        ' ... or one named further on (GSTR-3B debit note tax does so)
+        Assert.Equal(2.5, Fill("select gross/two as half, iif(len(half)>0,half,0) as h, 2 as two from sale where invno='3'").Rows(0)("h"))
+        ' ORDER BY after UNION names the first branch's columns (the electronic cash ledger does so)
+        dt = Fill("select sale.invno, gross from sale where seriesname='A' union all select sale.invno, gross from sale where seriesname='B' order by invno desc")
+        Assert.Equal({"3", "2", "1"}, dt.Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
+    End Sub
+
+    <Fact>
+    Public Sub DerivedTableColumn_NamedWithTheInnerTablesQualifier_IsTheSubquerysColumn()
+        ' as in the GSTR-1 HSN summary: product.producttype over (select ... product.producttype ...) as mrsql3
+        NewDatabase()
+        For Each r In {"'A',10", "'A',20", "'B',5"}
+            Fill("insert into sale(seriesname,gross) values (" & r & ")")
+        Next
+        Dim dt = Fill("select sale.seriesname, sum(g) as t from (select sale.seriesname, sale.gross as g from sale) as m group by sale.seriesname order by sale.seriesname")
+        Assert.Equal({"A 30", "B 5"}, dt.Rows.Cast(Of DataRow).Select(Function(r) r(0) & " " & r(1)))
     End Sub
 
     <Fact>

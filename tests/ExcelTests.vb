@@ -37,7 +37,7 @@ Public Class ExcelTests
 
     ''' <summary>
     ''' Runs a menu job in a job window and answers its dialogs: the period gets July 2017, pickers
-    ''' and two-button boxes their defaults, message boxes are closed. Returns the files the job
+    ''' and two-button boxes their defaults, message boxes Yes or OK. Returns the files the job
     ''' wrote under OPERATION\GSTUPDATE.
     ''' </summary>
     Private Shared Function RunJob(job As Action(Of frmGSTNew), Optional afterJob As Action(Of frmGSTNew) = Nothing) As List(Of String)
@@ -59,6 +59,7 @@ Public Class ExcelTests
                                        DirectCast(f, JK_FrmCusparty).btnOK.PerformClick()
                                    Else
                                        Dim b = f.Controls.Find("btnOption2", True).FirstOrDefault()
+                                       If b Is Nothing Then b = f.Controls.OfType(Of Button)().FirstOrDefault(Function(x) x.Text.Replace("&", "") = "Yes" OrElse x.Text.Replace("&", "") = "OK")
                                        If b IsNot Nothing Then DirectCast(b, Button).PerformClick() Else f.Close()
                                    End If
                                Next

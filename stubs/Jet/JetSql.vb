@@ -75,16 +75,13 @@ Namespace Global.System.Data.OleDb
                                 Dim dt = ReadTable(r)
                                 r.Close()
                                 affected = r.RecordsAffected
-                                If PendingError IsNot Nothing AndAlso Environment.GetEnvironmentVariable("DBFIX_TRACE") <> "" Then IO.File.AppendAllText(Environment.GetEnvironmentVariable("DBFIX_TRACE"), "FNERR " & PendingError.Message & vbLf & "SQL " & sql.Replace(vbLf, " ") & vbLf & Environment.StackTrace & vbLf & vbLf) 'DBFIXTRACE
                                 If PendingError IsNot Nothing Then Throw New OleDbException(PendingError.Message, PendingError)
                                 Return dt
                             End Using
                         Catch ex As SqliteException
                             ' Jet reads X.Y, X no table of its query, as column Y of a derived table
                             Dim again = DerivedColumns(text, ex.Message)
-                            If again Is Nothing AndAlso Environment.GetEnvironmentVariable("DBFIX_TRACE") <> "" Then IO.File.AppendAllText(Environment.GetEnvironmentVariable("DBFIX_TRACE"), "ERR " & ex.Message.Replace(vbLf, " ") & vbLf & "SQL " & sql.Replace(vbLf, " ") & vbLf & "TXT " & text & vbLf & Environment.StackTrace & vbLf & vbLf) 'DBFIXTRACE
                             If again Is Nothing Then Throw New OleDbException(ex.Message & " [" & text & "]", ex)
-                            If Environment.GetEnvironmentVariable("DBFIX_TRACE") <> "" Then IO.File.AppendAllText(Environment.GetEnvironmentVariable("DBFIX_TRACE"), "REWRITE " & ex.Message.Replace(vbLf, " ") & vbLf) 'DBFIXTRACE
                             text = again
                         Finally
                             PendingError = Nothing
