@@ -4,7 +4,7 @@ Imports brimeRa.mdlCommon
 Imports brimeRa.GSTR1Common
 
 Partial Module dorlelioMdlGSTReports
-    Public gsthsn As DataSet
+    Public gsthsn As New DataSet
 
     ''' <summary>
     ''' Fills dtMain with one row per place of supply and rate from row 3 on, plus grand totals in
