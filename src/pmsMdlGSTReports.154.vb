@@ -38,7 +38,7 @@ Partial Module pmsMdlGSTReports
         Dim bbate, conv1, conv2 As String
         Dim BatchToPrint As String
         Dim tmpsno, lastsno As String
-        Dim pcode, j, sno, na, itax As Integer
+        Dim pcode, j, na, itax As Integer, sno As String
         Dim packFlag, gqtyBill, LdampP, tbatchcode As Integer
         Dim tbq, countsno, tempPr, newsno, tnewloadg As Integer
         Dim newloadg, tcnt As Long
@@ -49,7 +49,7 @@ Partial Module pmsMdlGSTReports
         Dim gdisc, gnet, gpur, gtexfree, gless, gadd, gtax1, gtax2, gtax3, gtax4 As Double
         Dim Pmatm As Double
         Dim LAmt, LesAmt, gqty1 As Double
-        Dim gval10, gdisc10, gtax10, gbq10, gfq10, prat10, drate10, bpricwdly, bpric As Double
+        Dim gval10, gdisc10, gbq10, gfq10, prat10, drate10, bpricwdly, bpric As Double, gtax10 As String
         Dim octaxamt, ocdays, vladtottaxr As Double
         Dim obstaxamt, chkTaxAmts, octxitc, trtc, otaxamt1, tupq, totTs, ograwstaxamt, tUndividedTaxAmt, tTax As Double
         Dim ptaxper, lgtax, itaxper, IitaxF, PTaxPer1, lesstaxper As Double
@@ -85,7 +85,7 @@ Partial Module pmsMdlGSTReports
 
         Dim dTbl As New System.Data.DataTable
         qryStr = ""
-        Dim dtbleg As New DataTable
+        Dim dtbleg As New DataTable, dtAcc, dtPar, dtIn, dtDet, dtTax As DataTable
         Dim cmdString As String = ""
 
         Dim dtc As Integer
@@ -98,7 +98,7 @@ Partial Module pmsMdlGSTReports
 
         'For TAXPLAN STRUCTURE 
         qryStr = "select count(structurename) as mr from taxplanstructure"
-        dtbleg = pmsFillTable(qryStr, D)
+        dTbl = pmsFillTable(qryStr, D)
 
         dg.Rows.Add()
 
@@ -117,7 +117,7 @@ Partial Module pmsMdlGSTReports
             Rdf = "dd/MM/yy"
         End If
         qryStr = "select medicinecode,LocalTaxName,CentralTaxName,tinreportword from parameter"
-        dtbleg = pmsFillTable(qryStr, D)
+        dtPar = pmsFillTable(qryStr, D)
         dg.Rows.Add()
         ' With Trtax, the account list comes from the tax plans used on purchase reverse-charge
         ' lines dated in the period, and it replaces the P_tax passed in. The qtype branches add
@@ -186,17 +186,17 @@ Partial Module pmsMdlGSTReports
         dtbleg.Rows.Add()
 
         qryStr = "select count(*) as tt from purchase where (invdate between #" & P_Dt1 & "# and #" & P_Dt2 & "# )"
-        dtbleg = pmsFillTable(qryStr, D)
+        dtIn = pmsFillTable(qryStr, D)
         dtbleg.Rows.Add()
 
         'To ensure Addition of colums
-        dtc = dtbleg.Rows(CInt("qq")).ToString
+        dtc = dtbleg.Rows(0)("qq")
         ' Five columns per account; this count sizes the per-account arrays below.
         dtc = dtc * 5
 
         ' Ordering by pcode fixes the order of the account column groups.
         qryStr = "select party.* from party where accounttype=20 AND PARTY.PCODE IN(" & P_tax & ") order by pcode"
-        dtbleg = pmsFillTable(qryStr, D)
+        dtAcc = pmsFillTable(qryStr, D)
         dtbleg.Rows.Add()
         '''
 
@@ -255,8 +255,8 @@ Partial Module pmsMdlGSTReports
         dg.Columns.Add("8", "CITY")
         dg.Columns.Add("9", "INV TYPE")
         dg.Columns.Add("10", "DL NO")
-        dg.Columns.Add("11", dtbleg.Rows(i)("LocalTaxname").Value)
-        dg.Columns.Add("12", dtbleg.Rows(i)("CentralTaxName").Value)
+        dg.Columns.Add("11", dtPar.Rows(0)("LocalTaxname"))
+        dg.Columns.Add("12", dtPar.Rows(0)("CentralTaxName"))
         dg.Columns.Add("13", "STOCK TRS")
         dg.Columns.Add("14", "PURCHASE")
         dg.Columns.Add("15", "DISC1")
@@ -269,7 +269,7 @@ Partial Module pmsMdlGSTReports
             ' Each account adds a group of five columns: PUR VAL, NET PUR, ON AMT, the account
             ' name (its tax) and ON AMT+. Data rows fill them from cell 20 onward in that order,
             ' and the total row follows the same order.
-            For i = 0 To dtbleg.Rows.Count - 1
+            For Each r As DataRow In dtAcc.Rows
                 i = i + 1
                 dg.Columns.Add("i", "PUR VAL")
                 i = i + 1
@@ -277,9 +277,9 @@ Partial Module pmsMdlGSTReports
                 i = i + 1
                 dg.Columns.Add("i", "ON AMT")
                 i = i + 1
-                dg.Columns.Add(dtbleg.Rows(i)("Pname"))
+                dg.Columns.Add("i", r("Pname"))
                 i = i + 1
-                dg.Columns.Add("ON AMT+", dtbleg.Rows(i)("Pname"))
+                dg.Columns.Add("ON AMT+", r("Pname"))
             Next
         End If
         i = i + 1
@@ -401,8 +401,8 @@ Partial Module pmsMdlGSTReports
                 ' Clears the per-row copy of every account slot before the row is built. The
                 ' running twins used by the total row are left alone, so they add up across all
                 ' rows.
-                For na = 0 To dtbleg.Rows.Count - 1
-                    gpername(itax) = dtbleg.Rows(i)("pname").Value
+                For na = 0 To dtAcc.Rows.Count - 1
+                    gpername(itax) = dtAcc.Rows(na)("pname")
                     gpacno(itax) = 0
                     gptsursub(itax) = 0
                     gpnetpur(itax) = 0
@@ -419,10 +419,10 @@ Partial Module pmsMdlGSTReports
             dg.Rows(i).Cells(0).Value = dtbleg.Rows(i)("uidno").ToString
             dg.Rows(i).Cells(1).Value = dtbleg.Rows(i)("invno").ToString
 
-            sno = dg.Rows(CInt("sno")).ToString
+            sno = dtbleg.Rows(i)("sno")
 
             If IsDBNull(dg.Rows(CInt("invdate")).ToString) = False Then
-                dg.Rows(i).Cells(2).Value = Format(dtbleg.Rows(i)("invdate").ToString, Rdf)
+                dg.Rows(i).Cells(2).Value = Format(dtbleg.Rows(i)("invdate"), Rdf)
             End If
 
             ' The REC NO prefix follows the document type set by the source query ("PUR-", "VHR--"
@@ -435,21 +435,20 @@ Partial Module pmsMdlGSTReports
             ElseIf dtbleg.Rows(i)("type").ToString = "MJRL" Then
                 dg.Rows(i).Cells(3).Value = "MJRL--" + RTrim(LTrim(Str(dtbleg.Rows(i)("sno").ToString)))
             End If
-            dg.Rows(i).Cells(4).Value = Format(dtbleg.Rows(i)("sno").ToString, Rdf)
+            dg.Rows(i).Cells(4).Value = Format(dtbleg.Rows(i)("sdate"), Rdf)
 
             pcode = dtbleg.Rows(i)("pcode").ToString
 
             qryStr = "select * from party where pcode=" & pcode & ""
-            dtbleg = pmsFillTable(qryStr, D)
-            dtbleg.Rows.Add()
+            dtIn = pmsFillTable(qryStr, D)
 
-            If dtbleg.Rows.Count > 0 Then
-                dg.Rows(i).Cells(5).Value = dtbleg.Rows(CInt("pname")).ToString
-                dg.Rows(i).Cells(6).Value = dtbleg.Rows(CInt("Address1")).ToString
-                dg.Rows(i).Cells(7).Value = dtbleg.Rows(CInt("city")).ToString
-                dg.Rows(i).Cells(9).Value = dtbleg.Rows(CInt("dlno")).ToString
-                dg.Rows(i).Cells(10).Value = dtbleg.Rows(CInt("bstno")).ToString
-                dg.Rows(i).Cells(11).Value = dtbleg.Rows(CInt("cstno")).ToString
+            If dtIn.Rows.Count > 0 Then
+                dg.Rows(i).Cells(5).Value = dtIn.Rows(0)("pname").ToString
+                dg.Rows(i).Cells(6).Value = dtIn.Rows(0)("Address1").ToString
+                dg.Rows(i).Cells(7).Value = dtIn.Rows(0)("city").ToString
+                dg.Rows(i).Cells(9).Value = dtIn.Rows(0)("dlno").ToString
+                dg.Rows(i).Cells(10).Value = dtIn.Rows(0)("bstno").ToString
+                dg.Rows(i).Cells(11).Value = dtIn.Rows(0)("cstno").ToString
             Else
                 dg.Rows(i).Cells(5).Value = ""
                 dg.Rows(i).Cells(6).Value = ""
@@ -463,8 +462,8 @@ Partial Module pmsMdlGSTReports
             Dim Amount1 As Double = 0.0
             ' Purchase amounts gather in gdisc1 and voucher or journal amounts in gpstot1; the
             ' total row adds both into cell 13. Cell 12 is always 0.00.
-            If dtbleg.Rows(CInt("type")).ToString = "PUR" Then
-                Amount = dtbleg.Rows(CInt("total")).ToString + dtbleg.Rows(CInt("kotamt")).ToString
+            If dtbleg.Rows(i)("type").ToString = "PUR" Then
+                Amount = dtbleg.Rows(i)("total") + dtbleg.Rows(i)("kotamt")
                 dg.Rows(i).Cells(13).Value = Format(Amount, "########0.00")
                 Amount1 = 0.0
                 dg.Rows(i).Cells(12).Value = Format(Amount1, "########0.00")
@@ -472,15 +471,15 @@ Partial Module pmsMdlGSTReports
                 gnpstot = gnpstot + Amount
 
             Else
-                If dtbleg.Rows(CInt("type")).ToString = "VHR" Then
-                    Amount = dtbleg.Rows(CInt("total")).ToString + dtbleg.Rows(CInt("kotamt")).ToString
+                If dtbleg.Rows(i)("type").ToString = "VHR" Then
+                    Amount = dtbleg.Rows(i)("total") + dtbleg.Rows(i)("kotamt")
                     dg.Rows(i).Cells(13).Value = Format(Amount, "########0.00")
                     gpstot1 = gpstot1 + Amount
                     gpstot = gpstot + Amount
                     Amount1 = 0.0
                     dg.Rows(i).Cells(12).Value = Format(Amount1, "########0.00")
-                ElseIf dtbleg.Rows(CInt("type")).ToString = "MJRL" Then
-                    Amount = dtbleg.Rows(CInt("total")).ToString + dtbleg.Rows(CInt("kotamt")).ToString
+                ElseIf dtbleg.Rows(i)("type").ToString = "MJRL" Then
+                    Amount = dtbleg.Rows(i)("total") + dtbleg.Rows(i)("kotamt")
                     dg.Rows(i).Cells(13).Value = Format(Amount, "########0.00")
                     gpstot1 = gpstot1 + Amount
                     gpstot = gpstot + Amount
@@ -491,17 +490,17 @@ Partial Module pmsMdlGSTReports
             End If
             ' Product discount goes to cells 14 and 16, and cell 15 stays zero. Cell 17 is amount
             ' less discount, e.g. 1000 - 50 = 950, which also feeds gtdisc2 and gtbef.
-            dg.Rows(i).Cells(14).Value = Format(dtbleg.Rows(CInt("proddis")).ToString, "########0.00")
+            dg.Rows(i).Cells(14).Value = Format(dtbleg.Rows(i)("proddis"), "########0.00")
 
             dg.Rows(i).Cells(15).Value = Format(0, "########0.00")
-            dg.Rows(i).Cells(16).Value = Format(dtbleg.Rows(CInt("proddis")).ToString, "########0.00")
-            gtdis = gtdis + Format(dtbleg.Rows(CInt("proddis")).ToString, "########0.00")
-            dg.Rows(i).Cells(17).Value = Format(Amount - dtbleg.Rows(CInt("proddis")).ToString, "########0.00")
-            gtdisc2 = gtdisc2 + (Amount - dtbleg.Rows(CInt("proddis")).ToString)
-            gtbef = gtbef + (Amount - dtbleg.Rows(CInt("proddis")).ToString)
-            dg.Rows(i).Cells(18).Value = Format(dtbleg.Rows(CInt("exciseamt")).ToString, "########0.00")
-            gasw = gasw + dtbleg.Rows(CInt("exciseamt")).ToString
-            gtbefex = gtbefex + dtbleg.Rows(CInt("exciseamt")).ToString
+            dg.Rows(i).Cells(16).Value = Format(dtbleg.Rows(i)("proddis"), "########0.00")
+            gtdis = gtdis + Format(dtbleg.Rows(i)("proddis"), "########0.00")
+            dg.Rows(i).Cells(17).Value = Format(Amount - dtbleg.Rows(i)("proddis"), "########0.00")
+            gtdisc2 = gtdisc2 + (Amount - dtbleg.Rows(i)("proddis"))
+            gtbef = gtbef + (Amount - dtbleg.Rows(i)("proddis"))
+            dg.Rows(i).Cells(18).Value = Format(dtbleg.Rows(i)("exciseamt"), "########0.00")
+            gasw = gasw + dtbleg.Rows(i)("exciseamt")
+            gtbefex = gtbefex + dtbleg.Rows(i)("exciseamt")
 
 
 
@@ -509,43 +508,37 @@ Partial Module pmsMdlGSTReports
             ''------------------------Add Tax To Net Amt
             gqtyBill = 0
 
-            If dtbleg.Rows(CInt("type")).ToString = "PUR" Then
-                qryStr = "select purrevchargedetail.*,'' as batchtoprint, iif(IsNull(product.ProdPack),'Blank',product.ProdPack)as PRODPACK from purrevchargedetail left join product on purrevchargedetail.pno1=product.pno1 where  purrevchargedetail.pno1=" + dtbleg.Rows(CInt("pno1")).ToString + " and purrevchargedetail.productpos= " + dtbleg.Rows(CInt("productpos")).ToString + " and  sno ='" + LTrim(RTrim((sno))) + "' order by purrevchargedetail.pno1"
-                dtbleg = pmsFillTable(qryStr, D)
-                dtbleg.Rows.Add()
+            If dtbleg.Rows(i)("type").ToString = "PUR" Then
+                qryStr = "select purrevchargedetail.*,'' as batchtoprint, iif(IsNull(product.ProdPack),'Blank',product.ProdPack)as PRODPACK from purrevchargedetail left join product on purrevchargedetail.pno1=product.pno1 where  purrevchargedetail.pno1=" + dtbleg.Rows(i)("pno1").ToString + " and purrevchargedetail.productpos= " + dtbleg.Rows(i)("productpos").ToString + " and  sno ='" + LTrim(RTrim((sno))) + "' order by purrevchargedetail.pno1"
+                dtDet = pmsFillTable(qryStr, D)
 
                 ' The quantity sum covers the whole document, so every report row from the same
                 ' document shows the same TOTAL QTY.
                 qryStr = "select sum(quantity) as qtbill from purrevchargedetail where sno ='" + LTrim(RTrim((sno))) + "'"
-                dtbleg = pmsFillTable(qryStr, D)
-                dtbleg.Rows.Add()
-                If IsDBNull(dtbleg.Rows(CInt("qtbill")).ToString) = False Then
-                    gqtyBill = dtbleg.Rows(CInt("qtbill")).ToString
+                dtIn = pmsFillTable(qryStr, D)
+                If IsDBNull(dtIn.Rows(0)("qtbill")) = False Then
+                    gqtyBill = dtIn.Rows(0)("qtbill")
                 End If
 
-            ElseIf dtbleg.Rows(CInt("type")).ToString = "VHR" Then
-                qryStr = "select voucherrevchargedetail.*,'' as batchtoprint, '' as PRODPACK from voucherrevchargedetail left join ProductServe on voucherrevchargedetail.pno1=ProductServe.itemno where  voucherrevchargedetail.pno1=" + dtbleg.Rows(CInt("pno1")).ToString + " and voucherrevchargedetail.productpos= " + dtbleg.Rows(CInt("productpos")).ToString + " and  Sno ='" + LTrim(RTrim((sno))) + "' order by voucherrevchargedetail.pno1"
-                dtbleg = pmsFillTable(qryStr, D)
-                dtbleg.Rows.Add()
+            ElseIf dtbleg.Rows(i)("type").ToString = "VHR" Then
+                qryStr = "select voucherrevchargedetail.*,'' as batchtoprint, '' as PRODPACK from voucherrevchargedetail left join ProductServe on voucherrevchargedetail.pno1=ProductServe.itemno where  voucherrevchargedetail.pno1=" + dtbleg.Rows(i)("pno1").ToString + " and voucherrevchargedetail.productpos= " + dtbleg.Rows(i)("productpos").ToString + " and  Sno ='" + LTrim(RTrim((sno))) + "' order by voucherrevchargedetail.pno1"
+                dtDet = pmsFillTable(qryStr, D)
 
                 qryStr = "select  sum(quantity) as qtbill from voucherrevchargedetail where sno ='" + LTrim(RTrim((sno))) + "'"
-                dtbleg = pmsFillTable(qryStr, D)
-                dtbleg.Rows.Add()
-                If IsDBNull(dtbleg.Rows(CInt("qtbill")).ToString) = False Then
-                    gqtyBill = dtbleg.Rows(CInt("qtbill")).ToString
+                dtIn = pmsFillTable(qryStr, D)
+                If IsDBNull(dtIn.Rows(0)("qtbill")) = False Then
+                    gqtyBill = dtIn.Rows(0)("qtbill")
                 End If
 
 
-            ElseIf dtbleg.Rows(CInt("type")).ToString = "MJRL" Then
-                qryStr = "select mjournalrevchargedetail.*,'' as batchtoprint, '' as PRODPACK from mjournalrevchargedetail left join ProductServe on mjournalrevchargedetail.pno1=ProductServe.itemno where  mjournalrevchargedetail.pno1=" + dtbleg.Rows(CInt("pno1")).ToString + " and mjournalrevchargedetail.productpos= " + dtbleg.Rows(CInt("productpos")).ToString + " and  Sno ='" + LTrim(RTrim((sno))) + "' order by mjournalrevchargedetail.pno1"
-                dtbleg = pmsFillTable(qryStr, D)
-                dtbleg.Rows.Add()
+            ElseIf dtbleg.Rows(i)("type").ToString = "MJRL" Then
+                qryStr = "select mjournalrevchargedetail.*,'' as batchtoprint, '' as PRODPACK from mjournalrevchargedetail left join ProductServe on mjournalrevchargedetail.pno1=ProductServe.itemno where  mjournalrevchargedetail.pno1=" + dtbleg.Rows(i)("pno1").ToString + " and mjournalrevchargedetail.productpos= " + dtbleg.Rows(i)("productpos").ToString + " and  Sno ='" + LTrim(RTrim((sno))) + "' order by mjournalrevchargedetail.pno1"
+                dtDet = pmsFillTable(qryStr, D)
 
                 qryStr = "select  sum(quantity) as qtbill from mjournalrevchargedetail where sno ='" + LTrim(RTrim((sno))) + "'"
-                dtbleg = pmsFillTable(qryStr, D)
-                dtbleg.Rows.Add()
-                If IsDBNull(dtbleg.Rows(CInt("qtbill")).ToString) = False Then
-                    gqtyBill = dtbleg.Rows(CInt("qtbill")).ToString
+                dtIn = pmsFillTable(qryStr, D)
+                If IsDBNull(dtIn.Rows(0)("qtbill")) = False Then
+                    gqtyBill = dtIn.Rows(0)("qtbill")
                 End If
             End If
 
@@ -560,8 +553,8 @@ Partial Module pmsMdlGSTReports
             ' Detail processing runs only when exactly one detail line matched the document,
             ' product and position. With none or several matches, the account slots keep the zeros
             ' set for the row.
-            If dtbleg.Rows.Count = 1 Then
-                For na = 0 To dtbleg.Rows.Count - 1
+            If dtDet.Rows.Count = 1 Then
+                For na = 0 To dtDet.Rows.Count - 1
                     BatchToPrint = dtbleg.Rows(CInt("batchtoprint")).ToString
                     If BatchToPrint <> "" Then
                         ' A BatchToPrint of the form "a+b" gives two cascaded percentages: a on
@@ -600,18 +593,18 @@ Partial Module pmsMdlGSTReports
                     gval10 = dtbleg.Rows(CInt("total")).ToString + 0
                     gdisc10 = dtbleg.Rows(CInt("discountamount")).ToString
                     ocdays = 0
-                    gtax10 = dtbleg.Rows(CInt("taxplan")).ToString
-                    gbq10 = dtbleg.Rows(CInt("quantity")).ToString
-                    gfq10 = dtbleg.Rows(CInt("freequantity")).ToString
-                    prat10 = dtbleg.Rows(CInt("purchaserate")).ToString
-                    drate10 = dtbleg.Rows(CInt("discountper")).ToString
+                    gtax10 = dtDet.Rows(na)("taxplan").ToString
+                    gbq10 = dtDet.Rows(na)("quantity").ToString
+                    gfq10 = dtDet.Rows(na)("freequantity").ToString
+                    prat10 = dtDet.Rows(na)("purchaserate").ToString
+                    drate10 = dtDet.Rows(na)("discountper").ToString
                     bpricwdly = 0
-                    bpricwdly = dtbleg.Rows(CInt("mrp")).ToString
+                    bpricwdly = dtDet.Rows(na)("mrp").ToString
 
                     If bpricwdly <> 0 Then
                         bpric = bpricwdly
                     Else
-                        bpric = dtbleg.Rows(CInt("mrp")).ToString
+                        bpric = dtDet.Rows(na)("mrp").ToString
                     End If
                     octaxamt = 0
                     ' Adds the value of free goods at the purchase rate, e.g. 2 free at 25 adds
@@ -621,11 +614,10 @@ Partial Module pmsMdlGSTReports
                     ' Plan lines come back ordered by orderby. That order decides which taxes feed
                     ' into the base of later lines through trtc and otaxamt1, so it must stay.
                     qryStr = "select distinct taxplan.*,party.pname as tx, taxplanstructure.GSTTYPE from (taxplan inner join party on taxplan.account=party.pcode) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where taxname ='" + LTrim(RTrim((gtax10))) + "' order by orderby"
-                    dtbleg = pmsFillTable(qryStr, D)
-                    dtbleg.Rows.Add()
+                    dtTax = pmsFillTable(qryStr, D)
                     vladtottaxr = 0
 
-                    prat10 = RG_GetSaleRate(D, vladtottaxr, dtbleg.Rows(CInt("purchaserate")).ToString, dtbleg)
+                    prat10 = RG_GetSaleRate(D, vladtottaxr, dtDet.Rows(na)("purchaserate").ToString, dtTax)
                     obstaxamt = 0
                     chkTaxAmts = 0
                     octxitc = 0
@@ -635,14 +627,14 @@ Partial Module pmsMdlGSTReports
                     ocdays = 0
                     totTs = 0
 
-                    For ggi As Integer = 0 To dtbleg.Rows.Count - 1
+                    For ggi As Integer = 0 To dtTax.Rows.Count - 1
                         totTs = totTs + trtc
-                        ptaxper = dtbleg.Rows(CInt("taxsur")).ToString
-                        lgtax = dtbleg.Rows(CInt("afterbefore")).ToString
-                        itaxper = dtbleg.Rows(CInt("taxonrate")).ToString
-                        IitaxF = dtbleg.Rows(CInt("taxonfree")).ToString
-                        PTaxPer1 = dtbleg.Rows(CInt("calculateon")).ToString
-                        lesstaxper = dtbleg.Rows(CInt("lessperonamt")).ToString
+                        ptaxper = dtTax.Rows(ggi)("taxsur").ToString
+                        lgtax = dtTax.Rows(ggi)("afterbefore").ToString
+                        itaxper = dtTax.Rows(ggi)("taxonrate").ToString
+                        IitaxF = dtTax.Rows(ggi)("taxonfree").ToString
+                        PTaxPer1 = dtTax.Rows(ggi)("calculateon").ToString
+                        lesstaxper = dtTax.Rows(ggi)("lessperonamt").ToString
                         ' taxonrate picks the base. 1 is purchase rate times quantity, 2 is MRP
                         ' times quantity, and 3 is MRP with the tax percent taken out. A nonzero
                         ' taxonfree adds free quantity to the billed quantity. Only mode 1 keeps a
@@ -676,9 +668,9 @@ Partial Module pmsMdlGSTReports
                             If IitaxF = 0 Then
                                 ' Takes the tax out of a tax-inclusive MRP. Example: MRP 112,
                                 ' percent 12, quantity 10 gives 100 / 112 * 112 * 10 = 1000.
-                                gstTP = 100 / (100 + Val(dtbleg.Rows(CInt("percent")).ToString)) * bpric * gbq10
+                                gstTP = 100 / (100 + Val(dtTax.Rows(ggi)("percent").ToString)) * bpric * gbq10
                             Else
-                                gstTP = 100 / (100 + Val(dtbleg.Rows(CInt("percent")).ToString)) * bpric * (gbq10 + gfq10)
+                                gstTP = 100 / (100 + Val(dtTax.Rows(ggi)("percent").ToString)) * bpric * (gbq10 + gfq10)
                             End If
                             gdisc10 = 0
                         End If
@@ -718,11 +710,11 @@ Partial Module pmsMdlGSTReports
                         tupq = taxonamt
 
 
-                        If Val(dtbleg.Rows(CInt("percent")).ToString) >= 0 Then
+                        If Val(dtTax.Rows(ggi)("percent").ToString) >= 0 Then
 
                             ' For taxsur 2 the base is an earlier tax amount rather than the goods
                             ' value: otaxamt1 when calculateon is 2, otherwise the running ocdays.
-                            If dtbleg.Rows(CInt("taxsur")).ToString = 2 Then
+                            If dtTax.Rows(ggi)("taxsur").ToString = 2 Then
                                 If PTaxPer1 = 2 Then
                                     tupq = otaxamt1
                                 Else
@@ -732,39 +724,39 @@ Partial Module pmsMdlGSTReports
 
                             ' afterbefore 1 means tax after discount, so gdisc10 comes off the
                             ' base first; any other value taxes the full base.
-                            If dtbleg.Rows(CInt("afterbefore")).ToString = 1 Then
+                            If dtTax.Rows(ggi)("afterbefore").ToString = 1 Then
                                 pcode = CInt(tupq - gdisc10)
                             Else
                                 pcode = CInt(tupq)
                             End If
-                            If dtbleg.Rows(CInt("afterbefore")).ToString = 1 Then
+                            If dtTax.Rows(ggi)("afterbefore").ToString = 1 Then
 
                                 ' taxsur 3 amounts go to tUndividedTaxAmt and are taken off
                                 ' taxonamt instead of being added to trtc, so they never compound
                                 ' into later lines.
-                                If dtbleg.Rows(CInt("taxsur")).ToString = 3 Then
-                                    ograwstaxamt = ocdays - ograwstaxamt + ((tupq - gdisc10) * dtbleg.Rows(CInt("percent")).ToString / 100)
-                                    tUndividedTaxAmt = tUndividedTaxAmt + ((tupq - gdisc10) * dtbleg.Rows(CInt("percent")).ToString / 100)
-                                    taxonamt = taxonamt - ((tupq - gdisc10) * dtbleg.Rows(CInt("percent")).ToString / 100)
+                                If dtTax.Rows(ggi)("taxsur").ToString = 3 Then
+                                    ograwstaxamt = ocdays - ograwstaxamt + ((tupq - gdisc10) * dtTax.Rows(ggi)("percent").ToString / 100)
+                                    tUndividedTaxAmt = tUndividedTaxAmt + ((tupq - gdisc10) * dtTax.Rows(ggi)("percent").ToString / 100)
+                                    taxonamt = taxonamt - ((tupq - gdisc10) * dtTax.Rows(ggi)("percent").ToString / 100)
                                 Else
-                                    ocdays = ocdays - ograwstaxamt + ((tupq - gdisc10) * dtbleg.Rows(CInt("percent")).ToString / 100)
-                                    trtc = trtc + ((tupq - gdisc10) * dtbleg.Rows(CInt("percent")).ToString / 100)
+                                    ocdays = ocdays - ograwstaxamt + ((tupq - gdisc10) * dtTax.Rows(ggi)("percent").ToString / 100)
+                                    trtc = trtc + ((tupq - gdisc10) * dtTax.Rows(ggi)("percent").ToString / 100)
                                     ' Example: base 1000, discount 50 and percent 18 give
                                     ' obstaxamt 171 and chkTaxAmts 950.
-                                    obstaxamt = ((tupq - gdisc10) * dtbleg.Rows(CInt("percent")).ToString / 100)
-                                    taxonamt = taxonamt + ((tupq - gdisc10) * dtbleg.Rows(CInt("percent")).ToString / 100)
+                                    obstaxamt = ((tupq - gdisc10) * dtTax.Rows(ggi)("percent").ToString / 100)
+                                    taxonamt = taxonamt + ((tupq - gdisc10) * dtTax.Rows(ggi)("percent").ToString / 100)
                                     chkTaxAmts = (tupq - gdisc10)
                                 End If
                             Else
-                                If dtbleg.Rows(CInt("taxsur")).ToString = 3 Then
-                                    ograwstaxamt = ocdays - ograwstaxamt + ((tupq - gdisc10) * dtbleg.Rows(CInt("percent")).ToString / 100)
-                                    tUndividedTaxAmt = tUndividedTaxAmt + ((tupq - gdisc10) * dtbleg.Rows(CInt("percent")).ToString / 100)
-                                    taxonamt = taxonamt - ((tupq - gdisc10) * dtbleg.Rows(CInt("percent")).ToString / 100)
+                                If dtTax.Rows(ggi)("taxsur").ToString = 3 Then
+                                    ograwstaxamt = ocdays - ograwstaxamt + ((tupq - gdisc10) * dtTax.Rows(ggi)("percent").ToString / 100)
+                                    tUndividedTaxAmt = tUndividedTaxAmt + ((tupq - gdisc10) * dtTax.Rows(ggi)("percent").ToString / 100)
+                                    taxonamt = taxonamt - ((tupq - gdisc10) * dtTax.Rows(ggi)("percent").ToString / 100)
                                 Else
-                                    ocdays = ocdays - ograwstaxamt + (tupq) * dtbleg.Rows(CInt("percent")).ToString / 100
-                                    trtc = trtc + (tupq) * dtbleg.Rows(CInt("percent")).ToString / 100
-                                    obstaxamt = (tupq) * dtbleg.Rows(CInt("percent")).ToString / 100
-                                    taxonamt = taxonamt + (tupq) * dtbleg.Rows(CInt("percent")).ToString / 100
+                                    ocdays = ocdays - ograwstaxamt + (tupq) * dtTax.Rows(ggi)("percent").ToString / 100
+                                    trtc = trtc + (tupq) * dtTax.Rows(ggi)("percent").ToString / 100
+                                    obstaxamt = (tupq) * dtTax.Rows(ggi)("percent").ToString / 100
+                                    taxonamt = taxonamt + (tupq) * dtTax.Rows(ggi)("percent").ToString / 100
                                     chkTaxAmts = (tupq)
                                 End If
                             End If
@@ -772,25 +764,24 @@ Partial Module pmsMdlGSTReports
                             ' otaxamt1 keeps the first nonzero running tax total of this detail
                             ' line and is not overwritten by later plan lines.
                             If otaxamt1 = 0 Then otaxamt1 = trtc
-                            If dtbleg.Rows(CInt("taxsur")).ToString = 1 Then
+                            If dtTax.Rows(ggi)("taxsur").ToString = 1 Then
                                 tupq = taxonamt
-                            ElseIf dtbleg.Rows(CInt("taxsur")).ToString = 3 Then
+                            ElseIf dtTax.Rows(ggi)("taxsur").ToString = 3 Then
                                 tupq = taxonamt
                             End If
                             tTax = 0
-                            tTax = IIf(IsDBNull(dtbleg.Rows(CInt("TAXINQTY")).ToString) = True, 0, dtbleg.Rows(CInt("TAXINQTY")).ToString)
+                            tTax = IIf(IsDBNull(dtTax.Rows(ggi)("TAXINQTY").ToString) = True, 0, dtTax.Rows(ggi)("TAXINQTY").ToString)
 
                             ' A positive TAXINQTY replaces the percentage tax with a fixed amount
                             ' per billed unit: 10 units at 2.5 give 25. chkTaxAmts still holds the
                             ' percentage base.
                             If tTax > 0 Then
                                 obstaxamt = 0
-                                obstaxamt = gbq10 * dtbleg.Rows(CInt("TAXINQTY")).ToString
+                                obstaxamt = gbq10 * dtTax.Rows(ggi)("TAXINQTY").ToString
                             End If
 
-                            qryStr = "select Pname from party where pcode=" + dtbleg.Rows(CInt("account")).ToString + ""
-                            dtbleg = pmsFillTable(qryStr, D)
-                            dtbleg.Rows.Add()
+                            qryStr = "select Pname from party where pcode=" + dtTax.Rows(ggi)("account").ToString + ""
+                            dtIn = pmsFillTable(qryStr, D)
 
                             taxamt = 0
                             itax = 1
@@ -798,24 +789,24 @@ Partial Module pmsMdlGSTReports
                             ' Account slots are matched by party name against gpername, starting
                             ' at slot 1. This is the same numbering used when the slots were reset
                             ' for the row.
-                            For dtv1 As Integer = 0 To dtbleg.Rows.Count - 1
-                                If gpername(itax) = dtbleg.Rows(CInt("pname")).ToString Then
+                            For dtv1 As Integer = 0 To dtAcc.Rows.Count - 1
+                                If gpername(itax) = dtIn.Rows(0)("pname").ToString Then
                                     ' Tax is split into the GST buckets only when mr is positive.
                                     ' GSTTYPE 0 goes to IGST, 1 to SGST, 2 to CGST and 4 to cess.
                                     ' Each amount is rounded to two decimals before it is added,
                                     ' so row and grand totals agree with the printed figures, e.g.
                                     ' 171.456 adds as 171.46.
-                                    If dtbleg.Rows(CInt("mr")).ToString > 0 Then
-                                        If dtbleg.Rows(CInt("GSTTYPE")).ToString = 0 Then
+                                    If dTbl.Rows(0)("mr").ToString > 0 Then
+                                        If dtTax.Rows(ggi)("GSTTYPE").ToString = 0 Then
                                             IGST = Val(IGST) + Val(Format(Val(obstaxamt), "########0.00"))
                                             igst15 = Val(igst15) + Val(Format(Val(obstaxamt), "########0.00"))
-                                        ElseIf dtbleg.Rows(CInt("GSTTYPE")).ToString = 1 Then
+                                        ElseIf dtTax.Rows(ggi)("GSTTYPE").ToString = 1 Then
                                             SGST = Val(SGST) + Val(Format(Val(obstaxamt), "########0.00"))
                                             sgst15 = Val(sgst15) + Val(Format(Val(obstaxamt), "########0.00"))
-                                        ElseIf dtbleg.Rows(CInt("GSTTYPE")).ToString = 2 Then
+                                        ElseIf dtTax.Rows(ggi)("GSTTYPE").ToString = 2 Then
                                             CGST = Val(CGST) + Val(Format(Val(obstaxamt), "########0.00"))
                                             cgst15 = Val(cgst15) + Val(Format(Val(obstaxamt), "########0.00"))
-                                        ElseIf dtbleg.Rows(CInt("GSTTYPE")).ToString = 4 Then
+                                        ElseIf dtTax.Rows(ggi)("GSTTYPE").ToString = 4 Then
                                             cess = Val(cess) + Val(Format(Val(obstaxamt), "########0.00"))
                                             cess15 = Val(cess15) + Val(Format(Val(obstaxamt), "########0.00"))
                                         End If
@@ -831,16 +822,16 @@ Partial Module pmsMdlGSTReports
 
                                     ' The taxable base is added to the ON AMT slots for every
                                     ' GSTTYPE except 0 and 3, which add nothing.
-                                    If dtbleg.Rows(CInt("GSTTYPE")).ToString = 2 Then
+                                    If dtTax.Rows(ggi)("GSTTYPE").ToString = 2 Then
                                         gptsursub(itax) = gptsursub(itax) + Val(chkTaxAmts)
                                         gptsurtotamt(itax) = gptsurtotamt(itax) + Val(chkTaxAmts)
                                         gptonamt(itax) = gptonamt(itax) + Val(chkTaxAmts)
                                     Else
-                                        If dtbleg.Rows(CInt("GSTTYPE")).ToString = 0 Then
+                                        If dtTax.Rows(ggi)("GSTTYPE").ToString = 0 Then
                                             gptsursub(itax) = gptsursub(itax) + 0
                                             gptsurtotamt(itax) = gptsurtotamt(itax) + 0
                                             gptonamt(itax) = gptonamt(itax) + 0
-                                        ElseIf dtbleg.Rows(CInt("GSTTYPE")).ToString = 3 Then
+                                        ElseIf dtTax.Rows(ggi)("GSTTYPE").ToString = 3 Then
                                             gptsursub(itax) = gptsursub(itax) + 0
                                             gptsurtotamt(itax) = gptsurtotamt(itax) + 0
                                             gptonamt(itax) = gptonamt(itax) + 0
@@ -852,13 +843,13 @@ Partial Module pmsMdlGSTReports
                                     End If
 
 
-                                    gptafbef(itax) = gptafbef(itax) + dtbleg.Rows(CInt("total")).ToString
-                                    gptcalc(itax) = gptcalc(itax) + dtbleg.Rows(CInt("total")).ToString
-                                    gptpurval(itax) = gptpurval(itax) + dtbleg.Rows(CInt("total")).ToString
-                                    gpnetpur(itax) = gpnetpur(itax) + dtbleg.Rows(CInt("total")).ToString - dtbleg.Rows(CInt("discountamount")).ToString
-                                    gpnetpurtot(itax) = gpnetpurtot(itax) + dtbleg.Rows(CInt("total")).ToString - dtbleg.Rows(CInt("discountamount")).ToString
-                                    gpnetpurall(itax) = gpnetpurall(itax) + dtbleg.Rows(CInt("total")).ToString - dtbleg.Rows(CInt("discountamount")).ToString
-                                    gpqty(itax) = gpqty(itax) + dtbleg.Rows(CInt("quantity")).ToString
+                                    gptafbef(itax) = gptafbef(itax) + dtDet.Rows(na)("total")
+                                    gptcalc(itax) = gptcalc(itax) + dtDet.Rows(na)("total")
+                                    gptpurval(itax) = gptpurval(itax) + dtDet.Rows(na)("total")
+                                    gpnetpur(itax) = gpnetpur(itax) + dtDet.Rows(na)("total") - dtDet.Rows(na)("discountamount")
+                                    gpnetpurtot(itax) = gpnetpurtot(itax) + dtDet.Rows(na)("total") - dtDet.Rows(na)("discountamount")
+                                    gpnetpurall(itax) = gpnetpurall(itax) + dtDet.Rows(na)("total") - dtDet.Rows(na)("discountamount")
+                                    gpqty(itax) = gpqty(itax) + dtDet.Rows(na)("quantity")
 
 
                                     ' tbq decides what ON AMT+ holds. 1 is total plus tax, 2 is

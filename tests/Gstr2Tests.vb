@@ -333,6 +333,11 @@ Public Class Gstr2Tests
         Using frm = RunJob(Sub(f) mdlGSTR.GstR_ReverseChargeReport(f))
             Assert.StartsWith("RC/1|RC-1|", GridRows(frm)(0))
             Assert.Equal("PUR-3", frm.dg.Rows(0).Cells(3).Value)
+            ' INV DATE, REC DT, party and amount; then the ISGST (104) and ICGST (105) groups at cells
+            ' 35 and 40: PUR VAL, NET PUR, ON AMT (none for GSTTYPE 0), tax 9% of 500, ON AMT+.
+            Dim c = frm.dg.Rows(0).Cells
+            Assert.Equal({"08/04/24", "08/04/24", "Cash Supplier", "500.00"}, {2, 4, 5, 13}.Select(Function(k) CStr(c(k).Value)))
+            Assert.Equal({"500.00", "500.00", "0.00", "45.00", "545.00", "500.00", "500.00", "500.00", "45.00", "545.00"}, Enumerable.Range(35, 10).Select(Function(k) CStr(c(k).Value)))
         End Using
     End Sub
 
