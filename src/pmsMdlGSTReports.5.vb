@@ -209,7 +209,7 @@ Partial Module pmsMdlGSTReports
                         "Include Only Non-Gst In B2B & B2CL & B2CS And HSN,Include Non-Gst Only In HSN,HSN Summary From B2B Only"
 
 
-                    JK_LoadCusparty(descP, 1, codeP, titleP, widthP, 1, 2, False, "", "", "", 0, "", "", "", 0, "", "", s, 1, "Select:", "600", "1", 2)
+                    JK_LoadCusparty(descP, 1, codeP, titleP, widthP, 1, 2, False, "", "", "", 0, "", "", "", 0, "", s, 1, "Select:", "600", "1", 2)
 
                     If JK_FrmCusparty.JK_Close = True Then
                         excelApplication = Nothing
