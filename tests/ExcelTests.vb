@@ -43,11 +43,8 @@ Public Class ExcelTests
     Private Shared Function RunJob(job As Action(Of frmGSTNew), Optional afterJob As Action(Of frmGSTNew) = Nothing) As List(Of String)
         Dim outDir As String = Path.Combine(Application.StartupPath, "OPERATION", "GSTUPDATE")
         If Directory.Exists(outDir) Then Directory.Delete(outDir, True)
-        ' Under the test host the program's folder is the host's: the templates go there first.
         Directory.CreateDirectory(outDir)
-        For Each tpl In Directory.GetFiles(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "OPERATION"))
-            File.Copy(tpl, Path.Combine(Application.StartupPath, "OPERATION", Path.GetFileName(tpl)), True)
-        Next
+        TestFolder.CopyOperationFiles()
         Dim t As New Timer With {.Interval = 50}
         AddHandler t.Tick, Sub()
                                For Each f As Form In Application.OpenForms.Cast(Of Form)().Where(Function(x) x.Visible AndAlso x.Modal).ToList()

@@ -11,6 +11,7 @@ Public Class GstFormsTests
 
     Friend Shared Sub NewGstDatabase()
         Dim dbPath As String = Path.Combine(Path.GetTempPath(), "gstforms_" & Guid.NewGuid().ToString("N") & ".db")
+        TestFolder.CopyOperationFiles()
         mdlCommon.pmsCreateDatabase(dbPath)
         mdlCommon.pmsConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & dbPath
         Sql("insert into company(name, bstno, STATECODE, yearfrom, yearto) values('Test Firm', '27AAAAA0000A1Z5', '27', #04/01/2017#, #03/31/2018#)",

@@ -53,6 +53,7 @@ Public Class Gstr1Tests
 
     Private Shared Function NewDatabase(ParamArray extra As String()) As String
         Dim dbPath As String = Path.Combine(Path.GetTempPath(), "gstr1_" & Guid.NewGuid().ToString("N") & ".db")
+        TestFolder.CopyOperationFiles()
         mdlCommon.pmsCreateDatabase(dbPath)
         mdlCommon.pmsConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & dbPath
         ' What the program's tax account preparation leaves: one column per tax account and

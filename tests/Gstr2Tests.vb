@@ -82,6 +82,7 @@ Public Class Gstr2Tests
 
     Private Shared Function NewDatabase() As String
         Dim dbPath As String = Path.Combine(Path.GetTempPath(), "gstr2_" & Guid.NewGuid().ToString("N") & ".db")
+        TestFolder.CopyOperationFiles()
         mdlCommon.pmsCreateDatabase(dbPath)
         mdlCommon.pmsConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & dbPath
         For Each s As String In Seed
