@@ -90,6 +90,14 @@ Public Class ExcelTests
     End Sub
 
     <Fact>
+    Public Sub Gstr1ExcelVr19_WritesTheB2BInvoices()
+        NewDatabase()
+        Dim files = RunJob(Sub(f) mdlGSTR.GSTR1_GenerateExcelForOfflineUtility(f, False))
+        Dim rows = Sheet(files.Single(Function(f) Path.GetFileName(f).StartsWith("Multi_Section_Sheet")), "b2b,sez,de")
+        Assert.Contains(rows, Function(r) r.StartsWith("24CCCCC2222C1Z5|"))
+    End Sub
+
+    <Fact>
     Public Sub Gstr2OfflineUtility_WritesTheSupplierInvoicesOnB2B()
         NewDatabase()
         Dim files = RunJob(Sub(f) mdlGSTR.GSTR2_GenerateGSTR2OfflineUtility(f))
