@@ -98,6 +98,25 @@ Public Class ExcelTests
     End Sub
 
     <Fact>
+    Public Sub Gstr1ExcelVr19Fast_WritesTheB2BInvoices()
+        NewDatabase()
+        ' The fast joins meet the tax rows on RecPos, which the tax account preparation fills.
+        GstFormsTests.Sql("update saledetail set recpos=1 where invno='S1'", "update saledetail set recpos=2 where invno='S2'",
+                          "update Sale_TaxAc set RecPos=1 where invno='S1'", "update Sale_TaxAc set RecPos=2 where invno='S2'")
+        Dim files = RunJob(Sub(f) mdlGSTR.GSTR1_GenerateExcelForOfflineUtility(f, True))
+        Dim rows = Sheet(files.Single(Function(f) Path.GetFileName(f).StartsWith("Multi_Section_Sheet")), "b2b,sez,de")
+        Assert.Contains(rows, Function(r) r.StartsWith("24CCCCC2222C1Z5|"))
+    End Sub
+
+    <Fact>
+    Public Sub Gstr1ExcelVr20_WritesTheB2BInvoices()
+        NewDatabase()
+        Dim files = RunJob(Sub(f) mdlGSTR.GSTR1_GenerateExcelForOfflineUtilityV20(f))
+        Dim rows = Sheet(files.Single(Function(f) Path.GetFileName(f).StartsWith("Multi_Section_Sheet")), "b2b,sez,de")
+        Assert.Contains(rows, Function(r) r.StartsWith("24CCCCC2222C1Z5|"))
+    End Sub
+
+    <Fact>
     Public Sub Gstr2OfflineUtility_WritesTheSupplierInvoicesOnB2B()
         NewDatabase()
         Dim files = RunJob(Sub(f) mdlGSTR.GSTR2_GenerateGSTR2OfflineUtility(f))

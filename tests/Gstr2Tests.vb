@@ -413,6 +413,14 @@ Public Class Gstr2Tests
     End Sub
 
     <Fact>
+    Public Sub Gstr3BExcelUtility_AsksThePeriod_AndWritesTheBoxes()
+        NewDatabase()
+        Dim files = WrittenFiles(Sub(f) mdlGSTR.GSTR3_GSTR3BExcelUtility(f))
+        Dim rows = Sheet(files.Single(Function(f) Path.GetFileName(f).StartsWith("GSTR3B_EXCEL_SHEET_30Apr24")), "GSTR-3B")
+        Assert.Contains(rows, Function(r) r.StartsWith("4000|540|90|90|0|"))
+    End Sub
+
+    <Fact>
     Public Sub Gstr9GenerateExcel_OldStyle_WritesOutwardItcAndHsnSheets()
         NewDatabase()
         PopupChoice = 1
