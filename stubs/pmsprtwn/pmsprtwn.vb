@@ -45,8 +45,6 @@ Module pmsprtwn
         End If
         If Not Path.IsPathRooted(dbPath) Then dbPath = Path.Combine(Folder, dbPath)
 
-        ' The queries run through mdlCommon.pmsFillTable, reached by name: the module is not public.
-        Dim mdl As Type = GetType(pmsReportViewer).Assembly.GetType("brimeRa.mdlCommon")
         Dim cs As String = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & dbPath
 
         ' The results are bound in order: the first query to table 0, the second to table 1.
@@ -55,7 +53,7 @@ Module pmsprtwn
         rpt.SummaryInfo.ReportTitle = f(f.Length - 3) & " TO " & f(f.Length - 2)
         Dim qs As String() = queries.Split(New String() {"::"}, StringSplitOptions.RemoveEmptyEntries)
         For i As Integer = 0 To qs.Length - 1
-            rpt.Database.Tables(i).SetDataSource(mdl.GetMethod("pmsFillTable").Invoke(Nothing, New Object() {qs(i), cs}))
+            rpt.Database.Tables(i).SetDataSource(mdlCommon.pmsFillTable(qs(i), cs))
         Next
         rpt.Refresh()
 
