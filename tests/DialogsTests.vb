@@ -56,7 +56,7 @@ Public Class DialogsTests
             ' InterState stays ticked, so only the Gujarat invoice is listed.
             Assert.Equal("S2", frm.dg.Rows(0).Cells(0).FormattedValue)
             Assert.DoesNotContain("S1", shown)
-            Assert.EndsWith("[01/07/2017 To 31/07/2017]", frm.lblGSTR.Text)
+            Assert.EndsWith("[01-07-2017 To 31-07-2017]", frm.lblGSTR.Text)
         End Using
     End Sub
 

@@ -116,7 +116,7 @@ Public Class GstFormsTests
             Using New DialogAnswers("Yes", "OK")
                 Find(Of Button)(frm, "btn1").PerformClick()
             End Using
-            Assert.Equal("01/07/2017", Param2("GSTACTIVE")("FiledValue2"))
+            Assert.Equal("01-07-2017", Param2("GSTACTIVE")("FiledValue2"))
 
             Find(Of TextBox)(frm, "txtUnRegValue").Text = "250000"
             Using New DialogAnswers()

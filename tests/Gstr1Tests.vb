@@ -189,7 +189,7 @@ Public Class Gstr1Tests
             Assert.Contains("1. LIST OF PARTY HAVING WRONG GST NO", text)
             Assert.Contains("Bad Gst", text)
             Assert.Contains("22. COMPANY INFORMATION IS NOT CORRECT;;;;NO EXCEPTION FOUND", text)
-            Assert.StartsWith("DATA EXCEPTION REPORT[01/04/2024", frm.lblGSTR.Text)
+            Assert.StartsWith("DATA EXCEPTION REPORT[01-04-2024", frm.lblGSTR.Text)
         End Using
     End Sub
 

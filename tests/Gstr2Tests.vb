@@ -303,10 +303,10 @@ Public Class Gstr2Tests
             Assert.StartsWith("8471|0.00|0.00|40.00|0.00||4000.00|", GridRows(frm)(0))
         End Using
         Using frm = RunJob(Sub(f) mdlGSTR.GSTR_HSNBILLCOPYINREPORT(f))
-            Assert.StartsWith("1|05/04/24|A-11|05/04/24|Local Supplier|", GridRows(frm)(0))
+            Assert.StartsWith("1|05-04-24|A-11|05-04-24|Local Supplier|", GridRows(frm)(0))
         End Using
         Using frm = RunJob(Sub(f) mdlGSTR.GstR_AdvPaymentReportAll(f))
-            Assert.StartsWith("04/20/2024 00:00:00|Gujarat Customer|", GridRows(frm)(0))
+            Assert.StartsWith("20-04-2024 00:00:00|Gujarat Customer|", GridRows(frm)(0))
         End Using
         Using frm = RunJob(Sub(f) mdlGSTR.GstR_InterstateInOut(f))
             Assert.StartsWith("G-7|", GridRows(frm)(0))
@@ -337,7 +337,7 @@ Public Class Gstr2Tests
             ' INV DATE, REC DT, party and amount; then the ISGST (104) and ICGST (105) groups at cells
             ' 35 and 40: PUR VAL, NET PUR, ON AMT (none for GSTTYPE 0), tax 9% of 500, ON AMT+.
             Dim c = frm.dg.Rows(0).Cells
-            Assert.Equal({"08/04/24", "08/04/24", "Cash Supplier", "500.00"}, {2, 4, 5, 13}.Select(Function(k) CStr(c(k).Value)))
+            Assert.Equal({"08-04-24", "08-04-24", "Cash Supplier", "500.00"}, {2, 4, 5, 13}.Select(Function(k) CStr(c(k).Value)))
             Assert.Equal({"500.00", "500.00", "0.00", "45.00", "545.00", "500.00", "500.00", "500.00", "45.00", "545.00"}, Enumerable.Range(35, 10).Select(Function(k) CStr(c(k).Value)))
         End Using
     End Sub
@@ -375,8 +375,8 @@ Public Class Gstr2Tests
     <Fact>
     Public Sub AdvanceReceiptReports_ShowAdvanceAdjustmentAndModeAmount()
         Dim g = AdvanceRows(Sub(f) mdlGSTR.GstR_AdvanceReceiptReportAdjusted(f), Sub(f) mdlGSTR.GstR_AdvanceReceiptReportUnAdjusted(f), Sub(f) mdlGSTR.GstR_AdvanceReceiptReportAll(f))
-        Dim v2 As String = "04/18/2024 00:00:00|Cash Supplier|V2|1180|Cash|||||||||1180||||"
-        Dim v4 As String = "04/19/2024 00:00:00|Local Supplier|V4|1000|Cash|||D1|04/05/2024|600|adv V4|||1000||||"
+        Dim v2 As String = "18-04-2024 00:00:00|Cash Supplier|V2|1180|Cash|||||||||1180||||"
+        Dim v4 As String = "19-04-2024 00:00:00|Local Supplier|V4|1000|Cash|||D1|05-04-2024|600|adv V4|||1000||||"
         Assert.Equal({v4}, g(0))
         Assert.Equal({v2}, g(1))
         Assert.Equal({v2, v4}, g(2))
@@ -385,8 +385,8 @@ Public Class Gstr2Tests
     <Fact>
     Public Sub AdvancePaymentReports_ShowAdvanceAdjustmentAndModeAmount()
         Dim g = AdvanceRows(Sub(f) mdlGSTR.GstR_AdvPaymentReportAdjusted(f), Sub(f) mdlGSTR.GstR_AdvPaymentReportUnAdjusted(f), Sub(f) mdlGSTR.GstR_AdvPaymentReportAll(f))
-        Dim m1 As String = "04/20/2024 00:00:00|Gujarat Customer|MRT-M1|2360|Cash|||||||||2360||||"
-        Dim m12 As String = "04/21/2024 00:00:00|Local Customer|MRT-12|1180|Cash|||DS2|04/25/2024|1000|adv 12|||1180||||"
+        Dim m1 As String = "20-04-2024 00:00:00|Gujarat Customer|MRT-M1|2360|Cash|||||||||2360||||"
+        Dim m12 As String = "21-04-2024 00:00:00|Local Customer|MRT-12|1180|Cash|||DS2|25-04-2024|1000|adv 12|||1180||||"
         Assert.Equal({m12}, g(0))
         Assert.Equal({m1}, g(1))
         Assert.Equal({m1, m12}, g(2))
