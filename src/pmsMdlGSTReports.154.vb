@@ -237,7 +237,6 @@ Partial Module pmsMdlGSTReports
         End If
 
         dtbleg = pmsFillTable(N6, D)
-        dtbleg.Rows.Add()
         If dtbleg.Rows.Count > 0 Then
         Else
             MsgBox("No Record Found!!")
@@ -250,8 +249,7 @@ Partial Module pmsMdlGSTReports
         dg.Columns.Add("3", "REC NO")
         dg.Columns.Add("4", "REC DT")
         dg.Columns.Add("5", "NAME")
-        dg.Columns.Add("6", "CITY")
-        dg.Columns.Add("7", "ADDRESS")
+        dg.Columns.Add("6", "ADDRESS")
         dg.Columns.Add("8", "CITY")
         dg.Columns.Add("9", "INV TYPE")
         dg.Columns.Add("10", "DL NO")
@@ -986,6 +984,7 @@ Partial Module pmsMdlGSTReports
             gamtt = 0
             tValS = 0
             ggross = ggross + Format(dg.Rows(CInt("gross")).ToString, "########0.00")
+            dg.Rows.Add()
         Next
         ' After the For loop completes, i equals the row count taken when the loop began, so the
         ' total goes into grid row i. granttotal is that same count.
@@ -1000,7 +999,7 @@ Partial Module pmsMdlGSTReports
         dg.Rows(i).Cells(19).Value = Format(gmo, "########0.00")
         j = 1
         Pmatm = 1
-        For un As Integer = 0 To dtbleg.Rows.Count - 1
+        For un As Integer = 0 To dtAcc.Rows.Count - 1
             dg.Rows(i).Cells(pcode + j).Value = Format(gptcalc(Pmatm), "########0.00")
             dg.Rows(i).Cells(pcode + j + 1).Value = Format(gpnetpurtot(Pmatm), "########0.00")
             dg.Rows(i).Cells(pcode + j + 2).Value = Format(gptsurtotamt(Pmatm), "########0.00")
@@ -1035,10 +1034,10 @@ Partial Module pmsMdlGSTReports
         dg.Rows(i).Cells(j + pcode).Value = Format(gtotamttax, "########0.00")
         j = j + 1
         dg.Rows(i).Cells(j + pcode).Value = gqty1
-        dg.Rows(i).Cells(dg.RowCount - 4).Value = Format(cgst15, "########0.00")
-        dg.Rows(i).Cells(dg.RowCount - 3).Value = Format(igst15, "########0.00")
-        dg.Rows(i).Cells(dg.RowCount - 2).Value = Format(sgst15, "########0.00")
-        dg.Rows(i).Cells(dg.RowCount - 1).Value = Format(cess15, "########0.00")
+        dg.Rows(i).Cells(dg.ColumnCount - 4).Value = Format(cgst15, "########0.00")
+        dg.Rows(i).Cells(dg.ColumnCount - 3).Value = Format(igst15, "########0.00")
+        dg.Rows(i).Cells(dg.ColumnCount - 2).Value = Format(sgst15, "########0.00")
+        dg.Rows(i).Cells(dg.ColumnCount - 1).Value = Format(cess15, "########0.00")
         ' The connection is closed only after the last query, since the detail lookups run inside
         ' the row loop.
         D.Close()

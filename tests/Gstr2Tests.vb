@@ -330,6 +330,10 @@ Public Class Gstr2Tests
         NewDatabase()
         Query("insert into purchase(sno,invno,invdate,sdate,pcode,gross,total,ReverseChargeBasis,ReverseChargeBasisAmount) values('3','RC-1',#2024/04/08#,#2024/04/08#,3,500,500,1,500)")
         Query("insert into purrevchargedetail(sno,UIDNO,revdate,pno1,batchno,productpos,taxplan,quantity,freequantity,purchaserate,mrp,discountper,discountamount,total,taxamt) values('3','RC/1',#2024/04/08#,1,'RB',1,'PGST18%',5,0,100,0,0,0,500,90)")
+        Query("insert into purchase(sno,invno,invdate,sdate,pcode,gross,total,ReverseChargeBasis,ReverseChargeBasisAmount) values('4','RC-2',#2024/04/16#,#2024/04/16#,3,200,200,1,200)")
+        Query("insert into purrevchargedetail(sno,UIDNO,revdate,pno1,batchno,productpos,taxplan,quantity,freequantity,purchaserate,mrp,discountper,discountamount,total,taxamt) values('4','RC/2',#2024/04/16#,1,'RB',1,'PIGST18%',2,0,100,0,0,0,200,36)")
+        Query("insert into parameter(LocalTaxName,CentralTaxName) values('TIN','CST')")
+        Query("update party set address1='Shop 3',city='Nashik' where pcode=3")
         ' The picker keeps its preset PURCHASE tick and all tax accounts.
         Using frm = RunJob(Sub(f) mdlGSTR.GstR_ReverseChargeReport(f))
             Assert.StartsWith("RC/1|RC-1|", GridRows(frm)(0))
@@ -339,6 +343,13 @@ Public Class Gstr2Tests
             Dim c = frm.dg.Rows(0).Cells
             Assert.Equal({"08-04-24", "08-04-24", "Cash Supplier", "500.00"}, {2, 4, 5, 13}.Select(Function(k) CStr(c(k).Value)))
             Assert.Equal({"500.00", "500.00", "0.00", "45.00", "545.00", "500.00", "500.00", "500.00", "45.00", "545.00"}, Enumerable.Range(35, 10).Select(Function(k) CStr(c(k).Value)))
+            ' Each title over its value: ADDRESS, CITY, PURCHASE, the ISGST / IIGST tax, TAX(T), CGST.
+            Dim titled = Function(r As Integer) {6, 7, 13, 38, 48, 57, 62}.Select(Function(k) frm.dg.Columns(k).HeaderText & "=" & CStr(frm.dg.Rows(r).Cells(k).Value))
+            Assert.Equal({"ADDRESS=Shop 3", "CITY=Nashik", "PURCHASE=500.00", "ISGST=45.00", "IIGST=0.00", "TAX(T)=90.00", "CGST=45.00"}, titled(0))
+            Assert.StartsWith("RC/2|RC-2|", GridRows(frm)(1))
+            Assert.Equal({"ADDRESS=", "CITY=", "PURCHASE=700.00", "ISGST=45.00", "IIGST=36.00", "TAX(T)=126.00", "CGST=45.00"}, titled(2))
+            Assert.Equal({"G TOTAL : 2", "36.00"}, {1, 64}.Select(Function(k) CStr(frm.dg.Rows(2).Cells(k).Value)))
+            Assert.Equal(3, frm.dg.Rows.Count)
         End Using
     End Sub
 
