@@ -125,6 +125,7 @@ Partial Module pmsMdlGSTReports
               & " AND voucher.mdate between #" & frdt & "# and #" & todt & "#" _
               & " order by mdate,tp,mno"
         dt = pmsFillTable(str, cn)
+        pmsFillTable("delete from temp4", cn)
 
         '------------------Opening Row-----------------------------
         dg.Rows.Add()

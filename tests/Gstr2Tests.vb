@@ -412,6 +412,9 @@ Public Class Gstr2Tests
             Assert.Equal({"ITC Availed", "Cr", "360"}, {first("string2"), first("string4"), first("double5")}.Select(Function(v) v.ToString).ToArray())
             Assert.Contains(t4.Rows.Cast(Of DataRow)(), Function(r) r("string2").ToString = "Tax Set Off" And r("string3").ToString = "IGST" And Val(r("double1").ToString) = 540)
         End Using
+        ' The cash ledger run next previews only its own row: the deposit V3.
+        RunJob(Sub(f) mdlGSTR.GstR_ElectronicCashLedger(f)).Dispose()
+        Assert.Equal({"V3|GST deposit"}, Query("select InvNo, string6 from temp4").Rows.Cast(Of DataRow)().Select(Function(r) r(0) & "|" & r(1)))
     End Sub
 
     <Fact>
