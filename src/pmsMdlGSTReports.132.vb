@@ -312,8 +312,8 @@ aaa:
         dr = dtMain.DefaultView.ToTable(True, "A3").Rows.Count
 
         dtMain.Rows(1).Item(0) = d3 - 3
-        dtMain.Rows(1).Item(1) = distinvno
-        dtMain.Rows(1).Item(3) = dr
+        dtMain.Rows(1).Item(1) = distinvno - 3
+        dtMain.Rows(1).Item(3) = dr - 3
         dtMain.Rows(1).Item(8) = Format(cc, "#######0.00")
 
         dtMain.Rows(1).Item(10) = Format(totala1, "#######0.00")

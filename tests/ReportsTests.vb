@@ -138,4 +138,24 @@ Public Class ReportsTests
             Assert.Equal({"2026|2000|7700|9700"}, rows())
         End Using
     End Sub
+
+    <Fact>
+    Public Sub Gstr4OfflineUtility_CountsOneDebitNoteOnTheCdnrSheet()
+        GstFormsTests.NewGstDatabase()
+        GstFormsTests.Sql("update company set partytype=1",
+            "insert into party(pcode, pname, accounttype, partytype, bstno, STATECODE, state) values(301, 'Local Supplier', 2, 0, '27EEEEE4444E1Z5', '27', 'Maharashtra')",
+            "insert into product(pno1, pname, prodpack, producttype, gstProdCategory, itc) values(1, 'Widget', '8471', 'G', 1, 1)",
+            "insert into Debit(creditno,creditdate,pcode,gross,amount,prodtax) values('D1',#07/12/2017#,301,118,118,18)",
+            "insert into DebitDETAIL(creditno,pno1,batchno,taxtype,quantity,quantityfree,rate1,mrp,discountper,amount,taxamount,retinvno,retinvdate,productpos) values('D1',1,'B','GST18%',1,0,100,150,0,100,18,'1',#07/05/2017#,1)")
+        Dim outDir As String = Application.StartupPath & "\OPERATION\GSTUPDATE"
+        If Directory.Exists(outDir) Then Directory.Delete(outDir, True)
+        Directory.CreateDirectory(outDir)
+        Using frm As New frmGSTNew, answers As New GstFormsTests.DialogAnswers()
+            frm.Show()
+            mdlGSTR.GSTR4_GSTR4OfflineUtility(frm)
+        End Using
+        Dim sheet = Microsoft.Office.Interop.Excel.ExcelStandInReader.ReadSheetAsTable(Directory.GetFiles(outDir, "GSTR_4_Excel_Utility*.xls").Single(), "5B(CDNR)")
+        ' The summary row: suppliers, notes, invoices.
+        Assert.Equal({"1", "1", "1"}, {0, 1, 3}.Select(Function(k) sheet.Rows(1)(k).ToString))
+    End Sub
 End Class
