@@ -270,11 +270,11 @@ Partial Public Class pmsFrmGSTParameter
         If dtStateMaster.Rows.Count > 0 Then
             ' Shows how many state rows the database holds.
             txtStateNo.Text = dtStateMaster.Rows.Count.ToString
-            cmbStateCode.DataSource = dtStateMaster
             ' The value comes from the first column and the text from the third, as laid out by
             ' "Select *". The label at 305 shows the value, not the text.
             cmbStateCode.ValueMember = dtStateMaster.Columns(0).ColumnName
             cmbStateCode.DisplayMember = dtStateMaster.Columns(2).ColumnName
+            cmbStateCode.DataSource = dtStateMaster
         End If
         If dtStateMaster.Rows.Count > 0 Then
             ' The left join keeps the company row even when its code has no match in StateMaster.

@@ -288,4 +288,29 @@ Public Class GstFormsTests
         Assert.Equal({90.0, 90.0}, {CDbl(s1("camt")), CDbl(s1("samt"))})
     End Sub
 
+    ' GST Parameters: the state update and the tax plan repair.
+    <Fact>
+    Public Sub GstParameters_UpdateWritesTheChosenStateNameAndCodeToPartiesAndSuppliers()
+        NewGstDatabase()
+        Sql("update company set STATECODE='24'",
+            "insert into party(pcode, pname, accounttype) values(401, 'Buyer', 1)",
+            "insert into party(pcode, pname, accounttype, Supplier) values(402, 'Seller', 2, True)")
+        Using frm As New pmsFrmGSTParameter
+            frm.Show()
+            Application.DoEvents()
+            ' The company's state, the list's first: its code in the list, its name in the label.
+            Assert.Equal({"24", "Gujarat"}, {frm.cmbStateCode.Text, frm.lblStateName.Text})
+            frm.cbPartyState.Checked = True
+            Using New DialogAnswers("Yes", "OK")
+                frm.btnUpdateParty.PerformClick()
+            End Using
+            frm.cmbStateCode.SelectedIndex = frm.cmbStateCode.FindStringExact("27")
+            frm.cbSupplierState.Checked = True
+            Using New DialogAnswers("Yes", "OK")
+                frm.btnUpdateSupplier.PerformClick()
+            End Using
+        End Using
+        Dim states = mdlCommon.pmsFillTable("select state, statecode from party where pcode in (401, 402) order by pcode", mdlCommon.pmsConnectionString)
+        Assert.Equal({"Gujarat|24", "Maharashtra|27"}, states.Rows.Cast(Of DataRow)().Select(Function(r) r(0) & "|" & r(1)))
+    End Sub
 End Class

@@ -700,10 +700,10 @@ CREATE TABLE "services" (
 );
 
 CREATE TABLE "StateMaster" (
-  "StateCode" TEXT COLLATE NOCASE,
   "StateName" TEXT COLLATE NOCASE,
-  "StateShortCode" TEXT COLLATE NOCASE,
-  "StateType" TEXT COLLATE NOCASE
+  "StateType" TEXT COLLATE NOCASE,
+  "StateCode" TEXT COLLATE NOCASE,
+  "StateShortCode" TEXT COLLATE NOCASE
 );
 
 CREATE TABLE "stock" (
