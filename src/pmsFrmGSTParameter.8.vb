@@ -130,40 +130,25 @@ Partial Public Class pmsFrmGSTParameter
 
             For b As Integer = 0 To asDtable1.Rows.Count - 1
                 Dim asFields As String = ""
-                ' The column list comes from select *, but the VALUES below are written in a fixed
-                ' order. TAXPLAN's column order must match that list exactly, from taxname through
-                ' interstatetax.
+                Dim asValues As String = ""
+                ' Every column of select * is put back with the row's own value, bound by
+                ' position to the ? markers.
                 For c As Integer = 0 To asDtable1.Columns.Count - 1
                     If asFields = "" Then
                         asFields = "[" & asDtable1.Columns(c).ColumnName & "]"
+                        asValues = "?"
                     Else
                         asFields = asFields & ",[" & asDtable1.Columns(c).ColumnName & "]"
+                        asValues = asValues & ",?"
                     End If
                 Next
-                ttlCmd = "INSERT INTO TAXPLAN (" & asFields & ")VALUES('" &
-                    asDtable1.Rows(b)("taxname").ToString.Replace("'", "''") & "'," &
-                    asDtable1.Rows(b)("applicablefor") & "," &
-                    asDtable1.Rows(b)("account") & "," &
-                    asDtable1.Rows(b)("percent") & "," &
-                    asDtable1.Rows(b)("taxsur") & "," &
-                    asDtable1.Rows(b)("afterbefore") & "," &
-                    asDtable1.Rows(b)("orderby") & ",'" &
-                    asDtable1.Rows(b)("printname").ToString.Replace("'", "''") & "'," &
-                    asDtable1.Rows(b)("taxplanaccount") & "," &
-                    asDtable1.Rows(b)("reimbursable") & "," &
-                    asDtable1.Rows(b)("TaxOnRate") & "," &
-                    IIf(asDtable1.Rows(b)("TaxOnFree") = False, 0, -1) & "," &
-                    asDtable1.Rows(b)("CalculateOn") & "," &
-                    IIf(asDtable1.Rows(b)("InclusiveInMrp") = False, 0, -1) & "," &
-                    IIf(asDtable1.Rows(b)("InclusiveInSaleRate") = False, 0, -1) & "," &
-                    asDtable1.Rows(b)("LessPerOnAmt") & "," &
-                    asDtable1.Rows(b)("ExciseOnMrp") & "," &
-                    asDtable1.Rows(b)("MrpExcisePer") & "," &
-                    asDtable1.Rows(b)("Sno") & "," &
-                    asDtable1.Rows(b)("schemewisetaxplan") & "," &
-                    asDtable1.Rows(b)("doinclusiveafterdiscount") & "," &
-                    asDtable1.Rows(b)("interstatetax") & ")"
-                Call pmsRunQuery(ttlCmd, asCon)
+                ttlCmd = "INSERT INTO TAXPLAN (" & asFields & ")VALUES(" & asValues & ")"
+                Dim cmdTaxPlan As New OleDbCommand(ttlCmd, asCon)
+                For c As Integer = 0 To asDtable1.Columns.Count - 1
+                    cmdTaxPlan.Parameters.AddWithValue("?", asDtable1.Rows(b)(c))
+                Next
+                cmdTaxPlan.ExecuteNonQuery()
+                cmdTaxPlan.Dispose()
             Next
 
         Next

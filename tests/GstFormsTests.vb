@@ -313,4 +313,22 @@ Public Class GstFormsTests
         Dim states = mdlCommon.pmsFillTable("select state, statecode from party where pcode in (401, 402) order by pcode", mdlCommon.pmsConnectionString)
         Assert.Equal({"Gujarat|24", "Maharashtra|27"}, states.Rows.Cast(Of DataRow)().Select(Function(r) r(0) & "|" & r(1)))
     End Sub
+
+    <Fact>
+    Public Sub GstParameters_RepairTaxPlan_RemovesTheDuplicateAndKeepsEveryPlanWithItsValues()
+        NewGstDatabase()
+        Sql("update taxplan set TAXINQTY=2.5, showkot='K' where taxname='IGST18%'",
+            "insert into taxplan select * from taxplan where taxname='GST18%' and account=101")
+        Dim plans = Function() mdlCommon.pmsFillTable("select * from taxplan order by taxname, account", mdlCommon.pmsConnectionString).Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", r.ItemArray)).ToList()
+        Dim before = plans().Distinct().ToList()
+        Using frm As New pmsFrmGSTParameter
+            frm.Show()
+            Application.DoEvents()
+            Using New DialogAnswers("Yes", "OK")
+                GetType(LinkLabel).GetMethod("OnLinkClicked", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(frm.btnRepairTaxPlan, {New LinkLabelLinkClickedEventArgs(frm.btnRepairTaxPlan.Links(0))})
+            End Using
+        End Using
+        Assert.Equal(3, before.Count)
+        Assert.Equal(before, plans())
+    End Sub
 End Class
