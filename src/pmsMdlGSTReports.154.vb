@@ -249,7 +249,7 @@ Partial Module pmsMdlGSTReports
         dg.Columns.Add("3", "REC NO")
         dg.Columns.Add("4", "REC DT")
         dg.Columns.Add("5", "NAME")
-        dg.Columns.Add("6", "ADDRESS")
+        dg.Columns.Add("7", "ADDRESS")
         dg.Columns.Add("8", "CITY")
         dg.Columns.Add("9", "INV TYPE")
         dg.Columns.Add("10", "DL NO")
