@@ -370,9 +370,9 @@ Public Class dorlelioClsGSTFileUpload
         Return (MultiRecords)
     End Function
     ''' <summary>
-    ''' Reads the first table as already grouped, with one row per party (cgstin, typ, cname)
-    ''' and a nested table of notes in the CDN column, the layout dmGstr_1AllRecordCDN produces.
-    ''' It returns Nothing when the table is empty.
+    ''' Groups the credit-note sheet through dmGstr_1AllRecordCDN into one row per party (cgstin,
+    ''' typ, cname) with a nested table of notes in the CDN column. It returns Nothing when no
+    ''' party was grouped.
     ''' </summary>
     Function dmSaveGSTR_1_CDN(ByVal ds As DataSet) As Object
 
@@ -385,7 +385,7 @@ Public Class dorlelioClsGSTFileUpload
         Dim dsInvs As New DataTable
         Dim dtitmlst As New DataTable
 
-        dsInvs = ds.Tables(0)
+        dsInvs = dmGstr_1AllRecordCDN(ds).Tables(0)
         Dim CountB2B As Integer
         Dim CountINV As Integer
 
@@ -462,6 +462,7 @@ Public Class dorlelioClsGSTFileUpload
         Dim invTotVal As Double
         Dim InvPos As String = ""
         Dim InvRev As String = ""
+        Dim InvType As String = ""
 
         dtb2b.Columns.Add("ctin")
         dtb2b.Columns.Add("b2bLst", type:=System.Type.GetType("System.Object"))
@@ -507,9 +508,10 @@ Public Class dorlelioClsGSTFileUpload
             If dt.Rows.Count = cnt Then
                 cnt = dt.Rows.Count - 1
             End If
-            ' Rows with a blank TYPE are taken as B2B item lines so that continuation rows
-            ' stay with their invoice.
-            If dr("TYPE").ToString = "B2B" Or dr("TYPE").ToString = "" Then
+            ' A row with a blank TYPE is a continuation line and keeps the type of the invoice
+            ' above it, so that it stays with its invoice.
+            If dr("TYPE").ToString <> "" Then InvType = dr("TYPE").ToString
+            If InvType = "B2B" Then
                 ' A blank PARTY CSTIN keeps the previous party, so continuation rows inherit
                 ' the party of the invoice above them.
                 If Not dr("PARTY CSTIN").ToString.Trim = "" Then
@@ -579,8 +581,8 @@ Public Class dorlelioClsGSTFileUpload
         Return dsNew
     End Function
     ''' <summary>
-    ''' Groups B2C (or blank-typed) sales rows into invoices under one state_cd row. Grouping
-    ''' follows the same look-ahead scheme as the B2B builder.
+    ''' Groups B2C sales rows and their continuation lines into invoices under one state_cd
+    ''' row. Grouping follows the same look-ahead scheme as the B2B builder.
     ''' </summary>
     Function dmGstr_1AllRecordB2CL(ByVal ds As DataSet, ByVal stateCode As String) As DataSet 'if b2c not contain gst no and anot add in all b2c than data will lost.....
 
@@ -597,6 +599,7 @@ Public Class dorlelioClsGSTFileUpload
         Dim invTotVal As Double
         Dim InvPos As String = ""
         Dim InvRev As String = ""
+        Dim InvType As String = ""
 
         dtb2b.Columns.Add("state_cd")
         dtb2b.Columns.Add("b2bLst", type:=System.Type.GetType("System.Object"))
@@ -640,8 +643,9 @@ Public Class dorlelioClsGSTFileUpload
                 cnt = dt.Rows.Count - 1
             End If
             ' B2C rows are grouped by PARTY NAME, which is kept in PartyCstin and written to
-            ' the cname column.
-            If dr("TYPE").ToString = "B2C" Or dr("TYPE").ToString = "" Then
+            ' the cname column. Continuation lines keep the type of the invoice above them.
+            If dr("TYPE").ToString <> "" Then InvType = dr("TYPE").ToString
+            If InvType = "B2C" Then
                 If Not dr("PARTY NAME").ToString.Trim = "" Then
                     PartyCstin = dr("PARTY NAME").ToString.Trim
                 End If
@@ -1069,7 +1073,7 @@ Public Class dorlelioClsGSTFileUpload
 
                     ' Rows.Add fills columns by position, so the argument order must match the
                     ' column order declared for dtITC above.
-                    dtITC.Rows.Add(.Item("CGST ITC (TOTAL TAX AVAILABLE)"), .Item("CGST (TOTAL ITC AVAILABLE THIS MONTH)"), .Item("IGST ITC (TOTAL TAX AVAILABLE)"), .Item("IGST (TOTAL ITC AVAILABLE THIS MONTH)"), .Item("SGST ITC (TOTAL TAX AVAILABLE)"), .Item("SGST (TOTAL ITC AVAILABLE THIS MONTH)"))
+                    dtITC.Rows.Add(.Item("IGST ITC (TOTAL TAX AVAILABLE)"), .Item("CGST ITC (TOTAL TAX AVAILABLE)"), .Item("SGST ITC (TOTAL TAX AVAILABLE)"), .Item("IGST (TOTAL ITC AVAILABLE THIS MONTH)"), .Item("CGST (TOTAL ITC AVAILABLE THIS MONTH)"), .Item("SGST (TOTAL ITC AVAILABLE THIS MONTH)"))
                     dtITMDet.Rows.Add(.Item("ITEM TYPE"), .Item("HSN NO"), .Item("TAXABLE VALUE"), .Item("IGST RATE"), .Item("IGST TAX AMT"), .Item("CGST RATE"), .Item("CGST TAX AMT"), .Item("SGST RATE"), .Item("SGST TAX AMT"))
                     ' Copies are stored because both tables are cleared right after, and the
                     ' next row reuses them.
@@ -1451,7 +1455,7 @@ Public Class dorlelioClsGSTFileUpload
 
                     ' Rows.Add fills columns by position, so the argument order must match the
                     ' dtITC column order declared above (tx_c, tx_i, tx_s, tc_c, tc_i, tc_s).
-                    dtITC.Rows.Add(.Item("CGST ITC (TOTAL TAX AVAILABLE)"), .Item("CGST (TOTAL ITC AVAILABLE THIS MONTH)"), .Item("IGST ITC (TOTAL TAX AVAILABLE)"), .Item("IGST (TOTAL ITC AVAILABLE THIS MONTH)"), .Item("SGST ITC (TOTAL TAX AVAILABLE)"), .Item("SGST (TOTAL ITC AVAILABLE THIS MONTH)"))
+                    dtITC.Rows.Add(.Item("CGST ITC (TOTAL TAX AVAILABLE)"), .Item("IGST ITC (TOTAL TAX AVAILABLE)"), .Item("SGST ITC (TOTAL TAX AVAILABLE)"), .Item("CGST (TOTAL ITC AVAILABLE THIS MONTH)"), .Item("IGST (TOTAL ITC AVAILABLE THIS MONTH)"), .Item("SGST (TOTAL ITC AVAILABLE THIS MONTH)"))
                 End With
                 If addb2bitm Then
                     With dr
