@@ -97,9 +97,8 @@ Public Class ReportsTests
         Using frm As New frmGSTNew
             Dim seen = ViewerOf(Sub() mdlGSTR.GSTR4_GRAPHDemo(frm))
             Assert.Contains(CStr(D2), seen.Lines)
-            ' Month labels are left out: the job reads them back in the machine's date order.
-            Assert.Equal({"1700|2500|4200", "0|1200|1200", "300|4000|4300"},
-                         seen.Tables.Values.Single().Select(Function(r) r.Substring(r.IndexOf("|"c) + 1)))
+            Assert.Equal({Format(D1, "MMM-yy") & "|1700|2500|4200", Format(D1.AddMonths(1), "MMM-yy") & "|0|1200|1200", Format(D2, "MMM-yy") & "|300|4000|4300"},
+                         seen.Tables.Values.Single())
         End Using
     End Sub
 
