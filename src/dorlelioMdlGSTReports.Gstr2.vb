@@ -74,8 +74,12 @@ Partial Module dorlelioMdlGSTReports
         Return lstrfile
     End Function
 
-    Private Function MRV_GridTable(ByVal dg As DataGridView) As DataTable
-        Dim dt As DataTable = TryCast(dg.DataSource, DataTable)
+    ''' <summary>
+    ''' The sheet a _MAIN builder put into pmsMdlGSTReports.gsthsn under name (the gsthsn of this
+    ''' module is another set); the grid they leave holds only the columns.
+    ''' </summary>
+    Private Function MRV_SheetTable(ByVal name As String) As DataTable
+        Dim dt As DataTable = pmsMdlGSTReports.gsthsn.Tables(name)
         If dt Is Nothing Then Return New DataTable
         Return dt.Copy
     End Function
@@ -106,9 +110,13 @@ Partial Module dorlelioMdlGSTReports
             File.Delete(lstrfile)
         End If
 
+        pmsMdlGSTReports.gsthsn.Tables.Clear()
         MRV_EINVOICINGITEMS_MAIN(dg, M_STTrans, bill_no, dtMn, 1, , , , , , , , , , False, M_STTrans)
+        dg.DataSource = MRV_SheetTable("eInvoiceItems Detail")
         asCopyToExcel(dg, "Items", title, lstrfile)
+        pmsMdlGSTReports.gsthsn.Tables.Clear()
         MRV_EINVOICING_MAIN(dg, M_STTrans, bill_no, dtMn, 1, , , , , , , , , , False, M_STTrans)
+        dg.DataSource = MRV_SheetTable("eInvoice Detail")
         asCopyToExcel(dg, "Invoice", title, lstrfile)
         lbl.Text = title
         cn.Close()
@@ -127,8 +135,9 @@ Partial Module dorlelioMdlGSTReports
         Dim bill_no As String = MRV_BillListForPeriod(cn, SDT, EDT)
         Dim dtMn As DataTable = MRV_ToolOptions()
 
+        pmsMdlGSTReports.gsthsn.Tables.Clear()
         MRV_EWBPREPARATIONTOOL_MAIN(dg, M_STTrans, bill_no, dtMn, 1, , , , , , , , , , False, M_STTrans, RegisterType)
-        Dim dtEway As DataTable = MRV_GridTable(dg)
+        Dim dtEway As DataTable = MRV_SheetTable("EwayBill Detail")
 
         Dim lstrfile As String = MRV_PrepareToolWorkbook("EWB_Preparation_Tool.xlsm", "EWB_Preparation_Tool_", EDT)
         If lstrfile <> "" Then
@@ -158,8 +167,9 @@ Partial Module dorlelioMdlGSTReports
         Dim bill_no As String = MRV_BillListForPeriod(cn, SDT, EDT)
         Dim dtMn As DataTable = MRV_ToolOptions()
 
+        pmsMdlGSTReports.gsthsn.Tables.Clear()
         MRV_CEWBPREPARATIONTOOL_MAIN(dg, M_STTrans, bill_no, dtMn, 1, , , , , , , , , , False, M_STTrans)
-        Dim dtCewb As DataTable = MRV_GridTable(dg)
+        Dim dtCewb As DataTable = MRV_SheetTable("EwayBill Detail")
 
         Dim lstrfile As String = MRV_PrepareToolWorkbook("CEWB_Preparation_Tool.xlsm", "CEWB_Preparation_Tool_", EDT)
         If lstrfile <> "" Then
@@ -190,14 +200,18 @@ Partial Module dorlelioMdlGSTReports
         Dim bill_no As String = MRV_BillListForPeriod(cn, SDT, EDT)
         Dim dtMn As DataTable = MRV_ToolOptions()
 
+        pmsMdlGSTReports.gsthsn.Tables.Clear()
         MRV_PRODUCTTOOL_MAIN(dg, M_STTrans, bill_no, dtMn, 1, , , , , , , , , , False, M_STTrans)
-        Dim dtProd As DataTable = MRV_GridTable(dg)
+        Dim dtProd As DataTable = MRV_SheetTable("Product Detail")
+        pmsMdlGSTReports.gsthsn.Tables.Clear()
         MRV_CLIENTTOOL_MAIN(dg, M_STTrans, bill_no, dtMn, 1, , , , , , , , , , False, M_STTrans)
-        Dim dtClient As DataTable = MRV_GridTable(dg)
+        Dim dtClient As DataTable = MRV_SheetTable("Client Detail")
+        pmsMdlGSTReports.gsthsn.Tables.Clear()
         MRV_SUPPLIERTOOL_MAIN(dg, M_STTrans, bill_no, dtMn, 1, , , , , , , , , , False, M_STTrans)
-        Dim dtSupp As DataTable = MRV_GridTable(dg)
+        Dim dtSupp As DataTable = MRV_SheetTable("Supplier Detail")
+        pmsMdlGSTReports.gsthsn.Tables.Clear()
         ZENMEVEX_TRANSPORTERTOOL_MAIN(dg, M_STTrans, bill_no, dtMn, 1, , , , , , , , , , False, M_STTrans)
-        Dim dtTrans As DataTable = MRV_GridTable(dg)
+        Dim dtTrans As DataTable = MRV_SheetTable("Transporter Detail")
 
         Dim lstrfile As String = MRV_PrepareToolWorkbook("Masters_Preparation_Tool.xlsm", "Masters_Preparation_Tool_", EDT)
         If lstrfile <> "" Then
