@@ -169,14 +169,14 @@ Public Class Gstr2Tests
     ''' Runs job (as RunJob) with the workbook templates in the program folder's OPERATION (under the
     ''' test host that is the host's folder) and returns the files it wrote under OPERATION\GSTUPDATE.
     ''' </summary>
-    Private Shared Function WrittenFiles(job As Action(Of frmGSTNew)) As List(Of String)
+    Private Shared Function WrittenFiles(job As Action(Of frmGSTNew), Optional pick As Action(Of JK_FrmCusparty) = Nothing) As List(Of String)
         Dim outDir As String = Path.Combine(Application.StartupPath, "OPERATION", "GSTUPDATE")
         If Directory.Exists(outDir) Then Directory.Delete(outDir, True)
         Directory.CreateDirectory(outDir)
         For Each tpl In Directory.GetFiles(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "OPERATION"))
             File.Copy(tpl, Path.Combine(Application.StartupPath, "OPERATION", Path.GetFileName(tpl)), True)
         Next
-        RunJob(job).Dispose()
+        RunJob(job, pick).Dispose()
         Return Directory.GetFiles(outDir).ToList()
     End Function
 
@@ -434,15 +434,70 @@ Public Class Gstr2Tests
         End Try
     End Sub
 
+    ''' <summary>The rows of a tool workbook's sheet, each as its values under the headings heads, "|" between.</summary>
+    Private Shared Function Under(file As String, name As String, ParamArray heads As String()) As List(Of String)
+        Return Microsoft.Office.Interop.Excel.ExcelStandInReader.ReadSheetAsTable(file, name).Rows.Cast(Of DataRow)() _
+            .Select(Function(r) String.Join("|", heads.Select(Function(h) r(h).ToString))).ToList()
+    End Function
+
+    ' Sale S1 goes by road in a vehicle, the product names its sale tax plans, suppliers 1 and 2 are
+    ' flagged as suppliers, and S1's transporter is in the transport master.
+    Private Shared ReadOnly ToolSeed As String() = {
+        "update sale set transport='Fast Movers',TransModeNo=1,VehicleNo='MH12AB1234',PartyDistanceInKM=150 where invno='S1'",
+        "update product set SaleTax='GST18%',SaleTaxRetail='IGST18%' where pno1=1",
+        "update party set Supplier=-1 where pcode in (1,2)",
+        "insert into TransportMaster(transId,Transportname,statecode,phone1) values('27TRANS1234T1Z5','Fast Movers','27','9000000000')"}
+
     <Fact>
-    Public Sub EInvoiceFormBAndEWayBillTools_WriteTheirWorkbooks()
+    Public Sub EInvoiceFormB_ListsTheB2BInvoiceAndItsLines()
         NewDatabase()
-        Dim files = WrittenFiles(Sub(f) mdlGSTR.MRV_EInvoicingSystemFormB(f)).Select(Function(f) Path.GetFileName(f)).ToList()
-        Assert.Equal({"EInvoice_FormB_April2024.xls"}, files)
-        For Each tool In {1, 2, 3}
-            Dim n As String = Path.GetFileName(WrittenFiles(Sub(f) mdlGSTR.MRV_EWAYBILLSYSTEM(f, tool)).Single())
-            Assert.Equal({"EWB_Preparation_Tool_April2024.xlsm", "CEWB_Preparation_Tool_April2024.xlsm", "Masters_Preparation_Tool_April2024.xlsm"}(tool - 1), n)
-        Next
+        Dim grid As List(Of String) = Nothing
+        Dim file As String = WrittenFiles(Sub(f)
+                                              mdlGSTR.MRV_EInvoicingSystemFormB(f)
+                                              grid = GridRows(f)
+                                          End Sub).Single(Function(f) Path.GetFileName(f) = "EInvoice_FormB_April2024.xls")
+        ' Row 1 is the title, row 2 the headings.
+        Dim cols = Function(sh As String, heads As String())
+                       Dim h As String() = Sheet(file, sh)(0).Split("|"c)
+                       Return Sheet(file, sh).Skip(1).Select(Function(r) String.Join("|", heads.Select(Function(x) r.Split("|"c)(Array.IndexOf(h, x))))).ToList()
+                   End Function
+        Assert.Equal({"S2|27DDDDD3333D1Z5|1000|90|1180"}, cols("Invoice", {"Document Number *", "Buyer GSTIN *", "Total Taxable value *", "Cgst Amt", "Total Invoice value *"}))
+        ' Needs the stand-in's Format of a text date (issue 15).
+        Assert.Equal({Format(#4/25/2024#, "dd/MM/yyyy")}, cols("Invoice", {"Document Date (DD/MM/YYYY) *"}))
+        Assert.Equal({"S2|Widget|10|1000"}, cols("Items", {"Document Number *", "Product Description", "Quantity *", "Taxable value *"}))
+        Assert.Equal(1, grid.Count)
+        Assert.StartsWith("B2B|No||No|Tax Invoice|S2|", grid(0))
+    End Sub
+
+    <Fact>
+    Public Sub EwbPreparationTool_ListsTheSaleLinesOfThePickedParties()
+        NewDatabase()
+        ' The picker's rows are All, Register Wise and UnRegister Wise; only choice is ticked.
+        Dim lines = Function(choice As String) Under(WrittenFiles(Sub(f) mdlGSTR.MRV_EWAYBILLSYSTEM(f, 1), Sub(p) p.DataGridView1.Rows.Cast(Of DataGridViewRow)().ToList().ForEach(Sub(r) r.Cells(0).Value = (CStr(r.Cells(1).Value) = choice))).Single(Function(f) Path.GetFileName(f) = "EWB_Preparation_Tool_April2024.xlsm"),
+                                                    "eWayBill", "Doc No *", "To_GSTIN *", "Qty", "Assessable Value *", "IGST Amount", "Total Invoice Value *")
+        Dim s1 As String = "S1||30|3000|540|3540", s2 As String = "S2|27DDDDD3333D1Z5|10|1000|0|1180"
+        Assert.Equal({s1, s2}, lines("All"))
+        Assert.Equal({s2}, lines("Register Wise"))
+        Assert.Equal({s1}, lines("UnRegister Wise"))
+    End Sub
+
+    <Fact>
+    Public Sub CewbPreparationTool_ListsSalesWithTransportModeAndVehicle()
+        NewDatabase()
+        ToolSeed.ToList().ForEach(Sub(q) Query(q))
+        Dim file As String = WrittenFiles(Sub(f) mdlGSTR.MRV_EWAYBILLSYSTEM(f, 2)).Single(Function(f) Path.GetFileName(f) = "CEWB_Preparation_Tool_April2024.xlsm")
+        Assert.Equal({"MH12AB1234|Road|Gujarat"}, Under(file, "eWayBill", "Vehicle No", "Trans Mode*", "State*"))
+    End Sub
+
+    <Fact>
+    Public Sub MastersPreparationTool_ListsClientsProductsSuppliersAndTransporters()
+        NewDatabase()
+        ToolSeed.ToList().ForEach(Sub(q) Query(q))
+        Dim file As String = WrittenFiles(Sub(f) mdlGSTR.MRV_EWAYBILLSYSTEM(f, 3)).Single(Function(f) Path.GetFileName(f) = "Masters_Preparation_Tool_April2024.xlsm")
+        Assert.Equal({"Widget|NOS|8471|9|9|18"}, Under(file, "Products", "Product Name *", "Measuring Unit *", "HSN Code *", "CGST Rate *", "SGST Rate *", "IGST Rate *"))
+        Assert.Equal({"UnReg||Gujarat Customer|Gujarat", "Reg|27DDDDD3333D1Z5|Local Customer|Maharashtra"}, Under(file, "Clients", "Reg/UnReg", "GSTIN", "Legal Name", "State"))
+        Assert.Equal({"Reg|24CCCCC2222C1Z5|Gujarat Supplier", "Reg|27BBBBB1111B1Z5|Local Supplier"}, Under(file, "Suppliers", "Reg/UnReg", "GSTIN", "Legal Name"))
+        Assert.Equal({"27TRANS1234T1Z5|Fast Movers|9000000000|Maharashtra"}, Under(file, "Tranporter", "Transporter ID *", "Transporter Name *", "Mobile No *", "State *"))
     End Sub
 
 End Class
