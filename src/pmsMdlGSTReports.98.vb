@@ -691,10 +691,12 @@ Partial Module pmsMdlGSTReports
                     sMainSql1 = "Select HSNNO,[Description],[UQC], [Total Quantity] ,[Taxable Value],[Is supply applicable for concessional rate of tax*],[Rate], [Integrated Tax Amount], [Central Tax Amount], [State/UT Tax Amount], [Cess Amount]  from (Select HSNNO,[Description],FIRST([UQC_1]) AS [UQC], sum([Total Quantity2]) as [Total Quantity] , sum([Taxable Value2]) as [Taxable Value],0 as [Is supply applicable for concessional rate of tax*],[Rate], sum([Integrated Tax Amount2]) as [Integrated Tax Amount], sum([Central Tax Amount2]) as [Central Tax Amount], sum([State/UT Tax Amount2]) as [State/UT Tax Amount], sum([Cess Amount2]) as [Cess Amount]  from( " & sMainSql2 & " union all " & sMainSql4 & ") group by HSNNO,[Description],[Rate] order by HSNNO) where val([Total Quantity])>=0 and val([Taxable Value])>=0"
                 Else
                     If lcr = True Then
-                        ' lcr alone nets out only debit notes from parties with a GST number. When
-                        ' neither flag is set, the purchase-only query built first is used as it
-                        ' stands.
+                        ' lcr alone nets out only debit notes from parties with a GST number.
                         sMainSql1 = "Select HSNNO,[Description],[UQC], [Total Quantity] , [Taxable Value],[Is supply applicable for concessional rate of tax*],[Rate], [Integrated Tax Amount], [Central Tax Amount], [State/UT Tax Amount], [Cess Amount]  from (Select HSNNO,[Description],FIRST([UQC_1]) AS [UQC], sum([Total Quantity2]) as [Total Quantity] , sum([Taxable Value2]) as [Taxable Value],0 as [Is supply applicable for concessional rate of tax*],[Rate], sum([Integrated Tax Amount2]) as [Integrated Tax Amount], sum([Central Tax Amount2]) as [Central Tax Amount], sum([State/UT Tax Amount2]) as [State/UT Tax Amount], sum([Cess Amount2]) as [Cess Amount]  from( " & sMainSql2 & " union all " & sMainSql3 & ") group by HSNNO,[Description],[Rate] order by HSNNO) where val([Total Quantity])>=0 and val([Taxable Value])>=0"
+                    Else
+                        ' With neither flag the purchase-only query built first is used without
+                        ' netting, its columns in the order of the netted ones.
+                        sMainSql1 = "Select HSNNO,[Description],[UQC], [Total Quantity] , [Taxable Value],0 as [Is supply applicable for concessional rate of tax*],[Rate], [Integrated Tax Amount], [Central Tax Amount], [State/UT Tax Amount], [Cess Amount]  from ( " & sMainSql1 & ") "
                     End If
                 End If
             End If
