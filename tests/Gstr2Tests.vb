@@ -432,6 +432,12 @@ Public Class Gstr2Tests
         Finally
             PopupChoice = 2
         End Try
+        ' New style (v1.2 tool): each HSN value sits under the heading that names it.
+        Dim v12 = WrittenFiles(Sub(f) mdlGSTR.GSTR9_GenerateExcelForOfflineUtility(f)).Single(Function(f) Path.GetFileName(f).StartsWith("PMSGstr9(v1.2)"))
+        For Each s In {"17 HSN Outward|4000|540", "18 HSN Inward|3000|360"}
+            Dim t = Microsoft.Office.Interop.Excel.ExcelStandInReader.ReadSheetAsTable(v12, s.Split("|"c)(0))
+            Assert.Equal(s.Split("|"c).Skip(1).Append("18"), {"Total Taxable value (₹)*", "Integrated Tax (₹)", "Rate of Tax (%)*"}.Select(Function(c) t.Rows(0)(c).ToString))
+        Next
     End Sub
 
     <Fact>
