@@ -83,10 +83,14 @@ Public Class ExcelTests
     <Fact>
     Public Sub Gstr1ExcelVr22Old_WritesTheB2BInvoicesBelowTheSectionHeadings()
         NewDatabase()
+        GstFormsTests.Sql("update party set bstno='' where pcode=202")
         Dim files = RunJob(Sub(f) mdlGSTR.GSTR1_GenerateExcelForOfflineUtilityV22(f))
-        Dim rows = Sheet(files.Single(Function(f) Path.GetFileName(f).StartsWith("Multi_Section_Sheet31Jul17")), "b2b,sez,de")
+        Dim file = files.Single(Function(f) Path.GetFileName(f).StartsWith("Multi_Section_Sheet31Jul17"))
+        Dim rows = Sheet(file, "b2b,sez,de")
         Assert.StartsWith("GSTIN/UIN of Recipient|Receiver Name|Invoice Number", rows(2))
-        Assert.Equal({"27BBBBB1111B1Z5|Local Buyer|S1", "24CCCCC2222C1Z5|Outside Buyer|S2"}, rows.Skip(3).Select(Function(r) String.Join("|", r.Split("|"c).Take(3))))
+        Assert.Equal({"27BBBBB1111B1Z5|Local Buyer|S1"}, rows.Skip(3).Select(Function(r) String.Join("|", r.Split("|"c).Take(3))))
+        ' The registered buyer's HSN row goes on hsn(b2b), the unregistered one's on hsn(b2c).
+        Assert.Equal({"8471|10", "8471|20"}, {"hsn(b2b)", "hsn(b2c)"}.SelectMany(Function(h) Sheet(file, h).Skip(3).Select(Function(r) r.Split("|"c)(0) & "|" & r.Split("|"c)(3))))
     End Sub
 
     <Fact>
