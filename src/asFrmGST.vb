@@ -269,9 +269,9 @@ Public Class asFrmGST
             drDummy(15) = Format(lnTmpTaxAmount, "#######0.00##")
 
             For loopIndex As Integer = 0 To arPer.Count - 1
-                ' ArrayList.BinarySearch assumes alStruct is sorted ascending, but it is filled in
-                ' the order the DISTINCT query returns names. A name not found gives a negative
-                ' index, and alCol then throws.
+                ' ArrayList.BinarySearch assumes alStruct is sorted ascending; it is filled in the
+                ' order the DISTINCT query returns names, which Jet gives sorted. A name not found
+                ' gives a negative index, and alCol then throws.
                 Dim asKeyIndex As Integer = alStruct.BinarySearch(arPer(loopIndex))
                 Dim lnColIndex As Integer = alCol(asKeyIndex)
                 ' The grid shows blanks for zero amounts. drDummy below always gets a formatted

@@ -288,4 +288,36 @@ Public Class GstFormsTests
         Assert.Equal({90.0, 90.0}, {CDbl(s1("camt")), CDbl(s1("samt"))})
     End Sub
 
+    <Fact>
+    Public Sub GstForm_StructuresEnteredSgstCgstIgst_ShowListsNotesToo_AndButtonsComeBack()
+        NewGstDatabase()
+        AddTwoInvoices()
+        Sql("delete from taxplanstructure",
+            "insert into taxplanstructure(AccountNo, GSTTYPE, StructureName) values(101, 0, 'SGST')",
+            "insert into taxplanstructure(AccountNo, GSTTYPE, StructureName) values(102, 2, 'CGST')",
+            "insert into taxplanstructure(AccountNo, GSTTYPE, StructureName) values(103, 1, 'IGST')",
+            "insert into credit(creditno, creditdate, pcode) values('C1', #07/20/2017#, 201)",
+            "insert into creditdetail(creditno, retinvno, RetInvDate, pno1, taxtype, quantity, quantityfree, rate1, rate2, mrp, discountper, taxamount) values('C1', 'S1', #07/10/2017#, 1, 'GST18%', 1, 0, 100, 0, 0, 0, 18)",
+            "insert into taxplan(taxname, account, percent, orderby, applicablefor, taxsur, afterbefore, TaxOnRate, TaxOnFree, CalculateOn) values('PIGST18%',103,18,1,2,1,1,1,0,2)",
+            "insert into purchase(sno, invno, invdate, sdate, pcode, gross, autoinc) values('P1','T-1',#07/05/2017#,#07/05/2017#,202,1180,1)",
+            "insert into purchasedetail(sno, pno1, batchno, taxper, qtybilled, qtyfree, purchaserate, mrp, discountper, productpos) values('P1',1,'B','PIGST18%',10,0,100,0,0,1)",
+            "insert into debit(creditno, creditdate, pcode) values('D1', #07/25/2017#, 202)",
+            "insert into debitdetail(creditno, retinvno, retinvdate, pno1, taxtype, quantity, quantityfree, rate1, rate2, mrp, discountper, taxamount, amount) values('D1', 'T-1', #07/05/2017#, 1, 'PIGST18%', 1, 0, 100, 0, 0, 0, 18, 100)")
+        Using frm As New asFrmGST
+            frm.Show()
+            Application.DoEvents()
+            Dim listed = New List(Of Integer)
+            For Each gstr In {"GSTR-1", "GSTR-2"}
+                Find(Of ComboBox)(frm, "cmbGSTType").Text = gstr
+                Find(Of DateTimePicker)(frm, "dtp1").Value = D1
+                Find(Of DateTimePicker)(frm, "dtp2").Value = D2
+                Find(Of Button)(frm, "Button1").PerformClick()
+                Assert.True(Find(Of Button)(frm, "btnSend").Enabled)
+                listed.Add(Find(Of DataGridView)(frm, "Dg").Rows.Cast(Of DataGridViewRow)().Count(Function(r) Not r.IsNewRow))
+                listed.Add(Find(Of DataGridView)(frm, "dg1").Rows.Cast(Of DataGridViewRow)().Count(Function(r) Not r.IsNewRow))
+            Next
+            Assert.Equal({2, 1, 1, 1}, listed)
+        End Using
+    End Sub
+
 End Class

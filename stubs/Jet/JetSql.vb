@@ -551,6 +551,37 @@ Namespace Global.System.Data.OleDb
             Return h
         End Function
 
+        ''' <summary>Number of columns of the SELECT DISTINCT at s (its level ends at e); 0 when it has
+        ''' an ORDER BY or a * of columns not known here.</summary>
+        Private Function DistinctColumns(l As List(Of Tok), s As Integer, e As Integer, tables As Dictionary(Of String, HashSet(Of String))) As Integer
+            Dim n = 1, dep = 0, f = e, stars As New List(Of String)
+            For j = s + 2 To e - 1
+                If l(j).Is_("(") Then dep += 1
+                If l(j).Is_(")") Then dep -= 1
+                If dep <> 0 Then Continue For
+                If l(j).Is_("order") Then Return 0
+                If j < f AndAlso l(j).Is_("from") Then f = j
+                If j < f AndAlso l(j).Is_(",") Then n += 1
+                If j < f AndAlso (l(j).Text.EndsWith(".*") OrElse (l(j).Is_("*") AndAlso l(j - 1).Is_(",", "distinct"))) Then stars.Add(l(j).Text)
+            Next
+            For Each st In stars
+                If tables Is Nothing Then Return 0
+                Dim names As New List(Of String)
+                If st = "*" Then
+                    For j = f + 1 To e - 1
+                        If l(j).Is_("where", "group", "having") Then Exit For
+                        If l(j).Is_("select") Then Return 0
+                        If (l(j).Kind = TK.Word OrElse l(j).Kind = TK.Brk) AndAlso tables.ContainsKey(l(j).Text.Trim("["c, "]"c)) Then names.Add(l(j).Text.Trim("["c, "]"c))
+                    Next
+                Else
+                    names.Add(st.Substring(0, st.Length - 2).Trim("["c, "]"c))
+                End If
+                If names.Count = 0 OrElse Not names.All(Function(t) tables.ContainsKey(t)) Then Return 0
+                n += names.Sum(Function(t) tables(t).Count) - 1
+            Next
+            Return n
+        End Function
+
         ''' <summary>Column names of each table of the database (for the alias rule).</summary>
         Private ReadOnly ColumnCache As New Dictionary(Of SqliteConnection, Dictionary(Of String, HashSet(Of String)))
 
@@ -717,6 +748,22 @@ Namespace Global.System.Data.OleDb
             End While
             ' A select-list alias used again in the same list (Jet allows it): the aliased expression
             If tables IsNot Nothing Then ExpandAliases(l, tables)
+            ' SELECT DISTINCT without ORDER BY: Jet gives the rows sorted, on each column in turn
+            i = 0
+            While i + 1 < l.Count
+                If l(i).Is_("select") AndAlso l(i + 1).Is_("distinct") AndAlso Not (i > 0 AndAlso l(i - 1).Is_("union", "all")) Then
+                    Dim e = LevelEnd(l, i), n = DistinctColumns(l, i, e, tables)
+                    If n > 0 AndAlso Not (e < l.Count AndAlso l(e).Is_("union")) Then
+                        Dim by As New List(Of Tok) From {MkW("ORDER"), MkW("BY")}
+                        For k = 1 To n
+                            If k > 1 Then by.Add(MkO(","))
+                            by.Add(New Tok(TK.Num, CStr(k)))
+                        Next
+                        l.InsertRange(e, by)
+                    End If
+                End If
+                i += 1
+            End While
             ' TOP n -> LIMIT n (a UNION branch becomes a subquery)
             i = 0
             While i < l.Count
