@@ -320,4 +320,25 @@ Public Class GstFormsTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AutoGstTaxCreation_SecondClickWithTheSameRates_CreatesNoSecondSet()
+        NewGstDatabase()
+        Dim plans = Function() CInt(mdlCommon.pmsFillTable("select count(*) from taxplan", mdlCommon.pmsConnectionString).Rows(0)(0))
+        Using frm As New pmsFrmGSTParameter
+            frm.Show()
+            Application.DoEvents()
+            Find(Of CheckBox)(frm, "cb12").Checked = True
+            Find(Of CheckBox)(frm, "cb5Free").Checked = True
+            Using New DialogAnswers()
+                Find(Of Button)(frm, "btn2").PerformClick()
+            End Using
+            Dim created = plans()
+            Assert.Equal(3 + 6 + 6, created)
+            Using New DialogAnswers()
+                Find(Of Button)(frm, "btn2").PerformClick()
+            End Using
+            Assert.Equal(created, plans())
+        End Using
+    End Sub
+
 End Class

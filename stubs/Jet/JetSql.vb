@@ -840,6 +840,13 @@ Namespace Global.System.Data.OleDb
                 End If
                 i += 1
             End While
+            ' Jet compares text without regard to case: the statement's own values get the collation
+            ' of the text columns (NOCASE in the schema), so an expression compared with one does too
+            If Not (l.Count > 0 AndAlso l(0).Is_("create", "alter")) Then
+                For i = l.Count - 1 To 0 Step -1
+                    If (l(i).Kind = TK.Str OrElse l(i).Is_("?")) AndAlso Not (i > 0 AndAlso l(i - 1).Is_("as")) Then l.InsertRange(i + 1, {MkW("COLLATE"), MkW("NOCASE")})
+                Next
+            End If
             Dim sb As New StringBuilder()
             For Each t In l
                 If sb.Length > 0 Then sb.Append(" "c)
