@@ -49,6 +49,8 @@ Public Class DatabaseTests
         Assert.Equal({New Date(2024, 4, 1), New Date(2024, 4, 13), New Date(2024, 4, 20), New Date(2024, 4, 21), New Date(2024, 4, 22), New Date(2024, 4, 23, 10, 30, 0)},
                      dt.Rows.Cast(Of DataRow).Select(Function(r) CDate(r("invdate"))))
         Assert.Equal("13-04-24", Fill("select format(invdate,'dd/MM/yy') from sale where invdate=#04/13/2024#").Rows(0)(0))
+        ' text that holds a date formats as that date (e-invoice FORM B formats its formatted date again)
+        Assert.Equal("13-04-2024", Fill("select format(format(invdate,'dd/MM/yyyy'),'dd/MM/yyyy') from sale where invdate=#04/13/2024#").Rows(0)(0))
         Assert.Equal(2024, CInt(Fill("select year(min(invdate)) from sale").Rows(0)(0)))
     End Sub
 

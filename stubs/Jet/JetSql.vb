@@ -958,6 +958,8 @@ Namespace Global.System.Data.OleDb
             If TypeOf v Is String Then
                 Dim x As Double
                 If Double.TryParse(CStr(v), NumberStyles.Float, CultureInfo.InvariantCulture, x) Then Return Strings.Format(x, f)
+                ' text that holds a date is read as one, as Jet does
+                If AsDate(v, d) Then Return Strings.Format(d, f)
                 Return Strings.Format(v, f)
             End If
             Return Strings.Format(Num(v), f)
