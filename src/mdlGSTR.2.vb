@@ -63,9 +63,12 @@ Partial Module mdlGSTR
         If Defval <> 1 Then Defval = 2
         Gstr1AutoPerfLog("PHASE auto-wrapper table-check sale_taxacMissing=" & IntTab1.ToString & " tout_taxacMissing=" & IntTab2.ToString & " credit_taxacMissing=" & IntTab3.ToString & " defval=" & Defval.ToString)
 
-        ' The shared P_Dt1 and P_Dt2 values are set in yyyy/MM/dd form before the generate call.
+        ' The shared P_Dt1 and P_Dt2 values are set in yyyy/MM/dd form before the generate call,
+        ' and cdt1 and cdt2 as the date dialog sets them, since the at sheet's query reads those.
         P_Dt1 = Format(autoOptions.FromDate, "yyyy/MM/dd")
         P_Dt2 = Format(autoOptions.ToDate, "yyyy/MM/dd")
+        cdt1 = autoOptions.FromDate
+        cdt2 = autoOptions.ToDate
 
         Dim strProjName As String = ""
         strProjName = MR_PMSPROJECTTYPE(autoCon)
