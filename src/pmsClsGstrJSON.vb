@@ -1687,7 +1687,7 @@ Public Class pmsClsGstrJSON
         End If
     End Function
 
-    Private Function dmATJsonFormat(ByVal flFullName As String) As String
+    Private Function dmATJsonFormat(ByVal flFullName As String, ByVal stateCode As Int32) As String
         On Error Resume Next
 
         Dim dtATHead As New DataTable
@@ -1728,24 +1728,34 @@ Public Class pmsClsGstrJSON
 
         If dtData.Rows.Count = 0 Then Return ""
         dtATHead = dvATHead.ToTable(True, "pos")
-        Str.Append("""AT"":[")
+        Str.Append("""at"":[")
         For j = 1 To dtATHead.Rows.Count - 1
 
-            dr = dtPOS.Select("pos='" & dtATHead.Rows(j)("pos") & "'")
+            dr = dtData.Select("pos='" & dtATHead.Rows(j)("pos") & "'")
 
-            Str.Append("""{")
+            Str.Append("{")
             Str.Append("""pos"":""" & Mid(dtATHead.Rows(j)("pos"), 1, 2) & """,")
+            Str.Append("""sply_ty"":""" & IIf(stateCode = Mid(dtATHead.Rows(j)("pos"), 1, 2), "INTRA", "INTER") & """,")
             Str.Append("""itms"":[")
-            Str.Append("""{")
+            ' csamt counts the items written for this place of supply.
+            csamt = 0
 
             For Each row As DataRow In dr
                 Str.Append("{")
-                Str.Append("""ad_amt"":" & "500000")
+                Str.Append("""ad_amt"":" & Val(row("GAR").ToString()) & ",")
                 Str.Append("""rt"":" & row("rate") & ",")
 
-                Str.Append("""camt"":" & camt & ",")
-                Str.Append("""samt"":" & samt & ",")
-                Str.Append("""csamt"":" & Val(row("cessAmt")))
+                ' Split as in b2cs: half the rate each to camt and samt in the home state, the
+                ' whole rate to iamt otherwise.
+                If stateCode = Mid(dtATHead.Rows(j)("pos"), 1, 2) Then
+                    camt = Format(Val(row("GAR").ToString()) * Val(row("rate").ToString()) / 2 / 100, "#######0.##")
+                    samt = camt
+                    Str.Append("""camt"":" & camt & ",")
+                    Str.Append("""samt"":" & samt & ",")
+                Else
+                    Str.Append("""iamt"":" & Format(Val(row("GAR").ToString()) * Val(row("rate").ToString()) / 100, "#######0.##") & ",")
+                End If
+                Str.Append("""csamt"":" & Val(row("cessAmt").ToString()))
                 Str.Append("}")
 
                 If csamt < dr.Length - 1 Then
@@ -1755,13 +1765,7 @@ Public Class pmsClsGstrJSON
                 flgOK = True
             Next
 
-            Str.Append("""}")
-            Str.Append("""]")
-            Str.Append("""sply_ty"":INTRA,")
-            Str.Append("""diff_percent"":0.65")
-            Str.Append("""}")
-            Str.Append("""]")
-            Str.Append("""}")
+            Str.Append("]")
 
             If j < dtATHead.Rows.Count - 1 Then
                 Str.Append("},")
@@ -2355,7 +2359,7 @@ Public Class pmsClsGstrJSON
         End If
 
 
-        JsonB2CS = dmATJsonFormat(GSTRPath)
+        JsonB2CS = dmATJsonFormat(GSTRPath, statecode)
         If JsonB2CS.Trim <> "" Then
             str.Append(",")
             str.Append(JsonB2CS)
