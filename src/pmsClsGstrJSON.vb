@@ -1055,8 +1055,8 @@ Public Class pmsClsGstrJSON
 
     ''' <summary>
     ''' Used for any non-blank ver. There is no On Error Resume Next here, unlike the other section
-    ''' builders. A bad date, a missing column or a sheet with more than 13 columns raises to
-    ''' pmsGenerateGstr1Json, which has no handler around this call.
+    ''' builders. A bad date or a missing column raises to pmsGenerateGstr1Json, which has no
+    ''' handler around this call.
     ''' </summary>
     Private Function dmCDNRjsonFormat_Vr1_5(ByVal flFullName As String, ByVal stateCode As String) As String
         Dim str As New StringBuilder
@@ -1088,6 +1088,13 @@ Public Class pmsClsGstrJSON
             qry = "select * from [cdnr$] where [Summary For CDNR(9B)] <> ''"
             Using cmd As New System.Data.OleDb.OleDbDataAdapter(qry, oconn)
                 cmd.Fill(dtData)
+                ' The sheet without registered-party credit has 14 columns: the invoice number and
+                ' date before the note's, Pre GST last, and no reverse charge or supply type.
+                If dtData.Columns.Count = 14 Then
+                    dtData.Columns.RemoveAt(13) : dtData.Columns.RemoveAt(3) : dtData.Columns.RemoveAt(2)
+                    dtData.Columns.Add("rchrg", GetType(String), "'N'").SetOrdinal(6)
+                    dtData.Columns.Add("inv_typ").SetOrdinal(7)
+                End If
 
                 If dtData.Rows.Count > 1 Then
                     dtData.Rows.RemoveAt(2)
@@ -1408,7 +1415,7 @@ Public Class pmsClsGstrJSON
                     str.Append("""camt"":" & camt & ",")
                     str.Append("""samt"":" & samt & ",")
                 End If
-                str.Append("""csamt"":" & Val(row("cessAmt")))
+                str.Append("""csamt"":" & Val(row("cessAmt").ToString()))
                 str.Append("}")
                 count += 1
 
@@ -1441,9 +1448,10 @@ Public Class pmsClsGstrJSON
     ''' <summary>
     ''' Builds "cdnur" for any non-blank ver. It adds inum and idt from invNo and invDate, pgst from
     ''' the PreGst column, and typ "CDNUR". Every line is written as equal camt and samt, with no
-    ''' iamt.
+    ''' iamt. A sheet of 10 columns, the layout without invoice number, date and Pre GST, is
+    ''' built by dmCDNURjsonFormat instead.
     ''' </summary>
-    Private Function dmCDNURjsonFormatVr1_5(ByVal flFullName As String) As String
+    Private Function dmCDNURjsonFormatVr1_5(ByVal flFullName As String, ByVal stateCode As Int32) As String
         On Error Resume Next
 
         Dim dtHeadCDNUR As New DataTable
@@ -1476,6 +1484,7 @@ Public Class pmsClsGstrJSON
             qry = "select * from [cdnur$] where [Summary For CDNUR(9B)] <> ''"
             Using cmd As New System.Data.OleDb.OleDbDataAdapter(qry, oconn)
                 cmd.Fill(dtData)
+                If dtData.Columns.Count = 10 Then Return dmCDNURjsonFormat(flFullName, stateCode)
                 If dtData.Rows.Count > 0 Then
                     ' Columns are renamed by position over all columns read, in the order of
                     ' dtCDNUR.
@@ -1534,7 +1543,7 @@ Public Class pmsClsGstrJSON
                 str.Append("""camt"":" & camt & ",")
                 str.Append("""samt"":" & samt & ",")
 
-                str.Append("""csamt"":" & Val(row("cessAmt")))
+                str.Append("""csamt"":" & Val(row("cessAmt").ToString()))
                 str.Append("}")
                 count += 1
 
@@ -2369,7 +2378,7 @@ Public Class pmsClsGstrJSON
         If ver.Trim = "" Then
             JsonB2CS = dmCDNURjsonFormat(GSTRPath, statecode)
         Else
-            JsonB2CS = dmCDNURjsonFormatVr1_5(GSTRPath)
+            JsonB2CS = dmCDNURjsonFormatVr1_5(GSTRPath, statecode)
         End If
 
         If JsonB2CS.Trim <> "" Then
