@@ -224,14 +224,31 @@ Public Class Gstr1Tests
 
     <Fact>
     Public Sub Gstr1ExcelV22Auto_WritesWorkbookAndJson()
-        NewDatabase()
+        ' Adds a credit note against the B2C large invoice (and the note lines' positions).
+        NewDatabase("update CreditDETAIL set productpos=1",
+                    "insert into Credit(creditno,csno,creditdate,pcode,gross,amount,postinginaccount) values('C2','2',#2024/04/16#,2,2360,2360,-1)",
+                    "insert into CreditDETAIL(creditno,pno1,batchno,taxtype,quantity,quantityfree,qtyrepl,rate1,amount,taxamount,retinvno,retinvdate,productpos,AutoInc) values('C2',1,'B1','IGST18%',2,0,0,1000,2000,360,'S2',#2024/04/10#,1,2)",
+                    "insert into Credit_TaxAc(invno,PNO1,BATCHNO,prodpos,RecPos,[103_IGST],[103_ON_AMT_IGST],[103_NET_SALE_IGST]) values('C2',1,'B1',1,2,360,2000,2360)")
         Dim outDir As String = Path.Combine(Application.StartupPath, "OPERATION", "GSTUPDATE")
-        Dim since As Date = Now.AddSeconds(-2)
-        Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_GenerateExcelForOfflineUtilityV22_Auto(f, New GSTR1AutoGenerateOptions With {.FromDate = D1, .ToDate = D2, .GenerateJson = True}))
-        End Using
-        Dim made = Directory.GetFiles(outDir).Where(Function(p) File.GetLastWriteTime(p) >= since).ToList()
-        Assert.Contains(made, Function(p) Path.GetFileName(p).StartsWith("Multi_Section_Sheet"))
-        Assert.Contains("""inum"":""S1""", File.ReadAllText(made.Single(Function(p) p.EndsWith("_portal_upload.json"))))
+        ' Each credit option writes its cdnr or cdnur sheet in another layout.
+        For Each reg In {True, False}
+            For Each unreg In {True, False}
+                ' The date dialog's period of an earlier job (May) must not reach the at sheet.
+                JK_ModCommonForAll.cdt1 = #5/1/2024# : JK_ModCommonForAll.cdt2 = #5/31/2024#
+                Dim since As Date = Now
+                Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_GenerateExcelForOfflineUtilityV22_Auto(f, New GSTR1AutoGenerateOptions With {.FromDate = D1, .ToDate = D2, .GenerateJson = True, .RegisteredPartyIncludeCredit = reg, .UnregisteredPartyIncludeCredit = unreg}))
+                End Using
+                Dim made = Directory.GetFiles(outDir).Where(Function(p) File.GetLastWriteTime(p) >= since).ToList()
+                Assert.Contains(made, Function(p) Path.GetFileName(p).StartsWith("Multi_Section_Sheet"))
+                ' A strict parser: a stray comma or quote fails it.
+                Dim json As Object = New Web.Script.Serialization.JavaScriptSerializer().DeserializeObject(File.ReadAllText(made.Single(Function(p) p.EndsWith("_portal_upload.json"))))
+                Dim numbers() As String = {json("b2b")(0)("inv")(0)("inum"), json("b2cl")(0)("inv")(0)("inum"), json("cdnr")(0)("nt")(0)("nt_num"), json("cdnur")(0)("nt_num"), json("at")(0)("pos")}
+                Assert.Equal({"S1", "S2", "C1", "C2", "27"}, numbers)
+                Dim at As Object = json("at")(0)("itms")(0)
+                Dim amounts() As Double = {at("ad_amt"), at("rt"), at("camt"), at("samt")}
+                Assert.Equal({1000.0, 18.0, 90.0, 90.0}, amounts)
+            Next
+        Next
     End Sub
 
     <Fact>
