@@ -482,7 +482,6 @@ Public Class Gstr2Tests
                        Return Sheet(file, sh).Skip(1).Select(Function(r) String.Join("|", heads.Select(Function(x) r.Split("|"c)(Array.IndexOf(h, x))))).ToList()
                    End Function
         Assert.Equal({"S2|27DDDDD3333D1Z5|1000|90|1180"}, cols("Invoice", {"Document Number *", "Buyer GSTIN *", "Total Taxable value *", "Cgst Amt", "Total Invoice value *"}))
-        ' Needs the stand-in's Format of a text date (issue 15).
         Assert.Equal({Format(#4/25/2024#, "dd/MM/yyyy")}, cols("Invoice", {"Document Date (DD/MM/YYYY) *"}))
         Assert.Equal({"S2|Widget|10|1000"}, cols("Items", {"Document Number *", "Product Description", "Quantity *", "Taxable value *"}))
         Assert.Equal(1, grid.Count)
