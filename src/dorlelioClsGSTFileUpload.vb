@@ -650,8 +650,8 @@ Public Class dorlelioClsGSTFileUpload
                     PartyCstin = dr("PARTY NAME").ToString.Trim
                 End If
                 ' The invoice is closed when the look-ahead row has INV NO and PARTY NAME
-                ' filled.
-                If dt.Rows(cnt)("INV NO").ToString.Trim <> "" And dt.Rows(cnt)("PARTY NAME").ToString.Trim <> "" Then
+                ' filled, and on the last row, where the look-ahead is dr itself.
+                If dt.Rows(cnt)("INV NO").ToString.Trim <> "" And dt.Rows(cnt)("PARTY NAME").ToString.Trim <> "" Or dt.Rows(cnt) Is dr Then
                     addb2bitm = True
                 End If
                 If dr("INV NO").ToString.Trim = "" Then
@@ -1094,7 +1094,9 @@ Public Class dorlelioClsGSTFileUpload
 
                         If dr("CGTIN").ToString.Trim <> dt.Rows(cnt)("CGTIN").ToString.Trim Then
                             addb2bInv = True
-                        ElseIf dt.Rows(cnt)("CGTIN").ToString.Trim <> "" And cnt = dt.Rows.Count - 1 Then
+                        ' cnt is clamped, so it is Count - 1 on the last two rows; only on the
+                        ' last row is the look-ahead dr itself.
+                        ElseIf dt.Rows(cnt)("CGTIN").ToString.Trim <> "" And dt.Rows(cnt) Is dr Then
                             addb2bInv = True
                         End If
                     End If
@@ -1107,6 +1109,9 @@ Public Class dorlelioClsGSTFileUpload
                 End If
             End If
         Next
+        ' A last purchase that ends in a continuation line is never closed by the look-ahead, so it and its party are closed here.
+        If dtInvItm.Rows.Count > 0 Then dtInv.Rows.Add(PartyCstin, "", "", tempInv, Format(invDate, "dd-MM-yyyy"), invTotVal, InvPos, InvRev, dtInvItm.Copy)
+        If dtInv.Rows.Count > 0 Then dtb2b.Rows.Add(PartyCstin, dtInv.Copy)
 
         dsNew.Tables.Add(dtb2b)
 

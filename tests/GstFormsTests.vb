@@ -168,15 +168,15 @@ Public Class GstFormsTests
     Public Sub GstForm_ShowFillsTaxPerLine_PreviewShowsIt_SendWritesTheReturnFile()
         NewGstDatabase()
         AddTwoInvoices()
-        ' S1 gets a second line; S3 is a two-line B2C sale above 2.5 lakh to Gujarat, S4 a local B2C
-        ' sale; credit note 7 takes back part of S1.
+        ' S1 gets a second line; S3 is a two-line B2C sale above 2.5 lakh to Gujarat, S4 a two-line
+        ' local B2C sale, the list's last row; credit note 7 takes back part of S1.
         Sql("insert into party(pcode, pname, accounttype, STATECODE, state) values(203, 'Retail Customer', 2, '24', 'Gujarat')",
             "insert into party(pcode, pname, accounttype, STATECODE, state) values(204, 'Walk-in Customer', 2, '27', 'Maharashtra')",
             "insert into sale(invno, invdate, pcode, gross) values('S3', #07/03/2017#, 203, 295000)",
             "insert into sale(invno, invdate, pcode, gross) values('S4', #07/04/2017#, 204, 118)",
             "insert into credit(creditno, creditdate, pcode) values('7', #07/20/2017#, 201)",
             "insert into creditdetail(creditno, retinvno, RetInvDate, taxtype, quantity, quantityfree, rate1, rate2, mrp, discountper, productpos) values('7', 'S1', #07/10/2017#, 'GST18%', 1, 0, 100, 100, 0, 0, 1)")
-        For Each l In {"'S1', 2, 'GST18%', 5", "'S3', 1, 'IGST18%', 1250", "'S3', 2, 'IGST18%', 1250", "'S4', 1, 'GST18%', 1"}
+        For Each l In {"'S1', 2, 'GST18%', 5", "'S3', 1, 'IGST18%', 1250", "'S3', 2, 'IGST18%', 1250", "'S4', 1, 'GST18%', 1", "'S4', 2, 'GST18%', 1"}
             Sql("insert into saledetail(invno, productpos, TAXPER, quantity, pno1, batchno, rate, mrp, freequantity, discountper, discountrs, DisForNet) values(" & l & ", 1, 'B', 100, 0, 0, 0, 0, 0)")
         Next
         Using frm As New asFrmGST
@@ -209,6 +209,7 @@ Public Class GstFormsTests
                          json("b2b").SelectMany(Function(p) p("inv").Select(Function(i) p("ctin").ToString & " " & i("inum").ToString & " " & i("idt").ToString & " " & i("itms").Count)))
             Dim b2cl = json("b2cl").SelectMany(Function(s) s("inv")).Select(Function(i) i("inum").ToString & " " & i("itms").Count).ToList()
             Assert.Contains("S3 2", b2cl)
+            Assert.Contains("S4 2", b2cl)
             Assert.DoesNotContain(b2cl, Function(i) i.StartsWith(" "))
             Assert.Equal({"27BBBBB1111B1Z5 B2B 7 S1"}, json("cdn").SelectMany(Function(p) p("cdn").Select(Function(n) p("cgstin").ToString & " " & p("typ").ToString & " " & n("nt_num").ToString & " " & n("inum").ToString)))
         End Using
@@ -218,12 +219,16 @@ Public Class GstFormsTests
     Public Sub GstForm_Gstr2_ShowsItcPerLine_SendWritesTheReturnFile_CdnOnlyWithDebitNotes()
         NewGstDatabase()
         AddTwoInvoices()
-        ' P0, bought in June, gives an IGST opening ITC of 180.
+        ' P0, bought in June, gives an IGST opening ITC of 180. P2, two lines from P1's supplier, is
+        ' the list's last row.
         Sql("insert into taxplan(taxname, account, percent, orderby, applicablefor, taxsur, afterbefore, TaxOnRate, TaxOnFree, CalculateOn) values('PIGST18%',103,18,1,2,1,1,1,0,2)",
             "insert into purchase(sno, invno, invdate, sdate, pcode, gross, autoinc) values('P1','T-1',#07/05/2017#,#07/05/2017#,202,1180,1)",
             "insert into purchasedetail(sno, pno1, batchno, taxper, qtybilled, qtyfree, purchaserate, mrp, discountper, productpos) values('P1',1,'B','PIGST18%',10,0,100,0,0,1)",
             "insert into purchase(sno, invno, invdate, sdate, pcode, gross, autoinc) values('P0','T-0',#06/20/2017#,#06/20/2017#,202,1180,0)",
-            "insert into purchasedetail(sno, pno1, batchno, taxper, qtybilled, qtyfree, purchaserate, mrp, discountper, productpos) values('P0',1,'B','PIGST18%',10,0,100,0,0,1)")
+            "insert into purchasedetail(sno, pno1, batchno, taxper, qtybilled, qtyfree, purchaserate, mrp, discountper, productpos) values('P0',1,'B','PIGST18%',10,0,100,0,0,1)",
+            "insert into purchase(sno, invno, invdate, sdate, pcode, gross, autoinc) values('P2','T-2',#07/15/2017#,#07/15/2017#,202,2360,2)",
+            "insert into purchasedetail(sno, pno1, batchno, taxper, qtybilled, qtyfree, purchaserate, mrp, discountper, productpos) values('P2',1,'B','PIGST18%',10,0,100,0,0,1)",
+            "insert into purchasedetail(sno, pno1, batchno, taxper, qtybilled, qtyfree, purchaserate, mrp, discountper, productpos) values('P2',1,'B','PIGST18%',10,0,100,0,0,2)")
         Dim itc = Function(t As Newtonsoft.Json.Linq.JToken) {"tx_i", "tx_c", "tx_s", "tc_i", "tc_c", "tc_s"}.Select(Function(k) CDbl(t(k)))
         Using frm As New asFrmGST
             frm.Show()
@@ -232,7 +237,7 @@ Public Class GstFormsTests
             Find(Of DateTimePicker)(frm, "dtp1").Value = D1
             Find(Of DateTimePicker)(frm, "dtp2").Value = D2
             Find(Of Button)(frm, "Button1").PerformClick()
-            Dim p1 = Find(Of DataGridView)(frm, "Dg").Rows.Cast(Of DataGridViewRow)().Single(Function(r) Not r.IsNewRow)
+            Dim p1 = Find(Of DataGridView)(frm, "Dg").Rows.Cast(Of DataGridViewRow)().First()
             Assert.Equal({"1000.00", "18", "180.00", "180.00", "180.00"}, {"IGST ON AMT", "IGST RATE", "IGST TAX AMT", "IGST ITC (Total Tax Available)", "IGST (Total ITC available This Month)"}.Select(Function(c) p1.Cells(c).Value.ToString))
 
             Dim file As String = Application.StartupPath & "\gstr2.txt"
@@ -241,20 +246,23 @@ Public Class GstFormsTests
                 Find(Of Button)(frm, "btnSend").PerformClick()
             End Using
             Dim json = Newtonsoft.Json.Linq.JObject.Parse(IO.File.ReadAllText(file))
-            Dim inv = json("b2b").Single()("inv").Single()
+            Assert.Equal({"P1 1", "P2 2"}, json("b2b").Single()("inv").Select(Function(i) i("num").ToString & " " & i("itms").Count))
+            Dim inv = json("b2b")(0)("inv")(0)
             Assert.Equal({"24CCCCC2222C1Z5", "P1"}, {json("b2b")(0)("ctin").ToString, inv("num").ToString})
             Assert.Equal({180.0, 0, 0, 180, 0, 0}, itc(inv("itms").Single()("itc")))
             Assert.Null(json("cdn"))
 
-            ' Debit note 9 returns one piece of P1: the return gets its cdn, ITC this month 18.
-            Sql("insert into debit(creditno, creditdate, pcode) values('9', #07/25/2017#, 202)",
+            ' Debit note 9 returns one piece of P1: the return gets its cdn, ITC this month 18. P2 loses
+            ' its second line, so the list ends in two one-line purchases from one supplier: one entry.
+            Sql("delete from purchasedetail where sno='P2' and productpos=2",
+                "insert into debit(creditno, creditdate, pcode) values('9', #07/25/2017#, 202)",
                 "insert into debitdetail(creditno, retinvno, retinvdate, taxtype, quantity, quantityfree, rate1, rate2, mrp, discountper, productpos, status, amount, taxamount) values('9','T-1',#07/05/2017#,'PIGST18%',1,0,100,100,0,0,1,'R',118,18)")
             Find(Of Button)(frm, "Button1").PerformClick()
             Using New DialogAnswers()
                 Find(Of Button)(frm, "btnSend").PerformClick()
             End Using
             json = Newtonsoft.Json.Linq.JObject.Parse(IO.File.ReadAllText(file))
-            Assert.Equal("P1", json("b2b")(0)("inv")(0)("num").ToString)
+            Assert.Equal({"P1", "P2"}, json("b2b").Single()("inv").Select(Function(i) i("num").ToString))
             Dim note = json("cdn").Single()("cdn_data").Single()("cdn").Single()
             Assert.Equal({"9", "T-1"}, {note("nt_num").ToString, note("i_num").ToString})
             Assert.Equal({180.0, 0, 0, 18, 0, 0}, itc(note("itc")))
