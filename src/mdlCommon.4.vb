@@ -249,7 +249,7 @@ Partial Module mdlCommon
 
     ''' <summary>
     ''' The "... DETAIL" table of gsthsn that holds a section's rows, or Nothing. hsn(b2b) takes
-    ''' only the HSN rows of registered buyers (Isbstn 1), hsn(b2c) the others.
+    ''' only the HSN rows of registered buyers (Isbstn 1), hsn(b2c) the others, without the flag.
     ''' </summary>
     Private Function asXlDetailTable(ByVal ds As DataSet, ByVal sheetName As String) As DataTable
         If ds Is Nothing Then Return Nothing
@@ -258,7 +258,11 @@ Partial Module mdlCommon
             Case "B2BUR" : section = "B2CS"
             Case "HSNSUM" : section = "HSN"
         End Select
-        If ds.Tables.Contains(section & " DETAIL") AndAlso sheetName.ToUpper.StartsWith("HSN(B2") Then Return New DataView(ds.Tables(section & " DETAIL"), "Isbstn" & If(sheetName.ToUpper = "HSN(B2B)", "=1", "<>1"), "", DataViewRowState.CurrentRows).ToTable()
+        If ds.Tables.Contains(section & " DETAIL") AndAlso sheetName.ToUpper.StartsWith("HSN(B2") Then
+            Dim rows As DataTable = New DataView(ds.Tables(section & " DETAIL"), "Isbstn" & If(sheetName.ToUpper = "HSN(B2B)", "=1", "<>1"), "", DataViewRowState.CurrentRows).ToTable()
+            rows.Columns.Remove("Isbstn")
+            Return rows
+        End If
         If ds.Tables.Contains(section & " DETAIL") Then Return ds.Tables(section & " DETAIL")
         Return Nothing
     End Function

@@ -22,29 +22,28 @@ Partial Public Class pmsFrmGSTParameter
         sqlStr = "Select fieldvalue1 from parameter2 where fieldname1='GST_ELCASHLEDGER_AC'"
         dtParameter2 = pmsFillTable(sqlStr, Con)
         If dtParameter2.Rows.Count > 0 Then
-            ' The cash ledger value is set as a number through Val, while the other four are set
-            ' from the stored text.
+            ' Each account is set as a number through Val: the combos' values are numbers.
             cmbElcashLedger.SelectedValue = Val(dtParameter2.Rows(0)("fieldvalue1"))
         End If
 
         sqlStr = "Select fieldvalue1 from parameter2 where fieldname1='GST_INTEREST_AC_LIABILITY'"
         dtInterstAccount = pmsFillTable(sqlStr, Con)
         If dtInterstAccount.Rows.Count > 0 Then
-            cmbInterst.SelectedValue = dtInterstAccount.Rows(0)("fieldvalue1").ToString()
+            cmbInterst.SelectedValue = Val(dtInterstAccount.Rows(0)("fieldvalue1"))
 
         End If
 
         sqlStr = "Select fieldvalue1 from parameter2 where fieldname1='GST_PENALTY_AC_LIABILITY'"
         dtPenaltyAccount = pmsFillTable(sqlStr, Con)
         If dtPenaltyAccount.Rows.Count > 0 Then
-            cmbPenalty.SelectedValue = dtPenaltyAccount.Rows(0)("fieldvalue1").ToString()
+            cmbPenalty.SelectedValue = Val(dtPenaltyAccount.Rows(0)("fieldvalue1"))
 
         End If
 
         sqlStr = "Select fieldvalue1 from parameter2 where fieldname1='GST_FEE_AC_LIABILITY'"
         dtFeeAccount = pmsFillTable(sqlStr, Con)
         If dtFeeAccount.Rows.Count > 0 Then
-            cmbFee.SelectedValue = dtFeeAccount.Rows(0)("fieldvalue1").ToString()
+            cmbFee.SelectedValue = Val(dtFeeAccount.Rows(0)("fieldvalue1"))
 
         End If
 
@@ -53,7 +52,7 @@ Partial Public Class pmsFrmGSTParameter
         If dtOtherAccount.Rows.Count > 0 Then
             Dim tmpText As String = dtOtherAccount.Rows(0)("fieldvalue1").ToString()
 
-            cmbOther.SelectedValue = tmpText
+            cmbOther.SelectedValue = Val(tmpText)
         End If
 
 

@@ -89,8 +89,8 @@ Public Class ExcelTests
         Dim rows = Sheet(file, "b2b,sez,de")
         Assert.StartsWith("GSTIN/UIN of Recipient|Receiver Name|Invoice Number", rows(2))
         Assert.Equal({"27BBBBB1111B1Z5|Local Buyer|S1"}, rows.Skip(3).Select(Function(r) String.Join("|", r.Split("|"c).Take(3))))
-        ' The registered buyer's HSN row goes on hsn(b2b), the unregistered one's on hsn(b2c).
-        Assert.Equal({"8471|10", "8471|20"}, {"hsn(b2b)", "hsn(b2c)"}.SelectMany(Function(h) Sheet(file, h).Skip(3).Select(Function(r) r.Split("|"c)(0) & "|" & r.Split("|"c)(3))))
+        ' The registered buyer's HSN row goes on hsn(b2b), the unregistered one's on hsn(b2c), each ending at Cess Amount (K).
+        Assert.Equal({"8471|10|11", "8471|20|11"}, {"hsn(b2b)", "hsn(b2c)"}.SelectMany(Function(h) Sheet(file, h).Skip(3).Select(Function(r) r.Split("|"c)(0) & "|" & r.Split("|"c)(3) & "|" & r.Split("|"c).Length)))
     End Sub
 
     <Fact>

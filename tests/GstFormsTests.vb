@@ -133,19 +133,29 @@ Public Class GstFormsTests
     End Sub
 
     <Fact>
-    Public Sub GstLedgers_PickedAccountIsSavedUnderItsKey_BlankComboKeepsNothing()
+    Public Sub GstLedgers_PickedAccountIsSavedUnderItsKey_BlankComboKeepsNothing_ReopenShowsTheSaved()
         NewGstDatabase()
-        Sql("insert into party(pcode, pname, accounttype) values(301, 'GST Interest', 5)")
+        Sql("insert into party(pcode, pname, accounttype) values(301, 'GST Interest', 5)",
+            "insert into party(pcode, pname, accounttype) values(303, 'GST Fee', 5)",
+            "insert into party(pcode, pname, accounttype) values(304, 'GST Other', 5)")
+        Dim picks = {"cmbInterst|GST Interest", "cmbFee|GST Fee", "cmbOther|GST Other", "cmbPenalty|"}
         Using frm As New pmsFrmGSTParameter
             frm.Show()
             Application.DoEvents()
-            Dim interest = Find(Of ComboBox)(frm, "cmbInterst")
-            interest.SelectedIndex = interest.FindStringExact("GST Interest")
+            For Each p In picks.Take(3)
+                Dim combo = Find(Of ComboBox)(frm, p.Split("|"c)(0))
+                combo.SelectedIndex = combo.FindStringExact(p.Split("|"c)(1))
+            Next
             Using New DialogAnswers("Yes", "OK")
                 Find(Of Button)(frm, "btn7").PerformClick()
             End Using
             Assert.Equal(301.0, CDbl(Param2("GST_INTEREST_AC_LIABILITY")("FieldValue1")))
             Assert.Null(Param2("GST_PENALTY_AC_LIABILITY"))
+        End Using
+        Using frm As New pmsFrmGSTParameter
+            frm.Show()
+            Application.DoEvents()
+            Assert.Equal(picks, picks.Select(Function(p) p.Split("|"c)(0) & "|" & Find(Of ComboBox)(frm, p.Split("|"c)(0)).Text))
         End Using
     End Sub
 
