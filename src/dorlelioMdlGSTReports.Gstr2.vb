@@ -85,6 +85,23 @@ Partial Module dorlelioMdlGSTReports
     End Function
 
     ''' <summary>
+    ''' An e-way bill tool workbook (EWB or CEWB): a copy of (tool).xlsm with its Welcome sheet, the
+    ''' eWayBill sheet from dt, Master Codes and the sample sheet, whose call saves it.
+    ''' </summary>
+    Private Sub MRV_WriteEwayBillTool(ByVal dg As DataGridView, ByVal tool As String, ByVal sampleSheet As String, ByVal dt As DataTable, ByVal EDT As Date)
+        On Error Resume Next
+        Dim lstrfile As String = MRV_PrepareToolWorkbook(tool & ".xlsm", tool & "_", EDT)
+        If lstrfile = "" Then Exit Sub
+        Dim lobjExcel As Object = CreateObject("Excel.Application")
+        lobjExcel.Workbooks.Open(lstrfile)
+        MR_CopyToeWayBill(dg, "Welcome", "", lobjExcel, False, 1, Nothing)
+        MR_CopyToeWayBill(dg, "eWayBill", "", lobjExcel, False, 2, dt, "", "", tool)
+        MR_CopyToeWayBill(dg, "Master Codes", "", lobjExcel, False, 3, Nothing, "", "")
+        MR_CopyToeWayBill(dg, sampleSheet, "", lobjExcel, True, 4, Nothing, "", lstrfile)
+        Marshal.ReleaseComObject(lobjExcel)
+    End Sub
+
+    ''' <summary>
     ''' E-invoice FORM B: the invoice sheet (MRV_EINVOICING_MAIN) and the item sheet
     ''' (MRV_EINVOICINGITEMS_MAIN) of the registered-party bills of SDT..EDT, exported with the
     ''' grid writer asCopyToExcel to OPERATION\GSTUPDATE\EInvoice_FormB_(Month)(Year).xls.
@@ -139,17 +156,7 @@ Partial Module dorlelioMdlGSTReports
         MRV_EWBPREPARATIONTOOL_MAIN(dg, M_STTrans, bill_no, dtMn, 1, , , , , , , , , , False, M_STTrans, RegisterType)
         Dim dtEway As DataTable = MRV_SheetTable("EwayBill Detail")
 
-        Dim lstrfile As String = MRV_PrepareToolWorkbook("EWB_Preparation_Tool.xlsm", "EWB_Preparation_Tool_", EDT)
-        If lstrfile <> "" Then
-            Dim lobjExcel As Object = CreateObject("Excel.Application")
-            lobjExcel.Workbooks.Open(lstrfile)
-            MR_CopyToeWayBill(dg, "Welcome", "", lobjExcel, False, 1, Nothing)
-            MR_CopyToeWayBill(dg, "eWayBill", "", lobjExcel, False, 2, dtEway, "", "", "EWB_Preparation_Tool")
-            MR_CopyToeWayBill(dg, "Master Codes", "", lobjExcel, False, 3, Nothing, "", "")
-            MR_CopyToeWayBill(dg, "Sample eWayBill", "", lobjExcel, True, 4, Nothing, "", lstrfile)
-            Marshal.ReleaseComObject(lobjExcel)
-            lobjExcel = Nothing
-        End If
+        MRV_WriteEwayBillTool(dg, "EWB_Preparation_Tool", "Sample eWayBill", dtEway, EDT)
         lbl.Text = "E-WAY BILL SYSTEM > EWB PREPARATION TOOL (" & RegisterType & ") [" & Format(SDT, "dd/MM/yyyy") & " To " & Format(EDT, "dd/MM/yyyy") & "]"
         cn.Close()
         Return ""
@@ -171,17 +178,7 @@ Partial Module dorlelioMdlGSTReports
         MRV_CEWBPREPARATIONTOOL_MAIN(dg, M_STTrans, bill_no, dtMn, 1, , , , , , , , , , False, M_STTrans)
         Dim dtCewb As DataTable = MRV_SheetTable("EwayBill Detail")
 
-        Dim lstrfile As String = MRV_PrepareToolWorkbook("CEWB_Preparation_Tool.xlsm", "CEWB_Preparation_Tool_", EDT)
-        If lstrfile <> "" Then
-            Dim lobjExcel As Object = CreateObject("Excel.Application")
-            lobjExcel.Workbooks.Open(lstrfile)
-            MR_CopyToeWayBill(dg, "Welcome", "", lobjExcel, False, 1, Nothing)
-            MR_CopyToeWayBill(dg, "eWayBill", "", lobjExcel, False, 2, dtCewb, "", "", "CEWB_Preparation_Tool")
-            MR_CopyToeWayBill(dg, "Master Codes", "", lobjExcel, False, 3, Nothing, "", "")
-            MR_CopyToeWayBill(dg, "Sample Consolidated eWayBill", "", lobjExcel, True, 4, Nothing, "", lstrfile)
-            Marshal.ReleaseComObject(lobjExcel)
-            lobjExcel = Nothing
-        End If
+        MRV_WriteEwayBillTool(dg, "CEWB_Preparation_Tool", "Sample Consolidated eWayBill", dtCewb, EDT)
         lbl.Text = "E-WAY BILL SYSTEM > CEWB PREPARATION TOOL [" & Format(SDT, "dd/MM/yyyy") & " To " & Format(EDT, "dd/MM/yyyy") & "]"
         cn.Close()
         Return ""
