@@ -517,10 +517,10 @@ Public Class dorlelioClsGSTFileUpload
                 If Not dr("PARTY CSTIN").ToString.Trim = "" Then
                     PartyCstin = dr("PARTY CSTIN").ToString.Trim
                 End If
-                ' The invoice built so far is closed when the look-ahead row has both INV NO
-                ' and PARTY CSTIN filled. Continuation rows with a blank INV NO keep adding
-                ' items to the open invoice.
-                If dt.Rows(cnt)("INV NO").ToString.Trim <> "" And dt.Rows(cnt)("PARTY CSTIN").ToString.Trim <> "" Then
+                ' The invoice built so far is closed when the look-ahead row starts another
+                ' invoice (INV NO filled), of this or any other type. Continuation rows with a
+                ' blank INV NO keep adding items to the open invoice.
+                If dt.Rows(cnt)("INV NO").ToString.Trim <> "" Then
                     addb2bitm = True
                 End If
                 ' A blank INV NO marks an extra item line: tempInv, invDate and the other
@@ -552,12 +552,12 @@ Public Class dorlelioClsGSTFileUpload
                         dtInvItm.Rows.Clear()
                     End With
 
-                    If Not dt.Rows(cnt)("PARTY CSTIN").ToString.Trim = "" Then
+                    If Not dt.Rows(cnt) Is dr Then
 
-                        ' The party group is closed only when the look-ahead row names a
-                        ' different, non-blank party. On the last row the look-ahead is dr
-                        ' itself, so the parties compare equal there and the group is closed after the loop.
-                        If dr("PARTY CSTIN").ToString.Trim <> dt.Rows(cnt)("PARTY CSTIN").ToString.Trim Then
+                        ' The party group (PartyCstin) is closed when the look-ahead row names
+                        ' another party, or none (an unregistered buyer). On the last row the
+                        ' look-ahead is dr itself, and the group is closed after the loop.
+                        If PartyCstin <> dt.Rows(cnt)("PARTY CSTIN").ToString.Trim Then
                             addb2bInv = True
                         End If
                     End If
@@ -765,9 +765,9 @@ Public Class dorlelioClsGSTFileUpload
                 End If
             End If
 
-            ' The note group is closed when the look-ahead row has ORG INV NO and PARTY CGSTIN
-            ' filled.
-            If dt.Rows(cnt)("ORG INV NO").ToString.Trim <> "" And dt.Rows(cnt)("PARTY CGSTIN").ToString.Trim <> "" Then
+            ' The note group is closed when the look-ahead row has ORG INV NO and names a party
+            ' (PARTY CGSTIN or PARTY NAME), and on the last row, where the look-ahead is dr itself.
+            If dt.Rows(cnt)("ORG INV NO").ToString.Trim <> "" And (dt.Rows(cnt)("PARTY CGSTIN").ToString.Trim <> "" Or dt.Rows(cnt)("PARTY NAME").ToString.Trim <> "") Or dt.Rows(cnt) Is dr Then
                 addb2bitm = True
             End If
 
@@ -1476,7 +1476,9 @@ Public Class dorlelioClsGSTFileUpload
 
                         If dr("CGTIN").ToString.Trim <> dt.Rows(cnt)("CGTIN").ToString.Trim Then
                             addb2bInv = True
-                        ElseIf dt.Rows(cnt)("CGTIN").ToString.Trim <> "" And cnt = dt.Rows.Count - 1 Then
+                        ' cnt is clamped, so it is Count - 1 on the last two rows; only on the
+                        ' last row is the look-ahead dr itself.
+                        ElseIf dt.Rows(cnt)("CGTIN").ToString.Trim <> "" And dt.Rows(cnt) Is dr Then
                             addb2bInv = True
                         End If
                     End If

@@ -280,6 +280,62 @@ Public Class GstFormsTests
     End Sub
 
     <Fact>
+    Public Sub GstForm_Send_UnregisteredRowsBetweenRegisteredParties_EachInvoiceAndNoteStaysWithItsParty()
+        NewGstDatabase()
+        ' Listed by party name: Chennai (B2B) K-105 and K-101 with two lines each, Kochi (B2C) K-102,
+        ' Mangalore (B2B) K-104, Walk-in (B2C) K-103; credit notes 7 (Chennai), 8 (Kochi), 9
+        ' (Mangalore); debit notes 2 and 4, both Madurai Mills', are the note list's last two rows.
+        Sql("insert into party(pcode, pname, accounttype, bstno, STATECODE) values(301, 'Chennai Wholesale', 2, '33TTTTT5678T1Z9', '33')",
+            "insert into party(pcode, pname, accounttype, STATECODE) values(302, 'Kochi Retail Buyer', 2, '32')",
+            "insert into party(pcode, pname, accounttype, bstno, STATECODE) values(303, 'Mangalore Dealers', 2, '29GGGGG1111G1Z5', '29')",
+            "insert into party(pcode, pname, accounttype, STATECODE) values(304, 'Walk-in Customer', 2, '27')",
+            "insert into party(pcode, pname, accounttype, bstno, STATECODE) values(305, 'Madurai Mills', 2, '33DDDDD8765D1Z2', '33')",
+            "insert into product(pno1, pname, prodpack, producttype, gstProdCategory) values(1, 'Widget', '8471', 'G', 1)",
+            "insert into taxplan(taxname, account, percent, orderby, applicablefor, taxsur, afterbefore, TaxOnRate, TaxOnFree, CalculateOn) values('PIGST18%',103,18,1,2,1,1,1,0,2)")
+        For Each s In {"'K-105', #07/15/2017#, 301", "'K-101', #07/03/2017#, 301", "'K-102', #07/04/2017#, 302", "'K-104', #07/06/2017#, 303", "'K-103', #07/05/2017#, 304"}
+            Sql("insert into sale(invno, invdate, pcode, gross) values(" & s & ", 1180)")
+        Next
+        For Each l In {"'K-105', 1", "'K-105', 2", "'K-101', 1", "'K-101', 2", "'K-102', 1", "'K-104', 1", "'K-103', 1"}
+            Sql("insert into saledetail(invno, productpos, TAXPER, quantity, pno1, batchno, rate, mrp, freequantity, discountper, discountrs, DisForNet) values(" & l & ", 'IGST18%', 5, 1, 'B', 100, 0, 0, 0, 0, 0)")
+        Next
+        For Each c In {"'7', 301, 'K-101'", "'8', 302, 'K-102'", "'9', 303, 'K-104'"}
+            Dim v = c.Split(","c)
+            Sql("insert into credit(creditno, creditdate, pcode) values(" & v(0) & ", #07/20/2017#, " & v(1) & ")",
+                "insert into creditdetail(creditno, retinvno, RetInvDate, taxtype, quantity, quantityfree, rate1, rate2, mrp, discountper, productpos) values(" & v(0) & ", " & v(2) & ", #07/03/2017#, 'IGST18%', 1, 0, 100, 100, 0, 0, 1)")
+        Next
+        For Each d In {"'2'", "'4'"}
+            Sql("insert into debit(creditno, creditdate, pcode) values(" & d & ", #07/25/2017#, 305)",
+                "insert into debitdetail(creditno, retinvno, retinvdate, taxtype, quantity, quantityfree, rate1, rate2, mrp, discountper, productpos, status, amount, taxamount) values(" & d & ",'MM-900',#07/05/2017#,'PIGST18%',1,0,100,100,0,0,1,'R',118,18)")
+        Next
+        Using frm As New asFrmGST
+            frm.Show()
+            Application.DoEvents()
+            Find(Of DateTimePicker)(frm, "dtp1").Value = D1
+            Find(Of DateTimePicker)(frm, "dtp2").Value = D2
+            Dim send = Function(type As String, file As String)
+                           Find(Of ComboBox)(frm, "cmbGSTType").Text = type
+                           Find(Of Button)(frm, "Button1").PerformClick()
+                           Using New DialogAnswers()
+                               Find(Of Button)(frm, "btnSend").PerformClick()
+                           End Using
+                           Return Newtonsoft.Json.Linq.JObject.Parse(IO.File.ReadAllText(Application.StartupPath & "\" & file))
+                       End Function
+            Dim json = send("GSTR-1", "gstr1.txt")
+            ' b2b: K-101 is closed before Kochi's B2C row and stays with K-105 under Chennai, once.
+            Assert.Equal({"33TTTTT5678T1Z9: K-105 2, K-101 2", "29GGGGG1111G1Z5: K-104 1"},
+                         json("b2b").Select(Function(p) p("ctin").ToString & ": " & String.Join(", ", p("inv").Select(Function(i) i("inum").ToString & " " & i("itms").Count))))
+            Assert.Equal({"K-102", "K-103"}, json("b2cl").SelectMany(Function(x) x("inv")).Select(Function(i) i("inum").ToString).OrderBy(Function(i) i))
+            ' cdn: note 7 closes before Kochi's note, so each note is under its own party.
+            Assert.Equal({"33TTTTT5678T1Z9 B2B : K-101", " B2C Kochi Retail Buyer: K-102", "29GGGGG1111G1Z5 B2B : K-104"},
+                         json("cdn").Select(Function(p) p("cgstin").ToString & " " & p("typ").ToString & " " & p("cname").ToString & ": " & String.Join(", ", p("cdn").Select(Function(n) n("inum").ToString))))
+
+            json = send("GSTR-2", "gstr2.txt")
+            ' The last two debit notes share a supplier: one entry.
+            Assert.Equal({"33DDDDD8765D1Z2: 2, 4"}, json("cdn").Single()("cdn_data").Select(Function(p) p("cgstin").ToString & ": " & String.Join(", ", p("cdn").Select(Function(n) n("nt_num").ToString))))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Gstr3bAutoDialog_OptionsFollowTheBoxes_AndReachTheWorkbook()
         NewGstDatabase()
         Using dlg As New pmsFrmGSTR3BAutoGenerate
