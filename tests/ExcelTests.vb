@@ -75,11 +75,6 @@ Public Class ExcelTests
     End Function
 
     ''' <summary>The sheet as the program reads it back (row 1 gives the column names).</summary>
-    Private Shared Function Sheet(file As String, name As String) As List(Of String)
-        Return Microsoft.Office.Interop.Excel.ExcelStandInReader.ReadSheetAsTable(file, name).Rows.Cast(Of DataRow)() _
-            .Select(Function(r) String.Join("|", r.ItemArray.Select(Function(v) v.ToString()))).ToList()
-    End Function
-
     <Fact>
     Public Sub Gstr1ExcelVr22Old_WritesTheB2BInvoicesBelowTheSectionHeadings()
         NewDatabase()

@@ -173,16 +173,9 @@ Public Class Gstr2Tests
         Dim outDir As String = Path.Combine(Application.StartupPath, "OPERATION", "GSTUPDATE")
         If Directory.Exists(outDir) Then Directory.Delete(outDir, True)
         Directory.CreateDirectory(outDir)
-        For Each tpl In Directory.GetFiles(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "OPERATION"))
-            File.Copy(tpl, Path.Combine(Application.StartupPath, "OPERATION", Path.GetFileName(tpl)), True)
-        Next
+        TestFolder.CopyOperationFiles()
         RunJob(job, pick).Dispose()
         Return Directory.GetFiles(outDir).ToList()
-    End Function
-
-    Private Shared Function Sheet(file As String, name As String) As List(Of String)
-        Return Microsoft.Office.Interop.Excel.ExcelStandInReader.ReadSheetAsTable(file, name).Rows.Cast(Of DataRow)() _
-            .Select(Function(r) String.Join("|", r.ItemArray.Select(Function(v) v.ToString()))).ToList()
     End Function
 
     Private Shared Function GridTable(frm As frmGSTNew) As DataTable

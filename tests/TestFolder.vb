@@ -10,4 +10,10 @@ Friend Module TestFolder
             File.Copy(tpl, Path.Combine(target, Path.GetFileName(tpl)), True)
         Next
     End Sub
+
+    ''' <summary>A written workbook's sheet, one "|"-joined line a row.</summary>
+    Friend Function Sheet(file As String, name As String) As List(Of String)
+        Return Microsoft.Office.Interop.Excel.ExcelStandInReader.ReadSheetAsTable(file, name).Rows.Cast(Of DataRow)() _
+            .Select(Function(r) String.Join("|", r.ItemArray.Select(Function(v) v.ToString()))).ToList()
+    End Function
 End Module
