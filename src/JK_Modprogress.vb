@@ -148,8 +148,8 @@ Module JK_Modprogress
             Control.CheckForIllegalCrossThreadCalls = False
             If JK_FrmProgress.ProgressBar1.InvokeRequired Then
                 JK_FrmProgress.ProgressBar1.Invoke(New Action(Function()
-                                                                  JK_FrmProgress.ProgressBar1.Value = e.ProgressPercentage
-                                                                  JK_FrmProgress.CurentPrgVal = e.ProgressPercentage
+                                                                  JK_FrmProgress.ProgressBar1.Value = Math.Min(e.ProgressPercentage, 100)
+                                                                  JK_FrmProgress.CurentPrgVal = Math.Min(e.ProgressPercentage, 100)
                                                               End Function))
             Else
                 ' Values above 100 are clamped so that ProgressBar.Value stays within Maximum.
@@ -180,9 +180,9 @@ Module JK_Modprogress
             Else
                 If JK_FrmProgress.LabPercent.InvokeRequired Then
                     JK_FrmProgress.LabPercent.Invoke(New Action(Function()
-                                                                    JK_FrmProgress.LabPercent.Text = CInt(e.Result).ToString & "%"
-                                                                    JK_FrmProgress.ProgressBar1.Value = CInt(e.Result)
-                                                                    JK_FrmProgress.CurentPrgVal = CInt(e.Result)
+                                                                    JK_FrmProgress.LabPercent.Text = Math.Min(CInt(e.Result), 100).ToString & "%"
+                                                                    JK_FrmProgress.ProgressBar1.Value = Math.Min(CInt(e.Result), 100)
+                                                                    JK_FrmProgress.CurentPrgVal = Math.Min(CInt(e.Result), 100)
                                                                 End Function))
                 Else
                     ' A result over 100 shows "100%" and leaves the bar value unchanged.
@@ -514,6 +514,7 @@ Module JK_Modprogress
             While client.IsBusy
                 Application.DoEvents()
             End While
+            client.Dispose()
         Catch ex As Exception
 
         End Try
@@ -544,6 +545,9 @@ Module JK_Modprogress
                     Select updater
         For Each arow As System.Xml.Linq.XElement In query
             If arow.Name.ToString.ToLower = "CustomImage".ToLower Then
+                Continue For
+            End If
+            If arow.Name.NamespaceName <> "" Then
                 Continue For
             End If
             ' The element name is used as is, both in the download URL and as the local file name.
@@ -583,15 +587,27 @@ Module JK_Modprogress
                     _finfile = 0
                 End If
                 ' A local file with the same byte length as the remote one is not fetched again.
-                ' Such files are also left out of the lists here.
+                ' Such files are still added to the lists here.
                 If _finfile = _rfilesize Then
+                    PrgDisplayFilejk.Add(arow.Name.ToString)
+                    PrgDisplayTimejk.Add(arow.Value.ToString)
                     Continue For
                 End If
                 Dim client As New Net.WebClient
+                Dim dlDone As Boolean = False
+                Dim dlFailed As Boolean = False
+                AddHandler client.DownloadFileCompleted, Sub(s As Object, ev As System.ComponentModel.AsyncCompletedEventArgs)
+                                                             dlFailed = ev.Cancelled OrElse ev.Error IsNot Nothing
+                                                             dlDone = True
+                                                         End Sub
                 client.DownloadFileAsync(url, savePath)
-                While client.IsBusy
+                While client.IsBusy OrElse Not dlDone
                     Application.DoEvents()
                 End While
+                If dlFailed Then
+                    client.Dispose()
+                    Continue For
+                End If
                 ' Both lists grow together, so index i in PrgDisplayFilejk matches index i in
                 ' PrgDisplayTimejk.
                 PrgDisplayFilejk.Add(arow.Name.ToString)
