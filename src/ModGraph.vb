@@ -11,7 +11,7 @@ Imports CrystalDecisions.Shared
 Module ModGraph
     Public Sub RG_DMWGraphReport()
         Dim xparty As String
-        Dim Con As New OleDbConnection
+        Using Con As New OleDbConnection
         Con.ConnectionString = pmsConnectionString : Con.Open()
         Dim otherFlag As Boolean = False
         Sk_CallDateDialog(otherFlag) : If otherFlag = True Then Exit Sub
@@ -63,7 +63,7 @@ Module ModGraph
             "select sum(gross) as cashsale,0 as creditsale, invdate from sale where invdate between #" & P_Dt1 & "# and #" & P_Dt2 & "# and invoicetype=1  group by invdate " & _
             "union all " & _
             "select 0 as cashsale,sum(gross) as creditsale,invdate from sale where invdate between #" & P_Dt1 & "# and #" & P_Dt2 & "# and invoicetype=2 group by invdate ) as xxx " & _
-            "group by invdate"
+            "group by invdate order by invdate"
         ElseIf xparty = "Month Wise" Then
             ss = "select sum(cashsale) as cash,sum(creditsale) as credit,sum(cashsale+creditsale) as totsale," & _
             "YEAR( invdate) as YR,MONTH( invdate) as MNT from ( " & _
@@ -97,7 +97,7 @@ Module ModGraph
                 Dim mydate As Object
                 ' Only month and year reach the label, so the day is fixed at 01.
                 mydate = "01" & "/" & dg.Rows(I)("MNT") & "/" & dg.Rows(I)("YR")
-                xdate = Format(CDate(mydate), "MMM-yy")
+                xdate = Format(Date.ParseExact(CStr(mydate), "dd/M/yyyy", Globalization.CultureInfo.InvariantCulture), "MMM-yy")
             ElseIf xparty = "Year Wise" Then
                 xdate = dg.Rows(I)("YR")
             End If
@@ -128,6 +128,9 @@ Module ModGraph
             .CrystalReportViewer1.Zoom(75)
             .ShowDialog()
         End With
+        rptdoc.Close()
+        rptdoc.Dispose()
 
+        End Using
     End Sub
 End Module

@@ -58,6 +58,13 @@ Namespace Global.CrystalDecisions.CrystalReports.Engine
 
         Public Sub VerifyDatabase()
         End Sub
+
+        ' No engine, file or print job stands behind the document here, so closing it frees nothing.
+        Public Sub Close()
+        End Sub
+
+        Public Sub Dispose()
+        End Sub
     End Class
 
     Public Class Database
