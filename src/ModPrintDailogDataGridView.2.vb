@@ -192,6 +192,8 @@ Partial Module ModPrintDailogDataGridView
         End If
 
         FileClose(1)
+        conn.Close()
+        conn.Dispose()
     End Function
 
 End Module
