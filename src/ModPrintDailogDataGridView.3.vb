@@ -17,6 +17,7 @@ Partial Module ModPrintDailogDataGridView
         SQLstr = "select * from company"
 
         dt = pmsFillTable(SQLstr, con)
+        con.Close()
 
         ' The narrow layout is 80 columns. The name gets only 40 because it prints at double
         ' width.
@@ -180,7 +181,7 @@ Partial Module ModPrintDailogDataGridView
                 Str1 = Str1 + LTrim(RTrim(dt.Rows(0).Item("cstno")))
             End If
             Str1 = Str1 + Space(3)
-            If Len(LTrim(RTrim(dt.Rows(0).Item("dlno").Value))) > 0 Then
+            If Len(LTrim(RTrim(dt.Rows(0).Item("dlno")))) > 0 Then
                 Str1 = Str1 + LTrim(RTrim(dt.Rows(0).Item("dlno")))
             End If
             If Len(LTrim(RTrim(dt.Rows(0).Item("phone1")))) > 0 Then
