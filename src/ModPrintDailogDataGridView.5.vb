@@ -17,6 +17,7 @@ Partial Module ModPrintDailogDataGridView
         Dim Query As String = String.Empty
         Query = "select * from parameter"
         RsExe = pmsFillTable(Query, cnExe)
+        cnExe.Close()
 
 
         ' Only the first row of the parameter table is read.
@@ -201,6 +202,7 @@ Partial Module ModPrintDailogDataGridView
                 pmsRunQuery(Query, cn)
             End If
         End If
+        cn.Close()
     End Function
     ''' <summary>
     ''' On the first call, while DefPrinterName is empty, only the system default is recorded and
@@ -225,7 +227,7 @@ Partial Module ModPrintDailogDataGridView
     End Sub
     Public Function WindowsPrinting_NET(ByVal PFRM As pmsFrmPrintDialogDataGridView, ByVal Txfile As String) As Object
         On Error Resume Next
-        PFRM.CommonDialog1.ShowDialog()
+        If PFRM.CommonDialog1.ShowDialog() <> Windows.Forms.DialogResult.OK Then Exit Function
 
         Dim cntr As Object
         Dim Wline As Object
@@ -245,7 +247,9 @@ Partial Module ModPrintDailogDataGridView
         Printer.FontName = "Courier New"
 
         ' File number 4 must be free; it is closed after the loop.
+        Err.Clear()
         FileOpen(4, WAreaAppPath & "\OPERATION\PRINTING" & Txfile, OpenMode.Input)
+        If Err.Number <> 0 Then Exit Function
         cntr = 1
 
         Dim Rs As New DataTable
@@ -254,6 +258,7 @@ Partial Module ModPrintDailogDataGridView
         Dim Query As String = String.Empty
         Query = "select tearoff from Parameter"
         Rs = pmsFillTable(Query, cn)
+        cn.Close()
         Do While EOF(4) = False
             Wline = LineInput(4)
             ' With tearoff set, cntr moves to 2 after the first line, so only that line is
@@ -283,6 +288,7 @@ Partial Module ModPrintDailogDataGridView
     ''' </summary>
     Public Sub K_Change_Text_File_NET(ByRef fname As String)
         On Error Resume Next
+        Err.Clear()
         Dim Str1 As String 'readline storage variable
         Dim Str2 As String 'string value returned by function (after removing invchar)
         Dim new_file_name As Object 'new temp file name
@@ -293,6 +299,7 @@ Partial Module ModPrintDailogDataGridView
         fp = CreateObject("Scripting.FileSystemObject")
         ' Mode 1 opens the file for reading, and format 0 reads it as ASCII.
         f1 = fp.OpenTextFile(fname, 1, 0)
+        If Err.Number <> 0 Then Exit Sub
         f0 = fp.createTextFile(new_file_name, True)
         Do While f1.AtEndOfStream <> True
             Str1 = f1.readline
@@ -301,6 +308,10 @@ Partial Module ModPrintDailogDataGridView
             Str1 = ""
         Loop
         f1.Close()
+        If Err.Number <> 0 Then
+            f0.Close()
+            Exit Sub
+        End If
         ' The original is deleted and the temp file closed before Rename, because Rename fails
         ' while the target name exists or the source is still open.
         fp.deletefile(fname, True)
