@@ -7,7 +7,6 @@ Imports Newtonsoft.Json
 Partial Module ModPrintDailogDataGridView
 #Region "invalid characters check"
     Function K_Check_Invalid_Char1_NET(ByRef target As Object, Optional ByRef K_Replace_Char As String = "") As String
-        On Error Resume Next
         Dim taget As Object
         Dim T_Char As Object
         Dim B_Char As Object
@@ -32,6 +31,7 @@ Partial Module ModPrintDailogDataGridView
 
         Acmd = New OleDbCommand(Sqltxt, Acon)
 
+        Try
         flxReader = Acmd.ExecuteReader
         If flxReader.HasRows = True Then
             Do While flxReader.Read()
@@ -46,6 +46,10 @@ Partial Module ModPrintDailogDataGridView
                 End If
             Loop
         End If
+        Finally
+            If flxReader IsNot Nothing Then flxReader.Close()
+            Acon.Close()
+        End Try
 
         ' Drops the trailing comma so the later Split yields no empty last entry.
         If Len(L_Char) > 2 Then
