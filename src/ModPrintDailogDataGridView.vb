@@ -231,7 +231,7 @@ reprint:
                         oSW.Write("0-2. " & Application.StartupPath & "\printconf.txt: FOUND, " & Format(Now, "dd/MM/yyyy hh:mm:ss tt"))
                         oSW.Close()
                     End If
-                    typeCmd = "Type " & st & " > prn"
+                    typeCmd = "Type """ & st & """ > prn"
                     ' Append.bat is rewritten on every use and is shared with the append option.
                     FileOpen(3, WAreaAppPath & "\Append.bat", OpenMode.Output)
                     PrintLine(3, "@Echo off")
@@ -352,6 +352,7 @@ reprint:
         ' Cleared so the next call falls back to \print.txt.
         PFile = ""
 
+        If Err.Number <> 0 Then Return False
         Return True
     End Function
 End Module
