@@ -82,12 +82,16 @@ Partial Friend Class dorlelioFrmPrintDialogDataGridView
             titleTAb = 1
             spcfortitle = RsPrint.Rows(0)("HeaderSize")
         End If
+        cn1.Dispose()
         '*******Find from and to row if All Rowselected
         If Val(P_AllColSel) = 2 Then
             Beginrow = P_CURROW
             Endrow = P_Rowsel
             FrmRow = frm.P_Tgt.CurrentCell.ColumnIndex
-            ToRow = frm.P_Tgt.SelectedColumns.Count
+            ToRow = FrmRow
+            For Each selCol As DataGridViewColumn In frm.P_Tgt.SelectedColumns
+                If selCol.Index > ToRow Then ToRow = selCol.Index
+            Next
             tori = 0
             If Val(Beginrow) = Val(Endrow) Then
                 Beginrow = 1
@@ -131,10 +135,18 @@ Partial Friend Class dorlelioFrmPrintDialogDataGridView
         End If
         '***Find Number of cols per line
         TotDashgrid = 0
+        For tC = 0 To FrmRow - 1
+            If Coltxt1 = "" Then
+                Coltxt1 = "DEFAULT"
+            Else
+                Coltxt1 = Coltxt1 & ",DEFAULT"
+            End If
+        Next
         ' Splits the columns into bands that fit Linesizeperpage characters. The bands are kept in
-        ' Linelength as "from-to" pairs joined by commas. Each column counts Width/135 characters,
-        ' unrounded. Example: 80 characters per line and four columns of width 2700 (20 each): the
-        ' fourth column makes exactly 80, so "0-3" closes and the next band starts at column 4.
+        ' Linelength as "from-to" pairs joined by commas. Each column counts Int(Width/135)+1
+        ' characters, as printed. Example: 80 characters per line and four columns of width 2565
+        ' (20 each): the fourth column makes exactly 80, so "0-3" closes and the next band starts
+        ' at column 4.
         ' Had the total passed 80, the band would end at the previous column and the current
         ' column would start the next total.
         For tC = FrmRow To ToRow
@@ -147,7 +159,7 @@ Partial Friend Class dorlelioFrmPrintDialogDataGridView
                 ' A width of -1 or less is treated as 1000, about 7 characters.
                 If CurCelVal <= -1 Then CurCelVal = 1000
                 rowsizeTemp = CurCelVal / 135
-                RowSize = rowsizeTemp
+                RowSize = Int(Val(rowsizeTemp)) + 1
                 TotDash = Val(TotDash) + Val(RowSize)
                 If Val(TotDash) = Val(Linesizeperpage) Then
                     fraccolwid = tC
@@ -214,8 +226,9 @@ Partial Friend Class dorlelioFrmPrintDialogDataGridView
                 End If
             End If
 
-            ' Coltxt1 holds one tag per column from FrmRow to ToRow, in order. It is split into
-            ' Btxt1, which the print loops index by column index.
+            ' Coltxt1 holds one tag per column from 0 to ToRow, in order, with columns before
+            ' FrmRow tagged DEFAULT. It is split into Btxt1, which the print loops index by column
+            ' index.
             If Coltxt1 = "" Then
                 Coltxt1 = Coltxt
             Else
@@ -228,10 +241,12 @@ Partial Friend Class dorlelioFrmPrintDialogDataGridView
         Lefttxt = Val(fromcols) & "-" & Val(fraccolwid)
         TotDash = 0
         Righttxt = 0
-        If Linelength = "" Then
-            Linelength = Lefttxt
-        Else
-            Linelength = Linelength & "," & Lefttxt
+        If Val(fromcols) <= Val(fraccolwid) Then
+            If Linelength = "" Then
+                Linelength = Lefttxt
+            Else
+                Linelength = Linelength & "," & Lefttxt
+            End If
         End If
 
         '*********** 
@@ -274,7 +289,7 @@ Partial Friend Class dorlelioFrmPrintDialogDataGridView
                 If dupColtxt = "" Then
                     dupColtxt = New String("-", Val(spcfortitle))
                 Else
-                    dupColtxt = dupColtxt & "|P|M|S|" & New String("-", Val(FirstRowSpace))
+                    dupColtxt = dupColtxt & "|P|M|S|" & New String("-", Val(spcfortitle))
                 End If
                 cmpline = Val(cmpline) + 1
             End If
@@ -312,10 +327,12 @@ Partial Friend Class dorlelioFrmPrintDialogDataGridView
                 If Len(P_RHeaderText) > Val(spcfortitle) Then
                     fraccolwid = Mid(P_RHeaderText, 1, Val(spcfortitle))
                     dupColtxt = dupColtxt & "|P|M|S|" & fraccolwid
-                    fraccolwid1 = Mid(P_RHeaderText, (Val(spcfortitle)), Val(spcfortitle))
+                    fraccolwid1 = Mid(P_RHeaderText, (Val(spcfortitle) + 1), Val(spcfortitle))
                     dupColtxt = dupColtxt & "|P|M|S|" & fraccolwid1
+                    cmpline = Val(cmpline) + 2
                 Else
                     dupColtxt = dupColtxt & "|P|M|S|" & P_RHeaderText
+                    cmpline = Val(cmpline) + 1
                 End If
             End If
         Else
@@ -328,7 +345,7 @@ Partial Friend Class dorlelioFrmPrintDialogDataGridView
                     tempRowtxt = Strings.Left(P_RHeaderText, 80)
                     leftTxtwid = Len(tempRowtxt)
                     leftTxtwid = Len(P_RHeaderText)
-                    For j = leftTxtwid To 1
+                    For j = leftTxtwid To 1 Step -1
                         tempCharactor = Mid(tempRowtxt, j, 1)
                         If tempCharactor = " " Then
                             tempLeftTxt = Strings.Left(P_RHeaderText, j)
@@ -341,7 +358,7 @@ Partial Friend Class dorlelioFrmPrintDialogDataGridView
                             noBlankRowSp = Fix(Val(noBlankRowSp))
                             rightways = Val(LastRowSpace) - Val(noBlankRowSp)
                             tempLeftTxt = Space(Val(noBlankRowSp)) & tempLeftTxt
-                            tempRightTxt = Strings.Right(P_RHeaderText, CurLen - j)
+                            tempRightTxt = Strings.Right(P_RHeaderText, Len(P_RHeaderText) - j)
                             tempRightTxt = LTrim(RTrim(tempRightTxt))
                             LastRowSpace = 0
                             noBlankRowSp = 0
@@ -351,6 +368,7 @@ Partial Friend Class dorlelioFrmPrintDialogDataGridView
                             noBlankRowSp = Fix(Val(noBlankRowSp))
                             rightways = Val(LastRowSpace) - Val(noBlankRowSp)
                             tempRightTxt = Space(Val(noBlankRowSp)) & tempRightTxt
+                            Exit For
                         End If
                     Next
                     ' Each row-header line carries a "|~|" prefix.
@@ -473,7 +491,7 @@ Partial Friend Class dorlelioFrmPrintDialogDataGridView
                         If CurCelVal <= -1 Then CurCelVal = 1000
                         rowsizeTemp = CurCelVal / 135
                         ' Each printed column takes Int(Width/135)+1 characters; a width of 1350
-                        ' gives 11. The band split above summed the unrounded quotient instead.
+                        ' gives 11. The band split above counts the same widths.
                         RowSize = Int(Val(rowsizeTemp))
                         RowSize = RowSize + 1
                         TCC = Val(RowSize)
@@ -601,7 +619,7 @@ Partial Friend Class dorlelioFrmPrintDialogDataGridView
                 ' searching from which Col to which 
                 'ex:1to5,6to10 ,1to5 red non others 6 to 10
                 For tocol = FrmRow To ToRow
-                    strColVal = frm.P_Tgt(tocol, 0).value.ToString()
+                    strColVal = If(frm.P_Tgt(tocol, 0).value, "").ToString()
                     strColWid = frm.P_Tgt.Columns(tocol).Width.ToString()
                     CurCelVal = frm.P_Tgt.Columns(tocol).Width
                     If CurCelVal <= -1 Then CurCelVal = 1000
@@ -609,7 +627,7 @@ Partial Friend Class dorlelioFrmPrintDialogDataGridView
                     TCC = Int(Val(rowsizeTemp))
                     TCC = TCC + 1
                     If tori = 0 Or Btxt1(tocol) = "RED" Then
-                        CurVal = LTrim(RTrim(frm.P_Tgt(tocol, tRR).Value.ToString()))
+                        CurVal = LTrim(RTrim(If(frm.P_Tgt(tocol, tRR).Value, "").ToString()))
                         CurLen = Len(Trim(CurVal))
                         If Val(P_VLine) > 0 Then
                             TCC = TCC - 1
@@ -851,7 +869,7 @@ Partial Friend Class dorlelioFrmPrintDialogDataGridView
                     ' All spacing lines count toward the page at once.
                     Totlinpr = Totlinpr + Val(P_LineSpacing)
 
-                    If Val(Totlinpr) = Val(Totpagenumline) Then
+                    If Val(Totlinpr) >= Val(Totpagenumline) Then
                         Cline1 = Cline & "|P|M|S|" & Cline1
                         If dupColtxt <> "" Then Cline1 = dupColtxt & "|P|M|S|" & Cline1
                         If Val(ContDText) > 0 Then
