@@ -53,7 +53,7 @@ Partial Module dorlelioMdlGSTReports
         Dim dblOtherTaxAmt As Double
         Dim dblSysTaxAmt As Double
         Dim align As Integer
-        Dim ctr As Integer
+        Dim ctr As Double
         Dim Str As String
         dtTaxPlan = dorlelioFillTable("Select * from taxplan", asCon)
         dtTaxPlanStructure = dorlelioFillTable("select * from taxplanstructure", asCon)
@@ -149,7 +149,7 @@ Partial Module dorlelioMdlGSTReports
         ' searches for percent 0.
         If UCase(prjname) = "TRA" Then
             asNointax = 0
-            dtTemp = dorlelioFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXAMTFORGST' AND FieldValue1 <> NULL", asCon)
+            dtTemp = dorlelioFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXAMTFORGST' AND FieldValue1 IS NOT NULL", asCon)
             If dtTemp.Rows.Count > 0 Then
                 If dtTemp.Rows(0)("FieldValue1").ToString <> "" Then
                     ' Val gives a Double, which is rounded into the Integer, so a fractional
@@ -164,7 +164,7 @@ Partial Module dorlelioMdlGSTReports
             ' The B2B percent defaults to 5 when no TAXPERCENTFORB2B value is found. Half of it
             ' selects the plan used for nil-rated documents further down.
             asTaxB2B = 5
-            dtTemp = dorlelioFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXPERCENTFORB2B' AND FieldValue1 <> NULL", asCon)
+            dtTemp = dorlelioFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXPERCENTFORB2B' AND FieldValue1 IS NOT NULL", asCon)
             If dtTemp.Rows.Count > 0 Then
                 If dtTemp.Rows(0)("FieldValue1").ToString <> "" Then
                     asTaxB2B = Val(dtTemp.Rows(0)("FieldValue1").ToString)
@@ -244,8 +244,14 @@ Partial Module dorlelioMdlGSTReports
         ' The per-line breakdown is read back from filtertax after each dorlelioCalTaxAmt call. A
         ' row that leaves it empty adds nothing to the totals.
         For Cntr = 0 To dtDetail.Rows.Count - 1
+            strTime1 = dtDetail.Rows(Cntr)("InvNo")
+            curCtype = dtDetail.Rows(Cntr)("doctype")
             asvrno = 0
-            asvrno = Val(dtDetail.Rows(Cntr)("gtotal").ToString)
+            If strTime1 <> prvBillNo Or curCtype <> prvCtype Then
+                asvrno = Val(dtDetail.Rows(Cntr)("gtotal").ToString)
+            End If
+            prvCtype = dtDetail.Rows(Cntr)("doctype")
+            prvBillNo = dtDetail.Rows(Cntr)("InvNo")
             filtertax = ""
             dblDisc = 0
             dblDisc = dtDetail.Rows(Cntr)("discountrs") + dtDetail.Rows(Cntr)("DisForNet")
@@ -281,8 +287,8 @@ Partial Module dorlelioMdlGSTReports
                     End If
                     If filtertax2(5) <> "" Then
                         If Val(filtertax2(5)) = 4 Then
-                            ' ctr is an Integer, so the running sum is rounded to a whole number
-                            ' after every addition: 0 + 90.40 gives 90.
+                            ' ctr is a Double, so the running sum keeps its fraction after every
+                            ' addition: 0 + 90.40 gives 90.4.
                             ctr += Val(filtertax2(2))
                         End If
                     End If
@@ -347,8 +353,14 @@ Partial Module dorlelioMdlGSTReports
         dblOtherTaxAmt = 0
         ctr = 0
         For Cntr = 0 To dtDetail.Rows.Count - 1
+            strTime1 = dtDetail.Rows(Cntr)("InvNo")
+            curCtype = dtDetail.Rows(Cntr)("doctype")
             asvrno = 0
-            asvrno = Val(dtDetail.Rows(Cntr)("gtotal").ToString)
+            If strTime1 <> prvBillNo Or curCtype <> prvCtype Then
+                asvrno = Val(dtDetail.Rows(Cntr)("gtotal").ToString)
+            End If
+            prvCtype = dtDetail.Rows(Cntr)("doctype")
+            prvBillNo = dtDetail.Rows(Cntr)("InvNo")
             filtertax = ""
             dblDisc = 0
             dblDisc = dtDetail.Rows(Cntr)("discountrs") + dtDetail.Rows(Cntr)("DisForNet")
