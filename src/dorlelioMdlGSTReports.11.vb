@@ -265,7 +265,7 @@ Partial Module dorlelioMdlGSTReports
         dg.DataSource = Nothing
         dg.Rows.Clear() : dg.Columns.Clear()
 
-        Dim cLdt1 As Date = cdt1, cLdt2 As Date = cdt2, ISfind As String = "", vAdhar As String = ""
+        Dim cLdt1 As Date = cdt1, cLdt2 As Date = cdt2, ISfind As String = "Aadhaarno", vAdhar As String = ""
         Dim strSQLQuery As String, ck As Boolean = False
         Dim intChk As Integer
 
@@ -282,7 +282,7 @@ Partial Module dorlelioMdlGSTReports
             Call JK_LoadCusparty(strSQLQuery, 1, "", "3000", "1", 2, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0)
 
             ' Closing the picker ends the report with the grid already emptied.
-            If JK_FrmCusparty.JK_Close Then Exit Sub
+            If JK_FrmCusparty.JK_Close Then cn.Dispose() : Exit Sub
 
             intChk = 1
             ' Only the first ticked row counts, checked in order 0, 1, 2, and its column name
@@ -373,6 +373,7 @@ Partial Module dorlelioMdlGSTReports
         dg.Columns(6).Width = 70
         ISfind = Nothing : vAdhar = Nothing : strSQLQuery = Nothing
         ck = False : intChk = 0 : i = 0 : RowSum = 0 : irColumnIndex = 0 : sTot = 0
+        cn.Dispose()
     End Sub
 
     ''' <summary>
@@ -499,6 +500,7 @@ Partial Module dorlelioMdlGSTReports
 
         i = 0 : i = 0 : strSQLQuery = Nothing : intTotalRow = 0 : RowSum = 0
         irColumnIndex = 0 : lanstrow = 0
+        cn.Dispose()
     End Sub
 
     ''' <summary>
