@@ -85,8 +85,7 @@ Partial Module dorlelioMdlGSTReports
 
     Public Sub MR_B2CSGST_MAIN_Vr1_5(ByVal dg As DataGridView, ByVal prjname As String, Optional ByVal src As Integer = 0, Optional ByVal b2cscdnr As Boolean = False, Optional ByVal ExNilAll As Boolean = False, Optional ByVal ExNilHsn As Boolean = False, Optional ByVal ExAll As Boolean = False, Optional ByVal ExHsn As Boolean = False, Optional ByVal NilAll As Boolean = False, Optional ByVal NilHsn As Boolean = False, Optional ByVal NonGstAll As Boolean = False, Optional ByVal NonGstHsn As Boolean = False, Optional ByVal NonOpt As Boolean = False, Optional ByVal mrflag As Boolean = False)
         ' On Error Resume Next skips any failing statement and carries on. If the company table
-        ' has no rows, the Rows(0) lookup fails, the report call is skipped, and the grid shows
-        ' only whatever MR_B2CSCOLUMN1/2 left in dtget.
+        ' has no rows, a message is shown and the sub returns before the grid is bound.
         On Error Resume Next
         Dim cnCompany As New OleDb.OleDbConnection
         mdlCommon.dorlelioOpenConnection(cnCompany)
@@ -106,6 +105,11 @@ Partial Module dorlelioMdlGSTReports
         ' Only the first row of the company table is used, for the yearfrom and yearto dates
         ' passed to the report.
         dtCmpDetl = mdlCommon.dorlelioFillTable("Select * from company", cnCompany)
+        If dtCmpDetl Is Nothing OrElse dtCmpDetl.Rows.Count = 0 Then
+            MsgBox("Company details could not be loaded, so the report cannot be built.", MsgBoxStyle.Exclamation)
+            cnCompany.Close()
+            Exit Sub
+        End If
 
         Dim dtget As New DataTable
         dtget.Clear()
