@@ -96,6 +96,11 @@ Partial Module dorlelioMdlGSTReports
         dg.Columns(1).HeaderText = ""
         dg.Columns(2).HeaderText = ""
         dg.Columns(3).HeaderText = ""
+        dg.Columns(4).HeaderText = ""
+        dg.Columns(5).HeaderText = ""
+        dg.Columns(6).HeaderText = ""
+        dg.Columns(7).HeaderText = ""
+        dg.Columns(8).HeaderText = ""
 
         dg.Columns(0).Width = 140
         dg.Columns(1).Width = 50
@@ -392,8 +397,11 @@ Partial Module dorlelioMdlGSTReports
             strInvoiceNo = dtAdvancePayment.Rows(I).Item("StateName").ToString & " " & dtAdvancePayment.Rows(I).Item("ddouble")
             If UCase(strInvoiceNo) <> UCase(strApplyDate) Then
                 intLineNo = intLineNo + 1
-                ' Only the cess and gross subtotals restart with each group.
+                ' The tax, cess and gross subtotals restart with each group.
                 dblTotalCees = 0
+                dblTotalState = 0
+                dblTotalIntegrated = 0
+                dblTotalCentral = 0
                 dblCeesAdvanceAmount = 0
                 dblTotalAdvanceAmount1 = 0
             End If
@@ -450,17 +458,20 @@ Partial Module dorlelioMdlGSTReports
                         dblGrossAmount = dblGrossAmount + Val(strTax(1))
                         dtMain.Rows(intLineNo).Item(2) = Format(dblGrossAmount, "#######0.00")
                         dblTotalState = dblTotalState + Val(strTax(2))
+                        dblStateTaxAdvanceAmount = dblStateTaxAdvanceAmount + Val(strTax(2))
                         dtMain.Rows(intLineNo).Item(6) = Format(dblTotalState, "#######0.00")
 
 
                     ElseIf Val(strTax(5)) = 1 Then
                         dtMain.Rows(intLineNo).Item(2) = Format(Val(strTax(1)), "#######0.00")
                         dblTotalIntegrated = dblTotalIntegrated + Val(strTax(2))
+                        dblIntegratedtaxAdvanceAmount = dblIntegratedtaxAdvanceAmount + Val(strTax(2))
                         dtMain.Rows(intLineNo).Item(4) = Format(dblTotalIntegrated, "#######0.00")
                     ElseIf Val(strTax(5)) = 2 Then
                         dblGrossAmount = dblGrossAmount + Val(strTax(1))
                         dtMain.Rows(intLineNo).Item(2) = Format(dblGrossAmount, "#######0.00")
                         dblTotalCentral = dblTotalCentral + Val(strTax(2))
+                        dblCentralTaxAdvanceAmount = dblCentralTaxAdvanceAmount + Val(strTax(2))
                         dtMain.Rows(intLineNo).Item(5) = Format(dblTotalCentral, "#######0.00")
 
                     End If
@@ -480,6 +491,9 @@ Partial Module dorlelioMdlGSTReports
         Next
         ' Row 1 is the blank row left under the total captions.
         dtMain.Rows(1).Item(3) = Format(dblTotalAdvanceAmount, "#######0.00")
+        dtMain.Rows(1).Item(4) = Format(dblIntegratedtaxAdvanceAmount, "#######0.00")
+        dtMain.Rows(1).Item(5) = Format(dblCentralTaxAdvanceAmount, "#######0.00")
+        dtMain.Rows(1).Item(6) = Format(dblStateTaxAdvanceAmount, "#######0.00")
         dtMain.Rows(1).Item(7) = Format(dblTotalCees1, "#######0.00")
         ' Columns for dtmain2 are added only when flag is True. The rows below are added either
         ' way.
@@ -537,23 +551,27 @@ Partial Module dorlelioMdlGSTReports
         Next
 
         For I = 0 To dtMain.Rows.Count - 1
-            DrMain = dtmain2.NewRow
-            dtmain2.Rows.Add(DrMain)
+            If I > 2 Then
+                DrMain = dtmain2.NewRow
+                dtmain2.Rows.Add(DrMain)
+            End If
             For J = 0 To dtMain.Columns.Count - 1
-                dtmain2.Rows(I).Item(J) = dtMain.Rows(I).Item(J)
+                If I = 1 Or I > 2 Then
+                    dtmain2.Rows(I).Item(J) = dtMain.Rows(I).Item(J)
+                End If
                 If I > 2 Then
                     ' The cell text before the first "-" is compared with the company state code.
                     ' A match sets the supply type to Intra State, and anything else sets Inter
                     ' State.
-                    ArrAdvInvno = Split(dtMain.Rows(I).Item(J).ToString, "-")
+                    ArrAdvInvno = Split(dtMain.Rows(I).Item(0).ToString, "-")
                     If ArrAdvInvno(0) <> dtcompany.Rows(0).Item("STATECODE") Then
                         dtmain2.Rows(I).Item("A1") = "Inter State"
-                        dtmain2.Rows(I).Item("A4") = "Inter State"
-                        dtMain.Rows(I).Item("A1") = "Inter State"
+                        dtmain2.Rows(I).Item("A8") = "Inter State"
+                        dtMain.Rows(I).Item(1) = "Inter State"
                     ElseIf ArrAdvInvno(0) = dtcompany.Rows(0).Item("STATECODE") Then
                         dtmain2.Rows(I).Item("A1") = "Intra State"
-                        dtmain2.Rows(I).Item("A4") = "Intra State"
-                        dtMain.Rows(I).Item("A1") = "Intra State"
+                        dtmain2.Rows(I).Item("A8") = "Intra State"
+                        dtMain.Rows(I).Item(1) = "Intra State"
                     End If
                 End If
             Next
