@@ -102,10 +102,12 @@ Partial Module dorlelioMdlGSTReports
             strSQLTemp = strSQLTemp & " and account not in (" & crNo & ") "
         End If
         ' Accounts with GSTTYPE=1 are listed at half their percent, so 18 becomes 9. When crNo is
-        ' empty, this half lists every positive-rate plan, halved.
+        ' empty, this half lists nothing.
         Dim strSqlTemp1 As String = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where  percent > 0 "
         If crNo.Length > 0 Then
             strSqlTemp1 = strSqlTemp1 & " and account in (" & crNo & ") "
+        Else
+            strSqlTemp1 = strSqlTemp1 & " and 1=0 "
         End If
         strSqlTemp1 = strSqlTemp1 & " order by per1,taxname"
         dt = dorlelioFillTable(strSQLTemp & " union all " & strSqlTemp1, asCon)
