@@ -55,7 +55,7 @@ Partial Public Class frmGSTNew
       "where purchase.ReverseChargeBasis=1 and  purchase.sdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  "
         ' Debit notes use creditno as both sno and invno, and are the only source that fills
         ' RetInvno and RetInvDate.
-        asSQL3 = " SELECT debit.CSNO as no1, 5 as tp, 'DEBIT' AS DocType,DEBIT.INVMODE, DEBIT.creditno as sno,DEBIT.creditdate as sdate, DEBIT.creditno, DEBIT.creditdate, DEBIT.pcode as PartyCode, " & _
+        asSQL3 = " SELECT debit.CSNO as no1, 5 as tp, 'DEBIT' AS DocType,DEBIT.INVMODE, DEBIT.creditno as sno,DEBIT.creditdate as sdate, DEBIT.creditno as invno, DEBIT.creditdate as invdate, DEBIT.pcode as PartyCode, " & _
          "party.pname as PartyName, party.bstno, party.STATECODE, " & _
          " StateMaster.StateName, DEBIT.gross, DEBITdetail.pno1 as ProductCode, " & _
          " product.pname as ProductName, product.ProdPack as HSNCode, product.producttype,product.gstProdCategory, DEBITdetail.batchno, DEBITdetail.quantity, " & _
@@ -134,7 +134,7 @@ Partial Public Class frmGSTNew
             dr(9) = dtReportMain.Rows(lcount)("PartyName")
             dr(10) = dtReportMain.Rows(lcount)("bstno").ToString
             ' A blank GSTIN classes the party as B2C.
-            If dtReportMain.Rows(lcount)("bstno") <> "" Then
+            If dtReportMain.Rows(lcount)("bstno").ToString <> "" Then
                 dr(11) = "B2B"
             Else
                 dr(11) = "B2C"
