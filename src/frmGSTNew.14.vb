@@ -22,7 +22,7 @@ Partial Public Class frmGSTNew
         ' DefaultView is the shared view of dtMain, so any filter set here also applies to
         ' everything bound to dtMain until it is cleared. That is why RowFilter is reset to ""
         ' before each new filter is applied.
-        dv.RowFilter = "Documenttype='PUR' and isnull(GSTIN,'')<>'' AND TAXPERCENT>0 AND OPERATOR=1 AND (PRODUCTCATEGORY IN (0,1) OR PRODUCTCATEGORY=NULL)"
+        dv.RowFilter = "Documenttype='PUR' and isnull(GSTIN,'')<>'' AND TAXPERCENT>0 AND OPERATOR=1 AND (PRODUCTCATEGORY IN (0,1) OR PRODUCTCATEGORY IS NULL)"
         ' ToTable copies only the rows that pass the current filter, so each table below is a
         ' separate snapshot and does not change when the filter changes later.
         dtRegistered = dv.ToTable
@@ -145,7 +145,10 @@ Partial Public Class frmGSTNew
             ' still opens with whatever data was set.
             .CrystalReportViewer1.Zoom(75)
             .ShowDialog()
+            .CrystalReportViewer1.ReportSource = Nothing
         End With
+        rptDoc.Close()
+        rptDoc.Dispose()
     End Sub
 
     Private Sub asPrepareGSTR1CRReport()
@@ -242,7 +245,10 @@ Partial Public Class frmGSTNew
             .CrystalReportViewer1.ReportSource = rptDoc
             .CrystalReportViewer1.Zoom(75)
             .ShowDialog()
+            .CrystalReportViewer1.ReportSource = Nothing
         End With
+        rptDoc.Close()
+        rptDoc.Dispose()
     End Sub
 
     ''' <summary>
@@ -314,7 +320,10 @@ Partial Public Class frmGSTNew
             .CrystalReportViewer1.ReportSource = rptDoc
             .CrystalReportViewer1.Zoom(75)
             .ShowDialog()
+            .CrystalReportViewer1.ReportSource = Nothing
         End With
+        rptDoc.Close()
+        rptDoc.Dispose()
     End Sub
 
     Private Sub GenerateExelForOfflineUtilityToolStripMenuItem_Click(sender As Object, e As EventArgs)
@@ -457,7 +466,10 @@ Partial Public Class frmGSTNew
             .CrystalReportViewer1.ReportSource = rptDoc
             .CrystalReportViewer1.Zoom(75)
             .ShowDialog()
+            .CrystalReportViewer1.ReportSource = Nothing
         End With
+        rptDoc.Close()
+        rptDoc.Dispose()
         cn.Close()
     End Sub
     ''' <summary>
