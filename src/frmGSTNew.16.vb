@@ -18,6 +18,7 @@ Partial Public Class frmGSTNew
         ' module table is rebuilt, so they keep the previous period's data.
         JK_ModCommonForAll.Sk_CallDateDialog(isCancelled)
         If isCancelled Then
+            con.Dispose()
             Exit Sub
         End If
 
@@ -197,6 +198,9 @@ Partial Public Class frmGSTNew
         ' so the next preview reuses the same form.
         frmViewer.ShowDialog()
         frmViewer = Nothing
+        rpt.Close()
+        rpt.Dispose()
+        con.Dispose()
     End Sub
 
     Public Sub RG_Gstr4Preview()
