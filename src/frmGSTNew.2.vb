@@ -64,8 +64,8 @@ Partial Public Class frmGSTNew
         End If
 
         If TP = "ALL" Or TP = "AT" Then
-            ' In every other case dtAdvancePayment keeps its earlier contents and only the grid is
-            ' cleared, yet it is still added to the datasets and filtered further down.
+            ' In every other case dtAdvancePayment is made anew with no rows, and the grid is
+            ' cleared, because it is still added to the datasets and filtered further down.
             dtAdvancePayment.Clear()
             dtAdvancePayment.Columns.Clear()
             dtAdvancePayment.Dispose()
@@ -89,6 +89,9 @@ Partial Public Class frmGSTNew
             End If
 
         Else
+            dtAdvancePayment = New DataTable
+            dtAdvancePayment.TableName = "AdvancePaymentTable"
+            Call asCreateColumnForAdvanceDetailsGSTR1(dtAdvancePayment)
             dg1.DataSource = Nothing
             dg1.Rows.Clear()
             dg1.Columns.Clear()
@@ -126,7 +129,7 @@ Partial Public Class frmGSTNew
         ' previous one, and ToTable copies out only the rows that match.
         Dv = dtMain.DefaultView
         ' Section 4A covers taxed sales to parties that have a GSTIN.
-        Dv.RowFilter = "Documenttype='SALE' and isnull(GSTIN,'')<>'' AND TAXPERCENT>0 AND OPERATOR=1 AND (PRODUCTCATEGORY IN (0,1) OR PRODUCTCATEGORY=NULL)"
+        Dv.RowFilter = "Documenttype='SALE' and isnull(GSTIN,'')<>'' AND TAXPERCENT>0 AND OPERATOR=1 AND (PRODUCTCATEGORY IN (0,1) OR PRODUCTCATEGORY IS NULL)"
         dt4A = Dv.ToTable
         dt4A.TableName = "tblGSTR1_4A"
         dsGSTR1Print.Tables.Add(dt4A)
@@ -376,7 +379,7 @@ Partial Public Class frmGSTNew
 
         ' Document kinds that have no source table still get a row of zeros, so the report lists
         ' every kind.
-        STR3 = "SELECT top 1 'Revised Invoice' as NatureOfDocument, 0 AS SrFrom, 0 AS SrTo , 0 as TotalNo, '0' as Cancelled FROM Mjournal"
+        STR3 = "SELECT top 1 'Revised Invoice' as NatureOfDocument, 0 AS SrFrom, 0 AS SrTo , 0 as TotalNo, '0' as Cancelled FROM temp3"
 
         STR4 = "SELECT 'Debit Note' as NatureOfDocument, Min(debit.CSNO) AS SrFrom, Max(debit.CSNO) AS SrTo , (select count(creditno) from debit where creditdate between #" & P_Dt1 & "# and #" & P_Dt2 & "#) as TotalNo, '0' as Cancelled FROM debit where creditdate between #" & P_Dt1 & "# and #" & P_Dt2 & "#"
 
@@ -385,13 +388,13 @@ Partial Public Class frmGSTNew
         Dim STR6 As String = "SELECT 'Receipt Voucher' as NatureOfDocument, Min(val([money].csno)) AS SrFrom, Max(val([money].csno)) AS SrTo , (select count(mno) from [money] where mdate between #" & P_Dt1 & "# and #" & P_Dt2 & "#) as TotalNo, '0' as Cancelled FROM [money] where mdate between #" & P_Dt1 & "# and #" & P_Dt2 & "#"
 
         Dim STR7 As String = "SELECT 'Payment Voucher' as NatureOfDocument, Min(val(voucher.mno)) AS SrFrom, Max(val(voucher.mno)) AS SrTo , (select count(mno) from voucher where mdate between #" & P_Dt1 & "# and #" & P_Dt2 & "#) as TotalNo, '0' as Cancelled FROM voucher where mdate between #" & P_Dt1 & "# and #" & P_Dt2 & "# "
-        Dim STR8 As String = "SELECT top 1 'Refund Voucher' as NatureOfDocument, 0 AS SrFrom, 0 AS SrTo , 0 as TotalNo, '0' as Cancelled FROM Mjournal"
+        Dim STR8 As String = "SELECT top 1 'Refund Voucher' as NatureOfDocument, 0 AS SrFrom, 0 AS SrTo , 0 as TotalNo, '0' as Cancelled FROM temp3"
 
         Dim STR9 As String = "SELECT 'Delivery Challan for job work' as NatureOfDocument, Min(val(pack.invno)) AS SrFrom, Max(val(pack.invno)) AS SrTo , (select count(invno) from pack where invdate between #" & P_Dt1 & "# and #" & P_Dt2 & "# and challantype=2) as TotalNo, '0' as Cancelled FROM pack where challantype=2 and invdate between #" & P_Dt1 & "# and #" & P_Dt2 & "# "
         Dim STR10 As String = "SELECT 'Delivery Challan for supply on approval' as NatureOfDocument, Min(val(pack.invno)) AS SrFrom, Max(val(pack.invno)) AS SrTo , (select count(invno) from pack where invdate between #" & P_Dt1 & "# and #" & P_Dt2 & "# and challantype=3) as TotalNo, '0' as Cancelled FROM pack where challantype=3 and invdate between #" & P_Dt1 & "# and #" & P_Dt2 & "#"
 
-        Dim STR11 As String = "SELECT top 1 'Delivery Challan in case of liquid gas' as NatureOfDocument, 0 AS SrFrom, 0 AS SrTo , 0 as TotalNo, '0' as Cancelled FROM Mjournal"
-        Dim STR12 As String = "SELECT top 1 'Delivery Challan in cases other than by way of supply (excluding at S no. 9 to 11)' as NatureOfDocument, 0 AS SrFrom, 0 AS SrTo , 0 as TotalNo, '0' as Cancelled FROM Mjournal"
+        Dim STR11 As String = "SELECT top 1 'Delivery Challan in case of liquid gas' as NatureOfDocument, 0 AS SrFrom, 0 AS SrTo , 0 as TotalNo, '0' as Cancelled FROM temp3"
+        Dim STR12 As String = "SELECT top 1 'Delivery Challan in cases other than by way of supply (excluding at S no. 9 to 11)' as NatureOfDocument, 0 AS SrFrom, 0 AS SrTo , 0 as TotalNo, '0' as Cancelled FROM temp3"
 
         ' temp3 is reset to exactly one row here, before the combined query runs, because the
         ' invoice rows assembled earlier select their literals from it.
