@@ -152,11 +152,11 @@ Partial Public Class frmGSTNew
 		lbisNull = False
 
 		' Unregistered buyers are those whose bstno is blank.
-		lsQuery = "select sum(saledetail.amount) as gross FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1)left join party on sale.pcode=party.pcode  where (party.bstno = null or party.bstno ='') and Party.STATECODE <> '" & dtCompany.Rows(0)("STATECODE") & "' and product.gstProdCategory=2 and  sale.invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+		lsQuery = "select sum(saledetail.amount) as gross FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1)left join party on sale.pcode=party.pcode  where (party.bstno is null or party.bstno ='') and Party.STATECODE <> '" & dtCompany.Rows(0)("STATECODE") & "' and product.gstProdCategory=2 and  sale.invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
 		dtGross = pmsFillTable(lsQuery, asCon)
-		lsQuery1 = "select sum(saledetail.amount) as gross FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1)left join party on sale.pcode=party.pcode  where (party.bstno = null or party.bstno ='') and Party.STATECODE <> '" & dtCompany.Rows(0)("STATECODE") & "' and product.gstProdCategory=3 and  sale.invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+		lsQuery1 = "select sum(saledetail.amount) as gross FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1)left join party on sale.pcode=party.pcode  where (party.bstno is null or party.bstno ='') and Party.STATECODE <> '" & dtCompany.Rows(0)("STATECODE") & "' and product.gstProdCategory=3 and  sale.invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
 		dtGross1 = pmsFillTable(lsQuery1, asCon)
-		lsQuery2 = "select sum(saledetail.amount) as gross FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1)left join party on sale.pcode=party.pcode  where (party.bstno = null or party.bstno ='') and Party.STATECODE <> '" & dtCompany.Rows(0)("STATECODE") & "' and product.gstProdCategory=4 and  sale.invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+		lsQuery2 = "select sum(saledetail.amount) as gross FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1)left join party on sale.pcode=party.pcode  where (party.bstno is null or party.bstno ='') and Party.STATECODE <> '" & dtCompany.Rows(0)("STATECODE") & "' and product.gstProdCategory=4 and  sale.invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
 		dtGross2 = pmsFillTable(lsQuery2, asCon)
 
 		If Val(dtGross.Rows(0)("Gross").ToString) > 0 Then
@@ -193,11 +193,11 @@ Partial Public Class frmGSTNew
 		lbisNull = False
 
 		' Unregistered buyers in the home state, which fill column D.
-		lsQuery = "select sum(saledetail.amount) as gross FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1)left join party on sale.pcode=party.pcode  where (party.bstno = null or party.bstno ='') and Party.STATECODE = '" & dtCompany.Rows(0)("STATECODE") & "' and product.gstProdCategory=2 and  sale.invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+		lsQuery = "select sum(saledetail.amount) as gross FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1)left join party on sale.pcode=party.pcode  where (party.bstno is null or party.bstno ='') and Party.STATECODE = '" & dtCompany.Rows(0)("STATECODE") & "' and product.gstProdCategory=2 and  sale.invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
 		dtGross = pmsFillTable(lsQuery, asCon)
-		lsQuery1 = "select sum(saledetail.amount) as gross FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1)left join party on sale.pcode=party.pcode  where (party.bstno = null or party.bstno ='') and Party.STATECODE = '" & dtCompany.Rows(0)("STATECODE") & "' and product.gstProdCategory=3 and  sale.invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+		lsQuery1 = "select sum(saledetail.amount) as gross FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1)left join party on sale.pcode=party.pcode  where (party.bstno is null or party.bstno ='') and Party.STATECODE = '" & dtCompany.Rows(0)("STATECODE") & "' and product.gstProdCategory=3 and  sale.invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
 		dtGross1 = pmsFillTable(lsQuery1, asCon)
-		lsQuery2 = "select sum(saledetail.amount) as gross FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1)left join party on sale.pcode=party.pcode  where (party.bstno = null or party.bstno ='') and Party.STATECODE = '" & dtCompany.Rows(0)("STATECODE") & "' and product.gstProdCategory=4 and  sale.invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+		lsQuery2 = "select sum(saledetail.amount) as gross FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1)left join party on sale.pcode=party.pcode  where (party.bstno is null or party.bstno ='') and Party.STATECODE = '" & dtCompany.Rows(0)("STATECODE") & "' and product.gstProdCategory=4 and  sale.invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
 		dtGross2 = pmsFillTable(lsQuery2, asCon)
 
 		If Val(dtGross.Rows(0)("Gross").ToString) > 0 Then
@@ -242,7 +242,7 @@ Partial Public Class frmGSTNew
 	''' its own connection.
 	''' </summary>
 	Private Function MR_DOCS() As System.Data.DataTable
-		On Error Resume Next
+		On Error GoTo CloseAndRaise
 
 		Dim asCon As New OleDbConnection
 
@@ -270,9 +270,13 @@ Partial Public Class frmGSTNew
 		' Assigning to the function name sets the return value. The period runs from yearfrom to
 		' yearto of the first Company row.
 		MR_DOCS = MR_PrepairDataTableWithqueryGSTR12(dtAdv, CDate(dtCompany.Rows(0)("yearfrom")), CDate(dtCompany.Rows(0)("yearto")), asCon)
-		' Because errors resume at the next statement, the connection is still closed when an
-		' earlier step fails.
+		' When an earlier step fails, the connection is closed before the error is passed on.
 		asCon.Close()
+		Exit Function
+
+CloseAndRaise:
+		asCon.Close()
+		Throw Err.GetException()
 
 	End Function
 
