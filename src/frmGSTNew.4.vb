@@ -496,10 +496,10 @@ Partial Public Class frmGSTNew
         nRow.Item(0) = "Invoice for inward supply from unregistered person"
         stData = "select min(val(mno)) as invno from  mjournal  where mjournal.ReverseChargeBasis=1 and mjournal.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
         dtMx12 = mdlCommon.pmsFillTable(stData, asCon)
-        nRow.Item(1) = "MJRL" & "-" & dtMx12.Rows(0).Item("InvNo").ToString()
+        nRow.Item(1) = If(dtMx12.Rows(0).Item("InvNo").ToString() = "", "", "MJRL" & "-" & dtMx12.Rows(0).Item("InvNo").ToString())
         stc = "select max(val(mno)) as inv from mjournal  where mjournal.ReverseChargeBasis=1 and mjournal.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
         dtMx14 = mdlCommon.pmsFillTable(stc, asCon)
-        nRow.Item(2) = "MJRL" & "-" & dtMx14.Rows(0).Item("Inv").ToString()
+        nRow.Item(2) = If(dtMx14.Rows(0).Item("Inv").ToString() = "", "", "MJRL" & "-" & dtMx14.Rows(0).Item("Inv").ToString())
         sta = "select count(mno)as tot from mjournal  where mjournal.ReverseChargeBasis=1 and mjournal.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
         dtMx15 = mdlCommon.pmsFillTable(sta, asCon)
 
@@ -525,9 +525,9 @@ Partial Public Class frmGSTNew
         dtMx17.Dispose()
         nRow = dtMain.NewRow
         nRow.Item(0) = "Receipt voucher"
-        ' Unlike the invoice rows, the csno range and the count at 510 have no date condition.
-        ' Only this first-number lookup filters on mdate.
-        stData = "select min(csno) as invno from [money] "
+        ' Like the invoice rows, the csno range and the count at 510 are limited to the period
+        ' through mdate.
+        stData = "select min(csno) as invno from [money] where [money].mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
         dtMx12 = mdlCommon.pmsFillTable(stData, asCon)
 
         ' csno only picks which row is the first. The number shown is that row's mno. If the table
@@ -538,7 +538,7 @@ Partial Public Class frmGSTNew
         nRow.Item(1) = dtMx14.Rows(0).Item("InvNo2")
         stc = ""
         dtMx14.Dispose()
-        stc = "select max(csno) as inv from [money] "
+        stc = "select max(csno) as inv from [money] where [money].mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
         dtMx14 = mdlCommon.pmsFillTable(stc, asCon)
         ' mno is read from the row with the highest csno, using the same two-step lookup as the
         ' first number.
@@ -547,7 +547,7 @@ Partial Public Class frmGSTNew
         nRow.Item(2) = dtMx15.Rows(0).Item("Inv2")
         sta = ""
         dtMx15.Dispose()
-        sta = "select count(mno)as tot from [money] "
+        sta = "select count(mno)as tot from [money] where [money].mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
         dtMx15 = mdlCommon.pmsFillTable(sta, asCon)
 
         nRow.Item(3) = dtMx15.Rows(0).Item("tot")
@@ -574,7 +574,7 @@ Partial Public Class frmGSTNew
         nRow.Item(0) = "Payment Voucher"
         ' AutoInc fixes which voucher is first or last, and mno is the number displayed.
         ' Empty-table behaviour is the same as for receipt vouchers.
-        stData = "select min(AutoInc) as invno from voucher "
+        stData = "select min(AutoInc) as invno from voucher where voucher.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
         dtMx12 = mdlCommon.pmsFillTable(stData, asCon)
 
         stc = "select mno as invno2 from voucher where AutoInc=" & dtMx12.Rows(0).Item("invno").ToString()
@@ -582,14 +582,14 @@ Partial Public Class frmGSTNew
         nRow.Item(1) = dtMx14.Rows(0).Item("InvNo2")
         stc = ""
         dtMx14.Dispose()
-        stc = "select max(AutoInc) as inv from voucher "
+        stc = "select max(AutoInc) as inv from voucher where voucher.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
         dtMx14 = mdlCommon.pmsFillTable(stc, asCon)
         sta = "select mno as inv2 from voucher where AutoInc=" & dtMx14.Rows(0).Item("inv").ToString()
         dtMx15 = mdlCommon.pmsFillTable(sta, asCon)
         nRow.Item(2) = dtMx15.Rows(0).Item("Inv2")
         sta = ""
         dtMx15.Dispose()
-        sta = "select count(AutoInc)as tot from voucher "
+        sta = "select count(AutoInc)as tot from voucher where voucher.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
         dtMx15 = mdlCommon.pmsFillTable(sta, asCon)
 
         nRow.Item(3) = dtMx15.Rows(0).Item("tot")
@@ -616,7 +616,7 @@ Partial Public Class frmGSTNew
         nRow.Item(0) = "Refund Voucher"
         ' Every query in this block repeats the type filter, so the AutoInc found and the mno read
         ' belong to the same refund voucher.
-        stData = "select min(AutoInc) as invno from mjournal where mjournal.type='REFUND VOUCHER' "
+        stData = "select min(AutoInc) as invno from mjournal where mjournal.type='REFUND VOUCHER' and mjournal.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
         dtMx12 = mdlCommon.pmsFillTable(stData, asCon)
 
         stc = "select mno as invno2 from mjournal where mjournal.type='REFUND VOUCHER' and AutoInc=" & dtMx12.Rows(0).Item("invno").ToString()
@@ -624,14 +624,14 @@ Partial Public Class frmGSTNew
         nRow.Item(1) = dtMx14.Rows(0).Item("InvNo2")
         stc = ""
         dtMx14.Dispose()
-        stc = "select max(AutoInc) as inv from mjournal where mjournal.type='REFUND VOUCHER' "
+        stc = "select max(AutoInc) as inv from mjournal where mjournal.type='REFUND VOUCHER' and mjournal.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
         dtMx14 = mdlCommon.pmsFillTable(stc, asCon)
         sta = "select mno as inv2 from mjournal where mjournal.type='REFUND VOUCHER' and  AutoInc=" & dtMx14.Rows(0).Item("inv").ToString()
         dtMx15 = mdlCommon.pmsFillTable(sta, asCon)
         nRow.Item(2) = dtMx15.Rows(0).Item("Inv2")
         sta = ""
         dtMx15.Dispose()
-        sta = "select count(mno)as tot from mjournal where mjournal.type='REFUND VOUCHER'"
+        sta = "select count(mno)as tot from mjournal where mjournal.type='REFUND VOUCHER' and mjournal.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
         dtMx15 = mdlCommon.pmsFillTable(sta, asCon)
 
         nRow.Item(3) = dtMx15.Rows(0).Item("tot")
