@@ -430,7 +430,7 @@ Partial Public Class frmGSTNew
         dr(5) = dr(3) - dr(4)
 
         strresult = dr(1) & "|" & dr(2) & "|" & dr(3) & "|" & dr(4) & "|" & dr(5)
-        drNew(3) = strresult
+        drNew(8) = strresult
         strresult = ""
         InvCNo += 0
         dtMain.Rows.Add(dr)
@@ -507,7 +507,7 @@ Partial Public Class frmGSTNew
         InvCNo += 0
 
         strresult = dr(1) & "|" & dr(2) & "|" & dr(3) & "|" & dr(4) & "|" & dr(5)
-        drNew(8) = strresult
+        drNew(11) = strresult
         strresult = ""
         dtMain.Rows.Add(dr)
 
@@ -742,12 +742,10 @@ Partial Public Class frmGSTNew
         dr(4) = 0
         dr(5) = dr(3) - dr(4)
         InvCNo += 0
-        ' Cells 2, 10 and 11 have no source query and are always all-zero summaries.
+        ' Cells 2 and 10 have no source query and are always all-zero summaries.
         drNew(2) = "0|0|0|0|0"
 
         drNew(10) = "0|0|0|0|0"
-
-        drNew(11) = "0|0|0|0|0"
         'Datarow added in datatable
         dtGstr1.Rows.Add(drNew)
 
