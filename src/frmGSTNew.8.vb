@@ -125,7 +125,7 @@ Partial Public Class frmGSTNew
         ElseIf TP = "INVOICES" Then
             sqlstrexp = sqlstr & "  order by invdate,CSNO"
         ElseIf TP = "DEBITCREDIT" Then
-            sqlstrexp = sqlstr2 & "  order by creditdate,CSNO"
+            sqlstrexp = sqlstr2 & "  order by credit.creditdate,credit.CSNO"
         ElseIf TP = "RTI" Then
             sqlstrexp = sqlstr1 & "  order by invdate,autoinc"
         End If
@@ -228,7 +228,7 @@ Partial Public Class frmGSTNew
             If asdtmain.Rows(i)("status") = "F" Or asdtmain.Rows(i)("status") = "B" Or asdtmain.Rows(i)("status") = "E" Then
 
                 asPlusSet = asdtmain.Rows(i)("scheme")
-                If asPlusSet = "" Then
+                If asPlusSet = "" OrElse InStr(asPlusSet, "+") = 0 Then
                     asTouch = asdtmain.Rows(i)("rate1") * asdtmain.Rows(i)("quantity")
                 Else
                     asAsli = InStr(asPlusSet, "+")
