@@ -70,7 +70,7 @@ Partial Public Class frmGSTNew
 
             Dim di As DirectoryInfo = New DirectoryInfo(curPath)
             Dim filePath As String = ""
-            filePath = di.Parent.FullName
+            filePath = di.Parent.FullName & Path.DirectorySeparatorChar
 
             filePath &= lastyeardbname & ".mdb"
             If (File.Exists(filePath)) Then
