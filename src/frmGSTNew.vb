@@ -94,6 +94,9 @@ Partial Public Class frmGSTNew
             dg1.DataSource = Nothing
             dg1.Rows.Clear()
             dg1.Columns.Clear()
+            dtAdvancePayment = New DataTable
+            dtAdvancePayment.TableName = "AdvancePaymentTable"
+            asCreateColumnForAdvanceDetailsGSTR1(dtAdvancePayment)
             SplitContainer1.Panel2Collapsed = True
 
         End If
@@ -103,7 +106,7 @@ Partial Public Class frmGSTNew
         dtParty.TableName = "Party"
         dtCompany.TableName = "Company"
 
-        ' dtHeader and the advance table can be the same objects as on the last run. A DataTable
+        ' dtHeader can be the same object as on the last run. A DataTable
         ' can sit in only one DataSet, so the set is emptied first and re-adding cannot clash with
         ' the last run's tables.
         dsGSTR1.Tables.Clear()
@@ -133,7 +136,7 @@ Partial Public Class frmGSTNew
 
 
         'B2B
-        dv.RowFilter = "Documenttype='SALE' and isnull(GSTIN,'')<>'' AND TAXPERCENT>0 AND OPERATOR=1 AND (PRODUCTCATEGORY IN (0,1) OR PRODUCTCATEGORY=NULL)"
+        dv.RowFilter = "Documenttype='SALE' and isnull(GSTIN,'')<>'' AND TAXPERCENT>0 AND OPERATOR=1 AND (PRODUCTCATEGORY IN (0,1) OR PRODUCTCATEGORY IS NULL)"
         ' ToTable copies the filtered rows into a separate table, so resetting or changing the
         ' shared view's filter later does not change this section. These rows are registered
         ' buyers (GSTIN present) with a positive tax rate.
