@@ -114,7 +114,7 @@ Partial Module mdlGSTR
         ElseIf TP = "INVOICES" Then
             strsql = strsqlS & "  order by invdate,CSNO"
         ElseIf TP = "DEBITCREDIT" Then
-            strsql = strsqlC & "  order by creditdate,CSNO"
+            strsql = strsqlC & "  order by credit.creditdate,credit.CSNO"
         ElseIf TP = "RTI" Then
             strsql = strsqlP & "  order by invdate,autoinc"
         End If
@@ -187,9 +187,9 @@ Partial Module mdlGSTR
 
             If dtb.Rows(I)("status") = "F" Or dtb.Rows(I)("status") = "B" Or dtb.Rows(I)("status") = "E" Then
                 ds = dtb.Rows(I)("scheme")
-                ' With no scheme the amount is rate1 * quantity, which makes NetRate equal to
-                ' rate1.
-                If ds = "" Then
+                ' With no scheme, or one with no plus sign, the amount is rate1 * quantity,
+                ' which makes NetRate equal to rate1.
+                If ds = "" Or InStr(ds, "+") = 0 Then
                     fltAmount = dtb.Rows(I)("rate1") * dtb.Rows(I)("quantity")
                 Else
                     ' Scheme is read as two numbers around "+", and the line is valued at the
@@ -206,7 +206,9 @@ Partial Module mdlGSTR
                         fltAmount = fltSchm1 * dtb.Rows(I)("rate1") / fltTtl * dtb.Rows(I)("quantity")
                     End If
                 End If
-                NetRate = fltAmount / dtb.Rows(I)("quantity")
+                If dtb.Rows(I)("quantity") <> 0 Then
+                    NetRate = fltAmount / dtb.Rows(I)("quantity")
+                End If
             ElseIf dtb.Rows(I)("status") = "P" Then
                 ' Status P values the line at rate2 minus rate1; any other status keeps the
                 ' rate from MR_GetSaleRate. Rows other than credit notes carry status '' and
