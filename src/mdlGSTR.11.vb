@@ -84,7 +84,7 @@ Partial Module mdlGSTR
         ' For status 'P' the rate is the difference rate2 - rate1. Net amount is quantity*rate1 -
         ' discount + tax: 10 * 50 - 20 + 43.2 = 523.2.
         sqldeb = " SELECT product.ITC AS ITC, debit.CSNO as no1, 5 as tp, 'DEBIT' AS DocType,DEBIT.INVMODE," &
-                 " DEBIT.creditno as sno,DEBIT.creditdate as sdate, DEBIT.creditno, DEBIT.creditdate as invdate, " &
+                 " DEBIT.creditno as sno,DEBIT.creditdate as sdate, DEBIT.creditno as invno, DEBIT.creditdate as invdate, " &
                  "DEBIT.pcode as PartyCode, party.pname as PartyName, party.bstno, party.STATECODE, " &
                  " StateMaster.StateName, DEBIT.gross, DEBITdetail.pno1 as ProductCode, " &
                  " product.pname as ProductName, product.ProdPack as HSNCode, product.producttype,product.gstProdCategory, DEBITdetail.batchno, DEBITdetail.quantity, " &
@@ -180,7 +180,7 @@ Partial Module mdlGSTR
             dr(9) = dtTmp.Rows(I).Item("PartyName")
             dr(10) = dtTmp.Rows(I).Item("bstno").ToString
             ' A party with a tax registration number is B2B, and one without is B2C.
-            If dtTmp.Rows(I).Item("bstno") <> "" Then
+            If dtTmp.Rows(I).Item("bstno").ToString <> "" Then
                 dr(11) = "B2B"
             Else
                 dr(11) = "B2C"
@@ -240,10 +240,10 @@ Partial Module mdlGSTR
             If dtTmp.Rows(I).Item("status") = "F" Or dtTmp.Rows(I).Item("status") = "B" Or dtTmp.Rows(I).Item("status") = "E" Then
 
                 ' A scheme "a+b" charges only a/(a+b) of rate1. With scheme "10+2", rate1 60 and
-                ' quantity 12: (10*60/12)*12 = 600, and X = 600/12 = 50. An empty scheme uses
-                ' rate1 as is.
+                ' quantity 12: (10*60/12)*12 = 600, and X = 600/12 = 50. An empty scheme, or one
+                ' with no plus sign, uses rate1 as is.
                 chkstr = dtTmp.Rows(I).Item("scheme")
-                If chkstr = "" Then
+                If chkstr = "" Or InStr(chkstr, "+") = 0 Then
                     tmprate = dtTmp.Rows(I).Item("rate1") * dtTmp.Rows(I).Item("quantity")
                 Else
                     pplus = InStr(chkstr, "+")
@@ -257,7 +257,7 @@ Partial Module mdlGSTR
                         tmprate = 0
                     End If
                 End If
-                X = tmprate / dtTmp.Rows(I).Item("quantity")
+                If dtTmp.Rows(I).Item("quantity") <> 0 Then X = tmprate / dtTmp.Rows(I).Item("quantity")
             Else
                 ' This matches the rate column of the debit query: the charged rate is the
                 ' difference between rate2 and rate1.
