@@ -56,6 +56,7 @@ Partial Module mdlGSTR
         If bytWSFlg = False Then
             Intchk4 = 1
         End If
+        cn.Dispose()
         ' With integer operands And is bitwise, but each flag is only ever 0 or 1, so this means
         ' all three checks returned False.
         If intTmp = 1 And intTmp1 = 1 And Intchk4 = 1 Then
@@ -121,6 +122,7 @@ Partial Module mdlGSTR
         If intTmp = 1 And intTmp1 = 1 And Intchk4 = 1 Then
             intChkFinal = 1
         End If
+        cn.Dispose()
 
         If intChkFinal = 1 Then Exit Sub
         bytFlgDialog = False
@@ -173,6 +175,7 @@ Partial Module mdlGSTR
         If intTmp = 1 And intTmp1 = 1 And Intchk4 = 1 Then
             intChkFinal = 1
         End If
+        cn.Dispose()
 
         If intChkFinal = 1 Then Exit Sub
         bytFlgDialog = False
@@ -224,6 +227,7 @@ Partial Module mdlGSTR
         If intTmp = 1 And intTmp1 = 1 And Intchk4 = 1 Then
             intChkFinal = 1
         End If
+        cn.Dispose()
 
         If intChkFinal = 1 Then Exit Sub
         bytFlgDialog = False
@@ -275,6 +279,7 @@ Partial Module mdlGSTR
         If intTmp = 1 And intTmp1 = 1 And Intchk4 = 1 Then
             intChkFinal = 1
         End If
+        cn.Dispose()
 
         ' No date dialog is shown, so Dt1 and Dt2 are still Nothing, which is Date.MinValue, when
         ' passed on. P_Dt1 and P_Dt2 keep whatever an earlier report stored.
@@ -320,6 +325,7 @@ Partial Module mdlGSTR
         If intTmp = 1 And intTmp1 = 1 And Intchk4 = 1 Then
             intChkFinal = 1
         End If
+        cn.Dispose()
         If intChkFinal = 1 Then Exit Sub
         bytFlgDialog = False
         Call MR_HSNProdList_Main(arfrm, arfrm.dg, arfrm.lblGSTR, Dt1, Dt2, intChkFinal)
