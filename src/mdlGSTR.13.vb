@@ -30,6 +30,7 @@ Module mdlGSTR
         Dim cnT As New OleDbConnection
         ' Here cnT is used only to supply its ConnectionString to the table checks.
         pmsOpenConnection(cnT)
+        cnT.Close()
 
         Dim isSaleTxTblExists As Boolean = False
         Dim isTOutTxTblExists As Boolean = False
@@ -87,6 +88,7 @@ Module mdlGSTR
         Dim xDt1, xDt2 As Date
         Dim cnT As New OleDbConnection
         pmsOpenConnection(cnT)
+        cnT.Close()
 
         Dim isSaleTxTblExists As Boolean = False
         Dim isTOutTxTblExists As Boolean = False
@@ -133,6 +135,7 @@ Module mdlGSTR
         Dim xDt1, xDt2 As Date
         Dim cnT As New OleDbConnection
         pmsOpenConnection(cnT)
+        cnT.Close()
 
         Dim isSaleTxTblExists As Boolean = False
         Dim isTOutTxTblExists As Boolean = False
@@ -179,6 +182,7 @@ Module mdlGSTR
         Dim xDt1, xDt2 As Date
         Dim cnT As New OleDbConnection
         pmsOpenConnection(cnT)
+        cnT.Close()
 
         Dim isSaleTxTblExists As Boolean = False
         Dim isTOutTxTblExists As Boolean = False
@@ -225,6 +229,7 @@ Module mdlGSTR
         Dim xDt1, xDt2 As Date
         Dim cnT As New OleDbConnection
         pmsOpenConnection(cnT)
+        cnT.Close()
 
         Dim isSaleTxTblExists As Boolean = False
         Dim isTOutTxTblExists As Boolean = False
@@ -270,6 +275,7 @@ Module mdlGSTR
         Dim xDt1, xDt2 As Date
         Dim cnT As New OleDbConnection
         pmsOpenConnection(cnT)
+        cnT.Close()
 
         Dim isSaleTxTblExists As Boolean = False
         Dim isTOutTxTblExists As Boolean = False
