@@ -63,6 +63,7 @@ Partial Module mdlGSTR
 
         gchk = MR_PMSCheckTable("Credit_TaxAc", myConn.ConnectionString.ToString, True)
         If gchk = False Then ichk3 = 1
+        myConn.Dispose()
 
         ' ichk4 becomes 1 only when all three tax tables are missing; one existing table is enough
         ' to go on.
@@ -138,6 +139,7 @@ Partial Module mdlGSTR
 
         gchk = MR_PMSCheckTable("Credit_TaxAc", myConn.ConnectionString.ToString, True)
         If gchk = False Then ichk3 = 1
+        myConn.Dispose()
 
         If ichk1 = 1 And ichk2 = 1 And ichk3 = 1 Then ichk4 = 1
         If ichk4 = 1 Then Exit Sub
@@ -204,6 +206,7 @@ Partial Module mdlGSTR
 
         gchk = MR_PMSCheckTable("Credit_TaxAc", myConn.ConnectionString.ToString, True)
         If gchk = False Then ichk3 = 1
+        myConn.Dispose()
 
         If ichk1 = 1 And ichk2 = 1 And ichk3 = 1 Then ichk4 = 1
         If ichk4 = 1 Then Exit Sub
@@ -272,6 +275,7 @@ Partial Module mdlGSTR
 
         gchk = MR_PMSCheckTable("Credit_TaxAc", myConn.ConnectionString.ToString, True)
         If gchk = False Then ichk3 = 1
+        myConn.Dispose()
 
         If ichk1 = 1 And ichk2 = 1 And ichk3 = 1 Then ichk4 = 1
         If ichk4 = 1 Then Exit Sub
@@ -338,6 +342,7 @@ Partial Module mdlGSTR
 
         gchk = MR_PMSCheckTable("Credit_TaxAc", myConn.ConnectionString.ToString, True)
         If gchk = False Then ichk3 = 1
+        myConn.Dispose()
 
         If ichk1 = 1 And ichk2 = 1 And ichk3 = 1 Then ichk4 = 1
         If ichk4 = 1 Then Exit Sub
