@@ -125,7 +125,7 @@ Partial Module mdlGSTR
         ' Cancelling the date dialog exits before generation. The range is read from cdt1 and cdt2
         ' after the dialog returns.
         Sk_CallDateDialog(bCancel)
-        If bCancel = True Then Exit Sub
+        If bCancel = True Then Con.Close() : Exit Sub
         P_Dt1 = Format(cdt1, "yyyy/MM/dd")
         P_Dt2 = Format(cdt2, "yyyy/MM/dd")
 
@@ -142,6 +142,7 @@ Partial Module mdlGSTR
         '---end-- declare variable showcustome msgbox
         Dim strProjName As String = ""
         strProjName = MR_PMSPROJECTTYPE(Con) '---Only For TMS Project
+        Con.Close()
         If strProjName = "TMS" Then Defval = 2 '---Only For TMS Project
         If Defval <> 1 Then
             dmGenerateExcelForOfflineItilityv20(frm, frm.dg, frm.lblGSTR, dtFrom, dtTo, Defval, strProjName, False)
@@ -188,7 +189,7 @@ Partial Module mdlGSTR
 
         Dim bCancel As Boolean = False
         Sk_CallDateDialog(bCancel)
-        If bCancel = True Then Exit Sub
+        If bCancel = True Then Con.Close() : Exit Sub
         P_Dt1 = Format(cdt1, "yyyy/MM/dd")
         P_Dt2 = Format(cdt2, "yyyy/MM/dd")
 
@@ -206,6 +207,7 @@ Partial Module mdlGSTR
         '---end-- declare variable showcustome msgbox
         Dim strProjName As String = ""
         strProjName = MR_PMSPROJECTTYPE(Con) '---Only For TMS Project
+        Con.Close()
         ' This runs after the popup, so a TMS project ignores the style the user picked.
         If strProjName = "TMS" Then Defval = 2 '---Only For TMS Project
         If Defval <> 1 Then
@@ -297,6 +299,7 @@ Partial Module mdlGSTR
 
         strProjName = ""
         strProjName = MR_PMSPROJECTTYPE(Con)
+        Con.Close()
         If strProjName = "PMS" Then
             Dim bCancel As Boolean = False
             Sk_CallDateDialog(bCancel)
