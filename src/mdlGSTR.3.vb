@@ -11,7 +11,7 @@ Imports CrystalDecisions.Shared
 
 Partial Module mdlGSTR
     Public Sub GSTR2_GenerateGSTR2OfflineUtility(ByVal frm As Object)
-        On Error Resume Next
+        On Error GoTo ErrHandler
         frm.btnCRReport.Enabled = False
         frm.btnSync.Enabled = False
         frm.btnCRReport.Tag = ""
@@ -53,9 +53,11 @@ Partial Module mdlGSTR
         End If
         Dim cflg As Boolean = False
         Sk_CallDateDialog(cflg)
-        ' Exiting here leaves both buttons disabled and the progress label still showing its
-        ' text.
+        ' Exiting here clears the progress label and releases the connection. The buttons stay
+        ' disabled, as after a finished run.
         If cflg = True Then
+            frm.lblProcess.Text = ""
+            Cn.Dispose()
             Exit Sub
         End If
         ' The shared period values are stored as zero-padded year/month/day text, while the
@@ -79,6 +81,12 @@ Partial Module mdlGSTR
             MR_GSTR2ForOfflineItility(frm, frm.dg, frm.lblGSTR, Dt1, Dt2, CheckTable, ProjectType)
         End If
         frm.lblProcess.Text = ""
+        Cn.Dispose()
+        Exit Sub
+ErrHandler:
+        If Cn IsNot Nothing Then Cn.Dispose()
+        frm.lblProcess.Text = ""
+        MsgBox(Err.Description)
     End Sub
 
 End Module
