@@ -89,7 +89,7 @@ Partial Module mdlGSTR
             Dim tbl3 As DataTable = New DataTable : Dim lps3 As String = "" : Dim lpr3 As Boolean = False : Dim lpru3 As Boolean = False : Dim CrNRgr As Boolean = False
             Dim CrNUnRgr As Boolean = False : Dim CrNUnRgrFlg As Boolean = False : Dim lpclos As Boolean = False
             ' Closing the date dialog ends the sub before anything is computed.
-            Sk_CallDateDialog(lpclos) : If lpclos = True Then Exit Sub
+            Sk_CallDateDialog(lpclos) : If lpclos = True Then CN.Close() : CN.Dispose() : Exit Sub
             ' P_Dt1, P_Dt2, DateFrom and DateTo are set only in this new-style branch. On the
             ' old-style path the 4-B2 query and the tax-paid queries use whatever values these
             ' already hold, and DateFrom and DateTo stay at New DateTime. The yyyy/MM/dd form is
@@ -150,7 +150,7 @@ Partial Module mdlGSTR
             End If
 
             JK_LoadCusparty(atext, 1, aheading, acolwid, acolalign, 1, CN, 1, "", "", "", 0, "", "", "", 0, Nothing, "|SL|By Rec Date,By Invdate", 1, "Select:", "1500", "1", 2, CN, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0)
-            If JK_FrmCusparty.JK_Close Then Exit Sub
+            If JK_FrmCusparty.JK_Close Then CN.Close() : CN.Dispose() : Exit Sub
             If JK_FrmCusparty.DataGridView1.Rows(0).Cells(0).Value = True Then
                 CrNRgr = True
             End If
@@ -175,6 +175,7 @@ Partial Module mdlGSTR
                     MRV_CreditSetting4regunregparty(GSTfrm, CN.ConnectionString)
                     GSTfrm.Show()
                     frm.lblProcess.Text = ""
+                    CN.Close() : CN.Dispose()
                     Exit Sub
                 End If
 
@@ -646,8 +647,8 @@ Partial Module mdlGSTR
             ' ptx.
             Tsup = Val(dpos3.Compute("sum(NetAmount)", "DocumentType='PUR' and statecode <> '" & ptx & "' and partytaxnature ='1' ").ToString)
             Tsupl = Val(dpos3.Compute("sum(NetAmount)", "DocumentType='PUR' and statecode = '" & ptx & "' and partytaxnature ='1'").ToString)
-            Tsup = Tsup + Val(dpos3.Compute("sum(NetAmount)", "DocumentType='PUR' and productcategory in(3,2) and statecode <> '" & ptx & "' ").ToString)
-            Tsupl = Tsupl + Val(dpos3.Compute("sum(NetAmount)", "DocumentType='PUR' and productcategory in(3,2) and statecode = '" & ptx & "' ").ToString)
+            Tsup = Tsup + Val(dpos3.Compute("sum(NetAmount)", "DocumentType='PUR' and productcategory in(3,2) and statecode <> '" & ptx & "' and IsNull(partytaxnature,'') <> '1' ").ToString)
+            Tsupl = Tsupl + Val(dpos3.Compute("sum(NetAmount)", "DocumentType='PUR' and productcategory in(3,2) and statecode = '" & ptx & "' and IsNull(partytaxnature,'') <> '1' ").ToString)
 
 
             ScTStax31 = 0 : ScTCtax31 = 0
@@ -777,6 +778,7 @@ Partial Module mdlGSTR
             frm.btnCRReport.Enabled = True : frm.btnSync.Enabled = True
             frm.btnCRReport.Tag = "GSTR3" : frm.btnSync.Tag = "GSTR3"
         End If
+        CN.Close() : CN.Dispose()
 
     End Sub
 
