@@ -525,6 +525,7 @@ Partial Module mdlGSTR
             frm.btnCRReport.Tag = "GSTR3"
             frm.btnSync.Tag = "GSTR3"
         End If
+        cn.Dispose()
     End Sub
 
 End Module
