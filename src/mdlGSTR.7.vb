@@ -81,6 +81,8 @@ Partial Module mdlGSTR
             .CrystalReportViewer1.Zoom(75)
             .ShowDialog()
         End With
+        crp.Close()
+        crp.Dispose()
         Cn.Close()
     End Sub
 
@@ -103,7 +105,7 @@ Partial Module mdlGSTR
         Cn.Open()
         Dim mycancel As Boolean = False
         Sk_CallDateDialog(mycancel)
-        If mycancel = True Then Exit Sub
+        If mycancel = True Then Cn.Close() : Exit Sub
         ' This path formats the shared dates as MM/dd/yyyy. The Excel paths format them as
         ' yyyy/MM/dd.
         P_Dt1 = Format(cdt1, "MM/dd/yyyy")
@@ -288,6 +290,9 @@ Partial Module mdlGSTR
             .CrystalReportViewer1.Zoom(75)
             .ShowDialog()
         End With
+        crp3.Close()
+        crp3.Dispose()
+        Cn.Close()
     End Sub
 
 
@@ -347,7 +352,11 @@ Partial Module mdlGSTR
             Dim bcancel As Boolean
             bcancel = False
             Sk_CallDateDialog(bcancel)
-            If bcancel = True Then Exit Sub
+            If bcancel = True Then
+                Cn.Close()
+                frm.lblProcess.Text = ""
+                Exit Sub
+            End If
             P_Dt1 = Format(cdt1, "yyyy/MM/dd")
             P_Dt2 = Format(cdt2, "yyyy/MM/dd")
 
@@ -368,6 +377,7 @@ Partial Module mdlGSTR
 
         End If
 
+        Cn.Close()
         frm.lblProcess.Text = ""
     End Sub
 
