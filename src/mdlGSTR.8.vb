@@ -23,7 +23,7 @@ Partial Module mdlGSTR
         Dim F As Boolean = False
         ' A True value from the date dialog ends the run before any table is rebuilt.
         Call JK_ModCommonForAll.Sk_CallDateDialog(F)
-        If F = True Then Exit Sub
+        If F = True Then CON.Close() : Exit Sub
         ' Month-first text matches the #...# date literals in the queries, so day 5 of month 3
         ' becomes 03/05/yyyy.
         JK_ModCommonForAll.P_Dt1 = Format(Cdt1, "MM/dd/yyyy")
@@ -195,7 +195,7 @@ Partial Module mdlGSTR
 
         ''---COMPOSITION TAX RATE ==1
         Dim CompositionTaxRate = 1
-        dtTemp = pmsFillTable("select * from parameter2 where ucase(FieldName1)='COMPOSITIONTAXRATE' AND FiledValue2 <> NULL", ConB)
+        dtTemp = pmsFillTable("select * from parameter2 where ucase(FieldName1)='COMPOSITIONTAXRATE' AND FiledValue2 IS NOT NULL", ConB)
         If dtTemp.Rows.Count > 0 Then
             If Not dtTemp.Rows(0)("FiledValue2").ToString() = "" Then
                 CompositionTaxRate = dtTemp.Rows(0)("FiledValue2").ToString()
@@ -273,6 +273,8 @@ Partial Module mdlGSTR
 
         rptview.ShowDialog()
         rptview = Nothing
+        ConB.Close()
+        CON.Close()
     End Sub
 
     ''' <summary>
@@ -286,7 +288,7 @@ Partial Module mdlGSTR
         CON.Open()
         Dim F As Boolean = False
         Call JK_ModCommonForAll.Sk_CallDateDialog(F)
-        If F = True Then Exit Sub
+        If F = True Then CON.Close() : Exit Sub
         JK_ModCommonForAll.P_Dt1 = Format(Cdt1, "MM/dd/yyyy")
         JK_ModCommonForAll.P_Dt2 = Format(Cdt2, "MM/dd/yyyy")
         Dim dtType = "Date Wise,|SL|Month Wise,Year Wise"
@@ -299,7 +301,7 @@ Partial Module mdlGSTR
         pmsQuerySort = "1"
         Dim str As String = ""
         JK_ModCusparty.JK_LoadCusparty(dtType, 1, pmsQueryType, pmsQueryWidth, pmsQuerySort, 2, CON, 1, "", "", QueryTypeValue, 1, pmsQueryType, pmsQueryWidth, pmsQuerySort, 1, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0)
-        If JK_FrmCusparty.JK_Close Then Exit Sub
+        If JK_FrmCusparty.JK_Close Then CON.Close() : Exit Sub
 
         Dim n As Integer
         ' The loop does not stop at the first ticked row, so the last ticked row decides the
@@ -308,6 +310,11 @@ Partial Module mdlGSTR
             If JK_FrmCusparty.DataGridView1.Rows(n).Cells(0).Value = True Then str = JK_FrmCusparty.DataGridView1.Rows(n).Cells(1).Value
         Next
 
+        If str = "" Then
+            MsgBox("Select A Type")
+            CON.Close()
+            Exit Sub
+        End If
         ' temp4 is emptied first so rows from an earlier run never reach the chart.
         pmsRunQuery("delete from temp4", CON)
         If str = "Date Wise" Then
@@ -317,6 +324,7 @@ Partial Module mdlGSTR
             pmsDateDiff = DateDiff(DateInterval.Day, Cdt1, Cdt2)
             If pmsDateDiff > 10 Then
                 MsgBox("Date Range Should Not Greater Than 10")
+                CON.Close()
                 Exit Sub
             End If
         End If
@@ -360,8 +368,8 @@ Partial Module mdlGSTR
                 varMonthName = dtQuery.Rows(RowX)("datename")
             ElseIf str = "Month Wise" Then
                 ' Day 1 is added so CDate can read the month and year as a date for the MMM-yy
-                ' label. The parse follows the current culture's date order.
-                varTemp = "01/" & dtQuery.Rows(RowX)("MNT") & "/" & dtQuery.Rows(RowX)("YR")
+                ' label. The date is built from its parts, so the culture's date order does not matter.
+                varTemp = DateSerial(CInt(dtQuery.Rows(RowX)("YR")), CInt(dtQuery.Rows(RowX)("MNT")), 1)
                 varMonthName = Format(CDate(varTemp), "MMM-yy")
             ElseIf str = "Year Wise" Then
                 varMonthName = dtQuery.Rows(RowX)("YR")
@@ -389,6 +397,7 @@ Partial Module mdlGSTR
         rptview.CrystalReportViewer1.Zoom(75)
         rptview.ShowDialog()
         rptview = Nothing
+        CON.Close()
     End Sub
 
     Sub GSTR4_Dashboard(ByVal frm As Object)
