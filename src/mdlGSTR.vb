@@ -98,7 +98,7 @@ Partial Module mdlGSTR
         Dim bln1 As Boolean = False
         ' The style popup comes before the date dialog, so pressing Esc here drops the chosen
         ' style.
-        Sk_CallDateDialog(bln1) : If bln1 = True Then Exit Sub '' Form Close by Esc Key
+        Sk_CallDateDialog(bln1) : If bln1 = True Then jkbk.Dispose() : Exit Sub '' Form Close by Esc Key
 
         P_Dt1 = Format(cdt1, "yyyy/MM/dd")
         P_Dt2 = Format(cdt2, "yyyy/MM/dd")
@@ -113,6 +113,7 @@ Partial Module mdlGSTR
         Dim TStyleMsg As New TextStylejk
         Dim ProjectType As String = ""
         ProjectType = MR_PMSPROJECTTYPE(jkbk)
+        jkbk.Dispose()
 
         ' TMS always takes the new path, whatever the popup returned.
         If ProjectType = "TMS" Then t4 = 2
@@ -199,7 +200,7 @@ Partial Module mdlGSTR
         Dim dt2 As Date = Nothing
 
         Dim bln1 As Boolean = False
-        Sk_CallDateDialog(bln1) : If bln1 = True Then Exit Sub '' Form Close by Esc Key
+        Sk_CallDateDialog(bln1) : If bln1 = True Then jkbk.Dispose() : Exit Sub '' Form Close by Esc Key
 
         P_Dt1 = Format(cdt1, "yyyy/MM/dd")
         P_Dt2 = Format(cdt2, "yyyy/MM/dd")
@@ -214,6 +215,7 @@ Partial Module mdlGSTR
         Dim TStyleMsg As New TextStylejk
         Dim ProjectType As String = ""
         ProjectType = MR_PMSPROJECTTYPE(jkbk)
+        jkbk.Dispose()
 
         ' For TMS, t4 becomes 2 even when all three checks returned False, so TMS always exports.
         If ProjectType = "TMS" Then t4 = 2
@@ -264,7 +266,7 @@ Partial Module mdlGSTR
         Dim dt2 As Date = Nothing
 
         Dim bln1 As Boolean = False
-        Sk_CallDateDialog(bln1) : If bln1 = True Then Exit Sub '' Form Close by Esc Key
+        Sk_CallDateDialog(bln1) : If bln1 = True Then jkbk.Dispose() : Exit Sub '' Form Close by Esc Key
 
         P_Dt1 = Format(cdt1, "yyyy/MM/dd")
         P_Dt2 = Format(cdt2, "yyyy/MM/dd")
@@ -274,6 +276,7 @@ Partial Module mdlGSTR
 
         Dim ProjectType As String = ""
         ProjectType = MR_PMSPROJECTTYPE(jkbk)
+        jkbk.Dispose()
 
         If ProjectType = "TMS" Then t4 = 2
 
