@@ -118,7 +118,7 @@ Partial Module ModPrintDailogDataGridView
                         PrintEndCol = i - 1
                         PrintDotsString = Val(PrintStart) & "-" & Val(PrintEndCol)
                         PrintStart = i
-                        TotalWidth = 0
+                        TotalWidth = Val(FormatTotalWidth)
                         PrintPart = 0
                         If PrintString = "" Then
                             PrintString = PrintDotsString
@@ -130,16 +130,18 @@ Partial Module ModPrintDailogDataGridView
             End If
             PrintPart = PrintPart + 1
         Next i
-        ' After the loop i is one past the last column, so the final group always closes on the
-        ' last column.
+        ' After the loop i is one past the last column, so the final group closes on the last
+        ' column, unless every column already belongs to a group.
         PrintEndCol = i - 1
         PrintDotsString = Val(PrintStart) & "-" & Val(PrintEndCol)
         TotalWidth = 0
         PrintPart = 0
-        If PrintString = "" Then
-            PrintString = PrintDotsString
-        Else
-            PrintString = PrintString & "," & PrintDotsString
+        If Val(PrintStart) <= Val(PrintEndCol) Or PrintString = "" Then
+            If PrintString = "" Then
+                PrintString = PrintDotsString
+            Else
+                PrintString = PrintString & "," & PrintDotsString
+            End If
         End If
         ' Each group is a full pass over all rows, so the report lists every row for the first
         ' group of columns before moving on to the next.
@@ -188,11 +190,10 @@ Partial Module ModPrintDailogDataGridView
                     End If
                 End If
             Next
-            For i = PrintRowNo To FormatColVal
-                ' The test reads the grid's current cell, not a cell of row i, so every row of the
-                ' loop takes the same branch: all separators when it is blue, all bold when it is
-                ' yellow.
-                If P_Tgt.CurrentCell.Style.BackColor = Color.Blue Then
+            For i = PrintRowNo To FormatColVal - 1
+                ' The test reads row i's column-0 cell, so each row takes its own branch: a
+                ' separator when it is blue. Bold is decided below by each cell's own yellow.
+                If P_Tgt.Item(0, i).Style.BackColor = Color.Blue Then
                     If P_Orientation = 1 Then
                         ' Separator length follows orientation: 80 for 1, 120 for 2, and 50
                         ' otherwise, including the default 0.
@@ -219,7 +220,7 @@ Partial Module ModPrintDailogDataGridView
                         End If
                         FormatTotalWidth = FormatCellFixedSpace / 10
                         FormatTotalWidth = Fix(Val(FormatTotalWidth))
-                        If P_Tgt.CurrentCell.Style.BackColor = Color.Yellow Then
+                        If P_Tgt.Item(x, i).Style.BackColor = Color.Yellow Then
                             If PrintStartCol = 0 Then
                                 ColumnVal = LTrim(RTrim(Convert.ToString(P_Tgt.Item(x, i).Value)))
                                 FormatColumnLen = Len(Trim(ColumnVal))
@@ -305,10 +306,13 @@ Partial Module ModPrintDailogDataGridView
                                     MP = PrintTotalWidth
                                     ColumnVal = LTrim(RTrim(Convert.ToString(P_Tgt.Item(x, i).Value)))
                                     FormatColumnLen = Len(Trim(ColumnVal))
-                                    ' Only a value longer than MP is cut, to MP-1 characters plus
+                                    ' When MP is 0 the value is kept whole. Otherwise only a value
+                                    ' longer than MP is cut, to MP-1 characters plus
                                     ' a space. A value of exactly MP characters fills the slot
                                     ' with no trailing space.
-                                    If FormatColumnLen > MP Then
+                                    If MP <= 0 Then
+                                        TempPrintString = ColumnVal
+                                    ElseIf FormatColumnLen > MP Then
                                         TempPrintString = Left(ColumnVal, MP - 1) & RG_FillSpace(1)
                                     Else
                                         TempPrintString = ColumnVal & RG_FillSpace(MP - FormatColumnLen)
@@ -411,6 +415,8 @@ Partial Module ModPrintDailogDataGridView
                 DotsString = ""
             Next i
         Next r
+        CN.Close()
+        CN.Dispose()
 
         Dim Fsql, FQuery() As String
         Dim NewQuery() As Recordset
@@ -464,6 +470,12 @@ Partial Module ModPrintDailogDataGridView
             ' Modal, so the sub returns only after the viewer is closed.
             .ShowDialog()
         End With
+        CR.Close()
+        CR.Dispose()
+        For i = LBound(NewQuery) To UBound(NewQuery)
+            NewQuery(i).Close()
+        Next
+        CN1.Close()
         '///////////////////////////////////
     End Sub
 
