@@ -247,9 +247,9 @@ Partial Public Class pmsFrmGSTParameter
             Dim asDD As Integer
             Dim asMM As Integer
             Dim asYY As Integer
-            ' The stored date must have three "/"-separated parts. Each part is zero-padded on
-            ' display, so a stored 5/3/2024 shows as 05/03/2024.
-            strDT = Split(asGSTActivateFrm, "/")
+            ' The stored date must have three parts separated by "/" or the current date separator.
+            ' Each part is zero-padded on display, so a stored 5/3/2024 shows as 05/03/2024.
+            strDT = asGSTActivateFrm.Split(New String() {"/", System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat.DateSeparator}, StringSplitOptions.None)
             asDD = Val(strDT(0))
             asMM = Val(strDT(1))
             asYY = Val(strDT(2))
@@ -309,6 +309,7 @@ Partial Public Class pmsFrmGSTParameter
         asTempDate = New Date(asYY, asMM, asDD)
         Dim asCon As New OleDbConnection
         Call pmsOpenConnection(asCon)
+        Try
         Dim dtblExportCount As New DataTable
         ' The #...# date literal is written month-first so the database reads it in MM/dd order.
         ' Activation is refused if any sale exists on or after the chosen date.
@@ -341,6 +342,9 @@ Partial Public Class pmsFrmGSTParameter
             comGSTActivate.Dispose()
         End If
         asCon.Close()
+        Finally
+            asCon.Close()
+        End Try
         MsgBox("GST Activation Completed Successfully.", vbOKOnly, "GST Parameter")
         ' After a successful save the button stays disabled until the form is opened again.
         btn1.Enabled = False
