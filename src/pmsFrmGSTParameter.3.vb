@@ -14,6 +14,7 @@ Partial Public Class pmsFrmGSTParameter
         query = ""
         Dim cn As New OleDbConnection
         Call pmsOpenConnection(cn)
+        Try
         Dim dt As New DataTable
         Dim ws As String
         ws = ""
@@ -159,13 +160,16 @@ Partial Public Class pmsFrmGSTParameter
         cmd.Dispose()
         ' The marker is written last, so a run that stops partway leaves no marker and the rate is
         ' not yet counted as set up. FiledValue2 receives the current time as a date literal.
-        query = "Insert into parameter2 (fieldname1,fieldvalue1,FiledValue2)values(?,1,#" & Format(Now, "dd/MM/yyyy hh:mm:ss tt") & "#)"
+        query = "Insert into parameter2 (fieldname1,fieldvalue1,FiledValue2)values(?,1,#" & Now.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "#)"
         cmd = New OleDbCommand
         cmd = New OleDbCommand(query, cn)
         cmd.Parameters.AddWithValue("@fieldname1", ws)
         cmd.ExecuteNonQuery()
         cmd.Dispose()
         Return 1
+        Finally
+            cn.Close()
+        End Try
     End Function
     ''' <summary>
     ''' Free-goods variant of asCreateTaxPlan. Every TAXPLAN row has TaxOnFree -1 (True) instead of
@@ -177,6 +181,7 @@ Partial Public Class pmsFrmGSTParameter
         query = ""
         Dim cn As New OleDbConnection
         Call pmsOpenConnection(cn)
+        Try
         Dim dt As New DataTable
         Dim ws As String
         ws = ""
@@ -304,13 +309,16 @@ Partial Public Class pmsFrmGSTParameter
         cmd.Parameters.AddWithValue("@printname", printname)
         cmd.ExecuteNonQuery()
         cmd.Dispose()
-        query = "Insert into parameter2 (fieldname1,fieldvalue1,FiledValue2)values(?,1,#" & Format(Now, "dd/MM/yyyy hh:mm:ss tt") & "#)"
+        query = "Insert into parameter2 (fieldname1,fieldvalue1,FiledValue2)values(?,1,#" & Now.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "#)"
         cmd = New OleDbCommand
         cmd = New OleDbCommand(query, cn)
         cmd.Parameters.AddWithValue("@fieldname1", ws)
         cmd.ExecuteNonQuery()
         cmd.Dispose()
         Return 1
+        Finally
+            cn.Close()
+        End Try
     End Function
     ''' <summary>
     ''' Same steps and column values as asCreateTaxPlan, with two differences. Account names carry
@@ -438,12 +446,13 @@ Partial Public Class pmsFrmGSTParameter
         cmd.Parameters.AddWithValue("@taxname", tax)
         cmd.ExecuteNonQuery()
         cmd.Dispose()
-        query = "Insert into parameter2 (fieldname1,fieldvalue1,FiledValue2)values(?,1,#" & Format(Now, "dd/MM/yyyy hh:mm:ss tt") & "#)"
+        query = "Insert into parameter2 (fieldname1,fieldvalue1,FiledValue2)values(?,1,#" & Now.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "#)"
         cmd = New OleDbCommand
         cmd = New OleDbCommand(query, cn)
         cmd.Parameters.AddWithValue("@fieldname1", ws)
         cmd.ExecuteNonQuery()
         cmd.Dispose()
+        cn.Close()
         Return 1
     End Function
     ''' <summary>
@@ -539,11 +548,12 @@ Partial Public Class pmsFrmGSTParameter
         cmd.ExecuteNonQuery()
         cmd.Dispose()
 
-        query = "Insert into parameter2 (fieldname1,fieldvalue1,FiledValue2)values('" & ws & "',1,#" & Format(Now, "dd/MM/yyyy hh:mm:ss tt") & "#)"
+        query = "Insert into parameter2 (fieldname1,fieldvalue1,FiledValue2)values('" & ws & "',1,#" & Now.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "#)"
         cmd = New OleDbCommand
         cmd = New OleDbCommand(query, cn)
         cmd.ExecuteNonQuery()
         cmd.Dispose()
+        cn.Close()
         Return 1
     End Function
 
