@@ -174,12 +174,13 @@ Partial Public Class pmsFrmGSTParameter
         ' The marker row goes in last, so it exists only when every account and plan above was
         ' inserted. The check at the top of this function and asCheckTAxMade_1 both look for it.
         ' FiledValue2 holds the time of creation.
-        strSQL = "Insert into parameter2 (fieldname1,fieldvalue1,FiledValue2)values('" & strTaxName & "',1,#" & Format(Now(), "dd/MM/yyyy hh:mm:ss tt") & "#)"
+        strSQL = "Insert into parameter2 (fieldname1,fieldvalue1,FiledValue2)values('" & strTaxName & "',1,#" & Format(Now(), "MM/dd/yyyy hh:mm:ss tt") & "#)"
         cmd = New OleDbCommand
         cmd = New OleDbCommand(strSQL, asCon)
         cmd.ExecuteNonQuery()
         cmd.Dispose()
 
+        asCon.Close()
         Return 1
 
     End Function
@@ -282,12 +283,13 @@ Partial Public Class pmsFrmGSTParameter
         cmd.ExecuteNonQuery()
         cmd.Dispose()
 
-        strSQL = "Insert into parameter2 (fieldname1,fieldvalue1,FiledValue2)values('" & strTaxName & "',1,#" & Format(Now(), "dd/MM/yyyy hh:mm:ss tt") & "#)"
+        strSQL = "Insert into parameter2 (fieldname1,fieldvalue1,FiledValue2)values('" & strTaxName & "',1,#" & Format(Now(), "MM/dd/yyyy hh:mm:ss tt") & "#)"
         cmd = New OleDbCommand
         cmd = New OleDbCommand(strSQL, asCon)
         cmd.ExecuteNonQuery()
         cmd.Dispose()
 
+        asCon.Close()
         Return 1
 
     End Function
@@ -387,6 +389,7 @@ Partial Public Class pmsFrmGSTParameter
 
         ' Rereads on the same connection so the box shows the text as stored.
         BindUnRegInvval(asCon)
+        asCon.Close()
 
     End Sub
 
@@ -443,6 +446,7 @@ Partial Public Class pmsFrmGSTParameter
         MsgBox("Cash Receipt Linit has been created successfully")
 
         BindCashReceiptLimit(asCon)
+        asCon.Close()
 
     End Sub
 
