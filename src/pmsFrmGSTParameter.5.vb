@@ -311,6 +311,7 @@ Partial Public Class pmsFrmGSTParameter
             Dim st As String = ""
             Dim asCon As OleDbConnection
             asCon = New OleDbConnection
+            Try
             pmsOpenConnection(asCon)
             ' All rows are deleted before the list is inserted so no state code appears twice. The
             ' statements run one by one with no transaction, so a failed insert leaves only the
@@ -332,11 +333,16 @@ Partial Public Class pmsFrmGSTParameter
             ' Rebinding reloads dtStateMaster, so the next count comparison sees the rewritten
             ' table.
             BindStateMaster(asCon)
+            Finally
+                asCon.Close()
+                asCon.Dispose()
+            End Try
         ElseIf dtStateMaster.Rows.Count < dtState.Rows.Count Then
             '***********************************State Master*******************************
             Dim st As String = ""
             Dim asCon As OleDbConnection
             asCon = New OleDbConnection
+            Try
             pmsOpenConnection(asCon)
             st = "Delete From StateMaster"
             cmd = New OleDbCommand
@@ -352,6 +358,10 @@ Partial Public Class pmsFrmGSTParameter
             Next
             MsgBox("State Master is updated...")
             BindStateMaster(asCon)
+            Finally
+                asCon.Close()
+                asCon.Dispose()
+            End Try
         End If
     End Sub
 #End Region
@@ -411,10 +421,11 @@ Partial Public Class pmsFrmGSTParameter
         Dim st As String = ""
         Dim asCon As OleDbConnection
         asCon = New OleDbConnection
+        Try
         pmsOpenConnection(asCon)
 
         ' A blank box adds no row for that series.
-        If txtBillSeriesLocal.Text <> "" Then
+        If txtBillSeriesLocal.Enabled AndAlso txtBillSeriesLocal.Text <> "" Then
             st = "Insert into BillSeries (SeriesName,PrintRecordNameWin,PrintRecordName,SeriesSize)values(?,'SALEGST-LOCAL','DF10-LOCAL',?)"
             cmd = New OleDbCommand
             cmd = New OleDbCommand(st, asCon)
@@ -426,7 +437,7 @@ Partial Public Class pmsFrmGSTParameter
             cmd.ExecuteNonQuery()
             cmd.Dispose()
         End If
-        If txtBillSeriesI.Text <> "" Then
+        If txtBillSeriesI.Enabled AndAlso txtBillSeriesI.Text <> "" Then
             st = "Insert into BillSeries (SeriesName,PrintRecordNameWin,PrintRecordName,SeriesSize)values(?,'SALEGST-I','DF10-I',?)"
             cmd = New OleDbCommand
             cmd = New OleDbCommand(st, asCon)
@@ -435,7 +446,7 @@ Partial Public Class pmsFrmGSTParameter
             cmd.ExecuteNonQuery()
             cmd.Dispose()
         End If
-        If txtBillSeriesB.Text <> "" Then
+        If txtBillSeriesB.Enabled AndAlso txtBillSeriesB.Text <> "" Then
             st = "Insert into BillSeries (SeriesName,PrintRecordNameWin,PrintRecordName,SeriesSize)values(?,'SALEGST-B','DF10-B',?)"
             cmd = New OleDbCommand
             cmd = New OleDbCommand(st, asCon)
@@ -444,6 +455,11 @@ Partial Public Class pmsFrmGSTParameter
             cmd.ExecuteNonQuery()
             cmd.Dispose()
         End If
+        BindBillSeries(asCon)
+        Finally
+            asCon.Close()
+            asCon.Dispose()
+        End Try
 
 
     End Sub
@@ -523,6 +539,7 @@ Partial Public Class pmsFrmGSTParameter
 
         Dim asCon As OleDbConnection
         asCon = New OleDbConnection
+        Try
         pmsOpenConnection(asCon)
 
         ' Max returns Null on an empty Party table, which leaves Pcode at 0 and gives 1 after the
@@ -537,6 +554,10 @@ Partial Public Class pmsFrmGSTParameter
         ' The next free code, e.g. a maximum of 120 gives 121. The result is left in the Pcode
         ' field; the function returns no value.
         Pcode = Pcode + 1
+        Finally
+            asCon.Close()
+            asCon.Dispose()
+        End Try
     End Function
 
 End Class
