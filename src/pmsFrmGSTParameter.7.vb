@@ -88,6 +88,11 @@ Partial Public Class pmsFrmGSTParameter
             ' written as a bare numeric literal.
             QRY = "Insert into parameter2(fieldname1,fieldvalue1)values('GSTREVERSEAPPLYGROSSLIMIT'," & Val(txtReverseChargeLimit.Text).ToString() & ")"
             pmsRunQuery(QRY, myConn)
+            If Err.Number <> 0 Then
+                myConn.Close()
+                MsgBox("Can Not Save Reverse Charge Amount Range. Problem Found.", MsgBoxStyle.Information, "PMS GST Paramter")
+                Exit Sub
+            End If
         End If
 
         myConn.Close()
@@ -421,7 +426,7 @@ BillverifyMsg:
                     If rs.Rows(0).Item("fieldvalue1") = 1 Then
                         Dim updatedState As String = ""
                         updatedState = "Parties/Consumers Were Updated In Past With State Name: " & rs.Rows(0).Item("FiledValue2") & "." & vbNewLine & "Do You Want To Update The State Name: " & Me.lblStateName.Text & " Again?"
-                        If MsgBox(updatedState, MsgBoxStyle.Question + MsgBoxStyle.DefaultButton2 + MsgBoxStyle.YesNo, ttL) = MsgBoxResult.No Then Exit Sub
+                        If MsgBox(updatedState, MsgBoxStyle.Question + MsgBoxStyle.DefaultButton2 + MsgBoxStyle.YesNo, ttL) = MsgBoxResult.No Then myConn.Close() : Exit Sub
                         GoTo PartyUPDATESTATE
                     End If
                 Else
@@ -454,7 +459,7 @@ PartyUPDATESTATE:
                     If rs.Rows(0).Item("fieldvalue1") = 1 Then
                         Dim updatedState As String = ""
                         updatedState = "Suppliers Were Updated In Past With State Name: " & rs.Rows(0).Item("FiledValue2") & "." & vbNewLine & "Do You Want To Update The State Name: " & Me.lblStateName.Text & " Again?"
-                        If MsgBox(updatedState, MsgBoxStyle.Question + MsgBoxStyle.DefaultButton2 + MsgBoxStyle.YesNo, ttL) = MsgBoxResult.No Then Exit Sub
+                        If MsgBox(updatedState, MsgBoxStyle.Question + MsgBoxStyle.DefaultButton2 + MsgBoxStyle.YesNo, ttL) = MsgBoxResult.No Then myConn.Close() : Exit Sub
                         GoTo SupplierUPDATESTATE
                     End If
                 Else
@@ -475,6 +480,7 @@ SupplierUPDATESTATE:
 
             End If
         End If
+        myConn.Close()
 
 
     End Sub
