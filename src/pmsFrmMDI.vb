@@ -650,6 +650,7 @@ Partial Public Class pmsFrmMDI
         ' Both this blink and the hover fade write this label's font and colours, so whichever
         ' timer ticks last decides what is shown.
         reportPathAttentionIsOn = Not reportPathAttentionIsOn
+        Dim previousFont As Font = reportPathAttentionLabel.Font
         If reportPathAttentionIsOn Then
             reportPathAttentionLabel.Font = New Font(reportPathAttentionLabel.Font, FontStyle.Bold Or FontStyle.Underline)
             reportPathAttentionLabel.ForeColor = Color.FromArgb(31, 94, 59)
@@ -660,6 +661,7 @@ Partial Public Class pmsFrmMDI
             reportPathAttentionLabel.ForeColor = Color.Black
             reportPathAttentionLabel.BackColor = Color.Transparent
         End If
+        If previousFont IsNot Nothing AndAlso previousFont IsNot reportPathAttentionLabel.Font Then previousFont.Dispose()
     End Sub
 
     ''' <summary>
