@@ -180,6 +180,7 @@ Partial Friend Class pmsFrmPrintDialogDataGridView
         strORConfig = String.Empty
         strORConfig = "select * from parameter"
         dTblRsoConfig = pmsFillTable(strORConfig, oconRsoConfig)
+        oconRsoConfig.Close()
 
 
         ' Only the first row of the parameter table is read. Both branches replace the PageSize of
@@ -308,7 +309,7 @@ Partial Friend Class pmsFrmPrintDialogDataGridView
 				Text2.Text = "5.5"
 				Text3.Text = "8.5"
 			Case "Executive"
-				Text2.Text = "7.5"
+				Text2.Text = "7.25"
 				Text3.Text = "10.5"
 			Case "A3"
 				Text2.Text = "11.69"
