@@ -327,6 +327,7 @@ Partial Friend Class pmsFrmPrintDialogDataGridView
                 Label4.Enabled = False
                 Text4.Enabled = False
             End If
+            W_PrintSel = 0
             If LTrim(RTrim(Combo4.Text)) = "" And Frame11.Visible = True Then
                 Combo4.Text = ""
             End If
@@ -534,6 +535,7 @@ Partial Friend Class pmsFrmPrintDialogDataGridView
 		A = Len(LTrim(RTrim(TXT)))
 		Z = within - A
 		Y = TXT & Space(Z)
+		Alignleft2 = Y
 	End Function
 	Private Sub Text4_Enter(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles Text4.Enter
 		On Error Resume Next
