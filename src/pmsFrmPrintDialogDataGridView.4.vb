@@ -32,6 +32,8 @@ Partial Friend Class pmsFrmPrintDialogDataGridView
         Dim mySql1 As String = String.Empty
         mySql1 = "select * from company"
         dt1 = pmsFillTable(mySql1, cn1)
+        cn1.Close()
+        cn1.Dispose()
 
 
         ' PrintSize 1 gives the 80-column layout, and any other value gives the 136-column one.
@@ -288,7 +290,8 @@ Partial Friend Class pmsFrmPrintDialogDataGridView
         For I = 1 To H
             Pt = Mid(tx1, I, 1)
             J = J + 1
-            ' Only a CR met while J is below 70 is counted, and only then does J go back to 0.
+            ' Only a CR met while J is below 70 is counted. J goes back to 0 after a counted CR
+            ' and on reaching 70.
             If Pt = Chr(13) And J < 70 Then
                 LineCount = LineCount + 1
                 KRow = ""
@@ -299,6 +302,7 @@ Partial Friend Class pmsFrmPrintDialogDataGridView
             End If
 
             If J = 70 Then
+                J = 0
             End If
 
             If I = H Then
