@@ -63,15 +63,16 @@ Partial Module pmsMdlGSTReports
                 MessageBox.Show(" You have older Version of Excel " & vbCrLf & "FILE: GSTR1_Excel_Workbook_Template_V1.5.xlsx Not Exist in PMS." & vbCrLf & "Please copy this file under folder:-" & System.Windows.Forms.Application.StartupPath)
                 Exit Function
             End If
+            System.IO.Directory.CreateDirectory(Application.StartupPath & "\OPERATION")
             System.IO.File.Move(Application.StartupPath & "\GSTR1_Excel_Workbook_Template_V1.5.xlsx", Application.StartupPath & "\OPERATION\GSTR1_Excel_Workbook_Template_V1.5.xlsx")
 
         End If
         If System.IO.Directory.Exists(Application.StartupPath & "\OPERATION\GSTUPDATE") = False Then
             System.IO.Directory.CreateDirectory(Application.StartupPath & "\OPERATION\GSTUPDATE")
         End If
-        ' hh is a 12-hour clock, so 14:05:09 and 02:05:09 both give "020509". Two runs twelve
-        ' hours apart on the same cdt2 produce the same name and reach the replace prompt below.
-        fnamePasor1 = Application.StartupPath & "\OPERATION\GSTUPDATE\" & LTrim(RTrim("Multi_Section_Sheet" & Format(cdt2, "ddMMMyy") & TimeOfDay.ToString("hh:mm:ss").Replace(":", ""))) & ".xlsx"
+        ' HH is the 24-hour clock, so 14:05:09 gives "140509" and 02:05:09 "020509". Runs at
+        ' different times on the same cdt2 get different names.
+        fnamePasor1 = Application.StartupPath & "\OPERATION\GSTUPDATE\" & LTrim(RTrim("Multi_Section_Sheet" & Format(cdt2, "ddMMMyy") & TimeOfDay.ToString("HH:mm:ss").Replace(":", ""))) & ".xlsx"
         ' The period is kept only in these module fields as yyyy/MM/dd text. FromDate and ToDate
         ' are not passed to any section builder below.
         P_Dt1 = Format(FromDate, "yyyy/MM/dd")
@@ -83,6 +84,7 @@ Partial Module pmsMdlGSTReports
         If IO.File.Exists(fnamePasor1) Then
             TT = MessageBox.Show("GST Returns:- Multi Section Excel File Already Exist." & vbCrLf & "Do you want to replace?", "PMS", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation)
             If TT = DialogResult.No Then
+                ExcelApplication.Quit()
                 Exit Function
             End If
         End If
@@ -115,7 +117,8 @@ Partial Module pmsMdlGSTReports
         bOtherRateGst = False
         bAllow_Creditforall = False
         ' a ends up holding the number of the last ticked section, because each later tick
-        ' overwrites it. In the selected path, only the section whose number equals a gets True
+        ' overwrites it, except that a ticked HSN keeps 8 over nil rated, as its sheet is written
+        ' later. In the selected path, only the section whose number equals a gets True
         ' and fnamePasor1 in its sheet call. For example, ticking B2B and CDNR leaves a = 4, so
         ' the cdnr call gets them.
         Dim a As Integer = 0
@@ -159,6 +162,7 @@ Partial Module pmsMdlGSTReports
             report = "1"
             JK_LoadCusparty(rptname, 1, caption, width, report, 1, CN)
             If JK_FrmCusparty.JK_Close Then
+                dmReleaseGstr1Vr1_5Run(ExcelApplication, CN)
                 Exit Function
             End If
             If JK_FrmCusparty.DataGridView1.Rows.Item(0).Cells(0).Value = True Then
@@ -203,7 +207,7 @@ Partial Module pmsMdlGSTReports
             End If
             If JK_FrmCusparty.DataGridView1.Rows.Item(8).Cells(0).Value = True Then
 
-                a = 9
+                If hsnvalclicked = False Then a = 9
                 nilratedvalclicked = True
             End If
             If JK_FrmCusparty.DataGridView1.Rows.Item(9).Cells(0).Value = True Then
@@ -244,6 +248,7 @@ Partial Module pmsMdlGSTReports
                 rpt22qry = "|SL|Include None,Include Exempted & Nilrated In B2B & B2CL & B2CS And HSN,Include Exempted & Nilrated Only In HSN,Include Only Exempted In B2B & B2CL & B2CS And HSN,Include Exempted Only In HSN,Include Only Nilrated In B2B & B2CL & B2CS And HSN,Include NilratedOnly In HSN,Include Only Non-Gst In B2B & B2CL & B2CS And HSN,Include Non-Gst Only In HSN"
                 JK_LoadCusparty(rptname, 1, caption, width, report, 2, CN, 1, "", "", "", 0, "", "", "", 0, Nothing, rpt22qry, 1, "Select:", "600", "1", 2, CN)
                 If JK_FrmCusparty.JK_Close Then
+                    dmReleaseGstr1Vr1_5Run(ExcelApplication, CN)
                     ExcelApplication = Nothing
                     Exit Function
                 Else
@@ -303,6 +308,7 @@ Partial Module pmsMdlGSTReports
                 rpt22qry = "|SL|Include None,Include Exempted & Nilrated In B2B & B2CL & B2CS And HSN,Include Exempted & Nilrated Only In HSN,Include Only Exempted In B2B & B2CL & B2CS And HSN,Include Exempted Only In HSN,Include Only Nilrated In B2B & B2CL & B2CS And HSN,Include NilratedOnly In HSN,Include Only Non-Gst In B2B & B2CL & B2CS And HSN,Include Non-Gst Only In HSN"
                 JK_LoadCusparty(rptname, 1, caption, width, report, 2, CN, 0, "", "Less Credit From B2CS", rpt22qry, 1, "Select:", "1800", "1", 2, CN)
                 If JK_FrmCusparty.JK_Close Then
+                    dmReleaseGstr1Vr1_5Run(ExcelApplication, CN)
                     ExcelApplication = Nothing
                     Exit Function
                 Else
@@ -385,9 +391,10 @@ Partial Module pmsMdlGSTReports
                 asCopyToExcelMultiSheet_Vr1_5(dg, "b2b", "", ExcelApplication, False, 2)
             End If
             If defval = 2 Then
-                ' A True result ends the run here, leaving the sheets already written and skipping
-                ' the cleanup at the end.
+                ' A True result ends the run here, releasing a hidden Excel and CN but skipping
+                ' the rest of the cleanup at the end.
                 If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...") Then
+                    dmReleaseGstr1Vr1_5Run(ExcelApplication, CN)
                     Exit Function
                 End If
             End If
@@ -411,6 +418,7 @@ Partial Module pmsMdlGSTReports
             End If
             If defval = 2 Then
                 If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...") Then
+                    dmReleaseGstr1Vr1_5Run(ExcelApplication, CN)
                     Exit Function
                 End If
             End If
@@ -430,6 +438,7 @@ Partial Module pmsMdlGSTReports
             End If
             If defval = 2 Then
                 If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...") Then
+                    dmReleaseGstr1Vr1_5Run(ExcelApplication, CN)
                     Exit Function
                 End If
             End If
@@ -449,6 +458,7 @@ Partial Module pmsMdlGSTReports
             End If
             If defval = 2 Then
                 If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...") Then
+                    dmReleaseGstr1Vr1_5Run(ExcelApplication, CN)
                     Exit Function
                 End If
             End If
@@ -467,6 +477,7 @@ Partial Module pmsMdlGSTReports
             End If
             If defval = 2 Then
                 If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...") Then
+                    dmReleaseGstr1Vr1_5Run(ExcelApplication, CN)
                     Exit Function
                 End If
             End If
@@ -493,6 +504,7 @@ Partial Module pmsMdlGSTReports
             End If
             If defval = 2 Then
                 If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...") Then
+                    dmReleaseGstr1Vr1_5Run(ExcelApplication, CN)
                     Exit Function
                 End If
             End If
@@ -511,6 +523,7 @@ Partial Module pmsMdlGSTReports
             End If
             If defval = 2 Then
                 If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...") Then
+                    dmReleaseGstr1Vr1_5Run(ExcelApplication, CN)
                     Exit Function
                 End If
             End If
@@ -529,6 +542,7 @@ Partial Module pmsMdlGSTReports
             End If
             If defval = 2 Then
                 If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...") Then
+                    dmReleaseGstr1Vr1_5Run(ExcelApplication, CN)
                     Exit Function
                 End If
             End If
@@ -553,6 +567,7 @@ Partial Module pmsMdlGSTReports
 
             If defval = 2 Then
                 If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...") Then
+                    dmReleaseGstr1Vr1_5Run(ExcelApplication, CN)
                     Exit Function
                 End If
             End If
@@ -576,6 +591,7 @@ Partial Module pmsMdlGSTReports
 
             If defval = 2 Then
                 If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...") Then
+                    dmReleaseGstr1Vr1_5Run(ExcelApplication, CN)
                     Exit Function
                 End If
             End If
@@ -607,6 +623,7 @@ Partial Module pmsMdlGSTReports
                 End If
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...") Then
+                        dmReleaseGstr1Vr1_5Run(ExcelApplication, CN)
                         Exit Function
                     End If
                 End If
@@ -640,6 +657,7 @@ Partial Module pmsMdlGSTReports
                 End If
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...") Then
+                        dmReleaseGstr1Vr1_5Run(ExcelApplication, CN)
                         Exit Function
                     End If
                 End If
@@ -669,6 +687,7 @@ Partial Module pmsMdlGSTReports
                 End If
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...") Then
+                        dmReleaseGstr1Vr1_5Run(ExcelApplication, CN)
                         Exit Function
                     End If
                 End If
@@ -698,6 +717,7 @@ Partial Module pmsMdlGSTReports
                 End If
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...") Then
+                        dmReleaseGstr1Vr1_5Run(ExcelApplication, CN)
                         Exit Function
                     End If
                 End If
@@ -729,6 +749,7 @@ Partial Module pmsMdlGSTReports
                 End If
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...") Then
+                        dmReleaseGstr1Vr1_5Run(ExcelApplication, CN)
                         Exit Function
                     End If
                 End If
@@ -749,6 +770,7 @@ Partial Module pmsMdlGSTReports
                 End If
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...") Then
+                        dmReleaseGstr1Vr1_5Run(ExcelApplication, CN)
                         Exit Function
                     End If
                 End If
@@ -778,6 +800,7 @@ Partial Module pmsMdlGSTReports
 
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...") Then
+                        dmReleaseGstr1Vr1_5Run(ExcelApplication, CN)
                         Exit Function
                     End If
                 End If
@@ -810,6 +833,7 @@ Partial Module pmsMdlGSTReports
                 End If
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...") Then
+                        dmReleaseGstr1Vr1_5Run(ExcelApplication, CN)
                         Exit Function
                     End If
                 End If
@@ -839,6 +863,7 @@ Partial Module pmsMdlGSTReports
                 End If
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...") Then
+                        dmReleaseGstr1Vr1_5Run(ExcelApplication, CN)
                         Exit Function
                     End If
                 End If
@@ -871,6 +896,7 @@ Partial Module pmsMdlGSTReports
                 End If
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...") Then
+                        dmReleaseGstr1Vr1_5Run(ExcelApplication, CN)
                         Exit Function
                     End If
                 End If
@@ -906,6 +932,7 @@ Partial Module pmsMdlGSTReports
                 End If
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...") Then
+                        dmReleaseGstr1Vr1_5Run(ExcelApplication, CN)
                         Exit Function
                     End If
                 End If
@@ -917,7 +944,7 @@ Partial Module pmsMdlGSTReports
             JK_CloseProgressbar(True)
         End If
 
-        ' Reached only by runs that were not stopped early; this is where CN is closed.
+        ' Reached only by runs that were not stopped early; this is where CN is closed for them.
         dg.DataSource = Nothing
         CN.Close()
         rptname = Nothing
@@ -938,6 +965,15 @@ Partial Module pmsMdlGSTReports
         bOtherRateGst = False
         Return ""
     End Function
+
+    Private Sub dmReleaseGstr1Vr1_5Run(ByVal ExcelApplication As Object, ByVal CN As OleDbConnection)
+        On Error Resume Next
+        CN.Close()
+        If ExcelApplication.Visible = False Then
+            ExcelApplication.DisplayAlerts = False
+            ExcelApplication.Quit()
+        End If
+    End Sub
 
 
 End Module
