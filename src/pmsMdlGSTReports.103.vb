@@ -142,6 +142,11 @@ err_Renamed:
             MR_B2BGST2(dtMain, dtMain1.Rows(0).Item("yearfrom"), dtMain1.Rows(0).Item("yearto"), cn, False, ssno1, ssno2, ExNilAll, ExNilHsn, ExAll, ExHsn, NilAll, NilHsn, NonGstAll, NonGstHsn, NonOpt, mrflag, prjnm)
         End If
 
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description, MsgBoxStyle.Exclamation)
+            Err.Clear()
+        End If
+
         ' Rows.Clear throws on a data-bound grid, so the old source is detached first.
         dg.DataSource = Nothing
         dg.Rows.Clear()
