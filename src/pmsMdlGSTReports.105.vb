@@ -130,6 +130,7 @@ Partial Module pmsMdlGSTReports
         Else
             MR_PrepairDataTableWithqueryPGSTR2(dtmain, DTt.Rows(0)("yearfrom"), DTt.Rows(0)("yearto"), prjname, cn, False, ssno1, ssno2, dtmain2, flag)
         End If
+        If Err.Number <> 0 Then MsgBox(Err.Description, MsgBoxStyle.Exclamation) : Err.Clear()
 
         ' The data source is cleared first because Rows.Clear throws on a bound grid. Clearing the
         ' columns lets the new table generate its own.
