@@ -16,9 +16,9 @@ Partial Module pmsMdlGSTReports
     ''' </summary>
     Function MR_GSTR2ForOfflineItility(ByVal frm1 As Object, ByVal dg As DataGridView, ByVal lbl As Label,
                                        ByVal FromDate As Date, ByVal ToDate As Date, Optional ByVal defval As Integer = 1, Optional ByVal prjname As String = "PMS")
-        ' With On Error Resume Next, a failing step does not end the function. Later steps run on
-        ' whatever state the earlier ones left.
-        On Error Resume Next
+        ' A failing step ends the run. The handler at the end quits Excel, closes the connection
+        ' and returns Nothing.
+        On Error GoTo ErrHandler
         Dim xlApp As Object
         Dim ans As Object
         Dim GSTR1Filename1 As String
@@ -80,13 +80,14 @@ Partial Module pmsMdlGSTReports
 
                 Exit Function
             End If
+            Directory.CreateDirectory(Application.StartupPath & "\OPERATION")
             File.Move(Application.StartupPath & "\GSTR2_Excel_Workbook_TemplateNew_V1.1.xlsx", Application.StartupPath & "\OPERATION\GSTR2_Excel_Workbook_TemplateNew_V1.1.xlsx")
         End If
 
         If Directory.Exists((Application.StartupPath & "\OPERATION\GSTUPDATE")) = False Then Directory.CreateDirectory((Application.StartupPath & "\OPERATION\GSTUPDATE"))
-        ' The name is cdt2 as ddMMMyy, then the time as hhmmss. hh is the 12-hour clock, so a run
-        ' twelve hours later on the same cdt2 gives the same name and reaches the replace prompt.
-        GSTR1Filename1 = Application.StartupPath & "\OPERATION\GSTUPDATE\" + LTrim(RTrim("Multi_Section_SheetGstr2" & Format(cdt2, "ddMMMyy") + TimeOfDay.ToString("hh:mm:ss").Replace(":", ""))) + ".xlsx"
+        ' The name is cdt2 as ddMMMyy, then the time as HHmmss. HH is the 24-hour clock, so runs
+        ' at different times on the same cdt2 get different names.
+        GSTR1Filename1 = Application.StartupPath & "\OPERATION\GSTUPDATE\" + LTrim(RTrim("Multi_Section_SheetGstr2" & Format(cdt2, "ddMMMyy") + TimeOfDay.ToString("HH:mm:ss").Replace(":", ""))) + ".xlsx"
         ' Both dates are stored in shared fields as yyyy/MM/dd text before any section is built.
         P_Dt1 = Format(FromDate, "yyyy/MM/dd")
         P_Dt2 = Format(ToDate, "yyyy/MM/dd")
@@ -96,6 +97,7 @@ Partial Module pmsMdlGSTReports
         If IO.File.Exists(GSTR1Filename1) = True Then
             res = MessageBox.Show("GST Returns:- Multi Section Excel File Already Exist." + vbCrLf + "Do you want to replace?", "PMS", MessageBoxButtons.YesNo, MessageBoxIcon.Warning)
             If res = Windows.Forms.DialogResult.No Then
+                MR_QuitExcel(xlApp)
                 Exit Function
             End If
         End If
@@ -213,9 +215,10 @@ Partial Module pmsMdlGSTReports
                                         "Include Non-Gst Only In HSN"
                     JK_ModCusparty.JK_LoadCusparty(TypeOfcustomer, 1, Branch, PartyColumWitdth, PartyColumnVisible, 2, cnnexc, 1, "", "", DataDuplicateQuery, 1, BranchWise, BranchWiseDefaultVal, Invoiceddefault, 2, cnnexc, TypeOfCustomerNew, 1, "Select:", "600", "1", 2, cnnexc, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0)
                     ' A closed or cancelled dialog ends the run. The Excel instance created above
-                    ' is only dropped here, not quit.
+                    ' is quit and the connection closed here.
                     If JK_FrmCusparty.JK_Close = True Then
-                        xlApp = Nothing
+                        MR_QuitExcel(xlApp)
+                        cnnexc.Close()
                         Exit Function
                     End If
 
@@ -240,7 +243,8 @@ Partial Module pmsMdlGSTReports
                             F1.MdiParent = MdiForm
                             MRV_CreditSetting4regunregparty(F1, cnnexc.ConnectionString)
                             F1.Show()
-                            xlApp = Nothing
+                            MR_QuitExcel(xlApp)
+                            cnnexc.Close()
                             Exit Function
                         End If
 
@@ -326,7 +330,20 @@ Partial Module pmsMdlGSTReports
         defval_B2B_TYPE_DIFFERNCE_Only = False
 
         Return ""
+ErrHandler:
+        MessageBox.Show(Err.Description, "GSTR2", MessageBoxButtons.OK, MessageBoxIcon.Error)
+        MR_QuitExcel(xlApp)
+        If cnnexc IsNot Nothing Then cnnexc.Close()
+        Return Nothing
     End Function
+
+    Private Sub MR_QuitExcel(ByRef xlApp As Object)
+        If xlApp Is Nothing Then Return
+        xlApp.DisplayAlerts = False
+        xlApp.Quit()
+        dmReleaseObjects(xlApp)
+        xlApp = Nothing
+    End Sub
 
 #End Region
 
@@ -363,31 +380,40 @@ Partial Module pmsMdlGSTReports
         End If
 
         ' When the builder sets key "3" to True, no file is created and "" is returned.
-        If ld("3") = True Then Return ""
+        If ld("3") = True Then
+            cnn.Close()
+            Return ""
+        End If
         dt1 = ld("1")
         dt2 = ld("2")
 
+        ' From the template lookup to the sheet write, a failing step ends the run. The handler at
+        ' the end quits Excel, closes the connection and returns Nothing.
+        On Error GoTo ErrHandler
         ' Same lookup as the GSTR-2 template. The OPERATION copy is used first, otherwise the
         ' startup-folder copy is moved there once.
         If Not File.Exists((Application.StartupPath & "\OPERATION\GSTR3B_Excel_Utility_V4.7.xlsm")) Then
             If Not File.Exists(Application.StartupPath & "\GSTR3B_Excel_Utility_V4.7.xlsm") Then
                 MessageBox.Show("FILE: GSTR3B_Excel_Utility_V4.7.xlsm Not Exist in PMS." +
                                 vbCrLf + "Please copy this file under folder:-" + Application.StartupPath)
-
+                cnn.Close()
                 Exit Function
             End If
+            Directory.CreateDirectory(Application.StartupPath & "\OPERATION")
             File.Move(Application.StartupPath & "\GSTR3B_Excel_Utility_V4.7.xlsm", Application.StartupPath & "\OPERATION\GSTR3B_Excel_Utility_V4.7.xlsm")
         End If
 
 
         If Directory.Exists((Application.StartupPath & "\OPERATION\GSTUPDATE")) = False Then Directory.CreateDirectory((Application.StartupPath & "\OPERATION\GSTUPDATE"))
-        GSTR1Filename = Application.StartupPath & "\OPERATION\GSTUPDATE\" + LTrim(RTrim("GSTR3B_EXCEL_SHEET_" & Format(cdt2, "ddMMMyy") + TimeOfDay.ToString("hh:mm:ss").Replace(":", ""))) + ".xlsm"
+        GSTR1Filename = Application.StartupPath & "\OPERATION\GSTUPDATE\" + LTrim(RTrim("GSTR3B_EXCEL_SHEET_" & Format(cdt2, "ddMMMyy") + TimeOfDay.ToString("HH:mm:ss").Replace(":", ""))) + ".xlsm"
         xlApp = CreateObject("Excel.Application") 'open excel application
         Dim res As DialogResult
         If IO.File.Exists(GSTR1Filename) = True Then
             If Not IsAutoMode Then
                 res = MessageBox.Show("GST Returns:- GSTR3B_EXCEL_SHEET Already Exist." + vbCrLf + "Do you want to replace?", "PMS", MessageBoxButtons.YesNo, MessageBoxIcon.Warning)
                 If res = Windows.Forms.DialogResult.No Then
+                    MR_QuitExcel(xlApp)
+                    cnn.Close()
                     Exit Function
                 End If
             End If
@@ -402,6 +428,7 @@ Partial Module pmsMdlGSTReports
 
         ' OpenExcelAfterGenerate is read only in auto mode. Interactive runs always pass False.
         MR_CopyToExcelGST3B(dg, dt1, dt2, "GSTR-3B", "", xlApp, True, 2, "", GSTR1Filename, frm1, IsAutoMode, If(IsAutoMode, AutoOptions.OpenExcelAfterGenerate, False))
+        On Error Resume Next
 
 
         ' Releases this code's COM reference to the Excel application object.
@@ -412,6 +439,11 @@ Partial Module pmsMdlGSTReports
         xlApp = Nothing
         GSTR1Filename = Nothing
         Return ""
+ErrHandler:
+        MessageBox.Show(Err.Description, "GSTR3B", MessageBoxButtons.OK, MessageBoxIcon.Error)
+        MR_QuitExcel(xlApp)
+        If cnn IsNot Nothing Then cnn.Close()
+        Return Nothing
     End Function
 
 End Module
