@@ -203,10 +203,10 @@ Partial Module pmsMdlGSTReports
         ' Accounts outside that list keep their full percent. Accounts in the list are listed at
         ' half their percent, e.g. a plan stored as 18 shows as 9. Tax names with gsttype 0
         ' outside the list get no temp row.
-        SSQL = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (" & s & ") and gsttype<>0"
+        SSQL = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where " & If(s = "", "", "account not in (" & s & ") and ") & "gsttype<>0"
         'branch format
         ope = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (" & s & ") order by per1,taxname"
-        dtdisplayarr = pmsFillTable(SSQL & " union all " & ope, asCon)
+        dtdisplayarr = pmsFillTable(If(s = "", SSQL, SSQL & " union all " & ope), asCon)
 
         For intVal = 0 To dtdisplayarr.Rows.Count - 1
             ' Single quotes in the tax name are doubled so the SQL literal holds. Rate and type go
@@ -313,7 +313,7 @@ Partial Module pmsMdlGSTReports
                            "LEFT JOIN product ON purchasedetail.pno1 = product.pno1)  " & _
                     "LEFT JOIN party ON purchase.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON purchasedetail.taxper = temp.dstring " & _
                            "where (party.bstno IS NULL OR  party.bstno = '') " & _
-                    "and " & SortPrimaryKey3 & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (product.gstProdCategory=1 or product.gstProdCategory=0  or product.gstProdCategory=null ) and temp.dinteger <> 4 " & _
+                    "and " & SortPrimaryKey3 & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (product.gstProdCategory=1 or product.gstProdCategory=0  or product.gstProdCategory is null ) and temp.dinteger <> 4 " & _
                     GroupbyInvNoDate3
 
             Tempstr = "SELECT  'TIN' as doctype," & SelectPrimaryKey4 & "  transferin.pcode as PartyCode, party.pname as PartyName, party.bstno, Party.STATECODE,  " & _
@@ -327,14 +327,14 @@ Partial Module pmsMdlGSTReports
                            "LEFT JOIN product ON transferindetail.pno1 = product.pno1)  " & _
                     "LEFT JOIN party ON transferin.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON transferindetail.taxper = temp.dstring " & _
                            "where (party.bstno IS NULL OR  party.bstno = '') " & _
-                    "and " & SortPrimaryKey4 & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  and (product.gstProdCategory=1 or product.gstProdCategory=0  or product.gstProdCategory=null ) and temp.dinteger <> 4 " & GroupbyInvNoDate4
+                    "and " & SortPrimaryKey4 & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  and (product.gstProdCategory=1 or product.gstProdCategory=0  or product.gstProdCategory is null ) and temp.dinteger <> 4 " & GroupbyInvNoDate4
 
             If optPartyNo = 3 Then
                 'key 2
                 If ssno1 = 1 Then
                     ' The outer SELECT lets the whole UNION sort numerically on the receiving
                     ' number through val(invno).
-                    SSQL = "SELECT doctype,val(invno) as invno, invdate, PartyCode, PartyName,bstno,STATECODE, StateName, " & _
+                    SSQL = "SELECT doctype,invno, invdate, PartyCode, PartyName,bstno,STATECODE, StateName, " & _
                               "GROSS, ProductCode,ProductName,HSNCode, producttype,gstProdCategory, batchno, quantity, " & _
                               " freequantity, replqty, taxper, tax, " & _
                               " discountper, discountrs, DisForNet, rate, mrp, RetInvno,RetInvDate,ReverseChargeBasis,producttype,itc,ProductPos, ddouble, dinteger  from (" & _
@@ -342,7 +342,7 @@ Partial Module pmsMdlGSTReports
                               " union all " & _
                               Tempstr & _
                               ") " & _
-                    " order by  invdate,val(invno),gross, temp.ddouble,taxper"
+                    " order by  invdate,val(invno),gross, ddouble,taxper"
                 ElseIf ssno2 = 1 Then
                     SSQL = ProdQry & " union all " & _
                             Tempstr & "  order by  invdate,invno,gross, temp.ddouble,taxper"
@@ -711,10 +711,10 @@ Partial Module pmsMdlGSTReports
                     intVal = intVal + 1
                 Loop
             End If
-            If flag Then
-                ' A copy, so later changes to dtMain do not reach dtmain2.
-                dtmain2 = dtMain.Copy()
-            End If
+        End If
+        If flag Then
+            ' A copy, so later changes to dtMain do not reach dtmain2.
+            dtmain2 = dtMain.Copy()
         End If
     End Sub
 
