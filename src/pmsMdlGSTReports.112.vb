@@ -232,7 +232,7 @@ Partial Module pmsMdlGSTReports
         SResult = SResult & sCol & "," & sCol2 & "," & sCol5 & "," & sCol4 & "," & sColCess & " from (((((( Debit left join Debit_TaxAc On Debit.Creditno=Debit_TaxAc.invno )left join party On Debit.pcode=party.pcode)left JOIN" _
             & " StateMaster On party.STATECODE = StateMaster.StateCode)  left JOIN DebitDETAIL On (Debit_TAXaC.INVNO=DebitDETAIL.CreditNO And Debit_TAXaC.PNO1=DebitDETAIL.PNO1 And Debit_TAXaC.BATCHNO=DebitDETAIL.BATCHNO And iif(Debit_taxac.prodpos Is null,0,Debit_taxac.prodpos)=iif(Debitdetail.productpos Is null,0,Debitdetail.productpos)))  " _
             & " left join product On Debitdetail.pno1=product.pno1) left join PURCHASE on (Debitdetail.retinvno & Debitdetail.retinvdate=purchase.invno & purchase.invdate))left join [unit] on product.unit=[unit].unitno where party.bstno <> '' " _
-            & " and (product.gstProdCategory=1 or product.gstProdCategory=0  or product.gstProdCategory=null ) and Debit.Creditdate " _
+            & " and (product.gstProdCategory=1 or product.gstProdCategory=0  or product.gstProdCategory is null ) and Debit.Creditdate " _
             & "between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and Product.itc<>2 AND Debitdetail.quantity>0 " _
             & " group by Debit.creditno,Debit.csno ,Debit.creditdate, Debit.pcode , party.pname , party.bstno, party.STATECODE, " _
             & " StateMaster.StateName, Debit.gross,product.pno1,  Product.pname,product.producttype,product.itc,unit.unitname,product.prodpack ,DebitDETAIL.TAXTYPE ,Debit_taxac.prodpos,Debitdetail.productpos," _
@@ -283,13 +283,13 @@ Partial Module pmsMdlGSTReports
             If gsthsn.Tables.Contains("CDNR DETAIL") = True Then
                 dtCollection = gsthsn.Tables("CDNR DETAIL")
                 For rowcnt4 As Integer = 0 To dtCollection.Rows.Count - 1
+                    rowAdv = dtMain.NewRow
+                    dtMain.Rows.Add(rowAdv)
                     For colcnt4 As Integer = 0 To dtCollection.Columns.Count - 1
-                        rowAdv = dtMain.NewRow
-                        dtMain.Rows.Add(rowAdv)
                         ' Detail row k goes to dtMain row k+3, so dtMain must already have its
                         ' heading rows before this call.
                         dtMain.Rows(rowcnt4 + 3).Item(colcnt4) = dtCollection.Rows(rowcnt4).Item(colcnt4)
-                        If colcnt4 = 8 Or colcnt4 = 11 Or colcnt4 = 12 Then
+                        If colcnt4 = 9 Or colcnt4 = 11 Or colcnt4 = 12 Then
                             dtMain.Rows(rowcnt4 + 3).Item(colcnt4) = Format(Val(dtMain.Rows(rowcnt4 + 3).Item(colcnt4).ToString), "########0.00")
                         End If
                     Next colcnt4
