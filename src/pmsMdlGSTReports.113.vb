@@ -99,9 +99,14 @@ Partial Module pmsMdlGSTReports
         MR_CDNURCOLUMNGST2(dtsale)
         MR_CDNURCOLUMNGST22(dtsale)
         ' If the company table has no rows, evaluating the dates fails and the whole call is
-        ' skipped under On Error Resume Next. dtsale then holds only what the two column routines
-        ' put in it.
+        ' skipped. Any failure while loading closes the connection and is passed to the caller.
         MR_CDNURGST2(dtsale, CDate(dtcompany.Rows(0)("yearfrom")), CDate(dtcompany.Rows(0)("yearto")), cn, mrflag)
+        If Err.Number <> 0 Then
+            Dim loadError As Exception = Err.GetException()
+            On Error GoTo 0
+            cn.Close()
+            Throw loadError
+        End If
         ' Rows.Clear is not allowed on a data-bound grid, so the grid is unbound before it is
         ' cleared. The columns are cleared so they are generated again from dtsale.
         dg.DataSource = Nothing
@@ -210,8 +215,8 @@ Partial Module pmsMdlGSTReports
             dg.Rows.Item(2).Height = 30
 
         End If
-        ' The connection is closed whether or not any of the earlier steps failed, since On Error
-        ' Resume Next carries execution through to this line.
+        ' The connection is closed here once loading has succeeded; layout steps that fail are
+        ' skipped under On Error Resume Next, so execution still reaches this line.
         cn.Close()
     End Sub
 
