@@ -156,7 +156,7 @@ Partial Module pmsMdlGSTReports
             For i = 0 To dsPurImport.Rows.Count - 1
                 Dim PMSString As String = ""
                 Dim PurValue As Double = 0
-                PurValue = dsPurInter.Rows(i).Item("discountrs") + dsPurInter.Rows(i).Item("DisForNet")
+                PurValue = dsPurImport.Rows(i).Item("discountrs") + dsPurImport.Rows(i).Item("DisForNet")
                 valueAt = pmsCalTaxAmt(asCon, dsPurImport.Rows(i).Item("taxper"), dsPurImport.Rows(i).Item("quantity"), dsPurImport.Rows(i).Item("rate"), dsPurImport.Rows(i).Item("mrp"), dsPurImport.Rows(i).Item("freequantity"), dsPurImport.Rows(i).Item("discountper"), 0, 0, 0, PurValue, PMSString, dtTaxplan, dtTaxplanStructure, "PMS", 0, Nothing)
                 Dim curigst As Double = 0
                 Dim curcgst As Double = 0
@@ -252,7 +252,7 @@ Partial Module pmsMdlGSTReports
             For i = 0 To dsPurImport.Rows.Count - 1
                 Dim PMSString As String = ""
                 Dim PurValue As Double = 0
-                PurValue = dsPurInter.Rows(i).Item("discountrs") + dsPurInter.Rows(i).Item("DisForNet")
+                PurValue = dsPurImport.Rows(i).Item("discountrs") + dsPurImport.Rows(i).Item("DisForNet")
                 valueAt = pmsCalTaxAmt(asCon, dsPurImport.Rows(i).Item("taxper"), dsPurImport.Rows(i).Item("quantity"), dsPurImport.Rows(i).Item("rate"), dsPurImport.Rows(i).Item("mrp"), dsPurImport.Rows(i).Item("freequantity"), dsPurImport.Rows(i).Item("discountper"), 0, 0, 0, PurValue, PMSString, dtTaxplan, dtTaxplanStructure, "PMS", 0, Nothing)
                 Dim curigst As Double = 0
                 Dim curcgst As Double = 0
