@@ -239,7 +239,7 @@ Partial Module pmsMdlGSTReports
             End If
             ' Empty or null packs are named 'Blank' so that they group together. Only products
             ' passing the gstProdCategory filter produce packs.
-            strsql = "SELECT  iif(isnull(product.ProdPack) or product.ProdPack ='','Blank',product.ProdPack ) as ProdPack  FROM product where product.pno1 in (" & pnoList & ") and (product.gstProdCategory=1 or product.gstProdCategory=0  or product.gstProdCategory=null ) order by ProdPack "
+            strsql = "SELECT  iif(isnull(product.ProdPack) or product.ProdPack ='','Blank',product.ProdPack ) as ProdPack  FROM product where product.pno1 in (" & pnoList & ") and (product.gstProdCategory=1 or product.gstProdCategory=0  or isnull(product.gstProdCategory) ) order by ProdPack "
             dtPack = pmsFillTable(strsql, asCon)
             strsql = ""
             ' The shared temp table is cleared and refilled so that SELECT DISTINCT can reduce
@@ -264,6 +264,8 @@ Partial Module pmsMdlGSTReports
                 ' literally named Blank is handled the same way.
                 prodPack = IIf(dtPack.Rows(i)("ProdPack") = "Blank", "", dtPack.Rows(i)("ProdPack"))
                 packSql = Replace(prodPack, "'", "''")
+                ' For the blank pack, products whose pack is null are matched as well.
+                If prodPack = "" Then packSql = "' or prodpack is null or prodpack='"
                 sumQty = 0
                 sumFreeQty = 0
                 sumReplQty = 0
@@ -472,6 +474,7 @@ Partial Module pmsMdlGSTReports
                         taxBase = 0
                         taxAccum = 0
                         firstTax = 0
+                        surTax = 0
                         cumTax = 0
                         baseAmt = 0
                         sumTaxAmt = 0
