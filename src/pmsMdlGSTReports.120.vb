@@ -74,7 +74,8 @@ Partial Module pmsMdlGSTReports
 
     Public Sub MR_GSTTMS(ByVal dg As DataGridView, ByVal prjname As String, Optional ByVal src As Integer = 0)
         ' Errors skip only the failing statement. With no company row, Rows(0) fails, the prepare
-        ' call is skipped and the grid shows the heading rows only.
+        ' call is skipped and the grid shows the heading rows only; an error while loading is
+        ' reported to the user.
         On Error Resume Next
         Dim dtSale As New DataTable()
         Dim dtPur As New DataTable()
@@ -105,6 +106,10 @@ Partial Module pmsMdlGSTReports
             MR_PrepairDataTableTMSGSTR1(dtAdv, CDate(dtComp.Rows(0)("yearfrom")), CDate(dtComp.Rows(0)("yearto")), prjname, cn, True)
         Else
             MR_PrepairDataTableTMSGSTR1(dtAdv, CDate(dtComp.Rows(0)("yearfrom")), CDate(dtComp.Rows(0)("yearto")), prjname, cn, False)
+        End If
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description, MsgBoxStyle.Exclamation)
+            Err.Clear()
         End If
 
         ' The data source is cleared before Rows.Clear, because a bound DataGridView throws when
