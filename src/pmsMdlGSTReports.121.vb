@@ -33,7 +33,7 @@ Partial Module pmsMdlGSTReports
         Dim dtCompany As New DataTable
         Dim Addr As Double
         Dim OpenGTotal As Double
-        Dim Hsnp As Double
+        Dim Hsnp As String
         Dim TaxMain As Double
         Dim slMinTax As Double
         Dim dEGSTcategory As Double
@@ -146,7 +146,7 @@ Partial Module pmsMdlGSTReports
             dEtaxamnt = 0
             ' Only documents whose gross is strictly above this limit are taken. A missing or
             ' empty setting gives 0.
-            dtStemp = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXAMTFORGST' AND FieldValue1 <> NULL", asCon)
+            dtStemp = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXAMTFORGST' AND FieldValue1 IS NOT NULL", asCon)
             If dtStemp.Rows.Count > 0 Then
                 If dtStemp.Rows(0).Item("FieldValue1").ToString <> "" Then
                     dEtaxamnt = Val(dtStemp.Rows(0).Item("FieldValue1").ToString)
@@ -159,7 +159,7 @@ Partial Module pmsMdlGSTReports
             'Tax percent for B2B
             Gr3 = 5
             ' Percent used for untaxed documents. Defaults to 5 when no value is set.
-            dtStemp = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXPERCENTFORB2B' AND FieldValue1 <> NULL", asCon)
+            dtStemp = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXPERCENTFORB2B' AND FieldValue1 IS NOT NULL", asCon)
             If dtStemp.Rows.Count > 0 Then
                 If dtStemp.Rows(0).Item("FieldValue1").ToString <> "" Then
                     Gr3 = Val(dtStemp.Rows(0).Item("FieldValue1").ToString)
@@ -173,7 +173,7 @@ Partial Module pmsMdlGSTReports
             Hsnp = ""
             ' The HSN code is read from the FiledValue2 column. Every detail row uses this one
             ' code.
-            dtHSN = pmsFillTable("select FiledValue2 from parameter2 where ucase(FieldName1)='HSN/SAC' AND FiledValue2 <> NULL", asCon)
+            dtHSN = pmsFillTable("select FiledValue2 from parameter2 where ucase(FieldName1)='HSN/SAC' AND FiledValue2 IS NOT NULL", asCon)
 
             If dtHSN.Rows.Count > 0 Then
                 If dtHSN.Rows(0).Item("FiledValue2").ToString <> "" Then
@@ -195,7 +195,9 @@ Partial Module pmsMdlGSTReports
             'Untaxed sale bills above the GST limit, taken at half the B2B tax percent
             StrQry = " select distinct taxname from taxplan where percent=" & Val((Gr3 / 2)) & " order by taxname"
             dtTemp2 = pmsFillTable(StrQry, asCon)
-            sa2 = "SELECT distinct  'S' as doctype,sale.invno,sale.SeriesName,val(sale.invno) AS csno , sale.invdate, sale.pcode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE,  StateMaster.StateName, sale.gross, sale.TotalPks AS QUANTITY, saledetail.freequantity, saledetail.repqty, '" & Replace(dtTemp2.Rows(0).Item("taxname").ToString, "'", "''") & "'  AS TAXPER, saledetail.tax, " & _
+            Dim halfTaxName As String = ""
+            If dtTemp2.Rows.Count > 0 Then halfTaxName = dtTemp2.Rows(0).Item("taxname").ToString
+            sa2 = "SELECT distinct  'S' as doctype,sale.invno,sale.SeriesName,val(sale.invno) AS csno , sale.invdate, sale.pcode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE,  StateMaster.StateName, sale.gross, sale.TotalPks AS QUANTITY, saledetail.freequantity, saledetail.repqty, '" & Replace(halfTaxName, "'", "''") & "'  AS TAXPER, saledetail.tax, " & _
                   " saledetail.discountper, saledetail.discountrs, 0 AS DisForNet, 0 as rate, 0 as mrp,iif((isnull(sale.TaxAmountOn)=false and sale.TaxAmountOn>0),sale.TaxAmountOn,sale.total) as gtotal, " & Val((Gr3 / 2)) & " as ddouble , 0 as dinteger" & _
                   " FROM (((((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN chalan ON saledetail.cnno = chalan.cno)left join chalandetail on chalan.cno=chalandetail.cno)  " & _
                   " LEFT JOIN party ON sale.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) " & _
@@ -209,7 +211,7 @@ Partial Module pmsMdlGSTReports
                    " where  chalan.billno='0' and chalan.taxper<>0 and chalan.rtotal > " & dEtaxamnt & " and chalan.cdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  and temp.dinteger <> 4 "
 
             'Untaxed unbilled chalans above the GST limit
-            sh2 = "SELECT distinct 'U' as doctype,chalan.cno as invno,'' as SeriesName,0 AS csno , chalan.cdate as invdate, chalan.ccode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE,  StateMaster.StateName,chalan.rtotal as gross, chalan.Pks AS QUANTITY, 0 as freequantity, 0 as repqty, '" & Replace(dtTemp2.Rows(0).Item("taxname").ToString, "'", "''") & "'  AS TAXPER, 0 as tax, " & _
+            sh2 = "SELECT distinct 'U' as doctype,chalan.cno as invno,'' as SeriesName,0 AS csno , chalan.cdate as invdate, chalan.ccode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE,  StateMaster.StateName,chalan.rtotal as gross, chalan.Pks AS QUANTITY, 0 as freequantity, 0 as repqty, '" & Replace(halfTaxName, "'", "''") & "'  AS TAXPER, 0 as tax, " & _
                   " 0 as discountper, 0 as discountrs, 0 AS DisForNet, 0 as rate, 0 as mrp,chalan.gtotal, " & Val(Gr3 / 2) & " as ddouble , 0 as dinteger" & _
                   " FROM (((chalan LEFT JOIN chalandetail ON chalan.cno = chalandetail.cno)  " & _
                   " LEFT JOIN party ON chalan.ccode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) " & _
@@ -261,6 +263,7 @@ Partial Module pmsMdlGSTReports
         Dim tax5count As Integer = 3
         Dim mincsinv As Integer = 0
         Dim oa As Integer = 0
+        Dim TotalQty As Double = 0
         For a = 0 To dtsale.Rows.Count - 1
             sb6 = CStr(dtsale.Rows(a).Item("bstno").ToString & " " & dtsale.Rows(a).Item("InvNo").ToString & " " & dtsale.Rows(a).Item("gross").ToString & " " & dtsale.Rows(a).Item("ddouble").ToString)
             sb7 = CStr(dtsale.Rows(a).Item("bstno").ToString & " " & dtsale.Rows(a).Item("InvNo").ToString & " " & dtsale.Rows(a).Item("gross").ToString & " " & dtsale.Rows(a).Item("ddouble").ToString)
@@ -276,6 +279,7 @@ Partial Module pmsMdlGSTReports
             Gtotal = 0
             'Gross and grand total are taken once per document
             If sa4 <> sa8 Or sa6 <> sa5 Then
+                TotalQty = TotalQty + Val(dtsale.Rows(a).Item("quantity").ToString)
                 OpenGTotal = OpenGTotal + dtsale.Rows(a).Item("Gross")
                 If UCase(prjname) = "TRA" Then
                     Gtotal = Val(dtsale.Rows(a).Item("gtotal").ToString)
@@ -283,7 +287,7 @@ Partial Module pmsMdlGSTReports
             End If
             sa5 = dtsale.Rows(a).Item("doctype")
             sa8 = dtsale.Rows(a).Item("InvNo")
-            dtMain.Rows(c).Item(3) = dtsale.Rows(a).Item("quantity") '   rntotalqty
+            dtMain.Rows(c).Item(3) = TotalQty '   rntotalqty
             dtMain.Rows(c).Item(4) = 0 '     rntotvalue
 
             Prtax = ""
