@@ -120,7 +120,7 @@ Partial Module pmsMdlGSTReports
         ' Without this row the advance query's join to tmp1 finds nothing, AdvanceAmount > NULL is
         ' not true, and unadjusted advances would drop out of the report.
         std = "select mno as tono, 0 as amt from [money]  where [money].mno not in (select distinct tono from (" + xsqlstr + " union " + tq + ")) and [money].isadvancepayment=1 "
-        xsqlstr = "select tono,sum(amt) as amt from (" + xsqlstr + " union " + tq + " union " + std + ") group by tono" + ""
+        xsqlstr = "select tono,sum(amt) as amt from (" + xsqlstr + " union all " + tq + " union all " + std + ") group by tono" + ""
 
         tmptable = pmsFillTable(xsqlstr, cn) : stq = ""
         For i As Integer = 0 To tmptable.Rows.Count - 1
@@ -134,9 +134,9 @@ Partial Module pmsMdlGSTReports
 
         dg.Columns.Add("1", "OUTPUT SUMMARY")
         dg.Columns.Add("2", "TAXABLE AMOUNT")
-        dg.Columns.Add("3", "CGST")
-        dg.Columns.Add("4", "SGST")
-        dg.Columns.Add("5", "IGST")
+        dg.Columns.Add("3", "IGST")
+        dg.Columns.Add("4", "CGST")
+        dg.Columns.Add("5", "SGST")
         dg.Columns.Add("6", "CESS")
         For b As Integer = 0 To dg.Columns.Count - 1
             dg.Columns(b).Width = 100
@@ -181,7 +181,7 @@ Partial Module pmsMdlGSTReports
            & " ReverseChargeBasis, temp.ddouble, temp.dinteger" _
            & " FROM ((((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1) " _
            & " LEFT JOIN party ON sale.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON saledetail.taxper = temp.dstring where party.bstno <>'' and sale.invdate between #" & oq & "# and #" & nd & "# " _
-           & " and (product.gstProdCategory=1 or product.gstProdCategory=0  or product.gstProdCategory=null ) and temp.dinteger <> 4"
+           & " and (product.gstProdCategory=1 or product.gstProdCategory=0  or product.gstProdCategory is null ) and temp.dinteger <> 4"
             ' B2CL covers sales where bstno is empty or null, the party's state differs from the
             ' first Company row's state, and gross is above ugross.
             sti = "SELECT  'B2CL' AS docs,2 as trp,'S' as doctype,sale.invno,sale.SeriesName,sale.csno , sale.invdate, sale.pcode as PartyCode, party.pname as PartyName, party.bstno, Party.STATECODE,  StateMaster.StateName, sale.gross, product.pno1 as ProductCode, " _
@@ -191,7 +191,7 @@ Partial Module pmsMdlGSTReports
            & " ReverseChargeBasis, temp.ddouble, temp.dinteger" _
            & " FROM ((((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1) " _
            & " LEFT JOIN party ON sale.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON saledetail.taxper = temp.dstring where (party.bstno is null or party.bstno ='') and Party.STATECODE <> '" & companytable.Rows(0).Item("STATECODE") & "' and sale.gross > " & ugross & " and sale.invdate between #" & oq & "# and #" & nd & "# " _
-           & " and (product.gstProdCategory=1 or product.gstProdCategory=0 or product.gstProdCategory=null ) and temp.dinteger <> 4"
+           & " and (product.gstProdCategory=1 or product.gstProdCategory=0 or product.gstProdCategory is null ) and temp.dinteger <> 4"
             ' B2CS covers sales with no GSTIN where either the party is in the company's state and
             ' gross is above 0, or the party is in another state and gross is at most ugross. Only
             ' lines with quantity above 0 count. With ugross 250000, an out-of-state bill of
@@ -204,7 +204,7 @@ Partial Module pmsMdlGSTReports
            & " FROM ((((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1) " _
            & " LEFT JOIN party ON sale.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON saledetail.taxper = temp.dstring where (party.bstno is null or party.bstno ='') and iif((Party.STATECODE = '" & companytable.Rows(0).Item("STATECODE") & "'),sale.gross > 0,sale.gross <= " & ugross & ") and saledetail.quantity > 0 " _
            & " and sale.invdate between #" & oq & "# and #" & nd & "# " _
-           & " and (product.gstProdCategory=1 or product.gstProdCategory=0 or product.gstProdCategory=null) and temp.dinteger <> 4"
+           & " and (product.gstProdCategory=1 or product.gstProdCategory=0 or product.gstProdCategory is null) and temp.dinteger <> 4"
             '26.02.2016
             advreceipt = "SELECT  'ADVANCE RECEIPT' AS docs,4 as trp,'' as doctype,[money].mno as invno,'' as seriesname ,'' as csno, [money].mdate as invdate " _
        & " ,  moneydetail.pcode as PartyCode, party.pname as PartyName, party.bstno, StateMaster.STATECODE,  StateMaster.StateName, 0 as gross,'' as ProductCode, product.pname as ProductName, product.ProdPack as HSNCode, product.producttype,product.gstProdCategory,'' as batchno,1 as quantity, " _
@@ -560,11 +560,11 @@ Partial Module pmsMdlGSTReports
         dg.Rows(p1).Cells(1).Style.BackColor = Color.HotPink
         dg.Rows(p1).Cells(1).Value = "TAXABLE AMOUNT"
         dg.Rows(p1).Cells(2).Style.BackColor = Color.HotPink
-        dg.Rows(p1).Cells(2).Value = "CGST"
+        dg.Rows(p1).Cells(2).Value = "IGST"
         dg.Rows(p1).Cells(3).Style.BackColor = Color.HotPink
-        dg.Rows(p1).Cells(3).Value = "SGST"
+        dg.Rows(p1).Cells(3).Value = "CGST"
         dg.Rows(p1).Cells(4).Style.BackColor = Color.HotPink
-        dg.Rows(p1).Cells(4).Value = "IGST"
+        dg.Rows(p1).Cells(4).Value = "SGST"
         dg.Rows(p1).Cells(5).Style.BackColor = Color.HotPink
         dg.Rows(p1).Cells(5).Value = "CESS"
         st = ""
@@ -581,7 +581,7 @@ Partial Module pmsMdlGSTReports
            & " FROM ((((purchase LEFT JOIN purchasedetail ON purchase.sno = purchasedetail.sno) LEFT JOIN product ON purchasedetail.pno1 = product.pno1) " _
            & " LEFT JOIN party ON purchase.pcode = party.pcode) left JOIN StateMaster ON PARTY.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON purchasedetail.taxper = temp.dstring " _
            & " where party.bstno <>'' and purchase.sdate between #" & oq & "# and #" & nd & "# " _
-           & " and (product.gstProdCategory=1 or product.gstProdCategory=0  or product.gstProdCategory=null ) and temp.dinteger <> 4 "
+           & " and (product.gstProdCategory=1 or product.gstProdCategory=0  or product.gstProdCategory is null ) and temp.dinteger <> 4 "
 
         'Debitnote summary
         stt = " SELECT   'DBNR' AS docs,2 as trp,'D' as doctype,debit.creditno as invno,debit.csno , debit.creditdate as invdate " _
@@ -735,7 +735,7 @@ Partial Module pmsMdlGSTReports
         ' As with receipts, unadjusted advance vouchers get a 0 row, so the ADVANCE PAID
         ' comparison against tmp1.ddouble1 has a value to test.
         std = "select mno as tono, 0 as amt from voucher  where voucher.mno not in (select distinct tono from (" + xsqlstr + " union " + tq + ")) and voucher.isadvancepayment=1 "
-        xsqlstr = "select tono,sum(amt) as amt from (" + xsqlstr + " union " + tq + " union " + std + ") group by tono" + ""
+        xsqlstr = "select tono,sum(amt) as amt from (" + xsqlstr + " union all " + tq + " union all " + std + ") group by tono" + ""
         tmptable = pmsFillTable(xsqlstr, cn) : stq = ""
         For i As Integer = 0 To tmptable.Rows.Count - 1
             xsqlstr = "insert into temp(dstring1,ddouble1) values ('" & tmptable.Rows(i).Item(0).ToString & "'," & tmptable.Rows(i).Item(1) & ")"
@@ -886,6 +886,7 @@ Partial Module pmsMdlGSTReports
         dg.Rows(p1).Cells(5).Style.BackColor = Color.Yellow
         incesstotal = outcesstotal - incesstotal
         dg.Rows(p1).Cells(5).Value = Format(incesstotal, "#######0.00")
+        cn.Close()
     End Sub
 
 End Module
