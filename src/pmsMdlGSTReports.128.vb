@@ -8,7 +8,8 @@ Partial Module pmsMdlGSTReports
 
         ' Errors do not stop the routine. Each failing statement is skipped and execution moves to
         ' the next one. A missing company row, fewer than 18 columns or fewer than 3 rows
-        ' therefore leaves part of the grid unformatted instead of raising an error.
+        ' therefore leaves part of the grid unformatted instead of raising an error. An error
+        ' while loading the data is reported to the user.
         On Error Resume Next
         Dim rsview As New DataTable
         Dim tempTable As New DataTable
@@ -46,6 +47,10 @@ Partial Module pmsMdlGSTReports
             MR_PrepairDataTableWithqueryPGSTR4(dtsale, CDate(rsCompany.Rows(0).Item("yearfrom")), CDate(rsCompany.Rows(0).Item("yearto")), prjname, conntemp, True, ssno1, ssno2, ssno3, dtmain2, flag)
         Else
             MR_PrepairDataTableWithqueryPGSTR4(dtsale, CDate(rsCompany.Rows(0).Item("yearfrom")), CDate(rsCompany.Rows(0).Item("yearto")), prjname, conntemp, False, ssno1, ssno2, ssno3, dtmain2, flag)
+        End If
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description, MsgBoxStyle.Exclamation)
+            Err.Clear()
         End If
 
         ' The data source must be detached first. Calling Rows.Clear on a data-bound grid throws,
