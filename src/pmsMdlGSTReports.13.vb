@@ -37,6 +37,8 @@ Partial Module pmsMdlGSTReports
         tms = dtComposition.Rows(0).Item("partytype")
         If tms <> 1 Then
             MsgBox("Your Organisation in not of Composition Type, Exiting!", MsgBoxStyle.Information, "Report Cancel")
+            CONNCMP.Close()
+            Exit Function
         End If
         ' The template is taken from OPERATION first. If it is only in the startup folder, it is
         ' moved there below.
@@ -45,9 +47,11 @@ Partial Module pmsMdlGSTReports
             If (File.Exists(Application.StartupPath & "\GSTR_4_Offline_Utility_v2.1.xls") = False And File.Exists(Application.StartupPath & "\GSTR_4_Offline_Utility_v2.2.xls") = False And File.Exists(Application.StartupPath & "\GSTR_4_Offline_Utility_v2.3.xls") = False And File.Exists(Application.StartupPath & "\GSTR_4_Offline_Utility_v3.2.xls") = False) Then
                 'end
                 MessageBox.Show("FILE: GSTR_4_Offline_Utility_v3.2.xls Not Exist in PMS." & vbNewLine & "Please copy this file under folder:-" & Application.StartupPath)
+                CONNCMP.Close()
                 Exit Function
             ElseIf (File.Exists(Application.StartupPath & "\GSTR_4_Offline_Utility_v2.1.xls") = True Or File.Exists(Application.StartupPath & "\GSTR_4_Offline_Utility_v2.2.xls") = True Or File.Exists(Application.StartupPath & "\GSTR_4_Offline_Utility_v2.3.xls") = True) And File.Exists(Application.StartupPath & "\GSTR_4_Offline_Utility_v3.2.xls") = False Then
                 MessageBox.Show(" You have older Version of Excel " & vbNewLine & "FILE: GSTR_4_Offline_Utility_v3.2.xls Not Exist in PMS." & vbNewLine & "Please copy this file under folder:-" & Application.StartupPath)
+                CONNCMP.Close()
                 Exit Function
             End If
             ' This is a move, not a copy, so later runs find the template only under OPERATION.
@@ -67,6 +71,8 @@ Partial Module pmsMdlGSTReports
         If (File.Exists(fpath) = True) Then
             Dim opt As DialogResult = MessageBox.Show("GST Returns:- GSTR4_EXCEL_SHEET Already Exist." & vbNewLine & "Do you want to replace?", "PMS", MessageBoxButtons.YesNo, MessageBoxIcon.Warning)
             If (opt = Windows.Forms.DialogResult.No) Then
+                excel.Quit()
+                CONNCMP.Close()
                 Exit Function
             End If
         End If
@@ -97,6 +103,9 @@ Partial Module pmsMdlGSTReports
 
             ' Closing the dialog cancels the whole report.
             If (JK_FrmCusparty.JK_Close) = True Then
+                excel.Workbooks.Close()
+                excel.Quit()
+                CONNCMP.Close()
                 Exit Function
             End If
             ' Rows 0 to 2 follow the order of the options in d1.
