@@ -117,7 +117,12 @@ Partial Module pmsMdlGSTReports
         sh = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (" + asaccno + ") and gsttype<>0"
         sh1 = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (" + asaccno + ") order by per1,taxname"
 
-        dttax = pmsFillTable(sh + " union all " + sh1, asCon)
+        If asaccno = "" Then
+            sh = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where gsttype<>0"
+            dttax = pmsFillTable(sh + " order by per1,taxname", asCon)
+        Else
+            dttax = pmsFillTable(sh + " union all " + sh1, asCon)
+        End If
 
         For i = 0 To dttax.Rows.Count - 1
             ' Single quotes in the tax name are doubled so the name stays inside its SQL
@@ -304,8 +309,8 @@ Partial Module pmsMdlGSTReports
                     Else
                         val2 = InStr(CStr(value1), "+")
                         val3 = Len(LTrim(RTrim(CStr(value1))))
-                        val4 = Val(Mid(CStr(value1), 1, val2 - 1))
-                        val5 = Val(Mid(CStr(value1), val2 + 1, val3))
+                        val4 = Val(Mid(CStr(value1), 1, IIf(val2 > 0, val2 - 1, Len(CStr(value1)))))
+                        val5 = IIf(val2 > 0, Val(Mid(CStr(value1), val2 + 1, val3)), 0)
                         val6 = val4 + val5
                         visrate = 0
                         If val6 > 0 Then
@@ -399,18 +404,18 @@ Partial Module pmsMdlGSTReports
 
             i = 0
             ' These counts are distinct values in dtMain columns, and the three leading rows
-            ' are among them. The 3 taken off the note count below is for those rows.
+            ' are among them. The 3 taken off the note and invoice counts below is for those rows.
             dtm1 = dtMain.DefaultView.ToTable(True, New String() {"Summary For CDNR(6C)"})
             totalnoc = dtm1.Rows.Count
             noofinv = 0
-            dtm3 = dtMain.DefaultView.ToTable(True, New String() {"A1"})
+            dtm3 = dtMain.DefaultView.ToTable(True, New String() {"A2"})
             noofinv = dtm3.Rows.Count
             noof = 0
             dtmain1 = dtMain.DefaultView.ToTable(True, New String() {"A3"})
             noof = dtmain1.Rows.Count
             ' Row 1 of dtMain is the totals row under the headings.
             dtMain.Rows(1)(0) = totalnoc - 3
-            dtMain.Rows(1)(2) = noofinv
+            dtMain.Rows(1)(2) = noofinv - 3
             dtMain.Rows(1)(7) = Format(AmountOfInvoicetotal, "#######0.00")
             dtMain.Rows(1)(9) = Format(TotalTaxable, "#######0.00")
             dtMain.Rows(1)(13) = Format(sumcess, "#######0.00")
