@@ -205,7 +205,11 @@ Partial Module pmsMdlGSTReports
         ' For accounts whose GSTTYPE is 1, the percent is stored halved. A 12 percent plan is
         ' stored as 6.
         strTaxper = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (" & strAccNo & ") order by per1,taxname"
-        dtTaxPer = pmsFillTable(sqlTaxPer & " union all " & strTaxper, asCon)
+        If strAccNo = "" Then
+            dtTaxPer = pmsFillTable("select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where gsttype<>0", asCon)
+        Else
+            dtTaxPer = pmsFillTable(sqlTaxPer & " union all " & strTaxper, asCon)
+        End If
 
         For i = 0 To dtTaxPer.Rows.Count - 1
             ' Single quotes in tax names are doubled so the name stays a valid SQL literal.
@@ -260,7 +264,7 @@ Partial Module pmsMdlGSTReports
 " LEFT JOIN party ON sale.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) " & _
 " where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# AND " & CStr(partytype) & "=1 " & _
 " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & _
-" or product.gstProdCategory=null )  " & _
+" or product.gstProdCategory is null )  " & _
 " group by sale.invno,sale.SeriesName,sale.csno , sale.invdate, sale.pcode , party.pname , party.bstno, Party.STATECODE, StateMaster.StateName, sale.gross, product.pno1 , product.pname , product.ProdPack ," & _
 " product.producttype,product.gstProdCategory, saledetail.batchno, saledetail.taxper, saledetail.discountper, saledetail.rate, saledetail.mrp,sale.invtype"
 
@@ -384,7 +388,7 @@ Partial Module pmsMdlGSTReports
             If intoptionCSR = 7 Then
                 '1 to 7
                 If prods <> "" And prodf <> "" Then
-                    strsql = ssr1 & " union all " & prods & " union all " & prodf & " order by  invdate,invno, temp.ddouble,taxper"
+                    strsql = ssr1 & " union all " & prods & " union all " & prodf & " order by  invdate,invno, ddouble,taxper"
                 Else
                     strsql = ssr1 & " order by  Checkout.CheckOutDate,Checkout.CheckOutNo, temp.ddouble,checkoutdetail.taxper"
                 End If
@@ -542,7 +546,7 @@ Partial Module pmsMdlGSTReports
 
             ' The place of supply is written only when both the state code and the state name are
             ' present.
-            If Not (IsDBNull(Str(dts.Rows(j).Item("StateCode"))) Or IsDBNull(dts.Rows(j).Item("StateName"))) Then
+            If Not (IsDBNull(dts.Rows(j).Item("StateCode")) Or IsDBNull(dts.Rows(j).Item("StateName"))) Then
                 dtMain.Rows(j1).Item(4) = dts.Rows(j).Item("StateCode") & "-" & dts.Rows(j).Item("StateName")
             End If
             If (dts.Rows(j).Item("ReverseChargeBasis") = 0) Then
