@@ -199,7 +199,11 @@ Partial Module pmsMdlGSTReports
 
         Dim strgst1 = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (" + paccno + ") order by per1,taxname"
 
-        dtmate = pmsFillTable(strgst + " union all " + strgst1, asCon)
+        If paccno = "" Then
+            dtmate = pmsFillTable("select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where gsttype<>0 order by per1,taxname", asCon)
+        Else
+            dtmate = pmsFillTable(strgst + " union all " + strgst1, asCon)
+        End If
 
         For i As Integer = 0 To dtmate.Rows.Count - 1
             ' Single quotes in the tax name are doubled so the name stays inside its SQL string
