@@ -19,7 +19,7 @@ Partial Module pmsMdlGSTReports
         Dim dblTaxSum, amountsum, grossAmt As Double
         Dim gproup1sum, gproup2sum, gproup3sum, gproup4sum As Double
         Dim per1, per2, per3, per4, remPer, fstPer As Integer
-        Dim groupamountsum As Integer
+        Dim groupamountsum As Double
         Dim curQry, newQry, newQry1, newQry2, newQry3, ssql1, ssql2, ssql3, ssql4 As String
         Dim SQls, RefNo1, group1, group2, groupamt As String
         Dim dtTaxPlan, dtTaxPlanStructure, dtPartyMaster, dtCompany As New DataTable
@@ -51,7 +51,7 @@ Partial Module pmsMdlGSTReports
         ' Threshold for invoices to parties in the company's own state. A missing or empty value
         ' leaves i at 0, so any positive gross qualifies. Because i is an Integer, a fractional
         ' setting is rounded.
-        dtEWayBill = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='INTRAGROSS' AND FieldValue1 <> NULL", asCon)
+        dtEWayBill = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='INTRAGROSS' AND FieldValue1 IS NOT NULL", asCon)
         If dtEWayBill.Rows.Count > 0 Then
             If Not dtEWayBill.Rows(0)("FieldValue1").ToString = "" Then
                 i = Val(dtEWayBill.Rows(0)("FieldValue1").ToString())
@@ -61,7 +61,7 @@ Partial Module pmsMdlGSTReports
         End If
         dtEWayBill.Dispose()
         ' Threshold for parties in another state, held in j with the same defaults as i.
-        dtEWayBill = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='INTERGROSS' AND FieldValue1 <> NULL", asCon)
+        dtEWayBill = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='INTERGROSS' AND FieldValue1 IS NOT NULL", asCon)
         If dtEWayBill.Rows.Count > 0 Then
             If Not dtEWayBill.Rows(0)("FieldValue1").ToString = "" Then
                 j = Val(dtEWayBill.Rows(0)("FieldValue1").ToString())
@@ -113,7 +113,7 @@ Partial Module pmsMdlGSTReports
                       "sum(saledetail.DisForNet) as DisForNet, saledetail.rate, saledetail.mrp,sale.invtype as StateType, 0 as  ReverseChargeBasis FROM ((((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1)  LEFT JOIN party ON sale.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) " & _
             " where party.bstno <>'' " & _
             " and iif(Party.STATECODE <> '" & dtCompany.Rows(0)("STATECODE") & "',sale.gross > " & j & " ,sale.gross > " & i & " ) and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# " & _
-            " and (product.gstProdCategory=1 or product.gstProdCategory=3 or product.gstProdCategory=0  or product.gstProdCategory=null )  " & _
+            " and (product.gstProdCategory=1 or product.gstProdCategory=3 or product.gstProdCategory=0  or product.gstProdCategory is null )  " & _
             " group by sale.invno,sale.SeriesName,sale.csno,sale.invdate, sale.pcode, party.pname , party.bstno, Party.STATECODE,StateMaster.StateName, product.pno1,product.pname , product.ProdPack , product.producttype,product.gstProdCategory, saledetail.batchno, saledetail.taxper," & _
                         "saledetail.discountper, saledetail.rate, saledetail.mrp,sale.invtype"
 
@@ -124,7 +124,7 @@ Partial Module pmsMdlGSTReports
             newQry3 = " SELECT  'T' as doctype,transferout.invno,'' as seriesname,transferout.csno , transferout.invdate, transferout.pcode as PartyCode, party.pname as PartyName, party.bstno, party.STATECODE,  StateMaster.StateName, sum(transferout.gross) as gross, product.pno1 as ProductCode,  product.pname as ProductName, product.ProdPack as HSNCode, product.producttype,product.gstProdCategory, transferoutdetail.batchno, sum(transferoutdetail.quantity) as quantity,  sum(transferoutdetail.freequantity) as freequantity, sum(transferoutdetail.repqty) as repqty, transferoutdetail.taxper, sum(transferoutdetail.tax) as tax,  transferoutdetail.discountper, sum(transferoutdetail.discountrs) as discountrs, " & _
                       "sum(transferoutdetail.DisForNet) as DisForNet, transferoutdetail.rate, transferoutdetail.mrp,transferout.invtype as StateType, 0 as  ReverseChargeBasis FROM ((((transferout LEFT JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno) LEFT JOIN product ON transferoutdetail.pno1 = product.pno1)  LEFT JOIN party ON transferout.pcode = party.pcode) left JOIN StateMaster ON transferout.STATECODE = StateMaster.StateCode) " & _
             " where party.bstno <>'' " & _
-            " and transferout.postinginaccount=-1 and iif(Party.STATECODE <> '" & dtCompany.Rows(0)("STATECODE") & "',transferout.gross > " & j & " ,transferout.gross > " & i & " ) AND transferout.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (product.gstProdCategory=1 or product.gstProdCategory=3 or product.gstProdCategory=0 or product.gstProdCategory=null )  " & _
+            " and transferout.postinginaccount=-1 and iif(Party.STATECODE <> '" & dtCompany.Rows(0)("STATECODE") & "',transferout.gross > " & j & " ,transferout.gross > " & i & " ) AND transferout.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (product.gstProdCategory=1 or product.gstProdCategory=3 or product.gstProdCategory=0 or product.gstProdCategory is null )  " & _
             " group by transferout.invno,transferout.invdate,transferout.csno, transferout.pcode, party.pname , party.bstno, Party.STATECODE,StateMaster.StateName, product.pno1,product.pname , product.ProdPack , product.producttype,product.gstProdCategory, transferoutdetail.batchno, transferoutdetail.taxper," & _
                         "transferoutdetail.discountper, transferoutdetail.rate, transferoutdetail.mrp,transferout.invtype"
 
@@ -132,11 +132,11 @@ Partial Module pmsMdlGSTReports
             ' depend on this sort to keep lines of one product next to each other. A UNION must be
             ' sorted by the output alias, while a single query can use product.pname.
             If qtype = 3 Then
-                conStr = newQry2 & " union all " & newQry3 & " order by  ProductName"
+                conStr = newQry2 & " union all " & newQry3 & " order by  ProductName, ProductCode, HSNCode"
             ElseIf qtype = 2 Then
-                conStr = newQry3 & " order by  product.pname"
+                conStr = newQry3 & " order by  product.pname, product.pno1, product.ProdPack"
             ElseIf qtype = 1 Then
-                conStr = newQry2 & " order by  product.pname"
+                conStr = newQry2 & " order by  product.pname, product.pno1, product.ProdPack"
             End If
             dtPlan = pmsFillTable(conStr, asCon)
 
@@ -263,8 +263,8 @@ Partial Module pmsMdlGSTReports
 
                             If Not IsDBNull(TaxLogic(7)) Then
                                 If Val(TaxLogic(7)) > 0 Then
-                                    ' groupamountsum is an Integer, so each addition rounds. For
-                                    ' example, 12.6 gives 13, then adding 3.4 gives 16, shown as
+                                    ' groupamountsum is a Double, so fractions are kept. For
+                                    ' example, 12.6 plus 3.4 gives 16, shown as
                                     ' "16.00". The sum resets only when the product changes, so
                                     ' column 9 is a running total across the product's lines.
                                     groupamountsum = groupamountsum + Val(TaxLogic(7))
