@@ -162,6 +162,18 @@ Public Class Gstr1Tests
     End Sub
 
     <Fact>
+    Public Sub Gstr1CreditDebitNoteAfterAll_PrintsNoAdvanceOfTheEarlierRun()
+        NewDatabase()
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_All(f, "All", Nothing))
+            Assert.Equal(1, mdlGSTR.dsGSTR1Print.Tables("tblGSTR1_11A_1").Rows.Count)
+        End Using
+        ' A run without advances prints an empty 11A, not the advance M1 of the run before.
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_All(f, "Credit / Debit Note", Nothing))
+            Assert.Equal(0, mdlGSTR.dsGSTR1Print.Tables("tblGSTR1_11A_1").Rows.Count)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Gstr1AdvanceTaxReceipt_ShowsOnlyAdvanceGrid()
         NewDatabase()
         Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_All(f, "Advance Tax Receipt", Nothing))

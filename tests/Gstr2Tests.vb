@@ -319,6 +319,22 @@ Public Class Gstr2Tests
     End Sub
 
     <Fact>
+    Public Sub Gstr2WindowReports_AdvancesAdjusted_ShowSupplyTypeAndTaxTotals()
+        NewDatabase()
+        Query("update party set partytype=1 where pcode=3")
+        Query("insert into adjustvalue(tono,type,fromno,totype,amount,orderby) values('V2',7,'1','Purchase',1180,1)")
+        ' Row 9 of the report list is (10) advances paid/adjusted.
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR2_WindowReports(f), Sub(p) p.DataGridView1.Rows.Cast(Of DataGridViewRow)().ToList().ForEach(Sub(r) r.Cells(0).Value = (r.Index = 9)))
+            ' The adjusted part: tax totals under their captions, and V2 (SGST 90 on 1000 from a
+            ' local party) as an intra-state row.
+            Dim rows = GridRows(frm)
+            Assert.Contains("|||1000.00|0.00|0.00|90.00|0.00||", rows)
+            Dim v2 = rows.Single(Function(r) r.StartsWith("27-Maharashtra|")).Split("|"c)
+            Assert.Equal({"Intra State", "1000.00", "90.00", "Intra State"}, {1, 3, 6, 8}.Select(Function(k) v2(k)))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ReverseChargeReport_ListsReverseChargePurchaseLine()
         NewDatabase()
         Query("insert into purchase(sno,invno,invdate,sdate,pcode,gross,total,ReverseChargeBasis,ReverseChargeBasisAmount) values('3','RC-1',#2024/04/08#,#2024/04/08#,3,500,500,1,500)")
