@@ -246,6 +246,36 @@ Public Class Gstr2Tests
     End Sub
 
     <Fact>
+    Public Sub Gstr3BReport_CompositionSupplierNilRatedPurchaseCountsOnceIn5A()
+        NewDatabase()
+        Query("insert into party(pcode,pname,bstno,STATECODE,accounttype,partytype) values(9,'Composition Supplier','27GGGGG6666G1Z5','27',2,1)")
+        Query("insert into product(pno1,pno,pname,prodpack,unit,gstProdCategory,itc,producttype) values(2,'P2','Rice','1006',1,2,1,'G')")
+        Query("insert into purchase(sno,invno,invdate,sdate,pcode,gross,total,ReverseChargeBasis,actualrate,orgmrp,Excise,CstSuffered) values('5','N-1',#2024/04/08#,#2024/04/08#,9,1000,1000,0,0,0,'0','0')")
+        Query("insert into purchasedetail(sno,pno1,batchno,taxper,qtybilled,qtyfree,qtyrepl,purchaserate,mrp,discountper,productpos,netamount) values('5',2,'N1','',10,0,0,100,100,0,1,1000)")
+        ' The old style reads the party's tax nature (1, composition).
+        PopupChoice = 1
+        Try
+            Using frm = RunJob(Sub(f) mdlGSTR.GSTR3_GSTR3BReport(f, "All"))
+                Assert.Equal("0|1000", Previewed.Single(Function(t) t.Columns.Contains("5-A")).Rows(0)("5-A"))
+            End Using
+        Finally
+            PopupChoice = 2
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Gstr3_CreditNoteSchemeWithoutPlusKeepsRate1()
+        NewDatabase()
+        ' A free-goods line whose scheme is a single number is valued at rate1: 1000 at CGST 9%.
+        Query("insert into Credit(creditno,csno,creditdate,pcode,gross,amount) values('C1','1',#2024/04/26#,5,1180,1180)")
+        Query("insert into CreditDETAIL(creditno,pno1,batchno,taxtype,quantity,quantityfree,qtyrepl,rate1,rate2,orgrate,mrp,discountper,discount,amount,taxamount,retinvno,retinvdate,status,scheme) values('C1',1,'B1','GST18%',1,0,0,1000,0,0,1500,0,0,1000,180,'S2',#2024/04/25#,'F','10')")
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR3_GSTR3T(f))
+            Dim c1 = Previewed.Single(Function(t) t.TableName = "GSTR3_SALE").Select("Documenttype='CREDIT'").Single()
+            Assert.Equal(90.0, c1("CentralTaxAmount"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Gstr3AndGstr4_PreviewSalesAndPurchases()
         NewDatabase()
         Using frm = RunJob(Sub(f) mdlGSTR.GSTR3_GSTR3T(f))
