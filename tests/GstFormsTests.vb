@@ -130,6 +130,28 @@ Public Class GstFormsTests
             End Using
             Assert.Equal(5000.0, CDbl(Param2("GSTREVERSEAPPLYGROSSLIMIT")("FieldValue1")))
         End Using
+        ' Opened again, the form shows the saved activation.
+        Using frm As New pmsFrmGSTParameter
+            frm.Show()
+            Application.DoEvents()
+            Assert.True(frm.cbGSTActivate.Checked)
+            Assert.Equal("01/07/2017", frm.txtGSTDate.Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub GstParameters_BillSeriesSave_AddsOnlyTheNewSeries()
+        NewGstDatabase()
+        Sql("insert into BillSeries(SeriesName, PrintRecordNameWin, PrintRecordName, SeriesSize) values('GL', 'SALEGST-LOCAL', 'DF10-LOCAL', '2')")
+        Using frm As New pmsFrmGSTParameter
+            frm.Show()
+            Application.DoEvents()
+            Find(Of TextBox)(frm, "txtBillSeriesI").Text = "GI"
+            Find(Of Button)(frm, "btn6").PerformClick()
+            Find(Of Button)(frm, "btn6").PerformClick()
+        End Using
+        Dim rows = mdlCommon.pmsFillTable("select SeriesName from BillSeries order by SeriesName", mdlCommon.pmsConnectionString)
+        Assert.Equal({"GI", "GL"}, rows.Rows.Cast(Of DataRow)().Select(Function(r) r(0).ToString()))
     End Sub
 
     <Fact>
