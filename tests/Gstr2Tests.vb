@@ -345,6 +345,21 @@ Public Class Gstr2Tests
         Using frm = RunJob(Sub(f) mdlGSTR.GSTR2_WindowReports(f), Sub(p) p.DataGridView1.Rows.Cast(Of DataGridViewRow)().ToList().ForEach(Sub(r) r.Cells(0).Value = (r.Index = 3)))
             Dim rows = GridTable(frm).Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", r.ItemArray)).ToList()
             Assert.Contains(rows, Function(r) r.StartsWith("D2|14-Apr-2024|1|05-Apr-2024|DEBIT NOTE|Intra State|B2BUR|118.00|18.00|100.00||9.00|9.00|"))
+            ' Summary row: one note, against one invoice.
+            Assert.Equal({"1", "1"}, {0, 2}.Select(Function(c) GridTable(frm).Rows(1)(c).ToString))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Gstr2WindowReports_B2bur_ListsPurchaseOfProductWithoutGstCategory()
+        NewDatabase()
+        Query("insert into product(pno1,pno,pname,prodpack,unit,itc,producttype,SaleTax,PURCHASETAX) values(2,'P2','Gadget','8473',1,1,'G',18,18)")
+        Query("insert into purchase(sno,invno,invdate,sdate,pcode,gross,total,ReverseChargeBasis,actualrate,orgmrp,Excise,CstSuffered) values('5','U-5',#2024/04/09#,#2024/04/09#,3,590,590,0,0,0,'0','0')")
+        Query("insert into purchasedetail(sno,pno1,batchno,taxper,qtybilled,qtyfree,qtyrepl,purchaserate,mrp,discountper,productpos) values('5',2,'B5','PGST18%',5,0,0,100,150,0,1)")
+        ' Row 1 of the report list is B2BUR; the source picker keeps its ticks.
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR2_WindowReports(f), Sub(p) If p.DataGridView1.Rows.Count > 2 Then p.DataGridView1.Rows.Cast(Of DataGridViewRow)().ToList().ForEach(Sub(r) r.Cells(0).Value = (r.Index = 1)))
+            Dim rows = GridTable(frm).Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", r.ItemArray)).ToList()
+            Assert.Contains(rows, Function(r) r.StartsWith("Cash Supplier|U-5|09-Apr-2024|590.00|"))
         End Using
     End Sub
 
