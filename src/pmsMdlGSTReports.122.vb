@@ -197,7 +197,7 @@ Partial Module pmsMdlGSTReports
             " left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode)" & _
             " LEFT JOIN temp ON purchasedetail.taxper = temp.dstring" & _
             " where party.bstno <>'' and purchase.sdate between #" & sd & "# and #" & sd2 & "# " & _
-            " and (product.gstProdCategory=1 or product.gstProdCategory=0  or product.gstProdCategory=null ) and temp.dinteger <> 4 "
+            " and (product.gstProdCategory=1 or product.gstProdCategory=0  or product.gstProdCategory is null ) and temp.dinteger <> 4 "
         StrStatement2 = "SELECT  'TIN' as doctype,transferin.sno , transferin.sdate, transferin.pcode as PartyCode, party.pname as PartyName, party.bstno, Party.STATECODE, " & _
             " StateMaster.StateName, transferin.gross, product.pno1 as ProductCode, " & _
              " product.pname as ProductName, product.ProdPack as HSNCode, product.producttype,product.gstProdCategory, transferindetail.batchno, transferindetail.qtybilled, " & _
@@ -210,7 +210,7 @@ Partial Module pmsMdlGSTReports
             " left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode)" & _
             " LEFT JOIN temp ON transferindetail.taxper = temp.dstring" & _
             " where party.bstno <>'' and transferin.sdate between #" & sd & "# and #" & sd2 & "# " & _
-            " and (product.gstProdCategory=1 or product.gstProdCategory=0  or product.gstProdCategory=null ) and temp.dinteger <> 4 "
+            " and (product.gstProdCategory=1 or product.gstProdCategory=0  or product.gstProdCategory is null ) and temp.dinteger <> 4 "
 
         Dim StrSql As String = ""
 

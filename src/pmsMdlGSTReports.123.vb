@@ -89,7 +89,7 @@ Partial Module pmsMdlGSTReports
             " LEFT JOIN party ON purchase.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode)LEFT JOIN temp ON " &
             " purrevchargedetail.taxplan = temp.dstring where " &
             " (party.bstno IS NULL OR  party.bstno = '') and  purchase.ReverseChargeBasis=1 and purchase.sdate between #" & ss & "# and #" & ssrc & "# AND (product.gstProdCategory=1 or product.gstProdCategory=0 " &
-            " or product.gstProdCategory=null )  and  temp.dinteger <> 4  "
+            " or product.gstProdCategory is null )  and  temp.dinteger <> 4  "
         strvoucher = ""
         If asCheckTableExistance("voucherrevchargedetail") = True Then
             strvoucher = " SELECT  'V' as doctype,voucherrevchargedetail.sno ,'' as seriesname,voucher.autoinc as csno , " &

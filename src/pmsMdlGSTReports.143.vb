@@ -260,7 +260,7 @@ Partial Module pmsMdlGSTReports
         ' "Blank".
         str = "SELECT  iif(isnull(product.ProdPack) or product.ProdPack ='','Blank',product.ProdPack ) as ProdPack  FROM product where product.pno1 in (" _
       & strp _
-      & ") and (product.gstProdCategory=1 or product.gstProdCategory=0  or product.gstProdCategory=null ) order by product.ProdPack "
+      & ") and (product.gstProdCategory=1 or product.gstProdCategory=0  or product.gstProdCategory is null ) order by product.ProdPack "
         rs = pmsFillTable(str, asCon)
         str = ""
         ' temp is cleared first so only this run's packs are in it; the DISTINCT below then gives

@@ -366,7 +366,7 @@ Partial Module pmsMdlGSTReports
                    " [unit] on product.unit=[unit].unitno)LEFT JOIN TransportMaster on ltrim(rtrim(sale.Transport))=ltrim(rtrim(TransportMaster.Transportname)))LEFT JOIN statemaster as state1 on" & _
                      " sale.DELIVERYSTATE=state1.statecode)LEFT JOIN statemaster as state2 on sale.STATECODESUPPLY=state2.statecode " & _
                      " where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#" & _
-                     " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & exa & " " & exb & " " & exc & "  or product.gstProdCategory=null )" & _
+                     " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & exa & " " & exb & " " & exc & "  or product.gstProdCategory is null )" & _
                      " AND saledetail.quantity > 0 " & _
                       ") as mrsql3   " & _
                    " left join (select taxname,afterbefore,first(LessPerOnAmt) as lponamt, sum(txpercnt) as taxwprcnt,GSTTYPE,[cessperorqty] from ( " & _
@@ -420,7 +420,7 @@ Partial Module pmsMdlGSTReports
                    " [unit] on product.unit=[unit].unitno)LEFT JOIN TransportMaster on ltrim(rtrim(sale.Transport))=ltrim(rtrim(TransportMaster.Transportname)))LEFT JOIN statemaster as state1 on" & _
                      " sale.DELIVERYSTATE=state1.statecode)LEFT JOIN statemaster as state2 on sale.STATECODESUPPLY=state2.statecode " & _
                      " where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#" & _
-                     " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & exa & " " & exb & " " & exc & "  or product.gstProdCategory=null )" & _
+                     " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & exa & " " & exb & " " & exc & "  or product.gstProdCategory is null )" & _
                      " AND saledetail.quantity > 0 and sale.invno in (" & bill_no & ") ) as mrsql3   " & _
                    " left join (select taxname,afterbefore,first(LessPerOnAmt) as lponamt, sum(txpercnt) as taxwprcnt,GSTTYPE,[cessperorqty] from ( " & _
                    " select distinct  taxplan.taxname,taxplan.LessPerOnAmt,taxplan.orderby,iif((taxplanstructure.GSTTYPE=0 or taxplanstructure.GSTTYPE=1 or taxplanstructure.GSTTYPE=2 or taxplanstructure.GSTTYPE=4),taxplan.percent,iif(taxplanstructure.GSTTYPE=3,taxplan.TAXINQTY,taxplan.percent)) as txpercnt," & _

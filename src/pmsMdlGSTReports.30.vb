@@ -368,7 +368,7 @@ Partial Module pmsMdlGSTReports
               "Select distinct party.pname as [Legal Name], party.bstno as [GSTIN],party.address1 as [Address1],party.address2 as [Address2],party.City as [Place],party.pincode as [PinCode],Party.phone1 as [Mobile No],Party.email as [Email Id],StateMaster.StateName as [State],Party.PartyDistanceInKM as [Approximate Distance] from " & _
               "(((((( purchase left join Pur_TaxAc on purchase.sno=Pur_TaxAc.invno )left join party on purchase.pcode=party.pcode)left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode)  left JOIN purchaseDETAIL ON (Pur_TAXaC.INVNO=purchaseDETAIL.SNO AND Pur_TAXaC.PNO1=purchaseDETAIL.PNO1 AND Pur_TAXaC.BATCHNO=purchaseDETAIL.BATCHNO and iif(Pur_taxac.prodpos is null,0,Pur_taxac.prodpos)=iif(purchasedetail.productpos is null,0,purchasedetail.productpos)))  left join product on purchasedetail.pno1=product.pno1)left join stock on (purchasedetail.pno1=stock.pno1 and purchasedetail.batchno=stock.batchno))left join [unit] on product.unit=[unit].unitno  " & _
               "where Party.Supplier=-1 and purchase.Sdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (product.gstProdCategory=1 or product.gstProdCategory=0 " & gstprecatfilterstr & " " & gstprecatfilterstr2 & _
-              " " & gstprecatfilterstr3 & "  or product.gstProdCategory=null )) order by [Legal Name]"
+              " " & gstprecatfilterstr3 & "  or product.gstProdCategory is null )) order by [Legal Name]"
         End If
 
         dta.Clear()

@@ -356,7 +356,7 @@ Partial Module pmsMdlGSTReports
             "SALEDETAIL.TAXPER ,sale_taxac.prodpos,saledetail.productpos,product.gstProdCategory, saledetail.batchno, " &
             " saledetail.quantity ," &
             "  saledetail.freequantity , saledetail.repqty, saledetail.tax , saledetail.discountrs, saledetail.DisForNet" &
-            ") where  (gstProdCategory=1 or gstProdCategory=0 " & extraCon.Replace("product.", "") & " " & extraConHsn.Replace("product.", "") & " " & extraCon2.Replace("product.", "") & "  or gstProdCategory=null ) AND quantity > 0 ) as mrsql3  left join (select taxname,first(LessPerOnAmt) as lponamt, sum(txpercnt) as taxwprcnt from ( " &
+            ") where  (gstProdCategory=1 or gstProdCategory=0 " & extraCon.Replace("product.", "") & " " & extraConHsn.Replace("product.", "") & " " & extraCon2.Replace("product.", "") & "  or gstProdCategory is null ) AND quantity > 0 ) as mrsql3  left join (select taxname,first(LessPerOnAmt) as lponamt, sum(txpercnt) as taxwprcnt from ( " &
              " select distinct  taxplan.taxname,taxplan.LessPerOnAmt,taxplan.orderby,iif((taxplanstructure.GSTTYPE=0 or taxplanstructure.GSTTYPE=1 or taxplanstructure.GSTTYPE=2),taxplan.percent,0) as txpercnt " &
               " ,party.pname as tx, " &
              " taxplanstructure.GSTTYPE from ( " &

@@ -415,7 +415,7 @@ Partial Module pmsMdlGSTReports
                         " left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode)" + _
                         " LEFT JOIN temp ON saledetail.taxper = temp.dstring" +
                         " where party.bstno <>'' and sale.invdate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "# " +
-                        " and (product.gstProdCategory=1 or product.gstProdCategory=0 " + pstr + " " + pstr1 + " " + pstr2 + "  or product.gstProdCategory=null )" +
+                        " and (product.gstProdCategory=1 or product.gstProdCategory=0 " + pstr + " " + pstr1 + " " + pstr2 + "  or product.gstProdCategory is null )" +
                         " and temp.dinteger <> 4  " +
                         " group by sale.invno,sale.SeriesName,sale.csno , sale.invdate, sale.pcode , party.pname , party.bstno, Party.STATECODE, StateMaster.StateName, sale.gross, product.pno1 , product.pname , product.ProdPack , product.producttype,product.gstProdCategory, saledetail.batchno, saledetail.taxper,  sale.orderno, sale.orderdate, saledetail.discountper, saledetail.rate, saledetail.mrp,sale.invtype, temp.ddouble , temp.dinteger"
 
@@ -463,7 +463,7 @@ Partial Module pmsMdlGSTReports
                         " LEFT JOIN temp ON transferoutdetail.taxper = temp.dstring" +
                         " where party.bstno <>'' and transferout.postinginaccount=-1 AND transferout.invdate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "#" +
                         " and (product.gstProdCategory=1 or product.gstProdCategory=0 " +
-                        pstr + " " + pstr1 + " " + pstr2 + " or product.gstProdCategory=null )" +
+                        pstr + " " + pstr1 + " " + pstr2 + " or product.gstProdCategory is null )" +
                         " and temp.dinteger <> 4 " +
                         " group by transferout.invno,transferout.csno , transferout.invdate, transferout.pcode , party.pname , party.bstno, Party.STATECODE, StateMaster.StateName, transferout.gross, product.pno1 , product.pname , product.ProdPack , product.producttype,product.gstProdCategory, transferoutdetail.batchno, transferoutdetail.taxper,  transferout.orderno, transferout.orderdate, transferoutdetail.discountper, transferoutdetail.rate, transferoutdetail.mrp,transferout.invtype, temp.ddouble , temp.dinteger"
 

@@ -210,7 +210,7 @@ Partial Module pmsMdlGSTReports
                & " LEFT JOIN party ON sale.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON saledetail.taxper = temp.dstring" _
                & " where (party.bstno IS NULL OR " _
                & " party.bstno = '') and Party.STATECODE <> '" & rscompany.Rows(0).Item("STATECODE").ToString.Replace("'", "''") & "' and sale.gross > " & ugross & " and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# " _
-               & " and (product.gstProdCategory=1 or product.gstProdCategory=0 or product.gstProdCategory=null ) and temp.dinteger <> 4 " _
+               & " and (product.gstProdCategory=1 or product.gstProdCategory=0 or product.gstProdCategory is null ) and temp.dinteger <> 4 " _
                & " group by sale.invno,sale.SeriesName,sale.csno , sale.invdate, sale.pcode , party.pname , party.bstno, Party.STATECODE, StateMaster.StateName, sale.gross, product.pno1 , product.pname , product.ProdPack , product.producttype,product.gstProdCategory, saledetail.batchno, saledetail.taxper, " _
                & " sale.orderno, sale.orderdate, saledetail.discountper, saledetail.rate, saledetail.mrp,sale.invtype, temp.ddouble , temp.dinteger"
             ' The column list and order must match salestr exactly for UNION ALL, so SeriesName is
@@ -224,7 +224,7 @@ Partial Module pmsMdlGSTReports
                & " LEFT JOIN party ON transferout.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON transferoutdetail.taxper = temp.dstring" _
                & " where (party.bstno IS NULL OR " _
                & " party.bstno = '') and Party.STATECODE <> '" & rscompany.Rows(0).Item("STATECODE").ToString.Replace("'", "''") & "' and transferout.gross > " & ugross & "  and transferout.postinginaccount=-1 and transferout.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# " _
-               & "  and (product.gstProdCategory=1 or product.gstProdCategory=0 or product.gstProdCategory=null) and temp.dinteger <> 4 " _
+               & "  and (product.gstProdCategory=1 or product.gstProdCategory=0 or product.gstProdCategory is null) and temp.dinteger <> 4 " _
                & " group by transferout.invno,transferout.csno , transferout.invdate, transferout.pcode , party.pname , party.bstno, Party.STATECODE, StateMaster.StateName, transferout.gross, product.pno1 , product.pname , product.ProdPack , product.producttype,product.gstProdCategory, transferoutdetail.batchno, transferoutdetail.taxper, " _
                & " transferout.orderno, transferout.orderdate, transferoutdetail.discountper, transferoutdetail.rate, transferoutdetail.mrp,transferout.invtype, temp.ddouble , temp.dinteger"
             If useparty = 3 Then

@@ -373,7 +373,7 @@ Partial Module pmsMdlGSTReports
                         " where (party.bstno IS NULL OR " &
                         " party.bstno = '') and iif((Party.STATECODE = '" & tblCompany.Rows(0)("STATECODE") & "'),sale.gross > 0,sale.gross <= " & uptoAmount & ") and saledetail.quantity > 0 " &
                         " and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# " &
-                        " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & mainsqlexALL & " " & mainsqlexHSN & " " & mainsqlexALLHSN & " or product.gstProdCategory=null) and temp.dinteger <> 4 " &
+                        " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & mainsqlexALL & " " & mainsqlexHSN & " " & mainsqlexALLHSN & " or product.gstProdCategory is null) and temp.dinteger <> 4 " &
                         " group by sale.invno,sale.SeriesName,sale.csno , sale.invdate, sale.pcode , party.pname , party.bstno, Party.STATECODE, " &
                         "StateMaster.StateName, sale.gross, product.pno1 , product.pname , product.ProdPack , product.producttype,product.gstProdCategory, saledetail.batchno, saledetail.taxper, " &
                         " sale.orderno, sale.orderdate, saledetail.discountper, saledetail.rate, saledetail.mrp,sale.invtype, temp.ddouble , temp.dinteger"
@@ -392,7 +392,7 @@ Partial Module pmsMdlGSTReports
                         " where (party.bstno IS NULL OR " &
                         " party.bstno = '') and iif((Party.STATECODE = '" & tblCompany.Rows(0)("STATECODE") & "'),transferout.gross > 0,transferout.gross <= " & uptoAmount & ") and transferoutdetail.quantity > 0 and transferout.postinginaccount=-1 and transferoutdetail.quantity > 0" &
                         " and transferout.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# " &
-                        "  and (product.gstProdCategory=1 or product.gstProdCategory=0 " & mainsqlexALL & " " & mainsqlexHSN & " " & mainsqlexALLHSN & " or product.gstProdCategory=null) and temp.dinteger <> 4 " &
+                        "  and (product.gstProdCategory=1 or product.gstProdCategory=0 " & mainsqlexALL & " " & mainsqlexHSN & " " & mainsqlexALLHSN & " or product.gstProdCategory is null) and temp.dinteger <> 4 " &
                         " group by transferout.invno,transferout.csno , transferout.invdate, transferout.pcode , party.pname , party.bstno, Party.STATECODE, " &
                         "StateMaster.StateName, transferout.gross, product.pno1 , product.pname , product.ProdPack , product.producttype,product.gstProdCategory, transferoutdetail.batchno, transferoutdetail.taxper, " &
                         " transferout.orderno, transferout.orderdate, transferoutdetail.discountper, transferoutdetail.rate, transferoutdetail.mrp,transferout.invtype, temp.ddouble , temp.dinteger"
@@ -412,7 +412,7 @@ Partial Module pmsMdlGSTReports
                         " where (party.bstno IS NULL OR " &
                         " party.bstno = '') and iif((Party.STATECODE = '" & tblCompany.Rows(0)("STATECODE") & "'),credit.gross > 0,credit.gross <= " & uptoAmount & ") and creditdetail.quantity > 0 " &
                         " and credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#" &
-                        " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & mainsqlexALL & " " & mainsqlexHSN & " " & mainsqlexALLHSN & "   or product.gstProdCategory=null ) " &
+                        " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & mainsqlexALL & " " & mainsqlexHSN & " " & mainsqlexALLHSN & "   or product.gstProdCategory is null ) " &
                         " group by product.ITC, credit.CSNO,credit.INVMODE, credit.creditno , credit.creditdate, credit.pcode , party.pname,  party.bstno, party.STATECODE, " &
                         " StateMaster.StateName, credit.gross, creditdetail.pno1 , product.pname , product.ProdPack , product.producttype,product.gstProdCategory, creditdetail.batchno, " &
                         "  creditdetail.taxtype , creditdetail.discountper, creditdetail.rate1 , creditdetail.orgrate, creditdetail.status, creditdetail.scheme,creditdetail.rate2, creditdetail.mrp,creditdetail.RetInvno, creditdetail.RetInvDate,party.partytype,party.pancardno,party.Aadhaarno,unit.unitname, temp.ddouble, temp.dinteger"

@@ -273,7 +273,7 @@ Partial Module pmsMdlGSTReports
                 " left JOIN CreditDETAIL On (Credit_TAXaC.INVNO=CreditDETAIL.CreditNO And Credit_TAXaC.PNO1=CreditDETAIL.PNO1 And Credit_TAXaC.BATCHNO=CreditDETAIL.BATCHNO And iif(Credit_taxac.prodpos Is null,0,Credit_taxac.prodpos)=iif(Creditdetail.productpos Is null,0,Creditdetail.productpos)))  " &
                 " left join product On Creditdetail.pno1=product.pno1) left join sale" &
                 " on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno))left join [unit] on product.unit=[unit].unitno where (party.bstno IS NULL OR  trim(party.bstno) = '') and Party.STATECODE <> '" & dtCompany.Rows(0)("STATECODE") & "' and sale.gross > " & TotUnregInvVal &
-                 "  and (product.gstProdCategory=1 or product.gstProdCategory=0 or product.gstProdCategory=null ) AND Creditdetail.quantity>0 " &
+                 "  and (product.gstProdCategory=1 or product.gstProdCategory=0 or product.gstProdCategory is null ) AND Creditdetail.quantity>0 " &
                 " group by Credit.creditno,Credit.csno ,Credit.creditdate, Credit.pcode , party.pname , party.bstno, party.STATECODE, " &
                 " StateMaster.StateName, Credit.gross ,credit.PREGST,product.pno1, " &
                 " Product.pname,unit.unitname,product.prodpack ,CreditDETAIL.TAXTYPE ,Credit_taxac.prodpos,Creditdetail.productpos, product.producttype,product.gstProdCategory, Creditdetail.batchno," &

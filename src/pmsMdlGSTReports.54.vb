@@ -231,7 +231,7 @@ Partial Module pmsMdlGSTReports
             ' Null and empty ProdPack both become '', so products without an HSN code stay in the
             ' list. Only categories 0, 1, null and those in tflt2 pass. The next statement closes
             ' the outer select opened by "from (".
-            assqlstrpack = "select distinct prodpack from (SELECT  iif(isnull(product.ProdPack) or product.ProdPack ='','',product.ProdPack ) as ProdPack  FROM product where product.pno1 in (" & assqlstrmainpno1 & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & tflt2 & " " & tflt3 & " " & spnc & "  or product.gstProdCategory=null ) order by ProdPack "
+            assqlstrpack = "select distinct prodpack from (SELECT  iif(isnull(product.ProdPack) or product.ProdPack ='','',product.ProdPack ) as ProdPack  FROM product where product.pno1 in (" & assqlstrmainpno1 & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & tflt2 & " " & tflt3 & " " & spnc & "  or product.gstProdCategory is null ) order by ProdPack "
             assqlstrpack = assqlstrpack & " ) order by prodpack "
             dtToPprodpack1 = New DataTable
             Using da As New OleDbDataAdapter(assqlstrpack, New OleDbConnection(asCon.ConnectionString.ToString()))
@@ -445,7 +445,7 @@ Partial Module pmsMdlGSTReports
                   "left join party On sale.pcode=party.pcode)left JOIN StateMaster On party.STATECODE = StateMaster.StateCode) " & _
                   " left JOIN SALEDETAIL On " & If(Fast, "SALE_TAXaC.RecPos = saledetail.recpos", "(SALE_TAXaC.INVNO=SALEDETAIL.INVNO And SALE_TAXaC.PNO1=SALEDETAIL.PNO1 And SALE_TAXaC.BATCHNO=SALEDETAIL.BATCHNO And iif(sale_taxac.prodpos Is null,0,sale_taxac.prodpos)=iif(saledetail.productpos Is null,0,saledetail.productpos))") & ") " & _
                   "  left join product On Saledetail.pno1=product.pno1)left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)left join [unit] on product.unit=[unit].unitno where " & _
-                  " IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & assqlstrpack & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & tflt2 & " " & tflt3 & " " & spnc & "  or product.gstProdCategory=null ) " & _
+                  " IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & assqlstrpack & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & tflt2 & " " & tflt3 & " " & spnc & "  or product.gstProdCategory is null ) " & _
                   "  AND saledetail.quantity > 0 " & _
                   " group by SALE.invno,sale.seriesname,sale.csno , sale.invdate, sale.pcode , party.pname , party.bstno, party.STATECODE, " & _
                   " StateMaster.StateName, sale.gross,product.pno1, " & _
@@ -477,7 +477,7 @@ Partial Module pmsMdlGSTReports
                   " StateMaster.StateName, sale.gross,product.pno1, " & _
                   " Product.pname,unit.unitname,product.prodpack,HSNMASTER.description ,SALEDETAIL.TAXPER ,sale_taxac.prodpos,saledetail.productpos, product.producttype,product.gstProdCategory, saledetail.batchno, " & _
                   " sale.invtype, saledetail.quantity , " & _
-                  " saledetail.freequantity , saledetail.repqty, saledetail.tax , saledetail.discountrs, saledetail.DisForNet ) where (gstProdCategory=1 or gstProdCategory=0 " & tflt2.Replace("product.", "") & " " & tflt3.Replace("product.", "") & " " & spnc.Replace("product.", "") & "  or gstProdCategory=null ) " & _
+                  " saledetail.freequantity , saledetail.repqty, saledetail.tax , saledetail.discountrs, saledetail.DisForNet ) where (gstProdCategory=1 or gstProdCategory=0 " & tflt2.Replace("product.", "") & " " & tflt3.Replace("product.", "") & " " & spnc.Replace("product.", "") & "  or gstProdCategory is null ) " & _
                   " AND quantity > 0 " & _
                   "   ) As mrsql3 left join " & _
                   "(Select taxname, sum(txpercnt) As taxwprcnt  from (  Select distinct  taxplan.*,iif((taxplanstructure.GSTTYPE=0 Or taxplanstructure.GSTTYPE=1 Or taxplanstructure.GSTTYPE=2),taxplan.percent,0) As txpercnt  " & _
@@ -498,7 +498,7 @@ Partial Module pmsMdlGSTReports
                   "left join party On Credit.pcode=party.pcode)left JOIN StateMaster On party.STATECODE = StateMaster.StateCode) " & _
                   " left JOIN CreditDETAIL On " & If(Fast, "Credit_TaxAc.RecPos= creditdetail.AutoInc", "(Credit_TAXaC.INVNO=CreditDETAIL.CreditNO And Credit_TAXaC.PNO1=CreditDETAIL.PNO1 And Credit_TAXaC.BATCHNO=CreditDETAIL.BATCHNO And iif(Credit_taxac.prodpos Is null,0,Credit_taxac.prodpos)=iif(Creditdetail.productpos Is null,0,Creditdetail.productpos))") & ") " & _
                   "  left join product On Creditdetail.pno1=product.pno1) left join sale on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno))left join [unit] on product.unit=[unit].unitno where party.bstno <> '' AND" & _
-                  " IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & assqlstrpack & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & tflt2 & " " & tflt3 & " " & spnc & "  or product.gstProdCategory=null ) and Creditdetail.quantity>0 " & _
+                  " IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & assqlstrpack & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & tflt2 & " " & tflt3 & " " & spnc & "  or product.gstProdCategory is null ) and Creditdetail.quantity>0 " & _
                   " group by Credit.creditno,Credit.csno ,Credit.creditdate, Credit.pcode , party.pname , party.bstno, party.STATECODE, " & _
                   " StateMaster.StateName, Credit.gross,product.pno1, " & _
                   " Product.pname,unit.unitname,product.prodpack ,CreditDETAIL.TAXTYPE ,Credit_taxac.prodpos,Creditdetail.productpos, product.producttype,product.gstProdCategory, Creditdetail.batchno, Creditdetail.quantity ,  Creditdetail.quantityfree , Creditdetail.qtyrepl, Creditdetail.taxamount , Creditdetail.discount )" & _
@@ -524,7 +524,7 @@ Partial Module pmsMdlGSTReports
                   " left JOIN CreditDETAIL On " & If(Fast, "Credit_TaxAc.RecPos= creditdetail.AutoInc ", "(Credit_TAXaC.INVNO=CreditDETAIL.CreditNO And Credit_TAXaC.PNO1=CreditDETAIL.PNO1 And Credit_TAXaC.BATCHNO=CreditDETAIL.BATCHNO And iif(Credit_taxac.prodpos Is null,0,Credit_taxac.prodpos)=iif(Creditdetail.productpos Is null,0,Creditdetail.productpos))") & ") " & _
                   "  left join product On Creditdetail.pno1=product.pno1) " & _
                   If(Fast, "  left join (select 'SALE-'+sale.invno as invno,gross from  sale) as sale on creditdetail.retinvno=sale.invno)  ", " left join sale on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno))") & " left join [unit] on product.unit=[unit].unitno where iif((party.bstno IS NULL OR  party.bstno = '') and Party.STATECODE <> '" & tblas4.Rows(0)("STATECODE") & "',sale.gross >" & asvldqty & ",(party.bstno IS NULL OR  party.bstno = '')) AND" & _
-                  " IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & assqlstrpack & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & tflt2 & " " & tflt3 & " " & spnc & "  or product.gstProdCategory=null ) AND Creditdetail.quantity>0 " & _
+                  " IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & assqlstrpack & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & tflt2 & " " & tflt3 & " " & spnc & "  or product.gstProdCategory is null ) AND Creditdetail.quantity>0 " & _
                   " group by Credit.creditno,Credit.csno ,Credit.creditdate, Credit.pcode , party.pname , party.bstno, party.STATECODE, " & _
                   " StateMaster.StateName, Credit.gross,product.pno1, " & _
                   " Product.pname,unit.unitname,product.prodpack ,CreditDETAIL.TAXTYPE ,Credit_taxac.prodpos,Creditdetail.productpos, product.producttype,product.gstProdCategory, Creditdetail.batchno, Creditdetail.quantity ,  Creditdetail.quantityfree , Creditdetail.qtyrepl, Creditdetail.taxamount , Creditdetail.discount )" & _
@@ -582,7 +582,7 @@ Partial Module pmsMdlGSTReports
                       " Product.pname,unit.unitname,product.prodpack,HSNMASTER.description ,SALEDETAIL.TAXPER ,sale_taxac.prodpos,saledetail.productpos, product.producttype,product.gstProdCategory, saledetail.batchno, " & _
                       " sale.invtype, saledetail.quantity , " & _
                       " saledetail.freequantity , saledetail.repqty, saledetail.tax , saledetail.discountrs, saledetail.DisForNet) " & _
-                      "  where  (gstProdCategory=1 or gstProdCategory=0 " & tflt2.Replace("product.", "") & " " & tflt3.Replace("product.", "") & " " & spnc.Replace("product.", "") & "  or gstProdCategory=null ) " & _
+                      "  where  (gstProdCategory=1 or gstProdCategory=0 " & tflt2.Replace("product.", "") & " " & tflt3.Replace("product.", "") & " " & spnc.Replace("product.", "") & "  or gstProdCategory is null ) " & _
                       "  AND quantity > 0  " & _
                       " ) As mrsql3 left join " & _
                       "(Select taxname, sum(txpercnt) As taxwprcnt  from (  Select distinct  taxplan.*,iif((taxplanstructure.GSTTYPE=0 Or taxplanstructure.GSTTYPE=1 Or taxplanstructure.GSTTYPE=2),taxplan.percent,0) As txpercnt  " & _
@@ -609,7 +609,7 @@ Partial Module pmsMdlGSTReports
                       " Product.pname,unit.unitname,product.prodpack,HSNMASTER.description ,SALEDETAIL.TAXPER ,sale_taxac.prodpos,saledetail.productpos, product.producttype,product.gstProdCategory, saledetail.batchno, " & _
                       " sale.invtype, saledetail.quantity , " & _
                       " saledetail.freequantity , saledetail.repqty, saledetail.tax , saledetail.discountrs, saledetail.DisForNet)" & _
-                      " where (gstProdCategory=1 or gstProdCategory=0 " & tflt2.Replace("product.", "") & " " & tflt3.Replace("product.", "") & " " & spnc.Replace("product.", "") & "  or gstProdCategory=null ) " & _
+                      " where (gstProdCategory=1 or gstProdCategory=0 " & tflt2.Replace("product.", "") & " " & tflt3.Replace("product.", "") & " " & spnc.Replace("product.", "") & "  or gstProdCategory is null ) " & _
                       "  AND quantity > 0  " & _
                       ") As mrsql3 left join " & _
                       "(Select taxname, sum(txpercnt) As taxwprcnt  from (  Select distinct  taxplan.*,iif((taxplanstructure.GSTTYPE=0 Or taxplanstructure.GSTTYPE=1 Or taxplanstructure.GSTTYPE=2),taxplan.percent,0) As txpercnt  " & _
@@ -630,7 +630,7 @@ Partial Module pmsMdlGSTReports
                       " left JOIN CreditDETAIL On " & If(Fast, "Credit_TaxAc.RecPos= creditdetail.AutoInc ", "(Credit_TAXaC.INVNO=CreditDETAIL.CreditNO And Credit_TAXaC.PNO1=CreditDETAIL.PNO1 And Credit_TAXaC.BATCHNO=CreditDETAIL.BATCHNO And iif(Credit_taxac.prodpos Is null,0,Credit_taxac.prodpos)=iif(Creditdetail.productpos Is null,0,Creditdetail.productpos))") & ") " & _
                       "  left join product On Creditdetail.pno1=product.pno1)" & _
                       If(Fast, "  left join (select 'SALE-'+sale.invno as invno,gross from  sale) as sale on creditdetail.retinvno=sale.invno)  ", " left join sale on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno))") & " left join [unit] on product.unit=[unit].unitno where party.bstno <> '' AND" & _
-                      " IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & assqlstrpack & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & tflt2 & " " & tflt3 & " " & spnc & "  or product.gstProdCategory=null ) " & _
+                      " IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & assqlstrpack & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & tflt2 & " " & tflt3 & " " & spnc & "  or product.gstProdCategory is null ) " & _
                       " and Creditdetail.quantity>0 " & _
                       " group by Credit.creditno,Credit.csno ,Credit.creditdate, Credit.pcode , party.pname , party.bstno, party.STATECODE, " & _
                       " StateMaster.StateName, Credit.gross,product.pno1, " & _
@@ -653,7 +653,7 @@ Partial Module pmsMdlGSTReports
                       " left JOIN CreditDETAIL On " & If(Fast, " Credit_TaxAc.RecPos= creditdetail.AutoInc ", "(Credit_TAXaC.INVNO=CreditDETAIL.CreditNO And Credit_TAXaC.PNO1=CreditDETAIL.PNO1 And Credit_TAXaC.BATCHNO=CreditDETAIL.BATCHNO And iif(Credit_taxac.prodpos Is null,0,Credit_taxac.prodpos)=iif(Creditdetail.productpos Is null,0,Creditdetail.productpos))") & ") " & _
                       "  left join product On Creditdetail.pno1=product.pno1) " & _
                       If(Fast, "  left join (select 'SALE-'+sale.invno as invno,gross from  sale) as sale on creditdetail.retinvno=sale.invno)  ", " left join sale on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno))") & " left join [unit] on product.unit=[unit].unitno where iif((party.bstno IS NULL OR  party.bstno = '') and Party.STATECODE <> '" & tblas4.Rows(0)("STATECODE") & "',sale.gross >" & asvldqty & ",(party.bstno IS NULL OR  party.bstno = '')) AND" & _
-                      " IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & assqlstrpack & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & tflt2 & " " & tflt3 & " " & spnc & "  or product.gstProdCategory=null )" & _
+                      " IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & assqlstrpack & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & tflt2 & " " & tflt3 & " " & spnc & "  or product.gstProdCategory is null )" & _
                       " AND Creditdetail.quantity>0 " & _
                       " group by Credit.creditno,Credit.csno ,Credit.creditdate, Credit.pcode , party.pname , party.bstno, party.STATECODE, " & _
                       " StateMaster.StateName, Credit.gross,product.pno1, " & _
@@ -718,7 +718,7 @@ Partial Module pmsMdlGSTReports
               " Product.pname,unit.unitname,product.prodpack,HSNMASTER.description ,SALEDETAIL.TAXPER ,sale_taxac.prodpos,saledetail.productpos, product.producttype,product.gstProdCategory, saledetail.batchno, " & _
               " sale.invtype, saledetail.quantity , " & _
               " saledetail.freequantity , saledetail.repqty, saledetail.tax , saledetail.discountrs, saledetail.DisForNet )" & _
-              " where  (gstProdCategory=1 or gstProdCategory=0 " & tflt2.Replace("product.", "") & " " & tflt3.Replace("product.", "") & " " & spnc.Replace("product.", "") & "  or gstProdCategory=null )" & _
+              " where  (gstProdCategory=1 or gstProdCategory=0 " & tflt2.Replace("product.", "") & " " & tflt3.Replace("product.", "") & " " & spnc.Replace("product.", "") & "  or gstProdCategory is null )" & _
               " AND quantity > 0 ) As mrsql3 left join " & _
               "(Select taxname, sum(txpercnt) As taxwprcnt  from (  Select distinct  taxplan.*,iif((taxplanstructure.GSTTYPE=0 Or taxplanstructure.GSTTYPE=1 Or taxplanstructure.GSTTYPE=2),taxplan.percent,0) As txpercnt  " & _
               ",party.pname As tx,  taxplanstructure.GSTTYPE from (  taxplan inner join party On taxplan.account=party.pcode) LEFT JOIN taxplanstructure On party.pcode = taxplanstructure.AccountNo where applicablefor=1 order by orderby)  group by taxname) As mrsql4 On mrsql3.taxper=mrsql4.taxname " & tflt4 & "  group by HSNCODE,hsndesc,mrsql4.taxwprcnt,product.producttype  ORDER BY IIF(HSNCODE='','BLANK',HSNCODE)"
@@ -747,7 +747,7 @@ Partial Module pmsMdlGSTReports
               " Product.pname,unit.unitname,product.prodpack,HSNMASTER.description ,SALEDETAIL.TAXPER ,sale_taxac.prodpos,saledetail.productpos, product.producttype,product.gstProdCategory, saledetail.batchno, " & _
               " sale.invtype, saledetail.quantity , " & _
               " saledetail.freequantity , saledetail.repqty, saledetail.tax , saledetail.discountrs, saledetail.DisForNet )" & _
-              " where  (gstProdCategory=1 or gstProdCategory=0 " & tflt2.Replace("product.", "") & " " & tflt3.Replace("product.", "") & " " & spnc.Replace("product.", "") & "  or gstProdCategory=null )" & _
+              " where  (gstProdCategory=1 or gstProdCategory=0 " & tflt2.Replace("product.", "") & " " & tflt3.Replace("product.", "") & " " & spnc.Replace("product.", "") & "  or gstProdCategory is null )" & _
               " AND quantity > 0  " & _
               " ) As mrsql3 left join " & _
               "(Select taxname, sum(txpercnt) As taxwprcnt  from (  Select distinct  taxplan.*,iif((taxplanstructure.GSTTYPE=0 Or taxplanstructure.GSTTYPE=1 Or taxplanstructure.GSTTYPE=2),taxplan.percent,0) As txpercnt  " & _
@@ -773,7 +773,7 @@ Partial Module pmsMdlGSTReports
               "left join party On Credit.pcode=party.pcode)left JOIN StateMaster On party.STATECODE = StateMaster.StateCode) " & _
               " left JOIN CreditDETAIL On " & If(Fast, " Credit_TaxAc.RecPos= creditdetail.AutoInc ", "(Credit_TAXaC.INVNO=CreditDETAIL.CreditNO And Credit_TAXaC.PNO1=CreditDETAIL.PNO1 And Credit_TAXaC.BATCHNO=CreditDETAIL.BATCHNO And iif(Credit_taxac.prodpos Is null,0,Credit_taxac.prodpos)=iif(Creditdetail.productpos Is null,0,Creditdetail.productpos))") & " )" & _
               "   left join product On Creditdetail.pno1=product.pno1)left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)" & If(Fast, "  left join (select 'SALE-'+sale.invno as invno,gross from  sale) as sale on creditdetail.retinvno=sale.invno)  ", " left join sale on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno))") & " left join [unit] on product.unit=[unit].unitno where party.bstno <> '' AND" & _
-              " IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & assqlstrpack & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & tflt2 & " " & tflt3 & " " & spnc & "  or product.gstProdCategory=null )" & _
+              " IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & assqlstrpack & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & tflt2 & " " & tflt3 & " " & spnc & "  or product.gstProdCategory is null )" & _
               " and Creditdetail.quantity>0 " & _
               " group by Credit.creditno,Credit.csno ,Credit.creditdate, Credit.pcode , party.pname , party.bstno, party.STATECODE, " & _
               " StateMaster.StateName, Credit.gross,product.pno1, " & _
@@ -802,7 +802,7 @@ Partial Module pmsMdlGSTReports
               "left join party On Credit.pcode=party.pcode)left JOIN StateMaster On party.STATECODE = StateMaster.StateCode) " & _
               " left JOIN CreditDETAIL On " & If(Fast, " Credit_TaxAc.RecPos= creditdetail.AutoInc ", "(Credit_TAXaC.INVNO=CreditDETAIL.CreditNO And Credit_TAXaC.PNO1=CreditDETAIL.PNO1 And Credit_TAXaC.BATCHNO=CreditDETAIL.BATCHNO And iif(Credit_taxac.prodpos Is null,0,Credit_taxac.prodpos)=iif(Creditdetail.productpos Is null,0,Creditdetail.productpos))") & " )" & _
               "   left join product On Creditdetail.pno1=product.pno1)left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)" & If(Fast, "  left join (select 'SALE-'+sale.invno as invno,gross from  sale) as sale on creditdetail.retinvno=sale.invno)  ", " left join sale On (mid(creditdetail.retinvno, 6,len(creditdetail.retinvno)) = sale.invno Or creditdetail.retinvno = sale.invno))") & " left join [unit] On product.unit=[unit].unitno where iif((party.bstno Is NULL Or  party.bstno = '') and Party.STATECODE <> '" & tblas4.Rows(0)("STATECODE") & "',sale.gross >" & asvldqty & ",(party.bstno IS NULL OR  party.bstno = '')) AND" & _
-              " IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & assqlstrpack & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & tflt2 & " " & tflt3 & " " & spnc & "  or product.gstProdCategory=null )" & _
+              " IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & assqlstrpack & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & tflt2 & " " & tflt3 & " " & spnc & "  or product.gstProdCategory is null )" & _
               " AND  Creditdetail.quantity>0 " & _
               " group by Credit.creditno,Credit.csno ,Credit.creditdate, Credit.pcode , party.pname , party.bstno, party.STATECODE, " & _
               " StateMaster.StateName, Credit.gross,product.pno1, " & _

@@ -288,7 +288,7 @@ Partial Module pmsMdlGSTReports
                         "SELECT  iif(isnull(product.ProdPack) or product.ProdPack =''," &
                         "'',product.ProdPack ) as ProdPack " &
                         " FROM product where product.pno1 in (" & lstaccd & ")" &
-                        " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & sqlExcludeAll & " " & sqlExcludeHsn & " " & sqlNonGstAll & "  or product.gstProdCategory=null )" &
+                        " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & sqlExcludeAll & " " & sqlExcludeHsn & " " & sqlNonGstAll & "  or product.gstProdCategory is null )" &
                         " order by ProdPack " &
                         " ) order by prodpack "
 
@@ -552,7 +552,7 @@ Partial Module pmsMdlGSTReports
                             " sale.invtype, saledetail.quantity , " &
                             " saledetail.freequantity , saledetail.repqty, saledetail.tax ," &
                             " saledetail.discountrs, saledetail.DisForNet)  " &
-                            " where  (gstProdCategory=1 or gstProdCategory=0 " & sqlExcludeAll.Replace("product.", "") & " " & sqlExcludeHsn.Replace("product.", "") & " " & sqlNonGstAll.Replace("product.", "") & "  or gstProdCategory=null ) " &
+                            " where  (gstProdCategory=1 or gstProdCategory=0 " & sqlExcludeAll.Replace("product.", "") & " " & sqlExcludeHsn.Replace("product.", "") & " " & sqlNonGstAll.Replace("product.", "") & "  or gstProdCategory is null ) " &
                             "  AND quantity > 0   " &
                             ") As mrsql3 " &
                             "left join (Select taxname, sum(txpercnt) As taxwprcnt " &
@@ -589,7 +589,7 @@ Partial Module pmsMdlGSTReports
                             "product.gstProdCategory, saledetail.batchno, " &
                             " sale.invtype, saledetail.quantity , " &
                             " saledetail.freequantity , saledetail.repqty, saledetail.tax ," &
-                            " saledetail.discountrs, saledetail.DisForNet) where (gstProdCategory=1 or gstProdCategory=0 " & sqlExcludeAll.Replace("product.", "") & " " & sqlExcludeHsn.Replace("product.", "") & " " & sqlNonGstAll.Replace("product.", "") & "  or gstProdCategory=null ) " &
+                            " saledetail.discountrs, saledetail.DisForNet) where (gstProdCategory=1 or gstProdCategory=0 " & sqlExcludeAll.Replace("product.", "") & " " & sqlExcludeHsn.Replace("product.", "") & " " & sqlNonGstAll.Replace("product.", "") & "  or gstProdCategory is null ) " &
                             "  AND quantity > 0  " &
                             ") As mrsql3 " &
                             "left join (Select taxname, sum(txpercnt) As taxwprcnt " &
@@ -620,7 +620,7 @@ Partial Module pmsMdlGSTReports
                             " left join product On Creditdetail.pno1=product.pno1)" & If(Fast, "  left join (select 'SALE-'+sale.invno as invno,gross from  sale) as sale on creditdetail.retinvno=sale.invno)  ", " left join sale on (IIF(Left(creditdetail.retinvno, 5) = 'SALE-', Mid(creditdetail.retinvno, 6), creditdetail.retinvno)=sale.invno or creditdetail.retinvno=sale.invno))") & " left join [unit] on product.unit=[unit].unitno" &
                             " where trim(party.bstno) <> '' " &
                             "AND IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & lstaccd & ")" &
-                            " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & sqlExcludeAll & " " & sqlExcludeHsn & " " & sqlNonGstAll & "  or product.gstProdCategory=null ) " &
+                            " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & sqlExcludeAll & " " & sqlExcludeHsn & " " & sqlNonGstAll & "  or product.gstProdCategory is null ) " &
                             " and Creditdetail.quantity>0 " &
                             " group by Credit.creditno,Credit.csno ,Credit.creditdate, Credit.pcode , party.pname , party.bstno, " &
                             "party.STATECODE,  StateMaster.StateName, Credit.gross,product.pno1,  " &
@@ -656,7 +656,7 @@ Partial Module pmsMdlGSTReports
                             " left join product On Creditdetail.pno1=product.pno1) " & If(Fast, "  left join (select 'SALE-'+sale.invno as invno,gross from  sale) as sale on creditdetail.retinvno=sale.invno)  ", " left join sale on (IIF(Left(creditdetail.retinvno, 5) = 'SALE-', Mid(creditdetail.retinvno, 6), creditdetail.retinvno)=sale.invno or creditdetail.retinvno=sale.invno))") & " left join [unit] on product.unit=[unit].unitno" &
                             " where iif((party.bstno IS NULL OR  trim(party.bstno) = '') and Party.STATECODE <> '" & dt_com.Rows(0)("STATECODE") & "',sale.gross >" & acccd & ",(party.bstno IS NULL OR  trim(party.bstno) = '')) " &
                             "AND IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & lstaccd & ")" &
-                            " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & sqlExcludeAll & " " & sqlExcludeHsn & " " & sqlNonGstAll & "  or product.gstProdCategory=null ) AND Creditdetail.quantity>0 " &
+                            " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & sqlExcludeAll & " " & sqlExcludeHsn & " " & sqlNonGstAll & "  or product.gstProdCategory is null ) AND Creditdetail.quantity>0 " &
                             " group by Credit.creditno,Credit.csno ,Credit.creditdate, Credit.pcode , party.pname , party.bstno, " &
                             "party.STATECODE,  StateMaster.StateName, Credit.gross,product.pno1,  " &
                             "Product.pname,unit.unitname,product.prodpack ,CreditDETAIL.TAXTYPE ,Credit_taxac.prodpos,Creditdetail.productpos, product.producttype," &
@@ -740,7 +740,7 @@ Partial Module pmsMdlGSTReports
                     " left JOIN SALEDETAIL On " & If(Fast, "SALE_TAXaC.RecPos = saledetail.recpos", "(SALE_TAXaC.INVNO=SALEDETAIL.INVNO And SALE_TAXaC.PNO1=SALEDETAIL.PNO1 And SALE_TAXaC.BATCHNO=SALEDETAIL.BATCHNO And iif(sale_taxac.prodpos Is null,0,sale_taxac.prodpos)=iif(saledetail.productpos Is null,0,saledetail.productpos))") & ")  " &
                     " left join product On Saledetail.pno1=product.pno1)left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)left join [unit] on product.unit=[unit].unitno" &
                     " where  IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & lstaccd & ")" &
-                    " AND (gstProdCategory=1 or gstProdCategory=0 " & sqlExcludeAll.Replace("product.", "") & " " & sqlExcludeHsn.Replace("product.", "") & " " & sqlNonGstAll.Replace("product.", "") & "  or gstProdCategory=null )" &
+                    " AND (gstProdCategory=1 or gstProdCategory=0 " & sqlExcludeAll.Replace("product.", "") & " " & sqlExcludeHsn.Replace("product.", "") & " " & sqlNonGstAll.Replace("product.", "") & "  or gstProdCategory is null )" &
                     " AND quantity > 0 " &
                     " group by SALE.invno,sale.seriesname,sale.csno , sale.invdate, sale.pcode , party.pname , " &
                     "party.bstno, " &
@@ -785,7 +785,7 @@ Partial Module pmsMdlGSTReports
                     " left JOIN SALEDETAIL On " & If(Fast, "SALE_TAXaC.RecPos = saledetail.recpos", "(SALE_TAXaC.INVNO=SALEDETAIL.INVNO And SALE_TAXaC.PNO1=SALEDETAIL.PNO1 And SALE_TAXaC.BATCHNO=SALEDETAIL.BATCHNO And iif(sale_taxac.prodpos Is null,0,sale_taxac.prodpos)=iif(saledetail.productpos Is null,0,saledetail.productpos))") & ")  " &
                     " left join product On Saledetail.pno1=product.pno1)left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)left join [unit] on product.unit=[unit].unitno" &
                     " where IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & lstaccd & ") " &
-                    " And (gstProdCategory=1 or gstProdCategory=0 " & sqlExcludeAll.Replace("product.", "") & " " & sqlExcludeHsn.Replace("product.", "") & " " & sqlNonGstAll.Replace("product.", "") & "  or gstProdCategory=null ) " &
+                    " And (gstProdCategory=1 or gstProdCategory=0 " & sqlExcludeAll.Replace("product.", "") & " " & sqlExcludeHsn.Replace("product.", "") & " " & sqlNonGstAll.Replace("product.", "") & "  or gstProdCategory is null ) " &
                     "AND quantity > 0 " &
                     " group by SALE.invno,sale.seriesname,sale.csno , sale.invdate, sale.pcode , party.pname , " &
                     "party.bstno, " &
@@ -828,7 +828,7 @@ Partial Module pmsMdlGSTReports
                     " left join product On Creditdetail.pno1=product.pno1)left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)" & If(Fast, "  left join (select 'SALE-'+sale.invno as invno,gross from  sale) as sale on creditdetail.retinvno=sale.invno)  ", " left join sale on (IIF(Left(creditdetail.retinvno, 5) = 'SALE-', Mid(creditdetail.retinvno, 6), creditdetail.retinvno)=sale.invno or creditdetail.retinvno=sale.invno))") & " left join [unit] on product.unit=[unit].unitno" &
                     " where trim(party.bstno) <> '' and " &
                     " IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & lstaccd & ")" &
-                    " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & sqlExcludeAll & " " & sqlExcludeHsn & " " & sqlNonGstAll & "  or product.gstProdCategory=null ) " &
+                    " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & sqlExcludeAll & " " & sqlExcludeHsn & " " & sqlNonGstAll & "  or product.gstProdCategory is null ) " &
                     "and Creditdetail.quantity>0 " &
                     " group by Credit.creditno,Credit.csno ,Credit.creditdate, Credit.pcode , party.pname , party.bstno, " &
                     "party.STATECODE,  StateMaster.StateName, Credit.gross,product.pno1,  " &
@@ -869,7 +869,7 @@ Partial Module pmsMdlGSTReports
                     " left join product On Creditdetail.pno1=product.pno1)left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)" & If(Fast, "  left join (select 'SALE-'+sale.invno as invno,gross from  sale) as sale on creditdetail.retinvno=sale.invno)  ", " left join sale On (IIF(Left(creditdetail.retinvno, 5) = 'SALE-', Mid(creditdetail.retinvno, 6), creditdetail.retinvno) = sale.invno Or creditdetail.retinvno = sale.invno))") & " left join [unit] On product.unit=[unit].unitno" &
                     " where iif((party.bstno Is NULL Or  trim(party.bstno) = '') and Party.STATECODE <> '" & dt_com.Rows(0)("STATECODE") & "',Credit.gross >0,(party.bstno IS NULL OR  trim(party.bstno) = '')) " &
                     "AND IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & lstaccd & ")" &
-                    " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & sqlExcludeAll & " " & sqlExcludeHsn & " " & sqlNonGstAll & "  or product.gstProdCategory=null ) AND  Creditdetail.quantity>0 " &
+                    " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & sqlExcludeAll & " " & sqlExcludeHsn & " " & sqlNonGstAll & "  or product.gstProdCategory is null ) AND  Creditdetail.quantity>0 " &
                     " group by Credit.creditno,Credit.csno ,Credit.creditdate, Credit.pcode , party.pname , party.bstno, " &
                     "party.STATECODE,  StateMaster.StateName, Credit.gross,product.pno1,  " &
                     "Product.pname,unit.unitname,product.prodpack ,CreditDETAIL.TAXTYPE ,Credit_taxac.prodpos,Creditdetail.productpos, product.producttype," &

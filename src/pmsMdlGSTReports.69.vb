@@ -296,7 +296,7 @@ Partial Module pmsMdlGSTReports
         "LEFT JOIN product ON saledetail.pno1 = product.pno1)  LEFT JOIN party ON sale.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN temp " &
                     "ON saledetail.taxper = temp.dstring where (party.bstno IS NULL OR  party.bstno = '') and Party.STATECODE <> '" & dtcompany.Rows(0)("STATECODE").ToString.Replace("'", "''") & "' and sale.gross > " & unreggrosstotal &
                     " and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# " &
-        " and (product.gstProdCategory=1 or product.gstProdCategory=0 or product.gstProdCategory=null ) and temp.dinteger <> 4 " &
+        " and (product.gstProdCategory=1 or product.gstProdCategory=0 or product.gstProdCategory is null ) and temp.dinteger <> 4 " &
         " group by sale.invno,sale.SeriesName,sale.csno , sale.invdate, sale.pcode , party.pname , party.bstno, Party.STATECODE, StateMaster.StateName, sale.gross, product.pno1 , product.pname , product.ProdPack , " &
         "product.producttype,product.gstProdCategory, saledetail.batchno, saledetail.taxper, " &
         " sale.orderno, sale.orderdate, saledetail.discountper, saledetail.rate, saledetail.mrp,sale.invtype, temp.ddouble , temp.dinteger"
@@ -314,7 +314,7 @@ Partial Module pmsMdlGSTReports
     "LEFT JOIN product ON transferoutdetail.pno1 = product.pno1)  LEFT JOIN party ON transferout.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN temp " &
                     "ON transferoutdetail.taxper = temp.dstring where (party.bstno IS NULL OR  party.bstno = '') and Party.STATECODE <> '" & dtcompany.Rows(0)("STATECODE").ToString.Replace("'", "''") & "' and transferout.gross > " & unreggrosstotal &
             "  and transferout.postinginaccount=-1 and transferout.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# " &
-    "  and (product.gstProdCategory=1 or product.gstProdCategory=0 or product.gstProdCategory=null) and temp.dinteger <> 4 " &
+    "  and (product.gstProdCategory=1 or product.gstProdCategory=0 or product.gstProdCategory is null) and temp.dinteger <> 4 " &
     " group by transferout.invno,transferout.csno , transferout.invdate, transferout.pcode , party.pname , party.bstno, Party.STATECODE, StateMaster.StateName, transferout.gross, product.pno1 , product.pname , product.ProdPack , " &
     "product.producttype,product.gstProdCategory, transferoutdetail.batchno, transferoutdetail.taxper, " &
     " transferout.orderno, transferout.orderdate, transferoutdetail.discountper, transferoutdetail.rate, transferoutdetail.mrp,transferout.invtype, temp.ddouble , temp.dinteger"

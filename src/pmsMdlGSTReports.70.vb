@@ -443,7 +443,7 @@ Partial Module pmsMdlGSTReports
             & " left join product on Saledetail.pno1=product.pno1" _
             & " where (party.bstno IS NULL OR  party.bstno = '') and iif((Party.STATECODE = '" & Unit.Rows(0)("STATECODE") & "'),sale.gross > 0,sale.gross <= " & uamt _
             & ") and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") _
-            & "# and (product.gstProdCategory=1 or product.gstProdCategory=0 " & condop & " " & condopn & " " & condopi & "  or product.gstProdCategory=null ) AND saledetail.quantity > 0 " _
+            & "# and (product.gstProdCategory=1 or product.gstProdCategory=0 " & condop & " " & condopn & " " & condopi & "  or product.gstProdCategory is null ) AND saledetail.quantity > 0 " _
             & " group by SALE.invno,sale.seriesname,sale.csno , sale.invdate, sale.pcode , party.pname , party.bstno, party.STATECODE,  StateMaster.StateName, sale.gross,product.pno1, " _
             & " Product.pname ,SALEDETAIL.TAXPER ,sale_taxac.prodpos,saledetail.productpos,product.gstProdCategory, saledetail.batchno, " _
             & " saledetail.quantity ,  saledetail.freequantity , saledetail.repqty, saledetail.tax , saledetail.discountrs, saledetail.DisForNet ) as mrsql3 " _
@@ -466,7 +466,7 @@ Partial Module pmsMdlGSTReports
             & " left join product on Saledetail.pno1=product.pno1" _
             & " where (party.bstno IS NULL OR  party.bstno = '') and iif((Party.STATECODE = '" & Unit.Rows(0)("STATECODE") & "'),sale.gross > 0,sale.gross <= " & uamt _
             & ") and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") _
-            & "# and (product.gstProdCategory=1 or product.gstProdCategory=0 " & condop & " " & condopn & " " & condopi & "  or product.gstProdCategory=null ) AND saledetail.quantity > 0 " _
+            & "# and (product.gstProdCategory=1 or product.gstProdCategory=0 " & condop & " " & condopn & " " & condopi & "  or product.gstProdCategory is null ) AND saledetail.quantity > 0 " _
             & " group by SALE.invno,sale.seriesname,sale.csno , sale.invdate, sale.pcode , party.pname , party.bstno, party.STATECODE,  StateMaster.StateName, sale.gross,product.pno1, " _
             & " Product.pname ,SALEDETAIL.TAXPER ,sale_taxac.prodpos,saledetail.productpos,product.gstProdCategory, saledetail.batchno, " _
             & " saledetail.quantity ,  saledetail.freequantity , saledetail.repqty, saledetail.tax , saledetail.discountrs, saledetail.DisForNet ) as mrsql3 " _
@@ -493,7 +493,7 @@ Partial Module pmsMdlGSTReports
             & " left JOIN CreditDETAIL On (Credit_TAXaC.INVNO=CreditDETAIL.CreditNO And Credit_TAXaC.PNO1=CreditDETAIL.PNO1 And Credit_TAXaC.BATCHNO=CreditDETAIL.BATCHNO And iif(Credit_taxac.prodpos Is null,0,Credit_taxac.prodpos)=iif(Creditdetail.productpos Is null,0,Creditdetail.productpos))) " _
             & "  left join product On Creditdetail.pno1=product.pno1) left join sale on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno))left join [unit] on product.unit=[unit].unitno" _
             & " where (party.bstno IS NULL OR  party.bstno = '') and iif((Party.STATECODE = '" & Unit.Rows(0)("STATECODE") & "'),credit.gross > 0,credit.gross <= " & uamt _
-            & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & condop & " " & condopn & " " & condopi & "  or product.gstProdCategory=null ) and Credit.Creditdate between #" _
+            & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & condop & " " & condopn & " " & condopi & "  or product.gstProdCategory is null ) and Credit.Creditdate between #" _
             & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# AND Creditdetail.quantity>0 " _
             & " group by Credit.creditno,Credit.csno ,Credit.creditdate, Credit.pcode , party.pname , party.bstno, party.STATECODE,  StateMaster.StateName, Credit.gross,product.pno1, " _
             & " Product.pname,unit.unitname,product.prodpack ,CreditDETAIL.TAXTYPE ,Credit_taxac.prodpos,Creditdetail.productpos, product.producttype,product.gstProdCategory, Creditdetail.batchno, Creditdetail.quantity ,  Creditdetail.quantityfree , Creditdetail.qtyrepl, Creditdetail.taxamount , Creditdetail.discount ) As mrsql3 " _

@@ -250,7 +250,7 @@ Partial Module pmsMdlGSTReports
           & " LEFT JOIN party ON sale.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON saledetail.taxper = temp.dstring where (party.bstno IS NULL OR " _
           & " party.bstno = '') and iif((Party.STATECODE = '" & dtPjcompany.Rows(0)!STATECODE & "'),sale.gross > 0,sale.gross <= " & UnBlkLMT & ") and saledetail.quantity > 0 " _
           & " and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# " _
-          & " and (product.gstProdCategory=1 or product.gstProdCategory=0 or product.gstProdCategory=null) and temp.dinteger <> 4 " _
+          & " and (product.gstProdCategory=1 or product.gstProdCategory=0 or product.gstProdCategory is null) and temp.dinteger <> 4 " _
           & " group by sale.invno,sale.SeriesName,sale.csno , sale.invdate, sale.pcode , party.pname , party.bstno, Party.STATECODE, StateMaster.StateName, sale.gross, product.pno1 , product.pname , product.ProdPack , product.producttype,product.gstProdCategory, saledetail.batchno, saledetail.taxper, " _
          & " sale.orderno, sale.orderdate, saledetail.discountper, saledetail.rate, saledetail.mrp,sale.invtype, temp.ddouble , temp.dinteger"
 
@@ -265,7 +265,7 @@ Partial Module pmsMdlGSTReports
                & " LEFT JOIN product ON transferoutdetail.pno1 = product.pno1) " _
           & " LEFT JOIN party ON transferout.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON transferoutdetail.taxper = temp.dstring where (party.bstno IS NULL OR " _
           & " party.bstno = '') and iif((Party.STATECODE = '" & dtPjcompany.Rows(0)!STATECODE & "'),transferout.gross > 0,transferout.gross <= " & UnBlkLMT & ") and transferoutdetail.quantity > 0 and transferout.postinginaccount=-1 and transferoutdetail.quantity > 0 and transferout.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# " _
-          & "  and (product.gstProdCategory=1 or product.gstProdCategory=0 or product.gstProdCategory=null) and temp.dinteger <> 4 " _
+          & "  and (product.gstProdCategory=1 or product.gstProdCategory=0 or product.gstProdCategory is null) and temp.dinteger <> 4 " _
           & " group by transferout.invno,transferout.csno , transferout.invdate, transferout.pcode , party.pname , party.bstno, Party.STATECODE, StateMaster.StateName, transferout.gross, product.pno1 , product.pname , product.ProdPack , product.producttype,product.gstProdCategory, transferoutdetail.batchno, transferoutdetail.taxper, " _
          & " transferout.orderno, transferout.orderdate, transferoutdetail.discountper, transferoutdetail.rate, transferoutdetail.mrp,transferout.invtype, temp.ddouble , temp.dinteger"
 
@@ -283,7 +283,7 @@ Partial Module pmsMdlGSTReports
           & " LEFT JOIN party ON credit.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN UNIT ON product.unit=unit.unitno) " _
           & " left join sale on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno)) LEFT JOIN temp ON creditdetail.taxtype = temp.dstring where (party.bstno IS NULL OR " _
           & " party.bstno = '') and iif((Party.STATECODE = '" & dtPjcompany.Rows(0)!STATECODE & "'),sale.gross > 0,sale.gross <= " & UnBlkLMT & ") and creditdetail.quantity > 0 " _
-          & " and credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (product.gstProdCategory=1 or product.gstProdCategory=0 " & ajs15 & " " & ajs18 & " " & ajs17 & "   or product.gstProdCategory=null ) " _
+          & " and credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (product.gstProdCategory=1 or product.gstProdCategory=0 " & ajs15 & " " & ajs18 & " " & ajs17 & "   or product.gstProdCategory is null ) " _
           & " group by product.ITC, credit.CSNO,credit.INVMODE, credit.creditno , credit.creditdate, credit.pcode , party.pname, " _
           & " party.bstno, party.STATECODE, " _
           & " StateMaster.StateName, credit.gross, creditdetail.pno1 , product.pname , product.ProdPack , product.producttype,product.gstProdCategory, creditdetail.batchno, " _

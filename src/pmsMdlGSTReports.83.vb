@@ -343,7 +343,7 @@ Partial Module pmsMdlGSTReports
 
         ' A null or empty ProdPack is mapped to '' so those products group together and are later
         ' shown as BLANK.
-        strunreg1 = "select distinct prodpack from (SELECT  iif(isnull(product.ProdPack) or product.ProdPack ='','',product.ProdPack ) as ProdPack  FROM product where product.pno1 in (" & unregl & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & var_f & " " & var_s & " " & var_t & "  or product.gstProdCategory=null ) order by ProdPack  ) order by prodpack "
+        strunreg1 = "select distinct prodpack from (SELECT  iif(isnull(product.ProdPack) or product.ProdPack ='','',product.ProdPack ) as ProdPack  FROM product where product.pno1 in (" & unregl & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & var_f & " " & var_s & " " & var_t & "  or product.gstProdCategory is null ) order by ProdPack  ) order by prodpack "
 
         dtunreg = New DataTable
         Using adpt As New OleDbDataAdapter(strunreg1, New OleDbConnection(asCon.ConnectionString.ToString))
@@ -570,7 +570,7 @@ Partial Module pmsMdlGSTReports
              "  left join product On Saledetail.pno1=product.pno1)left join [unit] on product.unit=[unit].unitno" & _
              " where  IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & unregl & ")" & _
              " and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#" & _
-             " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & var_f & " " & var_s & " " & var_t & "  or product.gstProdCategory=null )" & _
+             " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & var_f & " " & var_s & " " & var_t & "  or product.gstProdCategory is null )" & _
              " AND saledetail.quantity > 0 " & _
              " group by SALE.invno,sale.seriesname,sale.csno , sale.invdate, sale.pcode , party.pname , party.bstno, party.STATECODE, " & _
              " StateMaster.StateName, sale.gross,product.pno1, " & _
@@ -605,7 +605,7 @@ Partial Module pmsMdlGSTReports
         "  left join product On Saledetail.pno1=product.pno1)left join [unit] on product.unit=[unit].unitno" & _
         " where IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & unregl & ")" & _
         " and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#" & _
-        " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & var_f & " " & var_s & " " & var_t & "  or product.gstProdCategory=null )" & _
+        " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & var_f & " " & var_s & " " & var_t & "  or product.gstProdCategory is null )" & _
         " AND saledetail.quantity > 0 " & _
         " group by SALE.invno,sale.seriesname,sale.csno , sale.invdate, sale.pcode , party.pname , party.bstno, party.STATECODE, " & _
         " StateMaster.StateName, sale.gross,product.pno1, " & _
@@ -640,7 +640,7 @@ Partial Module pmsMdlGSTReports
         " left JOIN CreditDETAIL On (Credit_TAXaC.INVNO=CreditDETAIL.CreditNO And Credit_TAXaC.PNO1=CreditDETAIL.PNO1 And Credit_TAXaC.BATCHNO=CreditDETAIL.BATCHNO And iif(Credit_taxac.prodpos Is null,0,Credit_taxac.prodpos)=iif(Creditdetail.productpos Is null,0,Creditdetail.productpos))) " & _
         "  left join product On Creditdetail.pno1=product.pno1) left join sale on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno))left join [unit] on product.unit=[unit].unitno" & _
         " where party.bstno <> '' AND IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & unregl & ")" & _
-         " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & var_f & " " & var_s & " " & var_t & "  or product.gstProdCategory=null )" & _
+         " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & var_f & " " & var_s & " " & var_t & "  or product.gstProdCategory is null )" & _
         " AND Credit.Creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and Creditdetail.quantity>0 " & _
         " group by Credit.creditno,Credit.csno ,Credit.creditdate, Credit.pcode , party.pname , party.bstno, party.STATECODE, " & _
         " StateMaster.StateName, Credit.gross,product.pno1, " & _
@@ -678,7 +678,7 @@ Partial Module pmsMdlGSTReports
         " left JOIN CreditDETAIL On (Credit_TAXaC.INVNO=CreditDETAIL.CreditNO And Credit_TAXaC.PNO1=CreditDETAIL.PNO1 And Credit_TAXaC.BATCHNO=CreditDETAIL.BATCHNO And iif(Credit_taxac.prodpos Is null,0,Credit_taxac.prodpos)=iif(Creditdetail.productpos Is null,0,Creditdetail.productpos))) " & _
         "  left join product On Creditdetail.pno1=product.pno1) left join sale on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno))left join [unit] on product.unit=[unit].unitno" & _
         " where iif((party.bstno IS NULL OR  party.bstno = '') and Party.STATECODE <> '" & dt_comp.Rows(0).Item("STATECODE").ToString.Replace("'", "''") & "',sale.gross >" & limval & ",(party.bstno IS NULL OR  party.bstno = '')) AND IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & unregl & ")" & _
-        " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & var_f & " " & var_s & " " & var_t & "  or product.gstProdCategory=null )" & _
+        " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & var_f & " " & var_s & " " & var_t & "  or product.gstProdCategory is null )" & _
         " AND Credit.Creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# AND Creditdetail.quantity>0 " & _
         " group by Credit.creditno,Credit.csno ,Credit.creditdate, Credit.pcode , party.pname , party.bstno, party.STATECODE, " & _
         " StateMaster.StateName, Credit.gross,product.pno1, " & _

@@ -268,7 +268,7 @@ Partial Module pmsMdlGSTReports
         End If
 
         ' Products with no pack are grouped under "Blank". Only gstProdCategory 0 or 1 is kept.
-        qq1 = "SELECT  iif(isnull(product.ProdPack) or product.ProdPack ='','Blank',product.ProdPack ) as ProdPack  FROM product where product.pno1 in (" & qq & ") and (product.gstProdCategory=1 or product.gstProdCategory=0  or product.gstProdCategory=null ) order by ProdPack "
+        qq1 = "SELECT  iif(isnull(product.ProdPack) or product.ProdPack ='','Blank',product.ProdPack ) as ProdPack  FROM product where product.pno1 in (" & qq & ") and (product.gstProdCategory=1 or product.gstProdCategory=0  or product.gstProdCategory is null ) order by ProdPack "
         dt = pmsFillTable(qq1, asCon)
         qq1 = ""
         ' temp is emptied and refilled with one row per product, so the distinct query below lists

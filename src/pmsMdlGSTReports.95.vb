@@ -375,7 +375,7 @@ Partial Module pmsMdlGSTReports
         ' HSN codes of those products that pass the category filter, with null and empty codes
         ' read as ''. They are quoted, with single quotes doubled, for the IN lists below.
         ' Example: a blank code and 3004 give '','3004'.
-        sql = "select distinct prodpack from (SELECT  iif(isnull(product.ProdPack) or product.ProdPack ='','',product.ProdPack ) as ProdPack  FROM product where product.pno1 in (" & FinalSaleSql & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & ss11 & " " & ss12 & " " & ss13 & "  or product.gstProdCategory=null ) order by ProdPack  ) order by prodpack "
+        sql = "select distinct prodpack from (SELECT  iif(isnull(product.ProdPack) or product.ProdPack ='','',product.ProdPack ) as ProdPack  FROM product where product.pno1 in (" & FinalSaleSql & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & ss11 & " " & ss12 & " " & ss13 & "  or product.gstProdCategory is null ) order by ProdPack  ) order by prodpack "
 
         Dim dhsn As New DataTable
         Using sDa As New OleDbDataAdapter(sql, New OleDbConnection(asCon.ConnectionString.ToString))
@@ -593,7 +593,7 @@ Partial Module pmsMdlGSTReports
                             & " And iif(sale_taxac.prodpos Is null,0,sale_taxac.prodpos)=iif(saledetail.productpos Is null,0,saledetail.productpos)))  " _
                             & " left join product On Saledetail.pno1=product.pno1)left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)left join [unit] on product.unit=[unit].unitno where " _
                             & " IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" + FinalSaleSql + ")" _
-                            & " and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (product.gstProdCategory=1 or product.gstProdCategory=0 " & ss11 & " " & ss12 & " " & ss13 & "  or product.gstProdCategory=null ) AND saledetail.quantity > 0 " _
+                            & " and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (product.gstProdCategory=1 or product.gstProdCategory=0 " & ss11 & " " & ss12 & " " & ss13 & "  or product.gstProdCategory is null ) AND saledetail.quantity > 0 " _
                             & " group by SALE.invno,sale.seriesname,sale.csno , sale.invdate, sale.pcode , party.pname , party.bstno, party.STATECODE, " _
                             & " StateMaster.StateName, sale.gross,product.pno1, " _
                             & " Product.pname,unit.unitname,product.prodpack,HSNMASTER.description ,SALEDETAIL.TAXPER ,sale_taxac.prodpos,saledetail.productpos, product.producttype,product.gstProdCategory, saledetail.batchno, " _
@@ -644,7 +644,7 @@ Partial Module pmsMdlGSTReports
                             & " And iif(sale_taxac.prodpos Is null,0,sale_taxac.prodpos)=iif(saledetail.productpos Is null,0,saledetail.productpos)))  " _
                             & " left join product On Saledetail.pno1=product.pno1)left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)left join [unit] on product.unit=[unit].unitno where " _
                             & "IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" + FinalSaleSql + ")" _
-                            & " and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (product.gstProdCategory=1 or product.gstProdCategory=0 " & ss11 & " " & ss12 & " " & ss13 & "  or product.gstProdCategory=null ) AND saledetail.quantity > 0 " _
+                            & " and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (product.gstProdCategory=1 or product.gstProdCategory=0 " & ss11 & " " & ss12 & " " & ss13 & "  or product.gstProdCategory is null ) AND saledetail.quantity > 0 " _
                             & " group by SALE.invno,sale.seriesname,sale.csno , sale.invdate, sale.pcode , party.pname , party.bstno, party.STATECODE, " _
                             & " StateMaster.StateName, sale.gross,product.pno1, " _
                             & " Product.pname,unit.unitname,product.prodpack,HSNMASTER.description ,SALEDETAIL.TAXPER ,sale_taxac.prodpos,saledetail.productpos, product.producttype,product.gstProdCategory, saledetail.batchno, " _
@@ -691,7 +691,7 @@ Partial Module pmsMdlGSTReports
                             & " And iif(Credit_taxac.prodpos Is null,0,Credit_taxac.prodpos)=iif(Creditdetail.productpos Is null,0,Creditdetail.productpos)))  " _
                             & " left join product On Creditdetail.pno1=product.pno1) left join sale on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno))left join [unit] on product.unit=[unit].unitno where party.bstno <> '' AND " _
                             & "IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" + FinalSaleSql + ")" _
-                            & " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & ss11 & " " & ss12 & " " & ss13 & "  or product.gstProdCategory=null )" _
+                            & " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & ss11 & " " & ss12 & " " & ss13 & "  or product.gstProdCategory is null )" _
                             & " AND Credit.Creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and Creditdetail.quantity>0 " _
                             & " group by Credit.creditno,Credit.csno ,Credit.creditdate, Credit.pcode , party.pname , party.bstno, party.STATECODE, " _
                             & " StateMaster.StateName, Credit.gross,product.pno1, " _
@@ -743,7 +743,7 @@ Partial Module pmsMdlGSTReports
                             & " left join product On Creditdetail.pno1=product.pno1) left join sale on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno))left join [unit] on product.unit=[unit].unitno where " _
                             & "iif((party.bstno IS NULL OR  party.bstno = '') and Party.STATECODE <> '" & dtcomp.Rows(0)("STATECODE").ToString.Replace("'", "''") & "',sale.gross >" & usg & ",(party.bstno IS NULL OR  party.bstno = ''))" _
                             & " AND IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" + FinalSaleSql + ")" _
-                            & " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & ss11 & " " & ss12 & " " & ss13 & "  or product.gstProdCategory=null )" _
+                            & " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & ss11 & " " & ss12 & " " & ss13 & "  or product.gstProdCategory is null )" _
                             & " AND Credit.Creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# AND Creditdetail.quantity>0 " _
                             & " group by Credit.creditno,Credit.csno ,Credit.creditdate, Credit.pcode , party.pname , party.bstno, party.STATECODE, " _
                             & " StateMaster.StateName, Credit.gross,product.pno1, " _

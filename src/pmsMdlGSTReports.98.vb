@@ -327,7 +327,7 @@ Partial Module pmsMdlGSTReports
             ' Lists the distinct HSN codes of the products found, filtered by the category clause.
             ' A null HSN is turned into an empty string, so products without an HSN form one
             ' group.
-            sSql = "select distinct prodpack from (SELECT  iif(isnull(product.ProdPack) or product.ProdPack ='','',product.ProdPack ) as ProdPack  FROM product where product.pno1 in (" & sPnoList & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & nilallstr & " " & nilonly & " " & exmptall & "  or product.gstProdCategory=null ) order by ProdPack  ) order by prodpack "
+            sSql = "select distinct prodpack from (SELECT  iif(isnull(product.ProdPack) or product.ProdPack ='','',product.ProdPack ) as ProdPack  FROM product where product.pno1 in (" & sPnoList & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & nilallstr & " " & nilonly & " " & exmptall & "  or product.gstProdCategory is null ) order by ProdPack  ) order by prodpack "
 
             Dim rsPnoSet22 As DataTable = New DataTable
             Using da As New OleDbDataAdapter(sSql, (New OleDbConnection(asCon.ConnectionString.ToString())))
@@ -558,7 +558,7 @@ Partial Module pmsMdlGSTReports
                 "(Pur_TAXaC.INVNO=purchaseDETAIL.sNO And Pur_TAXaC.PNO1=purchaseDETAIL.PNO1 And Pur_TAXaC.BATCHNO=purchaseDETAIL.BATCHNO And iif(Pur_taxac.prodpos Is null,0,Pur_taxac.prodpos)=iif(purchasedetail.productpos Is null,0,purchasedetail.productpos)))   " &
                 "left join product On purchasedetail.pno1=product.pno1)left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)left join [unit] on product.unit=[unit].unitno " &
                 "where  IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & sPnoList & ") " &
-                "and " & sAsReportname & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (product.gstProdCategory=1 or product.gstProdCategory=0 " & nilallstr & " " & nilonly & " " & exmptall & "  or product.gstProdCategory=null ) " &
+                "and " & sAsReportname & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (product.gstProdCategory=1 or product.gstProdCategory=0 " & nilallstr & " " & nilonly & " " & exmptall & "  or product.gstProdCategory is null ) " &
                 "AND purchasedetail.qtybilled > 0  " &
                 "group by purchase.sno,purchase.sdate,purchase.invno,purchase.AutoInc , " &
                 "purchase.invdate, purchase.pcode , party.pname , party.bstno, party.STATECODE,  " &
@@ -596,7 +596,7 @@ Partial Module pmsMdlGSTReports
                 "(Pur_TAXaC.INVNO=purchaseDETAIL.sNO And Pur_TAXaC.PNO1=purchaseDETAIL.PNO1 And Pur_TAXaC.BATCHNO=purchaseDETAIL.BATCHNO And iif(Pur_taxac.prodpos Is null,0,Pur_taxac.prodpos)=iif(purchasedetail.productpos Is null,0,purchasedetail.productpos)))   " &
                 "left join product On purchasedetail.pno1=product.pno1)left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)left join [unit] on product.unit=[unit].unitno " &
                 "where IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & sPnoList & ") " &
-                "and " & sAsReportname & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (product.gstProdCategory=1 or product.gstProdCategory=0 " & nilallstr & " " & nilonly & " " & exmptall & "  or product.gstProdCategory=null ) " &
+                "and " & sAsReportname & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (product.gstProdCategory=1 or product.gstProdCategory=0 " & nilallstr & " " & nilonly & " " & exmptall & "  or product.gstProdCategory is null ) " &
                 "AND purchasedetail.qtybilled > 0  " &
                 "group by purchase.sno,purchase.sdate,purchase.invno,purchase.AutoInc , " &
                 "purchase.invdate, purchase.pcode , party.pname , party.bstno, party.STATECODE,  " &
@@ -630,7 +630,7 @@ Partial Module pmsMdlGSTReports
                 "left JOIN DebitDETAIL On " &
                 "(Debit_TAXaC.INVNO=DebitDETAIL.CreditNO And Debit_TAXaC.PNO1=DebitDETAIL.PNO1 And Debit_TAXaC.BATCHNO=DebitDETAIL.BATCHNO And iif(Debit_taxac.prodpos Is null,0,Debit_taxac.prodpos)=iif(Debitdetail.productpos Is null,0,Debitdetail.productpos)))   " &
                 "left join product On Debitdetail.pno1=product.pno1) left join purchase on (Debitdetail.retinvno & Debitdetail.retinvdate=purchase.invno & purchase.invdate))left join [unit] on product.unit=[unit].unitno " &
-                "where party.bstno<>'' AND IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & sPnoList & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & nilallstr & " " & nilonly & " " & exmptall & "  or product.gstProdCategory=null ) AND Debit.Creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and Debitdetail.quantity>0  " &
+                "where party.bstno<>'' AND IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & sPnoList & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & nilallstr & " " & nilonly & " " & exmptall & "  or product.gstProdCategory is null ) AND Debit.Creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and Debitdetail.quantity>0  " &
                 "group by Debit.creditno,Debit.csno ,Debit.creditdate, Debit.pcode , party.pname , party.bstno, party.STATECODE,  " &
                 "StateMaster.StateName, Debit.gross,product.pno1,  " &
                 "Product.pname,unit.unitname,product.prodpack ,DebitDETAIL.TAXTYPE ,Debit_taxac.prodpos,Debitdetail.productpos, product.producttype,product.gstProdCategory, " &
@@ -663,7 +663,7 @@ Partial Module pmsMdlGSTReports
                 "left JOIN DebitDETAIL On " &
                 "(Debit_TAXaC.INVNO=DebitDETAIL.CreditNO And Debit_TAXaC.PNO1=DebitDETAIL.PNO1 And Debit_TAXaC.BATCHNO=DebitDETAIL.BATCHNO And iif(Debit_taxac.prodpos Is null,0,Debit_taxac.prodpos)=iif(Debitdetail.productpos Is null,0,Debitdetail.productpos)))   " &
                 "left join product On Debitdetail.pno1=product.pno1) left join purchase on (Debitdetail.retinvno & Debitdetail.retinvdate=purchase.invno & purchase.invdate))left join [unit] on product.unit=[unit].unitno " &
-                "where (party.bstno IS NULL OR  party.bstno = '') AND IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & sPnoList & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & nilallstr & " " & nilonly & " " & exmptall & "  or product.gstProdCategory=null ) AND Debit.Creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# AND Debitdetail.quantity>0  " &
+                "where (party.bstno IS NULL OR  party.bstno = '') AND IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & sPnoList & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & nilallstr & " " & nilonly & " " & exmptall & "  or product.gstProdCategory is null ) AND Debit.Creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# AND Debitdetail.quantity>0  " &
                 "group by Debit.creditno,Debit.csno ,Debit.creditdate, Debit.pcode , party.pname , party.bstno, party.STATECODE,  " &
                 "StateMaster.StateName, Debit.gross,product.pno1,  " &
                 "Product.pname,unit.unitname,product.prodpack ,DebitDETAIL.TAXTYPE ,Debit_taxac.prodpos,Debitdetail.productpos, product.producttype,product.gstProdCategory, " &

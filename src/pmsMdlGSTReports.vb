@@ -53,7 +53,7 @@ Partial Module pmsMdlGSTReports
     ''' empty or begin with "or".
     ''' </summary>
     Private Function MR_GSTR1HsnCategoryFilter(gststr1 As String, gststr2 As String, gststr3 As String) As String
-        Return "(product.gstProdCategory=1 or product.gstProdCategory=0 " & gststr1 & " " & gststr2 & " " & gststr3 & " or product.gstProdCategory=null)"
+        Return "(product.gstProdCategory=1 or product.gstProdCategory=0 " & gststr1 & " " & gststr2 & " " & gststr3 & " or product.gstProdCategory is null)"
     End Function
 #Region "MR GSTR-1 9.Hsn Summary"
 
