@@ -124,6 +124,22 @@ Public Class ExcelTests
         Assert.Equal({"1000", "2000"}, rows.Skip(3).Select(Function(r) r.Split("|"c)(8)))
     End Sub
 
+    ''' <summary>A first run: the template is in the program folder and there is no OPERATION folder yet.</summary>
+    <Fact>
+    Public Sub FirstRun_MovesTheTemplateIntoANewOperationFolder_AndWritesTheWorkbook()
+        NewDatabase()
+        Dim firstRun = Function(template As String, job As Action(Of frmGSTNew)) RunJob(
+            Sub(f)
+                Directory.Delete(Path.Combine(Application.StartupPath, "OPERATION"), True)
+                File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "OPERATION", template), Path.Combine(Application.StartupPath, template), True)
+                job(f)
+            End Sub)
+        Dim files = firstRun("GSTR1_Excel_Workbook_Template_V1.5.xlsx", Sub(f) mdlGSTR.GSTR1_GenerateExcelForOfflineUtility_Vr1_5(f))
+        Assert.Contains(Sheet(files.Single(Function(f) Path.GetFileName(f).StartsWith("Multi_Section_Sheet31Jul17")), "b2b"), Function(r) r.StartsWith("24CCCCC2222C1Z5|"))
+        files = firstRun("GSTR2_Excel_Workbook_TemplateNew_V1.1.xlsx", Sub(f) mdlGSTR.GSTR2_GenerateGSTR2OfflineUtility(f))
+        Assert.Equal({"27EEEEE4444E1Z5", "24FFFFF5555F1Z5"}, Sheet(files.Single(Function(f) Path.GetFileName(f).StartsWith("Multi_Section_SheetGstr2")), "b2b").Skip(3).Select(Function(r) r.Split("|"c)(0)))
+    End Sub
+
     <Fact>
     Public Sub Gstr4OfflineUtility_FillsTheXlsUtilityWithThePurchases()
         NewDatabase()

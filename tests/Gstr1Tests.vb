@@ -326,4 +326,26 @@ Public Class Gstr1Tests
         Assert.Equal("C2", pmsMdlGSTReports.ZenRunValidation(15, d).Single()(0))
         Assert.Equal("C2", pmsMdlGSTReports.ZenRunValidation(4, d).Single()(0))
     End Sub
+
+    <Fact>
+    Public Sub Gstr1ExcelVr15_PickedHsnAndNilRated_WritesTheHsnSheet()
+        NewDatabase("insert into parameter2(fieldname1,FieldValue1) values('GSTVALFORREPORT',1)")
+        Dim outDir As String = Path.Combine(Application.StartupPath, "OPERATION", "GSTUPDATE")
+        Dim since As Date = Now.AddSeconds(-1)
+        ' gbool (the validation's Continue Anyway) skips the "No Error Found" prompt. The section
+        ' picker gets HSN SUMMARY and NIL RATED ticked; the options picker none.
+        pmsMdlGSTReports.gbool = True
+        Try
+            RunJob(Sub(f) mdlGSTR.GSTR1_GenerateExcelForOfflineUtility_Vr1_5(f),
+                   Sub(p)
+                       For Each r As DataGridViewRow In p.DataGridView1.Rows
+                           r.Cells(0).Value = {"HSN", "NIL"}.Any(Function(x) Convert.ToString(r.Cells(1).Value).StartsWith(x))
+                       Next
+                   End Sub).Dispose()
+        Finally
+            pmsMdlGSTReports.gbool = False
+        End Try
+        Dim file = Directory.GetFiles(outDir, "Multi_Section_Sheet30Apr24*.xlsx").Single(Function(p) IO.File.GetLastWriteTime(p) >= since)
+        Assert.Contains(Sheet(file, "hsn"), Function(r) r.StartsWith("8471|"))
+    End Sub
 End Class
