@@ -654,7 +654,7 @@ Public Class asFrmGST
         Dim asF As String = ""
         ' The name comes from the clock down to the second, so two calls within the same second
         ' write to the same files.
-        asF = Format(Now, "ddmmyyyyhhmmss")
+        asF = Format(Now, "ddmmyyyyHHmmss")
         asWriteXMLFile = asS & "\" & asF
 
         ' WriteXml and WriteXmlSchema need a table name. This renames the caller's table to gstr.

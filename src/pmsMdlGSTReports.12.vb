@@ -50,8 +50,8 @@ Partial Module pmsMdlGSTReports
         End If
 
         ' The name is built from cdt2 as ddMMMyy plus the time of day with its colons removed.
-        ' "hh" is the 12-hour clock, so 14:05:09 adds "020509".
-        filename = Application.StartupPath + "\" + "OPERATION" + "\" + "GSTUPDATE" + "\" + LTrim(RTrim("GSTR3B_EXCEL_SHEET_" + Format(cdt2, "ddMMMyy") + TimeOfDay.ToString("hh:mm:ss").Replace(":", ""))) + ".xlsm"
+        ' "HH" is the 24-hour clock, so 14:05:09 adds "140509".
+        filename = Application.StartupPath + "\" + "OPERATION" + "\" + "GSTUPDATE" + "\" + LTrim(RTrim("GSTR3B_EXCEL_SHEET_" + Format(cdt2, "ddMMMyy") + TimeOfDay.ToString("HH:mm:ss").Replace(":", ""))) + ".xlsm"
         ExcelApp = CreateObject("Excel.Application")
         If File.Exists(filename) = True Then
             Dim dr As DialogResult
@@ -121,7 +121,7 @@ Partial Module pmsMdlGSTReports
             Directory.CreateDirectory(Application.StartupPath + "\" + "OPERATION" + "\" + "GSTUPDATE")
         End If
 
-        FILENAME = Application.StartupPath + "\" + "OPERATION" + "\" + "GSTUPDATE" + "\" + LTrim(RTrim("GSTR_4_Excel_Utility" + Format(cdt2, "ddMMMyy") + TimeOfDay.ToString("hh:mm:ss").Replace(":", ""))) + ".xls"
+        FILENAME = Application.StartupPath + "\" + "OPERATION" + "\" + "GSTUPDATE" + "\" + LTrim(RTrim("GSTR_4_Excel_Utility" + Format(cdt2, "ddMMMyy") + TimeOfDay.ToString("HH:mm:ss").Replace(":", ""))) + ".xls"
         ExcelApp = CreateObject("Excel.Application")
         If File.Exists(FILENAME) = True Then
             Dim dr As DialogResult

@@ -63,9 +63,9 @@ Partial Module pmsMdlGSTReports
             Directory.CreateDirectory(Application.StartupPath & "\OPERATION\GSTUPDATE")
         End If
 
-        ' The name joins the date as ddMMMyy with the time as hhmmss. hh is the 12-hour clock, so
-        ' a name can repeat, which the prompt below handles.
-        Dim fpath As String = Application.StartupPath & "\OPERATION\GSTUPDATE\" & LTrim(RTrim("GSTR_4_Excel_Utility" & Format(cdt2, "ddMMMyy") & TimeOfDay.ToString("hh:mm:ss").Replace(":", ""))) & ".xls"
+        ' The name joins the date as ddMMMyy with the time as HHmmss (24-hour clock). A name that
+        ' repeats reaches the prompt below.
+        Dim fpath As String = Application.StartupPath & "\OPERATION\GSTUPDATE\" & LTrim(RTrim("GSTR_4_Excel_Utility" & Format(cdt2, "ddMMMyy") & TimeOfDay.ToString("HH:mm:ss").Replace(":", ""))) & ".xls"
 
         Dim excel As Object = CreateObject("Excel.Application")
         If (File.Exists(fpath) = True) Then

@@ -84,7 +84,7 @@ Partial Module pmsMdlGSTReports
         End If
         ' Colons are stripped from the time because Windows file names cannot contain them. For
         ' example, 03:45:10 becomes 034510.
-        fname = Application.StartupPath & "\OPERATION\GSTUPDATE\" & LTrim(RTrim("PMSGstr9(v1.2)_SHEET_" & Format(cdt2, "ddMMMyy") & TimeOfDay.ToString("hh:mm:ss").Replace(":", ""))) & ".xlsm"
+        fname = Application.StartupPath & "\OPERATION\GSTUPDATE\" & LTrim(RTrim("PMSGstr9(v1.2)_SHEET_" & Format(cdt2, "ddMMMyy") & TimeOfDay.ToString("HH:mm:ss").Replace(":", ""))) & ".xlsm"
         xlapp = CreateObject("Excel.Application")
         If File.Exists(fname) = True Then
             Dim vfile As DialogResult = MessageBox.Show("GST Returns:- PMSGstr9(v1.2)_SHEET Already Exist." & vbNewLine & "Do you want to replace?", "PMS", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation)

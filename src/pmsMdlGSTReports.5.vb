@@ -63,10 +63,10 @@ Partial Module pmsMdlGSTReports
         End If
 
 
-        ' The name uses cdt2, not FromDate or ToDate, plus the time in 12-hour form. For example,
-        ' 02:07:09 becomes "020709", and a run at 2:07:09 PM gives the same name. That clash is
-        ' caught by the replace prompt below.
-        s1 = Application.StartupPath & "\OPERATION\GSTUPDATE\" & LTrim(RTrim("Multi_Section_Sheet" & Format(cdt2, "ddMMMyy") & TimeOfDay.ToString("hh:mm:ss").Replace(":", ""))) & ".xlsx"
+        ' The name uses cdt2, not FromDate or ToDate, plus the time in 24-hour form. For example,
+        ' 02:07:09 becomes "020709" and 2:07:09 PM "140709". A name that repeats is caught by the
+        ' replace prompt below.
+        s1 = Application.StartupPath & "\OPERATION\GSTUPDATE\" & LTrim(RTrim("Multi_Section_Sheet" & Format(cdt2, "ddMMMyy") & TimeOfDay.ToString("HH:mm:ss").Replace(":", ""))) & ".xlsx"
 
         ' The section builders below take no date arguments, so the period must be stored in these
         ' fields before any of them runs.

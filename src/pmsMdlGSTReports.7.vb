@@ -63,10 +63,9 @@ Partial Module pmsMdlGSTReports
             Directory.CreateDirectory(OperationDir)
 
         End If
-        ' The time stamp uses "hh", a 12-hour clock. Two runs for the same ToDate exactly twelve
-        ' hours apart therefore produce the same name, and the existence check below asks before
-        ' replacing it.
-        Dim DestFileGst As String = System.IO.Path.Combine(OperationDir, "Multi_Section_Sheet" & Format(ToDate, "ddMMMyy") & Microsoft.VisualBasic.DateAndTime.TimeOfDay.ToString("hhmmss") & ".xlsx")
+        ' The time stamp uses "HH", a 24-hour clock. A name that repeats reaches the existence
+        ' check below, which asks before replacing it.
+        Dim DestFileGst As String = System.IO.Path.Combine(OperationDir, "Multi_Section_Sheet" & Format(ToDate, "ddMMMyy") & Microsoft.VisualBasic.DateAndTime.TimeOfDay.ToString("HHmmss") & ".xlsx")
         Dim JqSqlString As String = ""
         Dim JqMyrs As DataTable = Nothing
         ' These are the module-level period bounds in yyyy/MM/dd form. They are set before any

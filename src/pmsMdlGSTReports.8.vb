@@ -38,9 +38,9 @@ Partial Module pmsMdlGSTReports
         If Not System.IO.Directory.Exists(Application.StartupPath & "\OPERATION\GSTUPDATE") Then
             System.IO.Directory.CreateDirectory(Application.StartupPath & "\OPERATION\GSTUPDATE")
         End If
-        ' Colons are removed because Windows file names cannot contain them. "hh" is the 12-hour
-        ' clock, so 09:41:07 and 21:41:07 both give the suffix "094107".
-        Dim newfilenameMulitSheet As String = Application.StartupPath & "\OPERATION\GSTUPDATE\" & LTrim(RTrim("Multi_Section_Sheet" & Format(cdt2, "ddMMMyy") & TimeOfDay.ToString("hh:mm:ss").Replace(":", "")))
+        ' Colons are removed because Windows file names cannot contain them. "HH" is the 24-hour
+        ' clock, so 21:41:07 gives the suffix "214107".
+        Dim newfilenameMulitSheet As String = Application.StartupPath & "\OPERATION\GSTUPDATE\" & LTrim(RTrim("Multi_Section_Sheet" & Format(cdt2, "ddMMMyy") & TimeOfDay.ToString("HH:mm:ss").Replace(":", "")))
         newfilenameMulitSheet = newfilenameMulitSheet & ".xlsx"
         ' The period bounds are stored as yyyy/MM/dd text before any section builder is called.
         P_Dt1 = Format(FromDate, "yyyy/MM/dd")

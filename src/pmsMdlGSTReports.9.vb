@@ -43,10 +43,9 @@ Partial Module pmsMdlGSTReports
         If Not System.IO.Directory.Exists((Application.StartupPath & "\OPERATION\" & "GSTUPDATE")) Then
             System.IO.Directory.CreateDirectory(Application.StartupPath & "\OPERATION\" & "GSTUPDATE")
         End If
-        ' The name ends in the cdt2 date and a 12-hour clock time with colons removed, so 03:25:09
-        ' becomes "032509". A run at the same clock time twelve hours apart gives the same name,
-        ' and the replace prompt below then appears.
-        mFOLDER = Application.StartupPath & "\OPERATION\" & "GSTUPDATE\" & LTrim(RTrim("Multi_Section_Sheet" & Format(cdt2, "ddMMMyy") & TimeOfDay.ToString("hh:mm:ss").Replace(":", ""))) & ".xlsx"
+        ' The name ends in the cdt2 date and a 24-hour clock time with colons removed, so 15:25:09
+        ' becomes "152509". A name that repeats reaches the replace prompt below.
+        mFOLDER = Application.StartupPath & "\OPERATION\" & "GSTUPDATE\" & LTrim(RTrim("Multi_Section_Sheet" & Format(cdt2, "ddMMMyy") & TimeOfDay.ToString("HH:mm:ss").Replace(":", ""))) & ".xlsx"
 
         P_Dt1 = Format(FromDate, "yyyy/MM/dd")
         P_Dt2 = Format(ToDate, "yyyy/MM/dd")
