@@ -59,6 +59,7 @@ Partial Module dorlelioMdlGSTReports
                 MessageBox.Show("FILE: " & template & " Not Exist in PMS." & vbNewLine & "Please copy this file under folder:-" & Application.StartupPath)
                 Return ""
             End If
+            Directory.CreateDirectory(Application.StartupPath & "\OPERATION")
             File.Move(Application.StartupPath & "\" & template, Application.StartupPath & "\OPERATION\" & template)
         End If
         If Not Directory.Exists(Application.StartupPath & "\OPERATION\GSTUPDATE") Then

@@ -41,6 +41,7 @@ Partial Module pmsMdlGSTReports
                 MessageBox.Show("FILE: GSTR3B_Excel_Utility_V4.0.xlsm Not Exist in PMS." & vbCrLf & "Please copy this file under folder:-" & Application.StartupPath)
                 Exit Function
             Else
+                Directory.CreateDirectory(Application.StartupPath + "\" + "OPERATION")
                 File.Move(Application.StartupPath + "\" + "GSTR3B_Excel_Utility_V4.0.xlsm", Application.StartupPath + "\" + "OPERATION" + "\" + "GSTR3B_Excel_Utility_V4.0.xlsm")
 
             End If
@@ -114,6 +115,7 @@ Partial Module pmsMdlGSTReports
                     MessageBox.Show(" You have older Version of Excel " & vbCrLf & "FILE: GSTR_4_Offline_Utility_v3.3.xls Not Exist in PMS." & vbCrLf & "Please copy this file under folder:-" & Application.StartupPath)
                     Exit Function
                 End If
+                Directory.CreateDirectory(Application.StartupPath + "\" + "OPERATION")
                 File.Move(Application.StartupPath + "\" + "GSTR_4_Offline_Utility_v3.3.xls", Application.StartupPath + "\" + "OPERATION" + "\" + "GSTR_4_Offline_Utility_v3.3.xls")
             End If
         End If

@@ -55,6 +55,7 @@ Partial Module pmsMdlGSTReports
                 Exit Function
             End If
             ' This is a move, not a copy, so later runs find the template only under OPERATION.
+            Directory.CreateDirectory(Application.StartupPath & "\OPERATION")
             File.Move(Application.StartupPath & "\GSTR_4_Offline_Utility_v3.2.xls", Application.StartupPath & "\OPERATION\GSTR_4_Offline_Utility_v3.2.xls")
         End If
 

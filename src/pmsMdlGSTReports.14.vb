@@ -46,6 +46,7 @@ Partial Module pmsMdlGSTReports
                 MessageBox.Show("FILE: " & "CEWB_Preparation_Tool.xlsm" & " Not Exist in PMS." & vbNewLine & "Please copy this file under folder:-" & Application.StartupPath)
                 Exit Function
             End If
+            Directory.CreateDirectory(Application.StartupPath & "\OPERATION")
             File.Move(Application.StartupPath & "\CEWB_Preparation_Tool.xlsm", Application.StartupPath & "\OPERATION\CEWB_Preparation_Tool.xlsm")
         End If
 
@@ -197,6 +198,7 @@ Partial Module pmsMdlGSTReports
                     MessageBox.Show("FILE: " & "Masters_Preparation_Tool.xlsm" & " Not Exist in PMS." & vbNewLine & "Please copy this file under folder:-" & Application.StartupPath)
                     Exit Function
                 End If
+                Directory.CreateDirectory(Application.StartupPath & "\OPERATION")
                 File.Move(Application.StartupPath & "\Masters_Preparation_Tool.xlsm", Application.StartupPath & "\OPERATION\Masters_Preparation_Tool.xlsm")
             End If
 
@@ -249,6 +251,7 @@ Partial Module pmsMdlGSTReports
                     Exit Function
                 End If
 
+                Directory.CreateDirectory(Application.StartupPath & "\OPERATION")
                 File.Move(Application.StartupPath & "\EWB_Preparation_Tool.xlsm", Application.StartupPath & "\OPERATION\EWB_Preparation_Tool.xlsm")
             End If
 
@@ -337,6 +340,7 @@ Partial Module pmsMdlGSTReports
                 MessageBox.Show("FILE: " & "PMSGstr9.xlsx" & " Not Exist in PMS." & vbNewLine & "Please copy this file under folder:-" & Application.StartupPath)
                 Exit Function
             End If
+            Directory.CreateDirectory(Application.StartupPath & "\OPERATION")
             File.Move(Application.StartupPath & "\PMSGstr9.xlsx", Application.StartupPath & "\OPERATION\PMSGstr9.xlsx")
         End If
 

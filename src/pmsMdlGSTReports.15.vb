@@ -75,6 +75,7 @@ Partial Module pmsMdlGSTReports
                 MessageBox.Show("FILE: GSTR-9 Offline Tool (v1.2).xlsm Not Exist in PMS." & vbNewLine & "Please copy this file under folder:-" & Application.StartupPath)
                 Exit Function
             Else
+                Directory.CreateDirectory(Application.StartupPath & "\OPERATION")
                 File.Move(Application.StartupPath & "\GSTR-9 Offline Tool (v1.2).xlsm", Application.StartupPath & "\OPERATION\GSTR-9 Offline Tool (v1.2).xlsm")
             End If
         End If
@@ -167,6 +168,7 @@ Partial Module pmsMdlGSTReports
                 MessageBox.Show("FILE: PMSGstr9.xlsm Not Exist in PMS." & vbNewLine & "Please copy this file under folder:-" & Application.StartupPath)
                 Exit Function
             Else
+                Directory.CreateDirectory(Application.StartupPath & "\OPERATION")
                 File.Move(Application.StartupPath & "\PMSGstr9.xlsm", Application.StartupPath & "\OPERATION\PMSGstr9.xlsm")
             End If
         End If

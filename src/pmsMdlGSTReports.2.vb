@@ -222,6 +222,7 @@ Public Function MR_GST(ByVal dg As DataGridView, ByVal lbl As Label, ByVal FromD
                 MessageBox.Show(" You have older Version of Excel " & vbNewLine & "FILE: GSTR1_Excel_Workbook_Template_V1.5.xlsx Not Exist in PMS." & vbNewLine & "Please copy this file under folder:-" & Application.StartupPath)
                 Exit Function
             Else
+                System.IO.Directory.CreateDirectory(Application.StartupPath & "\OPERATION")
                 System.IO.File.Move(Application.StartupPath & "\GSTR1_Excel_Workbook_Template_V1.5.xlsx", Application.StartupPath & "\OPERATION\GSTR1_Excel_Workbook_Template_V1.5.xlsx")
             End If
         End If

@@ -204,6 +204,7 @@ Partial Module pmsMdlGSTReports
                     MessageBox.Show(" You have older Version of Excel " & vbNewLine & "FILE: GSTR1_Excel_Workbook_Template_V1.5.xlsx Not Exist in PMS." & vbNewLine & "Please copy this file under folder:-" & Application.StartupPath)
                     Exit Function
                 End If
+                Directory.CreateDirectory(Application.StartupPath & "\OPERATION")
                 File.Move(Application.StartupPath & "\GSTR1_Excel_Workbook_Template_V1.5.xlsx", Application.StartupPath & "\OPERATION\GSTR1_Excel_Workbook_Template_V1.5.xlsx")
 
             End If

@@ -54,6 +54,7 @@ Partial Module pmsMdlGSTReports
             Else
                 ' This branch only runs when the OPERATION copy is absent, so Move never meets an
                 ' existing target file.
+                System.IO.Directory.CreateDirectory(Application.StartupPath & "\OPERATION")
                 System.IO.File.Move(Application.StartupPath & "\GSTR1_Excel_Workbook_Template_V1.9.xlsx", Application.StartupPath & "\OPERATION\GSTR1_Excel_Workbook_Template_V1.9.xlsx")
             End If
         End If

@@ -32,6 +32,7 @@ Partial Module pmsMdlGSTReports
             Else
                 ' When the template is found only in the startup folder, it is moved, not copied,
                 ' so later runs find it under OPERATION.
+                System.IO.Directory.CreateDirectory(Application.StartupPath & "\OPERATION")
                 System.IO.File.Move(Application.StartupPath & "\GSTR1_Excel_Workbook_Template_V2.0.xlsx", Application.StartupPath & "\OPERATION\GSTR1_Excel_Workbook_Template_V2.0.xlsx")
             End If
         End If

@@ -37,6 +37,7 @@ Partial Module pmsMdlGSTReports
             End If
             ' The template is moved, not copied, so later runs find it in OPERATION and skip this
             ' block.
+            System.IO.Directory.CreateDirectory(Application.StartupPath & "\OPERATION")
             System.IO.File.Move((Application.StartupPath & "\" & "GSTR1_Excel_Workbook_Template_V1.8.xlsx"), (Application.StartupPath & "\OPERATION\" & "GSTR1_Excel_Workbook_Template_V1.8.xlsx"))
         End If
 
