@@ -19,6 +19,22 @@ Public Class PrintTests
     End Function
 
     ''' <summary>Runs Print/Preview with the given destination ticked and the given handler for the windows that follow.</summary>
+    ' Prints the window's grid to the formatted Windows preview and keeps what the preview shows.
+    Private Shared Function FormattedPreview(frm As frmGSTNew) As ReportsTests.Shown
+        Dim seen As New ReportsTests.Shown
+        PrintTo(frm, Function(pd)
+                         pd.Check9.Checked = True
+                         Return pd.Option14
+                     End Function,
+                Function(f)
+                    If TypeOf f IsNot Sk_FrmReport Then Return False
+                    seen.Keep(DirectCast(f, Sk_FrmReport).Sk_CViewer)
+                    f.Close()
+                    Return True
+                End Function)
+        Return seen
+    End Function
+
     Private Shared Sub PrintTo(frm As frmGSTNew, destination As Func(Of pmsFrmPrintDialogDataGridView, RadioButton), other As Func(Of Form, Boolean))
         Using New ReportsTests.DialogAnswers(Function(f)
                                                  If TypeOf f Is pmsFrmPrintDialogDataGridView Then
@@ -86,24 +102,40 @@ Public Class PrintTests
 
     <Fact>
     Public Sub WindowsPrintFormatted_PreviewsTheGridRowsUnderTheTitle()
-        Dim seen As New ReportsTests.Shown
+        Dim seen As ReportsTests.Shown
         Using frm = ReportWindow(2)
-            PrintTo(frm, Function(pd)
-                             pd.Check9.Checked = True
-                             Return pd.Option14
-                         End Function,
-                    Function(f)
-                        If TypeOf f IsNot Sk_FrmReport Then Return False
-                        seen.Keep(DirectCast(f, Sk_FrmReport).Sk_CViewer)
-                        f.Close()
-                        Return True
-                    End Function)
+            seen = FormattedPreview(frm)
         End Using
         Assert.Contains("TEST REPORT", seen.Lines)
         Dim rows = seen.Tables.Values.Single()
         Assert.StartsWith("1|B1&nbsp;", rows(0))
         Assert.DoesNotMatch("[0-9]", rows(1).Split("|"c)(1))
         Assert.Contains(rows, Function(r) r.Contains("|B2&nbsp;"))
+    End Sub
+
+    <Fact>
+    Public Sub WindowsPrintFormatted_PrintsEachRowOnce_AndAYellowCellBold()
+        Dim seen As ReportsTests.Shown
+        Using frm = ReportWindow(3)
+            ' B2's first cell is yellow; the current cell is on another row and column.
+            frm.dg.Rows(2).Cells(0).Style.BackColor = Color.Yellow
+            frm.dg.CurrentCell = frm.dg.Rows(0).Cells(2)
+            seen = FormattedPreview(frm)
+        End Using
+        Dim rows = seen.Tables.Values.Single()
+        Assert.Equal(4, rows.Count)
+        Assert.Contains("|<b>B2&nbsp;", rows(2))
+        Assert.Contains("|B3&nbsp;", rows(3))
+        Assert.DoesNotContain("<b>", rows(0) & rows(3))
+    End Sub
+
+    <Fact>
+    Public Sub WindowsPrint_AMissingReportFileEndsTheCleanUpAtOnce()
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "rpmiss_" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        Dim run = Threading.Tasks.Task.Run(Sub() ModPrintDailogDataGridView.K_Change_Text_File_NET(folder & "\Print.Txt"))
+        Assert.True(run.Wait(10000))
+        Assert.Empty(Directory.GetFiles(folder))
     End Sub
 
     <Fact>

@@ -103,6 +103,19 @@ Public Class ReportsTests
     End Sub
 
     <Fact>
+    Public Sub DMWGraph_LabelsEachMonthOnAMonthFirstMachine()
+        NewDatabase()
+        Dim saved = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
+        Try
+            Dim seen = ViewerOf(Sub() ModGraph.RG_DMWGraphReport())
+            Assert.Equal({"Apr-26|1700|2500|4200", "May-26|0|1200|1200", "Jun-26|300|4000|4300"}, seen.Tables.Values.Single())
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = saved
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub CRReportButton_PreviewsTheGstr1TablesByItsTag()
         mdlGSTR.dsGSTR1 = New DataSet : mdlGSTR.dsGSTR1Print = New DataSet
         For Each t In {"Company", "Header"}
