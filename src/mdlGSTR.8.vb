@@ -336,7 +336,7 @@ Partial Module mdlGSTR
             ' 300 and totsale 800.
             pmsSql = "select sum(cashsale) as cash,sum(creditsale) as credit,sum(cashsale+creditsale) as totsale,format( invdate,'dd-MMM-yy') as datename from ( select sum(gross) as cashsale,0 as creditsale, invdate from sale where invdate between #" & P_Dt1 & "# and #" & P_Dt2 & "# and invoicetype=1  group by invdate " &
                      "union all " &
-                     "select 0 as cashsale,sum(gross) as creditsale,invdate from sale where invdate between #" & P_Dt1 & "# and #" & P_Dt2 & "# and invoicetype=2 group by invdate ) as xxx group by invdate"
+                     "select 0 as cashsale,sum(gross) as creditsale,invdate from sale where invdate between #" & P_Dt1 & "# and #" & P_Dt2 & "# and invoicetype=2 group by invdate ) as xxx group by invdate order by invdate"
 
         ElseIf str = "Month Wise" Then
 
