@@ -81,7 +81,7 @@ Partial Public Class frmGSTNew
         ' For status 'P' the rate is the difference rate2 - rate1. netamount is quantity * rate1 -
         ' discount + tax, e.g. 10 * 50 - 20 + 24 = 504. Only this select returns non-zero orgrate,
         ' rate1, rate2 and a status or scheme.
-        asQry = " SELECT product.ITC AS ITC, debit.CSNO as no1, 5 as tp, 'DEBIT' AS DocType,DEBIT.INVMODE, DEBIT.creditno as sno,DEBIT.creditdate as sdate, DEBIT.creditno, DEBIT.creditdate as invdate, DEBIT.pcode as PartyCode, " & _
+        asQry = " SELECT product.ITC AS ITC, debit.CSNO as no1, 5 as tp, 'DEBIT' AS DocType,DEBIT.INVMODE, DEBIT.creditno as sno,DEBIT.creditdate as sdate, DEBIT.creditno as invno, DEBIT.creditdate as invdate, DEBIT.pcode as PartyCode, " & _
                     "party.pname as PartyName, party.bstno, party.STATECODE, " & _
                     " StateMaster.StateName, DEBIT.gross, DEBITdetail.pno1 as ProductCode, " & _
                     " product.pname as ProductName, product.ProdPack as HSNCode, product.producttype,product.gstProdCategory, DEBITdetail.batchno, DEBITdetail.quantity, " & _
@@ -154,7 +154,7 @@ Partial Public Class frmGSTNew
             drMain(9) = dtTemp.Rows(cnt).Item("PartyName")
             drMain(10) = dtTemp.Rows(cnt).Item("bstno").ToString
             ' A non-empty bstno marks the party B2B; an empty one marks it B2C.
-            If dtTemp.Rows(cnt).Item("bstno") <> "" Then
+            If dtTemp.Rows(cnt).Item("bstno").ToString <> "" Then
                 drMain(11) = "B2B"
             Else
                 drMain(11) = "B2C"
@@ -209,13 +209,13 @@ Partial Public Class frmGSTNew
 
 
             ' The scheme is read as "a+b", and the unit rate becomes rate1 * a / (a + b). For
-            ' example, "10+2" with rate1 60 gives 60 * 10 / 12 = 50. An empty scheme uses rate1 as
-            ' it is.
-            If dtTemp.Rows(cnt).Item("status") = "F" Or dtTemp.Rows(cnt).Item("status") = "B" Or dtTemp.Rows(cnt).Item("status") = "E" Then
+            ' example, "10+2" with rate1 60 gives 60 * 10 / 12 = 50. An empty scheme, or one with no
+            ' plus sign, uses rate1 as it is. A zero quantity keeps the rate above.
+            If (dtTemp.Rows(cnt).Item("status") = "F" Or dtTemp.Rows(cnt).Item("status") = "B" Or dtTemp.Rows(cnt).Item("status") = "E") And dtTemp.Rows(cnt).Item("quantity") <> 0 Then
 
                 asscheme = dtTemp.Rows(cnt).Item("scheme")
 
-                If asscheme = "" Then
+                If asscheme = "" Or InStr(asscheme, "+") = 0 Then
                     asentry = dtTemp.Rows(cnt).Item("rate1") * dtTemp.Rows(cnt).Item("quantity")
                 Else
                     asbracket = InStr(asscheme, "+")
