@@ -296,13 +296,13 @@ Partial Module pmsMdlGSTReports
                 pdt3 = gsthsn.Tables("CDNUR DETAIL")
 
                 For i As Integer = 0 To pdt3.Rows.Count - 1
+                    drMain = dtMain.NewRow
+                    dtMain.Rows.Add(drMain)
                     For cols As Integer = 0 To pdt3.Columns.Count - 1
-                        drMain = dtMain.NewRow
-                        dtMain.Rows.Add(drMain)
                         ' Cells are copied by position, so dtMain needs at least as many columns
                         ' as the 21 left in pdt3.
                         dtMain.Rows(i + 3)(cols) = pdt3.Rows(i)(cols)
-                        If cols = 8 Or cols = 11 Or cols = 12 Then
+                        If cols = 9 Or cols = 11 Or cols = 12 Then
                             dtMain.Rows(i + 3)(cols) = Format(Val(dtMain.Rows(i + 3)(cols).ToString), "########0.00")
                         End If
                     Next
