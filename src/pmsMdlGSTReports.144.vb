@@ -59,7 +59,7 @@ Partial Module pmsMdlGSTReports
             Dim lsPath As String = asCon.DataSource
             Dim ldtaInfo As New DirectoryInfo(lsPath)
             Dim lsPreviousYearPath As String = ""
-            lsPreviousYearPath = ldtaInfo.Parent.FullName
+            lsPreviousYearPath = ldtaInfo.Parent.FullName & Path.DirectorySeparatorChar
             ' The previous-year file is the parent folder of the current data source, then the
             ' datafile of the highest-numbered companylist row, then ".mdb". When that file does
             ' not exist, columns 5 to 7 stay empty.
