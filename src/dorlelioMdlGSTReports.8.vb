@@ -109,6 +109,11 @@ Partial Module dorlelioMdlGSTReports
         dg.Columns.Item(1).HeaderText = ""
         dg.Columns.Item(2).HeaderText = ""
         dg.Columns.Item(3).HeaderText = ""
+        dg.Columns.Item(4).HeaderText = ""
+        dg.Columns.Item(5).HeaderText = ""
+        dg.Columns.Item(6).HeaderText = ""
+        dg.Columns.Item(7).HeaderText = ""
+        dg.Columns.Item(8).HeaderText = ""
         dg.Columns.Item(0).Width = 140
         dg.Columns.Item(1).Width = 50
         dg.Columns.Item(2).Width = 150
@@ -263,9 +268,12 @@ Partial Module dorlelioMdlGSTReports
             [let] = dtPur.Rows(i).Item("StateName").ToString + " " & dtPur.Rows(i).Item("ddouble")
             If UCase([let]) <> UCase(glt) Then
                 srno = srno + 1
-                ' gst1 resets for each group because column 7 shows that group's cess, while totig
-                ' keeps the overall total for row 1.
+                ' The tax and cess columns show that group's amounts, while totig and the orig
+                ' totals keep the overall totals for row 1.
                 gst1 = 0
+                igst1 = 0
+                sgst1 = 0
+                taxtotal1 = 0
                 netpur = 0
                 taxtotal = 0
             End If
@@ -311,15 +319,18 @@ Partial Module dorlelioMdlGSTReports
                         adv = adv + Val(vSplit(1))
                         dtMain.Rows(srno).Item(2) = Format(adv, "#######0.00")
                         taxtotal1 = taxtotal1 + Val(vSplit(2))
+                        origsgst = origsgst + Val(vSplit(2))
                         dtMain.Rows(srno).Item(6) = Format(taxtotal1, "#######0.00")
                     ElseIf Val(vSplit(5)) = 1 Then
                         dtMain.Rows(srno).Item(2) = Format(Val(vSplit(1)), "#######0.00")
                         igst1 = igst1 + Val(vSplit(2))
+                        origigst = origigst + Val(vSplit(2))
                         dtMain.Rows(srno).Item(4) = Format(igst1, "#######0.00")
                     ElseIf Val(vSplit(5)) = 2 Then
                         adv = adv + Val(vSplit(1))
                         dtMain.Rows(srno).Item(2) = Format(adv, "#######0.00")
                         sgst1 = sgst1 + Val(vSplit(2))
+                        origcgst = origcgst + Val(vSplit(2))
                         dtMain.Rows(srno).Item(5) = Format(sgst1, "#######0.00")
                     End If
                     If vSplit(5) <> "" Then
@@ -335,6 +346,9 @@ Partial Module dorlelioMdlGSTReports
 
         Next
         dtMain.Rows(1).Item(3) = Format(origtotal, "#######0.00")
+        dtMain.Rows(1).Item(4) = Format(origigst, "#######0.00")
+        dtMain.Rows(1).Item(5) = Format(origcgst, "#######0.00")
+        dtMain.Rows(1).Item(6) = Format(origsgst, "#######0.00")
         dtMain.Rows(1).Item(7) = Format(totig, "#######0.00")
         ' Columns are rebuilt only when flag is True. Otherwise rows are appended to whatever
         ' dtmain2 already holds, and they must fit its existing columns.
@@ -388,14 +402,18 @@ Partial Module dorlelioMdlGSTReports
             End If
         Next
 
-        ' When flag is True, dtmain2 started empty, so copying by the same index writes dtMain row
-        ' 0 onward over the three heading rows just added. The positional copy needs at least as
-        ' many columns in dtmain2 as in dtMain.
+        ' When flag is True, dtmain2 started empty, so dtMain row ad is copied to dtmain2 row ad.
+        ' The heading rows 0 and 2 just added are kept, and the totals of row 1 are copied. The
+        ' positional copy needs at least as many columns in dtmain2 as in dtMain.
         For ad = 0 To dtMain.Rows.Count - 1
-            drMain = dtmain2.NewRow
-            dtmain2.Rows.Add(drMain)
+            If ad > 2 Then
+                drMain = dtmain2.NewRow
+                dtmain2.Rows.Add(drMain)
+            End If
             For ab = 0 To dtMain.Columns.Count - 1
-                dtmain2.Rows(ad).Item(ab) = dtMain.Rows(ad).Item(ab)
+                If ad = 1 Or ad > 2 Then
+                    dtmain2.Rows(ad).Item(ab) = dtMain.Rows(ad).Item(ab)
+                End If
                 If ad > 2 Then
                     Dim vsplitState1() As String
                     vsplitState1 = Split(dtMain.Rows(ad).Item(0).ToString, "-")
@@ -404,11 +422,11 @@ Partial Module dorlelioMdlGSTReports
                     If vsplitState1(0) <> dtMas3.Rows(0).Item("STATECODE") Then
                         dtmain2.Rows(ad).Item("A1") = "Inter State"
                         dtmain2.Rows(ad).Item("A8") = "Inter State"
-                        dtMain.Rows(ad).Item("A1") = "Inter State"
+                        dtMain.Rows(ad).Item(1) = "Inter State"
                     ElseIf vsplitState1(0) = dtMas3.Rows(0).Item("STATECODE") Then
                         dtmain2.Rows(ad).Item("A1") = "Intra State"
                         dtmain2.Rows(ad).Item("A8") = "Intra State"
-                        dtMain.Rows(ad).Item("A1") = "Inter State"
+                        dtMain.Rows(ad).Item(1) = "Intra State"
                     End If
                 End If
             Next
