@@ -304,7 +304,7 @@ Partial Public Class frmGSTNew
 
 
         ' Purchases from parties with a GSTIN at a positive tax rate.
-        lView.RowFilter = "Documenttype='PUR' and isnull(GSTIN,'')<>'' AND TAXPERCENT>0 AND OPERATOR=1 AND (PRODUCTCATEGORY IN (0,1) OR PRODUCTCATEGORY=NULL)"
+        lView.RowFilter = "Documenttype='PUR' and isnull(GSTIN,'')<>'' AND TAXPERCENT>0 AND OPERATOR=1 AND (PRODUCTCATEGORY IN (0,1) OR PRODUCTCATEGORY IS NULL)"
         ldTable = lView.ToTable()
         ldTable.TableName = "PurchaseTable"
         ldsExcelSource.Tables.Add(ldTable)
