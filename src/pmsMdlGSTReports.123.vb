@@ -300,11 +300,11 @@ Partial Module pmsMdlGSTReports
         strsub = ""
         If strvoucher <> "" And strmjournal <> "" Then
             strsql = strp & " union  " & strvoucher & " and (party.bstno IS NULL OR  party.bstno = '')  union  " & strmjournal & " and (party.bstno IS NULL OR  party.bstno = '') "
-            strsub = "select distinct count(purchase.sno) as pp from  (purchase LEFT JOIN party ON purchase.pcode = party.pcode ) WHERE (party.bstno = null or party.bstno ='') and purchase.ReverseChargeBasis=1 and purchase.sdate between #" & ss & "# and #" & ssrc & "# " &
+            strsub = "select distinct count(purchase.sno) as pp from  (purchase LEFT JOIN party ON purchase.pcode = party.pcode ) WHERE (party.bstno is null or party.bstno ='') and purchase.ReverseChargeBasis=1 and purchase.sdate between #" & ss & "# and #" & ssrc & "# " &
                 " union all  select distinct count(voucher.mno) as pp from (voucher LEFT JOIN voucherdetail ON voucher.mno = voucherdetail.mno)LEFT JOIN party ON voucherdetail.pcode = party.pcode " &
-                " WHERE  (party.bstno = null or party.bstno ='') and  voucher.ReverseChargeBasis=1 and voucher.mdate between #" & ss & "# and #" & ssrc & "# " &
+                " WHERE  (party.bstno is null or party.bstno ='') and  voucher.ReverseChargeBasis=1 and voucher.mdate between #" & ss & "# and #" & ssrc & "# " &
                 " union all  select distinct count(mjournal.mno) as pp from (mjournal LEFT JOIN mjournaldetail ON mjournal.mno = mjournaldetail.mno)LEFT JOIN party ON mjournaldetail.pcode = party.pcode " &
-                " WHERE (party.bstno = null or party.bstno ='') and mjournal.ReverseChargeBasis=1 and mjournal.mdate between #" & ss & "# and #" & ssrc & "# "
+                " WHERE (party.bstno is null or party.bstno ='') and mjournal.ReverseChargeBasis=1 and mjournal.mdate between #" & ss & "# and #" & ssrc & "# "
         Else
             strsql = strp
             strsub = "select distinct count(sno) as pp from purchase WHERE purchase.ReverseChargeBasis=1 and purchase.sdate between #" & ss & "# and #" & ssrc & "# "
