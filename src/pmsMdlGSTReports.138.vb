@@ -82,7 +82,7 @@ Partial Module pmsMdlGSTReports
         ' INTRAGROSS sets rng, the gross limit for parties in the company's own state. INTERGROSS
         ' sets i3, the limit for parties in other states. A missing row or a non-numeric value
         ' gives 0, so any positive gross qualifies.
-        dtB2BTotal = pmsFillTable("Select FieldValue1 from parameter2 where ucase(FieldName1)='INTRAGROSS' AND FieldValue1 <> NULL", asCon)
+        dtB2BTotal = pmsFillTable("Select FieldValue1 from parameter2 where ucase(FieldName1)='INTRAGROSS' AND FieldValue1 IS NOT NULL", asCon)
         If dtB2BTotal.Rows.Count > 0 Then
             If dtB2BTotal.Rows(0)("FieldValue1").ToString <> "" Then
                 rng = Val(dtB2BTotal.Rows(0)("FieldValue1").ToString)
@@ -91,7 +91,7 @@ Partial Module pmsMdlGSTReports
             rng = 0
         End If
         dtB2BTotal.Dispose()
-        dtB2BTotal = pmsFillTable("Select FieldValue1 from parameter2 where ucase(FieldName1)='INTERGROSS' AND FieldValue1 <> NULL", asCon)
+        dtB2BTotal = pmsFillTable("Select FieldValue1 from parameter2 where ucase(FieldName1)='INTERGROSS' AND FieldValue1 IS NOT NULL", asCon)
         If dtB2BTotal.Rows.Count > 0 Then
             If dtB2BTotal.Rows(0)("FieldValue1").ToString <> "" Then
                 i3 = Val(dtB2BTotal.Rows(0)("FieldValue1").ToString)
