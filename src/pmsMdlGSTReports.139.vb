@@ -58,7 +58,7 @@ Partial Module pmsMdlGSTReports
         nop = 0
         ' The INTRAGROSS setting goes to nof and INTERGROSS to nop. A missing or non-numeric value
         ' gives 0, so any positive gross qualifies.
-        rsHSNCode = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='INTRAGROSS' AND FieldValue1 <> NULL", asCon)
+        rsHSNCode = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='INTRAGROSS' AND FieldValue1 IS NOT NULL", asCon)
         If rsHSNCode.Rows.Count > 0 Then
             If rsHSNCode.Rows(0)("FieldValue1").ToString <> "" Then
                 nof = Val(rsHSNCode.Rows(0)("FieldValue1").ToString)
@@ -68,7 +68,7 @@ Partial Module pmsMdlGSTReports
             nof = 0
         End If
         rsHSNCode.Dispose()
-        rsHSNCode = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='INTERGROSS' AND FieldValue1 <> NULL", asCon)
+        rsHSNCode = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='INTERGROSS' AND FieldValue1 IS NOT NULL", asCon)
         If rsHSNCode.Rows.Count > 0 Then
             If rsHSNCode.Rows(0)("FieldValue1").ToString <> "" Then
                 nop = Val(rsHSNCode.Rows(0)("FieldValue1").ToString)
