@@ -49,7 +49,7 @@ Partial Module pmsMdlGSTReports
         intergross = 0
         ' The value limit is read as text and Val'd into an Integer, so "50000" gives 50000 and a
         ' fraction is rounded. With no row the limit stays 0, and any positive gross passes.
-        dtt11 = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='INTRAGROSS' AND FieldValue1 <> NULL", asCon) ' for intra and inter sales
+        dtt11 = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='INTRAGROSS' AND FieldValue1 IS NOT NULL", asCon) ' for intra and inter sales
         If dtt11.Rows.Count > 0 Then
             If dtt11.Rows(0).Item("FieldValue1").ToString <> "" Then
                 intragross = Val(dtt11.Rows(0).Item("FieldValue1").ToString)
@@ -59,7 +59,7 @@ Partial Module pmsMdlGSTReports
         End If
 
         dtt11.Dispose()
-        dtt11 = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='INTERGROSS' AND FieldValue1 <> NULL", asCon) ' for intra and inter sales
+        dtt11 = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='INTERGROSS' AND FieldValue1 IS NOT NULL", asCon) ' for intra and inter sales
         If dtt11.Rows.Count > 0 Then
             If dtt11.Rows(0).Item("FieldValue1").ToString <> "" Then
                 intergross = Val(dtt11.Rows(0).Item("FieldValue1").ToString)
