@@ -146,7 +146,7 @@ Partial Module pmsMdlGSTReports
         Dim intraGross As Integer = 0, interGross As Integer = 0
         ' A missing row leaves the value at 0. Val reads only leading digits, so text that is not
         ' a number also gives 0.
-        dtparameter = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='INTRAGROSS' AND FieldValue1 <> NULL", asCon)
+        dtparameter = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='INTRAGROSS' AND FieldValue1 IS NOT NULL", asCon)
         If dtparameter.Rows.Count > 0 Then
             If dtparameter.Rows(0)("FieldValue1").ToString <> "" Then
                 intraGross = Val(dtparameter.Rows(0)("FieldValue1").ToString)
@@ -155,7 +155,7 @@ Partial Module pmsMdlGSTReports
             intraGross = 0
         End If
         dtparameter.Dispose()
-        dtparameter = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='INTERGROSS' AND FieldValue1 <> NULL", asCon)
+        dtparameter = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='INTERGROSS' AND FieldValue1 IS NOT NULL", asCon)
         If dtparameter.Rows.Count > 0 Then
             If dtparameter.Rows(0)("FieldValue1").ToString <> "" Then
                 interGross = Val(dtparameter.Rows(0)("FieldValue1").ToString)
