@@ -486,7 +486,7 @@ Partial Module pmsMdlGSTReports
             ' Only sales and chalans whose gross (rtotal for chalans) is above TAXAMTFORGST are
             ' reported. The threshold stays 0 when the setting is missing. Val returns a Double,
             ' and storing it in the Integer rounds it, so 12.5 becomes 12.
-            dttaxst1 = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXAMTFORGST' AND FieldValue1 <> NULL", asCon)
+            dttaxst1 = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXAMTFORGST' AND FieldValue1 IS NOT NULL", asCon)
             If dttaxst1.Rows.Count > 0 Then
                 If dttaxst1.Rows(0).Item("FieldValue1").ToString <> "" Then
                     minbftot = Val(dttaxst1.Rows(0).Item("FieldValue1").ToString)
@@ -497,7 +497,7 @@ Partial Module pmsMdlGSTReports
             dttaxst1.Dispose()
             ' TAXPERCENTFORB2B defaults to 5 and is rounded into an Integer the same way.
             plst = 5
-            dttaxst1 = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXPERCENTFORB2B' AND FieldValue1 <> NULL", asCon)
+            dttaxst1 = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXPERCENTFORB2B' AND FieldValue1 IS NOT NULL", asCon)
             If dttaxst1.Rows.Count > 0 Then
                 If dttaxst1.Rows(0).Item("FieldValue1").ToString <> "" Then
                     plst = Val(dttaxst1.Rows(0).Item("FieldValue1").ToString)
