@@ -243,7 +243,7 @@ Partial Module pmsMdlGSTReports
             Rs = pmsFillTable(sqlstr & " order by  " & "invdate,SeriesName,csno, temp.ddouble,taxper", asCon)
         ElseIf UCase(prjname) = "TRA" Then
             Dim taxexp As Integer = 0
-            Rs1 = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXAMTFORGST' AND FieldValue1 <> NULL", asCon)
+            Rs1 = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXAMTFORGST' AND FieldValue1 IS NOT NULL", asCon)
             If Rs1.Rows.Count > 0 Then
                 If Not Rs1.Rows(0).Item("FieldValue1").ToString = "" Then
                     taxexp = Val(Rs1.Rows(0).Item("FieldValue1").ToString)
@@ -256,7 +256,7 @@ Partial Module pmsMdlGSTReports
             ' GT defaults to 5 when TAXPERCENTFORB2B is missing or blank. The first plan name, in
             ' alphabetical order, whose percent equals GT / 2 is stamped on sales and consignments
             ' whose own taxper is 0. With the default, that is a plan at 2.5.
-            Rs1 = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXPERCENTFORB2B' AND FieldValue1 <> NULL", asCon)
+            Rs1 = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXPERCENTFORB2B' AND FieldValue1 IS NOT NULL", asCon)
             If Rs1.Rows.Count > 0 Then
                 If Not Rs1.Rows(0).Item("FieldValue1").ToString = "" Then
                     GT = Val(Rs1.Rows(0).Item("FieldValue1").ToString)
