@@ -435,7 +435,7 @@ Partial Module pmsMdlGSTReports
             taxTypeExcise = 0
             ' TAXAMTFORGST sets a minimum amount: only invoices and consignments whose amount
             ' exceeds it are taken. The minimum is 0 when the setting is absent.
-            tblTax = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXAMTFORGST' AND FieldValue1 <> NULL", asCon)
+            tblTax = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXAMTFORGST' AND FieldValue1 IS NOT NULL", asCon)
             If tblTax.Rows.Count > 0 Then
                 If tblTax.Rows(0)("FieldValue1").ToString = "" Then
                 Else
@@ -449,7 +449,7 @@ Partial Module pmsMdlGSTReports
             taxPantPer = 5
             ' TAXPERCENTFORB2B, default 5, is used for invoices and consignments that carry no tax
             ' percent (taxper = 0).
-            tblTax = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXPERCENTFORB2B' AND FieldValue1 <> NULL", asCon)
+            tblTax = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXPERCENTFORB2B' AND FieldValue1 IS NOT NULL", asCon)
             If tblTax.Rows.Count > 0 Then
                 If tblTax.Rows(0)("FieldValue1").ToString = "" Then
                 Else
