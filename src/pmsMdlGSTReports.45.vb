@@ -281,7 +281,7 @@ Partial Module pmsMdlGSTReports
             intTaxAmtForGst = 0
             ' In TRA, gross must exceed TAXAMTFORGST whether or not the state matches. A missing
             ' or blank value keeps the floor at 0.
-            dt = mdlCommon.pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXAMTFORGST' AND FieldValue1 <> NULL", asCon)
+            dt = mdlCommon.pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXAMTFORGST' AND FieldValue1 IS NOT NULL", asCon)
             If dt.Rows.Count > 0 Then
                 If dt.Rows(0)("FieldValue1").ToString() <> "" Then
                     intTaxAmtForGst = CInt(Val(dt.Rows(0)("FieldValue1").ToString()))
@@ -291,7 +291,7 @@ Partial Module pmsMdlGSTReports
             End If
             dt.Dispose()
             intTaxPerForB2B = 5
-            dt = mdlCommon.pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXPERCENTFORB2B' AND FieldValue1 <> NULL", asCon)
+            dt = mdlCommon.pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXPERCENTFORB2B' AND FieldValue1 IS NOT NULL", asCon)
             If dt.Rows.Count > 0 Then
                 If dt.Rows(0)("FieldValue1").ToString() <> "" Then
                     intTaxPerForB2B = CInt(Val(dt.Rows(0)("FieldValue1").ToString()))
