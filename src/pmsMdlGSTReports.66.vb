@@ -334,7 +334,7 @@ Partial Module pmsMdlGSTReports
             L1 = 0
             ' L1 is the TAXAMTFORGST parameter, 0 when absent. Only documents whose gross
             ' exceeds it are reported, so with 2500 an invoice of exactly 2500 is left out.
-            dt1 = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXAMTFORGST' AND FieldValue1 <> NULL", asCon)
+            dt1 = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXAMTFORGST' AND FieldValue1 IS NOT NULL", asCon)
             If dt1.Rows.Count > 0 Then
                 If dt1.Rows(0).Item("FieldValue1").ToString <> "" Then
                     L1 = Val(dt1.Rows(0).Item("FieldValue1").ToString)
@@ -348,7 +348,7 @@ Partial Module pmsMdlGSTReports
             ' L2 is the TAXPERCENTFORB2B parameter, 5 when absent. Untaxed sales and
             ' consignments are reported at L2 / 2, under the first tax name in name order
             ' whose percent equals that half. For example, 5 gives 2.5.
-            dt1 = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXPERCENTFORB2B' AND FieldValue1 <> NULL", asCon)
+            dt1 = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXPERCENTFORB2B' AND FieldValue1 IS NOT NULL", asCon)
             If dt1.Rows.Count > 0 Then
                 If dt1.Rows(0).Item("FieldValue1").ToString <> "" Then
                     L2 = Val(dt1.Rows(0).Item("FieldValue1").ToString)
