@@ -385,7 +385,7 @@ Partial Module pmsMdlGSTReports
                 Dim imingross As Integer = 0
                 ' Sales and challans with a gross or rtotal not above this amount are excluded. A
                 ' missing parameter leaves 0, so any positive amount passes.
-                apptabletax = mdlCommon.pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXAMTFORGST' AND FieldValue1 <> NULL", asCon)
+                apptabletax = mdlCommon.pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXAMTFORGST' AND FieldValue1 IS NOT NULL", asCon)
                 If apptabletax.Rows.Count > 0 Then
                     If apptabletax.Rows(0)("FieldValue1").ToString <> "" Then
                         imingross = Val(apptabletax.Rows(0)("FieldValue1").ToString)
@@ -397,7 +397,7 @@ Partial Module pmsMdlGSTReports
                 ' This defaults to 5 when the parameter is missing. Val reads the leading number
                 ' of the stored text.
                 Dim itaxB2B As Integer = 5
-                apptabletax = mdlCommon.pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXPERCENTFORB2B' AND FieldValue1 <> NULL", asCon)
+                apptabletax = mdlCommon.pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXPERCENTFORB2B' AND FieldValue1 IS NOT NULL", asCon)
                 If apptabletax.Rows.Count > 0 Then
                     If apptabletax.Rows(0)("FieldValue1").ToString <> "" Then
                         itaxB2B = Val(apptabletax.Rows(0)("FieldValue1").ToString)
