@@ -332,7 +332,7 @@ Partial Module pmsMdlGSTReports
             dt3 = pmsFillTable(ReCheckout & " order by  invdate,SeriesName,csno, temp.ddouble,taxper", asCon)
         ElseIf UCase(prjname) = "TRA" Then
             intTaxPercentageAmount = 0
-            dtparam = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXAMTFORGST' AND FieldValue1 <> NULL", asCon)
+            dtparam = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXAMTFORGST' AND FieldValue1 IS NOT NULL", asCon)
             If dtparam.Rows.Count > 0 Then
                 If dtparam.Rows(0).Item("FieldValue1").ToString <> "" Then
                     intTaxPercentageAmount = Val(dtparam.Rows(0).Item("FieldValue1").ToString)
@@ -345,7 +345,7 @@ Partial Module pmsMdlGSTReports
             ' TAXPERCENTFORB2B defaults to 5. Half of it is used as the rate for TRA bills and
             ' chalans that carry no tax percent. For example, 5 becomes 2.5.
             intTaxPercentageAmountForB2B = 5
-            dtparam = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXPERCENTFORB2B' AND FieldValue1 <> NULL", asCon)
+            dtparam = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXPERCENTFORB2B' AND FieldValue1 IS NOT NULL", asCon)
             If dtparam.Rows.Count > 0 Then
                 If dtparam.Rows(0).Item("FieldValue1").ToString <> "" Then
                     intTaxPercentageAmountForB2B = Val(dtparam.Rows(0).Item("FieldValue1").ToString)
