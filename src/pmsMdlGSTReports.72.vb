@@ -412,7 +412,7 @@ Partial Module pmsMdlGSTReports
             j = 0
             ' j is a minimum gross for TRA bills and chalans. It is 0 when the parameter is
             ' absent or blank.
-            dtLedNo = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXAMTFORGST' AND FieldValue1 <> NULL", asCon)
+            dtLedNo = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXAMTFORGST' AND FieldValue1 IS NOT NULL", asCon)
             If dtLedNo.Rows.Count > 0 Then
                 If dtLedNo.Rows(0).Item("FieldValue1").ToString <> "" Then
                     j = Val(dtLedNo.Rows(0).Item("FieldValue1").ToString)
@@ -426,7 +426,7 @@ Partial Module pmsMdlGSTReports
             ' Y is a percent, 5 by default. Bills and chalans with taxper 0 are reported under
             ' the first plan whose percent is Y / 2, so with Y = 5 that is 2.5. dtTaxName must
             ' return a row for the queries below.
-            dtLedNo = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXPERCENTFORB2B' AND FieldValue1 <> NULL", asCon)
+            dtLedNo = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXPERCENTFORB2B' AND FieldValue1 IS NOT NULL", asCon)
             If dtLedNo.Rows.Count > 0 Then
                 If dtLedNo.Rows(0).Item("FieldValue1").ToString <> "" Then
                     Y = Val(dtLedNo.Rows(0).Item("FieldValue1").ToString)
