@@ -306,7 +306,7 @@ Partial Module pmsMdlGSTReports
             Dim amtupto5 As Integer = 0
             ' A missing or blank TAXAMTFORGST leaves the floor at 0, so any positive gross
             ' qualifies. The value is converted to Integer.
-            dtReg = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXAMTFORGST' AND FieldValue1 <> NULL", asCon)
+            dtReg = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXAMTFORGST' AND FieldValue1 IS NOT NULL", asCon)
             If dtReg.Rows.Count > 0 Then
                 If dtReg.Rows(0).Item("FieldValue1").ToString <> "" Then
                     amtupto5 = Val(dtReg.Rows(0).Item("FieldValue1").ToString)
@@ -317,7 +317,7 @@ Partial Module pmsMdlGSTReports
             dtReg.Dispose()
 
             Dim tper5 As Integer = 5
-            dtReg = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXPERCENTFORB2B' AND FieldValue1 <> NULL", asCon)
+            dtReg = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXPERCENTFORB2B' AND FieldValue1 IS NOT NULL", asCon)
             If dtReg.Rows.Count > 0 Then
                 If dtReg.Rows(0).Item("FieldValue1").ToString <> "" Then
                     tper5 = Val(dtReg.Rows(0).Item("FieldValue1").ToString)
