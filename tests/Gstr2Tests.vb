@@ -197,6 +197,19 @@ Public Class Gstr2Tests
     End Sub
 
     <Fact>
+    Public Sub Gstr2DataPreparation_DebitNote_SupplierWithoutGstinIsB2C()
+        NewDatabase()
+        Query("insert into party(pcode,pname,STATECODE,accounttype,partytype) values(9,'New Supplier','27',2,0)")
+        Query("insert into Debit(creditno,creditdate,pcode,gross,amount,prodtax) values('D3',#2024/04/14#,9,118,118,18)")
+        Query("insert into DebitDETAIL(creditno,pno1,batchno,taxtype,quantity,quantityfree,rate1,mrp,discountper,amount,taxamount,retinvno,retinvdate,productpos) values('D3',1,'B1','PGST18%',1,0,100,150,0,100,18,'1',#2024/04/05#,1)")
+        ' The supplier has no bstno at all (null): its note is B2C, under its own number.
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR2_All(f, "Credit / Debit Note", "DEBITCREDIT"))
+            Dim r = GridTable(frm).Rows.Cast(Of DataRow)().Single(Function(x) x("PartyName").ToString = "New Supplier")
+            Assert.Equal({"B2C", "D3"}, {r("InvoiceType").ToString, r("InvNo").ToString})
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Gstr2WindowReports_B2B_ListsRegisteredSupplierInvoices()
         NewDatabase()
         Using frm = RunJob(Sub(f) mdlGSTR.GSTR2_WindowReports(f))
