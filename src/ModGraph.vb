@@ -96,8 +96,8 @@ Module ModGraph
             ElseIf xparty = "Month Wise" Then
                 Dim mydate As Object
                 ' Only month and year reach the label, so the day is fixed at 01.
-                mydate = "01" & "/" & dg.Rows(I)("MNT") & "/" & dg.Rows(I)("YR")
-                xdate = Format(Date.ParseExact(CStr(mydate), "dd/M/yyyy", Globalization.CultureInfo.InvariantCulture), "MMM-yy")
+                mydate = DateSerial(CInt(dg.Rows(I)("YR")), CInt(dg.Rows(I)("MNT")), 1)
+                xdate = Format(CDate(mydate), "MMM-yy")
             ElseIf xparty = "Year Wise" Then
                 xdate = dg.Rows(I)("YR")
             End If

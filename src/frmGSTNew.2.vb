@@ -63,16 +63,16 @@ Partial Public Class frmGSTNew
             dg.DataSource = dtMain
         End If
 
-        If TP = "ALL" Or TP = "AT" Then
-            ' In every other case dtAdvancePayment is made anew with no rows, and the grid is
-            ' cleared, because it is still added to the datasets and filtered further down.
-            dtAdvancePayment.Clear()
-            dtAdvancePayment.Columns.Clear()
-            dtAdvancePayment.Dispose()
-            dtAdvancePayment = New DataTable
-            dtAdvancePayment.TableName = "AdvancePaymentTable"
+        ' dtAdvancePayment is made anew on every run, and in every other case it keeps no rows,
+        ' because it is still added to the datasets and filtered further down.
+        dtAdvancePayment.Clear()
+        dtAdvancePayment.Columns.Clear()
+        dtAdvancePayment.Dispose()
+        dtAdvancePayment = New DataTable
+        dtAdvancePayment.TableName = "AdvancePaymentTable"
 
-            Call asCreateColumnForAdvanceDetailsGSTR1(dtAdvancePayment)
+        Call asCreateColumnForAdvanceDetailsGSTR1(dtAdvancePayment)
+        If TP = "ALL" Or TP = "AT" Then
             Call asPrepairDataTableWithqueryAdvanceGSTR1(dtAdvancePayment, TP, MyFirstDate, MyToDate, db1)
             dg1.DataSource = Nothing
             dg1.Rows.Clear()
@@ -89,9 +89,6 @@ Partial Public Class frmGSTNew
             End If
 
         Else
-            dtAdvancePayment = New DataTable
-            dtAdvancePayment.TableName = "AdvancePaymentTable"
-            Call asCreateColumnForAdvanceDetailsGSTR1(dtAdvancePayment)
             dg1.DataSource = Nothing
             dg1.Rows.Clear()
             dg1.Columns.Clear()

@@ -62,15 +62,15 @@ Partial Public Class frmGSTNew
             dg.Columns.Clear()
             dg.DataSource = dtMain
         End If
+        ' The advance table is made anew on every run; only "ALL" and "AT" fill it.
+        dtAdvancePayment.Clear()
+        dtAdvancePayment.Columns.Clear()
+        dtAdvancePayment.Dispose()
+        dtAdvancePayment = New DataTable
+        dtAdvancePayment.TableName = "AdvancePaymentTable"
+
+        asCreateColumnForAdvanceDetailsGSTR1(dtAdvancePayment)
         If TP = "ALL" Or TP = "AT" Then
-
-            dtAdvancePayment.Clear()
-            dtAdvancePayment.Columns.Clear()
-            dtAdvancePayment.Dispose()
-            dtAdvancePayment = New DataTable
-            dtAdvancePayment.TableName = "AdvancePaymentTable"
-
-            asCreateColumnForAdvanceDetailsGSTR1(dtAdvancePayment)
 
             asPrepairDataTableWithqueryAdvanceGSTR1(dtAdvancePayment, TP, iFromDt, iToDt, cn)
 
@@ -94,9 +94,6 @@ Partial Public Class frmGSTNew
             dg1.DataSource = Nothing
             dg1.Rows.Clear()
             dg1.Columns.Clear()
-            dtAdvancePayment = New DataTable
-            dtAdvancePayment.TableName = "AdvancePaymentTable"
-            asCreateColumnForAdvanceDetailsGSTR1(dtAdvancePayment)
             SplitContainer1.Panel2Collapsed = True
 
         End If

@@ -317,7 +317,6 @@ Partial Public Class pmsFrmGSTParameter
         If dtblExportCount.Rows.Count > 0 Then
             If dtblExportCount.Rows(0)(0) > 0 Then
                 MsgBox("You Can Not Modify GST Activation." & vbNewLine & "To Modify GST Activation, You Must Delete Invoices Which Have Been Made After Or On Dated: " & txtGSTDate.Text & ".", vbInformation, "GST Parameter")
-                asCon.Close()
                 Exit Sub
             End If
         End If
@@ -341,7 +340,6 @@ Partial Public Class pmsFrmGSTParameter
             comGSTActivate.ExecuteNonQuery()
             comGSTActivate.Dispose()
         End If
-        asCon.Close()
         Finally
             asCon.Close()
         End Try

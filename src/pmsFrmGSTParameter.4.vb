@@ -174,7 +174,7 @@ Partial Public Class pmsFrmGSTParameter
         ' The marker row goes in last, so it exists only when every account and plan above was
         ' inserted. The check at the top of this function and asCheckTAxMade_1 both look for it.
         ' FiledValue2 holds the time of creation.
-        strSQL = "Insert into parameter2 (fieldname1,fieldvalue1,FiledValue2)values('" & strTaxName & "',1,#" & Format(Now(), "MM/dd/yyyy hh:mm:ss tt") & "#)"
+        strSQL = "Insert into parameter2 (fieldname1,fieldvalue1,FiledValue2)values('" & strTaxName & "',1,#" & Now.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "#)"
         cmd = New OleDbCommand
         cmd = New OleDbCommand(strSQL, asCon)
         cmd.ExecuteNonQuery()
@@ -283,7 +283,7 @@ Partial Public Class pmsFrmGSTParameter
         cmd.ExecuteNonQuery()
         cmd.Dispose()
 
-        strSQL = "Insert into parameter2 (fieldname1,fieldvalue1,FiledValue2)values('" & strTaxName & "',1,#" & Format(Now(), "MM/dd/yyyy hh:mm:ss tt") & "#)"
+        strSQL = "Insert into parameter2 (fieldname1,fieldvalue1,FiledValue2)values('" & strTaxName & "',1,#" & Now.ToString("yyyy-MM-dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "#)"
         cmd = New OleDbCommand
         cmd = New OleDbCommand(strSQL, asCon)
         cmd.ExecuteNonQuery()

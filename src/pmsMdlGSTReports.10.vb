@@ -969,10 +969,7 @@ Partial Module pmsMdlGSTReports
     Private Sub dmReleaseGstr1Vr1_5Run(ByVal ExcelApplication As Object, ByVal CN As OleDbConnection)
         On Error Resume Next
         CN.Close()
-        If ExcelApplication.Visible = False Then
-            ExcelApplication.DisplayAlerts = False
-            ExcelApplication.Quit()
-        End If
+        If ExcelApplication.Visible = False Then MR_QuitExcel(ExcelApplication)
     End Sub
 
 
