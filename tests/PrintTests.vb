@@ -18,8 +18,7 @@ Public Class PrintTests
         Return frm
     End Function
 
-    ''' <summary>Runs Print/Preview with the given destination ticked and the given handler for the windows that follow.</summary>
-    ' Prints the window's grid to the formatted Windows preview and keeps what the preview shows.
+    ''' <summary>Prints the window's grid to the formatted Windows preview and keeps what the preview shows.</summary>
     Private Shared Function FormattedPreview(frm As frmGSTNew) As ReportsTests.Shown
         Dim seen As New ReportsTests.Shown
         PrintTo(frm, Function(pd)
@@ -35,6 +34,7 @@ Public Class PrintTests
         Return seen
     End Function
 
+    ''' <summary>Runs Print/Preview with the given destination ticked and the given handler for the windows that follow.</summary>
     Private Shared Sub PrintTo(frm As frmGSTNew, destination As Func(Of pmsFrmPrintDialogDataGridView, RadioButton), other As Func(Of Form, Boolean))
         Using New ReportsTests.DialogAnswers(Function(f)
                                                  If TypeOf f Is pmsFrmPrintDialogDataGridView Then
