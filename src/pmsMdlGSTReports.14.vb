@@ -44,6 +44,7 @@ Partial Module pmsMdlGSTReports
         If Not File.Exists(Application.StartupPath & "\OPERATION\CEWB_Preparation_Tool.xlsm") Then
             If Not File.Exists(Application.StartupPath & "\CEWB_Preparation_Tool.xlsm") Then
                 MessageBox.Show("FILE: " & "CEWB_Preparation_Tool.xlsm" & " Not Exist in PMS." & vbNewLine & "Please copy this file under folder:-" & Application.StartupPath)
+                objOleDBConnection.Close()
                 Exit Function
             End If
             Directory.CreateDirectory(Application.StartupPath & "\OPERATION")
@@ -66,6 +67,8 @@ Partial Module pmsMdlGSTReports
             ' Answering No returns Nothing, whereas a full run returns "". Callers that test the
             ' result see the two cases differently.
             If namesarray = DialogResult.No Then
+                MR_QuitExcel(lobjExcel)
+                objOleDBConnection.Close()
                 Exit Function
             End If
         End If
@@ -112,6 +115,8 @@ Partial Module pmsMdlGSTReports
                 ' By this point the form workbook has already been copied over the dated file, so
                 ' leaving here still leaves that copy in place.
                 If My.Forms.JK_FrmCusparty.JK_Close = True Then
+                    MR_QuitExcel(lobjExcel)
+                    objOleDBConnection.Close()
                     Exit Function
                 End If
 
@@ -186,8 +191,7 @@ Partial Module pmsMdlGSTReports
             Marshal.ReleaseComObject(lobjExcel)
             lobjExcel = Nothing
         Else
-            Marshal.ReleaseComObject(lobjExcel)
-            lobjExcel = Nothing
+            MR_QuitExcel(lobjExcel)
         End If
 
 
@@ -196,6 +200,7 @@ Partial Module pmsMdlGSTReports
             If Not File.Exists(Application.StartupPath & "\OPERATION\Masters_Preparation_Tool.xlsm") Then
                 If Not File.Exists(Application.StartupPath & "\Masters_Preparation_Tool.xlsm") Then
                     MessageBox.Show("FILE: " & "Masters_Preparation_Tool.xlsm" & " Not Exist in PMS." & vbNewLine & "Please copy this file under folder:-" & Application.StartupPath)
+                    objOleDBConnection.Close()
                     Exit Function
                 End If
                 Directory.CreateDirectory(Application.StartupPath & "\OPERATION")
@@ -215,6 +220,8 @@ Partial Module pmsMdlGSTReports
                 namesarray = MessageBox.Show(" eWayBillProducts_Offline_Utility all ready exist." & vbNewLine & "Do you want to replace?", "PMS", MessageBoxButtons.YesNo, MessageBoxIcon.Warning)
                 If namesarray = DialogResult.No Then
                     ' Declining here also skips the system workbook, because the function ends.
+                    MR_QuitExcel(lobjExcel)
+                    objOleDBConnection.Close()
                     Exit Function
                 End If
             End If
@@ -248,6 +255,7 @@ Partial Module pmsMdlGSTReports
             If Not File.Exists(Application.StartupPath & "\OPERATION\EWB_Preparation_Tool.xlsm") Then
                 If Not File.Exists(Application.StartupPath & "\EWB_Preparation_Tool.xlsm") Then
                     MessageBox.Show("FILE: " & "EWB_Preparation_Tool.xlsm" & " Not Exist in PMS." & vbNewLine & "Please copy this file under folder:-" & Application.StartupPath)
+                    objOleDBConnection.Close()
                     Exit Function
                 End If
 
@@ -267,6 +275,8 @@ Partial Module pmsMdlGSTReports
                 Dim namesarray As DialogResult
                 namesarray = MessageBox.Show(" eWayBillSystem_Offline_Utility all ready exist." & vbNewLine & "Do you want to replace?", "PMS", MessageBoxButtons.YesNo, MessageBoxIcon.Warning)
                 If namesarray = DialogResult.No Then
+                    MR_QuitExcel(lobjExcel)
+                    objOleDBConnection.Close()
                     Exit Function
                 End If
             End If
@@ -338,6 +348,7 @@ Partial Module pmsMdlGSTReports
         If Not File.Exists(Application.StartupPath & "\OPERATION\PMSGstr9.xlsx") Then
             If Not File.Exists(Application.StartupPath & "\PMSGstr9.xlsx") Then
                 MessageBox.Show("FILE: " & "PMSGstr9.xlsx" & " Not Exist in PMS." & vbNewLine & "Please copy this file under folder:-" & Application.StartupPath)
+                objOleDBConnection.Close()
                 Exit Function
             End If
             Directory.CreateDirectory(Application.StartupPath & "\OPERATION")
@@ -358,6 +369,8 @@ Partial Module pmsMdlGSTReports
             Dim namesarray As DialogResult
             namesarray = MessageBox.Show("GST Returns:- PMSGstr9_SHEET Already Exist." & vbNewLine & "Do you want to replace?", "PMS", MessageBoxButtons.YesNo, MessageBoxIcon.Warning)
             If namesarray = DialogResult.No Then
+                MR_QuitExcel(lobjExcel)
+                objOleDBConnection.Close()
                 Exit Function
             End If
         End If
