@@ -183,19 +183,19 @@ Partial Module pmsMdlGSTReports
         Next
         select1 = "select distinct taxname,percent as per1,taxplanstructure.gsttype" & _
           " from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo" & _
-          " where account not in (" & tmp1 & ") and gsttype<>0"
+          " where account not in (select t2.AccountNo from taxplanstructure as t2 where t2.GSTTYPE=1) and gsttype<>0"
 
         ' For GST type 1 accounts the rate is halved, e.g. 18 becomes 9. The other accounts keep
         ' their full rate.
         select2 = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype " & _
              " from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo" & _
-             " where account in (" & tmp1 & ")" & _
+             " where account in (select t2.AccountNo from taxplanstructure as t2 where t2.GSTTYPE=1)" & _
             " order by per1,taxname"
         dtdata1 = pmsFillTable(select1 & " union all " & select2, asCon)
         For i = 0 To dtdata1.Rows.Count - 1
             ' Single quotes in the tax name are doubled so that the name stays one SQL string
             ' literal.
-            select1 = "insert into temp(dstring,ddouble,dinteger) values ('" & Replace(dtdata1.Rows(i).Item(0).ToString, "'", "''") & "'," & dtdata1.Rows(i).Item(1) & "," & dtdata1.Rows(i).Item(2) & ")"
+            select1 = "insert into temp(dstring,ddouble,dinteger) values ('" & Replace(dtdata1.Rows(i).Item(0).ToString, "'", "''") & "'," & Convert.ToString(dtdata1.Rows(i).Item(1), System.Globalization.CultureInfo.InvariantCulture) & "," & dtdata1.Rows(i).Item(2) & ")"
             dttaxpercent = pmsFillTable(select1, asCon)
         Next i
         dtdata1.Dispose()
@@ -264,18 +264,18 @@ Partial Module pmsMdlGSTReports
             dtMain.Rows(rowadv)(1) = dtCom.Rows(0)("name")
             dtMain.Rows(rowadv)(2) = dtCom.Rows(0)("city")
             dtMain.Rows(rowadv)(3) = dtCom.Rows(0)("pincode")
-            dtMain.Rows(rowadv)(4) = dtsale.Rows(rowD)("VehicleNo")
-            dtMain.Rows(rowadv)(5) = dtsale.Rows(rowD).Item("city").ToString
+            dtMain.Rows(rowadv)(7) = dtsale.Rows(rowD)("VehicleNo")
+            dtMain.Rows(rowadv)(10) = dtsale.Rows(rowD).Item("city").ToString
             ' The transmodename column exists only in the PMS/JMS queries, which are also the only
             ' ones that fill dtsale.
             If UCase(prjname) = "PMS" Or UCase(prjname) = "JMS" Then
                 dtMain.Rows(rowadv)(6) = dtsale.Rows(rowD).Item("transmodename")
             End If
 
-            dtMain.Rows(rowadv)(7) = dtsale.Rows(rowD).Item("statename")
-            dtMain.Rows(rowadv)(8) = dtsale.Rows(rowD).Item("rdpermit")
-            dtMain.Rows(rowadv)(9) = dtsale.Rows(rowD).Item("lrno")
-            dtMain.Rows(rowadv)(10) = dtsale.Rows(rowD).Item("lrdate")
+            dtMain.Rows(rowadv)(11) = dtsale.Rows(rowD).Item("statename")
+            dtMain.Rows(rowadv)(5) = dtsale.Rows(rowD).Item("rdpermit")
+            dtMain.Rows(rowadv)(8) = dtsale.Rows(rowD).Item("lrno")
+            dtMain.Rows(rowadv)(9) = dtsale.Rows(rowD).Item("lrdate")
             rowadv = rowadv + 1
         Next
 
