@@ -82,6 +82,7 @@ Partial Module pmsMdlGSTReports
 
         strQ = Nothing
         strAccountNo = Nothing
+        cn.Dispose()
 
     End Sub
     Private Sub RG_InvalidInvoice(ByVal dg As DataGridView)
@@ -100,6 +101,7 @@ Partial Module pmsMdlGSTReports
         ' matching party, leaving the party columns empty.
         strQ = "select invno as INVNO,invdate as INVDATE,party.pname as PARTYNAME, party.address1 as ADDRESS,party.bstno as [GST NO],format(gross,'########0.00') as GROSS from sale left join party on sale.pcode=party.pcode where len(invno)>16 and invdate between #" & Format(dt1, "MM/dd/yyyy") & "# and #" & Format(dt2, "MM/dd/yyyy") & "# "
         dg.DataSource = pmsFillTable(strQ, cn)
+        cn.Dispose()
 
     End Sub
     Private Sub RG_WRONG_GSTINPARTY_LIST(ByVal dg As DataGridView)
@@ -131,6 +133,7 @@ Partial Module pmsMdlGSTReports
         dg.Columns(2).Width = 200
         dg.Columns(5).Width = 150
         dg.Columns(6).Width = 150
+        cn.Dispose()
 
 
 
@@ -190,6 +193,7 @@ Partial Module pmsMdlGSTReports
         dg.Columns(4).Width = 130
 
         strAccList = Nothing
+        cn.Dispose()
 
     End Sub
     Private Sub RG_TAX_STRUCTURE_MASTER(ByVal dg As DataGridView)
@@ -211,6 +215,7 @@ Partial Module pmsMdlGSTReports
         & " ORDER BY taxplanstructure.GSTTYPE"
         dtTemp = pmsFillTable(strQ, cn)
         dg.DataSource = dtTemp
+        cn.Dispose()
 
 
     End Sub
@@ -283,6 +288,7 @@ Partial Module pmsMdlGSTReports
         dg.Columns(3).Width = 250
         dg.Columns(4).Width = 130
         strAccList = Nothing
+        cn.Dispose()
 
     End Sub
     ''' <summary>
@@ -435,6 +441,7 @@ Partial Module pmsMdlGSTReports
         x = 0
 
         tMatserTax = 0 : cOrgRate = 0 : crate = 0 : cQty = 0 : cFreeQty = 0 : cmrp = 0 : ctax = 0 : ddp = 0 : tMasterTaxAmt = 0
+        cn.Dispose()
     End Sub
     ''' <summary>
     ''' Column order here is a positional contract. The row builder fills dr(0) to dr(10) in this
