@@ -9,8 +9,8 @@ Imports NewtonSoft.JSON
 Partial Module pmsMdlGSTReports
 
     Public Sub RG_InterStateVsIntraState(dg As DataGridView)
-        ' On Error Resume Next skips any failing statement and runs the next one, so a failed
-        ' query or grid step leaves a partial report with no message.
+        ' On Error Resume Next skips any failing statement and runs the next one; an error raised
+        ' while the rows are built is reported once before the grid is bound.
         On Error Resume Next
         Dim mOleCon As New OleDb.OleDbConnection
 
@@ -40,12 +40,13 @@ Partial Module pmsMdlGSTReports
         Dim tblcompany As New DataTable
         ' Only the first returned row is used (see below), so the company table is expected to
         ' hold one firm.
-        tblcompany = pmsFillTable("select statecode from company where (((company.statecode)<>'0')) OR (((IsNull([company].[STATECODE]))=False))", mOleCon)
+        tblcompany = pmsFillTable("select statecode from company where (((company.statecode)<>'0')) AND (((IsNull([company].[STATECODE]))=False))", mOleCon)
         count = 0
         count = tblcompany.Rows.Count
 
         If count = 0 Then
             MsgBox("StateCode not Defined Of Company")
+            mOleCon.Close()
             Exit Sub
         Else
             scode = tblcompany.Rows(0).Item("statecode")
@@ -166,6 +167,11 @@ Partial Module pmsMdlGSTReports
             savepevenrow = savepevenrow + 1
         End If
 
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            Err.Clear()
+        End If
+
         dg.DataSource = Nothing
         dg.Rows.Clear()
         dg.Columns.Clear()
@@ -198,6 +204,7 @@ Partial Module pmsMdlGSTReports
         sql = Nothing
         str1 = Nothing : str2 = Nothing : str3 = Nothing
         pttp = Nothing : ottp = Nothing
+        mOleCon.Close()
     End Sub
 
     Public Sub RG_CompanyState_PartyState_InterStateSale(dg As DataGridView)
@@ -218,12 +225,13 @@ Partial Module pmsMdlGSTReports
 
         Dim oldgstno As String
         Dim tblcompany As New DataTable
-        tblcompany = pmsFillTable("select statecode,STATE from company where (((company.statecode)<>'0')) OR (((IsNull([company].[STATECODE]))=False))", mOleCon)
+        tblcompany = pmsFillTable("select statecode,STATE from company where (((company.statecode)<>'0')) AND (((IsNull([company].[STATECODE]))=False))", mOleCon)
         count = 0
         count = tblcompany.Rows.Count
 
         If count = 0 Then
             MsgBox("StateCode not Defined Of Company")
+            mOleCon.Close()
             Exit Sub
         Else
             scode = tblcompany.Rows(0).Item("statecode")
@@ -284,6 +292,11 @@ Partial Module pmsMdlGSTReports
             dg.Rows.Add()
         Next
 
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            Err.Clear()
+        End If
+
         dg.Columns(3).Width = 150
         dg.Columns(4).Width = 150
         dg.Columns(6).Width = 60
@@ -302,6 +315,7 @@ Partial Module pmsMdlGSTReports
         str1 = Nothing : str2 = Nothing : str3 = Nothing : itrqry = Nothing
         oldgstno = Nothing
         swtype = Nothing
+        mOleCon.Close()
     End Sub
 
     Public Sub RG_Composite_Unregister_Company(dg As DataGridView)
@@ -340,6 +354,11 @@ Partial Module pmsMdlGSTReports
                     "WHERE sale.prodwisetax>0 AND sale.invdate between #" & P_Dt1 & "# and #" & P_Dt2 & "#  "
 
             tblcomprgadata = pmsFillTable(strqry, mOleCon)
+        End If
+
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description)
+            Err.Clear()
         End If
 
         ' There is no firm-state column here, so invoice number is column 0 and every index is one
@@ -384,6 +403,7 @@ Partial Module pmsMdlGSTReports
         dg.Columns(7).DefaultCellStyle.Alignment = DataGridViewContentAlignment.MiddleRight
 
         partytype = 0
+        mOleCon.Close()
 
     End Sub
 
