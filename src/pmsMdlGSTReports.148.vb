@@ -51,7 +51,10 @@ Partial Module pmsMdlGSTReports
         ALL4 = "1"
         Call JK_LoadCusparty(ALL1, 1, ALL2, ALL3, ALL4, 2, cn, 1, "", "", "", 0, "", "", "", 0, Nothing, RecType, 1, ALL5, ALL6, ALL7, 1, cn, "Include Exempted,Include Nilrated,Include Non-Gst", 1, "Select:", "600", "1", 2, cn)
         ' Closing the picker ends here without building the report.
-        If My.Forms.JK_FrmCusparty.JK_Close Then Exit Sub
+        If My.Forms.JK_FrmCusparty.JK_Close Then
+            cn.Close()
+            Exit Sub
+        End If
         isselected = True
         If My.Forms.JK_FrmCusparty.DataGridView1.Rows(0).Cells(0).Value = True Then
             condi1 = True
