@@ -44,7 +44,7 @@ Partial Module pmsMdlGSTReports
         FDel3 = "1000" : FDel4 = "1"
         JK_LoadCusparty(FDel1, 1, FDel2, FDel3, FDel4, 1, cn3, 0, "", "", "|SL|Rec Date,Inv Date", 1, "Select:", "600", "1", 2, cn3, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0)
         ' If the user cancels the dialog, nothing is filled and the label is left unchanged.
-        If JK_FrmCusparty.JK_Close = True Then Exit Sub
+        If JK_FrmCusparty.JK_Close = True Then cn3.Close() : Exit Sub
         ' srno is 3 when both rows of the first grid are ticked, 1 for the first row alone and 2
         ' for the second alone. If neither is ticked it keeps its default of 1.
         If JK_FrmCusparty.DataGridView1.Rows(0).Cells(0).Value = True And JK_FrmCusparty.DataGridView1.Rows(1).Cells(0).Value = True Then
@@ -66,7 +66,7 @@ Partial Module pmsMdlGSTReports
         FDel3 = "1000" : FDel4 = "1"
         FDel5 = "|SL|Less All UnRegister Debit From HSN" : FDel6 = "Select All" : FDel7 = "600" : FDel8 = "1"
         JK_LoadCusparty(FDel5, 1, FDel6, FDel7, FDel8, 2, cn3, 1, "", "", "", 0, "", "", "", 0, Nothing, FDel1, 1, FDel2, FDel3, FDel4, 2, cn3, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0)
-        If JK_FrmCusparty.JK_Close = True Then Exit Sub
+        If JK_FrmCusparty.JK_Close = True Then cn3.Close() : Exit Sub
         ' This is set to True whenever the second dialog is accepted, whatever is ticked in it.
         IncldDebitnot = True
 
