@@ -139,6 +139,7 @@ Partial Module pmsMdlGSTReports
             debit = 0
             ' Totals are reset for each entry so that amounts never carry into the next row.
             tot_dr = 0 : tcgst_dr = 0 : tsgst_dr = 0 : tcess_dr = 0 : tgst_dr = 0
+            strParty = ""
 
             If CDbl(dt.Rows(i)("tp").ToString) = 1 Then
                 ' For journal entries the contra side is read from cramount, and for vouchers from
@@ -200,6 +201,7 @@ Partial Module pmsMdlGSTReports
         ' The preview program receives both queries joined by "::", company first and temp4
         ' second.
         v5 = v1 & "::" & v11
+        cn.Close()
 
 
         ' Passing tp 0 selects the CUST_PREVIEW@REPORT source.
@@ -223,16 +225,16 @@ Partial Module pmsMdlGSTReports
         tmpDr = "SELECT sum(dramount)*(-1) as amount FROM voucherdetail INNER JOIN party ON voucherdetail.pcode = party.pcode where party.accounttype =20 and mdate between #" & frdt & "# and #" & toDtStr & "#"
 
         Dim mRecordCount As Integer
-        Dim oRs As New ADODB.Recordset
-        ' A static cursor is opened so RecordCount holds the real row count; a forward-only ADO
-        ' cursor reports -1, and the balance would then stay 0.
-        oRs.Open("select sum(amount) AS amt from (" & tmpCr & " UNION ALL " & tmpDr & " )", cn, ADODB.CursorTypeEnum.adOpenStatic)
+        ' The sum is read through the OleDb connection into a table, so Rows.Count holds the real
+        ' row count.
+        Dim dtBal As DataTable = pmsFillTable("select sum(amount) AS amt from (" & tmpCr & " UNION ALL " & tmpDr & " )", cn)
+        cn.Close()
         mRecordCount = 0
-        mRecordCount = oRs.RecordCount
+        mRecordCount = dtBal.Rows.Count
         Dim taxBal As Double = 0
 
         If mRecordCount > 0 Then
-            taxBal = IIf(IsDBNull(oRs.Fields("amt").Value), 0, oRs.Fields("amt").Value)
+            taxBal = IIf(IsDBNull(dtBal.Rows(0)("amt")), 0, dtBal.Rows(0)("amt"))
         End If
 
         Return taxBal
@@ -272,8 +274,10 @@ Partial Module pmsMdlGSTReports
         ' The fields are separated by "@" and the print settings by "|PMS|". Integer settings that
         ' are never assigned are sent as 0, and string settings as empty text.
         pstr = CustPrieviewSource & "@" & pQr & "@" & pRpt & "@" & dt1.ToString & "@" & dt2.ToString & "@" & ExtraStr & "@|PMS|" & pHead & "|PMS|" & cmbPrint1 & "|PMS|" & Str1 & "|PMS|" & pAddress & "|PMS|" & cmbSort1 & "|PMS|" & cmbSort2 & "|PMS|" & FldSrt1 & "|PMS|" & "PMS1" & "|PMS|" & opt1 & "|PMS||PMS||PMS|" & jkPrinterSetting.PrinterName
-        Process.Start(pExe, pstr)
+        cn.Close()
+        p = Process.Start(pExe, pstr)
         p.WaitForExit()
+        p.Dispose()
     End Sub
 
 End Module
