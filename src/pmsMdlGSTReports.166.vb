@@ -53,6 +53,7 @@ Partial Module pmsMdlGSTReports
 		Dim Query As String = query1 & "::" & query2
 		
 		pmsMdlGSTReports.RG_CustomWinPreview(Query, "ECL2.rpt", JK_ModCommonForAll.cdt1, JK_ModCommonForAll.cdt2, "", 0)
+		cn.Dispose()
 	End Sub
 	
 End Module
