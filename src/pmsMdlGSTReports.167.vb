@@ -57,6 +57,7 @@ Partial Module pmsMdlGSTReports
         cmdTaxPlan.Parameters.AddWithValue("@taxname", TaxPlan1.Trim())
         Dim adpTaxPlan As New OleDbDataAdapter(cmdTaxPlan)
         adpTaxPlan.Fill(dtTaxPlan)
+        cn.Close()
         If dtTaxPlan.Rows.Count <= 0 Then Exit Function
         If acname > 0 Then
             ZeroTaxAcCheck = 0
@@ -343,6 +344,7 @@ Partial Module pmsMdlGSTReports
         dtTaxPlan = Nothing
         Exit Function
 errHandler:
+        cn.Close()
         Exit Function
 
 
@@ -380,6 +382,7 @@ errHandler:
         MRArrData = "1,1"
 
         Call JK_LoadCusparty(MRheader, 1, MRcaption, MRfieldWidth, MRArrData, 2, cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0)
+        cn.Close()
         If JK_FrmCusparty.JK_Close Then Exit Sub
 
         ' If several rows are ticked, the last ticked one wins. If none are ticked, ssd stays
