@@ -3,7 +3,7 @@ Imports System.Data.OleDb
 Partial Module pmsMdlGSTReports
 
     Private Function MRV_ValidationOfTaxTable(FromDate As Date, ToDate As Date, asCon As OleDbConnection, Optional frm3 As Object = Nothing, Optional ByVal BillNo As String = "") As Boolean
-        On Error Resume Next
+        On Error GoTo ErrVerifyTax
         Dim lcDt1 As DataTable = New DataTable, lcDt2 As DataTable = New DataTable, lcDt3 As DataTable = New DataTable
         Dim lcGrossTotRcRow As Integer
         Dim lcApplyTax As String
@@ -304,7 +304,7 @@ Partial Module pmsMdlGSTReports
         Gstr1AutoPerfLog("START tax-verify total-sale-query")
         lcSaleTotalValueTable = pmsFillTable(lcExpQry, asCon)
         Gstr1AutoPerfLog("END tax-verify total-sale-query rows=" & lcSaleTotalValueTable.Rows.Count.ToString())
-        lcCustNoOfAcct = Val(lcSaleTotalValueTable.Compute("sum([Total Value])", "").ToString())
+        If lcSaleTotalValueTable.Rows.Count > 0 Then lcCustNoOfAcct = Val(lcSaleTotalValueTable.Rows(0).Item(0).ToString())
 
         If lcTotVal >= lcCustNoOfAcct - 50 Then
             JK_CloseProgressbar(True)
@@ -314,5 +314,8 @@ Partial Module pmsMdlGSTReports
             Return False
         End If
 
+ErrVerifyTax:
+        JK_CloseProgressbar(True)
+        Return False
     End Function
 End Module
