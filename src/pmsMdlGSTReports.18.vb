@@ -14,10 +14,9 @@ Partial Module pmsMdlGSTReports
     ''' dg. When mrflag is True it also restyles the grid for a fixed printed layout.
     ''' </summary>
     Public Sub MRV_EINVOICING_MAIN(ByVal dg As DataGridView, prjname As String, bill_no As String, dtMn As DataTable, Optional ByVal src As Integer = 0, Optional ByVal ExNilAll As Boolean = False, Optional ByVal ExNilHsn As Boolean = False, Optional ByVal ExAll As Boolean = False, Optional ByVal ExHsn As Boolean = False, Optional ByVal NilAll As Boolean = False, Optional ByVal NilHsn As Boolean = False, Optional ByVal NonGstAll As Boolean = False, Optional NonGstHsn As Boolean = False, Optional ByVal NonOpt As Boolean = False, Optional ByVal mrflag As Boolean = False, Optional ByVal prjnm As String = "PMS")
-        ' A failing statement is skipped and the next one runs. A missing company row, fewer than
-        ' 13 columns or fewer than 3 rows therefore leaves the grid partly filled or styled
-        ' without raising.
-        On Error Resume Next
+        ' A failing statement stops the sub. A missing company row, fewer than 13 columns or
+        ' fewer than 3 rows closes the connection and passes the error on to the caller.
+        On Error GoTo ReportFailed
 
         Dim PCn As New OleDbConnection
         ' This one connection serves both the company lookup and the report fill, and it is closed
@@ -160,6 +159,11 @@ Partial Module pmsMdlGSTReports
         PCn.Close()
 
         prjname = Nothing
+        Exit Sub
+ReportFailed:
+        Dim failure As Exception = Err.GetException()
+        PCn.Close()
+        Throw failure
     End Sub
 
 End Module
