@@ -46,8 +46,7 @@ Partial Module pmsMdlGSTReports
         FLDNMSTATE = "'" & tblcom.Rows(0).Item("StateName").ToString.Replace("'", "''") & "'"
         Dim TransModeNo As String = ""
 
-        FromDate = JK_ModCommonForAll.P_Dt1
-        ToDate = JK_ModCommonForAll.P_Dt2
+
 
         Dim billsrl As Integer = 1
         Dim serisfld, serisval As String
@@ -209,10 +208,10 @@ Partial Module pmsMdlGSTReports
                 If tblp.Rows.Count > 0 Then
                     For i As Integer = 0 To tblp.Rows.Count - 1
                         If Not IsDBNull(tblp.Rows(i).Item("gsttype")) Then
-                            If tblp.Rows(i).Item("gsttype") = 0 Then SGST = tblp.Rows(i).Item("StructureName").ToString
-                            If tblp.Rows(i).Item("gsttype") = 2 Then CGST = tblp.Rows(i).Item("StructureName").ToString
-                            If tblp.Rows(i).Item("gsttype") = 1 Then IGST = tblp.Rows(i).Item("StructureName").ToString
-                            If tblp.Rows(i).Item("gsttype") = 4 Then CESS = tblp.Rows(i).Item("StructureName").ToString
+                            If tblp.Rows(i).Item("gsttype") = 0 Then SGST = "[" & tblp.Rows(i).Item("StructureName").ToString & "]"
+                            If tblp.Rows(i).Item("gsttype") = 2 Then CGST = "[" & tblp.Rows(i).Item("StructureName").ToString & "]"
+                            If tblp.Rows(i).Item("gsttype") = 1 Then IGST = "[" & tblp.Rows(i).Item("StructureName").ToString & "]"
+                            If tblp.Rows(i).Item("gsttype") = 4 Then CESS = "[" & tblp.Rows(i).Item("StructureName").ToString & "]"
                             If tblp.Rows(i).Item("gsttype") = 3 Then CessNADVSETAMT = "[" & tblp.Rows(i).Item("StructureName").ToString & "]"
                         End If
                     Next
@@ -233,7 +232,7 @@ Partial Module pmsMdlGSTReports
             nss = "Select [Supply Type code *],[Reverse Charge],[e-Comm GSTIN],[Igst On Intra], [Document Type *],[Invoice Number] as [Document Number *],Format([Invoice date],'dd/MM/yyyy') as [Document Date (DD/MM/YYYY) *],[Buyer GSTIN *] ,[Buyer Legal Name *],'' as [Buyer Trade Name ],[Buyer POS *],[Buyer Addr1 *],[Buyer Addr2],[Buyer Location *],[Buyer Pin Code],[Buyer State *],[Buyer Phone Number],[Buyer Email Id],[Dispatch Name],[Dispatch Addr1],[Dispatch Addr2],[Dispatch Location], [Dispatch Pin Code],[Dispatch State],[Shipping GSTIN],[Shipping Legal Name],[Shipping Trade Name],[Shipping Addr1],[Shipping Addr2],[Shipping Location],[Shipping Pin Code],[Shipping State],SUM([Taxable Value5]) AS [Total Taxable value *],SUM([State/UT Tax5]) AS [Sgst Amt],SUM([Central Tax5]) AS [Cgst Amt],SUM([Integrated Tax5]) AS [Igst Amt],(SUM([Cess Amount5])+sum([Cess Non Adval Amount5])) AS [Cess Amt], SUM([State Cess Amt5]) AS [State Cess Amt],[Discount],[Other charges],[Round off], [Total Invoice value *],'' as [Shipping Bill No],'' as [Shipping Bill Dt],'' as [Port],'No' as [Supplier Refund],'' as [Foreign Currency],'' as [Country Code],0 as [Export Duty Amount],[Trans ID],[Trans Name],[Trans Mode],[Distance],[Trans Doc No],[Trans Doc Date],[Vehicle No],[Vehicle Type],seriesname,csno , invdate"
             nss = nss & " from( Select [Supply Type code *],[Reverse Charge],[e-Comm GSTIN],[Igst On Intra], [Document Type *],[Buyer POS *],[Buyer Addr1 *],[Buyer Addr2],[Buyer Location *],[Buyer Pin Code],[Buyer Email Id],[Buyer Phone Number],[Buyer State *],[Dispatch Name],[Dispatch Addr1],[Dispatch Addr2],[Dispatch Location], [Dispatch Pin Code],[Dispatch State],[Shipping GSTIN],[Shipping Legal Name],[Shipping Trade Name],[Shipping Addr1],[Shipping Addr2],[Shipping Location],[Shipping Pin Code],[Shipping State],iif(afterbefore=2,sale.prodwisediscount,0) as[Discount],[Other charges],[Round off],bstno as [Buyer GSTIN *] ,PartyName as [Buyer Legal Name *],invno as [Invoice Number],Format(invdate,'dd/MM/yyyy') as [Invoice date], gross as [Total Invoice value *],STATECODE & ' - ' & StateName as [Place Of Supply],iif(mrsql4.GSTTYPE=0,2,mrsql4.GSTTYPE) as [Ratetype],mrsql4.taxwprcnt as [Rate5], iif(mrsql4.GSTTYPE=0 or mrsql4.GSTTYPE=1 or mrsql4.GSTTYPE is null," & F4 & ",0) as [Taxable Value5],iif(mrsql4.GSTTYPE=1," & F6 & ",0) as [Integrated Tax5], iif(mrsql4.GSTTYPE=2," & F8 & ",0) as [Central Tax5], iif(mrsql4.GSTTYPE=0," & F7 & ",0) as [State/UT Tax5], iif(mrsql4.GSTTYPE=4," & sqlcessadvalrowRename & ",0) as [Cess Amount5],iif(mrsql4.GSTTYPE=3," & sqlcessnadvalrowRename & ",0) AS [Cess Non Adval Amount5], 0 as [State Cess Amt5],[Trans ID],[Trans Name],[Trans Mode],[Distance],[Trans Doc No],[Trans Doc Date],[Vehicle No],[Vehicle Type],seriesname,csno , invdate from("
             nss = nss & "  Select distinct 'B2B' AS [Supply Type code *],'No' AS [Reverse Charge],'' AS [e-Comm GSTIN],iif((Party.STATECODE = '" & tbstno & "'"
-            nss = nss & ") AND (" & caltype & "),'Yes','No') as [Igst On Intra],  "
+            nss = nss & ") AND (" & IIf(caltype = "", "1=0", caltype) & "),'Yes','No') as [Igst On Intra],  "
             nss = nss & " 'Tax Invoice' as [Document Type *],iif(sale.STATECODESUPPLY is null or sale.STATECODESUPPLY ='',StateMaster.StateName,state2.StateName) as [Buyer POS *],party.address1 as [Buyer Addr1 *],party.address2 as [Buyer Addr2],party.city as [Buyer Location *],party.pincode as [Buyer Pin Code],party.email as [Buyer Email Id],party.phone1 as [Buyer Phone Number],StateMaster.StateName as [Buyer State *]," & FLDNMMESS & " as [Dispatch Name]," & FLDNMADDRESS1 & " as [Dispatch Addr1]," & FLDNMADDRESS2 & " as [Dispatch Addr2]," & FLDNMCITY & " as [Dispatch Location]," & FLDNMPINCODE & " as [Dispatch Pin Code]," & FLDNMSTATE & " as [Dispatch State], "
             nss = nss & " party.bstno as [Shipping GSTIN],party.pname as [Shipping Legal Name],'' as [Shipping Trade Name], "
 
@@ -291,11 +290,13 @@ Partial Module pmsMdlGSTReports
             If gsthsn.Tables.Contains("eInvoice Detail") Then
                 tblfilddet = gsthsn.Tables("eInvoice Detail")
                 For r As Integer = 0 To tblfilddet.Rows.Count - 1
-                    For j As Integer = 0 To tblfilddet.Columns.Count - 1
+                    While dtMain.Rows.Count <= r + 3
                         rowDet = dtMain.NewRow
                         dtMain.Rows.Add(rowDet)
+                    End While
+                    For j As Integer = 0 To tblfilddet.Columns.Count - 1
                         dtMain.Rows.Item(r + 3).Item(j) = tblfilddet.Rows(r).Item(j)
-                        If j = 4 Or j = 11 Or j = 12 Then
+                        If tblfilddet.Columns(j).ColumnName = "Total Invoice value *" Or tblfilddet.Columns(j).ColumnName = "Total Taxable value *" Or tblfilddet.Columns(j).ColumnName = "Cess Amt" Then
                             dtMain.Rows.Item(r + 3).Item(j) = Format(Val(dtMain.Rows.Item(r + 3).Item(j).ToString), "########0.00")
                         End If
                     Next
@@ -306,18 +307,18 @@ Partial Module pmsMdlGSTReports
             Dim invval, newvalB2b, newvalB2c, totb2b, totb2c As Double
 
 
-            dtb2b = tblfilddet.DefaultView.ToTable(True, "GSTIN/UIN of Recipient")
+            dtb2b = tblfilddet.DefaultView.ToTable(True, "Buyer GSTIN *")
             b2bbill = dtb2b.Rows.Count
             dtb2b.Dispose()
             dtb2b = New DataTable
-            dtb2b = tblfilddet.DefaultView.ToTable(True, "Invoice Number")
+            dtb2b = tblfilddet.DefaultView.ToTable(True, "Document Number *")
             b2cbill = dtb2b.Rows.Count
             dtb2b.Dispose()
             dtb2b = New DataTable
-            dtb2b = tblfilddet.DefaultView.ToTable(True, "Invoice Number", "Invoice Value")
-            invval = Val(dtb2b.Compute("sum([Invoice Value])", "").ToString)
-            totb2b = Val(tblfilddet.Compute("sum([Taxable Value])", "").ToString)
-            totb2c = Val(tblfilddet.Compute("sum([Cess Amount])", "").ToString)
+            dtb2b = tblfilddet.DefaultView.ToTable(True, "Document Number *", "Total Invoice value *")
+            invval = Val(dtb2b.Compute("sum([Total Invoice value *])", "").ToString)
+            totb2b = Val(tblfilddet.Compute("sum([Total Taxable value *])", "").ToString)
+            totb2c = Val(tblfilddet.Compute("sum([Cess Amt])", "").ToString)
 
 
             dtMain.Rows(1).Item(0) = b2bbill
