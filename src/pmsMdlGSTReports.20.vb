@@ -94,9 +94,9 @@ Partial Module pmsMdlGSTReports
     ''' </summary>
     Public Sub MRV_EINVOICINGITEMS_MAIN(ByVal dg As DataGridView, ByVal prjname As String, ByVal bill_no As String, ByVal dtMn As DataTable, Optional ByVal src As Integer = 0, Optional ByVal ExNilAll As Boolean = False, Optional ByVal ExNilHsn As Boolean = False, Optional ByVal ExAll As Boolean = False,
                               Optional ByVal ExHsn As Boolean = False, Optional ByVal NilAll As Boolean = False, Optional ByVal NilHsn As Boolean = False, Optional ByVal NonGstAll As Boolean = False, Optional ByVal NonGstHsn As Boolean = False, Optional ByVal NonOpt As Boolean = False, Optional ByVal mrflag As Boolean = False, Optional ByVal prjnm As String = "PMS")
-        ' Every failing statement below is skipped rather than ending the sub, so execution still
-        ' reaches the grid binding and the connection close.
-        On Error Resume Next
+        ' A failure while building the report closes the connection and is passed on to the
+        ' caller; the grid layout below skips failing statements instead.
+        On Error GoTo ReportFailed
         Dim dbcon As New OleDbConnection
         Call pmsOpenConnection(dbcon)
         Dim dtItems As New DataTable
@@ -128,8 +128,8 @@ Partial Module pmsMdlGSTReports
         Call MRV_EINVOICINGITEMSCOLUMN1(dtSaleTable)
 
         ' Both calls are identical except for the seventh argument, True when src is 0 and False
-        ' otherwise. If the company table has no rows, the argument lookup fails, the whole call
-        ' is skipped, and the grid shows SaleTable with its columns but no rows.
+        ' otherwise. If the company table has no rows, the argument lookup fails and the error
+        ' is passed on to the caller.
         If src = 0 Then
             Call MRV_EINVOICINGITEMSREPORT(dtSaleTable, dtCmp.Rows(0)("yearfrom"), dtCmp.Rows(0)("yearto"), dbcon, bill_no, dtMn, True, ExNilAll, ExNilHsn, ExAll, ExHsn, NilAll, NilHsn, NonGstAll, NonGstHsn, NonOpt, mrflag, prjnm)
         Else
@@ -138,6 +138,7 @@ Partial Module pmsMdlGSTReports
 
         ' A bound DataGridView refuses Rows.Clear, so it is unbound first. Clearing the columns
         ' then lets the new binding generate one column per SaleTable column.
+        On Error Resume Next
         dg.DataSource = Nothing
         With dg
             .Rows.Clear()
@@ -237,10 +238,14 @@ Partial Module pmsMdlGSTReports
                 .Rows(2).Height = 30
             End With
         End If
-        ' Reached even after earlier failures because of the error handler, so the connection
-        ' opened at the start is always closed here.
+        ' The connection opened at the start is closed here, or in the handler below when
+        ' building the report fails.
         dbcon.Close()
         prjname = Nothing
+        Exit Sub
+ReportFailed:
+        dbcon.Close()
+        Throw Err.GetException()
     End Sub
 #End Region
 
