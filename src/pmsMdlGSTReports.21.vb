@@ -275,16 +275,16 @@ Partial Module pmsMdlGSTReports
                     For ty = 0 To taxtypedt.Rows.Count - 1
                         If Not IsDBNull(taxtypedt.Rows(ty).Item("gsttype")) Then
                             If taxtypedt.Rows(ty).Item("gsttype") = 0 Then
-                                sgstcolumnname = taxtypedt.Rows(ty).Item("StructureName").ToString()
+                                sgstcolumnname = "[" & taxtypedt.Rows(ty).Item("StructureName").ToString() & "]"
                             End If
                             If taxtypedt.Rows(ty).Item("gsttype") = 2 Then
-                                cgstcolumnname = taxtypedt.Rows(ty).Item("StructureName").ToString()
+                                cgstcolumnname = "[" & taxtypedt.Rows(ty).Item("StructureName").ToString() & "]"
                             End If
                             If taxtypedt.Rows(ty).Item("gsttype") = 1 Then
-                                igstcolumnname = taxtypedt.Rows(ty).Item("StructureName").ToString()
+                                igstcolumnname = "[" & taxtypedt.Rows(ty).Item("StructureName").ToString() & "]"
                             End If
                             If taxtypedt.Rows(ty).Item("gsttype") = 4 Then
-                                cessColumnName = taxtypedt.Rows(ty).Item("StructureName").ToString()
+                                cessColumnName = "[" & taxtypedt.Rows(ty).Item("StructureName").ToString() & "]"
                             End If
                             If taxtypedt.Rows(ty).Item("gsttype") = 3 Then
                                 adlcessColumnName = "[" & taxtypedt.Rows(ty).Item("StructureName").ToString() & "]"
@@ -451,11 +451,13 @@ Partial Module pmsMdlGSTReports
                 dtFinal = gsthsn.Tables("eInvoiceItems Detail")
 
                 For i As Integer = 0 To dtFinal.Rows.Count - 1
-                    For k As Integer = 0 To dtFinal.Columns.Count - 1
+                    While dtMain.Rows.Count <= i + 3
                         Dr1 = dtMain.NewRow
                         dtMain.Rows.Add(Dr1)
+                    End While
+                    For k As Integer = 0 To dtFinal.Columns.Count - 1
                         dtMain.Rows(i + 3).Item(k) = dtFinal.Rows(i).Item(k)
-                        If k = 4 Or k = 11 Or k = 12 Then
+                        If k = 11 Or k = 12 Then
                             dtMain.Rows(i + 3).Item(k) = Format(Val(dtMain.Rows(i + 3).Item(k).ToString), "########0.00")
                         End If
                     Next
