@@ -65,9 +65,9 @@ Partial Module pmsMdlGSTReports
     End Sub
     Public Sub MRV_EWBPREPARATIONTOOL_MAIN(ByVal dg As DataGridView, ByVal prjname As String, ByVal bill_no As String, ByVal dtMn As DataTable, Optional ByVal src As Integer = 0, Optional ByVal ExNilAll As Boolean = False, Optional ByVal ExNilHsn As Boolean = False, Optional ByVal ExAll As Boolean = False, Optional ByVal ExHsn As Boolean = False, Optional ByVal NilAll As Boolean = False, Optional ByVal NilHsn As Boolean = False, Optional ByVal NonGstAll As Boolean = False, Optional ByVal NonGstHsn As Boolean = False, Optional ByVal NonOpt As Boolean = False, Optional ByVal mrflag As Boolean = False, Optional ByVal prjnm As String = "PMS", Optional ByVal RegisterType As String = "Register Wise")
         ' Errors are skipped statement by statement. If the company table has no rows, reading
-        ' Rows(0) fails, the whole MRV_EWBPREPARATIONTOOL call is skipped, and the grid shows only
-        ' the empty columns. Any index past the grid's columns or rows in the formatting below is
-        ' skipped the same way.
+        ' Rows(0) fails, the whole MRV_EWBPREPARATIONTOOL call is skipped, a message is shown, and
+        ' the grid shows only the empty columns. Any index past the grid's columns or rows in the
+        ' formatting below is skipped the same way.
         On Error Resume Next
         Dim cn As New OleDb.OleDbConnection
         mdlCommon.pmsOpenConnection(cn)
@@ -95,6 +95,10 @@ Partial Module pmsMdlGSTReports
             MRV_EWBPREPARATIONTOOL(dtAdvancedata, dtCompany.Rows(0)("yearfrom"), dtCompany.Rows(0)("yearto"), cn, bill_no, dtMn, True, ExNilAll, ExNilHsn, ExAll, ExHsn, NilAll, NilHsn, NonGstAll, NonGstHsn, NonOpt, mrflag, prjnm, RegisterType)
         Else
             MRV_EWBPREPARATIONTOOL(dtAdvancedata, dtCompany.Rows(0)("yearfrom"), dtCompany.Rows(0)("yearto"), cn, bill_no, dtMn, False, ExNilAll, ExNilHsn, ExAll, ExHsn, NilAll, NilHsn, NonGstAll, NonGstHsn, NonOpt, mrflag, prjnm, RegisterType)
+        End If
+        If Err.Number <> 0 Then
+            MsgBox(Err.Description, MsgBoxStyle.Exclamation)
+            Err.Clear()
         End If
         ' Unbinding has to come before Rows.Clear and Columns.Clear, because a data-bound
         ' DataGridView throws when its rows are cleared directly.
