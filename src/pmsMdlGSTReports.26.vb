@@ -16,9 +16,9 @@ Partial Module pmsMdlGSTReports
         dtAdv.Columns.Add(New DataColumn("Trans Date", GetType(Object)))
     End Sub
     Public Sub MRV_PRODUCTTOOL_MAIN(dg As DataGridView, prjname As String, bill_no As String, dtMn As DataTable, Optional src As Integer = 0, Optional ExNilAll As Boolean = False, Optional ExNilHsn As Boolean = False, Optional ExAll As Boolean = False, Optional ExHsn As Boolean = False, Optional NilAll As Boolean = False, Optional NilHsn As Boolean = False, Optional NonGstAll As Boolean = False, Optional NonGstHsn As Boolean = False, Optional NonOpt As Boolean = False, Optional mrflag As Boolean = False, Optional prjnm As String = "PMS")
-        ' Any failing statement is skipped and the next one runs. For example, if the company
-        ' table has no rows, both fill calls are skipped and the grid binds the bare column set.
-        On Error Resume Next
+        ' A failure while the report data is loaded closes the connection and is passed to the
+        ' caller. For example, if the company table has no rows, the caller receives the error.
+        On Error GoTo LoadFailed
         Dim cn As New OleDbConnection : pmsOpenConnection(cn)
 
         Dim dtSales As New DataTable
@@ -47,6 +47,7 @@ Partial Module pmsMdlGSTReports
         Else
             MRV_PRODUCTTOOL(dtSale, CDate(dtComp.Rows(0).Item("yearfrom")), CDate(dtComp.Rows(0).Item("yearto")), cn, bill_no, dtMn, False, ExNilAll, ExNilHsn, ExAll, ExHsn, NilAll, NilHsn, NonGstAll, NonGstHsn, NonOpt, mrflag, prjnm)
         End If
+        On Error Resume Next
         ' The data source is detached before clearing because Rows.Clear throws on a bound grid.
         ' Clearing the columns makes the columns generated from dtSale start at index 0 in table
         ' order.
@@ -144,10 +145,14 @@ Partial Module pmsMdlGSTReports
             dg.Rows(2).Cells(7).Style.WrapMode = DataGridViewTriState.True
             dg.Rows(2).Height = 30
         End If
-        ' The connection stays open through the fill and the grid formatting, and is closed only
-        ' here.
+        ' The connection stays open through the fill and the grid formatting, and is closed here
+        ' once the report is shown.
         cn.Close()
 
         prjname = Nothing
+        Exit Sub
+LoadFailed:
+        cn.Close()
+        Throw Err.GetException()
     End Sub
 End Module
