@@ -290,16 +290,16 @@ Partial Module pmsMdlGSTReports
                     For rowIdx = 0 To dtTax.Rows.Count - 1
                         If Not IsDBNull(dtTax.Rows(rowIdx)("gsttype")) Then
                             If dtTax.Rows(rowIdx)("gsttype") = 0 Then
-                                SGST = dtTax.Rows(rowIdx)("StructureName").ToString
+                                SGST = "[" & dtTax.Rows(rowIdx)("StructureName").ToString & "]"
                             End If
                             If dtTax.Rows(rowIdx)("gsttype") = 2 Then
-                                CGST = dtTax.Rows(rowIdx)("StructureName").ToString
+                                CGST = "[" & dtTax.Rows(rowIdx)("StructureName").ToString & "]"
                             End If
                             If dtTax.Rows(rowIdx)("gsttype") = 1 Then
-                                IGST = dtTax.Rows(rowIdx)("StructureName").ToString
+                                IGST = "[" & dtTax.Rows(rowIdx)("StructureName").ToString & "]"
                             End If
                             If dtTax.Rows(rowIdx)("gsttype") = 4 Then
-                                CESS = dtTax.Rows(rowIdx)("StructureName").ToString
+                                CESS = "[" & dtTax.Rows(rowIdx)("StructureName").ToString & "]"
                             End If
                             If dtTax.Rows(rowIdx)("gsttype") = 3 Then
                                 ADLCESS = "[" & dtTax.Rows(rowIdx)("StructureName").ToString & "]"
@@ -307,6 +307,7 @@ Partial Module pmsMdlGSTReports
                         End If
                     Next
                 End If
+            End If
                 ' With no account of a type, the column becomes a literal 0 under the same alias.
                 ' This keeps the select list the same shape whatever accounts exist. gcgst and its
                 ' siblings hold the matching outer SUM, or 0.
@@ -345,9 +346,10 @@ Partial Module pmsMdlGSTReports
                     pa = "(" & pa & ") AS " & ADLCESS
                     gadlcess = "SUM(" & ADLCESS & ")"
                 End If
+                onAmtCol = "[ON AMT(T)]"
+                If oq = "" Then oq = "0"
                 oq = "(" & oq & ") AS " & onAmtCol
                 sumOnAmt = "SUM(" & onAmtCol & ")"
-            End If
             dtMn.Rows(7)(1) = "Yes"
             If dtMn.Rows(7)(1) = "Yes" Then
                 excel_col_3 = ",Stock.batchno,stock.expdate"
@@ -451,9 +453,11 @@ Partial Module pmsMdlGSTReports
             If gsthsn.Tables.Contains("Product Detail") Then
                 dtProd = gsthsn.Tables("Product Detail")
                 For rowNo As Integer = 0 To dtProd.Rows.Count - 1
-                    For colNo As Integer = 0 To dtProd.Columns.Count - 1
+                    Do While dtMain.Rows.Count <= rowNo + 3
                         dtr = dtMain.NewRow()
                         dtMain.Rows.Add(dtr)
+                    Loop
+                    For colNo As Integer = 0 To dtProd.Columns.Count - 1
                         ' Sheet row n is written to dtMain row n + 3, column for column. Rows 0 to
                         ' 2 of dtMain are left for the heading and for the totals in row 1.
                         dtMain.Rows(rowNo + 3)(colNo) = dtProd.Rows(rowNo)(colNo)
