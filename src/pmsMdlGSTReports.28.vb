@@ -23,8 +23,8 @@ Partial Module pmsMdlGSTReports
     ''' mrflag is True.
     ''' </summary>
     Sub MRV_CLIENTTOOL_MAIN(dg As DataGridView, prjname As String, bill_no As String, dtMn As DataTable, Optional src As Integer = 0, Optional ExNilAll As Boolean = False, Optional ExNilHsn As Boolean = False, Optional ExAll As Boolean = False, Optional ExHsn As Boolean = False, Optional NilAll As Boolean = False, Optional NilHsn As Boolean = False, Optional NonGstAll As Boolean = False, Optional NonGstHsn As Boolean = False, Optional NonOpt As Boolean = False, Optional mrflag As Boolean = False, Optional prjnm As String = "PMS")
-        ' Any failing statement is skipped and the next one runs, so a missing company row or an
-        ' out-of-range grid index produces a partly filled grid rather than an error.
+        ' Any failing statement is skipped and the next one runs, so an out-of-range grid index
+        ' produces a partly filled grid rather than an error.
         On Error Resume Next
 
         Dim dbCn As New OleDb.OleDbConnection
@@ -54,6 +54,7 @@ Partial Module pmsMdlGSTReports
         dtAdv = New DataTable
         dtAdv.TableName = "SaleTable"
         MRV_CLIENTTOOLCOLUMN1(dtAdv)
+        Err.Clear()
 
         ' src = 0 passes True as the seventh argument to MRV_CLIENTTOOL. Any other value,
         ' including negatives, passes False.
@@ -61,6 +62,12 @@ Partial Module pmsMdlGSTReports
             MRV_CLIENTTOOL(dtAdv, CDate(dtcmp.Rows(0)("yearfrom")), CDate(dtcmp.Rows(0)("yearto")), dbCn, bill_no, dtMn, True, ExNilAll, ExNilHsn, ExAll, ExHsn, NilAll, NilHsn, NonGstAll, NonGstHsn, NonOpt, mrflag, prjnm)
         Else
             MRV_CLIENTTOOL(dtAdv, CDate(dtcmp.Rows(0)("yearfrom")), CDate(dtcmp.Rows(0)("yearto")), dbCn, bill_no, dtMn, False, ExNilAll, ExNilHsn, ExAll, ExHsn, NilAll, NilHsn, NonGstAll, NonGstHsn, NonOpt, mrflag, prjnm)
+        End If
+        If Err.Number <> 0 Then
+            Dim fillErr As Exception = Err.GetException()
+            dbCn.Close()
+            On Error GoTo 0
+            Throw fillErr
         End If
         ' The grid is unbound before Rows.Clear and Columns.Clear, because a data-bound
         ' DataGridView does not allow its rows to be cleared directly.
