@@ -466,8 +466,10 @@ Partial Module pmsMdlGSTReports
             If gsthsn.Tables.Contains("Client Detail") Then
                 dtab4 = gsthsn.Tables("Client Detail")
                 For J1 As Integer = 0 To dtab4.Rows.Count - 1
-                    For J2 As Integer = 0 To dtab4.Columns.Count - 1
+                    Do While dtMain.Rows.Count <= J1 + 3
                         drNew = dtMain.NewRow : dtMain.Rows.Add(drNew)
+                    Loop
+                    For J2 As Integer = 0 To dtab4.Columns.Count - 1
                         dtMain.Rows(J1 + 3)(J2) = dtab4.Rows(J1)(J2)
                         If J2 = 4 Or J2 = 11 Or J2 = 12 Then
                             dtMain.Rows(J1 + 3)(J2) = Format(Val(dtMain.Rows(J1 + 3)(J2).ToString), "########0.00")
