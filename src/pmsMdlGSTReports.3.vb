@@ -49,6 +49,7 @@ Partial Module pmsMdlGSTReports
         JK_LoadCusparty(fCHOICENAME_SEL, 1, fdefault, fEntries, fselect_all, 2, dbsT)
 
         If JK_FrmCusparty.JK_Close = True Then
+            dbsT.Close()
             Exit Function
         End If
         ' Every ticked row overwrites the result, so the last ticked row is the chosen section. If
@@ -69,6 +70,7 @@ Partial Module pmsMdlGSTReports
             fselect_all = "1"
             JK_LoadCusparty(fCHOICENAME_SEL, 1, fdefault, fEntries, fselect_all, 2, dbsT, , , "Less Credit From B2CS", ftype, 1, "Select:", "1800", "1", 2, dbsT)
             If JK_FrmCusparty.JK_Close = True Then
+                dbsT.Close()
                 Exit Function
             End If
             ' Row 0 is "Less Credit(On GST Criteria)" and row 1 is "Less Credit(All)". If both are
@@ -199,9 +201,13 @@ Partial Module pmsMdlGSTReports
 
                 If File.Exists(Application.StartupPath & "\pmsGSTR1_Excel_Workbook_Template-V1.1.xlsx") = False And File.Exists(Application.StartupPath & "\pmsGSTR1_Excel_Workbook_Template-V1.4.xlsx") = False And File.Exists(Application.StartupPath & "\pmsGSTR1_Excel_Workbook_Template-V1.5.xlsx") = False And File.Exists(Application.StartupPath & "\GSTR1_Excel_Workbook_Template_V1.5.xlsx") = False Then
                     MessageBox.Show("FILE: GSTR1_Excel_Workbook_Template_V1.5.xlsx Not Exist in PMS." & vbNewLine & "Please copy this file under folder:-" & Application.StartupPath)
+                    P_ExcelVariable.Quit()
+                    dbsT.Close()
                     Exit Function
                 ElseIf (File.Exists(Application.StartupPath & "\pmsGSTR1_Excel_Workbook_Template-V1.1.xlsx") = True Or File.Exists(Application.StartupPath & "\pmsGSTR1_Excel_Workbook_Template-V1.4.xlsx") = True Or File.Exists(Application.StartupPath & "\pmsGSTR1_Excel_Workbook_Template-V1.5.xlsx") = True) And File.Exists(Application.StartupPath & "\GSTR1_Excel_Workbook_Template_V1.5.xlsx") = False Then
                     MessageBox.Show(" You have older Version of Excel " & vbNewLine & "FILE: GSTR1_Excel_Workbook_Template_V1.5.xlsx Not Exist in PMS." & vbNewLine & "Please copy this file under folder:-" & Application.StartupPath)
+                    P_ExcelVariable.Quit()
+                    dbsT.Close()
                     Exit Function
                 End If
                 Directory.CreateDirectory(Application.StartupPath & "\OPERATION")
@@ -219,12 +225,14 @@ Partial Module pmsMdlGSTReports
             P_EnMoNm = "Multi_Section_Sheet" & MonthName(cdt2.Month) & cdt2.Year & ".xlsx"
             P_ExcelFIleCompletePath = Application.StartupPath & "\OPERATION\GSTUPDATE\Multi_Section_Sheet" & MonthName(cdt2.Month) & cdt2.Year & ".xlsx"
             P_Dt1 = Format(FromDate, "yyyy/MM/dd") : P_Dt2 = Format(ToDate, "yyyy/MM/dd")
-            P_ExcelVariable = CreateObject("Excel.Application")
+            If P_ExcelVariable Is Nothing Then P_ExcelVariable = CreateObject("Excel.Application")
             ' Answering No leaves the existing file untouched and writes nothing.
             If File.Exists(P_ExcelFIleCompletePath) Then
                 Dim P_Ans As DialogResult
                 P_Ans = MessageBox.Show("GST Returns:- Multi Section Excel File Already Exist." & vbNewLine & "Do you want to replace?", "PMS", MessageBoxButtons.YesNo, MessageBoxIcon.Warning)
                 If P_Ans = DialogResult.No Then
+                    P_ExcelVariable.Quit()
+                    dbsT.Close()
                     Exit Function
                 End If
             End If
@@ -246,7 +254,7 @@ Partial Module pmsMdlGSTReports
             asCopyToExcelMultiSheet_Vr1_5(dg, "b2cl", "", P_ExcelVariable, False, 4, , , , True)
             asCopyToExcelMultiSheet_Vr1_5(dg, "b2cla", "", P_ExcelVariable, False, 5, P_SrHd, , , True)
 
-            MR_B2CSGST_Vr1_5(dg, pr_PmsProjectType, 1, PsBal, NsBal, ZsBal, ExBal, ExWt, _1kg, B2B_TOTAL, B2CL_TOTAL, NgBal, False)
+            MR_B2CSGST_Vr1_5(dg, pr_PmsProjectType, 1, SLESSCREDITFROMB2CS, PsBal, NsBal, ZsBal, ExBal, ExWt, _1kg, B2B_TOTAL, B2CL_TOTAL, NgBal)
             asCopyToExcelMultiSheet_Vr1_5(dg, "b2cs", "", P_ExcelVariable, False, 6, , , , True)
             asCopyToExcelMultiSheet_Vr1_5(dg, "b2csa", "", P_ExcelVariable, False, 7, P_SrHd, , , True)
 
