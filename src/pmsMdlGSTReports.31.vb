@@ -410,11 +410,13 @@ Partial Module pmsMdlGSTReports
                 dt9 = gsthsn.Tables("Transporter Detail")
 
                 For zenmevex_cnt = 0 To dt9.Rows.Count - 1
-                    For zenmevex_cnt22 = 0 To dt9.Columns.Count - 1
+                    Do While dtMain.Rows.Count <= zenmevex_cnt + 3
                         rowAddnew = dtMain.NewRow
                         dtMain.Rows.Add(rowAddnew)
+                    Loop
+                    For zenmevex_cnt22 = 0 To dt9.Columns.Count - 1
                         dtMain.Rows(zenmevex_cnt + 3).Item(zenmevex_cnt22) = dt9.Rows(zenmevex_cnt).Item(zenmevex_cnt22)
-                        If zenmevex_cnt22 = 4 Or zenmevex_cnt22 = 11 Or zenmevex_cnt22 = 12 Then '24.03.2020
+                        If zenmevex_cnt22 = 11 Or zenmevex_cnt22 = 12 Then '24.03.2020
                             dtMain.Rows(zenmevex_cnt + 3).Item(zenmevex_cnt22) = Format(Val(dtMain.Rows(zenmevex_cnt + 3).Item(zenmevex_cnt22).ToString), "########0.00") '24.03.2020
                         End If
                     Next
