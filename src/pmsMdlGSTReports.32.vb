@@ -12,9 +12,9 @@ Module pmsMdlGSTReports
     Public Sub MR_B2BGST_MAIN(ByVal dg As DataGridView, ByVal prjname As String, Optional ByVal src As Integer = 0, Optional ByVal ExNilAll As Boolean = False, Optional ByVal ExNilHsn As Boolean = False, Optional ByVal ExAll As Boolean = False, _
                   Optional ByVal ExHsn As Boolean = False, Optional ByVal NilAll As Boolean = False, Optional ByVal NilHsn As Boolean = False, Optional ByVal NonGstAll As Boolean = False, Optional ByVal NonGstHsn As Boolean = False, Optional ByVal NonOpt As Boolean = False, Optional ByVal mrflag As Boolean = False, Optional ByVal prjnm As String = "PMS")
 
-        ' Any failing statement is skipped and execution continues, so an empty company table or a
-        ' grid with fewer than 13 columns or 3 rows gives a partly built or partly formatted
-        ' result instead of an exception.
+        ' Any failing statement is skipped and execution continues. A failure up to the report
+        ' build, such as an empty company table, is shown once before the grid is bound; a grid
+        ' with fewer than 13 columns or 3 rows is only partly formatted.
         On Error Resume Next
         Dim conn As New OleDbConnection
         Call pmsOpenConnection(conn)
@@ -55,6 +55,8 @@ Module pmsMdlGSTReports
         Else
             Call MR_B2BGSTREPORT(dtb2b, CDate(dtcurr.Rows(0).Item("yearfrom")), CDate(dtcurr.Rows(0).Item("yearto")), conn, False, ExNilAll, ExNilHsn, ExAll, ExHsn, NilAll, NilHsn, NonGstAll, NonGstHsn, NonOpt, mrflag, prjnm)
         End If
+        ' A failed build is shown once; the grid is still bound below, as the callers copy it.
+        If Err.Number <> 0 Then MsgBox(Err.Description, MsgBoxStyle.Exclamation) : Err.Clear()
         ' The old binding is cleared first, because Rows.Clear on a data-bound grid throws instead
         ' of clearing.
         dg.DataSource = Nothing
