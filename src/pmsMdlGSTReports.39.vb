@@ -71,7 +71,8 @@ Partial Module pmsMdlGSTReports
     End Sub
     Public Sub MR_B2CLGST(ByVal dg As DataGridView, ByVal prjname As String, Optional src As Integer = 0, Optional ByVal ExNilAll As Boolean = False, Optional ByVal ExNilHsn As Boolean = False, Optional ByVal ExAll As Boolean = False, Optional ByVal ExHsn As Boolean = False, Optional ByVal NilAll As Boolean = False, Optional ByVal NilHsn As Boolean = False, Optional ByVal NonGstAll As Boolean = False, Optional ByVal NonGstHsn As Boolean = False, Optional ByVal NonOpt As Boolean = False)
         ' Any failing line is skipped. If the company table has no row, both CDate calls fail, so
-        ' no data is prepared, yet the grid still binds and cn.Close still runs.
+        ' no data is prepared; the error is then shown once, and the grid still binds and cn.Close
+        ' still runs.
         On Error Resume Next
         Dim cn As New OleDbConnection
         pmsOpenConnection(cn)
@@ -104,6 +105,10 @@ Partial Module pmsMdlGSTReports
             MR_PrepairDataTableWithqueryGSTR2(dtAdv1, CDate(compdt.Rows(0)("yearfrom")), CDate(compdt.Rows(0)("yearto")), prjname, cn, True, ExNilAll, ExNilHsn, ExAll, ExHsn, NilAll, NilHsn, NonGstAll, NonGstHsn, NonOpt)
         Else
             MR_PrepairDataTableWithqueryGSTR2(dtAdv1, CDate(compdt.Rows(0)("yearfrom")), CDate(compdt.Rows(0)("yearto")), prjname, cn, False, ExNilAll, ExNilHsn, ExAll, ExHsn, NilAll, NilHsn, NonGstAll, NonGstHsn, NonOpt)
+        End If
+        If Err.Number <> 0 Then
+            MsgBox("The B2CL report could not be prepared: " & Err.Description, MsgBoxStyle.Exclamation)
+            Err.Clear()
         End If
 
         ' Unbinding must come first, because Rows.Clear throws on a data-bound DataGridView. That
