@@ -10,9 +10,9 @@ Partial Module pmsMdlGSTReports
     ''' a choice.
     ''' </summary>
     Public Function MR_GST2(ByVal dg As DataGridView, ByVal lbl As Label, ByVal FromDate As Date, ByVal ToDate As Date) As String
-        ' Any runtime error skips to the next statement, so a failed step leaves the grid or
-        ' caption as they were instead of raising.
-        On Error Resume Next
+        ' Any runtime error closes the connection and is raised to the caller, so a failed step
+        ' is not reported as a finished report.
+        On Error GoTo ReportFailed
         Dim SqlStr As String, TodayDateStr As String
         Dim MKibi As Double
         Dim MRepName As String, MSSQL As String, MFormCaption As String
@@ -107,6 +107,10 @@ Partial Module pmsMdlGSTReports
         ProjectType = Nothing
         I = Nothing : GrandAmt = Nothing : RowCnt = Nothing
         Return RepName
+ReportFailed:
+        Dim FailErr As Exception = Err.GetException()
+        cn.Close()
+        Throw FailErr
     End Function
     ' -- GSTR3
     Public Function MR_GST3(ByVal dg As DataGridView, ByVal lbl As Label, ByVal FromDate As Date, ByVal ToDate As Date) As String
