@@ -87,7 +87,8 @@ Partial Module pmsMdlGSTReports
 
     Public Sub MR_B2CSGST_MAIN(ByVal dg As DataGridView, ByVal prjname As String, Optional ByVal src As Integer = 0, Optional ByVal b2cscdnr As Boolean = False, Optional ByVal ExNilAll As Boolean = False, Optional ByVal ExNilHsn As Boolean = False, Optional ByVal ExAll As Boolean = False, Optional ByVal ExHsn As Boolean = False, Optional ByVal NilAll As Boolean = False, Optional ByVal NilHsn As Boolean = False, Optional ByVal NonGstAll As Boolean = False, Optional ByVal NonGstHsn As Boolean = False, Optional ByVal NonOpt As Boolean = False, Optional ByVal mrflag As Boolean = False, Optional ByVal prjnm As String = "PMS")
         ' Errors skip only the failing statement. If the company table has no rows, reading
-        ' Rows(0) fails, the whole report call is skipped, and the grid shows only the columns.
+        ' Rows(0) fails, the whole report call is skipped, the failure is shown, and the grid
+        ' shows only the columns.
         On Error Resume Next
 
         Dim cn As New OleDbConnection
@@ -122,6 +123,8 @@ Partial Module pmsMdlGSTReports
         Else
             MR_B2CSGSTREPORT(dtBody, CDate(dt4.Rows(0)("yearfrom")), CDate(dt4.Rows(0)("yearto")), cn, False, b2cscdnr, ExNilAll, ExNilHsn, ExAll, ExHsn, NilAll, NilHsn, NonGstAll, NonGstHsn, NonOpt, mrflag, prjnm)
         End If
+        ' A failed build is shown once; the grid is still bound below, as the callers copy it.
+        If Err.Number <> 0 Then MsgBox(Err.Description, MsgBoxStyle.Exclamation) : Err.Clear()
 
         ' Unbinding must come first, because Rows.Clear throws on a data-bound grid.
         dg.DataSource = Nothing
