@@ -90,6 +90,9 @@ Partial Module pmsMdlGSTReports
 		DtFillCompPlz.Columns.Clear()
 		' Only the first company row is used, and its yearfrom/yearto bound the report period.
 		DtFillCompPlz = mdlCommon.pmsFillTable("Select * from company", con)
+		If DtFillCompPlz Is Nothing OrElse DtFillCompPlz.Rows.Count = 0 Then
+			MsgBox("Company year details could not be loaded, so the report period is unknown.", MsgBoxStyle.Exclamation)
+		End If
 
 		Dim dtSaleTbl As New DataTable
 		dtSaleTbl.Clear()
