@@ -233,7 +233,7 @@ Partial Module pmsMdlGSTReports
             '*** 9. Note Type (d)
             dtMain.Rows(MR_BillRowCounter).Item(6) = UCase(dtRawCDNR.Rows(rowCount).Item("doctype"))
 
-            If IsDBNull(Str(dtRawCDNR.Rows(rowCount).Item("StateCode").ToString)) = False And IsDBNull(dtRawCDNR.Rows(rowCount).Item("StateName").ToString) = False Then
+            If IsDBNull(dtRawCDNR.Rows(rowCount).Item("StateCode")) = False And IsDBNull(dtRawCDNR.Rows(rowCount).Item("StateName")) = False Then
                 dtMain.Rows(MR_BillRowCounter).Item(7) = dtRawCDNR.Rows(rowCount).Item("StateCode") & "-" & dtRawCDNR.Rows(rowCount).Item("StateName")
             End If
 
@@ -266,7 +266,7 @@ Partial Module pmsMdlGSTReports
             ' code added for tax list end
             If (dtRawCDNR.Rows(rowCount).Item("status") = "F" Or dtRawCDNR.Rows(rowCount).Item("status") = "B" Or dtRawCDNR.Rows(rowCount).Item("status") = "E") Then
                 MR_BatchCheck = dtRawCDNR.Rows(rowCount).Item("scheme")
-                If MR_BatchCheck = "" Then
+                If MR_BatchCheck = "" Or InStr(MR_BatchCheck, "+") = 0 Then
                     dblNetAmtAfterDisc = (dtRawCDNR.Rows(rowCount).Item("rate1") * dtRawCDNR.Rows(rowCount).Item("quantity"))
                 Else
                     MR_iPtr = InStr(MR_BatchCheck, "+")
