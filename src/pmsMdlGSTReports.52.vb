@@ -202,6 +202,7 @@ Partial Module pmsMdlGSTReports
                     d1 = dtCreditNote.Rows(K)("rate1") * dtCreditNote.Rows(K)("quantity")
                 Else
                     d2 = InStr(objScheme, "+")
+                    If d2 = 0 Then d2 = Len(objScheme) + 1
                     d3 = Len(Trim(objScheme))
                     g1 = Val(Mid(objScheme, 1, d2 - 1))
                     g2 = Val(Mid(objScheme, d2 + 1, d3))
