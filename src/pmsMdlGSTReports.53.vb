@@ -107,8 +107,8 @@ Partial Module pmsMdlGSTReports
                                             Optional ByVal ExNilHsn As Boolean = False, Optional ByVal ExAll As Boolean = False, Optional ByVal ExHsn As Boolean = False,
                                             Optional ByVal NilAll As Boolean = False, Optional ByVal NilHsn As Boolean = False, Optional ByVal NonGstAll As Boolean = False,
                                             Optional ByVal NonGstHsn As Boolean = False, Optional ByVal NonOpt As Boolean = False, Optional ByVal src As Integer = 0, Optional ByVal lcr As Boolean = False, Optional ByVal lcrall As Boolean = False, Optional ByVal mrflag As Boolean = False, Optional ByVal prjnm As String = "PMS", Optional ByVal hsnFromB2b As Boolean = False)
-        ' Any failing statement is skipped and the next one runs. An empty company table, a failed
-        ' query or a short grid therefore produces a partial or empty grid with no error shown.
+        ' Any failing statement is skipped and the next one runs, so a short grid is styled only
+        ' where it has cells. A company period that can't be read is told to the user once.
         On Error Resume Next
 
         Dim cn As New OleDbConnection
@@ -128,6 +128,9 @@ Partial Module pmsMdlGSTReports
         dtcompany.Columns.Clear()
 
         dtcompany = pmsFillTable("Select * from company", cn)
+        If dtcompany.Rows.Count = 0 Then
+            MsgBox("Company year details could not be loaded, so the report period is unknown.", MsgBoxStyle.Exclamation)
+        End If
 
         Dim K As Integer
 
@@ -145,8 +148,8 @@ Partial Module pmsMdlGSTReports
         ' included, passes False.
         If src = 0 Then
             ' The period is taken only from the first company row (yearfrom to yearto). With no
-            ' company rows, Rows(0) fails, this whole call is skipped, and the grid is bound to a
-            ' table that has columns but no report rows.
+            ' company rows, the user is told, Rows(0) fails, this whole call is skipped, and the
+            ' grid is bound to a table that has columns but no report rows.
             MR_HSNGSTREPORT(cTable, CDate(dtcompany.Rows(0).Item("yearfrom")), CDate(dtcompany.Rows(0).Item("yearto")), cn, ExNilAll, ExNilHsn, ExAll, ExHsn, NilAll, NilHsn,
                                     NonGstAll, NonGstHsn, NonOpt, True, lcr, lcrall, mrflag, prjnm, hsnFromB2b)
         Else
@@ -261,8 +264,8 @@ Partial Module pmsMdlGSTReports
                                             Optional ByVal ExNilHsn As Boolean = False, Optional ByVal ExAll As Boolean = False, Optional ByVal ExHsn As Boolean = False,
                                             Optional ByVal NilAll As Boolean = False, Optional ByVal NilHsn As Boolean = False, Optional ByVal NonGstAll As Boolean = False,
                                             Optional ByVal NonGstHsn As Boolean = False, Optional ByVal NonOpt As Boolean = False, Optional ByVal src As Integer = 0, Optional ByVal lcr As Boolean = False, Optional ByVal lcrall As Boolean = False, Optional ByVal mrflag As Boolean = False, Optional ByVal prjnm As String = "PMS", Optional ByVal hsnFromB2b As Boolean = False)
-        ' As in the other summary method, failures are skipped silently, and the grid may be left
-        ' partly filled or empty.
+        ' As in the other summary method, failures are skipped, and a company period that can't be
+        ' read is told to the user once.
         On Error Resume Next
 
         Dim cn As New OleDbConnection
@@ -282,6 +285,9 @@ Partial Module pmsMdlGSTReports
         dtcompany.Columns.Clear()
 
         dtcompany = pmsFillTable("Select * from company", cn)
+        If dtcompany.Rows.Count = 0 Then
+            MsgBox("Company year details could not be loaded, so the report period is unknown.", MsgBoxStyle.Exclamation)
+        End If
 
         Dim K As Integer
 
@@ -296,8 +302,8 @@ Partial Module pmsMdlGSTReports
         MR_HSNCOLUMN2(cTable)
 
         If src = 0 Then
-            ' The period comes only from the first company row. If that row is missing, this call
-            ' is skipped and the grid gets an empty table.
+            ' The period comes only from the first company row. If that row is missing, the user is
+            ' told, this call is skipped and the grid gets an empty table.
             MR_HSNGSTREPORT_B2B_B2C(cTable, CDate(dtcompany.Rows(0).Item("yearfrom")), CDate(dtcompany.Rows(0).Item("yearto")), cn, ExNilAll, ExNilHsn, ExAll, ExHsn, NilAll, NilHsn,
                                     NonGstAll, NonGstHsn, NonOpt, True, lcr, lcrall, mrflag, prjnm, hsnFromB2b)
         Else
