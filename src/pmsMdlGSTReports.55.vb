@@ -425,19 +425,19 @@ Partial Module pmsMdlGSTReports
                     For dvall = 0 To dthsn_Cr_Dr.Rows.Count - 1
                         If Not IsDBNull(dthsn_Cr_Dr.Rows(dvall)("gsttype")) Then
                             If dthsn_Cr_Dr.Rows(dvall)("gsttype") = 0 Then
-                                tsgtxt = dthsn_Cr_Dr.Rows(dvall)("StructureName").ToString
+                                tsgtxt = "[" & dthsn_Cr_Dr.Rows(dvall)("StructureName").ToString & "]"
                             End If
 
                             If dthsn_Cr_Dr.Rows(dvall)("gsttype") = 2 Then
-                                tcgtxt = dthsn_Cr_Dr.Rows(dvall)("StructureName").ToString
+                                tcgtxt = "[" & dthsn_Cr_Dr.Rows(dvall)("StructureName").ToString & "]"
                             End If
 
                             If dthsn_Cr_Dr.Rows(dvall)("gsttype") = 1 Then
-                                tigtxt = dthsn_Cr_Dr.Rows(dvall)("StructureName").ToString
+                                tigtxt = "[" & dthsn_Cr_Dr.Rows(dvall)("StructureName").ToString & "]"
                             End If
 
                             If dthsn_Cr_Dr.Rows(dvall)("gsttype") = 4 Then
-                                tcstxt = dthsn_Cr_Dr.Rows(dvall)("StructureName").ToString
+                                tcstxt = "[" & dthsn_Cr_Dr.Rows(dvall)("StructureName").ToString & "]"
                             End If
                         End If
                     Next
@@ -687,6 +687,8 @@ Partial Module pmsMdlGSTReports
                         vldhsn = "Select INVNO,FORMAT(INVDATE,'dd/MM/yy') AS [INV_DATE],ProductName AS [PRODUCT],HSNNO,[Rate]  from( " & str2 & " union all " & str5 & ") where HSNNO in (" & validateHSNStr & ") order by HSNNO,[RATE]"
                     ElseIf lcr = True Then
                         vldhsn = "Select INVNO,FORMAT(INVDATE,'dd/MM/yy') AS [INV_DATE],ProductName AS [PRODUCT],HSNNO,[Rate]  from( " & str2 & " union all " & str3 & ") where HSNNO in (" & validateHSNStr & ") order by HSNNO,[RATE]"
+                    ElseIf lcr = False And lcrall = False Then
+                        vldhsn = "Select INVNO,FORMAT(INVDATE,'dd/MM/yy') AS [INV_DATE],ProductName AS [PRODUCT],HSNNO,[Rate]  from( " & str2 & ") where HSNNO in (" & validateHSNStr & ") order by HSNNO,[RATE]"
                     End If
                     ' These log lines bracket the one query of this mode and record its row
                     ' count.
@@ -806,7 +808,7 @@ Partial Module pmsMdlGSTReports
                     " group by HSNCODE,hsndesc,mrsql4.taxwprcnt,product.producttype,Isbstn "
 
             'Credit side for b2b
-            str3 = "Select IIF(HSNCODE='','BLANK',HSNCODE) AS HSNNO,iif(hsndesc is null or hsndesc='','',hsndesc) AS [Description]," &
+            str3 = "Select IIF(HSNCODE='','BLANK',HSNCODE) AS HSNNO,IIF(HSNCODE='',FIRST(ProductName),iif(hsndesc is null or hsndesc='','',hsndesc)) AS [Description]," &
                     "FIRST(unitname) as [UQC_1], " &
                     "IIF(product.producttype='S',0, sum(quantity))*(-1) as [Total Quantity2]," &
                     "(" & TaxableValueSql & " + " & rsIgstT & " + " & rsCgstT & " + " & rsSgstT & " + " & rsCessT & ")*(-1) AS [Total Value2]," &
@@ -847,7 +849,7 @@ Partial Module pmsMdlGSTReports
                     " group by HSNCODE,mrsql4.taxwprcnt,product.producttype,hsndesc,Isbstn "
 
             'Credit side B2C
-            str5 = "Select IIF(HSNCODE='','BLANK',HSNCODE) AS HSNNO,iif(hsndesc is null or hsndesc='','',hsndesc) AS [Description]," &
+            str5 = "Select IIF(HSNCODE='','BLANK',HSNCODE) AS HSNNO,IIF(HSNCODE='',FIRST(ProductName),iif(hsndesc is null or hsndesc='','',hsndesc)) AS [Description]," &
                     "FIRST(unitname) as [UQC_1], " &
                     "IIF(product.producttype='S',0, sum(quantity))*(-1) as [Total Quantity2]," &
                     "(" & TaxableValueSql & " + " & rsIgstT & " + " & rsCgstT & " + " & rsSgstT & " + " & rsCessT & ")*(-1) AS [Total Value2]," &
@@ -1001,7 +1003,7 @@ Partial Module pmsMdlGSTReports
         gsthsn.Tables.Add(dthsn)
 
         ' dtMain must already hold at least two rows on entry. One row is added here and one
-        ' more for each cell below, while data row i is written to row i + 3, so a table with
+        ' more for each data row below, while data row i is written to row i + 3, so a table with
         ' fewer starting rows fails on the first write to row 3. Rows 0 to 2 are left for the
         ' caller's heading, with the totals in row 1.
         If pflag = True Then
@@ -1015,7 +1017,7 @@ Partial Module pmsMdlGSTReports
                 dtPrtvdt.Dispose()
                 dtPrtvdt = New DataTable
                 ' hsnCount starts as the number of distinct HSN codes and drops by one for
-                ' each row whose cell reads "BLANK". For example, codes 3004, 3004 at another
+                ' a "BLANK" code, however many rows carry it. For example, codes 3004, 3004 at another
                 ' rate, and BLANK give 2 distinct codes minus 1 = 1.
                 dtPrtvdt = dthsn.DefaultView.ToTable(True, "HSNNO")
 
@@ -1031,9 +1033,9 @@ Partial Module pmsMdlGSTReports
                 ' Each cell of data row cntRow lands at the same column index of dtMain row
                 ' cntRow + 3, so dtMain needs at least as many columns as dthsn.
                 For cntRow = 0 To dthsn.Rows.Count - 1
+                    rowNew = dtMain.NewRow()
+                    dtMain.Rows.Add(rowNew)
                     For dthsnyr As Integer = 0 To dthsn.Columns.Count - 1
-                        rowNew = dtMain.NewRow()
-                        dtMain.Rows.Add(rowNew)
                         ' Column 2 is the UQC in both layouts and goes through
                         ' mdlCommon.findstr before it is stored.
                         If dthsnyr = 2 Then
@@ -1043,29 +1045,30 @@ Partial Module pmsMdlGSTReports
                             ' A "BLANK" cell is printed empty and taken off the HSN count.
                             If dthsn.Rows(cntRow)(dthsnyr).ToString = "BLANK" Then
                                 dtMain.Rows(cntRow + 3)(dthsnyr) = ""
-                                hsnCount = hsnCount - 1
+                                hsnCount = dtPrtvdt.Rows.Count - 1
                             Else
                                 dtMain.Rows(cntRow + 3)(dthsnyr) = dthsn.Rows(cntRow)(dthsnyr)
                             End If
                         End If
-                        ' Positions 4 to 9 are written with two decimals. The pattern keeps at
+                        ' Position 4 and the Taxable Value to Cess Amount columns are written
+                        ' with two decimals. The pattern keeps at
                         ' least one integer digit: 1234.5 becomes "1234.50" and 0.456 becomes
                         ' "0.46".
-                        If dthsnyr = 4 Or dthsnyr = 5 Or dthsnyr = 6 Or dthsnyr = 7 Or dthsnyr = 8 Or dthsnyr = 9 Then
+                        If dthsnyr = 4 Or (dthsnyr >= dthsn.Columns("Taxable Value").Ordinal And dthsnyr <= dthsn.Columns("Cess Amount").Ordinal) Then
                             dtMain.Rows(cntRow + 3)(dthsnyr) = Format(Val(dtMain.Rows(cntRow + 3)(dthsnyr).ToString), "########0.00")
                         End If
                     Next
                 Next
                 ' Row 1 carries the summary: the HSN count in column 0, and the grand totals
-                ' of value, taxable value, integrated, central, state and cess tax in columns
-                ' 4 to 9.
+                ' of value in column 4, and of taxable value, integrated, central, state and
+                ' cess tax in the columns of those names.
                 dtMain.Rows(1)(0) = hsnCount
                 dtMain.Rows(1)(4) = Format(dtlbstnval, "#########0.00")
-                dtMain.Rows(1)(5) = Format(dttotaxamt, "#########0.00")
-                dtMain.Rows(1)(6) = Format(dttoigstamt, "#########0.00")
-                dtMain.Rows(1)(7) = Format(dttocgstamt, "#########0.00")
-                dtMain.Rows(1)(8) = Format(dttosgstamt, "#########0.00")
-                dtMain.Rows(1)(9) = Format(dttocessamt, "#########0.00")
+                dtMain.Rows(1)(dthsn.Columns("Taxable Value").Ordinal) = Format(dttotaxamt, "#########0.00")
+                dtMain.Rows(1)(dthsn.Columns("Integrated Tax Amount").Ordinal) = Format(dttoigstamt, "#########0.00")
+                dtMain.Rows(1)(dthsn.Columns("Central Tax Amount").Ordinal) = Format(dttocgstamt, "#########0.00")
+                dtMain.Rows(1)(dthsn.Columns("State/UT Tax Amount").Ordinal) = Format(dttosgstamt, "#########0.00")
+                dtMain.Rows(1)(dthsn.Columns("Cess Amount").Ordinal) = Format(dttocessamt, "#########0.00")
             End If
 
         End If
