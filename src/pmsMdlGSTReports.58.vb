@@ -256,12 +256,12 @@ Partial Module pmsMdlGSTReports
         ' Type 11 adjustments carry the receipt in tono and type 15 in fromno. Both are returned
         ' as tono so they can be summed together per receipt.
         SQL = "select  tono,sum(adjustvalue.amount) as amt from adjustvalue left join sale on (adjustvalue.fromno=sale.invno and adjustvalue.type=11) where adjustvalue.tono in (select mno from [money] where isAdvancePayment=1 and [money].mdate between #" & Format(sdateFrom, "MM/dd/yyyy") & "# and #" & strdtto & "# ) and sale.invdate between #" & Format(sdateFrom, "MM/dd/yyyy") & "# and #" & strdtto & "# group by tono"
-        strsql3 = "select  fromno as tono,sum(adjustvalue.amount) as amt from adjustvalue left join sale on (adjustvalue.tono = sale.invno and adjustvalue.type=15) where adjustvalue.fromno in (select mno from [money] where isAdvancePayment=1 and [money].mdate between #" & Format(sdateFrom, "MM/dd/yyyy") & "# and #" & strdtto & "# )  group by fromno"
+        strsql3 = "select  fromno as tono,sum(adjustvalue.amount) as amt from adjustvalue left join sale on (adjustvalue.tono = sale.invno and adjustvalue.type=15) where adjustvalue.type=15 and adjustvalue.fromno in (select mno from [money] where isAdvancePayment=1 and [money].mdate between #" & Format(sdateFrom, "MM/dd/yyyy") & "# and #" & strdtto & "# )  group by fromno"
         ' Gives every advance receipt a zero row when it has no adjustment. Without it,
         ' tmp1.ddouble1 would be Null for that receipt and the AdvanceAmount comparison below
         ' would drop it.
         strsql4 = "select mno as tono, 0 as amt from [money]  where [money].mno not in (select distinct tono from (" & SQL & " union " & strsql3 & ")) and [money].isadvancepayment=1 "
-        SQL = "select tono,sum(amt) as amt from (" & SQL & " union " & strsql3 & " union " & strsql4 & ") group by tono"
+        SQL = "select tono,sum(amt) as amt from (" & SQL & " union all " & strsql3 & " union all " & strsql4 & ") group by tono"
 
         dttemp2 = pmsFillTable(SQL, asCon)
         strtempstring = ""
@@ -344,7 +344,7 @@ Partial Module pmsMdlGSTReports
             ' sa2 restarts for each receipt. gsadv1 and gadvrecovery restart for each group, and
             ' gtax and sa1 run over the whole report.
             sa2 = 0
-            If Not IsDBNull(Str(dttemp2.Rows(ni)("StateCode"))) And Not IsDBNull(dttemp2.Rows(ni)("StateName")) Then
+            If Not IsDBNull(dttemp2.Rows(ni)("StateCode")) And Not IsDBNull(dttemp2.Rows(ni)("StateName")) Then
                 dtMain.Rows(xi)(0) = dttemp2.Rows(ni)("StateCode") & "-" & dttemp2.Rows(ni)("StateName")
             End If
             gadvrecovery = gadvrecovery + Val(dttemp2.Rows(ni)("AdvanceTaxOnAmount"))
