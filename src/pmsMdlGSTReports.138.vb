@@ -116,15 +116,20 @@ Partial Module pmsMdlGSTReports
             End If
         Next i
         strsql10 = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (" & ro1 & ") and gsttype<>0"
+        If ro1 = "" Then strsql10 = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where gsttype<>0"
         ' Rates for GSTTYPE=1 accounts are stored halved, e.g. 18 becomes 9. Other accounts keep
         ' the full percent, and gsttype 0 is left out.
         tempsql = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (" & ro1 & ") order by per1,taxname"
 
-        tbltemp = pmsFillTable(strsql10 & " union all " & tempsql, asCon)
+        If ro1 = "" Then
+            tbltemp = pmsFillTable(strsql10, asCon)
+        Else
+            tbltemp = pmsFillTable(strsql10 & " union all " & tempsql, asCon)
+        End If
         For k = 0 To (tbltemp.Rows.Count) - 1
             ' Single quotes in taxname are doubled so the literal stays intact. Rate and type are
             ' inserted unquoted as numbers.
-            strsql10 = "insert into temp(dstring,ddouble,dinteger) values ('" & Replace(tbltemp.Rows(k)(0).ToString, "'", "''") & "'," & tbltemp.Rows(k)(1) & "," & tbltemp.Rows(k)(2) & ")"
+            strsql10 = "insert into temp(dstring,ddouble,dinteger) values ('" & Replace(tbltemp.Rows(k)(0).ToString, "'", "''") & "'," & Convert.ToString(tbltemp.Rows(k)(1), System.Globalization.CultureInfo.InvariantCulture) & "," & tbltemp.Rows(k)(2) & ")"
             tblstrsql10 = pmsFillTable(strsql10, asCon)
         Next
         tbltemp.Dispose()
@@ -146,11 +151,11 @@ Partial Module pmsMdlGSTReports
                         "FROM ((((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1)  LEFT JOIN party ON sale.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode)  where iif(Party.STATECODE <> '" & Replace(tblCompany.Rows(0)("STATECODE").ToString, "'", "''") & "',sale.gross > " & i3 & " ,sale.gross > " & rng & " ) and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  and (product.gstProdCategory=1 or product.gstProdCategory=3 or product.gstProdCategory=0  or product.gstProdCategory is null )  "
 
             ' Only transfers with postinginaccount = -1, Jet's True, are taken. The state name
-            ' comes from transferout.STATECODE, but the threshold test uses the party's state.
+            ' comes from the party's state, as the state code and the threshold test do.
             ' Dates are written MM/dd/yyyy because Jet reads # literals month-first.
             strGSTR1B2BSALERETURN = " SELECT distinct  transferout.pcode as PartyCode,transferout.partypincode, party.pname as PartyName, IIF(party.bstno<>'' AND party.bstno IS NOT NULL,party.bstno,'UnReg') as pbstno,  " &
                         "  party.STATECODE,party.city,party.address1,party.address2,party.email,party.phone1,party.pincode,transferout.PartyDistanceInKM as distanc,party.PartyDistanceInKM as pkm,StateMaster.StateName  " &
-                        "FROM ((((transferout LEFT JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno) LEFT JOIN product ON transferoutdetail.pno1 = product.pno1)  LEFT JOIN party ON transferout.pcode = party.pcode) left JOIN StateMaster ON transferout.STATECODE = StateMaster.StateCode)  where transferout.postinginaccount=-1 and iif(Party.STATECODE <> '" & Replace(tblCompany.Rows(0)("STATECODE").ToString, "'", "''") & "',transferout.gross > " & i3 & " ,transferout.gross > " & rng & " ) AND transferout.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (product.gstProdCategory=1 or product.gstProdCategory=3 or product.gstProdCategory=0 or product.gstProdCategory is null ) "
+                        "FROM ((((transferout LEFT JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno) LEFT JOIN product ON transferoutdetail.pno1 = product.pno1)  LEFT JOIN party ON transferout.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode)  where transferout.postinginaccount=-1 and iif(Party.STATECODE <> '" & Replace(tblCompany.Rows(0)("STATECODE").ToString, "'", "''") & "',transferout.gross > " & i3 & " ,transferout.gross > " & rng & " ) AND transferout.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and (product.gstProdCategory=1 or product.gstProdCategory=3 or product.gstProdCategory=0 or product.gstProdCategory is null ) "
 
             DataFound = ""
             ' qtype 1 gives sales, 2 gives transfers and 3 gives both. Any other value leaves
