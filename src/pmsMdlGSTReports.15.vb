@@ -45,12 +45,14 @@ Partial Module pmsMdlGSTReports
 
             v = MessageBox.Show("Exception Found In Data!!" & vbNewLine & "Do You Want To Generate GSTR-1 Report Anyway?", "GSTR1", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
             If v = Windows.Forms.DialogResult.No Then
+                cnn.Close()
                 Return 0
             End If
         Else
             If gbool = False And dg.RowCount <= 0 Then
                 v = MessageBox.Show("No Error Found!!" & vbNewLine & "Proceed To Generate GSTR-1 Report", "GSTR1", MessageBoxButtons.OKCancel, MessageBoxIcon.None)
                 If v = Windows.Forms.DialogResult.Cancel Then
+                    cnn.Close()
                     Exit Function
                 Else
                     frm1.SplitContainer1.Panel2.Visible = True
@@ -62,6 +64,7 @@ Partial Module pmsMdlGSTReports
         ' nothing written.
         dl = MR_GSTR9v1_2(frm1, dg, fromdate, todate, defval)
         If dl.Item("4") = True Then
+            cnn.Close()
             Return ""
         End If
         dtGSTSee = dl.Item("1")
@@ -73,6 +76,7 @@ Partial Module pmsMdlGSTReports
         If Not File.Exists(Application.StartupPath & "\OPERATION\GSTR-9 Offline Tool (v1.2).xlsm") Then
             If Not File.Exists(Application.StartupPath & "\GSTR-9 Offline Tool (v1.2).xlsm") Then
                 MessageBox.Show("FILE: GSTR-9 Offline Tool (v1.2).xlsm Not Exist in PMS." & vbNewLine & "Please copy this file under folder:-" & Application.StartupPath)
+                cnn.Close()
                 Exit Function
             Else
                 Directory.CreateDirectory(Application.StartupPath & "\OPERATION")
@@ -89,13 +93,22 @@ Partial Module pmsMdlGSTReports
         xlapp = CreateObject("Excel.Application")
         If File.Exists(fname) = True Then
             Dim vfile As DialogResult = MessageBox.Show("GST Returns:- PMSGstr9(v1.2)_SHEET Already Exist." & vbNewLine & "Do you want to replace?", "PMS", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation)
-            If vfile = Windows.Forms.DialogResult.No Then Exit Function
+            If vfile = Windows.Forms.DialogResult.No Then
+                MR_QuitExcel(xlapp) : cnn.Close()
+                Exit Function
+            End If
         End If
 
         ' Overwrite is allowed because replacing an existing file was confirmed above.
+        Err.Clear()
         File.Copy(Application.StartupPath & "\OPERATION\GSTR-9 Offline Tool (v1.2).xlsm", fname, True)
 
         xlapp.Workbooks.Open(fname)
+        If Err.Number <> 0 Then
+            MessageBox.Show("FILE: " & fname & " Could not be created or opened.")
+            MR_QuitExcel(xlapp) : cnn.Close()
+            Exit Function
+        End If
         Dim dtTemp As DataTable
         Dim dsTemp As DataSet
         Dim vval As String
@@ -110,18 +123,22 @@ Partial Module pmsMdlGSTReports
         Call MR_CopyToExcelGST9v1_2(dg, dtGSTSee, dtHSN, dtHSN_12, "Home", "", xlapp, False, 2, "", "", frm1)
         ' A True result ends the export here. Sheets not yet written keep the template contents.
         If JK_ReSetProgressbar("GSTR-9 Report ", "Preparing...", 0, 0, "", -1L) = True Then
+            MR_QuitExcel(xlapp) : cnn.Close()
             Exit Function
         End If
         Call MR_CopyToExcelGST9v1_2(dg, dtGSTSee, dtHSN, dtHSN_12, "4 Outward", "", xlapp, False, 3, "", "", frm1) '--- GSTR9
         If JK_ReSetProgressbar("GSTR-9 Report ", "Preparing...", 0, 0, "", -1L) = True Then
+            MR_QuitExcel(xlapp) : cnn.Close()
             Exit Function
         End If
         Call MR_CopyToExcelGST9v1_2(dg, dtGSTSee, dtHSN, dtHSN_12, "5 Outward", "", xlapp, False, 4, "", "", frm1) '--- GSTR9
         If JK_ReSetProgressbar("GSTR-9 Report ", "Preparing...", 0, 0, "", -1L) = True Then
+            MR_QuitExcel(xlapp) : cnn.Close()
             Exit Function
         End If
         Call MR_CopyToExcelGST9v1_2(dg, dtGSTSee, dtHSN, dtHSN_12, "16 Comp DS & Goods sent on appr", "", xlapp, False, 12, "", "", Nothing)
         If JK_ReSetProgressbar("GSTR-9 Report ", "Preparing...", 0, 0, "", -1L) = True Then
+            MR_QuitExcel(xlapp) : cnn.Close()
             Exit Function
         End If
         Call MR_CopyToExcelGST9v1_2(dg, dtGSTSee, dtHSN, dtHSN_12, "17 HSN Outward", "", xlapp, False, 13, "", "", frm1) '---HSN
@@ -157,6 +174,7 @@ Partial Module pmsMdlGSTReports
         ' The result uses the same keys as the v1.2 export. "4" True stops before any file work.
         dl = MR_GSTR9FinancialYear(dg, fromdate, todate)
         If dl.Item("4") = True Then
+            cnn.Close()
             Return ""
         End If
         dtGSTSee = dl.Item("1")
@@ -166,6 +184,7 @@ Partial Module pmsMdlGSTReports
         If Not File.Exists(Application.StartupPath & "\OPERATION\PMSGstr9.xlsm") Then
             If Not File.Exists(Application.StartupPath & "\PMSGstr9.xlsm") Then
                 MessageBox.Show("FILE: PMSGstr9.xlsm Not Exist in PMS." & vbNewLine & "Please copy this file under folder:-" & Application.StartupPath)
+                cnn.Close()
                 Exit Function
             Else
                 Directory.CreateDirectory(Application.StartupPath & "\OPERATION")
@@ -182,7 +201,10 @@ Partial Module pmsMdlGSTReports
         xlapp = CreateObject("Excel.Application")
         If File.Exists(fname) = True Then
             Dim vfile As DialogResult = MessageBox.Show("GST Returns:- PMSGstr9_SHEET Already Exist." & vbNewLine & "Do you want to replace?", "PMS", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation)
-            If vfile = Windows.Forms.DialogResult.No Then Exit Function
+            If vfile = Windows.Forms.DialogResult.No Then
+                MR_QuitExcel(xlapp) : cnn.Close()
+                Exit Function
+            End If
         End If
 
         File.Copy(Application.StartupPath & "\OPERATION\PMSGstr9.xlsm", fname, True)
