@@ -56,7 +56,7 @@ Public Function MR_GST(ByVal dg As DataGridView, ByVal lbl As Label, ByVal FromD
 
     JK_LoadCusparty(mnu1, 1, d1, d2, d3, 2,
                     cn, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0)
-    If JK_FrmCusparty.JK_Close = True Then Exit Function
+    If JK_FrmCusparty.JK_Close = True Then cn.Close() : Exit Function
 
     ' When more than one row is ticked, the last ticked row wins. When none is ticked, btnvalue
     ' stays "", no branch below matches and nothing is shown.
@@ -79,7 +79,7 @@ Public Function MR_GST(ByVal dg As DataGridView, ByVal lbl As Label, ByVal FromD
         mnu2 = "|SL|Include None,Include Exempted & Nilrated In B2B & B2CL & B2CS And HSN,Include Exempted & Nilrated Only In HSN,Include Only Exempted In B2B & B2CL & B2CS And HSN,Include Exempted Only In HSN,Include Only Nilrated In B2B & B2CL & B2CS And HSN,Include NilratedOnly In HSN,Include Only Non-Gst In B2B & B2CL & B2CS And HSN,Include Non-Gst Only In HSN"
         JK_LoadCusparty(mnu1, 1, d1, d2, d3, 2,
                         cn, 0, "", "Less Credit From B2CS", mnu2, 1, "Select:", "1800", "1", 2, cn, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0)
-        If JK_FrmCusparty.JK_Close = True Then Exit Function
+        If JK_FrmCusparty.JK_Close = True Then cn.Close() : Exit Function
 
         ' Row 0 takes precedence, so NILRATED and B2BCONTINUE are never both True.
         If JK_FrmCusparty.DataGridView1.Rows(0).Cells(0).Value = True Then
@@ -137,9 +137,9 @@ Public Function MR_GST(ByVal dg As DataGridView, ByVal lbl As Label, ByVal FromD
 
     ElseIf btnvalue = "B2CL" Then
         If defval = 2 Then
-            MR_B2CLGST_MAIN(dg, projecttype, 1, 0, 0, 0, 0, 0, 0, 0, 0, 0, True, "PMS")
+            MR_B2CLGST_MAIN(dg, projecttype, 1, B2B, B2BA, B2CL, B2CLA, B2CS, B2CSA, CDNR, CDNP, EXP, True, "PMS")
         Else
-            MR_B2CLGST(dg, projecttype, 1, 0, 0, 0, 0, 0, 0, 0, 0, 0)
+            MR_B2CLGST(dg, projecttype, 1, B2B, B2BA, B2CL, B2CLA, B2CS, B2CSA, CDNR, CDNP, EXP)
         End If
         lbl.Text = "Report: GSTR-1 > B2C (LARGE INVOICE) [" & Format(cdt1, "dd/MM/yyyy") & " To " & Format(cdt2, "dd/MM/yyyy") & "]"
 
@@ -217,9 +217,13 @@ Public Function MR_GST(ByVal dg As DataGridView, ByVal lbl As Label, ByVal FromD
         If System.IO.File.Exists(Application.StartupPath & "\OPERATION\GSTR1_Excel_Workbook_Template_V1.5.xlsx") = False Then
             If System.IO.File.Exists(Application.StartupPath & "\pmsGSTR1_Excel_Workbook_Template-V1.1.xlsx") = False And System.IO.File.Exists(Application.StartupPath & "\pmsGSTR1_Excel_Workbook_Template-V1.4.xlsx") = False And System.IO.File.Exists(Application.StartupPath & "\pmsGSTR1_Excel_Workbook_Template-V1.5.xlsx") = False And System.IO.File.Exists(Application.StartupPath & "\GSTR1_Excel_Workbook_Template_V1.5.xlsx") = False Then
                 MessageBox.Show("FILE: GSTR1_Excel_Workbook_Template_V1.5.xlsx Not Exist in PMS." & vbNewLine & "Please copy this file under folder:-" & Application.StartupPath)
+                objapp.Quit()
+                cn.Close()
                 Exit Function
             ElseIf (System.IO.File.Exists(Application.StartupPath & "\pmsGSTR1_Excel_Workbook_Template-V1.1.xlsx") Or System.IO.File.Exists(Application.StartupPath & "\pmsGSTR1_Excel_Workbook_Template-V1.4.xlsx") Or System.IO.File.Exists(Application.StartupPath & "\pmsGSTR1_Excel_Workbook_Template-V1.5.xlsx")) And System.IO.File.Exists(Application.StartupPath & "\GSTR1_Excel_Workbook_Template_V1.5.xlsx") = False Then
                 MessageBox.Show(" You have older Version of Excel " & vbNewLine & "FILE: GSTR1_Excel_Workbook_Template_V1.5.xlsx Not Exist in PMS." & vbNewLine & "Please copy this file under folder:-" & Application.StartupPath)
+                objapp.Quit()
+                cn.Close()
                 Exit Function
             Else
                 System.IO.Directory.CreateDirectory(Application.StartupPath & "\OPERATION")
@@ -238,13 +242,15 @@ Public Function MR_GST(ByVal dg As DataGridView, ByVal lbl As Label, ByVal FromD
         P_Dt1 = Format(FromDate, "yyyy/MM/dd")
         P_Dt2 = Format(ToDate, "yyyy/MM/dd")
 
-        objapp = CreateObject("Excel.Application")
+        If objapp Is Nothing Then objapp = CreateObject("Excel.Application")
 
         ' Answering No leaves the existing file untouched; Yes lets the copy below overwrite it.
         If System.IO.File.Exists(Frompath) = True Then
             Dim ds1 As New DialogResult
             ds1 = MessageBox.Show("GST Returns:- Multi Section Excel File Already Exist." & vbNewLine & "Do you want to replace?", "PMS", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation)
             If ds1 = vbNo Then
+                objapp.Quit()
+                cn.Close()
                 Exit Function
             End If
         End If
@@ -265,7 +271,7 @@ Public Function MR_GST(ByVal dg As DataGridView, ByVal lbl As Label, ByVal FromD
         asCopyToExcelMultiSheet(dg, "b2cl", "", objapp, False, 4, "", "", Nothing, True, Nothing, False, "", False, False)
         asCopyToExcelMultiSheet(dg, "b2cla", "", objapp, False, 5, B2BFRcount, "", Nothing, True, Nothing, False, "", False, False)
 
-        MR_B2CSGST(dg, projecttype, 1, B2B, B2BA, B2CL, B2CLA, B2CS, B2CSA, CDNR, CDNP, EXP, False)
+        MR_B2CSGST(dg, projecttype, 1, LESSB2CS, B2B, B2BA, B2CL, B2CLA, B2CS, B2CSA, CDNR, CDNP, EXP)
         asCopyToExcelMultiSheet(dg, "b2cs", "", objapp, False, 6, "", "", Nothing, True, Nothing, False, "", False, False)
         asCopyToExcelMultiSheet(dg, "b2csa", "", objapp, False, 7, B2BFRcount, "", Nothing, True, Nothing, False, "", False, False)
 
@@ -304,8 +310,7 @@ Public Function MR_GST(ByVal dg As DataGridView, ByVal lbl As Label, ByVal FromD
 
     End If
 
-    ' The connection is closed only on this path; every Exit Function above returns before
-    ' reaching it.
+    ' The connection is closed here; each Exit Function above closes it before returning.
     cn.Close()
     wh = 0
     mnu1 = Nothing
