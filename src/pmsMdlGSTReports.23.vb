@@ -471,7 +471,7 @@ Partial Module pmsMdlGSTReports
                 ElseIf column.DataType Is GetType(System.Double) AndAlso IsDBNull(row(column)) Then
                     row(column) = 0
                 ElseIf column.DataType Is GetType(Date) AndAlso IsDBNull(row(column)) Then
-                    row(column) = "#01/01/2001#"
+                    row(column) = #1/1/2001#
                 End If
 
             Next
@@ -490,30 +490,32 @@ Partial Module pmsMdlGSTReports
             If gsthsn.Tables.Contains("EwayBill Detail") Then
                 tbl2 = gsthsn.Tables("EwayBill Detail")
                 For r As Integer = 0 To tbl2.Rows.Count - 1
-                    For cI As Integer = 0 To tbl2.Columns.Count - 1
+                    While dtMain.Rows.Count <= r + 3
                         dr = dtMain.NewRow()
                         dtMain.Rows.Add(dr)
+                    End While
+                    For cI As Integer = 0 To tbl2.Columns.Count - 1
                         dtMain.Rows(r + 3)(cI) = tbl2.Rows(r)(cI)
-                        If cI = 4 Or cI = 11 Or cI = 12 Then
+                        If tbl2.Columns(cI).ColumnName = "Total Invoice Value *" Or tbl2.Columns(cI).ColumnName = "Assessable Value *" Or tbl2.Columns(cI).ColumnName = "CESS Amount" Then
                             dtMain.Rows(r + 3)(cI) = Format(Val(dtMain.Rows(r + 3)(cI).ToString), "########0.00")
                         End If
 
                     Next
                 Next
             End If
-            tbl = tbl2.DefaultView.ToTable(True, "GSTIN/UIN of Recipient")
+            tbl = tbl2.DefaultView.ToTable(True, "To_GSTIN *")
             PardtCount = tbl.Rows.Count
             tbl.Dispose()
             tbl = New System.Data.DataTable
-            tbl = tbl2.DefaultView.ToTable(True, "Invoice Number")
+            tbl = tbl2.DefaultView.ToTable(True, "Doc No *")
             InvdtCount = tbl.Rows.Count
             tbl.Dispose()
             tbl = New System.Data.DataTable
-            tbl = tbl2.DefaultView.ToTable(True, "Invoice Number", "Invoice Value")
+            tbl = tbl2.DefaultView.ToTable(True, "Doc No *", "Total Invoice Value *")
 
-            totval = Val(tbl.Compute("sum([Invoice Value])", "").ToString)
-            TaxbleAmt = Val(tbl2.Compute("sum([Taxable Value])", "").ToString)
-            cessTotalAmt = Val(tbl2.Compute("sum([Cess Amount])", "").ToString)
+            totval = Val(tbl.Compute("sum([Total Invoice Value *])", "").ToString)
+            TaxbleAmt = Val(tbl2.Compute("sum([Assessable Value *])", "").ToString)
+            cessTotalAmt = Val(tbl2.Compute("sum([CESS Amount])", "").ToString)
 
             dtMain.Rows(1)(0) = PardtCount
             dtMain.Rows(1)(2) = InvdtCount
