@@ -456,7 +456,7 @@ Partial Module pmsMdlGSTReports
                 ElseIf col200.DataType = GetType(Double) AndAlso IsDBNull(dr200(col200)) = True Then
                     dr200(col200) = 0
                 ElseIf col200.DataType = GetType(Date) AndAlso IsDBNull(dr200(col200)) = True Then
-                    dr200(col200) = "#01/01/2001#"
+                    dr200(col200) = New Date(2001, 1, 1)
                 End If
             Next
         Next
@@ -472,9 +472,11 @@ Partial Module pmsMdlGSTReports
                 dtsub = gsthsn.Tables("EwayBill Detail")
 
                 For i As Integer = 0 To dtsub.Rows.Count - 1
-                    For col As Integer = 0 To dtsub.Columns.Count - 1
+                    While dtMain.Rows.Count <= i + 3
                         nr = dtMain.NewRow
                         dtMain.Rows.Add(nr)
+                    End While
+                    For col As Integer = 0 To dtsub.Columns.Count - 1
                         dtMain.Rows(i + 3)(col) = dtsub.Rows(i)(col)
                         If col = 4 Or col = 11 Or col = 12 Then
                             dtMain.Rows(i + 3)(col) = Format(Val(dtMain.Rows(i + 3)(col).ToString), "########0.00")
