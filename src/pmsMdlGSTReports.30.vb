@@ -405,17 +405,21 @@ Partial Module pmsMdlGSTReports
         If pflag Then
             dr = dtMain.NewRow
             dtMain.Rows.Add(dr)
+            dr = dtMain.NewRow
+            dtMain.Rows.Add(dr)
+            dr = dtMain.NewRow
+            dtMain.Rows.Add(dr)
 
             dta.Dispose()
             dta = New DataTable
             If gsthsn.Tables.Contains("Supplier Detail") Then
                 dta = gsthsn.Tables("Supplier Detail")
                 For i = 0 To dta.Rows.Count - 1
+                    dr = dtMain.NewRow
+                    dtMain.Rows.Add(dr)
                     For j = 0 To dta.Columns.Count - 1
-                        dr = dtMain.NewRow
-                        dtMain.Rows.Add(dr)
                         dtMain.Rows(i + 3)(j) = dta.Rows(i)(j)
-                        If j = 4 Or j = 11 Or j = 12 Then
+                        If j = 11 Or j = 12 Then
                             ' Val reads the leading number of the text, and Format keeps two
                             ' decimals. "1234.5" gives "1234.50", "0.5" gives "0.50", and text
                             ' with no leading number gives "0.00".
@@ -427,7 +431,7 @@ Partial Module pmsMdlGSTReports
 
             ' ToTable(True, column) keeps distinct values only, so its row count is the number of
             ' different entries in that column.
-            getinvcnt = dta.DefaultView.ToTable(True, "GSTIN/UIN of Recipient")
+            getinvcnt = dta.DefaultView.ToTable(True, "GSTIN")
             gstrcnt = getinvcnt.Rows.Count
             getinvcnt.Dispose()
             getinvcnt = New DataTable
