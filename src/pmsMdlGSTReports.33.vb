@@ -447,9 +447,9 @@ Partial Module pmsMdlGSTReports
             If gsthsn.Tables.Contains("B2B DETAIL") Then
                 dttmp = gsthsn.Tables("B2B DETAIL")
                 For rr As Integer = 0 To dttmp.Rows.Count - 1
+                    dr = dtMain.NewRow
+                    dtMain.Rows.Add(dr)
                     For bb As Integer = 0 To dttmp.Columns.Count - 1
-                        dr = dtMain.NewRow
-                        dtMain.Rows.Add(dr)
                         dtMain.Rows(rr + 3)(bb) = dttmp.Rows(rr)(bb)
                         ' Columns 4, 11 and 12 are invoice value, taxable value and cess. They are
                         ' written with two decimals and no separators, so 1234.5 becomes
