@@ -384,9 +384,9 @@ Partial Module pmsMdlGSTReports
         dtPrinting2.Dispose()
         dtPrinting2 = New DataTable
         dtPrinting2 = pmsFillTable(ss, asCon)
-        ' For TMS the trailing invdate column from the challan query is dropped. This leaves the
-        ' thirteen report columns.
-        If prjnm = "TMS" Then
+        ' For any project other than PMS the trailing invdate column from the challan query is
+        ' dropped. This leaves the thirteen report columns.
+        If prjnm <> "PMS" Then
             dtPrinting2.Columns.RemoveAt(dtPrinting2.Columns.Count - 1)
         End If
         ' Null strings become "" and null doubles become 0, so later formatting and Val-based
@@ -418,11 +418,10 @@ Partial Module pmsMdlGSTReports
             If gsthsn.Tables.Contains("B2B DETAIL") Then
                 dtPrinting2 = gsthsn.Tables("B2B DETAIL")
                 For i = 0 To dtPrinting2.Rows.Count - 1
+                    ' A new dtMain row is added once per detail row.
+                    objRow = dtMain.NewRow
+                    dtMain.Rows.Add(objRow)
                     For j As Integer = 0 To dtPrinting2.Columns.Count - 1
-                        ' A new dtMain row is added for every cell copied, not once per detail
-                        ' row.
-                        objRow = dtMain.NewRow
-                        dtMain.Rows.Add(objRow)
 
                         dtMain.Rows(i + 3)(j) = dtPrinting2.Rows(i)(j)
                         ' Columns 4, 11 and 12 are Invoice Value, Taxable Value and Cess Amount.
