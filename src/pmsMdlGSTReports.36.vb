@@ -269,8 +269,8 @@ Partial Module pmsMdlGSTReports
         strQry = "delete * from temp"
         dttemp = pmsFillTable(strQry, asCon)
 
-        ' strINV is a comma list of the AccountNo values of GSTTYPE=1 structures, placed unquoted
-        ' in the IN lists below. Plans on these accounts are listed at half their percent, so an
+        ' strINV is a comma list of the AccountNo values of GSTTYPE=1 structures. The IN lists
+        ' below select the same accounts. Plans on these accounts are listed at half their percent, so an
         ' 18 plan gives 9. Other plans are listed at their full percent. Plans at percent 0 come
         ' in only through the zero-rate queries.
         dtassign1 = pmsFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", asCon)
@@ -283,15 +283,15 @@ Partial Module pmsMdlGSTReports
             End If
         Next
 
-        strQry = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (" + strINV + ") and gsttype<>0 and percent > 0 "
-        strQry1 = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (" + strINV + ") and percent > 0 order by per1,taxname"
+        strQry = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0 and percent > 0 "
+        strQry1 = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) and percent > 0 order by per1,taxname"
 
-        ' When plTaxNil is set, the category-3 query is chosen even if plTax0 is also set.
+        ' When both plTaxNil and plTax0 are set, the query covering categories 2 and 3 is chosen.
         If plrtno = 1 Then
-            If plTaxNil = True Then
+            If plTaxNil = True And plTax0 = False Then
                 pstr5 = "Select distinct taxname,percent as per1,555 as gsttype from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join taxplan on saledetail.taxper=taxplan.taxname where sale.invdate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "# and  product.gstProdCategory=3 and taxplan.percent=0 and taxplan.TAXINQTY=0 "
             Else
-                If plTax0 = True Then
+                If plTax0 = True And plTaxNil = False Then
                     pstr5 = "Select distinct taxname,percent as per1,555 as gsttype from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join taxplan on saledetail.taxper=taxplan.taxname where sale.invdate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "# and product.gstProdCategory=2  and taxplan.percent=0 and taxplan.TAXINQTY=0 "
 
                 Else
@@ -304,10 +304,10 @@ Partial Module pmsMdlGSTReports
 
             pstr10 = pstr5
         ElseIf plrtno = 2 Then
-            If plTaxNil = True Then
+            If plTaxNil = True And plTax0 = False Then
                 pstr6 = "Select distinct taxname,percent as per1,555 as gsttype from ((Transferout left join Transferoutdetail on Transferout.invno=Transferoutdetail.invno)left join product on Transferoutdetail.pno1=product.pno1)left join taxplan on Transferoutdetail.taxper=taxplan.taxname where Transferout.invdate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "# and  product.gstProdCategory=3 and taxplan.percent=0 and taxplan.TAXINQTY=0 "
             Else
-                If plTax0 = True Then
+                If plTax0 = True And plTaxNil = False Then
                     pstr6 = "Select distinct taxname,percent as per1,555 as gsttype from ((Transferout left join Transferoutdetail on Transferout.invno=Transferoutdetail.invno)left join product on Transferoutdetail.pno1=product.pno1)left join taxplan on Transferoutdetail.taxper=taxplan.taxname where Transferout.invdate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "# and product.gstProdCategory=2  and taxplan.percent=0 and taxplan.TAXINQTY=0 "
 
                 Else
@@ -320,10 +320,10 @@ Partial Module pmsMdlGSTReports
 
             pstr10 = pstr6
         ElseIf plrtno = 3 Then
-            If plTaxNil = True Then
+            If plTaxNil = True And plTax0 = False Then
                 pstr5 = "Select distinct taxname,percent as per1,555 as gsttype from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join taxplan on saledetail.taxper=taxplan.taxname where sale.invdate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "# and  product.gstProdCategory=3 and taxplan.percent=0 and taxplan.TAXINQTY=0 "
             Else
-                If plTax0 = True Then
+                If plTax0 = True And plTaxNil = False Then
                     pstr5 = "Select distinct taxname,percent as per1,555 as gsttype from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join taxplan on saledetail.taxper=taxplan.taxname where sale.invdate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "# and product.gstProdCategory=2  and taxplan.percent=0 and taxplan.TAXINQTY=0 "
                 Else
                     If plTaxNil And plTax0 Then
@@ -332,10 +332,10 @@ Partial Module pmsMdlGSTReports
                 End If
             End If
 
-            If plTaxNil = True Then
+            If plTaxNil = True And plTax0 = False Then
                 pstr6 = "Select distinct taxname,percent as per1,555 as gsttype from ((Transferout left join Transferoutdetail on Transferout.invno=Transferoutdetail.invno)left join product on Transferoutdetail.pno1=product.pno1)left join taxplan on Transferoutdetail.taxper=taxplan.taxname where Transferout.invdate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "# and  product.gstProdCategory=3 and taxplan.percent=0 and taxplan.TAXINQTY=0 "
             Else
-                If plTax0 = True Then
+                If plTax0 = True And plTaxNil = False Then
                     pstr6 = "Select distinct taxname,percent as per1,555 as gsttype from ((Transferout left join Transferoutdetail on Transferout.invno=Transferoutdetail.invno)left join product on Transferoutdetail.pno1=product.pno1)left join taxplan on Transferoutdetail.taxper=taxplan.taxname where Transferout.invdate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "# and product.gstProdCategory=2  and taxplan.percent=0 and taxplan.TAXINQTY=0 "
                 Else
                     If plTaxNil And plTax0 Then
@@ -350,7 +350,7 @@ Partial Module pmsMdlGSTReports
         ' Zero-rate tax names enter temp only when a nil or exempt flag is set. Otherwise, lines
         ' taxed under such names find no temp row.
         If plTaxNil = True Or plTax0 = True Then
-            dttemp = pmsFillTable(strQry + " union all " + strQry1 + " union all " + pstr10, asCon)
+            dttemp = pmsFillTable(strQry + " union all " + pstr10 + " union all " + strQry1, asCon)
         Else
             dttemp = pmsFillTable(strQry + " union all " + strQry1, asCon)
         End If
@@ -358,7 +358,7 @@ Partial Module pmsMdlGSTReports
         For a As Integer = 0 To dttemp.Rows.Count - 1
             ' Single quotes in the tax name are doubled so the SQL literal stays intact. Rate and
             ' gsttype are joined in as bare numbers.
-            strQry = "insert into temp(dstring,ddouble,dinteger) values ('" + Replace(dttemp.Rows(a)(0).ToString, "'", "''") + "'," & dttemp.Rows(a)(1) & "," & dttemp.Rows(a)(2) & ")"
+            strQry = "insert into temp(dstring,ddouble,dinteger) values ('" + Replace(dttemp.Rows(a)(0).ToString, "'", "''") + "'," & Convert.ToString(dttemp.Rows(a)(1), System.Globalization.CultureInfo.InvariantCulture) & "," & dttemp.Rows(a)(2) & ")"
             dtassign = pmsFillTable(strQry, asCon)
         Next
         ' dttemp2 pairs each temp row with its taxplan account and is passed to pmsCalTaxAmt.
@@ -459,7 +459,7 @@ Partial Module pmsMdlGSTReports
                         " LEFT JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno)" + _
                         " LEFT JOIN product ON transferoutdetail.pno1 = product.pno1) " + _
                         " LEFT JOIN party ON transferout.pcode = party.pcode)" + _
-                        " left JOIN StateMaster ON transferout.STATECODE = StateMaster.StateCode)" + _
+                        " left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode)" + _
                         " LEFT JOIN temp ON transferoutdetail.taxper = temp.dstring" +
                         " where party.bstno <>'' and transferout.postinginaccount=-1 AND transferout.invdate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "#" +
                         " and (product.gstProdCategory=1 or product.gstProdCategory=0 " +
@@ -547,7 +547,7 @@ Partial Module pmsMdlGSTReports
             ' looks for plans at 2.5 and takes the first by name. Those rows carry ddouble =
             ' plst/2 and dinteger 0 directly, without joining temp, so the gsttype-4 filter does
             ' not apply to them.
-            strQry = " select distinct taxname from taxplan where percent=" & Val(plst / 2) & " order by taxname"
+            strQry = " select distinct taxname from taxplan where percent=" & Convert.ToString(plst / 2, System.Globalization.CultureInfo.InvariantCulture) & " order by taxname"
             dttaxst = pmsFillTable(strQry, asCon)
             'SALE NIL
             pstr2 = "SELECT distinct  'S' as doctype" +
@@ -564,7 +564,7 @@ Partial Module pmsMdlGSTReports
                        ", sale.TotalPks AS QUANTITY" +
                        ", saledetail.freequantity" +
                        ", saledetail.repqty" +
-                       ", '" & Replace(dttaxst.Rows(0).Item("taxname").ToString, "'", "''") & "'" +
+                       ", '" & Replace(If(dttaxst.Rows.Count > 0, dttaxst.Rows(0).Item("taxname").ToString, ""), "'", "''") & "'" +
                        "  AS TAXPER" +
                        ", saledetail.tax" +
                        ", " +
@@ -575,7 +575,7 @@ Partial Module pmsMdlGSTReports
                        ", 0 as mrp" +
                        ",iif((isnull(sale.TaxAmountOn)=false and sale.TaxAmountOn>0),sale.TaxAmountOn,sale.total) as gtotal" +
                        ",0 as  ReverseChargeBasis" +
-                       ", " & Val(plst / 2) &
+                       ", " & Convert.ToString(plst / 2, System.Globalization.CultureInfo.InvariantCulture) &
                        " as ddouble " +
                        ", 0 as dinteger" +
                        " FROM (((((sale" +
@@ -639,7 +639,7 @@ Partial Module pmsMdlGSTReports
                        ", chalan.Pks AS QUANTITY" +
                        ", 0 as freequantity" +
                        ", 0 as repqty" +
-                       ", '" & Replace(dttaxst.Rows(0).Item("taxname").ToString, "'", "''") & "'" +
+                       ", '" & Replace(If(dttaxst.Rows.Count > 0, dttaxst.Rows(0).Item("taxname").ToString, ""), "'", "''") & "'" +
                        "  AS TAXPER" +
                        ", 0 as tax" +
                        ", " +
@@ -650,7 +650,7 @@ Partial Module pmsMdlGSTReports
                        ", 0 as mrp" +
                        ",chalan.gtotal" +
                        ",0 as  ReverseChargeBasis" +
-                       ", " & Val(plst / 2) &
+                       ", " & Convert.ToString(plst / 2, System.Globalization.CultureInfo.InvariantCulture) &
                        " as ddouble " +
                        ", 0 as dinteger" +
                        " FROM (((chalan" +
@@ -708,7 +708,7 @@ Partial Module pmsMdlGSTReports
                                " left JOIN StateMaster ON checkin.STATECODE = StateMaster.StateCode)" +
                                " LEFT JOIN temp ON checkoutdetail.TaxPer = temp.dstring" +
                                " where checkin.bstno <>'' and Checkout.CheckOutDate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "# " +
-                               " and (room.gstProdCategory=1 or room.gstProdCategory=0  or room.gstProdCategory=null ) " +
+                               " and (room.gstProdCategory=1 or room.gstProdCategory=0  or room.gstProdCategory is null ) " +
                                "and temp.dinteger <> 4 "
             ' The BILLSERIES prefix is cut off a restaurant bill number before Val. BILLSERIES
             ' "RB" with BILLNO "RB105" gives 105. With no series, the whole BILLNO goes through
@@ -739,9 +739,9 @@ Partial Module pmsMdlGSTReports
                            " LEFT JOIN temp ON RestaurentBilldetail.taxper = temp.dstring)LEFT JOIN RESTAURENT ON RestaurentBill.RestaurentNo=RESTAURENT.SNO " +
                            " where restaurentbill.bstno <>'' " +
                            " AND restaurentbill.Billdate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "#" +
-                           " and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory=null ) " +
+                           " and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory is null ) " +
                            "and temp.dinteger <> 4 "
-            strQry1 = "SELECT  doctype, invno , invdate, bstno, STATECODE, StateName, gross, quantity, freequantity, taxper,  discountper, discountrs, DisForNet, rate, mrp, ddouble , dinteger from (" + pstr9 + ")as mr"
+            strQry1 = "SELECT  doctype, invno , invdate, bstno, PartyName, STATECODE, StateName, gross, quantity, freequantity, taxper,  discountper, discountrs, DisForNet, rate, mrp, ddouble , dinteger from (" + pstr9 + ")as mr"
             'food and service
             pstr10 = " SELECT  'F' as doctype" +
                            ",val(FoodNServiceBill.Billno) as invno" +
@@ -770,7 +770,7 @@ Partial Module pmsMdlGSTReports
                            " where FoodNServiceBill.bstno <>''" +
                            " " +
                            " AND FoodNServiceBill.Billdate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "#" +
-                           " and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory=null ) " + _
+                           " and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory is null ) " + _
                            "and temp.dinteger <> 4 "
 
             pstr11 = " SELECT  'F' as doctype" +
@@ -800,12 +800,11 @@ Partial Module pmsMdlGSTReports
                            " where FoodNServiceBill.bstno <>''" +
                            " " +
                            " AND FoodNServiceBill.Billdate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "#" +
-                           " and (services.gstProdCategory=1 or services.gstProdCategory=0 or services.gstProdCategory=null ) " + _
+                           " and (services.gstProdCategory=1 or services.gstProdCategory=0 or services.gstProdCategory is null ) " + _
                            "and temp.dinteger <> 4 "
 
-            ' UNION, not UNION ALL, so a food row and a service row that match in every column
-            ' appear only once.
-            pstr10 = pstr10 & " union " & pstr11
+            ' UNION ALL keeps a food row and a service row that match in every column.
+            pstr10 = pstr10 & " union all " & pstr11
             strQry = ""
             ' plGrpCnt decides which HMS sources are combined. Combined queries sort by the output
             ' columns invdate and invno, while checkout alone sorts by its source columns. Either
@@ -935,7 +934,7 @@ Partial Module pmsMdlGSTReports
 
             ' Column 5 is the state code and state name joined by a hyphen. It is left unchanged
             ' when StateName is null.
-            If Not IsDBNull(Str(dttemp1.Rows(momo).Item("StateCode"))) And Not IsDBNull(dttemp1.Rows(momo).Item("StateName")) Then
+            If Not IsDBNull(dttemp1.Rows(momo).Item("StateCode")) And Not IsDBNull(dttemp1.Rows(momo).Item("StateName")) Then
                 dtMain.Rows(plGrpat).Item(5) = dttemp1.Rows(momo).Item("StateCode") & "-" & dttemp1.Rows(momo).Item("StateName")
             End If
             ' The sale, transfer and TRA queries select a constant 0 for ReverseChargeBasis, so
