@@ -387,7 +387,7 @@ Partial Module pmsMdlGSTReports
                                 qrycolnameL3 = taxpl.Rows(j).Item("StructureName").ToString
                             End If
                             If taxpl.Rows(j).Item("gsttype") = 4 Then
-                                qrycolnameL4 = taxpl.Rows(j).Item("StructureName").ToString
+                                qrycolnameL4 = "[" & taxpl.Rows(j).Item("StructureName").ToString & "]"
                             End If
                         End If
                     Next
@@ -522,13 +522,12 @@ Partial Module pmsMdlGSTReports
             If gsthsn.Tables.Contains("B2CL DETAIL") Then
                 dtty = gsthsn.Tables("B2CL DETAIL")
                 For i = 0 To dtty.Rows.Count - 1
+                    dRow = dtMain.NewRow
+                    dtMain.Rows.Add(dRow)
                     For j = 0 To dtty.Columns.Count - 1
-                        dRow = dtMain.NewRow
-                        dtMain.Rows.Add(dRow)
                         ' Detail row i goes to Rows(i + 3). With two rows in dtMain on entry, the
                         ' blank row above and the first row added here make Rows(3) exist for i =
-                        ' 0. A new row is added for every cell, so dtMain grows by rows times
-                        ' columns.
+                        ' 0. One new row is added per detail row.
                         dtMain.Rows(i + 3).Item(j) = dtty.Rows(i).Item(j)
                         ' Columns 2, 6 and 7 are Invoice Value, Taxable Value and Cess Amount. The
                         ' format gives two decimals and no separators, so 1234.5 becomes
