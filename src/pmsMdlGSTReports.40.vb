@@ -181,14 +181,14 @@ Partial Module pmsMdlGSTReports
         ' at full percent, and GSTTYPE 0 is left out. sqlr2 is the comma list of those account
         ' numbers.
         prepareSQL = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo " _
-            & "where account not in (" & sqlr2 & ") and gsttype<>0 and percent > 0 "
+            & "where account not in (select s.AccountNo from taxplanstructure as s where s.GSTTYPE=1) and gsttype<>0 and percent > 0 "
         tmp = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo " _
-            & "where account in (" & sqlr2 & ") and percent > 0 order by per1,taxname"
+            & "where account in (select s.AccountNo from taxplanstructure as s where s.GSTTYPE=1) and percent > 0 order by per1,taxname"
         rsGstR2 = pmsFillTable(prepareSQL & " union all " & tmp, asCon)
 
         For ty As Integer = 0 To rsGstR2.Rows.Count - 1
             prepareSQL = "insert into temp(dstring,ddouble,dinteger) " _
-                & "values ('" & rsGstR2.Rows(ty)(0).ToString.Replace("'", "''") & "'," & rsGstR2.Rows(ty)(1) & "," & rsGstR2.Rows(ty)(2) & ")"
+                & "values ('" & rsGstR2.Rows(ty)(0).ToString.Replace("'", "''") & "'," & Convert.ToString(rsGstR2.Rows(ty)(1), System.Globalization.CultureInfo.InvariantCulture) & "," & rsGstR2.Rows(ty)(2) & ")"
             rstmp = pmsFillTable(prepareSQL, asCon)
         Next
         rsGstR2.Dispose()
@@ -209,7 +209,7 @@ Partial Module pmsMdlGSTReports
                & " FROM ((((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1) " _
                & " LEFT JOIN party ON sale.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON saledetail.taxper = temp.dstring" _
                & " where (party.bstno IS NULL OR " _
-               & " party.bstno = '') and Party.STATECODE <> '" & rscompany.Rows(0).Item("STATECODE").ToString.Replace("'", "''") & "' and sale.gross > " & ugross & " and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# " _
+               & " party.bstno = '') and Party.STATECODE <> '" & rscompany.Rows(0).Item("STATECODE").ToString.Replace("'", "''") & "' and sale.gross > " & ugross & " and sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# " _
                & " and (product.gstProdCategory=1 or product.gstProdCategory=0 or product.gstProdCategory is null ) and temp.dinteger <> 4 " _
                & " group by sale.invno,sale.SeriesName,sale.csno , sale.invdate, sale.pcode , party.pname , party.bstno, Party.STATECODE, StateMaster.StateName, sale.gross, product.pno1 , product.pname , product.ProdPack , product.producttype,product.gstProdCategory, saledetail.batchno, saledetail.taxper, " _
                & " sale.orderno, sale.orderdate, saledetail.discountper, saledetail.rate, saledetail.mrp,sale.invtype, temp.ddouble , temp.dinteger"
@@ -223,7 +223,7 @@ Partial Module pmsMdlGSTReports
                & " temp.ddouble, temp.dinteger FROM ((((transferout LEFT JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno) LEFT JOIN product ON transferoutdetail.pno1 = product.pno1) " _
                & " LEFT JOIN party ON transferout.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON transferoutdetail.taxper = temp.dstring" _
                & " where (party.bstno IS NULL OR " _
-               & " party.bstno = '') and Party.STATECODE <> '" & rscompany.Rows(0).Item("STATECODE").ToString.Replace("'", "''") & "' and transferout.gross > " & ugross & "  and transferout.postinginaccount=-1 and transferout.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# " _
+               & " party.bstno = '') and Party.STATECODE <> '" & rscompany.Rows(0).Item("STATECODE").ToString.Replace("'", "''") & "' and transferout.gross > " & ugross & "  and transferout.postinginaccount=-1 and transferout.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# " _
                & "  and (product.gstProdCategory=1 or product.gstProdCategory=0 or product.gstProdCategory is null) and temp.dinteger <> 4 " _
                & " group by transferout.invno,transferout.csno , transferout.invdate, transferout.pcode , party.pname , party.bstno, Party.STATECODE, StateMaster.StateName, transferout.gross, product.pno1 , product.pname , product.ProdPack , product.producttype,product.gstProdCategory, transferoutdetail.batchno, transferoutdetail.taxper, " _
                & " transferout.orderno, transferout.orderdate, transferoutdetail.discountper, transferoutdetail.rate, transferoutdetail.mrp,transferout.invtype, temp.ddouble , temp.dinteger"
@@ -274,23 +274,23 @@ Partial Module pmsMdlGSTReports
                & " temp.ddouble , temp.dinteger FROM (((((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN chalan ON saledetail.cnno = chalan.cno)left join chalandetail on chalan.cno=chalandetail.cno) " _
                & " LEFT JOIN party ON sale.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON sale.TAXPLAN = temp.dstring where (party.faxno IS NULL OR " _
                & " party.faxno = '') and Party.STATECODE <> '" & rscompany.Rows(0).Item("STATECODE").ToString.Replace("'", "''") & "' and sale.gross > " & ugross & " and sale.taxper<>0 " _
-               & " and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# " _
+               & " and sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# " _
                & " and temp.dinteger <> 4 "
-            prepareSQL = " select distinct taxname from taxplan where percent=" & Val(GT / 2) & " order by taxname"
+            prepareSQL = " select distinct taxname from taxplan where percent=" & Convert.ToString(GT / 2, System.Globalization.CultureInfo.InvariantCulture) & " order by taxname"
             RsGtype = pmsFillTable(prepareSQL, asCon)
             ' Sales with taxper 0 are not joined to temp, so ddouble is set to GT / 2 and dinteger
             ' to 0 directly. These rows are not filtered on dinteger.
             tmp = "SELECT distinct  'S' as doctype,sale.invno,sale.SeriesName,val(sale.invno) AS csno , sale.invdate, sale.pcode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE, " _
-            & " StateMaster.StateName, sale.gross, sale.TotalPks AS QUANTITY, saledetail.freequantity, saledetail.repqty, '" & RsGtype.Rows(0).Item("taxname").ToString.Replace("'", "''") & "' " _
+            & " StateMaster.StateName, sale.gross, sale.TotalPks AS QUANTITY, saledetail.freequantity, saledetail.repqty, '" & If(RsGtype.Rows.Count > 0, RsGtype.Rows(0).Item("taxname").ToString, "").Replace("'", "''") & "' " _
             & " AS TAXPER, saledetail.tax, " _
             & " saledetail.discountper, saledetail.discountrs, 0 AS DisForNet, 0 as rate, 0 as mrp,iif((isnull(sale.TaxAmountOn)=false and sale.TaxAmountOn>0),sale.TaxAmountOn,sale.total) as gtotal,0 as  ReverseChargeBasis, " _
-            & Val(GT / 2) & " as ddouble , 0 as dinteger" _
+            & Convert.ToString(GT / 2, System.Globalization.CultureInfo.InvariantCulture) & " as ddouble , 0 as dinteger" _
            & " FROM (((((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN chalan ON saledetail.cnno = chalan.cno)left join chalandetail on chalan.cno=chalandetail.cno) " _
            & " " _
            & " LEFT JOIN party ON sale.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) " _
            & " where (party.faxno IS NULL OR " _
            & " party.faxno = '') and Party.STATECODE <> '" & rscompany.Rows(0).Item("STATECODE").ToString.Replace("'", "''") & "' and sale.gross > " & ugross & " and sale.taxper=0 " _
-           & " and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# " _
+           & " and sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# " _
            & "  "
             ' Consignments count only while billno is '0'. Their value is rtotal, and they appear
             ' as doctype U with invno set to the consignment number.
@@ -300,19 +300,19 @@ Partial Module pmsMdlGSTReports
               & " temp.ddouble , temp.dinteger FROM (((chalan LEFT JOIN chalandetail ON chalan.cno = chalandetail.cno) " _
               & "  LEFT JOIN party ON chalan.ccode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON chalan.TAXPLAN = temp.dstring where (party.faxno IS NULL OR " _
               & " party.faxno = '') and Party.STATECODE <> '" & rscompany.Rows(0).Item("STATECODE").ToString.Replace("'", "''") & "' and chalan.rtotal > " & ugross & " and chalan.billno='0' and chalan.taxper<>0 and " _
-              & " chalan.cdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  and temp.dinteger <> 4 "
+              & " chalan.cdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  and temp.dinteger <> 4 "
 
             sqlstr2 = "SELECT distinct 'U' as doctype,chalan.cno as invno,'' as SeriesName,0 AS csno , chalan.cdate as invdate, chalan.ccode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE, " _
-            & " StateMaster.StateName,chalan.rtotal as gross, chalan.Pks AS QUANTITY, 0 as freequantity, 0 as repqty, '" & RsGtype.Rows(0).Item("taxname").ToString.Replace("'", "''") & "' " _
+            & " StateMaster.StateName,chalan.rtotal as gross, chalan.Pks AS QUANTITY, 0 as freequantity, 0 as repqty, '" & If(RsGtype.Rows.Count > 0, RsGtype.Rows(0).Item("taxname").ToString, "").Replace("'", "''") & "' " _
             & " AS TAXPER, 0 as tax, " _
             & " 0 as discountper, 0 as discountrs, 0 AS DisForNet, 0 as rate, 0 as mrp,chalan.gtotal,0 as  ReverseChargeBasis, " _
-            & Val(GT / 2) & " as ddouble , 0 as dinteger" _
+            & Convert.ToString(GT / 2, System.Globalization.CultureInfo.InvariantCulture) & " as ddouble , 0 as dinteger" _
           & " FROM (((chalan LEFT JOIN chalandetail ON chalan.cno = chalandetail.cno) " _
           & " " _
           & " LEFT JOIN party ON chalan.ccode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) " _
           & " where (party.faxno IS NULL OR " _
           & " party.faxno = '') and Party.STATECODE <> '" & rscompany.Rows(0).Item("STATECODE").ToString.Replace("'", "''") & "' and chalan.rtotal > " & ugross & " and chalan.billno='0' and chalan.taxper=0 " _
-          & " and chalan.cdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# " _
+          & " and chalan.cdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# " _
           & "  "
             If useparty = 3 Then
                 sqlstr = salestr & " union all " & tmp & " union all " & tostr & " union all " & sqlstr2
@@ -335,8 +335,8 @@ Partial Module pmsMdlGSTReports
                & "temp.ddouble , temp.dinteger" _
                & " FROM ((((checkout LEFT JOIN checkoutdetail ON checkout.CheckOutNo = checkoutdetail.CheckOutNo) LEFT JOIN room ON checkoutdetail.roomno = room.roomno) " _
                & " LEFT JOIN checkin  ON checkout.checkinno = checkin.checkinno) left JOIN StateMaster ON checkin.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON checkoutdetail.TaxPer = temp.dstring" _
-               & " where (checkin.bstno IS NULL OR checkin.bstno='') and checkin.STATECODE <> '" & rscompany.Rows(0).Item("STATECODE").ToString.Replace("'", "''") & "' and Checkout.gross > " & ugross & " and Checkout.CheckOutDate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# " _
-               & " and (room.gstProdCategory=1 or room.gstProdCategory=0  or room.gstProdCategory=null ) and temp.dinteger <> 4 "
+               & " where (checkin.bstno IS NULL OR checkin.bstno='') and checkin.STATECODE <> '" & rscompany.Rows(0).Item("STATECODE").ToString.Replace("'", "''") & "' and Checkout.gross > " & ugross & " and Checkout.CheckOutDate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# " _
+               & " and (room.gstProdCategory=1 or room.gstProdCategory=0  or room.gstProdCategory is null ) and temp.dinteger <> 4 "
             ' The restaurant number drops the series prefix before Val, so series RB with bill
             ' RB105 gives 105. A null series uses BILLNO as it is.
             salestr = " SELECT  'R' as doctype,val(IIF(ISNULL(BILLSERIES),RestaurentBill.BILLNO,MID(RestaurentBill.BILLNO,LEN(BILLSERIES)+1,LEN(RestaurentBill.BILLNO)))) as invno , restaurentbill.Billdate as invdate, restaurentbill.bstno, restaurentbill.STATECODE, " _
@@ -344,21 +344,21 @@ Partial Module pmsMdlGSTReports
                & " RestaurentBilldetail.Disper as discountper, 0 as discountrs, 0 as DisForNet, RestaurentBilldetail.rate, RestaurentBilldetail.rate as mrp, temp.ddouble , temp.dinteger" _
                & " FROM ((((RestaurentBill LEFT JOIN RestaurentBilldetail ON RestaurentBill.Billno = RestaurentBilldetail.Billno) LEFT JOIN items ON RestaurentBilldetail.itemno = items.Itemno) " _
                & " left JOIN StateMaster ON restaurentbill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON RestaurentBilldetail.taxper = temp.dstring)" _
-               & "LEFT JOIN RESTAURENT ON RestaurentBill.RestaurentNo=RESTAURENT.SNO  where (restaurentbill.bstno IS NULL OR restaurentbill.bstno='') and restaurentbill.STATECODE <> '" & rscompany.Rows(0).Item("STATECODE").ToString.Replace("'", "''") & "' and RestaurentBill.gross > " & ugross & " AND restaurentbill.Billdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory=null ) and temp.dinteger <> 4 "
+               & "LEFT JOIN RESTAURENT ON RestaurentBill.RestaurentNo=RESTAURENT.SNO  where (restaurentbill.bstno IS NULL OR restaurentbill.bstno='') and restaurentbill.STATECODE <> '" & rscompany.Rows(0).Item("STATECODE").ToString.Replace("'", "''") & "' and RestaurentBill.gross > " & ugross & " AND restaurentbill.Billdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory is null ) and temp.dinteger <> 4 "
             sqlstr = " SELECT  'F' as doctype, val(FoodNServiceBill.Billno) as invno , FoodNServiceBill.Billdate as invdate, FoodNServiceBill.bstno, FoodNServiceBill.STATECODE, " _
                & " StateMaster.StateName, FoodNServiceBill.gross, Foodbilldetail.qty as quantity,   0  as freequantity, FoodBilldetail.taxper, " _
                & " Foodbilldetail.Disper as discountper, 0 as discountrs, 0 as DisForNet, Foodbilldetail.Rate, Foodbilldetail.Rate as mrp, temp.ddouble , temp.dinteger" _
                & " FROM (((FoodNServiceBill LEFT JOIN FoodBilldetail ON FoodNServiceBill.Billno = FoodBilldetail.Billno) LEFT JOIN items ON FoodBilldetail.itemno = items.Itemno) " _
-               & " left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON FoodBilldetail.taxper = temp.dstring where (FoodNServiceBill.bstno IS NULL OR FoodNServiceBill.bstno='') and FoodNServiceBill.STATECODE <> '" & rscompany.Rows(0).Item("STATECODE").ToString.Replace("'", "''") & "' and FoodNServiceBill.gross > " & ugross & " AND FoodNServiceBill.Billdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory=null ) and temp.dinteger <> 4 "
+               & " left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON FoodBilldetail.taxper = temp.dstring where (FoodNServiceBill.bstno IS NULL OR FoodNServiceBill.bstno='') and FoodNServiceBill.STATECODE <> '" & rscompany.Rows(0).Item("STATECODE").ToString.Replace("'", "''") & "' and FoodNServiceBill.gross > " & ugross & " AND FoodNServiceBill.Billdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory is null ) and temp.dinteger <> 4 "
             tmp = " SELECT  'F' as doctype,val(FoodNServiceBill.Billno) as invno , FoodNServiceBill.Billdate as invdate, FoodNServiceBill.bstno, FoodNServiceBill.STATECODE, " _
               & " StateMaster.StateName, FoodNServiceBill.gross, ServiceBilldetail.qty as quantity,   0  as freequantity, ServiceBilldetail.taxper, " _
               & " ServiceBilldetail.Disper as discountper, 0 as discountrs, 0 as DisForNet, ServiceBilldetail.Rate, ServiceBilldetail.Rate as mrp, temp.ddouble , temp.dinteger" _
               & " FROM (((FoodNServiceBill LEFT JOIN ServiceBilldetail ON FoodNServiceBill.Billno = ServiceBilldetail.Billno) LEFT JOIN services ON ServiceBilldetail.serviceno = services.serviceno) " _
-              & " left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON ServiceBilldetail.taxper = temp.dstring where (FoodNServiceBill.bstno IS NULL OR FoodNServiceBill.bstno='') and FoodNServiceBill.STATECODE <> '" & rscompany.Rows(0).Item("STATECODE").ToString.Replace("'", "''") & "' and FoodNServiceBill.gross > " & ugross & " AND FoodNServiceBill.Billdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (services.gstProdCategory=1 or services.gstProdCategory=0 or services.gstProdCategory=null ) and temp.dinteger <> 4 "
+              & " left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON ServiceBilldetail.taxper = temp.dstring where (FoodNServiceBill.bstno IS NULL OR FoodNServiceBill.bstno='') and FoodNServiceBill.STATECODE <> '" & rscompany.Rows(0).Item("STATECODE").ToString.Replace("'", "''") & "' and FoodNServiceBill.gross > " & ugross & " AND FoodNServiceBill.Billdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and (services.gstProdCategory=1 or services.gstProdCategory=0 or services.gstProdCategory is null ) and temp.dinteger <> 4 "
 
             ' Food lines and service lines of the same bill are merged into one food and service
             ' source.
-            sqlstr = sqlstr & " union " & tmp
+            sqlstr = sqlstr & " union all " & tmp
             prepareSQL = ""
             ' Each value selects the same set of sources as the ticks on the form. A lone checkout
             ' or restaurant source orders by its own table columns; the other choices order by the
@@ -445,7 +445,7 @@ Partial Module pmsMdlGSTReports
 
             nowrefe = Rs.Rows(count2)("InvNo").ToString & " " & Rs.Rows(count2)("Gross") & " " & Rs.Rows(count2)("ddouble")
             GetNow = 0
-            If UCase(prjname) = "PMS" Or UCase(prjname) = "JMS" Then ''''GSTR2
+            If UCase(prjname) = "PMS" Or UCase(prjname) = "JMS" Or UCase(prjname) = "TRA" Then ''''GSTR2
                 dtMain.Rows(rowno)(0) = Rs.Rows(count2)("InvNo")
             ElseIf UCase(prjname) = "HMS" Then ''''GSTR2
                 If UCase(Rs.Rows(count2)("doctype").ToString) = "C" Then
@@ -484,7 +484,7 @@ Partial Module pmsMdlGSTReports
             End If
             nowdoctype = Rs.Rows(count2)("doctype")
             invsale = Rs.Rows(count2)("InvNo")
-            If Not IsDBNull(Str(Rs.Rows(count2)("StateCode"))) And Not IsDBNull(Rs.Rows(count2)("StateName")) Then
+            If Not IsDBNull(Rs.Rows(count2)("StateCode")) And Not IsDBNull(Rs.Rows(count2)("StateName")) Then
                 dtMain.Rows(rowno)(3) = Rs.Rows(count2)("StateCode") & "-" & Rs.Rows(count2)("StateName")
             End If
 
