@@ -497,9 +497,9 @@ Partial Module pmsMdlGSTReports
                 Dim ii As Integer
                 For ii = 0 To ltAdc.Rows.Count - 1
                     Dim ii1 As Integer
+                    Irow = dtMain.NewRow
+                    dtMain.Rows.Add(Irow)
                     For ii1 = 0 To ltAdc.Columns.Count - 1
-                        Irow = dtMain.NewRow
-                        dtMain.Rows.Add(Irow)
                         ' Detail row ii goes to sheet row ii+3. Columns 4 and 5 are Taxable Value
                         ' and Cess Amount, written with two decimals and no grouping, so 1234.5
                         ' becomes "1234.50".
