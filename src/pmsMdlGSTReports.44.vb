@@ -293,9 +293,9 @@ Partial Module pmsMdlGSTReports
         ' Plans on NotSgst accounts report half their percent as the rate (strQry2), e.g. 18
         ' becomes 9. Other plans with a non-zero GST type report their percent unchanged. Plans
         ' with percent 0 are left out of both queries.
-        strQry = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (" & NotSgst & ") and gsttype<>0 and percent > 0 "
+        strQry = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where " & If(NotSgst = "", "", "account not in (" & NotSgst & ") and ") & "gsttype<>0 and percent > 0 "
 
-        strQry2 = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (" & NotSgst & ") and percent > 0 order by per1,taxname"
+        strQry2 = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where " & If(NotSgst = "", "1=0", "account in (" & NotSgst & ")") & " and percent > 0 order by per1,taxname"
 
         ' Zero-rate plans actually used in the period on category 2 and/or category 3 products are
         ' added, tagged with gsttype 555. Lines on those plans then still find a temp row and pass
@@ -346,7 +346,7 @@ Partial Module pmsMdlGSTReports
         For i = 0 To dt11.Rows.Count - 1
             ' dstring takes the tax name with single quotes doubled, ddouble the rate and dinteger
             ' the GST type. The two numbers go in unquoted.
-            strQry = "insert into temp(dstring,ddouble,dinteger) values ('" & Replace(dt11.Rows(i)(0).ToString, "'", "''") & "'," & dt11.Rows(i)(1) & "," & dt11.Rows(i)(2) & ")"
+            strQry = "insert into temp(dstring,ddouble,dinteger) values ('" & Replace(dt11.Rows(i)(0).ToString, "'", "''") & "'," & Convert.ToString(dt11.Rows(i)(1), System.Globalization.CultureInfo.InvariantCulture) & "," & dt11.Rows(i)(2) & ")"
             dt12 = pmsFillTable(strQry, asCon)
         Next
 
@@ -479,7 +479,7 @@ Partial Module pmsMdlGSTReports
             ' percent is half of taxPantPer, e.g. 5 gives 2.5. They set ddouble to that half and
             ' dinteger to 0, so such a plan must exist. Those two queries skip the temp join and
             ' the dinteger filter.
-            strQry = " select distinct taxname from taxplan where percent=" & Val(taxPantPer / 2) & " order by taxname"
+            strQry = " select distinct taxname from taxplan where percent=" & Convert.ToString(taxPantPer / 2, System.Globalization.CultureInfo.InvariantCulture) & " order by taxname"
             dt2 = pmsFillTable(strQry, asCon)
             tbls = "SELECT distinct  'S' as doctype,sale.invno,sale.SeriesName,val(sale.invno) AS csno , sale.invdate, " &
                           "sale.pcode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE, " &
@@ -487,7 +487,7 @@ Partial Module pmsMdlGSTReports
                           "saledetail.freequantity, saledetail.repqty, '" & Replace(dt2.Rows(0)("taxname").ToString, "'", "''") & "'  AS TAXPER, " &
                           "saledetail.tax, " &
                           " saledetail.discountper, saledetail.discountrs, 0 AS DisForNet, 0 as " &
-                          "rate, 0 as mrp,iif((isnull(sale.TaxAmountOn)=false and sale.TaxAmountOn>0),sale.TaxAmountOn,sale.total) as gtotal, " & Val(taxPantPer / 2) & " as ddouble , 0 as dinteger" &
+                          "rate, 0 as mrp,iif((isnull(sale.TaxAmountOn)=false and sale.TaxAmountOn>0),sale.TaxAmountOn,sale.total) as gtotal, " & Convert.ToString(taxPantPer / 2, System.Globalization.CultureInfo.InvariantCulture) & " as ddouble , 0 as dinteger" &
                           " FROM (((((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) " &
                           "LEFT JOIN chalan ON saledetail.cnno = chalan.cno)left join chalandetail on chalan.cno=chalandetail.cno)  " &
                           " LEFT JOIN party ON sale.pcode = party.pcode)" &
@@ -514,7 +514,7 @@ Partial Module pmsMdlGSTReports
                         " StateMaster.StateName,chalan.rtotal as gross, chalan.Pks AS QUANTITY, " &
                         "0 as freequantity, 0 as repqty, '" & Replace(dt2.Rows(0)("taxname").ToString, "'", "''") & "'  AS TAXPER, 0 as tax, " &
                         " 0 as discountper, 0 as discountrs, 0 AS DisForNet, 0 as " &
-                        "rate, 0 as mrp,chalan.gtotal, " & Val(taxPantPer / 2) & " as ddouble , 0 as dinteger" &
+                        "rate, 0 as mrp,chalan.gtotal, " & Convert.ToString(taxPantPer / 2, System.Globalization.CultureInfo.InvariantCulture) & " as ddouble , 0 as dinteger" &
                         " FROM (((chalan LEFT JOIN chalandetail ON chalan.cno = chalandetail.cno)  " &
                         " LEFT JOIN party ON chalan.ccode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) " &
                         " where (party.faxno IS NULL OR " &
@@ -539,7 +539,7 @@ Partial Module pmsMdlGSTReports
                      " StateMaster.StateName, Checkout.gross,checkoutdetail.Days AS quantity, " &
                      " 0 as freequantity, checkoutdetail.TaxPer,  checkoutdetail.Disper as discountper, 0 as discountrs, 0 as DisForNet, checkoutdetail.Rate, checkoutdetail.Rate as mrp,temp.ddouble , temp.dinteger" &
                      " FROM ((((checkout LEFT JOIN checkoutdetail ON checkout.CheckOutNo = checkoutdetail.CheckOutNo) LEFT JOIN room ON checkoutdetail.roomno = room.roomno) " &
-                     " LEFT JOIN checkin  ON checkout.checkinno = checkin.checkinno) left JOIN StateMaster ON checkin.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON checkoutdetail.TaxPer = temp.dstring where (checkin.bstno IS NULL OR checkin.bstno='') and iif((checkin.STATECODE = '" & tblCompany.Rows(0)("STATECODE") & "'),Checkout.gross > 0,Checkout.gross <= " & uptoAmount & ") and Checkout.CheckOutDate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  and (room.gstProdCategory=1 or room.gstProdCategory=0  or room.gstProdCategory=null ) and temp.dinteger <> 4 "
+                     " LEFT JOIN checkin  ON checkout.checkinno = checkin.checkinno) left JOIN StateMaster ON checkin.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON checkoutdetail.TaxPer = temp.dstring where (checkin.bstno IS NULL OR checkin.bstno='') and iif((checkin.STATECODE = '" & tblCompany.Rows(0)("STATECODE") & "'),Checkout.gross > 0,Checkout.gross <= " & uptoAmount & ") and Checkout.CheckOutDate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  and (room.gstProdCategory=1 or room.gstProdCategory=0  or room.gstProdCategory is null ) and temp.dinteger <> 4 "
 
             roomsql = " SELECT  'R' as doctype,'RES-' & restaurentbill.Billno as invno , restaurentbill.Billdate as invdate, restaurentbill.bstno, restaurentbill.STATECODE, " &
                       " StateMaster.StateName, RestaurentBill.gross, RestaurentBilldetail.qty as quantity,  " &
@@ -548,7 +548,7 @@ Partial Module pmsMdlGSTReports
                       " left JOIN StateMaster ON restaurentbill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON RestaurentBilldetail.taxper = temp.dstring where (restaurentbill.bstno IS NULL OR restaurentbill.bstno='') and iif((restaurentbill.STATECODE = '" & tblCompany.Rows(0)("STATECODE") & "')," &
                       "RestaurentBill.gross > 0,RestaurentBill.gross <= " & uptoAmount & ") " &
                       " AND restaurentbill.Billdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#" &
-                      " and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory=null ) and temp.dinteger <> 4 "
+                      " and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory is null ) and temp.dinteger <> 4 "
 
             FoodCourt = " SELECT  'F1' as doctype,'F&S-' & FoodNServiceBill.Billno as invno , FoodNServiceBill.Billdate as invdate, FoodNServiceBill.bstno, FoodNServiceBill.STATECODE, " &
                       " StateMaster.StateName, FoodNServiceBill.gross, Foodbilldetail.qty as quantity,  " &
@@ -557,7 +557,7 @@ Partial Module pmsMdlGSTReports
                       " left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON FoodBilldetail.taxper = temp.dstring where (FoodNServiceBill.bstno IS NULL OR FoodNServiceBill.bstno='') and iif((FoodNServiceBill.STATECODE = '" & tblCompany.Rows(0)("STATECODE") & "')," &
                       "FoodNServiceBill.gross > 0,FoodNServiceBill.gross <= " & uptoAmount & ") " &
                       " AND FoodNServiceBill.Billdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#" &
-                      " and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory=null ) and temp.dinteger <> 4 "
+                      " and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory is null ) and temp.dinteger <> 4 "
 
             ServiceNFoodsql = " SELECT  'F2' as doctype,'F&S-' & FoodNServiceBill.Billno as invno , FoodNServiceBill.Billdate as invdate, FoodNServiceBill.bstno, FoodNServiceBill.STATECODE, " &
                       " StateMaster.StateName, FoodNServiceBill.gross, ServiceBilldetail.qty as quantity,  " &
@@ -566,10 +566,10 @@ Partial Module pmsMdlGSTReports
                       " left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON ServiceBilldetail.taxper = temp.dstring where (FoodNServiceBill.bstno IS NULL OR FoodNServiceBill.bstno='') and iif((FoodNServiceBill.STATECODE = '" & tblCompany.Rows(0)("STATECODE") & "')," &
                       "FoodNServiceBill.gross > 0,FoodNServiceBill.gross <= " & uptoAmount & ") " &
                       " AND FoodNServiceBill.Billdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#" &
-                      " and (services.gstProdCategory=1 or services.gstProdCategory=0 or services.gstProdCategory=null ) and temp.dinteger <> 4 "
-            ' Food and service details are combined with UNION, which drops identical rows, unlike
-            ' the UNION ALL used elsewhere.
-            FoodCourt = FoodCourt & " union " & ServiceNFoodsql
+                      " and (services.gstProdCategory=1 or services.gstProdCategory=0 or services.gstProdCategory is null ) and temp.dinteger <> 4 "
+            ' Food and service details are combined with UNION ALL, which keeps identical rows, as
+            ' used elsewhere.
+            FoodCourt = FoodCourt & " union all " & ServiceNFoodsql
             strQry = ""
             ' With a union, ORDER BY uses the output column names. A single query uses
             ' table-qualified names.
@@ -720,6 +720,7 @@ Partial Module pmsMdlGSTReports
                             ' 1250.456 shows "8749.54".
                             creditTaxable = CDbl(Format(creditTaxable, "#######0.00"))
                             dtMain.Rows(rowNo - 1)(4) = Format(Val(groupTaxable) - Val(creditTaxable), "#######0.00")
+                            totalTaxable -= Val(creditTaxable)
                             creditTaxable = 0
                         End If
                     End If
@@ -734,7 +735,7 @@ Partial Module pmsMdlGSTReports
 
             ' Column 1 is written only when both state code and state name are present, e.g.
             ' "27-Maharashtra". Otherwise it keeps whatever it held.
-            If Not IsDBNull(Str(tblMain.Rows(aa)("StateCode"))) And tblMain.Rows(aa)("StateCode").ToString <> "" And Not IsDBNull(tblMain.Rows(aa)("StateName")) And tblMain.Rows(aa)("StateName").ToString <> "" Then
+            If Not IsDBNull(tblMain.Rows(aa)("StateCode")) And tblMain.Rows(aa)("StateCode").ToString <> "" And Not IsDBNull(tblMain.Rows(aa)("StateName")) And tblMain.Rows(aa)("StateName").ToString <> "" Then
                 dtMain.Rows(rowNo)(1) = tblMain.Rows(aa)("StateCode") & "-" & tblMain.Rows(aa)("StateName")
             End If
 
@@ -822,7 +823,7 @@ Partial Module pmsMdlGSTReports
                 If B2cCreditTableForDbcr.Rows.Count > 0 Then
                     dv1.RowFilter = ""
                     dv1 = B2cCreditTableForDbcr.DefaultView
-                    dv1.RowFilter = "StateCode='" & tblMain.Rows(aa - 1)("StateCode") & "' and StateName='" & tblMain.Rows(aa - 1)("StateName") & "' and taxper='" & tblMain.Rows(aa - 1)("taxper") & "'"
+                    dv1.RowFilter = "StateCode='" & tblMain.Rows(aa)("StateCode") & "' and StateName='" & tblMain.Rows(aa)("StateName") & "' and taxper='" & tblMain.Rows(aa)("taxper") & "'"
                     dt10 = dv1.ToTable("kDp")
                     For j = 0 To dt10.Rows.Count - 1
                         Dim creditTaxDetail As String = ""
