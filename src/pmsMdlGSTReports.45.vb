@@ -224,16 +224,16 @@ Partial Module pmsMdlGSTReports
                 strAccNo = strAccNo & "," & dtTemp2.Rows(pvIn)("AccountNo").ToString()
             End If
         Next
-        strQuery = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (" & strAccNo & ") and gsttype<>0"
+        strQuery = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0"
         ' GSTTYPE=1 plans are stored at half their percent, so an 18 percent plan lands in temp
         ' with ddouble 9. Other non-zero types keep the full percent. This ddouble is the rate key
         ' of each report line.
-        str1 = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (" & strAccNo & ") order by per1,taxname"
+        str1 = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) order by per1,taxname"
         dtTemp = mdlCommon.pmsFillTable(strQuery & " union all " & str1, asCon)
         For pvIn = 0 To dtTemp.Rows.Count - 1
             ' Single quotes in the tax name are doubled. Percent and type are inserted as they
             ' are.
-            strQuery = "insert into temp(dstring,ddouble,dinteger) values ('" & Replace(dtTemp.Rows(pvIn)(0).ToString(), "'", "''") & "'," & dtTemp.Rows(pvIn)(1) & "," & dtTemp.Rows(pvIn)(2) & ")"
+            strQuery = "insert into temp(dstring,ddouble,dinteger) values ('" & Replace(dtTemp.Rows(pvIn)(0).ToString(), "'", "''") & "'," & Convert.ToString(dtTemp.Rows(pvIn)(1), System.Globalization.CultureInfo.InvariantCulture) & "," & dtTemp.Rows(pvIn)(2) & ")"
             dtTemp1 = mdlCommon.pmsFillTable(strQuery, asCon)
         Next
         ' This table is passed only to the credit-side tax calculation.
@@ -338,19 +338,19 @@ Partial Module pmsMdlGSTReports
         ElseIf UCase(prjname) = "HMS" Then
             mainquery2 = "SELECT  'C' as doctype,'CHKOUT-' & Checkout.CheckOutNo as invno , Checkout.CheckOutDate AS invdate, checkin.bstno AS bstno, checkin.statecode AS STATECODE,  StateMaster.StateName, Checkout.gross,checkoutdetail.Days AS quantity,  0 as freequantity, checkoutdetail.TaxPer,  checkoutdetail.Disper as discountper, 0 as discountrs, 0 as DisForNet, checkoutdetail.Rate, checkoutdetail.Rate as mrp,temp.ddouble , temp.dinteger FROM ((((checkout LEFT JOIN checkoutdetail ON checkout.CheckOutNo = checkoutdetail.CheckOutNo) LEFT JOIN room ON checkoutdetail.roomno = room.roomno)  LEFT JOIN checkin  ON checkout.checkinno = checkin.checkinno) left JOIN StateMaster ON checkin.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON checkoutdetail.TaxPer = temp.dstring where (checkin.bstno IS NULL OR checkin.bstno='') and iif((checkin.STATECODE = '" &
                 Replace(dtcompany.Rows(0)("STATECODE").ToString(), "'", "''") & "'),Checkout.gross > 0,Checkout.gross <= " & gstunregstrate & ") and Checkout.CheckOutDate between #" &
-                Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  and (room.gstProdCategory=1 or room.gstProdCategory=0  or room.gstProdCategory=null ) and temp.dinteger <> 4 "
+                Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  and (room.gstProdCategory=1 or room.gstProdCategory=0  or room.gstProdCategory is null ) and temp.dinteger <> 4 "
             restaurentquery2 = " SELECT  'R' as doctype,'RES-' & restaurentbill.Billno as invno , restaurentbill.Billdate as invdate, restaurentbill.bstno, restaurentbill.STATECODE,  StateMaster.StateName, RestaurentBill.gross, RestaurentBilldetail.qty as quantity,   0  as freequantity, RestaurentBilldetail.taxper,  RestaurentBilldetail.Disper as discountper, 0 as discountrs, 0 as DisForNet, RestaurentBilldetail.rate, RestaurentBilldetail.rate as mrp, temp.ddouble , temp.dinteger FROM (((RestaurentBill LEFT JOIN RestaurentBilldetail ON RestaurentBill.Billno = RestaurentBilldetail.Billno) LEFT JOIN items ON RestaurentBilldetail.itemno = items.Itemno)  left JOIN StateMaster ON restaurentbill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON RestaurentBilldetail.taxper = temp.dstring where (restaurentbill.bstno IS NULL OR restaurentbill.bstno='') and iif((restaurentbill.STATECODE = '" &
                 Replace(dtcompany.Rows(0)("STATECODE").ToString(), "'", "''") & "'),RestaurentBill.gross > 0,RestaurentBill.gross <= " & gstunregstrate & ")  AND restaurentbill.Billdate between #" &
-                Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory=null ) and temp.dinteger <> 4 "
+                Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory is null ) and temp.dinteger <> 4 "
             restaurentquery3 = " SELECT  'F1' as doctype,'F&S-' & FoodNServiceBill.Billno as invno , FoodNServiceBill.Billdate as invdate, FoodNServiceBill.bstno, FoodNServiceBill.STATECODE,  StateMaster.StateName, FoodNServiceBill.gross, Foodbilldetail.qty as quantity,   0  as freequantity, FoodBilldetail.taxper,  Foodbilldetail.Disper as discountper, 0 as discountrs, 0 as DisForNet, Foodbilldetail.Rate, Foodbilldetail.Rate as mrp, temp.ddouble , temp.dinteger FROM (((FoodNServiceBill LEFT JOIN FoodBilldetail ON FoodNServiceBill.Billno = FoodBilldetail.Billno) LEFT JOIN items ON FoodBilldetail.itemno = items.Itemno)  left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON FoodBilldetail.taxper = temp.dstring where (FoodNServiceBill.bstno IS NULL OR FoodNServiceBill.bstno='') and iif((FoodNServiceBill.STATECODE = '" &
                 Replace(dtcompany.Rows(0)("STATECODE").ToString(), "'", "''") & "'),FoodNServiceBill.gross > 0,FoodNServiceBill.gross <= " & gstunregstrate & ")  AND FoodNServiceBill.Billdate between #" &
-                Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory=null ) and temp.dinteger <> 4 "
+                Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory is null ) and temp.dinteger <> 4 "
             restaurentquery31 = " SELECT  'F2' as doctype,'F&S-' & FoodNServiceBill.Billno as invno , FoodNServiceBill.Billdate as invdate, FoodNServiceBill.bstno, FoodNServiceBill.STATECODE,  StateMaster.StateName, FoodNServiceBill.gross, ServiceBilldetail.qty as quantity,   0  as freequantity, ServiceBilldetail.taxper,  ServiceBilldetail.Disper as discountper, 0 as discountrs, 0 as DisForNet, ServiceBilldetail.Rate, ServiceBilldetail.Rate as mrp, temp.ddouble , temp.dinteger FROM (((FoodNServiceBill LEFT JOIN ServiceBilldetail ON FoodNServiceBill.Billno = ServiceBilldetail.Billno) LEFT JOIN services ON ServiceBilldetail.serviceno = services.serviceno)  left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON ServiceBilldetail.taxper = temp.dstring where (FoodNServiceBill.bstno IS NULL OR FoodNServiceBill.bstno='') and iif((FoodNServiceBill.STATECODE = '" &
                 Replace(dtcompany.Rows(0)("STATECODE").ToString(), "'", "''") & "'),FoodNServiceBill.gross > 0,FoodNServiceBill.gross <= " & gstunregstrate & ")  AND FoodNServiceBill.Billdate between #" &
-                Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (services.gstProdCategory=1 or services.gstProdCategory=0 or services.gstProdCategory=null ) and temp.dinteger <> 4 "
-            ' union, rather than union all, drops identical rows within the food part and within
-            ' the service part. The F1 and F2 doc types keep the two parts from merging.
-            restaurentquery3 = restaurentquery3 & " union " & restaurentquery31
+                Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and (services.gstProdCategory=1 or services.gstProdCategory=0 or services.gstProdCategory is null ) and temp.dinteger <> 4 "
+            ' union all keeps identical rows within the food part and within the service part.
+            ' The F1 and F2 doc types keep the two parts apart.
+            restaurentquery3 = restaurentquery3 & " union all " & restaurentquery31
             strQuery = ""
             If ctrlHms = 7 Then
                 If restaurentquery2 <> "" And restaurentquery3 <> "" Then
@@ -443,7 +443,7 @@ Partial Module pmsMdlGSTReports
             dblTaxAmt = 0
             dtMain.Rows(currentRow)(0) = "OE"
             ' Column 1 stays blank unless both the state code and the state name are present.
-            If Not IsDBNull(Str(dtSale.Rows(i)("StateCode"))) And dtSale.Rows(i)("StateCode").ToString() <> "" And (Not IsDBNull(dtSale.Rows(i)("StateName")) And dtSale.Rows(i)("StateName").ToString() <> "") Then
+            If Not IsDBNull(dtSale.Rows(i)("StateCode")) And dtSale.Rows(i)("StateCode").ToString() <> "" And (Not IsDBNull(dtSale.Rows(i)("StateName")) And dtSale.Rows(i)("StateName").ToString() <> "") Then
                 dtMain.Rows(currentRow)(1) = dtSale.Rows(i)("StateCode") & "-" & dtSale.Rows(i)("StateName")
             End If
             stradinno = CStr(dtSale.Rows(i)("InvNo"))
@@ -468,7 +468,7 @@ Partial Module pmsMdlGSTReports
                 dvCredit = dtCredit.DefaultView
                 ' A credit line must match the sale row on returned invoice, tax name, product,
                 ' batch, state code and state name. Only the first match is used below.
-                dvCredit.RowFilter = "RetInvno='" & dtSale.Rows(i)("InvNo") & "' and taxper='" & dtSale.Rows(i)("taxper") & "' and ProductCode=" & dtSale.Rows(i)("ProductCode") & " and batchno='" & dtSale.Rows(i)("batchno") & "' and StateCode='" & dtSale.Rows(i)("StateCode") & "' and StateName='" & dtSale.Rows(i)("StateName") & "' and taxper='" & dtSale.Rows(i)("taxper") & "'"
+                dvCredit.RowFilter = "RetInvno='" & Replace(dtSale.Rows(i)("InvNo").ToString(), "'", "''") & "' and taxper='" & Replace(dtSale.Rows(i)("taxper").ToString(), "'", "''") & "' and " & If(IsDBNull(dtSale.Rows(i)("ProductCode")), "ProductCode IS NULL", "ProductCode=" & dtSale.Rows(i)("ProductCode").ToString()) & " and batchno='" & Replace(dtSale.Rows(i)("batchno").ToString(), "'", "''") & "' and StateCode='" & Replace(dtSale.Rows(i)("StateCode").ToString(), "'", "''") & "' and StateName='" & Replace(dtSale.Rows(i)("StateName").ToString(), "'", "''") & "' and taxper='" & Replace(dtSale.Rows(i)("taxper").ToString(), "'", "''") & "'"
                 dtCreditMain = dvCredit.ToTable("kDp")
                 ThisKeyuniquestring = dtSale.Rows(i)("InvNo") & " " & dtSale.Rows(i)("taxper") & " " & dtSale.Rows(i)("ProductCode") & " " & dtSale.Rows(i)("batchno") & " " & dtSale.Rows(i)("StateCode") & " " & dtSale.Rows(i)("StateName")
                 ' When a sale row has the same key as the row before it, no credit is applied to
