@@ -54,6 +54,11 @@ Partial Module pmsMdlGSTReports
             Else
                 ' This branch only runs when the OPERATION copy is absent, so Move never meets an
                 ' existing target file.
+                If Not System.IO.File.Exists(Application.StartupPath & "\GSTR1_Excel_Workbook_Template_V1.9.xlsx") Then
+                    MessageBox.Show("FILE: GSTR1_Excel_Workbook_Template_V1.9.xlsx Not Exist in PMS." & vbCrLf &
+                              "Please copy this file under folder:-" & Application.StartupPath)
+                    Exit Function
+                End If
                 System.IO.Directory.CreateDirectory(Application.StartupPath & "\OPERATION")
                 System.IO.File.Move(Application.StartupPath & "\GSTR1_Excel_Workbook_Template_V1.9.xlsx", Application.StartupPath & "\OPERATION\GSTR1_Excel_Workbook_Template_V1.9.xlsx")
             End If
@@ -81,6 +86,7 @@ Partial Module pmsMdlGSTReports
         If File.Exists(s1) Then
             x = MessageBox.Show("GST Returns:- Multi Section Excel File Already Exist." & vbCrLf & "Do you want to replace?", "PMS", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation)
             If x = Windows.Forms.DialogResult.No Then
+                dmEndGstRun(excelApplication, Nothing)
                 Exit Function
             End If
         End If
@@ -213,6 +219,7 @@ Partial Module pmsMdlGSTReports
                     JK_LoadCusparty(descP, 1, codeP, titleP, widthP, 1, 2, False, "", "", "", 0, "", "", "", 0, "", s, 1, "Select:", "600", "1", 2)
 
                     If JK_FrmCusparty.JK_Close = True Then
+                        dmEndGstRun(excelApplication, p_MyConn1)
                         excelApplication = Nothing
                         Exit Function
                     End If
@@ -241,6 +248,7 @@ Partial Module pmsMdlGSTReports
                             FRMG.MdiParent = MdiForm
                             MRV_CreditSetting4regunregparty(FRMG, p_MyConn1.ConnectionString)
                             FRMG.Show()
+                            dmEndGstRun(excelApplication, p_MyConn1)
                             Return False
                         End If
                     End If
@@ -280,6 +288,7 @@ Partial Module pmsMdlGSTReports
                 Else
                     ' TMS shows no dialog here. Every credit and HSN option is forced off for it.
                     If JK_FrmCusparty.JK_Close = True Then
+                        dmEndGstRun(excelApplication, p_MyConn1)
                         excelApplication = Nothing
                         Exit Function
                     End If
@@ -317,6 +326,7 @@ Partial Module pmsMdlGSTReports
                 s, 1, "Select:", "1800", "1", 2)
 
                 If JK_FrmCusparty.JK_Close = True Then
+                    dmEndGstRun(excelApplication, p_MyConn1)
                     excelApplication = Nothing
                     Exit Function
                 End If
@@ -375,7 +385,7 @@ Partial Module pmsMdlGSTReports
                 Dim exitPMS As Object = Nothing
                 exitPMS = MRV_GstValidationReport_Main(dg, lbl, True, FromDate, ToDate, , , False, False, Nothing, "", "GST_VALIDATION", 1, frm1)
                 ' The validation report can end the whole run by returning "EXITPMS".
-                If exitPMS = "EXITPMS" Then Return 0
+                If exitPMS = "EXITPMS" Then dmEndGstRun(excelApplication, p_MyConn1) : Return 0
                 ' More than one row counts as data exceptions, and zero rows as a clean check. A
                 ' count of exactly 1 matches neither test, so the run continues without a prompt.
                 If dg.RowCount > 1 Then
@@ -385,6 +395,7 @@ Partial Module pmsMdlGSTReports
                     k = MessageBox.Show("Exception Found In Data!!" & vbCrLf & "Do You Want To Generate GSTR-1 Report Anyway?", "GSTR1",
                    MessageBoxButtons.YesNo, MessageBoxIcon.Question)
                     If k = Windows.Forms.DialogResult.No Then
+                        dmEndGstRun(excelApplication, p_MyConn1)
                         Return 0
                     End If
                 Else
@@ -394,6 +405,7 @@ Partial Module pmsMdlGSTReports
                         k = MessageBox.Show("No Error Found!!" & vbCrLf & "Proceed To Generate GSTR-1 Report", "GSTR1",
                           MessageBoxButtons.OKCancel, MessageBoxIcon.None)
                         If k = Windows.Forms.DialogResult.Cancel Then
+                            dmEndGstRun(excelApplication, p_MyConn1)
                             Return Nothing
                         Else
                             frm1.SplitContainer1.Panel2.Visible = True
@@ -430,6 +442,7 @@ Partial Module pmsMdlGSTReports
                     ' A True result stops the run between sections. Sheets after this point stay
                     ' as in the template.
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...") = True Then
+                        dmEndGstRun(excelApplication, p_MyConn1)
                         Exit Function
                     End If
                 End If
@@ -451,6 +464,7 @@ Partial Module pmsMdlGSTReports
                 End If
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...") = True Then
+                        dmEndGstRun(excelApplication, p_MyConn1)
                         Exit Function
                     End If
                 End If
@@ -472,6 +486,7 @@ Partial Module pmsMdlGSTReports
 
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...") = True Then
+                        dmEndGstRun(excelApplication, p_MyConn1)
                         Exit Function
                     End If
                 End If
@@ -497,6 +512,7 @@ Partial Module pmsMdlGSTReports
 
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...") = True Then
+                        dmEndGstRun(excelApplication, p_MyConn1)
                         Exit Function
                     End If
                 End If
@@ -521,6 +537,7 @@ Partial Module pmsMdlGSTReports
 
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...") = True Then
+                        dmEndGstRun(excelApplication, p_MyConn1)
                         Exit Function
                     End If
                 End If
@@ -552,6 +569,7 @@ Partial Module pmsMdlGSTReports
 
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...") = True Then
+                        dmEndGstRun(excelApplication, p_MyConn1)
                         Exit Function
                     End If
                 End If
@@ -571,6 +589,7 @@ Partial Module pmsMdlGSTReports
 
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...") = True Then
+                        dmEndGstRun(excelApplication, p_MyConn1)
                         Exit Function
                     End If
                 End If
@@ -591,9 +610,13 @@ Partial Module pmsMdlGSTReports
 
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...") = True Then
+                        dmEndGstRun(excelApplication, p_MyConn1)
                         Exit Function
                     End If
                 End If
+                dg.DataSource = Nothing
+                dg.Rows.Clear()
+                dg.Columns.Clear()
 
             Else
                 GoTo L2
@@ -629,6 +652,7 @@ hsnvalidation:
 
         If defval = 2 Then
             If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...") = True Then
+                dmEndGstRun(excelApplication, p_MyConn1)
                 Exit Function
             End If
         End If
@@ -650,6 +674,7 @@ hsnvalidation:
 
         If defval = 2 Then
             If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...") = True Then
+                p_MyConn1.Close()
                 Exit Function
             End If
         End If
@@ -661,12 +686,21 @@ L2:
         If prjname = "TMS" Then
             MR_B2BGST_MAIN(dg, prjname, 1, credit_less_exp_gst_noncomp, credit_less_exp_all_noncomp, credit_less_exp_gst_all, credit_less_exp_all_all, credit_less_exp_all_summunreg, credit_less_exp_all_summreg, firstblank, hsnwithpan, credit_less_exp_gst, False, prjname)
             asCopyToExcelMultiSheet(dg, "b2b", , excelApplication, , 2, , "", gsthsn, False)
+            dg.DataSource = Nothing
+            dg.Rows.Clear()
+            dg.Columns.Clear()
 
             MR_B2CLGST_MAIN(dg, prjname, 1, credit_less_exp_gst_noncomp, credit_less_exp_all_noncomp, credit_less_exp_gst_all, credit_less_exp_all_all, credit_less_exp_all_summunreg, credit_less_exp_all_summreg, firstblank, hsnwithpan, credit_less_exp_gst, False, prjname)
             asCopyToExcelMultiSheet(dg, "b2cl", , excelApplication, , 4, , "", gsthsn, False)
+            dg.DataSource = Nothing
+            dg.Rows.Clear()
+            dg.Columns.Clear()
 
             MR_B2CSGST_MAIN(dg, prjname, 1, (creditlessregisteredparty), credit_less_exp_gst_noncomp, credit_less_exp_all_noncomp, credit_less_exp_gst_all, credit_less_exp_all_all, credit_less_exp_all_summunreg, credit_less_exp_all_summreg, firstblank, hsnwithpan, credit_less_exp_gst, False, prjname)
             asCopyToExcelMultiSheet(dg, "b2cs", , excelApplication, , 6, , "", gsthsn, False, , (creditlessregisteredparty))
+            dg.DataSource = Nothing
+            dg.Rows.Clear()
+            dg.Columns.Clear()
 
             MR_HSNSUMMARYGST_MAIN(dg, credit_less_exp_gst_noncomp, credit_less_exp_all_noncomp, credit_less_exp_gst_all, credit_less_exp_all_all, credit_less_exp_all_summunreg, credit_less_exp_all_summreg, firstblank, hsnwithpan, credit_less_exp_gst, 1, genRegCreditNo, genUnRegCreditNo, False, prjname, False)
             JK_CloseProgressbar()
@@ -706,5 +740,10 @@ err_er:
         objErr.pmsRuntimeExceptionTracker(Err, "dmGenerateExcelforOfflineItility")
         Resume Next
     End Function
+
+    Private Sub dmEndGstRun(ByVal xlApp As Object, ByVal conn As OleDb.OleDbConnection)
+        MR_QuitExcel(xlApp)
+        If conn IsNot Nothing Then conn.Close()
+    End Sub
 
 End Module
