@@ -81,10 +81,10 @@ Partial Module pmsMdlGSTReports
         Dim blankgstcount As Long = 0
         Dim UnBlankgstcount As Long = 0
 
-        ' One row per distinct account of accounttype 20 with its percent and gsttype. The left
+        ' One row per account of accounttype 20 and gsttype, with its highest percent. The left
         ' joins keep accounts with no taxplan or structure row, so percent and gsttype can be
         ' null.
-        sql = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode"
+        sql = "select pname,pcode,percent,gsttype from(select party.pname,party.pcode,max(taxplan.percent) as percent,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20 group by party.pname,party.pcode,taxplanstructure.gsttype) order by pcode"
 
 
         Dim dtPCode As New DataTable
@@ -324,8 +324,10 @@ Partial Module pmsMdlGSTReports
                 For i = 0 To dtGSTR3.Rows.Count - 1
                     Dim j As Integer
                     For j = 0 To dtGSTR3.Columns.Count - 1
-                        dr = dtMain.NewRow
-                        dtMain.Rows.Add(dr)
+                        If dtMain.Rows.Count <= i + 3 Then
+                            dr = dtMain.NewRow
+                            dtMain.Rows.Add(dr)
+                        End If
                         ' Columns are copied by position, so the ten columns selected in the query
                         ' must stay in the same order as the ten columns made by MR_CDNURCOLUMN1.
                         ' Detail row i lands on dtMain row i+3, below the three rows from
