@@ -122,23 +122,23 @@ Partial Module pmsMdlGSTReports
             If I = 1 Then
                 ' Date literals use the #MM/dd/yyyy# form, which Jet reads the same way on any
                 ' machine locale. BETWEEN includes both end dates.
-                sqlStrTypeac = "select distinct taxplan.account as acc_cd from (sale inner join saledetail on sale.invno=saledetail.invno) inner join taxplan on saledetail.taxper=taxplan.taxname where invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                sqlStrTypeac = "select distinct taxplan.account as acc_cd from (sale inner join saledetail on sale.invno=saledetail.invno) inner join taxplan on saledetail.taxper=taxplan.taxname where invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
                 If lcr Or lcrall Then
-                    sqlStrDCN = "select distinct taxplan.account as acc_cd from (credit inner join creditdetail on credit.creditno=creditdetail.creditno) inner join taxplan on creditdetail.taxtype=taxplan.taxname where creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                    sqlStrDCN = "select distinct taxplan.account as acc_cd from (credit inner join creditdetail on credit.creditno=creditdetail.creditno) inner join taxplan on creditdetail.taxtype=taxplan.taxname where creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
                     sqlStrTypeac = sqlStrTypeac & " UNION " & sqlStrDCN
                 End If
             ElseIf I = 2 Then
-                sqlStrTypeac = "select distinct taxplan.account as acc_cd from (transferout inner join transferoutdetail on transferout.invno=transferoutdetail.invno) inner join taxplan on transferoutdetail.taxper=taxplan.taxname where invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                sqlStrTypeac = "select distinct taxplan.account as acc_cd from (transferout inner join transferoutdetail on transferout.invno=transferoutdetail.invno) inner join taxplan on transferoutdetail.taxper=taxplan.taxname where invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
                 If lcr Or lcrall Then
-                    sqlStrDCN = "select distinct taxplan.account as acc_cd from (credit inner join creditdetail on credit.creditno=creditdetail.creditno) inner join taxplan on creditdetail.taxtype=taxplan.taxname where creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                    sqlStrDCN = "select distinct taxplan.account as acc_cd from (credit inner join creditdetail on credit.creditno=creditdetail.creditno) inner join taxplan on creditdetail.taxtype=taxplan.taxname where creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
                     sqlStrTypeac = sqlStrTypeac & " UNION " & sqlStrDCN
                 End If
             ElseIf I = 3 Then
-                sqlStr = "select distinct taxplan.account as acc_cd from (sale inner join saledetail on sale.invno=saledetail.invno) inner join taxplan on saledetail.taxper=taxplan.taxname where invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
-                Dim sqlStrTX As String = "select distinct taxplan.account as acc_cd from (transferout inner join transferoutdetail on transferout.invno=transferoutdetail.invno) inner join taxplan on transferoutdetail.taxper=taxplan.taxname where invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                sqlStr = "select distinct taxplan.account as acc_cd from (sale inner join saledetail on sale.invno=saledetail.invno) inner join taxplan on saledetail.taxper=taxplan.taxname where invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
+                Dim sqlStrTX As String = "select distinct taxplan.account as acc_cd from (transferout inner join transferoutdetail on transferout.invno=transferoutdetail.invno) inner join taxplan on transferoutdetail.taxper=taxplan.taxname where invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
                 sqlStrTypeac = sqlStr & " UNION " & sqlStrTX
                 If lcr Or lcrall Then
-                    sqlStrDCN = "select distinct taxplan.account as acc_cd from (credit inner join creditdetail on credit.creditno=creditdetail.creditno) inner join taxplan on creditdetail.taxtype=taxplan.taxname where creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                    sqlStrDCN = "select distinct taxplan.account as acc_cd from (credit inner join creditdetail on credit.creditno=creditdetail.creditno) inner join taxplan on creditdetail.taxtype=taxplan.taxname where creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
                     sqlStrTypeac = sqlStrTypeac & " UNION " & sqlStrDCN
                 End If
             End If
@@ -187,26 +187,26 @@ Partial Module pmsMdlGSTReports
             Dim cessdis1 As String = "[CESS]"
 
 
-            assqlstr = "select pno1 from sale left join saledetail on sale.invno=saledetail.invno  where invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+            assqlstr = "select pno1 from sale left join saledetail on sale.invno=saledetail.invno  where invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
 
             If asseg = 1 Then
                 ' Product codes sold in the period, plus those on credit notes when lcr or lcrall
                 ' is set. UNION removes duplicates between the two.
-                assqlstr = "select pno1 from sale left join saledetail on sale.invno=saledetail.invno where invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                assqlstr = "select pno1 from sale left join saledetail on sale.invno=saledetail.invno where invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
                 If lcr Or lcrall Then
-                    asvldtxstr5 = "select pno1 from credit left join creditdetail on credit.creditno=creditdetail.creditno where credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                    asvldtxstr5 = "select pno1 from credit left join creditdetail on credit.creditno=creditdetail.creditno where credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
                     assqlstr = assqlstr & " UNION " & asvldtxstr5
                 End If
             ElseIf asseg = 2 Then
-                assqlstr = "select pno1 from transferout left join transferoutdetail on transferout.invno=transferoutdetail.invno where transferout.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                assqlstr = "select pno1 from transferout left join transferoutdetail on transferout.invno=transferoutdetail.invno where transferout.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
                 If lcr Or lcrall Then
-                    asvldtxstr5 = "select pno1 from credit left join creditdetail on credit.creditno=creditdetail.creditno where creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                    asvldtxstr5 = "select pno1 from credit left join creditdetail on credit.creditno=creditdetail.creditno where creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
                     assqlstr = assqlstr & " UNION " & asvldtxstr5
                 End If
             ElseIf asseg = 3 Then
-                assqlstr = "select pno1 from sale left join saledetail on sale.invno=saledetail.invno where invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#" & " Union " & "select pno1 from transferout left join transferoutdetail on transferout.invno=transferoutdetail.invno where invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                assqlstr = "select pno1 from sale left join saledetail on sale.invno=saledetail.invno where invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#" & " Union " & "select pno1 from transferout left join transferoutdetail on transferout.invno=transferoutdetail.invno where invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
                 If lcr Or lcrall Then
-                    asvldtxstr5 = "select pno1 from credit left join creditdetail on credit.creditno=creditdetail.creditno where creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                    asvldtxstr5 = "select pno1 from credit left join creditdetail on credit.creditno=creditdetail.creditno where creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
                     assqlstr = assqlstr & " UNION " & asvldtxstr5
                 End If
             End If
@@ -441,7 +441,7 @@ Partial Module pmsMdlGSTReports
                   " SALEDETAIL.TAXPER ,sale_taxac.prodpos,saledetail.productpos, product.producttype,product.gstProdCategory, saledetail.batchno, " & _
                   " sale.invtype as StateType, saledetail.quantity ,  " & _
                   " saledetail.freequantity , saledetail.repqty, saledetail.tax , saledetail.discountrs, saledetail.DisForNet " & _
-                  " from (((((( (Select * from sale WHERE sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#) as sale left join Sale_TaxAc On sale.invno=Sale_TaxAc.invno )" & _
+                  " from (((((( (Select * from sale WHERE sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) as sale left join Sale_TaxAc On sale.invno=Sale_TaxAc.invno )" & _
                   "left join party On sale.pcode=party.pcode)left JOIN StateMaster On party.STATECODE = StateMaster.StateCode) " & _
                   " left JOIN SALEDETAIL On " & If(Fast, "SALE_TAXaC.RecPos = saledetail.recpos", "(SALE_TAXaC.INVNO=SALEDETAIL.INVNO And SALE_TAXaC.PNO1=SALEDETAIL.PNO1 And SALE_TAXaC.BATCHNO=SALEDETAIL.BATCHNO And iif(sale_taxac.prodpos Is null,0,sale_taxac.prodpos)=iif(saledetail.productpos Is null,0,saledetail.productpos))") & ") " & _
                   "  left join product On Saledetail.pno1=product.pno1)left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)left join [unit] on product.unit=[unit].unitno where " & _
@@ -467,7 +467,7 @@ Partial Module pmsMdlGSTReports
                   " SALEDETAIL.TAXPER ,sale_taxac.prodpos,saledetail.productpos, product.producttype,product.gstProdCategory, saledetail.batchno, " & _
                   " sale.invtype as StateType, saledetail.quantity ,  " & _
                   " saledetail.freequantity , saledetail.repqty, saledetail.tax , saledetail.discountrs, saledetail.DisForNet " & _
-                  " from (((((( (Select * from sale WHERE sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#) as sale left join Sale_TaxAc On sale.invno=Sale_TaxAc.invno )" & _
+                  " from (((((( (Select * from sale WHERE sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) as sale left join Sale_TaxAc On sale.invno=Sale_TaxAc.invno )" & _
                   "left join party On sale.pcode=party.pcode)left JOIN StateMaster On party.STATECODE = StateMaster.StateCode) " & _
                   " left JOIN SALEDETAIL On " & If(Fast, "SALE_TAXaC.RecPos = saledetail.recpos", "(SALE_TAXaC.INVNO=SALEDETAIL.INVNO And SALE_TAXaC.PNO1=SALEDETAIL.PNO1 And SALE_TAXaC.BATCHNO=SALEDETAIL.BATCHNO And iif(sale_taxac.prodpos Is null,0,sale_taxac.prodpos)=iif(saledetail.productpos Is null,0,saledetail.productpos))") & ") " & _
                   "  left join product On Saledetail.pno1=product.pno1)left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)left join [unit] on product.unit=[unit].unitno where" & _
@@ -494,7 +494,7 @@ Partial Module pmsMdlGSTReports
                   " CreditDETAIL.taxtype as TAXPER ,Credit_taxac.prodpos,Creditdetail.productpos, product.producttype,product.gstProdCategory, Creditdetail.batchno, " & _
                   " '' as StateType, Creditdetail.quantity ,  " & _
                   " Creditdetail.quantityfree as freequantity , Creditdetail.qtyrepl as repqty, Creditdetail.taxamount as tax , Creditdetail.discount as discountrs, '0.00' as DisForNet " & _
-                  " from (((((( (Select * from Credit WHERE Credit.Creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#) as Credit left join Credit_TaxAc On Credit.Creditno=Credit_TaxAc.invno )" & _
+                  " from (((((( (Select * from Credit WHERE Credit.Creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) as Credit left join Credit_TaxAc On Credit.Creditno=Credit_TaxAc.invno )" & _
                   "left join party On Credit.pcode=party.pcode)left JOIN StateMaster On party.STATECODE = StateMaster.StateCode) " & _
                   " left JOIN CreditDETAIL On " & If(Fast, "Credit_TaxAc.RecPos= creditdetail.AutoInc", "(Credit_TAXaC.INVNO=CreditDETAIL.CreditNO And Credit_TAXaC.PNO1=CreditDETAIL.PNO1 And Credit_TAXaC.BATCHNO=CreditDETAIL.BATCHNO And iif(Credit_taxac.prodpos Is null,0,Credit_taxac.prodpos)=iif(Creditdetail.productpos Is null,0,Creditdetail.productpos))") & ") " & _
                   "  left join product On Creditdetail.pno1=product.pno1) left join sale on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno))left join [unit] on product.unit=[unit].unitno where party.bstno <> '' AND" & _
@@ -519,7 +519,7 @@ Partial Module pmsMdlGSTReports
                   " CreditDETAIL.taxtype as TAXPER ,Credit_taxac.prodpos,Creditdetail.productpos, product.producttype,product.gstProdCategory, Creditdetail.batchno, " & _
                   " '' as StateType, Creditdetail.quantity ,  " & _
                   " Creditdetail.quantityfree as freequantity , Creditdetail.qtyrepl as repqty, Creditdetail.taxamount as tax , Creditdetail.discount as discountrs, '0.00' as DisForNet " & _
-                  " from (((((( (Select * from Credit WHERE Credit.Creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#) as Credit left join Credit_TaxAc On Credit.Creditno=Credit_TaxAc.invno )" & _
+                  " from (((((( (Select * from Credit WHERE Credit.Creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) as Credit left join Credit_TaxAc On Credit.Creditno=Credit_TaxAc.invno )" & _
                   "left join party On Credit.pcode=party.pcode)left JOIN StateMaster On party.STATECODE = StateMaster.StateCode) " & _
                   " left JOIN CreditDETAIL On " & If(Fast, "Credit_TaxAc.RecPos= creditdetail.AutoInc ", "(Credit_TAXaC.INVNO=CreditDETAIL.CreditNO And Credit_TAXaC.PNO1=CreditDETAIL.PNO1 And Credit_TAXaC.BATCHNO=CreditDETAIL.BATCHNO And iif(Credit_taxac.prodpos Is null,0,Credit_taxac.prodpos)=iif(Creditdetail.productpos Is null,0,Creditdetail.productpos))") & ") " & _
                   "  left join product On Creditdetail.pno1=product.pno1) " & _
@@ -572,7 +572,7 @@ Partial Module pmsMdlGSTReports
                       " SALEDETAIL.TAXPER ,sale_taxac.prodpos,saledetail.productpos, product.producttype,product.gstProdCategory, saledetail.batchno, " & _
                       " sale.invtype as StateType, saledetail.quantity ,  " & _
                       " saledetail.freequantity , saledetail.repqty, saledetail.tax , saledetail.discountrs, saledetail.DisForNet " & _
-                      " from (((((( (Select * from sale WHERE sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#) as sale left join Sale_TaxAc On sale.invno=Sale_TaxAc.invno )" & _
+                      " from (((((( (Select * from sale WHERE sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) as sale left join Sale_TaxAc On sale.invno=Sale_TaxAc.invno )" & _
                       "left join party On sale.pcode=party.pcode)left JOIN StateMaster On party.STATECODE = StateMaster.StateCode) " & _
                       " left JOIN SALEDETAIL On " & If(Fast, "SALE_TAXaC.RecPos = saledetail.recpos", "(SALE_TAXaC.INVNO=SALEDETAIL.INVNO And SALE_TAXaC.PNO1=SALEDETAIL.PNO1 And SALE_TAXaC.BATCHNO=SALEDETAIL.BATCHNO And iif(sale_taxac.prodpos Is null,0,sale_taxac.prodpos)=iif(saledetail.productpos Is null,0,saledetail.productpos))") & ") " & _
                       "  left join product On Saledetail.pno1=product.pno1)left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)left join [unit] on product.unit=[unit].unitno where " & _
@@ -598,7 +598,7 @@ Partial Module pmsMdlGSTReports
                       " SALEDETAIL.TAXPER ,sale_taxac.prodpos,saledetail.productpos, product.producttype,product.gstProdCategory, saledetail.batchno, " & _
                       " sale.invtype as StateType, saledetail.quantity ,  " & _
                       " saledetail.freequantity , saledetail.repqty, saledetail.tax , saledetail.discountrs, saledetail.DisForNet " & _
-                      " from (((((( (Select * from sale WHERE sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# ) as sale left join Sale_TaxAc On sale.invno=Sale_TaxAc.invno )" & _
+                      " from (((((( (Select * from sale WHERE sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# ) as sale left join Sale_TaxAc On sale.invno=Sale_TaxAc.invno )" & _
                       "left join party On sale.pcode=party.pcode)left JOIN StateMaster On party.STATECODE = StateMaster.StateCode) " & _
                       " left JOIN SALEDETAIL On " & If(Fast, "SALE_TAXaC.RecPos = saledetail.recpos", "(SALE_TAXaC.INVNO=SALEDETAIL.INVNO And SALE_TAXaC.PNO1=SALEDETAIL.PNO1 And SALE_TAXaC.BATCHNO=SALEDETAIL.BATCHNO And iif(sale_taxac.prodpos Is null,0,sale_taxac.prodpos)=iif(saledetail.productpos Is null,0,saledetail.productpos))") & ") " & _
                       "  left join product On Saledetail.pno1=product.pno1)left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)left join [unit] on product.unit=[unit].unitno where" & _
@@ -625,7 +625,7 @@ Partial Module pmsMdlGSTReports
                       " CreditDETAIL.taxtype as TAXPER ,Credit_taxac.prodpos,Creditdetail.productpos, product.producttype,product.gstProdCategory, Creditdetail.batchno, " & _
                       " '' as StateType, Creditdetail.quantity ,  " & _
                       " Creditdetail.quantityfree as freequantity , Creditdetail.qtyrepl as repqty, Creditdetail.taxamount as tax , Creditdetail.discount as discountrs, '0.00' as DisForNet " & _
-                      " from (((((( (Select * from Credit WHERE Credit.Creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#) as Credit left join Credit_TaxAc On Credit.Creditno=Credit_TaxAc.invno )" & _
+                      " from (((((( (Select * from Credit WHERE Credit.Creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) as Credit left join Credit_TaxAc On Credit.Creditno=Credit_TaxAc.invno )" & _
                       "left join party On Credit.pcode=party.pcode)left JOIN StateMaster On party.STATECODE = StateMaster.StateCode) " & _
                       " left JOIN CreditDETAIL On " & If(Fast, "Credit_TaxAc.RecPos= creditdetail.AutoInc ", "(Credit_TAXaC.INVNO=CreditDETAIL.CreditNO And Credit_TAXaC.PNO1=CreditDETAIL.PNO1 And Credit_TAXaC.BATCHNO=CreditDETAIL.BATCHNO And iif(Credit_taxac.prodpos Is null,0,Credit_taxac.prodpos)=iif(Creditdetail.productpos Is null,0,Creditdetail.productpos))") & ") " & _
                       "  left join product On Creditdetail.pno1=product.pno1)" & _
@@ -648,7 +648,7 @@ Partial Module pmsMdlGSTReports
                       " CreditDETAIL.taxtype as TAXPER ,Credit_taxac.prodpos,Creditdetail.productpos, product.producttype,product.gstProdCategory, Creditdetail.batchno, " & _
                       " '' as StateType, Creditdetail.quantity ,  " & _
                       " Creditdetail.quantityfree as freequantity , Creditdetail.qtyrepl as repqty, Creditdetail.taxamount as tax , Creditdetail.discount as discountrs, '0.00' as DisForNet " & _
-                      " from (((((( (Select * from Credit WHERE Credit.Creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# ) as Credit left join Credit_TaxAc On Credit.Creditno=Credit_TaxAc.invno )" & _
+                      " from (((((( (Select * from Credit WHERE Credit.Creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# ) as Credit left join Credit_TaxAc On Credit.Creditno=Credit_TaxAc.invno )" & _
                       "left join party On Credit.pcode=party.pcode)left JOIN StateMaster On party.STATECODE = StateMaster.StateCode) " & _
                       " left JOIN CreditDETAIL On " & If(Fast, " Credit_TaxAc.RecPos= creditdetail.AutoInc ", "(Credit_TAXaC.INVNO=CreditDETAIL.CreditNO And Credit_TAXaC.PNO1=CreditDETAIL.PNO1 And Credit_TAXaC.BATCHNO=CreditDETAIL.BATCHNO And iif(Credit_taxac.prodpos Is null,0,Credit_taxac.prodpos)=iif(Creditdetail.productpos Is null,0,Creditdetail.productpos))") & ") " & _
                       "  left join product On Creditdetail.pno1=product.pno1) " & _
@@ -677,6 +677,10 @@ Partial Module pmsMdlGSTReports
                     ElseIf lcr Then
                         vldhsn = "Select INVNO,FORMAT(INVDATE,'dd/MM/yy') AS [INV_DATE],ProductName AS [PRODUCT],HSNNO,[Rate] " & _
                         " from( " & vldhsnpr & " union all " & vldhsncrd & ")" & _
+                        " where HSNNO in (" & asvld11 & ") order by HSNNO,[RATE]"
+                    ElseIf lcr = False And lcrall = False Then
+                        vldhsn = "Select INVNO,FORMAT(INVDATE,'dd/MM/yy') AS [INV_DATE],ProductName AS [PRODUCT],HSNNO,[Rate] " & _
+                        " from( " & vldhsnin & ")" & _
                         " where HSNNO in (" & asvld11 & ") order by HSNNO,[RATE]"
                     End If
                     tblas2.Clear()
@@ -708,7 +712,7 @@ Partial Module pmsMdlGSTReports
               " SALEDETAIL.TAXPER ,sale_taxac.prodpos,saledetail.productpos, product.producttype,product.gstProdCategory, saledetail.batchno, " & _
               " sale.invtype as StateType, saledetail.quantity ,  " & _
               " saledetail.freequantity , saledetail.repqty, saledetail.tax , saledetail.discountrs, saledetail.DisForNet, " & cgstdis & "," & cgsttx & "," & sgsttx & "," & igsttx & "," & cesstx & _
-              " from (((((( (Select * from sale WHERE sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#) as sale left join Sale_TaxAc On sale.invno=Sale_TaxAc.invno )" & _
+              " from (((((( (Select * from sale WHERE sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) as sale left join Sale_TaxAc On sale.invno=Sale_TaxAc.invno )" & _
               "left join party On sale.pcode=party.pcode)left JOIN StateMaster On party.STATECODE = StateMaster.StateCode) " & _
               " left JOIN SALEDETAIL On " & If(Fast, "SALE_TAXaC.RecPos = saledetail.recpos", "(SALE_TAXaC.INVNO=SALEDETAIL.INVNO And SALE_TAXaC.PNO1=SALEDETAIL.PNO1 And SALE_TAXaC.BATCHNO=SALEDETAIL.BATCHNO And iif(sale_taxac.prodpos Is null,0,sale_taxac.prodpos)=iif(saledetail.productpos Is null,0,saledetail.productpos))") & ") " & _
               "  left join product On Saledetail.pno1=product.pno1)left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)left join [unit] on product.unit=[unit].unitno where " & _
@@ -736,7 +740,7 @@ Partial Module pmsMdlGSTReports
               " SALEDETAIL.TAXPER ,sale_taxac.prodpos,saledetail.productpos, product.producttype,product.gstProdCategory, saledetail.batchno, " & _
               " sale.invtype as StateType, saledetail.quantity ,  " & _
               " saledetail.freequantity , saledetail.repqty, saledetail.tax , saledetail.discountrs, saledetail.DisForNet, " & cgstdis & "," & cgsttx & "," & sgsttx & "," & igsttx & "," & cesstx & _
-              " from (((((( (Select * from sale WHERE sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# ) as sale " & _
+              " from (((((( (Select * from sale WHERE sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# ) as sale " & _
               " left join Sale_TaxAc On sale.invno=Sale_TaxAc.invno )left join party On sale.pcode=party.pcode)left JOIN StateMaster On party.STATECODE = StateMaster.StateCode) " & _
               " left JOIN SALEDETAIL On " & If(Fast, "SALE_TAXaC.RecPos = saledetail.recpos", "(SALE_TAXaC.INVNO=SALEDETAIL.INVNO And SALE_TAXaC.PNO1=SALEDETAIL.PNO1 And SALE_TAXaC.BATCHNO=SALEDETAIL.BATCHNO And iif(sale_taxac.prodpos Is null,0,sale_taxac.prodpos)=iif(saledetail.productpos Is null,0,saledetail.productpos))") & ") " & _
               "  left join product On Saledetail.pno1=product.pno1)left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)left join [unit] on product.unit=[unit].unitno where" & _
@@ -759,7 +763,7 @@ Partial Module pmsMdlGSTReports
             ' rate give 800. Column names and order must match vldhsnpr, since UNION ALL takes
             ' names and positions from its first query. Only parties with a non-empty bstno are
             ' read here.
-            vldhsncrd = "Select IIF(HSNCODE='','BLANK',HSNCODE) AS HSNNO,iif(hsndesc is null or hsndesc='','',hsndesc) AS [Description],FIRST(unitname) as [UQC_1], IIF(product.producttype='S',0, sum(quantity))*(-1) as [Total Quantity2],(" & asvldtxstr4 & " + " & igst1pr & " + " & cgst1pr & " + " & sgst1pr & " + " & cessdis1pr & ")*(-1) AS [Total Value2],mrsql4.taxwprcnt as [Rate] , " & _
+            vldhsncrd = "Select IIF(HSNCODE='','BLANK',HSNCODE) AS HSNNO,IIF(HSNCODE='',FIRST(ProductName),iif(hsndesc is null or hsndesc='','',hsndesc)) AS [Description],FIRST(unitname) as [UQC_1], IIF(product.producttype='S',0, sum(quantity))*(-1) as [Total Quantity2],(" & asvldtxstr4 & " + " & igst1pr & " + " & cgst1pr & " + " & sgst1pr & " + " & cessdis1pr & ")*(-1) AS [Total Value2],mrsql4.taxwprcnt as [Rate] , " & _
               asvldtxstr4 & "*(-1) as [Taxable Value2], " & igst1pr & "*(-1) as [Integrated Tax Amount2], " & cgst1pr & "*(-1) as [Central Tax Amount2], " & sgst1pr & "*(-1) as [State/UT Tax Amount2], " & cessdis1pr & "*(-1) as [Cess Amount2]  from(" & _
               " " & _
               " Select distinct 'S' as doctype, Credit.creditno as invno,'' as seriesname,credit.csno ,Credit.creditdate as invdate, Credit.pcode as PartyCode, party.pname as PartyName, party.bstno, party.STATECODE, " & _
@@ -769,7 +773,7 @@ Partial Module pmsMdlGSTReports
               " CreditDETAIL.taxtype as TAXPER ,Credit_taxac.prodpos,Creditdetail.productpos, product.producttype,product.gstProdCategory, Creditdetail.batchno, " & _
               " '' as StateType, Creditdetail.quantity ,  " & _
               " Creditdetail.quantityfree as freequantity , Creditdetail.qtyrepl as repqty, Creditdetail.taxamount as tax , Creditdetail.discount as discountrs, '0.00' as DisForNet, " & cgstdis & "," & cgsttx & "," & sgsttx & "," & igsttx & "," & cesstx & _
-              " from ((((((( (Select * from Credit WHERE Credit.Creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# ) as Credit left join Credit_TaxAc On Credit.Creditno=Credit_TaxAc.invno )" & _
+              " from ((((((( (Select * from Credit WHERE Credit.Creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# ) as Credit left join Credit_TaxAc On Credit.Creditno=Credit_TaxAc.invno )" & _
               "left join party On Credit.pcode=party.pcode)left JOIN StateMaster On party.STATECODE = StateMaster.StateCode) " & _
               " left JOIN CreditDETAIL On " & If(Fast, " Credit_TaxAc.RecPos= creditdetail.AutoInc ", "(Credit_TAXaC.INVNO=CreditDETAIL.CreditNO And Credit_TAXaC.PNO1=CreditDETAIL.PNO1 And Credit_TAXaC.BATCHNO=CreditDETAIL.BATCHNO And iif(Credit_taxac.prodpos Is null,0,Credit_taxac.prodpos)=iif(Creditdetail.productpos Is null,0,Creditdetail.productpos))") & " )" & _
               "   left join product On Creditdetail.pno1=product.pno1)left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)" & If(Fast, "  left join (select 'SALE-'+sale.invno as invno,gross from  sale) as sale on creditdetail.retinvno=sale.invno)  ", " left join sale on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno))") & " left join [unit] on product.unit=[unit].unitno where party.bstno <> '' AND" & _
@@ -788,7 +792,7 @@ Partial Module pmsMdlGSTReports
             ' vldhsncrd. With asvldqty at 250000, an out-of-state note against a sale of 300000 is
             ' included and one against 200000 is not. A note with no matching sale has a null
             ' gross and fails the threshold test.
-            vldhsncrd2 = "Select IIF(HSNCODE='','BLANK',HSNCODE) AS HSNNO,iif(hsndesc is null or hsndesc='','',hsndesc) AS [Description],FIRST(unitname) as [UQC_1], IIF(product.producttype='S',0, sum(quantity))*(-1) as [Total Quantity2],(" & asvldtxstr4 & " + " & igst1pr & " + " & cgst1pr & " + " & sgst1pr & " + " & cessdis1pr & ")*(-1) AS [Total Value2],mrsql4.taxwprcnt as [Rate] , " & _
+            vldhsncrd2 = "Select IIF(HSNCODE='','BLANK',HSNCODE) AS HSNNO,IIF(HSNCODE='',FIRST(ProductName),iif(hsndesc is null or hsndesc='','',hsndesc)) AS [Description],FIRST(unitname) as [UQC_1], IIF(product.producttype='S',0, sum(quantity))*(-1) as [Total Quantity2],(" & asvldtxstr4 & " + " & igst1pr & " + " & cgst1pr & " + " & sgst1pr & " + " & cessdis1pr & ")*(-1) AS [Total Value2],mrsql4.taxwprcnt as [Rate] , " & _
               asvldtxstr4 & "*(-1) as [Taxable Value2], " & igst1pr & "*(-1) as [Integrated Tax Amount2], " & cgst1pr & "*(-1) as [Central Tax Amount2], " & sgst1pr & "*(-1) as [State/UT Tax Amount2], " & cessdis1pr & "*(-1) as [Cess Amount2]  from(" & _
               " " & _
               " Select distinct 'S' as doctype, Credit.creditno as invno,'' as seriesname,credit.csno ,Credit.creditdate as invdate, Credit.pcode as PartyCode, party.pname as PartyName, party.bstno, party.STATECODE, " & _
@@ -798,7 +802,7 @@ Partial Module pmsMdlGSTReports
               " CreditDETAIL.taxtype as TAXPER ,Credit_taxac.prodpos,Creditdetail.productpos, product.producttype,product.gstProdCategory, Creditdetail.batchno, " & _
               " '' as StateType, Creditdetail.quantity ,  " & _
               " Creditdetail.quantityfree as freequantity , Creditdetail.qtyrepl as repqty, Creditdetail.taxamount as tax , Creditdetail.discount as discountrs, '0.00' as DisForNet, " & cgstdis & "," & cgsttx & "," & sgsttx & "," & igsttx & "," & cesstx & _
-              " from ((((((( (Select * from Credit WHERE Credit.Creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#) as Credit left join Credit_TaxAc On Credit.Creditno=Credit_TaxAc.invno )" & _
+              " from ((((((( (Select * from Credit WHERE Credit.Creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) as Credit left join Credit_TaxAc On Credit.Creditno=Credit_TaxAc.invno )" & _
               "left join party On Credit.pcode=party.pcode)left JOIN StateMaster On party.STATECODE = StateMaster.StateCode) " & _
               " left JOIN CreditDETAIL On " & If(Fast, " Credit_TaxAc.RecPos= creditdetail.AutoInc ", "(Credit_TAXaC.INVNO=CreditDETAIL.CreditNO And Credit_TAXaC.PNO1=CreditDETAIL.PNO1 And Credit_TAXaC.BATCHNO=CreditDETAIL.BATCHNO And iif(Credit_taxac.prodpos Is null,0,Credit_taxac.prodpos)=iif(Creditdetail.productpos Is null,0,Creditdetail.productpos))") & " )" & _
               "   left join product On Creditdetail.pno1=product.pno1)left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)" & If(Fast, "  left join (select 'SALE-'+sale.invno as invno,gross from  sale) as sale on creditdetail.retinvno=sale.invno)  ", " left join sale On (mid(creditdetail.retinvno, 6,len(creditdetail.retinvno)) = sale.invno Or creditdetail.retinvno = sale.invno))") & " left join [unit] On product.unit=[unit].unitno where iif((party.bstno Is NULL Or  party.bstno = '') and Party.STATECODE <> '" & tblas4.Rows(0)("STATECODE") & "',sale.gross >" & asvldqty & ",(party.bstno IS NULL OR  party.bstno = '')) AND" & _
@@ -853,7 +857,7 @@ Partial Module pmsMdlGSTReports
             " '' as HSNCODE, " & _
             " Chalan.TAXPER as Ctaxper, '' as StateType, chalan.Pks as quantity, Chalan.GTotal as [Taxable Value2],Chalan.rbreversecharge,Chalan.reversechargetax,Chalan.rbtaxapplicable, Chalan.ETaxAmount as [CESS] " & _
             " from ((Chalan left join Chalandetail On Chalan.cno=Chalandetail.cno)left join party On Chalan.ccode=Party.pcode)left join statemaster On party.statecode=statemaster.statecode " & _
-            " where chalan.ctype in('B','P') and Chalan.cdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  )))" & _
+            " where chalan.ctype in('B','P') and Chalan.cdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  )))" & _
             "group by HSNCODE,invno,quantity,[Taxable Value2],[CGST],[SGST],[IGST],[CESS] "
 
             ' Grouping by invno together with the header amounts collapses the
@@ -876,7 +880,7 @@ Partial Module pmsMdlGSTReports
             " '' as HSNCODE, " & _
             " Chalan.TAXPER as Ctaxper, '' as StateType, chalan.Pks as quantity, Chalan.GTotal as [Taxable Value2],Chalan.rbreversecharge,Chalan.reversechargetax,Chalan.rbtaxapplicable, Chalan.ETaxAmount as [CESS] " & _
             " from ((Chalan left join Chalandetail On Chalan.cno=Chalandetail.cno)left join party On Chalan.ccode=Party.pcode)left join statemaster On party.statecode=statemaster.statecode " & _
-            " where chalan.ctype in('T') and Chalan.cdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  )))" & _
+            " where chalan.ctype in('T') and Chalan.cdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  )))" & _
             "group by HSNCODE,invno,quantity,[Taxable Value2],[CGST],[SGST],[IGST],[CESS] "
 
 
@@ -922,8 +926,8 @@ Partial Module pmsMdlGSTReports
                 tblas2 = gsthsn.Tables("HSN DETAIL")
                 dtm.Dispose()
                 dtm = New DataTable
-                ' The distinct HSNNO count includes 'BLANK'. The loop subtracts one for each
-                ' 'BLANK' cell, so codes X, Y and BLANK give 2.
+                ' The distinct HSNNO count includes 'BLANK'. The loop takes that one off when it
+                ' meets a 'BLANK' cell, so codes X, Y and BLANK give 2.
                 dtm = tblas2.DefaultView.ToTable(True, "HSNNO")
                 Dim msttl1 As Integer = dtm.Rows.Count
                 ' Compute over an empty table gives DBNull, which ToString and Val turn into 0.
@@ -934,9 +938,9 @@ Partial Module pmsMdlGSTReports
                 mshsn3 = Val(tblas2.Compute("sum([State/UT Tax Amount])", "").ToString)
                 mshsn5 = Val(tblas2.Compute("sum([Cess Amount])", "").ToString)
                 For rp As Integer = 0 To tblas2.Rows.Count - 1
+                    mr1 = dtMain.NewRow
+                    dtMain.Rows.Add(mr1)
                     For cp As Integer = 0 To tblas2.Columns.Count - 1
-                        mr1 = dtMain.NewRow
-                        dtMain.Rows.Add(mr1)
                         If cp = 2 Then
                             msttl = findstr(tblas2.Rows(rp).Item(cp).ToString)
                             dtMain.Rows(rp + 3).Item(cp) = msttl
@@ -944,30 +948,30 @@ Partial Module pmsMdlGSTReports
                             ' 'BLANK' is written as an empty cell.
                             If tblas2.Rows(rp).Item(cp).ToString = "BLANK" Then
                                 dtMain.Rows(rp + 3).Item(cp) = ""
-                                msttl1 -= 1
+                                msttl1 = dtm.Rows.Count - 1
                             Else
                                 dtMain.Rows(rp + 3).Item(cp) = tblas2.Rows(rp).Item(cp)
                             End If
                         End If
-                        ' Columns 4 to 9 are rewritten as text with two decimals, e.g. 1180 as
+                        ' Columns 4 to 10, except Rate, are rewritten as text with two decimals, e.g. 1180 as
                         ' "1180.00". Text that is not a number becomes "0.00".
-                        If cp = 4 Or cp = 5 Or cp = 6 Or cp = 7 Or cp = 8 Or cp = 9 Then
+                        If (cp = 4 Or cp = 5 Or cp = 6 Or cp = 7 Or cp = 8 Or cp = 9 Or cp = 10) And tblas2.Columns(cp).ColumnName <> "Rate" Then
                             dtMain.Rows(rp + 3).Item(cp) = (Format(Val(dtMain.Rows(rp + 3).Item(cp).ToString), "########0.00"))
                         End If
                     Next
                 Next
 
 
-                ' Row 1 holds the count of non-blank HSN codes in column 0. Columns 4 to 9 hold,
-                ' in order, the totals of value, taxable value, integrated, central, state/UT tax
-                ' and cess.
+                ' Row 1 holds the count of non-blank HSN codes in column 0. The totals of value,
+                ' taxable value, integrated, central, state/UT tax and cess go under the columns
+                ' of those names.
                 dtMain.Rows(1).Item(0) = msttl1
-                dtMain.Rows(1).Item(4) = Format(mshsn, "#########0.00")
-                dtMain.Rows(1).Item(5) = Format(mshsn1, "#########0.00")
-                dtMain.Rows(1).Item(6) = Format(mshsn4, "#########0.00")
-                dtMain.Rows(1).Item(7) = Format(mshsn2, "#########0.00")
-                dtMain.Rows(1).Item(8) = Format(mshsn3, "#########0.00")
-                dtMain.Rows(1).Item(9) = Format(mshsn5, "#########0.00")
+                dtMain.Rows(1).Item(tblas2.Columns("Total Value").Ordinal) = Format(mshsn, "#########0.00")
+                dtMain.Rows(1).Item(tblas2.Columns("Taxable Value").Ordinal) = Format(mshsn1, "#########0.00")
+                dtMain.Rows(1).Item(tblas2.Columns("Integrated Tax Amount").Ordinal) = Format(mshsn4, "#########0.00")
+                dtMain.Rows(1).Item(tblas2.Columns("Central Tax Amount").Ordinal) = Format(mshsn2, "#########0.00")
+                dtMain.Rows(1).Item(tblas2.Columns("State/UT Tax Amount").Ordinal) = Format(mshsn3, "#########0.00")
+                dtMain.Rows(1).Item(tblas2.Columns("Cess Amount").Ordinal) = Format(mshsn5, "#########0.00")
             End If
         End If
 
