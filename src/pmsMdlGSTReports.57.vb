@@ -767,6 +767,7 @@ Partial Module pmsMdlGSTReports
                         ' Per-line working values are cleared so nothing carries from one sale
                         ' line to the next.
                         adscnt = 0.0#
+                        H_adiscnt = 0.0#
                         k = 0
                         Tax_base_Amt = 0.0#
                         d1 = 0.0#
@@ -1081,6 +1082,7 @@ Partial Module pmsMdlGSTReports
                                     Amt_Ds = dtRetDetail.Rows(J).Item("rate1") * dtRetDetail.Rows(J).Item("quantity2")
                                 Else
                                     is1 = InStr(sch, "+")
+                                    If is1 = 0 Then is1 = Len(sch) + 1
                                     a1 = Len(LTrim(RTrim(sch)))
                                     b1 = Val(Mid(sch, 1, is1 - 1))
                                     c1 = Val(Mid(sch, is1 + 1, a1))
@@ -1107,6 +1109,7 @@ Partial Module pmsMdlGSTReports
                             mTotalTaxAmt = 0.0#
                             cc1 = 0.0#
                             adscnt = 0.0#
+                            H_adiscnt = 0.0#
                             k = 0
                             Tax_base_Amt = 0.0#
                             d1 = 0.0#
@@ -1457,6 +1460,7 @@ Partial Module pmsMdlGSTReports
                                             Amt_Ds = dtRetDetail.Rows(J).Item("rate1") * dtRetDetail.Rows(J).Item("quantity")
                                         Else
                                             is1 = InStr(sch, "+")
+                                            If is1 = 0 Then is1 = Len(sch) + 1
                                             a1 = Len(LTrim(RTrim(sch)))
                                             b1 = Val(Mid(sch, 1, is1 - 1))
                                             c1 = Val(Mid(sch, is1 + 1, a1))
@@ -1481,6 +1485,7 @@ Partial Module pmsMdlGSTReports
                                     mTotalTaxAmt = 0.0#
                                     cc1 = 0.0#
                                     adscnt = 0.0#
+                                    H_adiscnt = 0.0#
                                     k = 0
                                     Tax_base_Amt = 0.0#
                                     d1 = 0.0#
