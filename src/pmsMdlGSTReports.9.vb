@@ -57,6 +57,7 @@ Partial Module pmsMdlGSTReports
         If System.IO.File.Exists(mFOLDER) Then
             Msg = MessageBox.Show("GST Returns:- Multi Section Excel File Already Exist." & vbNewLine & "Do you want to replace?", "PMS", MessageBoxButtons.YesNo, MessageBoxIcon.Warning)
             If Msg = vbNo Then
+                MR_QuitExcel(objExcel)
                 Exit Function
             End If
         End If
@@ -164,6 +165,7 @@ Partial Module pmsMdlGSTReports
 
                     JK_LoadCusparty(vform2Begin, 1, vform2End, vform2Width, vForm2GridType, 1, objcon, 1, "", "", "", 0, "", "", "", 0, Nothing, vform2List, 1, "Select:", "600", "1", 2, objcon, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0)
                     If JK_FrmCusparty.JK_Close Then
+                        MR_QuitExcel(objExcel)
                         objExcel = Nothing
                         Exit Function
                     End If
@@ -190,6 +192,7 @@ Partial Module pmsMdlGSTReports
                             frmXX.MdiParent = MdiForm
                             MRV_CreditSetting4regunregparty(frmXX, objcon.ConnectionString)
                             frmXX.Show()
+                            MR_QuitExcel(objExcel)
                             Return False
                         End If
                     End If
@@ -229,6 +232,7 @@ Partial Module pmsMdlGSTReports
                     End If
                 Else
                     If JK_FrmCusparty.JK_Close Then
+                        MR_QuitExcel(objExcel)
                         objExcel = Nothing
                         Exit Function
                     End If
@@ -252,6 +256,7 @@ Partial Module pmsMdlGSTReports
                 vform2List = "|SL|Include None,Include Exempted & Nilrated In B2B & B2CL & B2CS And HSN,Include Exempted & Nilrated Only In HSN,Include Only Exempted In B2B & B2CL & B2CS And HSN,Include Exempted Only In HSN,Include Only Nilrated In B2B & B2CL & B2CS And HSN,Include NilratedOnly In HSN,Include Only Non-Gst In B2B & B2CL & B2CS And HSN,Include Non-Gst Only In HSN"
                 JK_LoadCusparty(vform2Begin, 1, vform2End, vform2Width, vForm2GridType, 2, objcon, 0, "", "Less Credit From B2CS", vform2List, 1, "Select:", "1800", "1", 2, objcon, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0)
                 If JK_FrmCusparty.JK_Close Then
+                    MR_QuitExcel(objExcel)
                     objExcel = Nothing
                     Exit Function
                 End If
@@ -309,17 +314,20 @@ Returntxt:
             ' Validation runs only for PMS, and its exceptions are listed in dg on the form.
             ch3 = MRV_GstValidationReport_Main(dg, lbl, True, FromDate, ToDate, Date.MinValue, Date.MinValue, False, False, Nothing, "", "GST_VALIDATION", 1, frm1, False, "", Nothing, "Register Wise", False)
             If ch3 = "EXITPMS" Then
+                MR_QuitExcel(objExcel)
                 Return 0
             ElseIf dg.RowCount > 1 Then
                 frm1.SplitContainer1.Panel2.Visible = False
                 frm1.SplitContainer1.Panel1.Dock = DockStyle.Fill
                 ans = MessageBox.Show("Exception Found In Data!!" & vbNewLine & "Do You Want To Generate GSTR-1 Report Anyway?", "GSTR1", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
                 If ans = vbNo Then
+                    MR_QuitExcel(objExcel)
                     Return 0
                 End If
             ElseIf gbool = False And dg.RowCount <= 0 Then
                 ans = MessageBox.Show("No Error Found!!" & vbNewLine & "Proceed To Generate GSTR-1 Report", "GSTR1", MessageBoxButtons.OKCancel, MessageBoxIcon.None)
                 If ans = vbCancel Then
+                    MR_QuitExcel(objExcel)
                     Exit Function
                 End If
                 frm1.SplitContainer1.Panel2.Visible = True
@@ -354,6 +362,7 @@ Returntxt:
                     ' A True result ends the run here. Later sheets are not filled, and the
                     ' closing steps after MCLstprc are skipped.
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...", 0, 0, "", -1) Then
+                        MR_QuitExcel(objExcel)
                         Exit Function
                     End If
                 End If
@@ -375,6 +384,7 @@ Returntxt:
 
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...", 0, 0, "", -1) Then
+                        MR_QuitExcel(objExcel)
                         Exit Function
                     End If
                 End If
@@ -392,6 +402,7 @@ Returntxt:
 
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...", 0, 0, "", -1) Then
+                        MR_QuitExcel(objExcel)
                         Exit Function
                     End If
                 End If
@@ -411,6 +422,7 @@ Returntxt:
 
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...", 0, 0, "", -1) Then
+                        MR_QuitExcel(objExcel)
                         Exit Function
                     End If
                 End If
@@ -430,6 +442,7 @@ Returntxt:
 
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...", 0, 0, "", -1) Then
+                        MR_QuitExcel(objExcel)
                         Exit Function
                     End If
                 End If
@@ -456,6 +469,7 @@ Returntxt:
 
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...", 0, 0, "", -1) Then
+                        MR_QuitExcel(objExcel)
                         Exit Function
                     End If
                 End If
@@ -473,6 +487,7 @@ Returntxt:
 
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...", 0, 0, "", -1) Then
+                        MR_QuitExcel(objExcel)
                         Exit Function
                     End If
                 End If
@@ -492,6 +507,7 @@ Returntxt:
 
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...", 0, 0, "", -1) Then
+                        MR_QuitExcel(objExcel)
                         Exit Function
                     End If
                 End If
@@ -534,6 +550,7 @@ lblhsn:
 
         If defval = 2 Then
             If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...", 0, 0, "", -1) Then
+                MR_QuitExcel(objExcel)
                 Exit Function
             End If
         End If
