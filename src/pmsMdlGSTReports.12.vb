@@ -58,6 +58,7 @@ Partial Module pmsMdlGSTReports
             Dim dr As DialogResult
             dr = MessageBox.Show("GST Returns:- GSTR3B_EXCEL_SHEET Already Exist." & vbCrLf & "Do you want to replace?", "PMS", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation)
             If dr = vbNo Then
+                MR_QuitExcel(ExcelApp)
                 Exit Function
             End If
         End If
@@ -129,6 +130,7 @@ Partial Module pmsMdlGSTReports
             Dim dr As DialogResult
             dr = MessageBox.Show("GST Returns:- GSTR4_EXCEL_SHEET Already Exist." & vbCrLf & "Do you want to replace?", "PMS", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation)
             If dr = vbNo Then
+                MR_QuitExcel(ExcelApp)
                 Exit Function
             End If
         End If
@@ -180,6 +182,7 @@ Partial Module pmsMdlGSTReports
             JK_LoadCusparty(str__Pick_Acceptance, 1, str_Select_All__Select_All, str_3000__3000, str_1__1, 2, adccb, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0)
             '******************************
             If JK_FrmCusparty.JK_Close = True Then
+                MR_QuitExcel(ExcelApp)
                 Exit Function
             Else
                 ' The first three grid rows each set one flag: 1 when ticked, 0 otherwise. The
