@@ -315,6 +315,15 @@ Public Class Gstr1Tests
     End Sub
 
     <Fact>
+    Public Sub InterStateVsIntraState_CompanyStateCodeZero_IsNotDefined()
+        ' State code 0 means no state: the report stops at "StateCode not Defined Of Company".
+        NewDatabase("update Company set STATECODE='0'")
+        Using frm = RunJob(Sub(f) pmsMdlGSTReports.RG_InterStateVsIntraState(f.dg))
+            Assert.Equal(0, frm.dg.Rows.Count)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Validation_CreditNoteChecks_MultipleAndMissingReturnInvoice()
         NewDatabase("insert into CreditDETAIL(creditno,pno1,batchno,taxtype,quantity,rate1,amount,taxamount,retinvno) values('C1',1,'B1','IGST18%',1,1000,1000,180,'S2')",
                     "insert into Credit(creditno,creditdate,pcode,gross,postinginaccount) values('C2',#2024/04/16#,3,590,0)",
