@@ -485,6 +485,19 @@ Public Class Gstr2Tests
     End Sub
 
     <Fact>
+    Public Sub ElectronicCashLedger_EntryWithOnlyAPenaltyLine_NamesNoParty()
+        NewDatabase()
+        Query("insert into parameter2(fieldname1,FieldValue1) values('GST_PENALTY_AC_LIABILITY',109)")
+        Query("insert into party(pcode,pname,accounttype) values(109,'GST Penalty',3)")
+        Query("insert into voucher(mno,mdate,voucherstate,narration,MOP) values('V4',#2024/04/29#,1,'Penalty paid','Bank')")
+        Query("insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate,paid) values('V4',107,'Cr',0,200,#2024/04/29#,0)")
+        Query("insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate,paid) values('V4',109,'Dr',200,0,#2024/04/29#,0)")
+        RunJob(Sub(f) mdlGSTR.GstR_ElectronicCashLedger(f)).Dispose()
+        ' V3's other line is the bank; V4's is the penalty head, which is a tax column, not a party.
+        Assert.Equal({"V3|Bank", "V4|"}, Query("select InvNo, string11 from temp4 order by InvNo").Rows.Cast(Of DataRow)().Select(Function(r) r(0) & "|" & r(1)))
+    End Sub
+
+    <Fact>
     Public Sub Gstr3BExcelUtilityAuto_WritesTheBoxesOnTheGstr3BSheet()
         NewDatabase()
         Dim files = WrittenFiles(Sub(f) mdlGSTR.GSTR3_GSTR3BExcelUtility_Auto(f, New GSTR3BAutoGenerateOptions With {.FromDate = D1, .ToDate = D2}))
