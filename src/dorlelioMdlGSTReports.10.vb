@@ -119,8 +119,8 @@ Partial Module dorlelioMdlGSTReports
         dtTemptrad = dorlelioFillTable(Str, asCon)
         taxtype = dorlelioFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", asCon)
         tstr = ""
-        ' The account numbers are joined without quotes, so they go into the IN lists below as
-        ' numeric literals.
+        ' The account numbers are joined without quotes. The IN lists below select the same
+        ' accounts.
         For i = 0 To taxtype.Rows.Count - 1
             If tstr = "" Then
                 tstr = taxtype.Rows(i)("AccountNo").ToString
@@ -128,10 +128,10 @@ Partial Module dorlelioMdlGSTReports
                 tstr = tstr & "," & taxtype.Rows(i)("AccountNo").ToString
             End If
         Next
-        Str = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (" & tstr & ") and gsttype<>0"
+        Str = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0"
         ' Plans on GSTTYPE=1 accounts are stored at half their percent and the others at full
         ' percent. For example, an 18 percent plan on such an account becomes 9 in temp.ddouble.
-        tstr = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (" & tstr & ") order by per1,taxname"
+        tstr = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) order by per1,taxname"
         dtbilldetail = dorlelioFillTable(Str & " union all " & tstr, asCon)
         Dim dtTemp1 As DataTable
 
