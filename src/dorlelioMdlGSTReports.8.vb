@@ -192,8 +192,8 @@ Partial Module dorlelioMdlGSTReports
         ' Accounts of GSTTYPE 1 go into temp at half their percent and other accounts at the full
         ' percent, so an 18 percent plan of GSTTYPE 1 gives 9. temp.ddouble holds this rate and is
         ' part of the grouping key below.
-        strQry = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (" & df & ") and gsttype<>0"
-        DocType = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (" & df & ") order by per1,taxname"
+        strQry = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0"
+        DocType = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) order by per1,taxname"
         dtVou = dorlelioFillTable(strQry + " union all " & DocType, asCon)
         For i = 0 To dtVou.Rows.Count - 1
             ' Quotes in the tax name are doubled so the name can sit inside a SQL string literal.
@@ -281,7 +281,7 @@ Partial Module dorlelioMdlGSTReports
             adv = 0
             ' Column 0 is written as code-name. The later split on "-" takes the text before the
             ' first hyphen as the state code.
-            If Not IsDBNull(Str(dtPur.Rows(i).Item("StateCode"))) And Not IsDBNull(dtPur.Rows(i).Item("StateName")) Then _
+            If Not IsDBNull(dtPur.Rows(i).Item("StateCode")) And Not IsDBNull(dtPur.Rows(i).Item("StateName")) Then _
                 dtMain.Rows(srno).Item(0) = dtPur.Rows(i).Item("StateCode") & "-" & dtPur.Rows(i).Item("StateName")
             ' Column 3 holds the group's running taxable amount. origtotal keeps the overall total
             ' that goes into row 1.
