@@ -239,8 +239,8 @@ Partial Module dorlelioMdlGSTReports
         Next
         ' Plans outside the list keep their full percent. Plans in the list are stored at half,
         ' for example 18 becomes 9, so they group under the halved rate.
-        SQLStr = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (" & strCompParty & ") and gsttype<>0"
-        strNewData = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (" & strCompParty & ") order by per1,taxname"
+        SQLStr = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0"
+        strNewData = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) order by per1,taxname"
 
 
         dtAdvancePayment = dorlelioFillTable(SQLStr & " union all " & strNewData, asCon)
@@ -407,7 +407,7 @@ Partial Module dorlelioMdlGSTReports
             End If
             strApplyDate = dtAdvancePayment.Rows(I).Item("StateName").ToString & " " & dtAdvancePayment.Rows(I).Item("ddouble")
             dblGrossAmount = 0
-            If IsDBNull(Str(dtAdvancePayment.Rows(I).Item("StateCode"))) = False And IsDBNull(dtAdvancePayment.Rows(I).Item("StateName")) = False Then
+            If IsDBNull(dtAdvancePayment.Rows(I).Item("StateCode")) = False And IsDBNull(dtAdvancePayment.Rows(I).Item("StateName")) = False Then
                 dtMain.Rows(intLineNo).Item(0) = dtAdvancePayment.Rows(I).Item("StateCode") & "-" & dtAdvancePayment.Rows(I).Item("StateName")
             End If
             ' Column 3 takes the group's running gross. dblTotalAdvanceAmount keeps the grand
