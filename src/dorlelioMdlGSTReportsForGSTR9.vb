@@ -213,7 +213,7 @@ Partial Module dorlelioMdlGSTReports
 
             tottax = 0
 
-            If Not IsDBNull(Str(dt.Rows(i)("StateCode"))) And Not IsDBNull(dt.Rows(i)("StateName")) Then
+            If Not IsDBNull(dt.Rows(i)("StateCode")) And Not IsDBNull(dt.Rows(i)("StateName")) Then
                 dtMain.Rows(pos)(0) = dt.Rows(i)("StateCode") & "-" & dt.Rows(i)("StateName")
             End If
 
