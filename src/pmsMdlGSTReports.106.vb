@@ -173,8 +173,8 @@ Partial Module pmsMdlGSTReports
         Next
         ' The union yields one temp row per distinct tax name, rate and type. Accounts outside
         ' GSTTYPE 1 contribute only types other than 0.
-        Qry = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (" + tmpParty + ") and gsttype<>0"
-        Qqry = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (" + tmpParty + ") order by per1,taxname"
+        Qry = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0"
+        Qqry = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) order by per1,taxname"
         dt = pmsFillTable(Qry + " union all " + Qqry, asCon)
         For xcount = 0 To dt.Rows.Count - 1
             ' taxname is written as a quoted literal; the rate and type go in as bare numbers.
@@ -453,7 +453,7 @@ Partial Module pmsMdlGSTReports
             End If
             tmp1 = dt2.Rows(x).Item("doctype")
             tmp = dt2.Rows(x).Item("InvNo") & " " & dt2.Rows(x).Item("bstno") & " " & dt2.Rows(x).Item("Gross")
-            If Not IsDBNull(Str(dt2.Rows(x).Item("StateCode"))) And Not IsDBNull(dt2.Rows(x).Item("StateName")) Then
+            If Not IsDBNull(dt2.Rows(x).Item("StateCode")) And Not IsDBNull(dt2.Rows(x).Item("StateName")) Then
                 dtMain.Rows(SrNo)(4) = dt2.Rows(x).Item("StateCode") & "-" & dt2.Rows(x).Item("StateName")
             End If
             ' Any nonzero ReverseChargeBasis shows as "Y".
