@@ -510,7 +510,7 @@ Partial Module pmsMdlGSTReports
 
                 prev_inv1 = dtemp.Rows(counter).Item("InvNo") & " " & dtemp.Rows(counter).Item("PartyName") & " " & dtemp.Rows(counter).Item("Gross")
 
-                If Not IsDBNull(Str(dtemp.Rows(counter).Item("StateCode"))) And Not IsDBNull(dtemp.Rows(counter).Item("StateName")) Then
+                If Not IsDBNull(dtemp.Rows(counter).Item("StateCode")) And Not IsDBNull(dtemp.Rows(counter).Item("StateName")) Then
                     dtMain.Rows(Ctr).Item(4) = dtemp.Rows(counter).Item("StateCode") & "-" & dtemp.Rows(counter).Item("StateName")
                 End If
 
