@@ -110,7 +110,7 @@ Partial Module pmsMdlGSTReports
         StrQry = "delete * from temp"
         dtTemp = pmsFillTable(StrQry, asCon)
 
-        ' Builds a comma list of the GSTTYPE 1 accounts for the IN clauses below.
+        ' Builds a comma list of the GSTTYPE 1 accounts. The IN clauses below select the same accounts.
         dtxpstruc = pmsFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", asCon)
 
 
@@ -123,10 +123,10 @@ Partial Module pmsMdlGSTReports
             End If
         Next
         ' Plans on other non-zero types keep their full percent.
-        StrQry = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (" & strAC & ") and gsttype<>0"
+        StrQry = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0"
         ' Plans on GSTTYPE 1 accounts are stored at half their percent, so a 5 percent plan is
         ' stored as 2.5.
-        StrQry2 = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (" & strAC & ") order by per1,taxname"
+        StrQry2 = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) order by per1,taxname"
 
         dtTemp = pmsFillTable(StrQry & " union all " & StrQry2, asCon)
 
