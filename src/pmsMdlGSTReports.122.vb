@@ -158,7 +158,7 @@ Partial Module pmsMdlGSTReports
         dtPerAcc = pmsFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", cn)
         Dim strAcc As String = ""
 
-        ' Builds a comma list of account numbers, e.g. "3,7", for the IN clauses below.
+        ' Builds a comma list of account numbers, e.g. "3,7". The IN clauses below select the same accounts.
         For ssp = 0 To dtPerAcc.Rows.Count - 1
             If strAcc = "" Then
                 strAcc = dtPerAcc.Rows(ssp).Item("AccountNo").ToString
@@ -168,8 +168,8 @@ Partial Module pmsMdlGSTReports
         Next
         ' Accounts of GSTTYPE 1 are stored at half their percent, so 18 becomes 9. Other accounts
         ' keep their full percent when their gsttype is nonzero.
-        strStatement = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (" & strAcc & ") and gsttype<>0"
-        StrStatement1 = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (" & strAcc & ") order by per1,taxname"
+        strStatement = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0"
+        StrStatement1 = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) order by per1,taxname"
         s1 = pmsFillTable(strStatement & " union all " & StrStatement1, cn)
 
         Dim s As New DataTable
@@ -332,7 +332,7 @@ Partial Module pmsMdlGSTReports
             End If
             DocType = CStr(dtPur.Rows(voucherRowCount).Item("doctype"))
             Sno = CStr(dtPur.Rows(voucherRowCount).Item("sno"))
-            If Not IsDBNull(Str(dtPur.Rows(voucherRowCount).Item("StateCode"))) And Not IsDBNull(dtPur.Rows(voucherRowCount).Item("StateName")) Then
+            If Not IsDBNull(dtPur.Rows(voucherRowCount).Item("StateCode")) And Not IsDBNull(dtPur.Rows(voucherRowCount).Item("StateName")) Then
                 dg.Rows(ref).Cells(10).Value = dtPur.Rows(voucherRowCount).Item("StateCode") & "-" & dtPur.Rows(voucherRowCount).Item("StateName")
             End If
             'plan is calculated here
