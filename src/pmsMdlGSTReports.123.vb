@@ -50,8 +50,8 @@ Partial Module pmsMdlGSTReports
                 strancode &= "," & dtex.Rows(maxexe)("AccountNo").ToString
             End If
         Next
-        strsql = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (" & strancode & ") and gsttype<>0"
-        strsc = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (" & strancode & ") order by per1,taxname"
+        strsql = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0"
+        strsc = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) order by per1,taxname"
         dt4 = pmsFillTable(strsql & " union all " & strsc, cn3)            ' Sorting by TaxPer
         For i = 0 To dt4.Rows.Count - 1
             strsql = "insert into temp(dstring,ddouble,dinteger) values ('" & Replace(dt4.Rows(i).Item(0).ToString, "'", "''") & "'," & dt4.Rows(i).Item(1) & "," & dt4.Rows(i).Item(2) & ")"
@@ -224,7 +224,7 @@ Partial Module pmsMdlGSTReports
                 End If
                 prevdoctype = CStr(dt2.Rows(ii)("doctype"))
                 prevsno = CStr(dt2.Rows(ii)("sno"))
-                If Not IsDBNull(Str(dt2.Rows(ii)("StateCode"))) And Not IsDBNull(dt2.Rows(ii)("StateName")) Then
+                If Not IsDBNull(dt2.Rows(ii)("StateCode")) And Not IsDBNull(dt2.Rows(ii)("StateName")) Then
                     dg.Rows(irow).Cells(10).Value = dt2.Rows(ii)("StateCode") & "-" & dt2.Rows(ii)("StateName")
                 End If
                 Dim strtaxdetail As String = ""
@@ -402,7 +402,7 @@ Partial Module pmsMdlGSTReports
                 End If
                 prevdoctype = CStr(dt2.Rows(ii)("doctype"))
                 prevsno = CStr(dt2.Rows(ii)("sno"))
-                If Not IsDBNull(Str(dt2.Rows(ii)("StateCode"))) And Not IsDBNull(dt2.Rows(ii)("StateName")) Then
+                If Not IsDBNull(dt2.Rows(ii)("StateCode")) And Not IsDBNull(dt2.Rows(ii)("StateName")) Then
                     dg.Rows(irow).Cells(10).Value = dt2.Rows(ii)("StateCode") & "-" & dt2.Rows(ii)("StateName")
                 End If
                 Dim strtaxdetail As String = ""
