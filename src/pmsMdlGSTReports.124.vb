@@ -124,10 +124,10 @@ Partial Module pmsMdlGSTReports
             End If
         Next
 
-        str = "select distinct taxname,percent as per1 from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (" & strAccounts & ") "
+        str = "select distinct taxname,percent as per1 from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) "
         ' Plans on GSTTYPE=1 accounts are listed at half their percent, so 18 becomes 9. Those on
         ' other accounts keep their full percent, and zero-percent plans are added as well.
-        StrFilter = "select distinct taxname,percent/2 as per1  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (" & strAccounts & ") order by per1,taxname"
+        StrFilter = "select distinct taxname,percent/2 as per1  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) order by per1,taxname"
         str0 = "select distinct taxname,percent as per1 from taxplan  where taxplan.percent=0 "
         DTTemp = pmsFillTable(str & " union all " & StrFilter & " union all " & str0, con)
         For k As Integer = 0 To DTTemp.Rows.Count - 1
