@@ -76,8 +76,8 @@ Partial Module pmsMdlGSTReports
         ' first so rows from an earlier run do not join in.
         xsqlstr = "delete * from temp"
         tmptable3 = pmsFillTable(xsqlstr, cn)
-        ' Collects the AccountNo values of GSTTYPE 1 structures into an unquoted comma list for
-        ' the IN clauses below. At least one such account must exist, or "in ()" does not parse.
+        ' Collects the AccountNo values of GSTTYPE 1 structures into an unquoted comma list. The
+        ' IN clauses below select the same accounts.
         tmptable2 = pmsFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", cn) : stq = ""
         For i As Integer = 0 To tmptable2.Rows.Count - 1
             If stq = "" Then
@@ -89,8 +89,8 @@ Partial Module pmsMdlGSTReports
         ' Builds the lookup that every detail line joins on by tax plan name. Plans on a GSTTYPE 1
         ' account are stored with half their percent, so 18 becomes 9. Plans on other accounts
         ' whose gsttype is not 0 keep the full percent.
-        xsqlstr = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (" & stq & ") and gsttype<>0"
-        tq = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (" & stq & ") order by per1,taxname"
+        xsqlstr = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0"
+        tq = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) order by per1,taxname"
         ' In Jet the ORDER BY at the end of the second select sorts the whole union.
         tmptable3 = pmsFillTable(xsqlstr & " union all " & tq, cn)
         For i As Integer = 0 To tmptable3.Rows.Count - 1
@@ -323,7 +323,7 @@ Partial Module pmsMdlGSTReports
             ' The HMS selects carry fewer columns than the PMS ones. The loop reads docs, taxper,
             ' quantity, rate, mrp, freequantity, discountper, discountrs and DisForNet, so every
             ' part must keep those names.
-            xprint3 = xprint3 & " union " & xprint8
+            xprint3 = xprint3 & " union all " & xprint8
 
             'Room
             xprint5 = "SELECT  'B2CL' AS docs,2 as trp,'S' as doctype,Checkout.CheckOutNo as invno " _
@@ -360,7 +360,7 @@ Partial Module pmsMdlGSTReports
               & " left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON ServiceBilldetail.taxper = temp.dstring where (FoodNServiceBill.bstno IS NULL OR FoodNServiceBill.bstno='') and FoodNServiceBill.STATECODE <> '" & companytable.Rows(0).Item("STATECODE") & "' and FoodNServiceBill.gross > " & ugross & " AND FoodNServiceBill.Billdate between #" & oq & "# and #" & nd & "# and (services.gstProdCategory=1 or services.gstProdCategory=0 or services.gstProdCategory=null ) and temp.dinteger <> 4 "
 
             ' foodb2cl now holds both food and service B2CL bills.
-            foodb2cl = foodb2cl & " union " & serviceb2cl
+            foodb2cl = foodb2cl & " union all " & serviceb2cl
             'Room
             xprint4 = "SELECT  'B2CS' AS docs,3 as trp,'S' as doctype, Checkout.CheckOutNo as invno " _
                           & ", Checkout.CheckOutDate AS invdate, checkin.bstno AS bstno, checkin.statecode AS STATECODE, " _
@@ -394,7 +394,7 @@ Partial Module pmsMdlGSTReports
            & " left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON ServiceBilldetail.taxper = temp.dstring where (FoodNServiceBill.bstno IS NULL OR FoodNServiceBill.bstno='') and iif((FoodNServiceBill.STATECODE = '" & companytable.Rows(0).Item("STATECODE") & "'),FoodNServiceBill.gross > 0,FoodNServiceBill.gross <= " & ugross & ")  AND FoodNServiceBill.Billdate between #" & oq & "# and #" & nd & "# and (services.gstProdCategory=1 or services.gstProdCategory=0 or services.gstProdCategory=null ) and temp.dinteger <> 4 "
 
             ' xprint7 now holds both food and service B2CS bills.
-            xprint7 = xprint7 & " union " & serviceb2cs
+            xprint7 = xprint7 & " union all " & serviceb2cs
             xsqlstr = ""
             ' In this branch trp alone identifies the group (1 is B2B, 2 is B2CL, 3 is B2CS).
             ' Ordering by trp keeps each group together even though room, restaurant, food and
