@@ -184,11 +184,11 @@ Partial Module pmsMdlGSTReports
             End If
         Next
 
-        s = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (" & pur_msme & ") and gsttype<>0"
+        s = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0"
         ' Accounts whose structure has GSTTYPE 1 get half the plan percent, and all others the
         ' full percent. A plan at 18 under such an account is stored as 9, and that value is the
         ' ddouble used in the grouping key and the sort order.
-        pur_msme = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (" & pur_msme & ") order by per1,taxname"
+        pur_msme = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) order by per1,taxname"
 
         dttemp = pmsFillTable((s & " union all " & pur_msme), asCon)
 
@@ -481,7 +481,7 @@ Partial Module pmsMdlGSTReports
             pur_total_gross_disc_detail_qty2 = dt1.Rows(newtodka).Item("InvNo") & " " & dt1.Rows(newtodka).Item("PartyName") & " " & dt1.Rows(newtodka).Item("Gross")
 
             '******************************** PARTY CODE PMS ********************************
-            If (Not IsDBNull(Str(dt1.Rows(newtodka).Item("StateCode"))) And Not IsDBNull(dt1.Rows(newtodka).Item("StateName"))) Then
+            If (Not IsDBNull(dt1.Rows(newtodka).Item("StateCode")) And Not IsDBNull(dt1.Rows(newtodka).Item("StateName"))) Then
                 dtMain.Rows(OldRow)(4) = dt1.Rows(newtodka).Item("StateCode") & "-" & dt1.Rows(newtodka).Item("StateName")
             End If
 
