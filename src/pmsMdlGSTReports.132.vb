@@ -55,10 +55,10 @@ Partial Module pmsMdlGSTReports
         For k = 0 To d1.Rows.Count - 1
             If strSplit1 = "" Then strSplit1 = d1.Rows(k)("AccountNo").ToString Else strSplit1 = strSplit1 & "," & d1.Rows(k)("AccountNo").ToString
         Next
-        ab1 = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (" & strSplit1 & ") and gsttype<>0"
+        ab1 = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0"
         ' Accounts with GSTTYPE 1 are listed with half their percent, so 18 becomes 9. The ORDER
         ' BY applies to the whole union.
-        ab2 = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (" & strSplit1 & ") order by per1,taxname"
+        ab2 = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) order by per1,taxname"
         dt5pur = pmsFillTable(ab1 & " union all " & ab2, asCon)
         For k = 0 To dt5pur.Rows.Count - 1
             ' Quotes in the tax name are doubled for the SQL literal. ddouble and dinteger are
