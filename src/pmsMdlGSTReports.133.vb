@@ -114,8 +114,8 @@ Partial Module pmsMdlGSTReports
         ' Taxes on GSTTYPE 1 accounts are listed at half their percent, so an 18 percent plan
         ' gives 9. Other plans with a nonzero gsttype keep the full percent. The result fills
         ' temp, which the debit query joins on tax name to get ddouble and dinteger.
-        sh = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (" + asaccno + ") and gsttype<>0"
-        sh1 = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (" + asaccno + ") order by per1,taxname"
+        sh = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0"
+        sh1 = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) order by per1,taxname"
 
         If asaccno = "" Then
             sh = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where gsttype<>0"
