@@ -195,9 +195,9 @@ Partial Module pmsMdlGSTReports
         Next j
         ' Accounts with GSTTYPE=1 take half the plan percent (18 becomes 9 on each of the two
         ' entries). All other accounts with a nonzero gsttype keep the full percent.
-        strgst = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (" + paccno + ") and gsttype<>0"
+        strgst = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0"
 
-        Dim strgst1 = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (" + paccno + ") order by per1,taxname"
+        Dim strgst1 = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) order by per1,taxname"
 
         If paccno = "" Then
             dtmate = pmsFillTable("select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where gsttype<>0 order by per1,taxname", asCon)
