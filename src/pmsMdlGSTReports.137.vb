@@ -87,8 +87,8 @@ Partial Module pmsMdlGSTReports
         ' Accounts outside the GSTTYPE=1 list keep their full percent, while listed accounts are
         ' halved. For example, an 18 percent plan on a listed account is stored as 9. UNION ALL
         ' keeps rows that appear in both parts.
-        newQry = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (" & ssql1 & ") and gsttype<>0"
-        newQry1 = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (" & ssql1 & ") order by per1,taxname"
+        newQry = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0"
+        newQry1 = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) order by per1,taxname"
         dtFilteredtaxplan = pmsFillTable(newQry & " union all " & newQry1, asCon)
         For iRow = 0 To dtFilteredtaxplan.Rows.Count - 1
             ' OLE DB binds ? placeholders by position, not by name, so the AddWithValue calls must
