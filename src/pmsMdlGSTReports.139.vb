@@ -83,8 +83,8 @@ Partial Module pmsMdlGSTReports
         strs = "delete * from temp"
         snos = pmsFillTable(strs, asCon)
 
-        ' Collects the GSTTYPE=1 account numbers as a comma list, for example "12,15", for the IN
-        ' clauses below.
+        ' Collects the GSTTYPE=1 account numbers as a comma list, for example "12,15". The IN
+        ' clauses below select the same accounts.
         nnof = pmsFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", asCon)
         tmp11 = ""
         For i As Integer = 0 To nnof.Rows.Count - 1
@@ -96,9 +96,9 @@ Partial Module pmsMdlGSTReports
 
         Next
 
-        strs = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (" & tmp11 & ") and gsttype<>0"
+        strs = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0"
         ' Rates on GSTTYPE=1 accounts are halved, so a plan stored at 18 is listed as 9.
-        str1 = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (" & tmp11 & ") order by per1,taxname"
+        str1 = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) order by per1,taxname"
 
 
         snos = pmsFillTable(strs & " union all " & str1, asCon)
