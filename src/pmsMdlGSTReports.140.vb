@@ -75,7 +75,7 @@ Partial Module pmsMdlGSTReports
         sqlstr = "delete * from temp"
         DTP2 = pmsFillTable(sqlstr, asCon)
 
-        ' Accounts of GSTTYPE 1 are listed by number for the IN and NOT IN filters below.
+        ' Accounts of GSTTYPE 1 are listed by number. The IN and NOT IN filters below select the same accounts.
         DTP1 = pmsFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", asCon)
         SA_STR1 = ""
         Dim sa1(), sa2() As String
@@ -88,10 +88,10 @@ Partial Module pmsMdlGSTReports
                 SA_STR1 = SA_STR1 & "," & DTP1.Rows(h).Item("AccountNo").ToString
             End If
         Next
-        sqlstr = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (" & SA_STR1 & ") and gsttype<>0"
+        sqlstr = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0"
         ' GSTTYPE 1 accounts go into temp at half their percent, so an 18 percent plan is stored
         ' as 9. Other accounts keep the full percent, and those with gsttype 0 are left out.
-        SA_STR = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (" & SA_STR1 & ") order by per1,taxname"
+        SA_STR = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) order by per1,taxname"
         DTP2 = pmsFillTable(sqlstr & " union all " & SA_STR, asCon)
         Dim l As Integer
         For l = 0 To DTP2.Rows.Count - 1
