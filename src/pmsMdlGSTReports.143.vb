@@ -300,9 +300,9 @@ Partial Module pmsMdlGSTReports
             End If
         Next
         ' Plans on other accounts keep their full percent, but only where gsttype is not 0.
-        str = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (" & gstrFalse & ") and gsttype<>0"
+        str = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0"
         ' Plans on those accounts get half their percent as ddouble, so 18 becomes 9.
-        gstrTrue = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (" & gstrFalse & ") order by per1,taxname"
+        gstrTrue = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) order by per1,taxname"
         arrs9 = pmsFillTable(str & " union all " & gstrTrue, asCon)
         For i9 = 0 To arrs9.Rows.Count - 1
             ' Each rate row is stored as tax name, rate share and gsttype. The bill queries pick
