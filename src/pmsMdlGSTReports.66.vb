@@ -215,8 +215,8 @@ Partial Module pmsMdlGSTReports
         ' strQr1 lists positive-rate plans on other accounts at their full percent. strQr3
         ' lists plans on the GSTTYPE 1 accounts at half percent, so an 18 percent plan is
         ' stored as 9. Gsttype 0 rows are left out of strQr1 only.
-        strQr1 = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (" & strQuery1 & ") and gsttype<>0 and percent > 0 "
-        strQr3 = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (" & strQuery1 & ") and percent > 0 order by per1,taxname"
+        strQr1 = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0 and percent > 0 "
+        strQr3 = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) and percent > 0 order by per1,taxname"
         If intCusDecide = 1 Then
             If y1 = True Then
                 ' Zero-rate tax names actually used in the period on category 3 products are
@@ -392,9 +392,9 @@ Partial Module pmsMdlGSTReports
             strRestQry = "SELECT  doctype, invno , invdate, bstno, STATECODE, StateName, gross, quantity, freequantity, taxper,  discountper, discountrs, DisForNet, rate, mrp, ddouble , dinteger from (" & strRestBillQry & ")as mr"
             str1 = " SELECT  'F' as doctype,val(FoodNServiceBill.Billno) as invno , FoodNServiceBill.Billdate as invdate, FoodNServiceBill.bstno,'' as PartyName, FoodNServiceBill.STATECODE,  StateMaster.StateName, FoodNServiceBill.gross, Foodbilldetail.qty as quantity,   0  as freequantity, FoodBilldetail.taxper,  Foodbilldetail.Disper as discountper, 0 as discountrs, 0 as DisForNet, Foodbilldetail.Rate, Foodbilldetail.Rate as mrp, temp.ddouble , temp.dinteger FROM (((FoodNServiceBill LEFT JOIN FoodBilldetail ON FoodNServiceBill.Billno = FoodBilldetail.Billno) LEFT JOIN items ON FoodBilldetail.itemno = items.Itemno)  left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON FoodBilldetail.taxper = temp.dstring where FoodNServiceBill.bstno <>''  AND FoodNServiceBill.Billdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory=null ) and temp.dinteger <> 4 "
             strServiceQry = " SELECT  'F' as doctype, val(FoodNServiceBill.Billno) as invno , FoodNServiceBill.Billdate as invdate, FoodNServiceBill.bstno,'' as PartyName, FoodNServiceBill.STATECODE,  StateMaster.StateName, FoodNServiceBill.gross, ServiceBilldetail.qty as quantity,   0  as freequantity, ServiceBilldetail.taxper,  ServiceBilldetail.Disper as discountper, 0 as discountrs, 0 as DisForNet, ServiceBilldetail.Rate, ServiceBilldetail.Rate as mrp, temp.ddouble , temp.dinteger FROM (((FoodNServiceBill LEFT JOIN ServiceBilldetail ON FoodNServiceBill.Billno = ServiceBilldetail.Billno) LEFT JOIN services ON ServiceBilldetail.serviceno = services.serviceno)  left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON ServiceBilldetail.taxper = temp.dstring where FoodNServiceBill.bstno <>''  AND FoodNServiceBill.Billdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (services.gstProdCategory=1 or services.gstProdCategory=0 or services.gstProdCategory=null ) and temp.dinteger <> 4 "
-            ' Food and service details share doctype 'F' and are joined with UNION, so two
-            ' identical rows from them collapse into one.
-            str1 = str1 & " union " & strServiceQry
+            ' Food and service details share doctype 'F' and are joined with UNION ALL, so two
+            ' identical rows from them both stay.
+            str1 = str1 & " union all " & strServiceQry
             strInvoiceQry2 = ""
 
             ' i3 follows the 4, 2, 1 weights set above. 7 takes all three kinds, 6 takes
@@ -502,7 +502,7 @@ Partial Module pmsMdlGSTReports
                 End If
             End If
             strGSTN6 = dtTPB2B.Rows(i1)("doctype") : strGSTN4 = dtTPB2B.Rows(i1)("InvNo")
-            If Not IsDBNull(Str(dtTPB2B.Rows(i1)("StateCode"))) And Not IsDBNull(dtTPB2B.Rows(i1)("StateName")) Then
+            If Not IsDBNull(dtTPB2B.Rows(i1)("StateCode")) And Not IsDBNull(dtTPB2B.Rows(i1)("StateName")) Then
                 '_POS
                 dtMain.Rows(i2)(5) = dtTPB2B.Rows(i1)("StateCode") & "-" & dtTPB2B.Rows(i1)("StateName")
             End If
