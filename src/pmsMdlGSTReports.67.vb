@@ -245,8 +245,8 @@ Partial Module pmsMdlGSTReports
         ' taxper, so it must be filled before they run.
         Inipara = "delete * from temp"
         apptableTaxTemp = mdlCommon.pmsFillTable(Inipara, asCon)
-        ' staxacc becomes a comma list of the GSTTYPE=1 accounts, for example "12,15". It feeds
-        ' both IN clauses below, so at least one such row is expected.
+        ' staxacc becomes a comma list of the GSTTYPE=1 accounts, for example "12,15". Both IN
+        ' clauses below select the same accounts.
         apptableAccNo = mdlCommon.pmsFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", asCon)
         staxacc = ""
         Dim intiloop As Integer
@@ -260,10 +260,10 @@ Partial Module pmsMdlGSTReports
         Dim sqmhmr, sqmhmrTr, sqmhmrAll As String
         ' These are the plans whose account is outside the GSTTYPE=1 list, at their full percent.
         ' Plans with gsttype 0 are left out.
-        Inipara = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (" & staxacc & ") and gsttype<>0"
+        Inipara = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0"
         ' This reuses JK_sSecCaption as a query. GSTTYPE=1 plans are entered at half their
         ' percent, so a plan stored at 18 becomes per1 9.
-        JK_sSecCaption = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (" & staxacc & ") order by per1,taxname"
+        JK_sSecCaption = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) order by per1,taxname"
 
         If icusStype = 1 Then
             If boolOn1 = True And boolOn2 = True Then
@@ -482,9 +482,9 @@ Partial Module pmsMdlGSTReports
                     Dim invstypestate As String = " SELECT  'F' as doctype, val(FoodNServiceBill.Billno) as invno , FoodNServiceBill.Billdate as invdate, FoodNServiceBill.bstno,'' as PartyName, FoodNServiceBill.STATECODE, " &
                         " StateMaster.StateName, FoodNServiceBill.gross, ServiceBilldetail.qty as quantity,   0  as freequantity, ServiceBilldetail.taxper,  ServiceBilldetail.Disper as discountper, 0 as discountrs, 0 as DisForNet, ServiceBilldetail.Rate, ServiceBilldetail.Rate as mrp, temp.ddouble , temp.dinteger " &
                         "FROM (((FoodNServiceBill LEFT JOIN ServiceBilldetail ON FoodNServiceBill.Billno = ServiceBilldetail.Billno) LEFT JOIN services ON ServiceBilldetail.serviceno = services.serviceno)  left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON ServiceBilldetail.taxper = temp.dstring where FoodNServiceBill.bstno <>''  AND FoodNServiceBill.Billdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (services.gstProdCategory=1 or services.gstProdCategory=0 or services.gstProdCategory=null ) and temp.dinteger <> 4 "
-                    ' UNION, not UNION ALL, so a food line and a service line of one bill that
-                    ' match in every selected column appear only once.
-                    invfstypestate = invfstypestate & " union " & invstypestate
+                    ' UNION ALL keeps a food line and a service line of one bill that match in
+                    ' every selected column.
+                    invfstypestate = invfstypestate & " union all " & invstypestate
                     ' Inipara is reset so a leftover query string cannot be run when no branch
                     ' below assigns it.
                     Inipara = ""
@@ -626,7 +626,7 @@ Partial Module pmsMdlGSTReports
             End If
             sdoctype1 = apptable1.Rows(iChild)("doctype")
             sInvNo1 = apptable1.Rows(iChild)("InvNo")
-            If Not IsDBNull(Str(apptable1.Rows(iChild)("StateCode"))) And Not IsDBNull(apptable1.Rows(iChild)("StateName")) Then
+            If Not IsDBNull(apptable1.Rows(iChild)("StateCode")) And Not IsDBNull(apptable1.Rows(iChild)("StateName")) Then
                 dtMain.Rows(iRow).Item(5) = apptable1.Rows(iChild)("StateCode") & "-" & apptable1.Rows(iChild)("StateName")
             End If
             ' The PMS, JMS and TRA queries all select 0 for ReverseChargeBasis, so their rows get
