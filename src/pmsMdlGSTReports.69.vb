@@ -262,10 +262,10 @@ Partial Module pmsMdlGSTReports
         Next
         ' Plans on all other accounts keep their full percent. Zero-percent plans and GST type 0
         ' are left out, and the report queries also drop rows whose type is 4.
-        strqury = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (" & strnogstaccountno & ") and gsttype<>0 and percent > 0 "
+        strqury = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0 and percent > 0 "
 
         '//union query for one plan
-        strqry2 = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (" & strnogstaccountno & ") and percent > 0 order by per1,taxname"
+        strqry2 = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) and percent > 0 order by per1,taxname"
         '//copy that union query to a  datatable
         dtnew = pmsFillTable(strqury & " union all " & strqry2, asCon)
 
@@ -461,10 +461,9 @@ Partial Module pmsMdlGSTReports
                         "where (FoodNServiceBill.bstno IS NULL OR FoodNServiceBill.bstno='') and FoodNServiceBill.STATECODE <> '" & dtcompany.Rows(0)("STATECODE").ToString.Replace("'", "''") & "' and FoodNServiceBill.gross > " & unreggrosstotal &
                         " AND FoodNServiceBill.Billdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (services.gstProdCategory=1 or services.gstProdCategory=0 or services.gstProdCategory=null ) and temp.dinteger <> 4 "
 
-            ' Food lines and service lines of the same bill are merged with a plain UNION, which
-            ' drops duplicate rows across the two parts. strqryservice is then reused to hold the
-            ' final statement.
-            strlastssaccount = strlastssaccount & " union " & strqryservice
+            ' Food lines and service lines of the same bill are merged with UNION ALL, which keeps
+            ' repeated rows. strqryservice is then reused to hold the final statement.
+            strlastssaccount = strlastssaccount & " union all " & strqryservice
             strqryservice = ""
             ' When checkout is the only part, the ORDER BY uses qualified column names. When parts
             ' are united, it uses the output names invdate, invno and taxper.
@@ -612,7 +611,7 @@ Partial Module pmsMdlGSTReports
             lastcuscode = dt3.Rows(intlast).Item("doctype")
             laststatecode = dt3.Rows(intlast).Item("InvNo")
             '4 state name
-            If Not IsDBNull(Str(dt3.Rows(intlast).Item("StateCode"))) And Not IsDBNull(dt3.Rows(intlast).Item("StateName")) Then
+            If Not IsDBNull(dt3.Rows(intlast).Item("StateCode")) And Not IsDBNull(dt3.Rows(intlast).Item("StateName")) Then
                 dtMain.Rows(lastinvrow).Item(3) = dt3.Rows(intlast).Item("StateCode") & "-" & dt3.Rows(intlast).Item("StateName")
             End If
             '5 Ecoommerce gstin
