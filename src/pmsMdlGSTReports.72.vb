@@ -295,8 +295,8 @@ Partial Module pmsMdlGSTReports
         ' Plans outside the list keep their full percent as the rate. Plans in it are listed
         ' at half the percent, so an 18 percent plan groups under 9. Plans with percent 0
         ' appear in neither list.
-        strgstIgstTaxPlan = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (" & strTaxAcc & ") and gsttype<>0 and percent > 0 "
-        strCgstSgstTaxPlan = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (" & strTaxAcc & ") and percent > 0 order by per1,taxname"
+        strgstIgstTaxPlan = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0 and percent > 0 "
+        strCgstSgstTaxPlan = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) and percent > 0 order by per1,taxname"
 
         If tp = 1 Then 'for sale only 
             If blExNill = True Then
@@ -500,9 +500,8 @@ Partial Module pmsMdlGSTReports
                         "FROM (((FoodNServiceBill LEFT JOIN ServiceBilldetail ON FoodNServiceBill.Billno = ServiceBilldetail.Billno) LEFT JOIN services ON ServiceBilldetail.serviceno = services.serviceno)  left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON ServiceBilldetail.taxper = temp.dstring " &
                         "where (FoodNServiceBill.bstno IS NULL OR FoodNServiceBill.bstno='') and iif((FoodNServiceBill.STATECODE = '" & Replace(rsgstin.Rows(0).Item("STATECODE").ToString, "'", "''") & "'),FoodNServiceBill.gross > 0,FoodNServiceBill.gross <= " & dGSTUNRegInvAmt & ")  AND FoodNServiceBill.Billdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (services.gstProdCategory=1 or services.gstProdCategory=0 or services.gstProdCategory=null ) and temp.dinteger <> 4 "
 
-            ' UNION, unlike UNION ALL, removes food and service rows that are identical in
-            ' every column.
-            trfpi1 = trfpi1 & " union " & trfpi2
+            ' UNION ALL keeps food and service rows that are identical in every column.
+            trfpi1 = trfpi1 & " union all " & trfpi2
             jdata = ""
             If appType = 7 Then
                 If trfpi <> "" And trfpi1 <> "" Then
@@ -675,7 +674,7 @@ Partial Module pmsMdlGSTReports
             dtMain.Rows(k).Item(0) = "OE"
             ' The state column is filled only when both code and name are non-empty, as
             ' "code-name"; otherwise it stays blank.
-            If Not IsDBNull(Str(rsData.Rows(lp)("StateCode"))) And rsData.Rows(lp)("StateCode").ToString <> "" And (Not IsDBNull(rsData.Rows(lp)("StateName")) And rsData.Rows(lp)("StateName").ToString <> "") Then
+            If Not IsDBNull(rsData.Rows(lp)("StateCode")) And rsData.Rows(lp)("StateCode").ToString <> "" And (Not IsDBNull(rsData.Rows(lp)("StateName")) And rsData.Rows(lp)("StateName").ToString <> "") Then
                 dtMain.Rows(k).Item(1) = rsData.Rows(lp)("StateCode") & "-" & rsData.Rows(lp)("StateName")
             End If
             CurInvNo = rsData.Rows(lp)("InvNo")
