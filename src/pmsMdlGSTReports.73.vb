@@ -222,8 +222,8 @@ Partial Module pmsMdlGSTReports
         ' Plans on a GSTTYPE=1 account are stored at half their percent (percent/2), so a 12
         ' percent plan is stored as 6. Other plans keep the full percent, and gsttype 0 plans are
         ' left out.
-        ajs1 = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (" & ajs2 & ") and gsttype<>0"
-        ajs3 = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (" & ajs2 & ") order by per1,taxname"
+        ajs1 = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0"
+        ajs3 = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) order by per1,taxname"
         dttemp = pmsFillTable(ajs1 & " union all " & ajs3, asCon)
         For ajcnt1 = 0 To dttemp.Rows.Count - 1
             ' dstring is the tax name, ddouble the rate and dinteger the gsttype. Queries
@@ -420,9 +420,8 @@ Partial Module pmsMdlGSTReports
             & " LEFT JOIN services ON ServiceBilldetail.serviceno = services.serviceno) " _
             & " left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON ServiceBilldetail.taxper = temp.dstring where (FoodNServiceBill.bstno IS NULL OR FoodNServiceBill.bstno='') and iif((FoodNServiceBill.STATECODE = '" & dtPjcompany.Rows(0)!STATECODE & "'),FoodNServiceBill.gross > 0,FoodNServiceBill.gross <= " & UnBlkLMT & ") " _
             & " AND FoodNServiceBill.Billdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (services.gstProdCategory=1 or services.gstProdCategory=0 or services.gstProdCategory=null ) and temp.dinteger <> 4 "
-            ' This is UNION, not UNION ALL, so identical food and service rows from one bill
-            ' appear once.
-            ajs31 = ajs31 & " union " & ajs26
+            ' This is UNION ALL, so identical food and service rows from one bill all appear.
+            ajs31 = ajs31 & " union all " & ajs26
 
             ajs1 = ""
             If aji11 = 7 Then
@@ -523,7 +522,7 @@ Partial Module pmsMdlGSTReports
             dtMain.Rows(ajg)(0) = "OE" 'document type
             ' Column 1 is "code-name", written only when both state code and state name are
             ' present.
-            If IsDBNull(Str(dtTaxPlan.Rows(aji7).Item("StateCode"))) = False And dtTaxPlan.Rows(aji7).Item("StateCode").ToString <> "" And (IsDBNull(dtTaxPlan.Rows(aji7).Item("StateName")) = False And dtTaxPlan.Rows(aji7).Item("StateName").ToString <> "") Then
+            If IsDBNull(dtTaxPlan.Rows(aji7).Item("StateCode")) = False And dtTaxPlan.Rows(aji7).Item("StateCode").ToString <> "" And (IsDBNull(dtTaxPlan.Rows(aji7).Item("StateName")) = False And dtTaxPlan.Rows(aji7).Item("StateName").ToString <> "") Then
                 dtMain.Rows(ajg)(1) = dtTaxPlan.Rows(aji7).Item("StateCode") & "-" & dtTaxPlan.Rows(aji7).Item("StateName")
             End If
             ajs8 = dtTaxPlan.Rows(aji7).Item("InvNo")
