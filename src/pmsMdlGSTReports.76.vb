@@ -68,8 +68,8 @@ Partial Module pmsMdlGSTReports
 
         ' Taxes whose account has GSTTYPE 1 are listed at half their percent, so an 18 percent
         ' plan is stored as 9.
-        Taxplan = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (" & strAccountNo & ") and gsttype<>0 and percent > 0 "
-        strQuery = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (" & strAccountNo & ") and percent > 0 order by per1,taxname"
+        Taxplan = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0 and percent > 0 "
+        strQuery = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) and percent > 0 order by per1,taxname"
 
         dtTemp = pmsFillTable(Taxplan & " union all " & strQuery, asCon)
 
@@ -198,7 +198,7 @@ Partial Module pmsMdlGSTReports
             dtMain.Rows(INgrp).Item(4) = dtGSTCons.Rows(iRow).Item("Invno")
             dtMain.Rows(INgrp).Item(5) = Format(dtGSTCons.Rows(iRow).Item("InvDate"), "dd-MMM-yyyy")
             dtMain.Rows(INgrp).Item(6) = UCase(dtGSTCons.Rows(iRow).Item("doctype"))
-            If Not (IsDBNull(Str(dtGSTCons.Rows(iRow).Item("StateCode").ToString))) And Not IsDBNull(dtGSTCons.Rows(iRow).Item("StateName").ToString) Then
+            If Not (IsDBNull(dtGSTCons.Rows(iRow).Item("StateCode"))) And Not IsDBNull(dtGSTCons.Rows(iRow).Item("StateName")) Then
                 dtMain.Rows(INgrp).Item(7) = dtGSTCons.Rows(iRow).Item("StateCode") & "-" & dtGSTCons.Rows(iRow).Item("StateName")
             End If
 
