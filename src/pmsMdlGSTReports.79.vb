@@ -85,11 +85,11 @@ Partial Module pmsMdlGSTReports
                 Subtaxno = Subtaxno & "," & dtGstType.Rows(a).Item("AccountNo").ToString
             End If
         Next
-        strSQL = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (" & Subtaxno & ") and gsttype<>0 and percent > 0 "
+        strSQL = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0 and percent > 0 "
         Dim strsql2 As String
         ' Accounts of GST type 1 are listed at half their percent, e.g. an 18 plan is stored as 9.
         ' The first query excludes these accounts so no name appears at both rates.
-        strsql2 = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (" & Subtaxno & ") and percent > 0 order by per1,taxname"
+        strsql2 = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) and percent > 0 order by per1,taxname"
         dtTax = pmsFillTable(strSQL & " union all " & strsql2, asCon)
         For a = 0 To dtTax.Rows.Count - 1
             ' Quotes in tax names are doubled so the insert text stays valid.
@@ -212,7 +212,7 @@ Partial Module pmsMdlGSTReports
                 dtMain.Rows(CgToRow).Item(4) = dtCredit.Rows(i)("Retinvno")
             End If
             dtMain.Rows(CgToRow).Item(5) = Format(dtCredit.Rows(i)("RetInvDate"), "dd-MMM-yyyy")
-            If Not (IsDBNull(Str(dtCredit.Rows(i)("StateCode").ToString))) And Not (IsDBNull(dtCredit.Rows(i)("StateName").ToString)) Then
+            If Not (IsDBNull(dtCredit.Rows(i)("StateCode"))) And Not (IsDBNull(dtCredit.Rows(i)("StateName"))) Then
                 dtMain.Rows(CgToRow).Item(6) = dtCredit.Rows(i)("StateCode") & "-" & dtCredit.Rows(i)("StateName")
             End If
             dtMain.Rows(CgToRow).Item(7) = Format(dtCredit.Rows(i)("gross"), "########0.00")
