@@ -78,8 +78,8 @@ Partial Module pmsMdlGSTReports
         Next iRowTp
         ' Plans whose account has GSTTYPE=1 are listed at half their percent, so an 18 plan
         ' appears as 9. Other plans keep their full percent when gsttype is not 0.
-        asStr = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (" + accd + ") and gsttype<>0 and percent > 0 "
-        asStr = asStr & " union all select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (" + accd + ") and percent > 0 order by per1,taxname"
+        asStr = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0 and percent > 0 "
+        asStr = asStr & " union all select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) and percent > 0 order by per1,taxname"
 
         Dim options As DataTable = mdlCommon.pmsFillTable(asStr, asCon)
         For iRowTp = 0 To options.Rows.Count - 1
@@ -202,7 +202,7 @@ Partial Module pmsMdlGSTReports
             End If
             dtMain.Rows(iRowTp).Item(5) = Format(dtParaDetail.Rows(iRow).Item("RetInvDate"), "dd-MMM-yyyy")
 
-            If Not IsDBNull(Str(dtParaDetail.Rows(iRow).Item("StateCode").ToString)) And Not IsDBNull(dtParaDetail.Rows(iRow).Item("StateName").ToString) Then
+            If Not IsDBNull(dtParaDetail.Rows(iRow).Item("StateCode")) And Not IsDBNull(dtParaDetail.Rows(iRow).Item("StateName")) Then
                 dtMain.Rows(iRowTp).Item(6) = dtParaDetail.Rows(iRow).Item("StateCode") & "-" & dtParaDetail.Rows(iRow).Item("StateName")
             End If
             dtMain.Rows(iRowTp).Item(7) = Format(dtParaDetail.Rows(iRow).Item("gross"), "########0.00")
