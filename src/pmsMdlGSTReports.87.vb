@@ -249,11 +249,11 @@ Partial Module pmsMdlGSTReports
                 strPro = strPro & "," & dtTaxProduct.Rows(i)("AccountNo").ToString
             End If
         Next
-        a = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (" & strPro & ") and gsttype<>0 and percent > 0 "
+        a = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0 and percent > 0 "
         ' Plans whose account appears among the GSTTYPE 1 structure rows are listed at half their
         ' percent, and the others at the full percent. So an 18 percent plan of the first kind is
         ' stored as 9. The rate lands in temp.ddouble and becomes part of the grouping key below.
-        s = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (" & strPro & ") and percent > 0 order by per1,taxname"
+        s = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) and percent > 0 order by per1,taxname"
 
         dtTemp2 = pmsFillTable(a & " union all " & s, asCon)
         pmsOpenConnection(asCon) ' pmsLoadGrossGSTR1 closed it; the commands below need it open
@@ -368,7 +368,7 @@ Partial Module pmsMdlGSTReports
             ' row rather than a sum across rows. totalTotalValue and stbal4 restart only when the
             ' key changes.
             stbal2 = 0
-            If Not IsDBNull(Str(dtSale.Rows(i)("StateCode"))) And Not IsDBNull(dtSale.Rows(i)("StateName")) Then dtMain.Rows(j)(0) = dtSale.Rows(i)("StateCode") & "-" & dtSale.Rows(i)("StateName")
+            If Not IsDBNull(dtSale.Rows(i)("StateCode")) And Not IsDBNull(dtSale.Rows(i)("StateName")) Then dtMain.Rows(j)(0) = dtSale.Rows(i)("StateCode") & "-" & dtSale.Rows(i)("StateName")
             totalTotalValue = totalTotalValue + Val(dtSale.Rows(i)("AdvanceTaxOnAmount"))
             ' Rewritten on every row, so after the group's last row column 3 holds the group
             ' total.
