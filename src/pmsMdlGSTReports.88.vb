@@ -79,8 +79,8 @@ Partial Module pmsMdlGSTReports
                 sgst1 = sgst1 & "," & dtqty.Rows(i).Item("AccountNo").ToString
             End If
         Next
-        streval = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (" & sgst1 & ") and gsttype<>0 and percent > 0 "
-        str7 = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (" & sgst1 & ") and percent > 0 order by per1,taxname"
+        streval = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0 and percent > 0 "
+        str7 = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) and percent > 0 order by per1,taxname"
         dttemp = pmsFillTable(streval & " union all " & str7, asCon)
         For i As Integer = 0 To dttemp.Rows.Count - 1
             ' Only the tax name goes in as a parameter; the rate and type are written into the SQL
@@ -174,7 +174,7 @@ Partial Module pmsMdlGSTReports
             End If
             str10 = dtsale.Rows(i).Item("StateName").ToString & " " & dtsale.Rows(i).Item("ddouble")
             taxval = 0
-            If (Not IsDBNull(Str(dtsale.Rows(i).Item("StateCode"))) And Not IsDBNull(dtsale.Rows(i).Item("StateName"))) Then
+            If (Not IsDBNull(dtsale.Rows(i).Item("StateCode")) And Not IsDBNull(dtsale.Rows(i).Item("StateName"))) Then
                 dtMain.Rows(b).Item(0) = dtsale.Rows(i).Item("StateCode") & "-" & dtsale.Rows(i).Item("StateName")
             End If
 
