@@ -235,6 +235,27 @@ Public Class Gstr1Tests
     End Sub
 
     <Fact>
+    Public Sub WindowReportsB2CS_LessCredit_DeductsTheNoteFromItsOwnRateOnly()
+        ' A local 5% sale of 1000 with a credit note of 100, beside the local 18% sale S3 of 500.
+        NewDatabase("insert into taxplan(taxname,applicablefor,account,percent,taxsur,afterbefore,orderby,printname,TaxOnRate,TaxOnFree,CalculateOn,LessPerOnAmt,TAXINQTY,schemewisetaxplan) values('GST5%',1,101,2.5,1,1,1,'5%',1,0,2,0,0,0)",
+                    "insert into taxplan(taxname,applicablefor,account,percent,taxsur,afterbefore,orderby,printname,TaxOnRate,TaxOnFree,CalculateOn,LessPerOnAmt,TAXINQTY,schemewisetaxplan) values('GST5%',1,102,2.5,1,1,2,'5%',1,0,2,0,0,0)",
+                    "insert into sale(invno,seriesname,csno,invdate,pcode,gross,total,TAXPLAN,invtype) values('S4','A','4',#2024/04/13#,3,1050,1050,'GST5%',1)",
+                    "insert into SALEDETAIL(invno,pno1,batchno,TAXPER,quantity,freequantity,rate,mrp,discountper,discount,discountrs,DisForNet,amount,netamount,productpos,repqty,orgrate) values('S4',1,'B1','GST5%',10,0,100,150,0,0,0,0,1000,1050,1,0,0)",
+                    "insert into Credit(creditno,csno,creditdate,pcode,gross,amount,postinginaccount) values('C2','2',#2024/04/16#,3,105,105,-1)",
+                    "insert into CreditDETAIL(creditno,pno1,batchno,taxtype,quantity,quantityfree,qtyrepl,rate1,rate2,orgrate,mrp,discountper,discount,amount,taxamount,retinvno,retinvdate,status,scheme) values('C2',1,'B1','GST5%',1,0,0,100,0,0,150,0,0,100,5,'S4',#2024/04/13#,0,'')")
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_WindowReports(f),
+                           Sub(p)
+                               Tick("B2CS")(p)
+                               p.Check1.Checked = True
+                           End Sub)
+            Dim rows = GridText(frm.dg).Split("|"c)
+            Assert.Contains(rows, Function(r) r.StartsWith("OE;27-Maharashtra;") AndAlso r.Contains(";900.00;"))
+            Assert.Contains(rows, Function(r) r.StartsWith("OE;27-Maharashtra;") AndAlso r.Contains(";500.00;"))
+            Assert.Contains(";1400.00;", rows(1))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Gstr1ExcelV22Auto_WritesWorkbookAndJson()
         ' Adds a credit note against the B2C large invoice (and the note lines' positions).
         NewDatabase("update CreditDETAIL set productpos=1",
