@@ -357,7 +357,7 @@ Partial Module pmsMdlGSTReports
                     End If
                 Next
                 ' Reloading replaces the account rows, so this must stay after the loop.
-                ' StructureName becomes the SQL alias of each tax column as it stands. When
+                ' StructureName, in brackets, becomes the SQL alias of each tax column. When
                 ' several structures share a gsttype, the last row read wins. A gsttype with no
                 ' structure keeps its bracketed default.
                 dtGstInAc = pmsFillTable("select distinct taxplanstructure.StructureName,taxplanstructure.gsttype from taxplanstructure", asCon)
@@ -365,16 +365,16 @@ Partial Module pmsMdlGSTReports
                     For J As Integer = 0 To dtGstInAc.Rows.Count - 1
                         If IsDBNull(dtGstInAc.Rows(J)("gsttype")) = False Then
                             If dtGstInAc.Rows(J)("gsttype") = 0 Then
-                                sgstdis1 = dtGstInAc.Rows(J)("StructureName").ToString()
+                                sgstdis1 = "[" & dtGstInAc.Rows(J)("StructureName").ToString() & "]"
                             End If
                             If dtGstInAc.Rows(J)("gsttype") = 2 Then
-                                cgstdis1 = dtGstInAc.Rows(J)("StructureName").ToString()
+                                cgstdis1 = "[" & dtGstInAc.Rows(J)("StructureName").ToString() & "]"
                             End If
                             If dtGstInAc.Rows(J)("gsttype") = 1 Then
-                                igstdis1 = dtGstInAc.Rows(J)("StructureName").ToString()
+                                igstdis1 = "[" & dtGstInAc.Rows(J)("StructureName").ToString() & "]"
                             End If
                             If dtGstInAc.Rows(J)("gsttype") = 4 Then
-                                cessdis1 = dtGstInAc.Rows(J)("StructureName").ToString()
+                                cessdis1 = "[" & dtGstInAc.Rows(J)("StructureName").ToString() & "]"
                             End If
                         End If
                     Next
