@@ -378,4 +378,37 @@ Public Class Gstr1Tests
         Dim file = Directory.GetFiles(outDir, "Multi_Section_Sheet30Apr24*.xlsx").Single(Function(p) IO.File.GetLastWriteTime(p) >= since)
         Assert.Contains(Sheet(file, "hsn"), Function(r) r.StartsWith("8471|"))
     End Sub
+
+    ''' <summary>
+    ''' The "HSN DETAIL" table that an HSN summary builder leaves in gsthsn for the Excel sheets, with
+    ''' the message box of a failed build answered.
+    ''' </summary>
+    Private Shared Function HsnDetail(build As Action(Of DataGridView)) As DataTable
+        pmsMdlGSTReports.HSNVLD = False
+        pmsMdlGSTReports.gsthsn.Tables.Clear()
+        Using dg As New DataGridView, answers As New GstFormsTests.DialogAnswers()
+            build(dg)
+        End Using
+        Return pmsMdlGSTReports.gsthsn.Tables("HSN DETAIL")
+    End Function
+
+    <Fact>
+    Public Sub HsnSummary_TaxStructureNameWithASpace_StillSumsTheTax()
+        NewDatabase("update taxplanstructure set StructureName='Integrated Tax' where gsttype=1")
+        ' S1 and S2 are 8471 at IGST 18%: 1800 + 54000.
+        Dim hsn = HsnDetail(Sub(dg) pmsMdlGSTReports.MR_HSNSUMMARYGST_MAIN(dg, src:=1))
+        Assert.Equal(55800.0, CDbl(hsn.Compute("sum([Integrated Tax Amount])", "")))
+        hsn = HsnDetail(Sub(dg) pmsMdlGSTReports.MR_HSNSUMMARYGST_MAIN_B2B_B2C(dg, src:=1))
+        Assert.Equal(55800.0, CDbl(hsn.Compute("sum([Integrated Tax Amount])", "")))
+    End Sub
+
+    <Fact>
+    Public Sub HsnSummary_CreditNoteOfAProductWithoutHsn_IsNettedWithItsSales()
+        ' Widget loses its HSN code; C1 takes 1 of the 10 sold to the registered dealer back.
+        NewDatabase("update product set prodpack=''", "update CreditDETAIL set productpos=1")
+        Dim hsn = HsnDetail(Sub(dg) pmsMdlGSTReports.MR_HSNSUMMARYGST_MAIN(dg, src:=1, lcr:=True))
+        Assert.Equal({"BLANK|Widget|314"}, hsn.Rows.Cast(Of DataRow)().Select(Function(r) r("HSNNO") & "|" & r("Description") & "|" & r("Total Quantity")))
+        hsn = HsnDetail(Sub(dg) pmsMdlGSTReports.MR_HSNSUMMARYGST_MAIN_B2B_B2C(dg, src:=1, lcr:=True))
+        Assert.Equal({"BLANK|Widget|9"}, hsn.Select("Isbstn=1").Select(Function(r) r("HSNNO") & "|" & r("Description") & "|" & r("Total Quantity")))
+    End Sub
 End Class
