@@ -169,7 +169,7 @@ Partial Module pmsMdlGSTReports
                 dtMain.Rows(LastIndex).Item(4) = dtCreditNote.Rows(K)("Retinvno")
             End If
             dtMain.Rows(LastIndex).Item(5) = Format(dtCreditNote.Rows(K)("RetInvDate"), "dd-MMM-yyyy")
-            If Not IsDBNull(Str(dtCreditNote.Rows(K)("StateCode").ToString)) And Not IsDBNull(dtCreditNote.Rows(K)("StateName").ToString) Then
+            If Not IsDBNull(dtCreditNote.Rows(K)("StateCode")) And Not IsDBNull(dtCreditNote.Rows(K)("StateName")) Then
                 dtMain.Rows(LastIndex).Item(6) = dtCreditNote.Rows(K)("StateCode") & "-" & dtCreditNote.Rows(K)("StateName")
             End If
             dtMain.Rows(LastIndex).Item(7) = Format(dtCreditNote.Rows(K)("gross"), "########0.00")
