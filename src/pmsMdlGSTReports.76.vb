@@ -241,7 +241,7 @@ Partial Module pmsMdlGSTReports
 
                 asSchemes = dtGSTCons.Rows(iRow).Item("scheme")
 
-                If asSchemes = "" Then
+                If asSchemes = "" Or InStr(asSchemes, "+") = 0 Then
                     dTxVal = (dtGSTCons.Rows(iRow).Item("rate1") * dtGSTCons.Rows(iRow).Item("quantity"))
                 Else
                     dtPlusPos = InStr(asSchemes, "+")
