@@ -242,7 +242,7 @@ Partial Module pmsMdlGSTReports
             ' scheme keeps rate1.
             If dtCredit.Rows(i)("status") = "F" Or dtCredit.Rows(i)("status") = "B" Or dtCredit.Rows(i)("status") = "E" Then
                 Sch = dtCredit.Rows(i)("scheme")
-                If Sch = "" Then
+                If Sch = "" Or InStr(Sch, "+") = 0 Then
                     CrSchAmt = dtCredit.Rows(i)("rate1") * dtCredit.Rows(i)("quantity")
                 Else
                     All1 = InStr(Sch, "+")
