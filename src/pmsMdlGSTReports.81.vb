@@ -232,7 +232,7 @@ Partial Module pmsMdlGSTReports
             sale = MR_GetSaleRate(orgrate, CDbl(dtParaDetail.Rows(iRow).Item("rate")), dtSubAddReduSale)
             If dtParaDetail.Rows(iRow).Item("status") = "F" Or dtParaDetail.Rows(iRow).Item("status") = "B" Or dtParaDetail.Rows(iRow).Item("status") = "E" Then
                 scheme = dtParaDetail.Rows(iRow).Item("scheme")
-                If scheme = "" Then
+                If scheme = "" Or InStr(scheme, "+") = 0 Then
                     AftDis = dtParaDetail.Rows(iRow).Item("rate1") * dtParaDetail.Rows(iRow).Item("quantity")
                 Else
                     ' A scheme "k+l" spreads the paid k units over k+l. With rate1 120, quantity
