@@ -983,7 +983,7 @@ Partial Module pmsMdlGSTReports
                             ' empty scheme leaves saleRate equal to rate1.
                             If dtCrDetail.Rows(j)("status") = "F" Or dtCrDetail.Rows(j)("status") = "B" Or dtCrDetail.Rows(j)("status") = "E" Then
                                 schemeStr = dtCrDetail.Rows(j)("scheme")
-                                If schemeStr = "" Then
+                                If schemeStr = "" Or InStr(schemeStr, "+") = 0 Then
                                     schemeAmt = dtCrDetail.Rows(j)("rate1") * dtCrDetail.Rows(j)("quantity2")
                                 Else
                                     plusPos = InStr(schemeStr, "+")
@@ -1306,7 +1306,7 @@ Partial Module pmsMdlGSTReports
                                     saleRate = MR_GetSaleRate(orgrate, dtCrDetail.Rows(j)("rate"), dtTx)
                                     If dtCrDetail.Rows(j)("status") = "F" Or dtCrDetail.Rows(j)("status") = "B" Or dtCrDetail.Rows(j)("status") = "E" Then
                                         schemeStr = dtCrDetail.Rows(j)("scheme")
-                                        If schemeStr = "" Then
+                                        If schemeStr = "" Or InStr(schemeStr, "+") = 0 Then
                                             schemeAmt = dtCrDetail.Rows(j)("rate1") * dtCrDetail.Rows(j)("quantity")
                                         Else
                                             plusPos = InStr(schemeStr, "+")
