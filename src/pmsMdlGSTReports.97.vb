@@ -851,7 +851,7 @@ Partial Module pmsMdlGSTReports
                      ' cases replace the rate from MR_GetSaleRate.
                      If dtq_2.Rows(cnt2)("status") = "F" Or dtq_2.Rows(cnt2)("status") = "B" Or dtq_2.Rows(cnt2)("status") = "E" Then
                         scheme = dtq_2.Rows(cnt2)("scheme")
-                        If scheme = "" Then
+                        If scheme = "" Or InStr(scheme, "+") = 0 Then
                            dblschemeamt = dtq_2.Rows(cnt2)("rate1") * dtq_2.Rows(cnt2)("quantity2")
                         Else
                            ' The scheme text is read as the paid quantity, then "+", then the free
@@ -1166,7 +1166,7 @@ Partial Module pmsMdlGSTReports
                            dblrate = MR_GetSaleRate(dblorgrate, dtq_2.Rows(cnt2)("rate"), dtsubdetail2)
                            If dtq_2.Rows(cnt2)("status") = "F" Or dtq_2.Rows(cnt2)("status") = "B" Or dtq_2.Rows(cnt2)("status") = "E" Then
                               scheme = dtq_2.Rows(cnt2)("scheme")
-                              If scheme = "" Then
+                              If scheme = "" Or InStr(scheme, "+") = 0 Then
                                  dblschemeamt = dtq_2.Rows(cnt2)("rate1") * dtq_2.Rows(cnt2)("quantity")
                               Else
                                  plusPos = InStr(scheme, "+")
