@@ -805,7 +805,7 @@ Partial Module pmsMdlGSTReports
                         ' = 50. With an empty scheme, srate equals rate1.
                         If dtCrDetail.Rows(detIdx)("status") = "F" Or dtCrDetail.Rows(detIdx)("status") = "B" Or dtCrDetail.Rows(detIdx)("status") = "E" Then
                             schemeStr = dtCrDetail.Rows(detIdx)("scheme")
-                            If schemeStr = "" Then
+                            If schemeStr = "" Or InStr(CStr(schemeStr), "+") = 0 Then
                                 dblSchemeAmt = dtCrDetail.Rows(detIdx)("rate1") * dtCrDetail.Rows(detIdx)("quantity2")
                             Else
                                 plusPos = InStr(CStr(schemeStr), "+")
@@ -1108,7 +1108,7 @@ Partial Module pmsMdlGSTReports
                                 srate = MR_GetSaleRate(dblorgrate, CDbl(dtCrDetail.Rows(detIdx)("rate")), AStaxplanstr)
                                 If dtCrDetail.Rows(detIdx)("status") = "F" Or dtCrDetail.Rows(detIdx)("status") = "B" Or dtCrDetail.Rows(detIdx)("status") = "E" Then
                                     schemeStr = dtCrDetail.Rows(detIdx)("scheme")
-                                    If schemeStr = "" Then
+                                    If schemeStr = "" Or InStr(CStr(schemeStr), "+") = 0 Then
                                         dblSchemeAmt = dtCrDetail.Rows(detIdx)("rate1") * dtCrDetail.Rows(detIdx)("quantity")
                                     Else
                                         plusPos = InStr(CStr(schemeStr), "+")
