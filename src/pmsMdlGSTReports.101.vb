@@ -746,7 +746,7 @@ Partial Module pmsMdlGSTReports
                         it_purchase_rate1 = MR_GetSaleRate(it_org_rate1, dbtdetail.Rows(k8).Item("rate"), dtitemtax)
                         If dbtdetail.Rows(k8).Item("status") = "F" Or dbtdetail.Rows(k8).Item("status") = "B" Or dbtdetail.Rows(k8).Item("status") = "E" Then
                             scheme1 = dbtdetail.Rows(k8).Item("scheme")
-                            If scheme1 = "" Then
+                            If scheme1 = "" Or InStr(scheme1, "+") = 0 Then
                                 mk_rate = dbtdetail.Rows(k8).Item("rate1") * dbtdetail.Rows(k8).Item("quantity2")
                             Else
                                 ' A scheme "a+b" scales the rate by a / (a + b). Example: scheme
@@ -1051,7 +1051,7 @@ Partial Module pmsMdlGSTReports
                                 it_purchase_rate1 = MR_GetSaleRate(it_org_rate1, dbtdetail.Rows(k8).Item("rate"), dtitemtax)
                                 If dbtdetail.Rows(k8).Item("status") = "F" Or dbtdetail.Rows(k8).Item("status") = "B" Or dbtdetail.Rows(k8).Item("status") = "E" Then
                                     scheme1 = dbtdetail.Rows(k8).Item("scheme")
-                                    If scheme1 = "" Then
+                                    If scheme1 = "" Or InStr(scheme1, "+") = 0 Then
                                         mk_rate = dbtdetail.Rows(k8).Item("rate1") * dbtdetail.Rows(k8).Item("quantity")
                                     Else
                                         mk_plus = InStr(scheme1, "+")
