@@ -874,7 +874,7 @@ Partial Module pmsMdlGSTReports
                             ' the rate at rate1, and a scheme total of 0 gives a rate of 0.
                             If dtDebitDetail.Rows(iRow)("status") = "F" Or dtDebitDetail.Rows(iRow)("status") = "B" Or dtDebitDetail.Rows(iRow)("status") = "E" Then
                                 objScheme = dtDebitDetail.Rows(iRow)("scheme")
-                                If objScheme = "" Then
+                                If objScheme = "" Or InStr(CStr(objScheme), "+") = 0 Then
                                     dblSchemeAmt = dtDebitDetail.Rows(iRow)("rate1") * dtDebitDetail.Rows(iRow)("quantity2")
                                 Else
                                     objPlusPos = InStr(CStr(objScheme), "+")
@@ -1161,7 +1161,7 @@ Partial Module pmsMdlGSTReports
                                 dblRate = MR_GetSaleRate(dblOrgRate, CDbl(dtDebitDetail.Rows(iRow)("rate")), dtTaxRows)
                                 If dtDebitDetail.Rows(iRow)("status") = "F" Or dtDebitDetail.Rows(iRow)("status") = "B" Or dtDebitDetail.Rows(iRow)("status") = "E" Then
                                     objScheme = dtDebitDetail.Rows(iRow)("scheme")
-                                    If objScheme = "" Then
+                                    If objScheme = "" Or InStr(CStr(objScheme), "+") = 0 Then
                                         dblSchemeAmt = dtDebitDetail.Rows(iRow)("rate1") * dtDebitDetail.Rows(iRow)("quantity")
                                     Else
                                         objPlusPos = InStr(CStr(objScheme), "+")
