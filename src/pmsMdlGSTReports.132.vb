@@ -214,7 +214,7 @@ Partial Module pmsMdlGSTReports
             ' dmg is 10*60/12*5 = 250, and basrate is 50. An empty scheme gives basrate = rate1.
             If dt.Rows(dr2)("status") = "F" Or dt.Rows(dr2)("status") = "B" Or dt.Rows(dr2)("status") = "E" Then
                 sch = dt.Rows(dr2)("scheme")
-                If sch = "" Then
+                If sch = "" Or InStr(sch, "+") = 0 Then
                     dmg = dt.Rows(dr2)("rate1") * dt.Rows(dr2)("quantity")
                 Else
                     sch1 = InStr(sch, "+") : fnp = Len(LTrim(RTrim(sch)))
