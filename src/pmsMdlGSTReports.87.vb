@@ -284,7 +284,7 @@ Partial Module pmsMdlGSTReports
         ' window matches. The next part sums adjustments where the advance is fromno, with no sale
         ' date test.
         a = "select  tono,sum(adjustvalue.amount) as amt from adjustvalue left join sale on (adjustvalue.fromno=sale.invno and adjustvalue.type=11) where adjustvalue.tono in (select mno from [money] where isAdvancePayment=1 and [money].mdate between #" & Format(dt, "MM/dd/yyyy") & "# and #" & pdt2 & "# ) and sale.invdate between #" & Format(dt, "MM/dd/yyyy") & "# and #" & pdt2 & "# group by tono"
-        s = "select  fromno as tono,sum(adjustvalue.amount) as amt from adjustvalue left join sale on (adjustvalue.tono = sale.invno and adjustvalue.type=15) where adjustvalue.fromno in (select mno from [money] where isAdvancePayment=1 and [money].mdate between #" & Format(dt, "MM/dd/yyyy") & "# and #" & pdt2 & "# )  group by fromno"
+        s = "select  fromno as tono,sum(adjustvalue.amount) as amt from adjustvalue left join sale on (adjustvalue.tono = sale.invno and adjustvalue.type=15) where adjustvalue.type=15 and adjustvalue.fromno in (select mno from [money] where isAdvancePayment=1 and [money].mdate between #" & Format(dt, "MM/dd/yyyy") & "# and #" & pdt2 & "# )  group by fromno"
         ' Every advance with no matching adjustment gets a row with amount 0 here. Without it the
         ' join on tmp1 would give a Null ddouble1, the "AdvanceAmount > tmp1.ddouble1" test would
         ' fail, and wholly unadjusted advances would drop out of the report.
