@@ -115,7 +115,7 @@ Partial Module pmsMdlGSTReports
         ' is fromno. The window runs from the first of cdt1's month up to cdt2, not from cdt1
         ' itself. For a cdt1 on the 10th, adjustments from the 1st onward count.
         xsqlstr = "select  tono,sum(adjustvalue.amount) as amt from adjustvalue left join sale on (adjustvalue.fromno=sale.invno and adjustvalue.type=11) where adjustvalue.tono in (select mno from [money] where isAdvancePayment=1 and [money].mdate between #" & Format(xSTARTDATE, "MM/dd/yyyy") & "# and #" & nd & "# ) and sale.invdate between #" & Format(xSTARTDATE, "MM/dd/yyyy") & "# and #" & nd & "# group by tono"
-        tq = "select  fromno as tono,sum(adjustvalue.amount) as amt from adjustvalue left join sale on (adjustvalue.tono = sale.invno and adjustvalue.type=15) where adjustvalue.fromno in (select mno from [money] where isAdvancePayment=1 and [money].mdate between #" & Format(xSTARTDATE, "MM/dd/yyyy") & "# and #" & nd & "# )  group by fromno"
+        tq = "select  fromno as tono,sum(adjustvalue.amount) as amt from adjustvalue left join sale on (adjustvalue.tono = sale.invno and adjustvalue.type=15) where adjustvalue.type=15 and adjustvalue.fromno in (select mno from [money] where isAdvancePayment=1 and [money].mdate between #" & Format(xSTARTDATE, "MM/dd/yyyy") & "# and #" & nd & "# )  group by fromno"
         ' Every advance receipt with no adjustment at all gets an amount of 0, whatever its date.
         ' Without this row the advance query's join to tmp1 finds nothing, AdvanceAmount > NULL is
         ' not true, and unadjusted advances would drop out of the report.
