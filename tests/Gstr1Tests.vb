@@ -256,6 +256,31 @@ Public Class Gstr1Tests
     End Sub
 
     <Fact>
+    Public Sub WindowReports_Cdnr_SchemeWithoutPlusIsValuedAtRate1()
+        ' A free-goods line whose scheme is a single number: 1000 at IGST 18%.
+        NewDatabase("update CreditDETAIL set status='F', scheme='10' where creditno='C1'")
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_WindowReports(f), Tick("CDNR"))
+            Dim r = DirectCast(frm.dg.DataSource, DataTable).Rows(3)
+            Assert.Equal("1000.00", r(11))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WindowReports_Cdnur_SchemeWithoutPlusIsValuedAtRate1()
+        ' Note C2 to the unregistered Delhi buyer against S2: a free-goods line of 1000 whose
+        ' scheme is a single number and a line of 500, both at IGST 18%, make one row.
+        Dim cols = "insert into CreditDETAIL(creditno,pno1,batchno,taxtype,quantity,quantityfree,qtyrepl,rate1,rate2,orgrate,mrp,discountper,discount,amount,taxamount,retinvno,retinvdate,status,scheme) values"
+        NewDatabase("insert into Credit(creditno,csno,creditdate,pcode,gross,amount,postinginaccount) values('C2','2',#2024/04/16#,2,1770,1770,-1)",
+                    cols & "('C2',1,'B1','IGST18%',1,0,0,1000,0,0,1500,0,0,1000,180,'S2',#2024/04/10#,'F','10')",
+                    cols & "('C2',1,'B2','IGST18%',1,0,0,500,0,0,1500,0,0,500,90,'S2',#2024/04/10#,'0','')")
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_WindowReports(f), Tick("CDNUR"))
+            Dim r = DirectCast(frm.dg.DataSource, DataTable).Rows(3)
+            Assert.Equal("18.00", r(9))
+            Assert.Equal("1500.00", r(10))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Gstr1ExcelV22Auto_WritesWorkbookAndJson()
         ' Adds a credit note against the B2C large invoice (and the note lines' positions).
         NewDatabase("update CreditDETAIL set productpos=1",
