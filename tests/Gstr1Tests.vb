@@ -281,6 +281,15 @@ Public Class Gstr1Tests
     End Sub
 
     <Fact>
+    Public Sub WindowReports_At_AdjustmentOfAnotherTypeLeavesTheAdvanceUnadjusted()
+        ' A type 5 adjustment that names advance M1 as fromno is no type 15 adjustment of it.
+        NewDatabase("insert into adjustvalue(tono,type,fromno,totype,amount,orderby) values('X1',5,'M1','Sale',1180,1)")
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_WindowReports(f), Sub(p) p.DataGridView1.Rows.Cast(Of DataGridViewRow)().ToList().ForEach(Sub(r) r.Cells(0).Value = (r.Cells(1).Value IsNot Nothing AndAlso r.Cells(1).Value.ToString = "AT")))
+            Assert.Equal("1000.00", DirectCast(frm.dg.DataSource, DataTable).Rows(3)(3))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Gstr1ExcelV22Auto_WritesWorkbookAndJson()
         ' Adds a credit note against the B2C large invoice (and the note lines' positions).
         NewDatabase("update CreditDETAIL set productpos=1",
