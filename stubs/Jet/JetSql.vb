@@ -663,7 +663,8 @@ Namespace Global.System.Data.OleDb
             Dim i As Integer
             ' DELETE * FROM t
             If l.Count > 1 AndAlso l(0).Is_("delete") AndAlso l(1).Is_("*") Then l.RemoveAt(1)
-            ' True / False (Jet True = -1), names SQLite reads as keywords, / always in floating point, + on text
+            ' True / False (Jet True = -1), names SQLite reads as keywords, / always in floating point, + on text;
+            ' an empty IN list is Jet's syntax error
             i = 0
             While i < l.Count
                 Dim t = l(i)
@@ -677,6 +678,8 @@ Namespace Global.System.Data.OleDb
                     Else
                         l(i) = New Tok(TK.Num, If(isTrue, "-1", "0"))
                     End If
+                ElseIf t.Is_("in") AndAlso i + 2 < l.Count AndAlso l(i + 1).Is_("(") AndAlso l(i + 2).Is_(")") Then
+                    Throw New OleDbException("Syntax error (missing operator) in query expression 'in ()'.")
                 ElseIf t.Kind = TK.Word AndAlso i + 1 < l.Count AndAlso l(i + 1).Is_("(") Then
                     If t.Is_("left", "isnull", "first", "last") AndAlso Not (prev IsNot Nothing AndAlso prev.Is_("join")) Then
                         l(i) = MkW("jet_" & t.Text.ToLowerInvariant())
