@@ -310,16 +310,16 @@ Partial Module pmsMdlGSTReports
                     While i <= mrc111.Rows.Count - 1
                         If Not IsDBNull(mrc111.Rows(i).Item("gsttype")) Then
                             If mrc111.Rows(i).Item("gsttype") = 0 Then
-                                sgstacc = mrc111.Rows(i).Item("StructureName").ToString
+                                sgstacc = "[" & mrc111.Rows(i).Item("StructureName").ToString & "]"
                             End If
                             If mrc111.Rows(i).Item("gsttype") = 2 Then
-                                cgstacc = mrc111.Rows(i).Item("StructureName").ToString
+                                cgstacc = "[" & mrc111.Rows(i).Item("StructureName").ToString & "]"
                             End If
                             If mrc111.Rows(i).Item("gsttype") = 1 Then
-                                igstacc = mrc111.Rows(i).Item("StructureName").ToString
+                                igstacc = "[" & mrc111.Rows(i).Item("StructureName").ToString & "]"
                             End If
                             If mrc111.Rows(i).Item("gsttype") = 4 Then
-                                cessacc = mrc111.Rows(i).Item("StructureName").ToString
+                                cessacc = "[" & mrc111.Rows(i).Item("StructureName").ToString & "]"
                             End If
                             If mrc111.Rows(i).Item("gsttype") = 3 Then
                                 advcessacc = "[" & mrc111.Rows(i).Item("StructureName").ToString & "]"
