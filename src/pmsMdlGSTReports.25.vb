@@ -324,16 +324,16 @@ Partial Module pmsMdlGSTReports
                     While rowNo <= dtplnstrucrateee.Rows.Count - 1
                         If IsDBNull(dtplnstrucrateee.Rows(rowNo)("gsttype")) = False Then
                             If dtplnstrucrateee.Rows(rowNo)("gsttype") = 0 Then
-                                qtl2 = dtplnstrucrateee.Rows(rowNo)("StructureName").ToString
+                                qtl2 = "[" & dtplnstrucrateee.Rows(rowNo)("StructureName").ToString & "]"
                             End If
                             If dtplnstrucrateee.Rows(rowNo)("gsttype") = 2 Then
-                                qtl1 = dtplnstrucrateee.Rows(rowNo)("StructureName").ToString
+                                qtl1 = "[" & dtplnstrucrateee.Rows(rowNo)("StructureName").ToString & "]"
                             End If
                             If dtplnstrucrateee.Rows(rowNo)("gsttype") = 1 Then
-                                qtl3 = dtplnstrucrateee.Rows(rowNo)("StructureName").ToString
+                                qtl3 = "[" & dtplnstrucrateee.Rows(rowNo)("StructureName").ToString & "]"
                             End If
                             If dtplnstrucrateee.Rows(rowNo)("gsttype") = 4 Then
-                                qtl4 = dtplnstrucrateee.Rows(rowNo)("StructureName").ToString
+                                qtl4 = "[" & dtplnstrucrateee.Rows(rowNo)("StructureName").ToString & "]"
                             End If
                             If dtplnstrucrateee.Rows(rowNo)("gsttype") = 3 Then
                                 qtl5 = "[" & dtplnstrucrateee.Rows(rowNo)("StructureName").ToString & "]"
@@ -478,9 +478,6 @@ Partial Module pmsMdlGSTReports
                     End While
                     For col As Integer = 0 To dtsub.Columns.Count - 1
                         dtMain.Rows(i + 3)(col) = dtsub.Rows(i)(col)
-                        If col = 4 Or col = 11 Or col = 12 Then
-                            dtMain.Rows(i + 3)(col) = Format(Val(dtMain.Rows(i + 3)(col).ToString), "########0.00")
-                        End If
 
                     Next
                 Next
