@@ -471,7 +471,7 @@ Partial Module pmsMdlGSTReports
             dtInv.Dispose()
             dtInv = New DataTable
 
-            dtInv = dtFinal.DefaultView.ToTable(True, "Invoice Number")
+            dtInv = dtFinal.DefaultView.ToTable(True, "Document Number *")
             Dim totinvoice As Integer = dtInv.Rows.Count
 
             dtInv.Dispose()
@@ -479,8 +479,8 @@ Partial Module pmsMdlGSTReports
             dtInv = dtFinal.DefaultView.ToTable(True, "Invoice Number", "Invoice Value")
             invoicevalue = Val(dtInv.Compute("sum([Invoice Value])", "").ToString)
 
-            taxablevalueTotal = Val(dtFinal.Compute("sum([Taxable Value])", "").ToString)
-            cessamtTotal = Val(dtFinal.Compute("sum([Cess Amount])", "").ToString)
+            taxablevalueTotal = Val(dtFinal.Compute("sum([Taxable value *])", "").ToString)
+            cessamtTotal = Val(dtFinal.Compute("sum([Cess Amt Adval (Rs)])", "").ToString)
 
             dtMain.Rows(1).Item(0) = invcount
             dtMain.Rows(1).Item(2) = totinvoice
