@@ -569,6 +569,16 @@ Public Class Gstr2Tests
     End Sub
 
     <Fact>
+    Public Sub EInvoiceFormB_StructureNameWithSpaceAndNoIgstStructure_ListsTheInvoiceAndItsLines()
+        NewDatabase()
+        Query("update taxplanstructure set StructureName='Central GST' where GSTTYPE=2")
+        Query("delete from taxplanstructure where GSTTYPE=1")
+        Dim file As String = WrittenFiles(Sub(f) mdlGSTR.MRV_EInvoicingSystemFormB(f)).Single(Function(f) Path.GetFileName(f) = "EInvoice_FormB_April2024.xls")
+        Assert.Single(Sheet(file, "Invoice").Skip(1), Function(r) r.Contains("|S2|") And r.Contains("|27DDDDD3333D1Z5|"))
+        Assert.Single(Sheet(file, "Items").Skip(1), Function(r) r.Contains("|S2|") And r.Contains("|Widget|"))
+    End Sub
+
+    <Fact>
     Public Sub EwbPreparationTool_ListsTheSaleLinesOfThePickedParties()
         NewDatabase()
         ' The picker's rows are All, Register Wise and UnRegister Wise; only choice is ticked.
@@ -578,6 +588,14 @@ Public Class Gstr2Tests
         Assert.Equal({s1, s2}, lines("All"))
         Assert.Equal({s2}, lines("Register Wise"))
         Assert.Equal({s1}, lines("UnRegister Wise"))
+    End Sub
+
+    <Fact>
+    Public Sub EwbPreparationTool_StructureNameWithSpace_ListsTheSaleLines()
+        NewDatabase()
+        Query("update taxplanstructure set StructureName='Central GST' where GSTTYPE=2")
+        Dim file As String = WrittenFiles(Sub(f) mdlGSTR.MRV_EWAYBILLSYSTEM(f, 1), Sub(p) p.DataGridView1.Rows.Cast(Of DataGridViewRow)().ToList().ForEach(Sub(r) r.Cells(0).Value = (CStr(r.Cells(1).Value) = "All"))).Single(Function(f) Path.GetFileName(f) = "EWB_Preparation_Tool_April2024.xlsm")
+        Assert.Equal({"S1|0|540", "S2|90|0"}, Under(file, "eWayBill", "Doc No *", "CGST Amount", "IGST Amount"))
     End Sub
 
     <Fact>
