@@ -256,6 +256,15 @@ Public Class Gstr1Tests
     End Sub
 
     <Fact>
+    Public Sub WindowReportsB2CS_NoGstType1Structure_StillListsTheLocalSale()
+        ' A trader without an IGST structure: the local sale S3 is still a B2CS row.
+        NewDatabase("delete from taxplanstructure where GSTTYPE=1")
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_WindowReports(f), Tick("B2CS"))
+            Assert.Contains(GridText(frm.dg).Split("|"c), Function(r) r.StartsWith("OE;27-Maharashtra;") AndAlso r.Contains(";500.00;"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub WindowReports_Cdnr_SchemeWithoutPlusIsValuedAtRate1()
         ' A free-goods line whose scheme is a single number: 1000 at IGST 18%.
         NewDatabase("update CreditDETAIL set status='F', scheme='10' where creditno='C1'")
