@@ -471,7 +471,7 @@ Partial Module pmsMdlGSTReports
                     Loop
                     For J2 As Integer = 0 To dtab4.Columns.Count - 1
                         dtMain.Rows(J1 + 3)(J2) = dtab4.Rows(J1)(J2)
-                        If J2 = 4 Or J2 = 11 Or J2 = 12 Then
+                        If J2 = 11 Or J2 = 12 Then
                             dtMain.Rows(J1 + 3)(J2) = Format(Val(dtMain.Rows(J1 + 3)(J2).ToString), "########0.00")
                         End If
                     Next
