@@ -295,8 +295,8 @@ Partial Module pmsMdlGSTReports
                 Loop
 
                 ' For each gsttype, the last StructureName read becomes the column alias,
-                ' replacing the bracketed default. It is inserted as written, so it must be a
-                ' valid alias.
+                ' replacing the bracketed default. The cess name, the one the query uses, is put
+                ' in brackets, so a name with a space is still a valid alias.
                 qry = "select distinct taxplanstructure.StructureName,taxplanstructure.gsttype from taxplanstructure"
                 mgsthsnq = pmsFillTable(qry, asCon)
                 If mgsthsnq.Rows.Count > 0 Then
@@ -313,12 +313,13 @@ Partial Module pmsMdlGSTReports
                                 igstp = mgsthsnq.Rows(n)("StructureName").ToString
                             End If
                             If mgsthsnq.Rows(n)("gsttype") = 4 Then
-                                cessp = mgsthsnq.Rows(n)("StructureName").ToString
+                                cessp = "[" & mgsthsnq.Rows(n)("StructureName").ToString & "]"
                             End If
                         End If
                         n = n + 1
                     Loop
                 End If
+            End If
 
                 ' A type with no accounts gives a constant 0 column and a literal 0 total, so the
                 ' outer query still has the column.
@@ -354,9 +355,10 @@ Partial Module pmsMdlGSTReports
                     cesstot = "SUM(" & cessp & ")"
                 End If
 
+                txamtp = "[ON AMT(T)]"
+                If qryksum = "" Then qryksum = "0"
                 qryksum = "(" & qryksum & ") AS " & txamtp
                 qrydistNqty = "SUM(" & txamtp & ")"
-            End If
 
             strsqry = ""
             ' The rate sums only state, integrated and central percentages, so cess never adds to
