@@ -292,11 +292,12 @@ Partial Module pmsMdlGSTReports
                                 aigst = odtGstTp.Rows(b)("StructureName").ToString
                             End If
                             If (odtGstTp.Rows(b)("gsttype") = 4) Then
-                                abcess = odtGstTp.Rows(b)("StructureName").ToString
+                                abcess = "[" & odtGstTp.Rows(b)("StructureName").ToString & "]"
                             End If
                         End If
                     Next
                 End If
+            End If
                 ' With no account of a type, the column is the literal 0 and taxq becomes the
                 ' string "0". The outer query then selects 0 for that total.
                 If ch = "" Then
@@ -327,9 +328,10 @@ Partial Module pmsMdlGSTReports
                     chcess = "(" & chcess & ")" + " AS " + abcess
                     taxq4 = "SUM(" & abcess & ")"
                 End If
+                cou = "[ON AMT(T)]"
+                If iss = "" Then iss = "0"
                 iss = "(" & iss & ")" + " AS " + cou
                 HSNIN = "SUM(" & cou & ")"
-            End If
 
             ss = ""
 
