@@ -610,6 +610,8 @@ Public Class Gstr2Tests
     Public Sub MastersPreparationTool_ListsClientsProductsSuppliersAndTransporters()
         NewDatabase()
         ToolSeed.ToList().ForEach(Sub(q) Query(q))
+        ' A structure name with a space is the alias of its rate column in the products query.
+        Query("update taxplanstructure set StructureName='Central Tax' where GSTTYPE=2")
         Dim file As String = WrittenFiles(Sub(f) mdlGSTR.MRV_EWAYBILLSYSTEM(f, 3)).Single(Function(f) Path.GetFileName(f) = "Masters_Preparation_Tool_April2024.xlsm")
         Assert.Equal({"Widget|NOS|8471|9|9|18"}, Under(file, "Products", "Product Name *", "Measuring Unit *", "HSN Code *", "CGST Rate *", "SGST Rate *", "IGST Rate *"))
         Assert.Equal({"UnReg||Gujarat Customer|Gujarat", "Reg|27DDDDD3333D1Z5|Local Customer|Maharashtra"}, Under(file, "Clients", "Reg/UnReg", "GSTIN", "Legal Name", "State"))
