@@ -291,7 +291,7 @@ Partial Module pmsMdlGSTReports
         str1 = "select mno as tono, 0 as amt from [money]  where [money].mno not in (select distinct tono from (" & a & " union " & s & ")) and [money].isadvancepayment=1 "
         ' Adds the parts per advance number, giving the adjusted amount that strsale compares
         ' against AdvanceAmount.
-        a = "select tono,sum(amt) as amt from (" & a & " union " & s & " union " & str1 & ") group by tono"
+        a = "select tono,sum(amt) as amt from (" & a & " union all " & s & " union all " & str1 & ") group by tono"
         dtTaxTemp = pmsFillTable(a, asCon)
         Dim dtPMTaxPer, dtTaxPerSameState, dtPMSameTaxPer, dtSSGST, dtSSGSTSameState, dtCSGST As DataTable
         Dim dtCSGSTSameState, dtIGST, dtIGSTSameState, dtADVIGST, dtAGST, dtOUTWARD As DataTable
