@@ -284,7 +284,7 @@ Partial Module pmsMdlGSTReports
          & " checkoutdetail.Disper as discountper, 0 as discountrs, 0 as DisForNet, checkoutdetail.Rate, checkoutdetail.Rate as mrp,temp.ddouble , temp.dinteger" _
          & " FROM ((((checkout LEFT JOIN checkoutdetail ON checkout.CheckOutNo = checkoutdetail.CheckOutNo) LEFT JOIN room ON checkoutdetail.roomno = room.roomno) " _
          & " LEFT JOIN checkin  ON checkout.checkinno = checkin.checkinno) left JOIN StateMaster ON checkin.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON checkoutdetail.TaxPer = temp.dstring where checkin.bstno <>'' and Checkout.CheckOutDate between #" & oq & "# and #" & nd & "# " _
-         & " and (room.gstProdCategory=1 or room.gstProdCategory=0  or room.gstProdCategory=null ) and temp.dinteger <> 4 "
+         & " and (room.gstProdCategory=1 or room.gstProdCategory=0  or room.gstProdCategory is null ) and temp.dinteger <> 4 "
             'Restaurent
             xprint6 = " SELECT  'B2B' AS docs,1 as trp,'S' as doctype, val(IIF(ISNULL(BILLSERIES),RestaurentBill.BILLNO,MID(RestaurentBill.BILLNO,LEN(BILLSERIES)+1,LEN(RestaurentBill.BILLNO)))) as invno " _
          & ", restaurentbill.Billdate as invdate, restaurentbill.bstno, restaurentbill.STATECODE, " _
@@ -293,7 +293,7 @@ Partial Module pmsMdlGSTReports
         & " RestaurentBilldetail.Disper as discountper, 0 as discountrs, 0 as DisForNet, RestaurentBilldetail.rate, RestaurentBilldetail.rate as mrp, temp.ddouble , temp.dinteger" _
         & " FROM ((((RestaurentBill LEFT JOIN RestaurentBilldetail ON RestaurentBill.Billno = RestaurentBilldetail.Billno) LEFT JOIN items ON RestaurentBilldetail.itemno = items.Itemno) " _
         & " left JOIN StateMaster ON restaurentbill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON RestaurentBilldetail.taxper = temp.dstring)LEFT JOIN RESTAURENT ON RestaurentBill.RestaurentNo=RESTAURENT.SNO " _
-        & " where restaurentbill.bstno <>''  AND restaurentbill.Billdate between #" & oq & "# and #" & nd & "# and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory=null ) and temp.dinteger <> 4 "
+        & " where restaurentbill.bstno <>''  AND restaurentbill.Billdate between #" & oq & "# and #" & nd & "# and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory is null ) and temp.dinteger <> 4 "
             ' Wraps the restaurant B2B select so its columns come out in the same order as the
             ' room select it is unioned with. That select's invno is the bill number with the
             ' BILLSERIES prefix cut off and passed to Val: series "R" and bill "R125" give 125,
@@ -311,7 +311,7 @@ Partial Module pmsMdlGSTReports
     & " Foodbilldetail.Disper as discountper, 0 as discountrs, 0 as DisForNet, Foodbilldetail.Rate, Foodbilldetail.Rate as mrp, temp.ddouble , temp.dinteger" _
     & " FROM (((FoodNServiceBill LEFT JOIN FoodBilldetail ON FoodNServiceBill.Billno = FoodBilldetail.Billno) LEFT JOIN items ON FoodBilldetail.itemno = items.Itemno) " _
     & " left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON FoodBilldetail.taxper = temp.dstring where FoodNServiceBill.bstno <>''  AND FoodNServiceBill.Billdate between #" & oq & "# and #" & nd & "#" _
-    & " and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory=null ) and temp.dinteger <> 4 "
+    & " and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory is null ) and temp.dinteger <> 4 "
             'Service
             xprint8 = " SELECT  'B2B' AS docs,1 as trp,'S' as doctype, val(FoodNServiceBill.Billno) as invno " _
     & ", FoodNServiceBill.Billdate as invdate, FoodNServiceBill.bstno, FoodNServiceBill.STATECODE,  StateMaster.StateName, FoodNServiceBill.gross, ServiceBilldetail.qty as quantity,  " _
@@ -319,7 +319,7 @@ Partial Module pmsMdlGSTReports
    & " ServiceBilldetail.Disper as discountper, 0 as discountrs, 0 as DisForNet, ServiceBilldetail.Rate, ServiceBilldetail.Rate as mrp, temp.ddouble , temp.dinteger" _
    & " FROM (((FoodNServiceBill LEFT JOIN ServiceBilldetail ON FoodNServiceBill.Billno = ServiceBilldetail.Billno) LEFT JOIN services ON ServiceBilldetail.serviceno = services.serviceno) " _
    & " left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON ServiceBilldetail.taxper = temp.dstring where FoodNServiceBill.bstno <>''  AND FoodNServiceBill.Billdate between #" & oq & "# and #" & nd & "#" _
-   & " and (services.gstProdCategory=1 or services.gstProdCategory=0 or services.gstProdCategory=null ) and temp.dinteger <> 4 "
+   & " and (services.gstProdCategory=1 or services.gstProdCategory=0 or services.gstProdCategory is null ) and temp.dinteger <> 4 "
             ' The HMS selects carry fewer columns than the PMS ones. The loop reads docs, taxper,
             ' quantity, rate, mrp, freequantity, discountper, discountrs and DisForNet, so every
             ' part must keep those names.
@@ -333,7 +333,7 @@ Partial Module pmsMdlGSTReports
                   & " checkoutdetail.Disper as discountper, 0 as discountrs, 0 as DisForNet, checkoutdetail.Rate, checkoutdetail.Rate as mrp,temp.ddouble , temp.dinteger" _
                   & " FROM ((((checkout LEFT JOIN checkoutdetail ON checkout.CheckOutNo = checkoutdetail.CheckOutNo) LEFT JOIN room ON checkoutdetail.roomno = room.roomno) " _
                   & " LEFT JOIN checkin  ON checkout.checkinno = checkin.checkinno) left JOIN StateMaster ON checkin.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON checkoutdetail.TaxPer = temp.dstring where (checkin.bstno IS NULL OR checkin.bstno='') and checkin.STATECODE <> '" & companytable.Rows(0).Item("STATECODE") & "' and Checkout.gross > " & ugross & " and Checkout.CheckOutDate between #" & oq & "# and #" & nd & "# " _
-                  & " and (room.gstProdCategory=1 or room.gstProdCategory=0  or room.gstProdCategory=null ) and temp.dinteger <> 4 "
+                  & " and (room.gstProdCategory=1 or room.gstProdCategory=0  or room.gstProdCategory is null ) and temp.dinteger <> 4 "
             'Restaurent 11.01.2018
             restb2cl = " SELECT  'B2CL' AS docs,2 as trp,'S' as doctype,val(IIF(ISNULL(BILLSERIES),RestaurentBill.BILLNO,MID(RestaurentBill.BILLNO,LEN(BILLSERIES)+1,LEN(RestaurentBill.BILLNO)))) as invno " _
                     & ", restaurentbill.Billdate as invdate, restaurentbill.bstno, restaurentbill.STATECODE, " _
@@ -342,14 +342,14 @@ Partial Module pmsMdlGSTReports
                    & " RestaurentBilldetail.Disper as discountper, 0 as discountrs, 0 as DisForNet, RestaurentBilldetail.rate, RestaurentBilldetail.rate as mrp, temp.ddouble , temp.dinteger" _
                    & " FROM ((((RestaurentBill LEFT JOIN RestaurentBilldetail ON RestaurentBill.Billno = RestaurentBilldetail.Billno) LEFT JOIN items ON RestaurentBilldetail.itemno = items.Itemno) " _
                    & " left JOIN StateMaster ON restaurentbill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON RestaurentBilldetail.taxper = temp.dstring)LEFT JOIN RESTAURENT ON RestaurentBill.RestaurentNo=RESTAURENT.SNO " _
-                   & " where (restaurentbill.bstno IS NULL OR restaurentbill.bstno='') and restaurentbill.STATECODE <> '" & companytable.Rows(0).Item("STATECODE") & "' and RestaurentBill.gross > " & ugross & " AND restaurentbill.Billdate between #" & oq & "# and #" & nd & "# and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory=null ) and temp.dinteger <> 4 "
+                   & " where (restaurentbill.bstno IS NULL OR restaurentbill.bstno='') and restaurentbill.STATECODE <> '" & companytable.Rows(0).Item("STATECODE") & "' and RestaurentBill.gross > " & ugross & " AND restaurentbill.Billdate between #" & oq & "# and #" & nd & "# and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory is null ) and temp.dinteger <> 4 "
             'Food Non Service 11.01.2018
             foodb2cl = " SELECT  'B2CL' AS docs,2 as trp,'S' as doctype, val(FoodNServiceBill.Billno) as invno " _
                 & ", FoodNServiceBill.Billdate as invdate, FoodNServiceBill.bstno, FoodNServiceBill.STATECODE,  StateMaster.StateName, FoodNServiceBill.gross, Foodbilldetail.qty as quantity,  " _
                 & " 0  as freequantity, FoodBilldetail.taxper, " _
                 & " Foodbilldetail.Disper as discountper, 0 as discountrs, 0 as DisForNet, Foodbilldetail.Rate, Foodbilldetail.Rate as mrp, temp.ddouble , temp.dinteger" _
                 & " FROM (((FoodNServiceBill LEFT JOIN FoodBilldetail ON FoodNServiceBill.Billno = FoodBilldetail.Billno) LEFT JOIN items ON FoodBilldetail.itemno = items.Itemno) " _
-                & " left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON FoodBilldetail.taxper = temp.dstring where (FoodNServiceBill.bstno IS NULL OR FoodNServiceBill.bstno='') and FoodNServiceBill.STATECODE <> '" & companytable.Rows(0).Item("STATECODE") & "' and FoodNServiceBill.gross > " & ugross & " AND FoodNServiceBill.Billdate between #" & oq & "# and #" & nd & "# and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory=null ) and temp.dinteger <> 4 "
+                & " left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON FoodBilldetail.taxper = temp.dstring where (FoodNServiceBill.bstno IS NULL OR FoodNServiceBill.bstno='') and FoodNServiceBill.STATECODE <> '" & companytable.Rows(0).Item("STATECODE") & "' and FoodNServiceBill.gross > " & ugross & " AND FoodNServiceBill.Billdate between #" & oq & "# and #" & nd & "# and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory is null ) and temp.dinteger <> 4 "
 
             '11.09.2018 for party service
             serviceb2cl = " SELECT  'B2CL' AS docs,2 as trp,'S' as doctype,val(FoodNServiceBill.Billno) as invno " _
@@ -357,7 +357,7 @@ Partial Module pmsMdlGSTReports
               & " 0  as freequantity, ServiceBilldetail.taxper, " _
               & " ServiceBilldetail.Disper as discountper, 0 as discountrs, 0 as DisForNet, ServiceBilldetail.Rate, ServiceBilldetail.Rate as mrp, temp.ddouble , temp.dinteger" _
               & " FROM (((FoodNServiceBill LEFT JOIN ServiceBilldetail ON FoodNServiceBill.Billno = ServiceBilldetail.Billno) LEFT JOIN services ON ServiceBilldetail.serviceno = services.serviceno) " _
-              & " left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON ServiceBilldetail.taxper = temp.dstring where (FoodNServiceBill.bstno IS NULL OR FoodNServiceBill.bstno='') and FoodNServiceBill.STATECODE <> '" & companytable.Rows(0).Item("STATECODE") & "' and FoodNServiceBill.gross > " & ugross & " AND FoodNServiceBill.Billdate between #" & oq & "# and #" & nd & "# and (services.gstProdCategory=1 or services.gstProdCategory=0 or services.gstProdCategory=null ) and temp.dinteger <> 4 "
+              & " left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON ServiceBilldetail.taxper = temp.dstring where (FoodNServiceBill.bstno IS NULL OR FoodNServiceBill.bstno='') and FoodNServiceBill.STATECODE <> '" & companytable.Rows(0).Item("STATECODE") & "' and FoodNServiceBill.gross > " & ugross & " AND FoodNServiceBill.Billdate between #" & oq & "# and #" & nd & "# and (services.gstProdCategory=1 or services.gstProdCategory=0 or services.gstProdCategory is null ) and temp.dinteger <> 4 "
 
             ' foodb2cl now holds both food and service B2CL bills.
             foodb2cl = foodb2cl & " union all " & serviceb2cl
@@ -369,7 +369,7 @@ Partial Module pmsMdlGSTReports
                         & " checkoutdetail.Disper as discountper, 0 as discountrs, 0 as DisForNet, checkoutdetail.Rate, checkoutdetail.Rate as mrp,temp.ddouble , temp.dinteger" _
                         & " FROM ((((checkout LEFT JOIN checkoutdetail ON checkout.CheckOutNo = checkoutdetail.CheckOutNo) LEFT JOIN room ON checkoutdetail.roomno = room.roomno) " _
                         & " LEFT JOIN checkin  ON checkout.checkinno = checkin.checkinno) left JOIN StateMaster ON checkin.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON checkoutdetail.TaxPer = temp.dstring where (checkin.bstno IS NULL OR checkin.bstno='') and iif((checkin.STATECODE = '" & companytable.Rows(0).Item("STATECODE") & "'),Checkout.gross > 0,Checkout.gross <= " & ugross & ") and Checkout.CheckOutDate between #" & oq & "# and #" & nd & "# " _
-                          & " and (room.gstProdCategory=1 or room.gstProdCategory=0  or room.gstProdCategory=null ) and temp.dinteger <> 4 "
+                          & " and (room.gstProdCategory=1 or room.gstProdCategory=0  or room.gstProdCategory is null ) and temp.dinteger <> 4 "
             'Restaurent
             xprint6 = " SELECT  'B2CS' AS docs,3 as trp,'S' as doctype, restaurentbill.Billno as invno " _
                & ", restaurentbill.Billdate as invdate, restaurentbill.bstno, restaurentbill.STATECODE, " _
@@ -377,21 +377,21 @@ Partial Module pmsMdlGSTReports
             & "  0  as freequantity, RestaurentBilldetail.taxper, " _
             & " RestaurentBilldetail.Disper as discountper, 0 as discountrs, 0 as DisForNet, RestaurentBilldetail.rate, RestaurentBilldetail.rate as mrp, temp.ddouble , temp.dinteger" _
             & " FROM (((RestaurentBill LEFT JOIN RestaurentBilldetail ON RestaurentBill.Billno = RestaurentBilldetail.Billno) LEFT JOIN items ON RestaurentBilldetail.itemno = items.Itemno) " _
-            & " left JOIN StateMaster ON restaurentbill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON RestaurentBilldetail.taxper = temp.dstring where (restaurentbill.bstno IS NULL OR restaurentbill.bstno='') and iif((restaurentbill.STATECODE = '" & companytable.Rows(0).Item("STATECODE") & "'),RestaurentBill.gross > 0,RestaurentBill.gross <= " & ugross & ")  AND restaurentbill.Billdate between #" & oq & "# and #" & nd & "# and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory=null ) and temp.dinteger <> 4 "
+            & " left JOIN StateMaster ON restaurentbill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON RestaurentBilldetail.taxper = temp.dstring where (restaurentbill.bstno IS NULL OR restaurentbill.bstno='') and iif((restaurentbill.STATECODE = '" & companytable.Rows(0).Item("STATECODE") & "'),RestaurentBill.gross > 0,RestaurentBill.gross <= " & ugross & ")  AND restaurentbill.Billdate between #" & oq & "# and #" & nd & "# and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory is null ) and temp.dinteger <> 4 "
             'Food Non Service For cons
             xprint7 = " SELECT  'B2CS' AS docs,3 as trp,'S' as doctype, FoodNServiceBill.Billno as invno " _
             & ", FoodNServiceBill.Billdate as invdate, FoodNServiceBill.bstno, FoodNServiceBill.STATECODE,  StateMaster.StateName, FoodNServiceBill.gross, Foodbilldetail.qty as quantity,  " _
             & " 0  as freequantity, FoodBilldetail.taxper, " _
             & " Foodbilldetail.Disper as discountper, 0 as discountrs, 0 as DisForNet, Foodbilldetail.Rate, Foodbilldetail.Rate as mrp, temp.ddouble , temp.dinteger" _
             & " FROM (((FoodNServiceBill LEFT JOIN FoodBilldetail ON FoodNServiceBill.Billno = FoodBilldetail.Billno) LEFT JOIN items ON FoodBilldetail.itemno = items.Itemno) " _
-            & " left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON FoodBilldetail.taxper = temp.dstring where (FoodNServiceBill.bstno IS NULL OR FoodNServiceBill.bstno='') and iif((FoodNServiceBill.STATECODE = '" & companytable.Rows(0).Item("STATECODE") & "'),FoodNServiceBill.gross > 0,FoodNServiceBill.gross <= " & ugross & ")  AND FoodNServiceBill.Billdate between #" & oq & "# and #" & nd & "# and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory=null ) and temp.dinteger <> 4 "
+            & " left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON FoodBilldetail.taxper = temp.dstring where (FoodNServiceBill.bstno IS NULL OR FoodNServiceBill.bstno='') and iif((FoodNServiceBill.STATECODE = '" & companytable.Rows(0).Item("STATECODE") & "'),FoodNServiceBill.gross > 0,FoodNServiceBill.gross <= " & ugross & ")  AND FoodNServiceBill.Billdate between #" & oq & "# and #" & nd & "# and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory is null ) and temp.dinteger <> 4 "
 
             serviceb2cs = " SELECT  'B2CS' AS docs,3 as trp,'S' as doctype, FoodNServiceBill.Billno as invno " _
             & ", FoodNServiceBill.Billdate as invdate, FoodNServiceBill.bstno, FoodNServiceBill.STATECODE,  StateMaster.StateName, FoodNServiceBill.gross, ServiceBilldetail.qty as quantity,  " _
            & " 0  as freequantity, ServiceBilldetail.taxper, " _
            & " ServiceBilldetail.Disper as discountper, 0 as discountrs, 0 as DisForNet, ServiceBilldetail.Rate, ServiceBilldetail.Rate as mrp, temp.ddouble , temp.dinteger" _
            & " FROM (((FoodNServiceBill LEFT JOIN ServiceBilldetail ON FoodNServiceBill.Billno = ServiceBilldetail.Billno) LEFT JOIN services ON ServiceBilldetail.serviceno = services.serviceno) " _
-           & " left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON ServiceBilldetail.taxper = temp.dstring where (FoodNServiceBill.bstno IS NULL OR FoodNServiceBill.bstno='') and iif((FoodNServiceBill.STATECODE = '" & companytable.Rows(0).Item("STATECODE") & "'),FoodNServiceBill.gross > 0,FoodNServiceBill.gross <= " & ugross & ")  AND FoodNServiceBill.Billdate between #" & oq & "# and #" & nd & "# and (services.gstProdCategory=1 or services.gstProdCategory=0 or services.gstProdCategory=null ) and temp.dinteger <> 4 "
+           & " left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON ServiceBilldetail.taxper = temp.dstring where (FoodNServiceBill.bstno IS NULL OR FoodNServiceBill.bstno='') and iif((FoodNServiceBill.STATECODE = '" & companytable.Rows(0).Item("STATECODE") & "'),FoodNServiceBill.gross > 0,FoodNServiceBill.gross <= " & ugross & ")  AND FoodNServiceBill.Billdate between #" & oq & "# and #" & nd & "# and (services.gstProdCategory=1 or services.gstProdCategory=0 or services.gstProdCategory is null ) and temp.dinteger <> 4 "
 
             ' xprint7 now holds both food and service B2CS bills.
             xprint7 = xprint7 & " union all " & serviceb2cs
