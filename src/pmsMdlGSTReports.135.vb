@@ -333,7 +333,7 @@ Partial Module pmsMdlGSTReports
             " LEFT JOIN checkin  ON checkout.checkinno = checkin.checkinno) left JOIN StateMaster ON checkin.STATECODE = StateMaster.StateCode)" & _
             " LEFT JOIN temp ON checkoutdetail.TaxPer = temp.dstring" & _
             " where checkin.bstno <>'' and Checkout.CheckOutDate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# " & _
-             " and (room.gstProdCategory=1 or room.gstProdCategory=0  or room.gstProdCategory=null ) and temp.dinteger <> 4 "
+             " and (room.gstProdCategory=1 or room.gstProdCategory=0  or room.gstProdCategory is null ) and temp.dinteger <> 4 "
 
             ' The series prefix is stripped before taking the number. With series "RB" and bill
             ' "RB125" the invoice number is 125. With no series, the whole bill number is used.
@@ -348,7 +348,7 @@ Partial Module pmsMdlGSTReports
             "LEFT JOIN RESTAURENT ON RestaurentBill.RestaurentNo=RESTAURENT.SNO " & _
             " where restaurentbill.bstno <>'' " & _
             " AND restaurentbill.Billdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# " & _
-            "and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory=null ) and temp.dinteger <> 4 "
+            "and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory is null ) and temp.dinteger <> 4 "
 
             ' Wrapping the restaurant query as a derived table lets it be ordered by the bare
             ' column name ddouble.
@@ -366,7 +366,7 @@ Partial Module pmsMdlGSTReports
             " left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON FoodBilldetail.taxper = temp.dstring " & _
             "where FoodNServiceBill.bstno <>'' " & _
             " AND FoodNServiceBill.Billdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# " & _
-            "and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory=null ) and temp.dinteger <> 4 "
+            "and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory is null ) and temp.dinteger <> 4 "
 
             sstr = " SELECT  'F' as doctype, val(FoodNServiceBill.Billno) as invno , FoodNServiceBill.Billdate as invdate, FoodNServiceBill.bstno, FoodNServiceBill.STATECODE, " & _
            " StateMaster.StateName," & _
@@ -379,7 +379,7 @@ Partial Module pmsMdlGSTReports
            " left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON ServiceBilldetail.taxper = temp.dstring " & _
            "where FoodNServiceBill.bstno <>'' " & _
            " AND FoodNServiceBill.Billdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# " & _
-           "and (services.gstProdCategory=1 or services.gstProdCategory=0 or services.gstProdCategory=null ) and temp.dinteger <> 4 "
+           "and (services.gstProdCategory=1 or services.gstProdCategory=0 or services.gstProdCategory is null ) and temp.dinteger <> 4 "
             ' Union all keeps a food line and a service line that match in every column.
             prodf = fstr & " union all " & sstr
 
