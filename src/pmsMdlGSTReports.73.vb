@@ -394,7 +394,7 @@ Partial Module pmsMdlGSTReports
             & " FROM ((((checkout LEFT JOIN checkoutdetail ON checkout.CheckOutNo = checkoutdetail.CheckOutNo)" _
             & " LEFT JOIN room ON checkoutdetail.roomno = room.roomno) " _
             & " LEFT JOIN checkin  ON checkout.checkinno = checkin.checkinno) left JOIN StateMaster ON checkin.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON checkoutdetail.TaxPer = temp.dstring where (checkin.bstno IS NULL OR checkin.bstno='') and iif((checkin.STATECODE = '" & dtPjcompany.Rows(0)!STATECODE & "'),Checkout.gross > 0,Checkout.gross <= " & UnBlkLMT & ") and Checkout.CheckOutDate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# " _
-            & " and (room.gstProdCategory=1 or room.gstProdCategory=0  or room.gstProdCategory=null ) and temp.dinteger <> 4 "
+            & " and (room.gstProdCategory=1 or room.gstProdCategory=0  or room.gstProdCategory is null ) and temp.dinteger <> 4 "
 
 
             ajs201 = " SELECT  'R' as doctype,'RES-' & restaurentbill.Billno as invno , restaurentbill.Billdate as invdate, restaurentbill.bstno, restaurentbill.STATECODE, " _
@@ -403,7 +403,7 @@ Partial Module pmsMdlGSTReports
             & " FROM (((RestaurentBill LEFT JOIN RestaurentBilldetail ON RestaurentBill.Billno = RestaurentBilldetail.Billno)" _
             & " LEFT JOIN items ON RestaurentBilldetail.itemno = items.Itemno) " _
             & " left JOIN StateMaster ON restaurentbill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON RestaurentBilldetail.taxper = temp.dstring where (restaurentbill.bstno IS NULL OR restaurentbill.bstno='') and iif((restaurentbill.STATECODE = '" & dtPjcompany.Rows(0)!STATECODE & "'),RestaurentBill.gross > 0,RestaurentBill.gross <= " & UnBlkLMT & ") " _
-            & " AND restaurentbill.Billdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory=null ) and temp.dinteger <> 4 "
+            & " AND restaurentbill.Billdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory is null ) and temp.dinteger <> 4 "
 
             ajs31 = " SELECT  'F1' as doctype,'F&S-' & FoodNServiceBill.Billno as invno , FoodNServiceBill.Billdate as invdate, FoodNServiceBill.bstno, FoodNServiceBill.STATECODE, " _
             & " StateMaster.StateName, FoodNServiceBill.gross, Foodbilldetail.qty as quantity,  " _
@@ -411,7 +411,7 @@ Partial Module pmsMdlGSTReports
             & " FROM (((FoodNServiceBill LEFT JOIN FoodBilldetail ON FoodNServiceBill.Billno = FoodBilldetail.Billno)" _
             & " LEFT JOIN items ON FoodBilldetail.itemno = items.Itemno) " _
             & " left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON FoodBilldetail.taxper = temp.dstring where (FoodNServiceBill.bstno IS NULL OR FoodNServiceBill.bstno='') and iif((FoodNServiceBill.STATECODE = '" & dtPjcompany.Rows(0)!STATECODE & "'),FoodNServiceBill.gross > 0,FoodNServiceBill.gross <= " & UnBlkLMT & ") " _
-            & " AND FoodNServiceBill.Billdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory=null ) and temp.dinteger <> 4 "
+            & " AND FoodNServiceBill.Billdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory is null ) and temp.dinteger <> 4 "
 
             ajs26 = " SELECT  'F2' as doctype,'F&S-' & FoodNServiceBill.Billno as invno , FoodNServiceBill.Billdate as invdate, FoodNServiceBill.bstno, FoodNServiceBill.STATECODE, " _
             & " StateMaster.StateName, FoodNServiceBill.gross, ServiceBilldetail.qty as quantity,  " _
@@ -419,7 +419,7 @@ Partial Module pmsMdlGSTReports
             & " FROM (((FoodNServiceBill LEFT JOIN ServiceBilldetail ON FoodNServiceBill.Billno = ServiceBilldetail.Billno)" _
             & " LEFT JOIN services ON ServiceBilldetail.serviceno = services.serviceno) " _
             & " left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON ServiceBilldetail.taxper = temp.dstring where (FoodNServiceBill.bstno IS NULL OR FoodNServiceBill.bstno='') and iif((FoodNServiceBill.STATECODE = '" & dtPjcompany.Rows(0)!STATECODE & "'),FoodNServiceBill.gross > 0,FoodNServiceBill.gross <= " & UnBlkLMT & ") " _
-            & " AND FoodNServiceBill.Billdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (services.gstProdCategory=1 or services.gstProdCategory=0 or services.gstProdCategory=null ) and temp.dinteger <> 4 "
+            & " AND FoodNServiceBill.Billdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (services.gstProdCategory=1 or services.gstProdCategory=0 or services.gstProdCategory is null ) and temp.dinteger <> 4 "
             ' This is UNION ALL, so identical food and service rows from one bill all appear.
             ajs31 = ajs31 & " union all " & ajs26
 
