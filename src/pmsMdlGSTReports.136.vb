@@ -236,7 +236,7 @@ Partial Module pmsMdlGSTReports
             " StateMaster.StateName, transferout.gross, " & _
             " transferout.lrno,transferout.lrdate,transferout.VehicleNo,transferout.rdpermit, transferout.PLACEOFSUPPLY,transferout.PLACEOFDELIVERY,transferout.transport,transferout.invtype as StateType,transmode.transmodename " & _
             " FROM (((((transferout LEFT JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno) LEFT JOIN product ON transferoutdetail.pno1 = product.pno1) " & _
-            " LEFT JOIN party ON transferout.pcode = party.pcode) left JOIN StateMaster ON transferout.STATECODE = StateMaster.StateCode)left join transmode on transferout.transmodeno=transmode.sno) " & _
+            " LEFT JOIN party ON transferout.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode)left join transmode on transferout.transmodeno=transmode.sno) " & _
             " where party.bstno <>'' and (VehicleNo<>'' AND VehicleNo IS NOT NULL) and transferout.postinginaccount=-1 " & _
             " and iif(Party.STATECODE <> '" & dtcomp.Rows(0)("STATECODE").ToString.Replace("'", "''") & "',transferout.gross > " & intergross & " ,transferout.gross > " & intragross & " ) AND transferout.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#   "
             ' qtype 3 lists sales and transfers, 2 lists transfers only, and 1 lists sales only.
