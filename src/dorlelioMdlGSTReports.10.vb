@@ -139,7 +139,7 @@ Partial Module dorlelioMdlGSTReports
         For i = 0 To dtbilldetail.Rows.Count - 1
             ' In temp, dstring is the plan name, ddouble the rate from above and dinteger the
             ' gsttype. Single quotes in the name are doubled for the SQL literal.
-            Str = "insert into temp(dstring,ddouble,dinteger) values ('" & Replace(dtbilldetail.Rows(i)(0).ToString, "'", "''") & "'," & dtbilldetail.Rows(i)(1) & "," & dtbilldetail.Rows(i)(2) & ")"
+            Str = "insert into temp(dstring,ddouble,dinteger) values ('" & Replace(dtbilldetail.Rows(i)(0).ToString, "'", "''") & "'," & Convert.ToString(dtbilldetail.Rows(i)(1), System.Globalization.CultureInfo.InvariantCulture) & "," & dtbilldetail.Rows(i)(2) & ")"
             dtTemp1 = dorlelioFillTable(Str, asCon)
         Next
         dtbilldetail.Dispose()
