@@ -115,7 +115,7 @@ Partial Module dorlelioMdlGSTReports
         For k As Integer = 0 To dt.Rows.Count - 1
             ' Each temp row holds the tax name, the rate and the gsttype. The advance query joins
             ' it on TaxPlanAdvance = dstring.
-            strSQLTemp = "insert into temp(dstring,ddouble,dinteger) values ('" & Replace(dt.Rows(k)(0).ToString, "'", "''") & "'," & dt.Rows(k)(1) & "," & dt.Rows(k)(2) & ")"
+            strSQLTemp = "insert into temp(dstring,ddouble,dinteger) values ('" & Replace(dt.Rows(k)(0).ToString, "'", "''") & "'," & Convert.ToString(dt.Rows(k)(1), System.Globalization.CultureInfo.InvariantCulture) & "," & dt.Rows(k)(2) & ")"
             dtTemp1 = dorlelioFillTable(strSQLTemp, asCon)
         Next
         dt.Dispose()
