@@ -211,7 +211,7 @@ Partial Module pmsMdlGSTReports
         For intVal = 0 To dtdisplayarr.Rows.Count - 1
             ' Single quotes in the tax name are doubled so the SQL literal holds. Rate and type go
             ' in as bare numbers.
-            SSQL = "insert into temp(dstring,ddouble,dinteger) values ('" & Replace(dtdisplayarr.Rows(intVal)(0).ToString, "'", "''") & "'," & dtdisplayarr.Rows(intVal)(1) & "," & dtdisplayarr.Rows(intVal)(2) & ")"
+            SSQL = "insert into temp(dstring,ddouble,dinteger) values ('" & Replace(dtdisplayarr.Rows(intVal)(0).ToString, "'", "''") & "'," & Convert.ToString(dtdisplayarr.Rows(intVal)(1), System.Globalization.CultureInfo.InvariantCulture) & "," & dtdisplayarr.Rows(intVal)(2) & ")"
             dtTemp11 = pmsFillTable(SSQL, asCon)
         Next
         dtdisplayarr.Dispose()
