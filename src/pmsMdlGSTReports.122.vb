@@ -176,7 +176,7 @@ Partial Module pmsMdlGSTReports
         For ssp = 0 To s1.Rows.Count - 1
             ' Quotes in the tax name are doubled for the SQL literal. Percent and type are
             ' inserted as plain numbers.
-            strStatement = "insert into temp(dstring,ddouble,dinteger) values ('" & Replace(s1.Rows(ssp)(0).ToString, "'", "''") & "'," & s1.Rows(ssp)(1) & "," & s1.Rows(ssp)(2) & ")"
+            strStatement = "insert into temp(dstring,ddouble,dinteger) values ('" & Replace(s1.Rows(ssp)(0).ToString, "'", "''") & "'," & Convert.ToString(s1.Rows(ssp)(1), System.Globalization.CultureInfo.InvariantCulture) & "," & s1.Rows(ssp)(2) & ")"
             s = pmsFillTable(strStatement, cn)
         Next
         s1.Dispose()
