@@ -132,7 +132,7 @@ Partial Module pmsMdlGSTReports
         DTTemp = pmsFillTable(str & " union all " & StrFilter & " union all " & str0, con)
         For k As Integer = 0 To DTTemp.Rows.Count - 1
             ' Quotes in tax plan names are doubled so the insert stays valid SQL.
-            str = "insert into temp(dstring,ddouble) values ('" & Replace(DTTemp.Rows(k)(0).ToString(), "'", "''") & "'," & DTTemp.Rows(k)(1) & ")"
+            str = "insert into temp(dstring,ddouble) values ('" & Replace(DTTemp.Rows(k)(0).ToString(), "'", "''") & "'," & Convert.ToString(DTTemp.Rows(k)(1), System.Globalization.CultureInfo.InvariantCulture) & ")"
             DTInsert = pmsFillTable(str, con)
         Next
         DTTemp.Dispose()
