@@ -208,7 +208,7 @@ Partial Module pmsMdlGSTReports
         For i As Integer = 0 To dtmate.Rows.Count - 1
             ' Single quotes in the tax name are doubled so the name stays inside its SQL string
             ' literal.
-            strgst = "insert into temp(dstring,ddouble,dinteger) values ('" + dtmate.Rows(i)(0).ToString.Replace("'", "''") + "'," & dtmate.Rows(i)(1) & "," & dtmate.Rows(i)(2) & ")"
+            strgst = "insert into temp(dstring,ddouble,dinteger) values ('" + dtmate.Rows(i)(0).ToString.Replace("'", "''") + "'," & Convert.ToString(dtmate.Rows(i)(1), System.Globalization.CultureInfo.InvariantCulture) & "," & dtmate.Rows(i)(2) & ")"
             dtcess = pmsFillTable(strgst, asCon)
         Next i
         dtmate.Dispose()
