@@ -104,7 +104,7 @@ Partial Module pmsMdlGSTReports
         snos = pmsFillTable(strs & " union all " & str1, asCon)
         For l As Integer = 0 To snos.Rows.Count - 1
             ' Quotes in the tax name are doubled; the rate and type are inserted as they come.
-            strs = "insert into temp(dstring,ddouble,dinteger) values ('" & Replace(snos.Rows(l)(0).ToString, "'", "''") & "'," & snos.Rows(l)(1) & "," & snos.Rows(l)(2) & ")"
+            strs = "insert into temp(dstring,ddouble,dinteger) values ('" & Replace(snos.Rows(l)(0).ToString, "'", "''") & "'," & Convert.ToString(snos.Rows(l)(1), System.Globalization.CultureInfo.InvariantCulture) & "," & snos.Rows(l)(2) & ")"
             snoss = pmsFillTable(strs, asCon)
         Next
         snos.Dispose()
