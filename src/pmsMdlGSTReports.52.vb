@@ -69,7 +69,7 @@ Partial Module pmsMdlGSTReports
         dtTemp = pmsFillTable(sSQL & " union all " & SqlStringAdded, asCon)
         For h11 = 0 To dtTemp.Rows.Count - 1
             ' dstring is the tax name, ddouble the rate and dinteger the GST type.
-            sSQL = "insert into temp(dstring,ddouble,dinteger) values ('" & Replace(dtTemp.Rows(h11)(0).ToString, "'", "''") & "'," & dtTemp.Rows(h11)(1) & "," & dtTemp.Rows(h11)(2) & ")"
+            sSQL = "insert into temp(dstring,ddouble,dinteger) values ('" & Replace(dtTemp.Rows(h11)(0).ToString, "'", "''") & "'," & Convert.ToString(dtTemp.Rows(h11)(1), System.Globalization.CultureInfo.InvariantCulture) & "," & dtTemp.Rows(h11)(2) & ")"
             dtTemp1 = pmsFillTable(sSQL, asCon)
         Next
         dtTemp.Dispose()
