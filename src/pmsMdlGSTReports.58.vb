@@ -238,7 +238,7 @@ Partial Module pmsMdlGSTReports
         dtTempTaxtype = pmsFillTable(SQL & " union all " & strsql1, asCon)
         For C = 0 To dtTempTaxtype.Rows.Count - 1
             ' Only the plan name is quoted and escaped. Percent and gsttype go in as numbers.
-            SQL = "insert into temp(dstring,ddouble,dinteger) values ('" & Replace(dtTempTaxtype.Rows(C)(0).ToString, "'", "''") & "'," & dtTempTaxtype.Rows(C)(1) & "," & dtTempTaxtype.Rows(C)(2) & ")"
+            SQL = "insert into temp(dstring,ddouble,dinteger) values ('" & Replace(dtTempTaxtype.Rows(C)(0).ToString, "'", "''") & "'," & Convert.ToString(dtTempTaxtype.Rows(C)(1), System.Globalization.CultureInfo.InvariantCulture) & "," & dtTempTaxtype.Rows(C)(2) & ")"
             dtEdate = pmsFillTable(SQL, asCon)
         Next
         dtTempTaxtype.Dispose()
@@ -266,7 +266,7 @@ Partial Module pmsMdlGSTReports
         dttemp2 = pmsFillTable(SQL, asCon)
         strtempstring = ""
         For C = 0 To dttemp2.Rows.Count - 1
-            SQL = "insert into temp(dstring1,ddouble1) values ('" & Replace(dttemp2.Rows(C)(0).ToString, "'", "''") & "'," & dttemp2.Rows(C)(1) & ")"
+            SQL = "insert into temp(dstring1,ddouble1) values ('" & Replace(dttemp2.Rows(C)(0).ToString, "'", "''") & "'," & Convert.ToString(dttemp2.Rows(C)(1), System.Globalization.CultureInfo.InvariantCulture) & ")"
             dtEdate = pmsFillTable(SQL, asCon)
         Next
 
