@@ -338,7 +338,7 @@ Partial Module pmsMdlGSTReports
         For intiloop1 As Integer = 0 To apptableTaxTemp.Rows.Count - 1
             ' Single quotes in the tax name are doubled for the SQL literal. ddouble and dinteger
             ' go in unquoted, so they must be numeric.
-            Inipara = "insert into temp(dstring,ddouble,dinteger) values ('" & Replace(apptableTaxTemp.Rows(intiloop1)(0).ToString, "'", "''") & "'," & apptableTaxTemp.Rows(intiloop1)(1) & "," & apptableTaxTemp.Rows(intiloop1)(2) & ")"
+            Inipara = "insert into temp(dstring,ddouble,dinteger) values ('" & Replace(apptableTaxTemp.Rows(intiloop1)(0).ToString, "'", "''") & "'," & Convert.ToString(apptableTaxTemp.Rows(intiloop1)(1), System.Globalization.CultureInfo.InvariantCulture) & "," & apptableTaxTemp.Rows(intiloop1)(2) & ")"
             apptable3 = mdlCommon.pmsFillTable(Inipara, asCon)
         Next
 
