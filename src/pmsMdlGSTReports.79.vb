@@ -93,7 +93,7 @@ Partial Module pmsMdlGSTReports
         dtTax = pmsFillTable(strSQL & " union all " & strsql2, asCon)
         For a = 0 To dtTax.Rows.Count - 1
             ' Quotes in tax names are doubled so the insert text stays valid.
-            strSQL = "insert into temp(dstring,ddouble,dinteger) values ('" & dtTax.Rows(a)(0).ToString.Replace("'", "''") & "'," & dtTax.Rows(a)(1) & "," & dtTax.Rows(a)(2) & ")"
+            strSQL = "insert into temp(dstring,ddouble,dinteger) values ('" & dtTax.Rows(a)(0).ToString.Replace("'", "''") & "'," & Convert.ToString(dtTax.Rows(a)(1), System.Globalization.CultureInfo.InvariantCulture) & "," & dtTax.Rows(a)(2) & ")"
             dtTax1 = pmsFillTable(strSQL, asCon)
         Next
         dtTax.Dispose()
