@@ -402,9 +402,11 @@ Partial Module pmsMdlGSTReports
             If gsthsn.Tables.Contains("B2B DETAIL") Then
                 ds = gsthsn.Tables("B2B DETAIL")
                 For co1 As Integer = 0 To ds.Rows.Count - 1
-                    For co2 As Integer = 0 To ds.Columns.Count - 1
+                    While dtMain.Rows.Count <= co1 + 3
                         dr = dtMain.NewRow()
                         dtMain.Rows.Add(dr)
+                    End While
+                    For co2 As Integer = 0 To ds.Columns.Count - 1
                         ' Cells are copied by position, so dtMain's column order must match ds.
                         ' Here that is 18 columns (19 selected minus csno), which equals the 18
                         ' made by MR_CreateColumnForB2BGSTR2.
