@@ -577,9 +577,11 @@ Partial Module pmsMdlGSTReports
             If gsthsn.Tables.Contains("B2CS DETAIL") Then
                 dtGST = gsthsn.Tables("B2CS DETAIL")
                 For I As Integer = 0 To dtGST.Rows.Count - 1
-                    For j As Integer = 0 To dtGST.Columns.Count - 1
+                    While dtMain.Rows.Count <= I + 3
                         mdrow = dtMain.NewRow()
                         dtMain.Rows.Add(mdrow)
+                    End While
+                    For j As Integer = 0 To dtGST.Columns.Count - 1
                         dtMain.Rows(I + 3)(j) = dtGST.Rows(I)(j)
                     Next
                 Next
