@@ -605,8 +605,8 @@ Partial Module pmsMdlGSTReports
         invTable.TableName = "HSN DETAIL"
         gsthsn.Tables.Add(invTable)
         ' dtMain must arrive with at least two rows: row 1 receives the totals and HSN rows are
-        ' written from index 3. One blank row is added first, and more are added as cells are
-        ' written.
+        ' written from index 3. One blank row is added first, and more are added until each HSN
+        ' row's index exists.
         If pflag Then
             dtRowH = dtMain.NewRow
             dtMain.Rows.Add(dtRowH)
@@ -630,9 +630,11 @@ Partial Module pmsMdlGSTReports
                 ' HSNNO, Description, UQC, quantity, total value, taxable value, then integrated,
                 ' central, state/UT and cess.
                 For i = 0 To invTable.Rows.Count - 1
-                    For k = 0 To invTable.Columns.Count - 1
+                    While dtMain.Rows.Count <= i + 3
                         dtRowH = dtMain.NewRow
                         dtMain.Rows.Add(dtRowH)
+                    End While
+                    For k = 0 To invTable.Columns.Count - 1
                         ' The UQC column is passed through findstr before it is stored.
                         If k = 2 Then
                             Dim handle As String
