@@ -246,11 +246,12 @@ Partial Module pmsMdlGSTReports
                 ' Values are copied by column position, so the order of the query's columns must
                 ' match the sheet headers.
                 For rowIndex As Integer = 0 To dtCdnr.Rows.Count - 1
-                    For colIndex As Integer = 0 To dtCdnr.Columns.Count - 1
+                    ' Detail row k goes to sheet row k+3, below the two summary rows and the
+                    ' header row. Rows are appended until that index exists.
+                    While dtMain.Rows.Count <= rowIndex + 3
                         drCDNR = dtMain.NewRow() : dtMain.Rows.Add(drCDNR)
-                        ' Detail row k goes to sheet row k+3, below the two summary rows and the
-                        ' header row. Rows are appended ahead of each write so that the index
-                        ' exists.
+                    End While
+                    For colIndex As Integer = 0 To dtCdnr.Columns.Count - 1
                         dtMain.Rows(rowIndex + 3)(colIndex) = dtCdnr.Rows(rowIndex)(colIndex)
                         ' Columns 8, 11 and 12 are Note Value, Taxable Value and Cess Amount, and
                         ' they get two decimals; 1234.5 becomes "1234.50". A non-numeric value
