@@ -392,9 +392,11 @@ Partial Module pmsMdlGSTReports
                 If gsthsn.Tables.Contains("B2B DETAIL") Then
                     sqlrs2 = gsthsn.Tables("B2B DETAIL")
                     For i = 0 To sqlrs2.Rows.Count - 1
-                        For j As Integer = 0 To sqlrs2.Columns.Count - 1
+                        While dtMain.Rows.Count <= i + 3
                             row1 = dtMain.NewRow
                             dtMain.Rows.Add(row1)
+                        End While
+                        For j As Integer = 0 To sqlrs2.Columns.Count - 1
                             ' Detail row i lands at dtMain index i+3, below the totals in row 1.
                             ' Columns are copied by position, so dtMain's column order must match
                             ' the query's.
