@@ -550,9 +550,11 @@ Partial Module pmsMdlGSTReports
             If gsthsn.Tables.Contains("B2CS DETAIL") Then
                 dtWTNT = gsthsn.Tables("B2CS DETAIL")
                 For fsi = 0 To dtWTNT.Rows.Count - 1
-                    For fsj = 0 To dtWTNT.Columns.Count - 1
+                    While dtMain.Rows.Count <= fsi + 3
                         drNew = dtMain.NewRow
                         dtMain.Rows.Add(drNew)
+                    End While
+                    For fsj = 0 To dtWTNT.Columns.Count - 1
                         dtMain.Rows(fsi + 3)(fsj) = dtWTNT.Rows(fsi)(fsj)
                         ' Columns 4 and 5 are Taxable Value and Cess Amount in the select
                         ' order. They are stored as two-decimal text, so 1234.5 becomes
