@@ -274,9 +274,11 @@ Partial Module pmsMdlGSTReports
             If gsthsn.Tables.Contains("CDNR DETAIL") Then
                 objgsthsn1 = gsthsn.Tables("CDNR DETAIL")
                 For Cnt3 As Integer = 0 To objgsthsn1.Rows.Count - 1
-                    For Cnt4 As Integer = 0 To objgsthsn1.Columns.Count - 1
+                    While dtMain.Rows.Count <= Cnt3 + 3
                         Row_main = dtMain.NewRow
                         dtMain.Rows.Add(Row_main)
+                    End While
+                    For Cnt4 As Integer = 0 To objgsthsn1.Columns.Count - 1
                         ' Cells are copied by position, so the query's column order must match the
                         ' 14 headings set in MR_CDNRCOLUMN2. Detail row n lands in sheet row n+3,
                         ' below the summary labels, summary values and headings in rows 0 to 2.
