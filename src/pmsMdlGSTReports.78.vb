@@ -263,9 +263,11 @@ Partial Module pmsMdlGSTReports
                 dtp1 = gsthsn.Tables("CDNUR DETAIL")
                 For cntr = 0 To dtp1.Rows.Count - 1
 
-                    For Cntr2 As Integer = 0 To dtp1.Columns.Count - 1
+                    While dtMain.Rows.Count <= cntr + 3
                         nr = dtMain.NewRow
                         dtMain.Rows.Add(nr)
+                    End While
+                    For Cntr2 As Integer = 0 To dtp1.Columns.Count - 1
                         ' Detail row i goes to dtMain row i + 3, and totals go to row 1. This
                         ' expects dtMain to already hold the rows above them.
                         dtMain.Rows(cntr + 3).Item(Cntr2) = dtp1.Rows(cntr).Item(Cntr2)
