@@ -764,16 +764,17 @@ Partial Module pmsMdlGSTReports
                 temp_inte = Val(rs2.Compute("sum([State/UT Tax Amount])", "").ToString)
                 temp_cist = Val(rs2.Compute("sum([Cess Amount])", "").ToString)
                 For i = 0 To rs2.Rows.Count - 1
-                    For j = 0 To rs2.Columns.Count - 1
+                    While dtMain.Rows.Count <= i + 3
                         mR = dtMain.NewRow
                         dtMain.Rows.Add(mR)
+                    End While
+                    For j = 0 To rs2.Columns.Count - 1
                         ' Column 2 (UQC) is passed through findstr before being stored.
                         If j = 2 Then
                             strsql = findstr(rs2.Rows(i).Item(j).ToString)
                             ' Data rows start at index 3 and the summary sits in row 1, so dtMain
-                            ' must already hold its leading rows before this call. A row is
-                            ' appended before each cell is written so that index i + 3 exists.
-                            ' Rows after the last HSN stay empty.
+                            ' must already hold its leading rows before this call. Rows are
+                            ' appended until index i + 3 exists.
                             dtMain.Rows(i + 3).Item(j) = strsql
                         ElseIf rs2.Rows(i).Item(j).ToString = "BLANK" Then
                             dtMain.Rows(i + 3).Item(j) = ""
