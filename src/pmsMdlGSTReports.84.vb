@@ -504,12 +504,13 @@ Partial Module pmsMdlGSTReports
             dtsale = New DataTable
             If gsthsn.Tables.Contains("HSN DETAIL") Then
                 dtsale = gsthsn.Tables("HSN DETAIL")
-                ' Detail row n goes to dtMain row n+3. A new row is added for every cell, so the
-                ' index stays in range; the extra rows stay empty.
+                ' Detail row n goes to dtMain row n+3. Rows are added until that index exists.
                 For ii = 0 To dtsale.Rows.Count - 1
-                    For i = 0 To dtsale.Columns.Count - 1
+                    While dtMain.Rows.Count <= ii + 3
                         drn = dtMain.NewRow
                         dtMain.Rows.Add(drn)
+                    End While
+                    For i = 0 To dtsale.Columns.Count - 1
                         If i = 2 Then
                             ' Column 2 is UQC and is passed through findstr before it is stored.
                             str = findstr(dtsale.Rows(ii).Item(i).ToString)
