@@ -247,9 +247,7 @@ Partial Public Class frmGSTNew
             Loop
 
             ' This second pass reads every structure, not only those tied to type 20 accounts. The
-            ' last StructureName seen per gsttype replaces the bracketed default alias. The name
-            ' is spliced into the SQL unquoted, so it must be usable as a column alias exactly as
-            ' stored.
+            ' last StructureName seen per gsttype, in brackets, replaces the bracketed default alias.
             strSQL = "select distinct taxplanstructure.StructureName,taxplanstructure.gsttype from taxplanstructure"
 
             dt = pmsFillTable(strSQL, asCon)
@@ -259,16 +257,16 @@ Partial Public Class frmGSTNew
                 Do While i <= dt.Rows.Count - 1
                     If Not (IsDBNull(dt.Rows(i).Item("gsttype"))) Then
                         If dt.Rows(i).Item("gsttype") = 0 Then
-                            SGST = dt.Rows(i).Item("StructureName").ToString
+                            SGST = "[" & dt.Rows(i).Item("StructureName").ToString & "]"
                         End If
                         If dt.Rows(i).Item("gsttype") = 2 Then
-                            CGST = dt.Rows(i).Item("StructureName").ToString
+                            CGST = "[" & dt.Rows(i).Item("StructureName").ToString & "]"
                         End If
                         If dt.Rows(i).Item("gsttype") = 1 Then
-                            IGST = dt.Rows(i).Item("StructureName").ToString
+                            IGST = "[" & dt.Rows(i).Item("StructureName").ToString & "]"
                         End If
                         If dt.Rows(i).Item("gsttype") = 4 Then
-                            CESS = dt.Rows(i).Item("StructureName").ToString
+                            CESS = "[" & dt.Rows(i).Item("StructureName").ToString & "]"
                         End If
                     End If
                     i = i + 1
