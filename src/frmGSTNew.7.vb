@@ -76,8 +76,7 @@ Partial Public Class frmGSTNew
         ' These four are the SQL aliases for the tax-amount columns. The loop over
         ' taxplanstructure replaces each one with a structure name. The names do not match what
         ' they carry: invmin holds gsttype 2, invmax gsttype 1, invRangeMin gsttype 0 and
-        ' invRangeMax gsttype 4. A replacing name is used unbracketed, so it must be a valid bare
-        ' identifier.
+        ' invRangeMax gsttype 4. A replacing name is bracketed like the defaults.
         Dim invmin As String = "[CGST]", invRangeMin As String = "[SGST]"
         Dim invmax As String = "[IGST]", invRangeMax As String = "[CESS]"
         Dim InvLabelMin As String = "", InvLabelMax As String = ""
@@ -260,16 +259,16 @@ Partial Public Class frmGSTNew
                     If Not IsDBNull(dttax.Rows(I)("gsttype")) Then
 
                         If dttax.Rows(I)("gsttype") = 0 Then
-                            invRangeMin = dttax.Rows(I)("StructureName").ToString
+                            invRangeMin = "[" & dttax.Rows(I)("StructureName").ToString & "]"
                         End If
                         If dttax.Rows(I)("gsttype") = 2 Then
-                            invmin = dttax.Rows(I)("StructureName").ToString
+                            invmin = "[" & dttax.Rows(I)("StructureName").ToString & "]"
                         End If
                         If dttax.Rows(I)("gsttype") = 1 Then
-                            invmax = dttax.Rows(I)("StructureName").ToString
+                            invmax = "[" & dttax.Rows(I)("StructureName").ToString & "]"
                         End If
                         If dttax.Rows(I)("gsttype") = 4 Then
-                            invRangeMax = dttax.Rows(I)("StructureName").ToString
+                            invRangeMax = "[" & dttax.Rows(I)("StructureName").ToString & "]"
                         End If
                     End If
                 Next I
