@@ -261,16 +261,16 @@ Partial Module pmsMdlGSTReports
                     For zq As Integer = 0 To PartyTrns1.Rows.Count - 1
                         If Not IsDBNull(PartyTrns1.Rows(zq)("gsttype")) Then
                             If PartyTrns1.Rows(zq)("gsttype") = 0 Then
-                                strSGST = PartyTrns1.Rows(zq)("StructureName").ToString
+                                strSGST = "[" & PartyTrns1.Rows(zq)("StructureName").ToString & "]"
                             End If
                             If PartyTrns1.Rows(zq)("gsttype") = 2 Then
-                                strCGST = PartyTrns1.Rows(zq)("StructureName").ToString
+                                strCGST = "[" & PartyTrns1.Rows(zq)("StructureName").ToString & "]"
                             End If
                             If PartyTrns1.Rows(zq)("gsttype") = 1 Then
-                                strIGST = PartyTrns1.Rows(zq)("StructureName").ToString
+                                strIGST = "[" & PartyTrns1.Rows(zq)("StructureName").ToString & "]"
                             End If
                             If PartyTrns1.Rows(zq)("gsttype") = 4 Then
-                                strCESS = PartyTrns1.Rows(zq)("StructureName").ToString
+                                strCESS = "[" & PartyTrns1.Rows(zq)("StructureName").ToString & "]"
                             End If
                         End If
                     Next
