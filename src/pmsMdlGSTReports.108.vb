@@ -329,16 +329,16 @@ Partial Module pmsMdlGSTReports
                     Do While istRow <= dt.Rows.Count - 1
                         If Not IsDBNull(dt.Rows(istRow)("gsttype")) Then
                             If dt.Rows(istRow)("gsttype") = 0 Then
-                                sbSGSTNm = dt.Rows(istRow)("StructureName").ToString
+                                sbSGSTNm = "[" & dt.Rows(istRow)("StructureName").ToString & "]"
                             End If
                             If dt.Rows(istRow)("gsttype") = 2 Then
-                                sbCGSTNm = dt.Rows(istRow)("StructureName").ToString
+                                sbCGSTNm = "[" & dt.Rows(istRow)("StructureName").ToString & "]"
                             End If
                             If dt.Rows(istRow)("gsttype") = 1 Then
-                                sbIGSTNm = dt.Rows(istRow)("StructureName").ToString
+                                sbIGSTNm = "[" & dt.Rows(istRow)("StructureName").ToString & "]"
                             End If
                             If dt.Rows(istRow)("gsttype") = 4 Then
-                                sbCESSNm = dt.Rows(istRow)("StructureName").ToString
+                                sbCESSNm = "[" & dt.Rows(istRow)("StructureName").ToString & "]"
                             End If
                         End If
                         istRow = istRow + 1
