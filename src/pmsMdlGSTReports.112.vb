@@ -148,16 +148,16 @@ Partial Module pmsMdlGSTReports
                             ' If several structures share a gsttype, the last row read supplies
                             ' the alias. The bracketed defaults stay only when no row has that
                             ' type.
-                            sSGST = dtcdnot.Rows(i2)("StructureName").ToString
+                            sSGST = "[" & dtcdnot.Rows(i2)("StructureName").ToString & "]"
                         End If
                         If dtcdnot.Rows(i2)("gsttype") = 2 Then
-                            sCGST = dtcdnot.Rows(i2)("StructureName").ToString
+                            sCGST = "[" & dtcdnot.Rows(i2)("StructureName").ToString & "]"
                         End If
                         If dtcdnot.Rows(i2)("gsttype") = 1 Then
-                            sIGST = dtcdnot.Rows(i2)("StructureName").ToString
+                            sIGST = "[" & dtcdnot.Rows(i2)("StructureName").ToString & "]"
                         End If
                         If dtcdnot.Rows(i2)("gsttype") = 4 Then
-                            sCESS = dtcdnot.Rows(i2)("StructureName").ToString
+                            sCESS = "[" & dtcdnot.Rows(i2)("StructureName").ToString & "]"
                         End If
                     End If
                     i2 = i2 + 1
