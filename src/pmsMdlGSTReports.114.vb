@@ -156,18 +156,16 @@ Partial Module pmsMdlGSTReports
                         ' When several structures share a gsttype, the last one read supplies the
                         ' alias. Types with no structure keep the bracketed defaults set above.
                         If dtpur.Rows(pdifff)("gsttype") = 0 Then
-                            ' The structure name goes into the SQL as written, both as the column
-                            ' alias and inside the outer SUM.
-                            sgsttype = dtpur.Rows(pdifff)("StructureName").ToString
+                            sgsttype = "[" & dtpur.Rows(pdifff)("StructureName").ToString & "]"
                         End If
                         If dtpur.Rows(pdifff)("gsttype") = 2 Then
-                            csgsttype = dtpur.Rows(pdifff)("StructureName").ToString
+                            csgsttype = "[" & dtpur.Rows(pdifff)("StructureName").ToString & "]"
                         End If
                         If dtpur.Rows(pdifff)("gsttype") = 1 Then
-                            igsttype = dtpur.Rows(pdifff)("StructureName").ToString
+                            igsttype = "[" & dtpur.Rows(pdifff)("StructureName").ToString & "]"
                         End If
                         If dtpur.Rows(pdifff)("gsttype") = 4 Then
-                            cesstype = dtpur.Rows(pdifff)("StructureName").ToString
+                            cesstype = "[" & dtpur.Rows(pdifff)("StructureName").ToString & "]"
                         End If
                     End If
                     pdifff = pdifff + 1
