@@ -381,16 +381,16 @@ Partial Module pmsMdlGSTReports
                     For i = 0 To dtmainstr.Rows.Count - 1
                         If IsDBNull(dtmainstr.Rows(i).Item("gsttype")) = False Then
                             If dtmainstr.Rows(i).Item("gsttype") = 0 Then
-                                mainstr2 = dtmainstr.Rows(i).Item("StructureName").ToString
+                                mainstr2 = "[" & dtmainstr.Rows(i).Item("StructureName").ToString & "]"
                             End If
                             If dtmainstr.Rows(i).Item("gsttype") = 2 Then
-                                mainstr1 = dtmainstr.Rows(i).Item("StructureName").ToString
+                                mainstr1 = "[" & dtmainstr.Rows(i).Item("StructureName").ToString & "]"
                             End If
                             If dtmainstr.Rows(i).Item("gsttype") = 1 Then
-                                mainstr3 = dtmainstr.Rows(i).Item("StructureName").ToString
+                                mainstr3 = "[" & dtmainstr.Rows(i).Item("StructureName").ToString & "]"
                             End If
                             If dtmainstr.Rows(i).Item("gsttype") = 4 Then
-                                mainstr4 = dtmainstr.Rows(i).Item("StructureName").ToString
+                                mainstr4 = "[" & dtmainstr.Rows(i).Item("StructureName").ToString & "]"
                             End If
                         End If
                     Next
