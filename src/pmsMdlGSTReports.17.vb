@@ -178,16 +178,16 @@ Partial Module pmsMdlGSTReports
 
                     If (Not IsDBNull(lcTaxVerifyTable.Rows(I).Item("gsttype"))) Then
                         If (lcTaxVerifyTable.Rows(I).Item("gsttype") = 0) Then
-                            lcSGST = lcTaxVerifyTable.Rows(I).Item("StructureName").ToString
+                            lcSGST = "[" & lcTaxVerifyTable.Rows(I).Item("StructureName").ToString & "]"
                         End If
                         If (lcTaxVerifyTable.Rows(I).Item("gsttype") = 2) Then
-                            lcCGST = lcTaxVerifyTable.Rows(I).Item("StructureName").ToString
+                            lcCGST = "[" & lcTaxVerifyTable.Rows(I).Item("StructureName").ToString & "]"
                         End If
                         If (lcTaxVerifyTable.Rows(I).Item("gsttype") = 1) Then
-                            lcIGST = lcTaxVerifyTable.Rows(I).Item("StructureName").ToString
+                            lcIGST = "[" & lcTaxVerifyTable.Rows(I).Item("StructureName").ToString & "]"
                         End If
                         If (lcTaxVerifyTable.Rows(I).Item("gsttype") = 4) Then
-                            lcCESS = lcTaxVerifyTable.Rows(I).Item("StructureName").ToString
+                            lcCESS = "[" & lcTaxVerifyTable.Rows(I).Item("StructureName").ToString & "]"
                         End If
                     End If
 
