@@ -323,16 +323,16 @@ Partial Module pmsMdlGSTReports
                             ' If several structures share a gsttype, the last one read names the
                             ' output column. The bracketed defaults stay when none exists.
                             If ltaxac.Rows(pcgstidx)("gsttype") = 0 Then
-                                psgsttaxname = ltaxac.Rows(pcgstidx)("StructureName").ToString
+                                psgsttaxname = "[" & ltaxac.Rows(pcgstidx)("StructureName").ToString & "]"
                             End If
                             If ltaxac.Rows(pcgstidx)("gsttype") = 2 Then
-                                pcgsttaxname = ltaxac.Rows(pcgstidx)("StructureName").ToString
+                                pcgsttaxname = "[" & ltaxac.Rows(pcgstidx)("StructureName").ToString & "]"
                             End If
                             If ltaxac.Rows(pcgstidx)("gsttype") = 1 Then
-                                pigsttaxname = ltaxac.Rows(pcgstidx)("StructureName").ToString
+                                pigsttaxname = "[" & ltaxac.Rows(pcgstidx)("StructureName").ToString & "]"
                             End If
                             If ltaxac.Rows(pcgstidx)("gsttype") = 4 Then
-                                pcesstaxname = ltaxac.Rows(pcgstidx)("StructureName").ToString
+                                pcesstaxname = "[" & ltaxac.Rows(pcgstidx)("StructureName").ToString & "]"
                             End If
                         End If
                         pcgstidx = pcgstidx + 1
