@@ -155,16 +155,16 @@ Partial Module pmsMdlGSTReports
                 While i <= dtTaxStructureErr.Rows.Count - 1
                     If Not IsDBNull(dtTaxStructureErr.Rows(i)("gsttype")) Then
                         If dtTaxStructureErr.Rows(i)("gsttype") = 0 Then
-                            SGST = dtTaxStructureErr.Rows(i)("StructureName").ToString
+                            SGST = "[" & dtTaxStructureErr.Rows(i)("StructureName").ToString & "]"
                         End If
                         If dtTaxStructureErr.Rows(i)("gsttype") = 2 Then
-                            CGST = dtTaxStructureErr.Rows(i)("StructureName").ToString
+                            CGST = "[" & dtTaxStructureErr.Rows(i)("StructureName").ToString & "]"
                         End If
                         If dtTaxStructureErr.Rows(i)("gsttype") = 1 Then
-                            IGST = dtTaxStructureErr.Rows(i)("StructureName").ToString
+                            IGST = "[" & dtTaxStructureErr.Rows(i)("StructureName").ToString & "]"
                         End If
                         If dtTaxStructureErr.Rows(i)("gsttype") = 4 Then
-                            cess = dtTaxStructureErr.Rows(i)("StructureName").ToString
+                            cess = "[" & dtTaxStructureErr.Rows(i)("StructureName").ToString & "]"
                         End If
                     End If
                     i = i + 1
