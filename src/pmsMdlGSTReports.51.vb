@@ -192,16 +192,16 @@ Partial Module pmsMdlGSTReports
                 While col2 <= dtStructure.Rows.Count - 1
                     If Not dtStructure.Rows(col2)("gsttype") Is DBNull.Value Then
                         If dtStructure.Rows(col2)("gsttype") = 0 Then
-                            sgsavgcode = dtStructure.Rows(col2)("StructureName").ToString
+                            sgsavgcode = "[" & dtStructure.Rows(col2)("StructureName").ToString & "]"
                         End If
                         If dtStructure.Rows(col2)("gsttype") = 2 Then
-                            cgsavgcode = dtStructure.Rows(col2)("StructureName").ToString
+                            cgsavgcode = "[" & dtStructure.Rows(col2)("StructureName").ToString & "]"
                         End If
                         If dtStructure.Rows(col2)("gsttype") = 1 Then
-                            igsavgcode = dtStructure.Rows(col2)("StructureName").ToString
+                            igsavgcode = "[" & dtStructure.Rows(col2)("StructureName").ToString & "]"
                         End If
                         If dtStructure.Rows(col2)("gsttype") = 4 Then
-                            cessavgcode = dtStructure.Rows(col2)("StructureName").ToString
+                            cessavgcode = "[" & dtStructure.Rows(col2)("StructureName").ToString & "]"
                         End If
                     End If
                     col2 = col2 + 1
