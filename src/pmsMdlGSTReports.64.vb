@@ -286,16 +286,16 @@ Partial Module pmsMdlGSTReports
                         If IsDBNull(dtSP.Rows(i)("gsttype")) Then
                         Else
                             If dtSP.Rows(i)("gsttype") = 0 Then
-                                sgst2 = dtSP.Rows(i)("StructureName").ToString
+                                sgst2 = "[" & dtSP.Rows(i)("StructureName").ToString & "]"
                             End If
                             If dtSP.Rows(i)("gsttype") = 2 Then
-                                gst1 = dtSP.Rows(i)("StructureName").ToString
+                                gst1 = "[" & dtSP.Rows(i)("StructureName").ToString & "]"
                             End If
                             If dtSP.Rows(i)("gsttype") = 1 Then
-                                bilgst = dtSP.Rows(i)("StructureName").ToString
+                                bilgst = "[" & dtSP.Rows(i)("StructureName").ToString & "]"
                             End If
                             If dtSP.Rows(i)("gsttype") = 4 Then
-                                igst3 = dtSP.Rows(i)("StructureName").ToString
+                                igst3 = "[" & dtSP.Rows(i)("StructureName").ToString & "]"
                             End If
 
                         End If
