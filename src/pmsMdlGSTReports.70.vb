@@ -370,16 +370,16 @@ Partial Module pmsMdlGSTReports
                 While a <= TaxAccount.Rows.Count - 1
                     If Not IsDBNull(TaxAccount.Rows(a)("gsttype")) Then
                         If TaxAccount.Rows(a)("gsttype") = 0 Then
-                            sgstcondstr = TaxAccount.Rows(a)("StructureName").ToString
+                            sgstcondstr = "[" & TaxAccount.Rows(a)("StructureName").ToString & "]"
                         End If
                         If TaxAccount.Rows(a)("gsttype") = 2 Then
-                            cgstcondstr = TaxAccount.Rows(a)("StructureName").ToString
+                            cgstcondstr = "[" & TaxAccount.Rows(a)("StructureName").ToString & "]"
                         End If
                         If TaxAccount.Rows(a)("gsttype") = 1 Then
-                            igstcondstr = TaxAccount.Rows(a)("StructureName").ToString
+                            igstcondstr = "[" & TaxAccount.Rows(a)("StructureName").ToString & "]"
                         End If
                         If TaxAccount.Rows(a)("gsttype") = 4 Then
-                            cessrcondstr = TaxAccount.Rows(a)("StructureName").ToString
+                            cessrcondstr = "[" & TaxAccount.Rows(a)("StructureName").ToString & "]"
                         End If
                     End If
                     a = a + 1
