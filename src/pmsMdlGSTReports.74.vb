@@ -168,16 +168,16 @@ Partial Module pmsMdlGSTReports
                 While CNT <= dtGSTTaxPlanStructure.Rows.Count - 1
                     If Not IsDBNull(dtGSTTaxPlanStructure.Rows(CNT)("gsttype")) Then
                         If dtGSTTaxPlanStructure.Rows(CNT)("gsttype") = 0 Then
-                            SGST = dtGSTTaxPlanStructure.Rows(CNT)("StructureName").ToString
+                            SGST = "[" & dtGSTTaxPlanStructure.Rows(CNT)("StructureName").ToString & "]"
                         End If
                         If dtGSTTaxPlanStructure.Rows(CNT)("gsttype") = 2 Then
-                            CGST = dtGSTTaxPlanStructure.Rows(CNT)("StructureName").ToString
+                            CGST = "[" & dtGSTTaxPlanStructure.Rows(CNT)("StructureName").ToString & "]"
                         End If
                         If dtGSTTaxPlanStructure.Rows(CNT)("gsttype") = 1 Then
-                            IGST = dtGSTTaxPlanStructure.Rows(CNT)("StructureName").ToString
+                            IGST = "[" & dtGSTTaxPlanStructure.Rows(CNT)("StructureName").ToString & "]"
                         End If
                         If dtGSTTaxPlanStructure.Rows(CNT)("gsttype") = 4 Then
-                            CESS = dtGSTTaxPlanStructure.Rows(CNT)("StructureName").ToString
+                            CESS = "[" & dtGSTTaxPlanStructure.Rows(CNT)("StructureName").ToString & "]"
                         End If
                     End If
                     CNT = CNT + 1
