@@ -160,16 +160,16 @@ Partial Module pmsMdlGSTReports
                 While (Not cntr1 > (taxtbl.Rows.Count - 1))
                     If Not IsDBNull(taxtbl.Rows(cntr1).Item("gsttype")) Then
                         If taxtbl.Rows(cntr1).Item("gsttype") = 0 Then
-                            TempField1 = taxtbl.Rows(cntr1).Item("StructureName").ToString
+                            TempField1 = "[" & taxtbl.Rows(cntr1).Item("StructureName").ToString & "]"
                         End If
                         If taxtbl.Rows(cntr1).Item("gsttype") = 2 Then
-                            TempField = taxtbl.Rows(cntr1).Item("StructureName").ToString
+                            TempField = "[" & taxtbl.Rows(cntr1).Item("StructureName").ToString & "]"
                         End If
                         If taxtbl.Rows(cntr1).Item("gsttype") = 1 Then
-                            TempField2 = taxtbl.Rows(cntr1).Item("StructureName").ToString
+                            TempField2 = "[" & taxtbl.Rows(cntr1).Item("StructureName").ToString & "]"
                         End If
                         If taxtbl.Rows(cntr1).Item("gsttype") = 4 Then
-                            TempField3 = taxtbl.Rows(cntr1).Item("StructureName").ToString
+                            TempField3 = "[" & taxtbl.Rows(cntr1).Item("StructureName").ToString & "]"
                         End If
 
                     End If
