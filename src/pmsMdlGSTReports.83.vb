@@ -493,16 +493,16 @@ Partial Module pmsMdlGSTReports
                 For i1 = 0 To dtunregunit.Rows.Count - 1
                     If IsDBNull(dtunregunit.Rows(i1).Item("gsttype")) = False Then
                         If dtunregunit.Rows(i1).Item("gsttype") = 0 Then
-                            unreg_p_c_scess = dtunregunit.Rows(i1).Item("StructureName").ToString
+                            unreg_p_c_scess = "[" & dtunregunit.Rows(i1).Item("StructureName").ToString & "]"
                         End If
                         If dtunregunit.Rows(i1).Item("gsttype") = 2 Then
-                            unreg_p_c_sgst = dtunregunit.Rows(i1).Item("StructureName").ToString
+                            unreg_p_c_sgst = "[" & dtunregunit.Rows(i1).Item("StructureName").ToString & "]"
                         End If
                         If dtunregunit.Rows(i1).Item("gsttype") = 1 Then
-                            unreg_p_c_igst = dtunregunit.Rows(i1).Item("StructureName").ToString
+                            unreg_p_c_igst = "[" & dtunregunit.Rows(i1).Item("StructureName").ToString & "]"
                         End If
                         If dtunregunit.Rows(i1).Item("gsttype") = 4 Then
-                            unreg_p_c_cess = dtunregunit.Rows(i1).Item("StructureName").ToString
+                            unreg_p_c_cess = "[" & dtunregunit.Rows(i1).Item("StructureName").ToString & "]"
                         End If
 
                     End If
