@@ -375,16 +375,16 @@ Partial Module pmsMdlGSTReports
                 For i = 0 To dtacnt.Rows.Count - 1
                     If Not IsDBNull(dtacnt.Rows(i).Item("gsttype")) Then
                         If dtacnt.Rows(i).Item("gsttype") = 0 Then
-                            cstr1 = dtacnt.Rows(i).Item("StructureName").ToString
+                            cstr1 = "[" & dtacnt.Rows(i).Item("StructureName").ToString & "]"
                         End If
                         If dtacnt.Rows(i).Item("gsttype") = 2 Then
-                            sgststr1 = dtacnt.Rows(i).Item("StructureName").ToString
+                            sgststr1 = "[" & dtacnt.Rows(i).Item("StructureName").ToString & "]"
                         End If
                         If dtacnt.Rows(i).Item("gsttype") = 1 Then
-                            gsttaxable = dtacnt.Rows(i).Item("StructureName").ToString
+                            gsttaxable = "[" & dtacnt.Rows(i).Item("StructureName").ToString & "]"
                         End If
                         If dtacnt.Rows(i).Item("gsttype") = 4 Then
-                            invtaxable4 = dtacnt.Rows(i).Item("StructureName").ToString
+                            invtaxable4 = "[" & dtacnt.Rows(i).Item("StructureName").ToString & "]"
                         End If
                     End If
                 Next
