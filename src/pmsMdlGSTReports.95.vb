@@ -502,20 +502,18 @@ Partial Module pmsMdlGSTReports
                 For i = 0 To dttemp.Rows.Count - 1
                     If Not IsDBNull(dttemp.Rows(i)("gsttype")) Then
                         If dttemp.Rows(i)("gsttype") = 0 Then
-                            ' Structure names become bare column aliases below and are later read
-                            ' back as SUM(name), so they must be valid Access column names without
-                            ' brackets. If several structures share a gsttype, the last row read
+                            ' If several structures share a gsttype, the last row read
                             ' wins. If none has it, the bracketed default set above stays.
-                            s_TaxStrucSGST1 = dttemp.Rows(i)("StructureName").ToString
+                            s_TaxStrucSGST1 = "[" & dttemp.Rows(i)("StructureName").ToString & "]"
                         End If
                         If dttemp.Rows(i)("gsttype") = 2 Then
-                            s_TaxStrucCGST1 = dttemp.Rows(i)("StructureName").ToString
+                            s_TaxStrucCGST1 = "[" & dttemp.Rows(i)("StructureName").ToString & "]"
                         End If
                         If dttemp.Rows(i)("gsttype") = 1 Then
-                            s_TaxStrucIGST1 = dttemp.Rows(i)("StructureName").ToString
+                            s_TaxStrucIGST1 = "[" & dttemp.Rows(i)("StructureName").ToString & "]"
                         End If
                         If dttemp.Rows(i)("gsttype") = 4 Then
-                            s_TaxStrucCESS1 = dttemp.Rows(i)("StructureName").ToString
+                            s_TaxStrucCESS1 = "[" & dttemp.Rows(i)("StructureName").ToString & "]"
                         End If
                     End If
                 Next
