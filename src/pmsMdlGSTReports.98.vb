@@ -475,16 +475,16 @@ Partial Module pmsMdlGSTReports
                     For asloop = 0 To dtParty22.Rows.Count - 1
                         If Not IsDBNull(dtParty22.Rows(asloop)("gsttype")) Then
                             If dtParty22.Rows(asloop)("gsttype") = 0 Then
-                                taxpnamesgst = dtParty22.Rows(asloop)("StructureName").ToString()
+                                taxpnamesgst = "[" & dtParty22.Rows(asloop)("StructureName").ToString() & "]"
                             End If
                             If dtParty22.Rows(asloop)("gsttype") = 2 Then
-                                taxpnamecgst = dtParty22.Rows(asloop)("StructureName").ToString()
+                                taxpnamecgst = "[" & dtParty22.Rows(asloop)("StructureName").ToString() & "]"
                             End If
                             If dtParty22.Rows(asloop)("gsttype") = 1 Then
-                                taxpnameigst = dtParty22.Rows(asloop)("StructureName").ToString()
+                                taxpnameigst = "[" & dtParty22.Rows(asloop)("StructureName").ToString() & "]"
                             End If
                             If dtParty22.Rows(asloop)("gsttype") = 4 Then
-                                taxpnamecess = dtParty22.Rows(asloop)("StructureName").ToString()
+                                taxpnamecess = "[" & dtParty22.Rows(asloop)("StructureName").ToString() & "]"
                             End If
                         End If
                     Next
