@@ -328,6 +328,16 @@ Public Class Gstr1Tests
     End Sub
 
     <Fact>
+    Public Sub Gstr1ExcelV22Auto_TaxStructureNameWithASpace_StillWritesTheCreditNote()
+        NewDatabase("update taxplanstructure set StructureName='Integrated Tax' where gsttype=1", "update CreditDETAIL set productpos=1")
+        Dim outDir As String = Path.Combine(Application.StartupPath, "OPERATION", "GSTUPDATE")
+        Dim since As Date = Now
+        RunJob(Sub(f) mdlGSTR.GSTR1_GenerateExcelForOfflineUtilityV22_Auto(f, New GSTR1AutoGenerateOptions With {.FromDate = D1, .ToDate = D2, .GenerateJson = True, .RegisteredPartyIncludeCredit = True})).Dispose()
+        Dim json As Object = New Web.Script.Serialization.JavaScriptSerializer().DeserializeObject(File.ReadAllText(Directory.GetFiles(outDir, "*_portal_upload.json").Single(Function(p) File.GetLastWriteTime(p) >= since)))
+        Assert.Equal("C1", json("cdnr")(0)("nt")(0)("nt_num"))
+    End Sub
+
+    <Fact>
     Public Sub GenerateExcelForEWayBill_WritesMonthWorkbook()
         NewDatabase()
         Dim file As String = Path.Combine(Application.StartupPath, "OPERATION", "GSTUPDATE", "eWayBillForm_Offline_UtilityApril2024.xlsm")
