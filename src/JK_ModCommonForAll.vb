@@ -30,8 +30,8 @@ Module JK_ModCommonForAll
         If frmDate.ShowDialog() = DialogResult.OK Then
             cdt1 = frmDate.dtpFrom.Value.Date
             cdt2 = frmDate.dtpTo.Value.Date
-            P_Dt1 = Format(cdt1, "yyyy/MM/dd")
-            P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+            P_Dt1 = Format(cdt1, "yyyy\/MM\/dd")
+            P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
             cancelled = False
         Else
             cancelled = True

@@ -17,8 +17,8 @@ Module ModGraph
         Sk_CallDateDialog(otherFlag) : If otherFlag = True Then Exit Sub
         ' Access date literals between # marks are read month-first, so both bounds are formatted
         ' MM/dd/yyyy.
-        P_Dt1 = Format(cdt1, "MM/dd/yyyy")
-        P_Dt2 = Format(cdt2, "MM/dd/yyyy")
+        P_Dt1 = Format(cdt1, "MM\/dd\/yyyy")
+        P_Dt2 = Format(cdt2, "MM\/dd\/yyyy")
 
 
         Dim carr, cquery, cwidth, ccolwid, cstr2 As Object

@@ -122,7 +122,7 @@ Public Class asFrmGST
              "saledetail.freequantity,saledetail.discountper,saledetail.discountrs,saledetail.disfornet  " &
              "FROM (((sale LEFT JOIN party ON sale.pcode = party.pcode) INNER JOIN saledetail ON sale.invno = saledetail.invno)  " &
              "LEFT JOIN statemaster ON party.statecode = statemaster.statecode) LEFT JOIN product ON saledetail.pno1 = product.pno1  " &
-             "where SALE.invdate between #" & Format(dtFrom, "MM/dd/yyyy") & "# and #" & Format(dtTo, "MM/dd/yyyy") & "# " &
+             "where SALE.invdate between #" & Format(dtFrom, "MM\/dd\/yyyy") & "# and #" & Format(dtTo, "MM\/dd\/yyyy") & "# " &
              "" & asInvTypeSale & " order by party.pname, sale.invdate desc, sale.invtime desc, saledetail.productpos"
 
         dtSale = pmsFillTable(asQry, lc_Connection)
@@ -441,7 +441,7 @@ Public Class asFrmGST
             "credit.creditno, credit.creditdate, creditdetail.RetInvno, creditdetail.RetInvDate,  creditdetail.rate1, creditdetail.rate2,creditdetail.mrp, " &
             "creditdetail.discountper, creditdetail.quantity, creditdetail.quantityfree,  creditdetail.taxamount, creditdetail.taxtype " &
             "FROM (credit INNER JOIN creditdetail ON credit.creditno = creditdetail.creditno) LEFT JOIN party ON credit.pcode = party.pcode  " &
-            "where credit.creditdate between #" & Format(dtFrom, "MM/dd/yyyy") & "# and #" & Format(dtTo, "MM/dd/yyyy") & "#  and creditdetail.retinvno<>''" &
+            "where credit.creditdate between #" & Format(dtFrom, "MM\/dd\/yyyy") & "# and #" & Format(dtTo, "MM\/dd\/yyyy") & "#  and creditdetail.retinvno<>''" &
                 lc_Condition & " " &
             " order by party.pname asc, credit.creditdate asc, credit.creditno asc "
 
@@ -823,7 +823,7 @@ Public Class asFrmGST
                 "purchasedetail.qtyfree,purchasedetail.discountper  " &
                 "FROM (((purchase LEFT JOIN party ON purchase.pcode = party.pcode) INNER JOIN purchasedetail ON purchase.sno= purchasedetail.sno)  " &
                 "LEFT JOIN statemaster ON party.statecode = statemaster.statecode) LEFT JOIN product ON purchasedetail.pno1 = product.pno1  " &
-                "where purchase.sdate between #" & Format(dtFrom, "MM/dd/yyyy") & "# and #" & Format(dtTo, "MM/dd/yyyy") & "# " &
+                "where purchase.sdate between #" & Format(dtFrom, "MM\/dd\/yyyy") & "# and #" & Format(dtTo, "MM\/dd\/yyyy") & "# " &
                 "" & asInvTypeSale & " order by party.pname, purchase.sdate, purchase.AutoInc, purchasedetail.productpos"
 
         dtPur = pmsFillTable(asQry, lc_Connection)
@@ -1175,7 +1175,7 @@ Public Class asFrmGST
                 "DEBITdetail.quantityfree, " &
                 " DEBITdetail.taxamount, DEBITdetail.taxtype,iif(DEBIT.invmode is null,'N',DEBIT.INVMODE) AS flag,debitdetail.[status] as notetype,DEBITDETAIL.AMOUNT " &
                 "FROM (DEBIT INNER JOIN DEBITdetail ON DEBIT.creditno = DEBITdetail.creditno) LEFT JOIN party ON DEBIT.pcode = party.pcode  " &
-                "where DEBIT.creditdate between #" & Format(dtFrom, "MM/dd/yyyy") & "# and #" & Format(dtTo, "MM/dd/yyyy") & "#  and DEBITdetail.retinvno<>''" &
+                "where DEBIT.creditdate between #" & Format(dtFrom, "MM\/dd\/yyyy") & "# and #" & Format(dtTo, "MM\/dd\/yyyy") & "#  and DEBITdetail.retinvno<>''" &
                     asInvTypeSale & " order by party.pname asc, DEBIT.creditdate asc, DEBIT.creditno asc"
 
         dtCrtemp1 = pmsFillTable(asQry, asCon)
@@ -1403,10 +1403,10 @@ Public Class asFrmGST
         ' column layout for the UNION.
         asQry = "select 'PUR' AS TP,a.invno,a.invdate,null as invtime,B.taxper as Tax,B.QTYBILLED as Qty,B.PURCHASErate as Rate,B.mrp, " &
             "B.QtyFree as FreeQty, B.discountper as Discount,0 as discountrs, 0 as disfornet,b.productpos  from purchase a inner join " &
-            "purchasedetail b on a.sno=b.sno where a.invdate<#" & Format(sdate, "MM/dd/yyyy") & "# " &
+            "purchasedetail b on a.sno=b.sno where a.invdate<#" & Format(sdate, "MM\/dd\/yyyy") & "# " &
             " union select 'SALE' AS TP,a.invno,a.invdate,a.invtime,B.taxper as Tax,B.quantity as Qty,B.rate ,B.mrp, " &
             "B.freequantity as FreeQty, B.discountper as Discount,B.discountrs,B.disfornet,b.productpos  from sale a inner join " &
-            "saledetail b on a.invno=b.invno where a.invdate<#" & Format(sdate, "MM/dd/yyyy") & "#" &
+            "saledetail b on a.invno=b.invno where a.invdate<#" & Format(sdate, "MM\/dd\/yyyy") & "#" &
             " order by invno,invdate,invtime, productpos"
 
         Dim dtStruct As New DataTable
@@ -1668,14 +1668,14 @@ Public Class asFrmGST
             Dim dtGrossPrevious As New DataTable
             If Val(lblGrossType.Text) = 1 Then 'SALE GROSS
                 ' The current year totals sales up to today, not up to the chosen period.
-                asQry = "select sum(gross) as tot from sale where invdate<=#" & Format(asToday, "MM/dd/yyyy") & "#"
+                asQry = "select sum(gross) as tot from sale where invdate<=#" & Format(asToday, "MM\/dd\/yyyy") & "#"
                 dtGrossPrevious = pmsFillTable(asQry, lc_Connection)
                 pmsCloseConnection(lc_Connection)
                 If dtGrossPrevious.Rows.Count > 0 Then
                     lnGross = dtGrossPrevious.Rows(0)("tot")
                 End If
             ElseIf Val(lblGrossType.Text) = 2 Then 'SALE GROSS - CREDIT NOTE GROSS
-                asQry = "select 1 as tp, sum(gross) as tot from sale  where invdate<=#" & Format(asToday, "MM/dd/yyyy") & "# union select 2 as tp, sum(gross) as tot from credit  where creditdate<=#" & Format(asToday, "MM/dd/yyyy") & "#"
+                asQry = "select 1 as tp, sum(gross) as tot from sale  where invdate<=#" & Format(asToday, "MM\/dd\/yyyy") & "# union select 2 as tp, sum(gross) as tot from credit  where creditdate<=#" & Format(asToday, "MM\/dd\/yyyy") & "#"
                 dtGrossPrevious = pmsFillTable(asQry, lc_Connection)
                 pmsCloseConnection(lc_Connection)
                 For lnR As Integer = 0 To dtGrossPrevious.Rows.Count - 1
@@ -1686,7 +1686,7 @@ Public Class asFrmGST
                     End If
                 Next
             ElseIf Val(lblGrossType.Text) = 3 Then 'SALE GROSS - SALEDISCOUNT
-                asQry = "select sum(gross)-sum(prodwisediscount) as tot from sale  where invdate<=#" & Format(asToday, "MM/dd/yyyy") & "#"
+                asQry = "select sum(gross)-sum(prodwisediscount) as tot from sale  where invdate<=#" & Format(asToday, "MM\/dd\/yyyy") & "#"
                 dtGrossPrevious = pmsFillTable(asQry, lc_Connection)
                 pmsCloseConnection(lc_Connection)
                 If dtGrossPrevious.Rows.Count > 0 Then

@@ -310,8 +310,8 @@ Partial Module dorlelioMdlGSTReports
         strSQLQuery = "SELECT sale.csno,party.statecode,party.state, party.Aadhaarno,party.pancardno, " _
             & "party.pname , party.address1, party.phone1, party.bstno ,sale.invno,sale.invdate," _
             & "sale.gross FROM sale LEFT JOIN party ON sale.pcode = party.pcode WHERE " & ISfind & " <> ''" _
-            & " and gross>0 and sale.invdate between #" & Format(cLdt1, "MM/dd/yyyy") & "#" _
-            & " and #" & Format(cLdt2, "MM/dd/yyyy") & "# order by sale.invdate,sale.csno"
+            & " and gross>0 and sale.invdate between #" & Format(cLdt1, "MM\/dd\/yyyy") & "#" _
+            & " and #" & Format(cLdt2, "MM\/dd\/yyyy") & "# order by sale.invdate,sale.csno"
 
         Dim i As Integer, RowSum As Integer, irColumnIndex As Integer
 

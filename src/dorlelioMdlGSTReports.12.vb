@@ -53,7 +53,7 @@ Partial Module dorlelioMdlGSTReports
         For k = 0 To n.Rows.Count - 1
             ' sdt1 is month-first for the #date# literal in the per-day query, while sdt2 is
             ' day-first for display and for the change-of-day test against olddat.
-            sdt1 = Format(CDate(n.Rows(k)("sdate").ToString), "MM/dd/yyyy")
+            sdt1 = Format(CDate(n.Rows(k)("sdate").ToString), "MM\/dd\/yyyy")
             sdt2 = Format(CDate(n.Rows(k)("sdate").ToString), "dd/MM/yyyy")
             ' On the first row olddat is Nothing, which compares equal to an empty string, so the
             ' first date always opens a block.

@@ -166,8 +166,8 @@ Partial Module dorlelioMdlGSTReports
         dg.Columns.Clear()
         ' Jet reads date literals between # signs month first, so the period bounds are formatted
         ' MM/dd/yyyy whatever the regional settings.
-        sdate = Format(JK_ModCommonForAll.cdt1, "MM/dd/yyyy")
-        edate = Format(JK_ModCommonForAll.cdt2, "MM/dd/yyyy")
+        sdate = Format(JK_ModCommonForAll.cdt1, "MM\/dd\/yyyy")
+        edate = Format(JK_ModCommonForAll.cdt2, "MM\/dd\/yyyy")
         ' Cells use zero-based indexes. Column "5" GROSS is Cells(4), "6" SELF INV APPLIED is
         ' Cells(5), "7" NEED TO APPLY is Cells(6), and so on up to "16" CESS at Cells(15).
         dg.Columns.Add("1", "INVDATE")

@@ -163,8 +163,8 @@ Partial Module dorlelioMdlGSTReports
         ' The query range comes from cdt1 and cdt2. FromDate and ToDate are replaced by P_Dt1 and
         ' P_Dt2, so the company year passed in does not decide which vouchers are read. Dates are
         ' written month first for the #...# literals.
-        st = Format(cdt1, "MM/dd/yyyy")
-        et = Format(cdt2, "MM/dd/yyyy")
+        st = Format(cdt1, "MM\/dd\/yyyy")
+        et = Format(cdt2, "MM\/dd\/yyyy")
         FromDate = P_Dt1
         ToDate = P_Dt2
         Dim i As Integer

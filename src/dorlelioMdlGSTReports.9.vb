@@ -188,8 +188,8 @@ Partial Module dorlelioMdlGSTReports
         End If
 
         Dim SQLStr As String = ""
-        strApplyDate = Format(CDate(JK_ModCommonForAll.cdt1), "MM/dd/yyyy")
-        strInvoiceNo = Format(CDate(JK_ModCommonForAll.cdt2), "MM/dd/yyyy")
+        strApplyDate = Format(CDate(JK_ModCommonForAll.cdt1), "MM\/dd\/yyyy")
+        strInvoiceNo = Format(CDate(JK_ModCommonForAll.cdt2), "MM\/dd\/yyyy")
         FromDate = JK_ModCommonForAll.P_Dt1
         ToDate = JK_ModCommonForAll.P_Dt2
 
@@ -337,8 +337,8 @@ Partial Module dorlelioMdlGSTReports
         strInvoiceNo = Format(CDate(LTrim(RTrim(Str(intDays))) & "/" & LTrim(RTrim(Str(intMonth))) & "/" & LTrim(RTrim(Str(intYear)))), "dd/MM/yyyy")
 
         ' Switched back to month first for the Access literals in the voucher query.
-        strApplyDate = Format(CDate(dtcompany.Rows(0).Item("yearfrom")), "MM/dd/yy")
-        strInvoiceNo = Format(CDate(strInvoiceNo), "MM/dd/yy")
+        strApplyDate = Format(CDate(dtcompany.Rows(0).Item("yearfrom")), "MM\/dd\/yy")
+        strInvoiceNo = Format(CDate(strInvoiceNo), "MM\/dd\/yy")
 
         ' The query keeps advance payments from parties with no bstno and reads only their Dr
         ' detail lines. The literal "partytype=1" test drops every row unless the company's

@@ -111,7 +111,7 @@ Partial Module dorlelioMdlGSTReports
         On Error Resume Next
         Dim cn As New OleDbConnection
         dorlelioOpenConnection(cn)
-        P_Dt1 = Format(SDT, "yyyy/MM/dd") : P_Dt2 = Format(EDT, "yyyy/MM/dd")
+        P_Dt1 = Format(SDT, "yyyy\/MM\/dd") : P_Dt2 = Format(EDT, "yyyy\/MM\/dd")
         Dim bill_no As String = MRV_BillListForPeriod(cn, SDT, EDT)
         Dim dtMn As DataTable = MRV_ToolOptions()
         Dim title As String = "E-INVOICE SYSTEM > FORM B [" & Format(SDT, "dd/MM/yyyy") & " To " & Format(EDT, "dd/MM/yyyy") & "]"
@@ -149,7 +149,7 @@ Partial Module dorlelioMdlGSTReports
         On Error Resume Next
         Dim cn As New OleDbConnection
         dorlelioOpenConnection(cn)
-        P_Dt1 = Format(SDT, "yyyy/MM/dd") : P_Dt2 = Format(EDT, "yyyy/MM/dd")
+        P_Dt1 = Format(SDT, "yyyy\/MM\/dd") : P_Dt2 = Format(EDT, "yyyy\/MM\/dd")
         Dim bill_no As String = MRV_BillListForPeriod(cn, SDT, EDT)
         Dim dtMn As DataTable = MRV_ToolOptions()
 
@@ -171,7 +171,7 @@ Partial Module dorlelioMdlGSTReports
         On Error Resume Next
         Dim cn As New OleDbConnection
         dorlelioOpenConnection(cn)
-        P_Dt1 = Format(SDT, "yyyy/MM/dd") : P_Dt2 = Format(EDT, "yyyy/MM/dd")
+        P_Dt1 = Format(SDT, "yyyy\/MM\/dd") : P_Dt2 = Format(EDT, "yyyy\/MM\/dd")
         Dim bill_no As String = MRV_BillListForPeriod(cn, SDT, EDT)
         Dim dtMn As DataTable = MRV_ToolOptions()
 
@@ -194,7 +194,7 @@ Partial Module dorlelioMdlGSTReports
         On Error Resume Next
         Dim cn As New OleDbConnection
         dorlelioOpenConnection(cn)
-        P_Dt1 = Format(SDT, "yyyy/MM/dd") : P_Dt2 = Format(EDT, "yyyy/MM/dd")
+        P_Dt1 = Format(SDT, "yyyy\/MM\/dd") : P_Dt2 = Format(EDT, "yyyy\/MM\/dd")
         Dim bill_no As String = MRV_BillListForPeriod(cn, SDT, EDT)
         Dim dtMn As DataTable = MRV_ToolOptions()
 

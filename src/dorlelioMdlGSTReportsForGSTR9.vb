@@ -52,8 +52,8 @@ Partial Module dorlelioMdlGSTReports
         dtParty = dorlelioFillTable("select * from Party", asCon)
         dtCompany = dorlelioFillTable("select * from Company", asCon)
         ' The # date literals below need month/day/year order.
-        strFDate = Format(cdt1, "MM/dd/yyyy")
-        strTDate = Format(cdt2, "MM/dd/yyyy")
+        strFDate = Format(cdt1, "MM\/dd\/yyyy")
+        strTDate = Format(cdt2, "MM\/dd\/yyyy")
 
         FromDate = P_Dt1
         ToDate = P_Dt2

@@ -39,7 +39,7 @@ Partial Public Class frmGSTNew
        " purchasedetail.mrp, purchasedetail.netrate, purchasedetail.netamount,party.partytype as partytaxnature,party.pancardno,party.Aadhaarno,unit.unitname,'' as UIDNO,'' as SeriesName " & _
        " FROM (((((purchase LEFT JOIN purchasedetail ON purchase.sno = purchasedetail.sno) LEFT JOIN product ON purchasedetail.pno1 = product.pno1) " & _
        " LEFT JOIN party ON purchase.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN UNIT ON product.unit=unit.unitno) " & _
-       "where purchase.sdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and iif(purchase.ReverseChargeBasis is null,0,purchase.ReverseChargeBasis) =0 "
+       "where purchase.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and iif(purchase.ReverseChargeBasis is null,0,purchase.ReverseChargeBasis) =0 "
 
         ' Reverse-charge purchases report ReverseChargeBasisAmount as gross and take their lines
         ' from purrevchargedetail, not purchasedetail.
@@ -52,7 +52,7 @@ Partial Public Class frmGSTNew
       " purrevchargedetail.MRP, 0 as NetRate,0 as NetAmount,party.partytype as partytaxnature,party.pancardno,party.Aadhaarno,unit.unitname,purrevchargedetail.UIDNO,purrevchargedetail.SeriesName " & _
       " FROM (((((purchase LEFT JOIN purrevchargedetail ON purchase.sno = purrevchargedetail.sno) LEFT JOIN product ON purrevchargedetail.pno1 = product.pno1) " & _
       " LEFT JOIN party ON purchase.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN UNIT ON product.unit=unit.unitno) " & _
-      "where purchase.ReverseChargeBasis=1 and  purchase.sdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  "
+      "where purchase.ReverseChargeBasis=1 and  purchase.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  "
         ' Debit notes use creditno as both sno and invno, and are the only source that fills
         ' RetInvno and RetInvDate.
         asSQL3 = " SELECT debit.CSNO as no1, 5 as tp, 'DEBIT' AS DocType,DEBIT.INVMODE, DEBIT.creditno as sno,DEBIT.creditdate as sdate, DEBIT.creditno as invno, DEBIT.creditdate as invdate, DEBIT.pcode as PartyCode, " & _
@@ -64,7 +64,7 @@ Partial Public Class frmGSTNew
          " debitdetail.mrp, 0 as netrate, 0 as netamount,party.partytype as partytaxnature,party.pancardno,party.Aadhaarno,unit.unitname,'' as UIDNO,'' as SeriesName " & _
          " FROM (((((DEBIT LEFT JOIN DEBITdetail ON DEBIT.creditno = DEBITdetail.creditno) LEFT JOIN product ON DEBITdetail.pno1 = product.pno1) " & _
          " LEFT JOIN party ON DEBIT.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN UNIT ON product.unit=unit.unitno) " & _
-         "where DEBIT.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+         "where DEBIT.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         ' Only the 'Dr' detail lines give the party. Items come from ProductServe, with
         ' producttype forced to 'G' and gstProdCategory to 0.
         asSQL4 = "SELECT mjournal.AutoInc as no1, 4 as tp, 'MJRNLREVERCE' AS DocType, '' AS INVMODE,Mjournal.mno , Mjournal.mdate as sdate , 0 AS invno, null AS invdate, Mjournaldetail.pcode AS PartyCode, " & _
@@ -73,7 +73,7 @@ Partial Public Class frmGSTNew
     "'' AS orderno, NULL AS orderdate, mjournalrevchargedetail.discountper, 0 AS discountrs, 0 AS DisForNet, mjournalrevchargedetail.purchaserate AS rate, mjournalrevchargedetail.mrp, 0 AS StateType, '' AS RetInvno, NULL AS RetInvDate, mjournalrevchargedetail.mrp AS MRP, " & _
     "0 AS NetRate, 0 AS NetAmount, party.partytype AS partytaxnature, party.pancardno, party.Aadhaarno,'' as unitname,'' as UIDNO,'' as SeriesName FROM (((((Mjournal LEFT OUTER JOIN Mjournaldetail ON Mjournal.mno = Mjournaldetail.mno) " & _
      "LEFT OUTER JOIN mjournalrevchargedetail ON Mjournal.mno = mjournalrevchargedetail.sno) LEFT OUTER JOIN ProductServe ON mjournalrevchargedetail.pno1 = ProductServe.Itemno) LEFT OUTER JOIN party ON Mjournaldetail.pcode = party.pcode) LEFT OUTER JOIN " & _
-     "StateMaster ON party.statecode = StateMaster.StateCode) WHERE (Mjournal.ReverseChargeBasis = 1) AND (Mjournal.mdate BETWEEN #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#) " & _
+     "StateMaster ON party.statecode = StateMaster.StateCode) WHERE (Mjournal.ReverseChargeBasis = 1) AND (Mjournal.mdate BETWEEN #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) " & _
     "AND (Mjournaldetail.acctype = 'Dr')"
 
         asSQL5 = "SELECT voucher.AutoInc as no1, 3 as tp,'VHRREVERCE' AS DocType, '' AS INVMODE, voucher.mno , voucher.mdate as sdate,0 AS invno, null AS invdate, voucherdetail.pcode AS PartyCode, " & _
@@ -82,7 +82,7 @@ Partial Public Class frmGSTNew
     "'' AS orderno, NULL  AS orderdate, voucherrevchargedetail.discountper, 0 AS discountrs, 0 AS DisForNet, voucherrevchargedetail.purchaserate AS rate, voucherrevchargedetail.mrp, " & _
     " 0 AS StateType, '' AS RetInvno, NULL AS RetInvDate, voucherrevchargedetail.mrp AS MRP, 0 AS NetRate, 0 AS NetAmount, party.partytype AS partytaxnature, party.pancardno, party.Aadhaarno,'' as unitname,'' as UIDNO,'' as SeriesName FROM (((((voucher LEFT OUTER JOIN voucherdetail ON voucher.mno = voucherdetail.mno) " & _
     "LEFT OUTER JOIN voucherrevchargedetail ON voucher.mno = voucherrevchargedetail.sno) LEFT OUTER JOIN ProductServe ON voucherrevchargedetail.pno1 = ProductServe.Itemno) LEFT OUTER JOIN party ON voucherdetail.pcode = party.pcode) LEFT OUTER JOIN " & _
-    "StateMaster ON party.statecode = StateMaster.StateCode) WHERE (voucher.ReverseChargeBasis = 1) AND (voucher.mdate BETWEEN #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#) " &
+    "StateMaster ON party.statecode = StateMaster.StateCode) WHERE (voucher.ReverseChargeBasis = 1) AND (voucher.mdate BETWEEN #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) " &
     "AND (voucherdetail.acctype = 'Dr')"
 
 

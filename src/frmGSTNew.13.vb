@@ -117,7 +117,7 @@ Partial Public Class frmGSTNew
         ' today.
         Dim ldZCurQtr1 As Date = Today.Date
         ' Jet reads #...# date literals month-first, hence the MM/dd/yyyy pattern.
-        lsQuery = "select sum(gross) as tot from sale where invdate<=#" & Format(ldZCurQtr1, "MM/dd/yyyy") & "#"
+        lsQuery = "select sum(gross) as tot from sale where invdate<=#" & Format(ldZCurQtr1, "MM\/dd\/yyyy") & "#"
         ldtCurr = pmsFillTable(lsQuery, asCon)
         pmsCloseConnection(asCon)
         If ldtCurr.Rows.Count > 0 Then
@@ -127,9 +127,9 @@ Partial Public Class frmGSTNew
         lnValue = 0
 
         lsQuery = "select 1 as tp, sum(gross) as tot from sale  " & _
-                  "where invdate<=#" & Format(ldZCurQtr1, "MM/dd/yyyy") & "# union " & _
+                  "where invdate<=#" & Format(ldZCurQtr1, "MM\/dd\/yyyy") & "# union " & _
                   "select 2 as tp, sum(gross) as tot from credit  " & _
-                  "where creditdate<=#" & Format(ldZCurQtr1, "MM/dd/yyyy") & "#"
+                  "where creditdate<=#" & Format(ldZCurQtr1, "MM\/dd\/yyyy") & "#"
 
         ldtCurr = pmsFillTable(lsQuery, asCon)
         pmsCloseConnection(asCon)
@@ -146,7 +146,7 @@ Partial Public Class frmGSTNew
         lnValue = 0
 
         lsQuery = "select sum(gross)-sum(prodwisediscount) as tot from sale " & _
-           " where invdate<=#" & Format(ldZCurQtr1, "MM/dd/yyyy") & "#"
+           " where invdate<=#" & Format(ldZCurQtr1, "MM\/dd\/yyyy") & "#"
         ldtCurr = pmsFillTable(lsQuery, asCon)
         pmsCloseConnection(asCon)
 
@@ -345,7 +345,7 @@ Partial Public Class frmGSTNew
         Dim ldtable5 As New DataTable
         ' Vouchers in the cdt1–cdt2 period whose debit line exactly equals a type 7 adjustment
         ' amount.
-        lsQuery = "SELECT VOUCHER.MNO FROM (VOUCHER LEFT JOIN VOUCHERDETAIL ON VOUCHER.MNO=VOUCHERDETAIL.MNO)LEFT JOIN ADJUSTVALUE ON VOUCHER.MNO=ADJUSTVALUE.tono WHERE VOUCHERDETAIL.acctype='Dr' AND ADJUSTVALUE.amount=VOUCHERDETAIL.dramount AND ADJUSTVALUE.type=7 AND VOUCHER.mdate BETWEEN #" & Format(cdt1, "MM/dd/yyyy") & "# AND #" & Format(cdt2, "MM/dd/yyyy") & "#"
+        lsQuery = "SELECT VOUCHER.MNO FROM (VOUCHER LEFT JOIN VOUCHERDETAIL ON VOUCHER.MNO=VOUCHERDETAIL.MNO)LEFT JOIN ADJUSTVALUE ON VOUCHER.MNO=ADJUSTVALUE.tono WHERE VOUCHERDETAIL.acctype='Dr' AND ADJUSTVALUE.amount=VOUCHERDETAIL.dramount AND ADJUSTVALUE.type=7 AND VOUCHER.mdate BETWEEN #" & Format(cdt1, "MM\/dd\/yyyy") & "# AND #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
         ldtable5 = pmsFillTable(lsQuery, cn)
 
         ' Builds a quoted list for IN / NOT IN. For example, MNO 12 and 15 give '12','15'.

@@ -360,8 +360,8 @@ Partial Public Class frmGSTNew
 
         ' P_Dt1 and P_Dt2 keep the period as yyyy/MM/dd text, while dt1 and dt2 keep it as Date
         ' values.
-        P_Dt1 = Format(cdt1, "yyyy/MM/dd")
-        P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+        P_Dt1 = Format(cdt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
         dt1 = cdt1
         dt2 = cdt2
 
@@ -482,8 +482,8 @@ Partial Public Class frmGSTNew
 
         Dim dt1 As Date = Nothing
         Dim dt2 As Date = Nothing
-        P_Dt1 = Format(cdt1, "yyyy/MM/dd")
-        P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+        P_Dt1 = Format(cdt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
         dt1 = cdt1
         dt2 = cdt2
 

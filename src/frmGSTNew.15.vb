@@ -15,8 +15,8 @@ Partial Public Class frmGSTNew
 		Dim blnCallDate As Boolean
 		blnCallDate = False
 		' yyyy/MM/dd is zero-padded, so sorting these strings matches date order.
-		P_Dt1 = Format(cdt1, "yyyy/MM/dd")
-		P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+		P_Dt1 = Format(cdt1, "yyyy\/MM\/dd")
+		P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
 		tdt1 = cdt1 : tdt2 = cdt2
 		Dim cn As OleDbConnection : cn = New OleDbConnection
 		mdlCommon.dorlelioOpenConnection(cn)
@@ -117,8 +117,8 @@ Partial Public Class frmGSTNew
 		' changed.
 		Sk_CallDateDialog(blnCallDate)
 		If blnCallDate = True Then Exit Sub
-		P_Dt1 = Format(cdt1, "yyyy/MM/dd")
-		P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+		P_Dt1 = Format(cdt1, "yyyy\/MM\/dd")
+		P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
 		tdt1 = cdt1 : tdt2 = cdt2
 		Dim cn As OleDbConnection : cn = New OleDbConnection
 		mdlCommon.dorlelioOpenConnection(cn)
@@ -205,8 +205,8 @@ Partial Public Class frmGSTNew
 		Dim tdt1 As Date, tdt2 As Date, C_PAN As String, RSale As String, cancelit As Boolean
 		Dim blnCallDate As Boolean
 		blnCallDate = False
-		P_Dt1 = Format(cdt1, "yyyy/MM/dd")
-		P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+		P_Dt1 = Format(cdt1, "yyyy\/MM\/dd")
+		P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
 		tdt1 = cdt1 : tdt2 = cdt2
 		Dim cn As OleDbConnection : cn = New OleDbConnection
 		mdlCommon.dorlelioOpenConnection(cn)
@@ -287,8 +287,8 @@ Partial Public Class frmGSTNew
 	Sub dorlelioGSTR3Out_g25112019(TP As String, Optional ByVal Tag As Integer = 1, Optional ByRef dsexcel As DataSet = Nothing, Optional lesscrdr As Integer = 0)
 		On Error Resume Next
 		Dim tdt1 As Date, tdt2 As Date, C_PAN As String, RSale As String, cancelit As Boolean
-		P_Dt1 = Format(cdt1, "yyyy/MM/dd")
-		P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+		P_Dt1 = Format(cdt1, "yyyy\/MM\/dd")
+		P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
 		tdt1 = cdt1 : tdt2 = cdt2
 		Dim cn As OleDbConnection : cn = New OleDbConnection
 		mdlCommon.dorlelioOpenConnection(cn)
@@ -371,8 +371,8 @@ Partial Public Class frmGSTNew
 		Dim tdt1 As Date, tdt2 As Date, C_PAN As String, RSale As String, cancelit As Boolean
 		Dim blnCallDate As Boolean
 		blnCallDate = False
-		P_Dt1 = Format(cdt1, "yyyy/MM/dd")
-		P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+		P_Dt1 = Format(cdt1, "yyyy\/MM\/dd")
+		P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
 		tdt1 = cdt1 : tdt2 = cdt2
 		Dim cn As OleDbConnection : cn = New OleDbConnection
 		mdlCommon.dorlelioOpenConnection(cn)
@@ -467,8 +467,8 @@ Partial Public Class frmGSTNew
 		Dim blnCallDate As Boolean : Sk_CallDateDialog(blnCallDate)
 		' Leaving here keeps the buttons disabled and the label showing the preparing text.
 		If blnCallDate = True Then Exit Sub
-		P_Dt1 = Format(cdt1, "yyyy/MM/dd")
-		P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+		P_Dt1 = Format(cdt1, "yyyy\/MM\/dd")
+		P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
 		tdt1 = cdt1 : tdt2 = cdt2
 		' The report fills dg and lblGSTR, and its return value becomes the sheet name shown
 		' below.

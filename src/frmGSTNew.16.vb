@@ -23,8 +23,8 @@ Partial Public Class frmGSTNew
         End If
 
         ' Month comes first in P_Dt1 and P_Dt2, whatever the machine's date settings are.
-        JK_ModCommonForAll.P_Dt1 = Format(JK_ModCommonForAll.cdt1, "MM/dd/yyyy")
-        JK_ModCommonForAll.P_Dt2 = Format(JK_ModCommonForAll.cdt2, "MM/dd/yyyy")
+        JK_ModCommonForAll.P_Dt1 = Format(JK_ModCommonForAll.cdt1, "MM\/dd\/yyyy")
+        JK_ModCommonForAll.P_Dt2 = Format(JK_ModCommonForAll.cdt2, "MM\/dd\/yyyy")
 
         mdlGSTR.dtTaxPlan = mdlCommon.pmsFillTable("Select * from taxplan", con)
         mdlGSTR.dtTaxStructure = mdlCommon.pmsFillTable("select * from taxplanstructure", con)

@@ -21,8 +21,8 @@ Partial Public Class frmGSTNew
         If flage1 = True Then Exit Sub
         ' The dates are formatted month first because they are inserted into Access #...# date
         ' literals, which read as MM/dd/yyyy.
-        P_Dt1 = Format(cdt1, "MM/dd/yyyy")
-        P_Dt2 = Format(cdt2, "MM/dd/yyyy")
+        P_Dt1 = Format(cdt1, "MM\/dd\/yyyy")
+        P_Dt2 = Format(cdt2, "MM\/dd\/yyyy")
         MyFirstDate = cdt1
         MyToDate = cdt2
         Dim db1 As New OleDb.OleDbConnection

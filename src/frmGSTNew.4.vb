@@ -57,7 +57,7 @@ Partial Public Class frmGSTNew
 
             ' A series with no sale between the dates is not listed. If no series has sales, no
             ' sale row is added at all.
-            strQuery1 = "select distinct seriesname from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+            strQuery1 = "select distinct seriesname from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
             dtMx13 = mdlCommon.pmsFillTable(strQuery1, asCon)
 
             While j <= dtMx13.Rows.Count - 1
@@ -67,24 +67,24 @@ Partial Public Class frmGSTNew
                 nRow.Item(0) = "invoice for outward supply"
                 ' The series name is put in front of csno, so series "A" with csno 101 shows as
                 ' "A101". Quotes in the name are doubled so the SQL literal stays intact.
-                stData = "select min(csno) as inv from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and seriesname='" & Replace(dtMx13.Rows(j).Item("seriesname").ToString(), "'", "''") & "'"
+                stData = "select min(csno) as inv from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and seriesname='" & Replace(dtMx13.Rows(j).Item("seriesname").ToString(), "'", "''") & "'"
                 dtMx12 = mdlCommon.pmsFillTable(stData, asCon)
 
                 nRow.Item(1) = dtMx13.Rows(j).Item("seriesname").ToString() & dtMx12.Rows(0).Item("Inv").ToString()
 
-                stc = "select max(csno) as inv from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and seriesname='" & Replace(dtMx13.Rows(j).Item("seriesname").ToString(), "'", "''") & "'"
+                stc = "select max(csno) as inv from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and seriesname='" & Replace(dtMx13.Rows(j).Item("seriesname").ToString(), "'", "''") & "'"
                 dtMx14 = mdlCommon.pmsFillTable(stc, asCon)
 
                 nRow.Item(2) = dtMx13.Rows(j).Item("seriesname").ToString() & dtMx14.Rows(0).Item("Inv").ToString()
 
-                sta = "select count(invno)as tot from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and seriesname='" & Replace(dtMx13.Rows(j).Item("seriesname").ToString(), "'", "''") & "'"
+                sta = "select count(invno)as tot from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and seriesname='" & Replace(dtMx13.Rows(j).Item("seriesname").ToString(), "'", "''") & "'"
                 dtMx15 = mdlCommon.pmsFillTable(sta, asCon)
                 nRow.Item(3) = dtMx15.Rows(0).Item("tot")
                 p = p + Val(dtMx15.Rows(0).Item("tot").ToString())
 
                 ' Only rows with cancel='Y' are counted, so COUNT(cancel) here is the number of
                 ' cancelled invoices in that series.
-                stf = "select count(cancel) as inv from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and seriesname='" & Replace(dtMx13.Rows(j).Item("seriesname").ToString(), "'", "''") & "' and  cancel='Y'"
+                stf = "select count(cancel) as inv from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and seriesname='" & Replace(dtMx13.Rows(j).Item("seriesname").ToString(), "'", "''") & "' and  cancel='Y'"
                 dtMx16 = mdlCommon.pmsFillTable(stf, asCon)
                 nRow.Item(4) = dtMx16.Rows(0).Item("Inv")
 
@@ -113,18 +113,18 @@ Partial Public Class frmGSTNew
             nRow = dtMain.NewRow
             nRow.Item(0) = "invoice for outward supply"
             ' Without series, the raw csno minimum and maximum are shown with no prefix.
-            stData = "select min(csno) as inv from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+            stData = "select min(csno) as inv from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
             dtMx12 = mdlCommon.pmsFillTable(stData, asCon)
             nRow.Item(1) = dtMx12.Rows(0).Item("inv")
-            stc = "select max(csno) as inv from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+            stc = "select max(csno) as inv from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
             dtMx14 = mdlCommon.pmsFillTable(stc, asCon)
             nRow.Item(2) = dtMx14.Rows(0).Item("Inv")
-            sta = "select count(invno)as tot from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+            sta = "select count(invno)as tot from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
             dtMx15 = mdlCommon.pmsFillTable(sta, asCon)
 
             nRow.Item(3) = dtMx15.Rows(0).Item("tot")
             p = p + Val(dtMx15.Rows(0).Item("tot").ToString())
-            stf = "select count(cancel) as inv from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and cancel='Y'"
+            stf = "select count(cancel) as inv from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and cancel='Y'"
             dtMx16 = mdlCommon.pmsFillTable(stf, asCon)
             nRow.Item(4) = dtMx16.Rows(0).Item("Inv")
             nRow.Item(5) = 1
@@ -159,21 +159,21 @@ Partial Public Class frmGSTNew
         If Val(dtMx13.Rows(0).Item("sries").ToString()) > 0 Then
             strQuery1 = ""
             dtMx13.Dispose()
-            strQuery1 = "select distinct seriesname from credit where credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+            strQuery1 = "select distinct seriesname from credit where credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
             dtMx13 = mdlCommon.pmsFillTable(strQuery1, asCon)
 
             While j <= dtMx13.Rows.Count - 1
                 nRow = dtMain.NewRow
                 nRow.Item(0) = "Credit Note"
 
-                stData = "select min(csno) as InvNo  from credit where credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  and seriesname='" & Replace(dtMx13.Rows(j).Item("seriesname").ToString(), "'", "''") & "'"
+                stData = "select min(csno) as InvNo  from credit where credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  and seriesname='" & Replace(dtMx13.Rows(j).Item("seriesname").ToString(), "'", "''") & "'"
                 dtMx12 = mdlCommon.pmsFillTable(stData, asCon)
 
                 nRow.Item(1) = dtMx13.Rows(j).Item("seriesname").ToString() & dtMx12.Rows(0).Item("InvNo").ToString()
-                stc = "select max(csno) as inv from credit where credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  and seriesname='" & Replace(dtMx13.Rows(j).Item("seriesname").ToString(), "'", "''") & "'"
+                stc = "select max(csno) as inv from credit where credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  and seriesname='" & Replace(dtMx13.Rows(j).Item("seriesname").ToString(), "'", "''") & "'"
                 dtMx14 = mdlCommon.pmsFillTable(stc, asCon)
                 nRow.Item(2) = dtMx13.Rows(j).Item("seriesname").ToString() & dtMx14.Rows(0).Item("Inv").ToString()
-                sta = "select count(creditno)as tot from credit where credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  and seriesname='" & Replace(dtMx13.Rows(j).Item("seriesname").ToString(), "'", "''") & "'"
+                sta = "select count(creditno)as tot from credit where credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  and seriesname='" & Replace(dtMx13.Rows(j).Item("seriesname").ToString(), "'", "''") & "'"
                 dtMx15 = mdlCommon.pmsFillTable(sta, asCon)
                 nRow.Item(3) = dtMx15.Rows(0).Item("tot")
                 p = p + Val(dtMx15.Rows(0).Item("tot").ToString())
@@ -214,13 +214,13 @@ Partial Public Class frmGSTNew
         Else
             nRow = dtMain.NewRow
             nRow.Item(0) = "Credit Note"
-            stData = "select min(csno) as invno from credit where credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+            stData = "select min(csno) as invno from credit where credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
             dtMx12 = mdlCommon.pmsFillTable(stData, asCon)
             nRow.Item(1) = dtMx12.Rows(0).Item("InvNo")
-            stc = "select max(csno) as inv from credit where credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+            stc = "select max(csno) as inv from credit where credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
             dtMx14 = mdlCommon.pmsFillTable(stc, asCon)
             nRow.Item(2) = dtMx14.Rows(0).Item("Inv")
-            sta = "select count(creditno)as tot from credit where credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+            sta = "select count(creditno)as tot from credit where credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
             dtMx15 = mdlCommon.pmsFillTable(sta, asCon)
             nRow.Item(3) = dtMx15.Rows(0).Item("tot")
             p = p + Val(dtMx15.Rows(0).Item("tot").ToString())
@@ -249,13 +249,13 @@ Partial Public Class frmGSTNew
         nRow.Item(0) = "Invoice for inward"
         ' val() compares numbers stored as text by their numeric value. Without it "10" sorts
         ' before "9"; with it, 9 comes before 10.
-        stData = "select min(val(sno)) as invno from purchase where purchase.sdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        stData = "select min(val(sno)) as invno from purchase where purchase.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtMx12 = mdlCommon.pmsFillTable(stData, asCon)
         nRow.Item(1) = dtMx12.Rows(0).Item("InvNo")
-        stc = "select max(val(sno)) as inv from purchase where purchase.sdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        stc = "select max(val(sno)) as inv from purchase where purchase.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtMx14 = mdlCommon.pmsFillTable(stc, asCon)
         nRow.Item(2) = dtMx14.Rows(0).Item("Inv")
-        sta = "select count(sno)as tot from purchase where purchase.sdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        sta = "select count(sno)as tot from purchase where purchase.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtMx15 = mdlCommon.pmsFillTable(sta, asCon)
 
         nRow.Item(3) = dtMx15.Rows(0).Item("tot")
@@ -280,13 +280,13 @@ Partial Public Class frmGSTNew
         '----------------------------- DEBIT NOTE
         nRow = dtMain.NewRow
         nRow.Item(0) = "Debit Note"
-        stData = "select min(val(creditno)) as invno from debit where debit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        stData = "select min(val(creditno)) as invno from debit where debit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtMx12 = mdlCommon.pmsFillTable(stData, asCon)
         nRow.Item(1) = dtMx12.Rows(0).Item("InvNo")
-        stc = "select max(val(creditno)) as inv from debit where debit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        stc = "select max(val(creditno)) as inv from debit where debit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtMx14 = mdlCommon.pmsFillTable(stc, asCon)
         nRow.Item(2) = dtMx14.Rows(0).Item("Inv")
-        sta = "select count(creditno)as tot from debit where debit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        sta = "select count(creditno)as tot from debit where debit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtMx15 = mdlCommon.pmsFillTable(sta, asCon)
         nRow.Item(3) = dtMx15.Rows(0).Item("tot")
         p = p + Val(dtMx15.Rows(0).Item("tot").ToString())
@@ -312,13 +312,13 @@ Partial Public Class frmGSTNew
         nRow.Item(0) = "Delivery Challan for job work"
         ' challantype picks the challan kind: 2 is job work here, 3 is supply on approval and 1 is
         ' the "other than supply" row.
-        stData = "select min(val(invno)) as invno from pack where pack.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and challantype=2"
+        stData = "select min(val(invno)) as invno from pack where pack.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and challantype=2"
         dtMx12 = mdlCommon.pmsFillTable(stData, asCon)
         nRow.Item(1) = dtMx12.Rows(0).Item("InvNo")
-        stc = "select max(val(invno)) as inv from pack where pack.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and challantype=2"
+        stc = "select max(val(invno)) as inv from pack where pack.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and challantype=2"
         dtMx14 = mdlCommon.pmsFillTable(stc, asCon)
         nRow.Item(2) = dtMx14.Rows(0).Item("Inv")
-        sta = "select count(invno)as tot from pack where pack.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and challantype=2"
+        sta = "select count(invno)as tot from pack where pack.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and challantype=2"
         dtMx15 = mdlCommon.pmsFillTable(sta, asCon)
 
         nRow.Item(3) = dtMx15.Rows(0).Item("tot")
@@ -344,13 +344,13 @@ Partial Public Class frmGSTNew
 
         nRow = dtMain.NewRow
         nRow.Item(0) = "Delivery Challan for supply on Approval"
-        stData = "select min(val(invno)) as invno from pack where pack.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and challantype=3"
+        stData = "select min(val(invno)) as invno from pack where pack.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and challantype=3"
         dtMx12 = mdlCommon.pmsFillTable(stData, asCon)
         nRow.Item(1) = dtMx12.Rows(0).Item("InvNo")
-        stc = "select max(val(invno)) as inv from pack  where pack.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and challantype=3"
+        stc = "select max(val(invno)) as inv from pack  where pack.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and challantype=3"
         dtMx14 = mdlCommon.pmsFillTable(stc, asCon)
         nRow.Item(2) = dtMx14.Rows(0).Item("Inv")
-        sta = "select count(invno)as tot from pack  where pack.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and challantype=3"
+        sta = "select count(invno)as tot from pack  where pack.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and challantype=3"
         dtMx15 = mdlCommon.pmsFillTable(sta, asCon)
 
         nRow.Item(3) = dtMx15.Rows(0).Item("tot")
@@ -376,13 +376,13 @@ Partial Public Class frmGSTNew
 
         nRow = dtMain.NewRow
         nRow.Item(0) = "Delivery Challan in cases other than by way of supply (excluding at S no. 9 to 11)"
-        stData = "select min(val(invno)) as invno from pack where pack.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and challantype=1"
+        stData = "select min(val(invno)) as invno from pack where pack.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and challantype=1"
         dtMx12 = mdlCommon.pmsFillTable(stData, asCon)
         nRow.Item(1) = dtMx12.Rows(0).Item("InvNo")
-        stc = "select max(val(invno)) as inv from pack where pack.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and challantype=1"
+        stc = "select max(val(invno)) as inv from pack where pack.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and challantype=1"
         dtMx14 = mdlCommon.pmsFillTable(stc, asCon)
         nRow.Item(2) = dtMx14.Rows(0).Item("Inv")
-        sta = "select count(invno)as tot from pack where pack.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and challantype=1"
+        sta = "select count(invno)as tot from pack where pack.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and challantype=1"
         dtMx15 = mdlCommon.pmsFillTable(sta, asCon)
 
         nRow.Item(3) = dtMx15.Rows(0).Item("tot")
@@ -408,7 +408,7 @@ Partial Public Class frmGSTNew
 
         nRow = dtMain.NewRow
         nRow.Item(0) = "Invoice for inward supply from unregistered person"
-        stData = "select min(val(sno)) as invno from  purchase  where purchase.ReverseChargeBasis=1 and purchase.sdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        stData = "select min(val(sno)) as invno from  purchase  where purchase.ReverseChargeBasis=1 and purchase.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtMx12 = mdlCommon.pmsFillTable(stData, asCon)
         ' MIN over no rows comes back as DBNull, whose ToString is "". The "PUR-" prefix is added
         ' only when a number exists, so an empty period shows a blank instead of "PUR-".
@@ -417,7 +417,7 @@ Partial Public Class frmGSTNew
         Else
             nRow.Item(1) = "PUR" & "-" & dtMx12.Rows(0).Item("InvNo").ToString()
         End If
-        stc = "select max(val(sno)) as inv from purchase  where purchase.ReverseChargeBasis=1 and purchase.sdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        stc = "select max(val(sno)) as inv from purchase  where purchase.ReverseChargeBasis=1 and purchase.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtMx14 = mdlCommon.pmsFillTable(stc, asCon)
 
         If dtMx14.Rows(0).Item("Inv").ToString() = "" Then
@@ -425,7 +425,7 @@ Partial Public Class frmGSTNew
         Else
             nRow.Item(2) = "PUR" & "-" & dtMx14.Rows(0).Item("Inv").ToString()
         End If
-        sta = "select count(sno)as tot from purchase  where purchase.ReverseChargeBasis=1 and purchase.sdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        sta = "select count(sno)as tot from purchase  where purchase.ReverseChargeBasis=1 and purchase.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtMx15 = mdlCommon.pmsFillTable(sta, asCon)
 
         nRow.Item(3) = dtMx15.Rows(0).Item("tot")
@@ -452,7 +452,7 @@ Partial Public Class frmGSTNew
         ' Purchase, voucher and mjournal each add their own row under this same label and "sno" 2.
         ' The form shows up to three such rows together.
         nRow.Item(0) = "Invoice for inward supply from unregistered person"
-        stData = "select min(val(mno)) as invno from  voucher  where voucher.ReverseChargeBasis=1 and voucher.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        stData = "select min(val(mno)) as invno from  voucher  where voucher.ReverseChargeBasis=1 and voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtMx12 = mdlCommon.pmsFillTable(stData, asCon)
 
         If dtMx12.Rows(0).Item("InvNo").ToString() = "" Then
@@ -461,7 +461,7 @@ Partial Public Class frmGSTNew
             nRow.Item(1) = "VHR" & "-" & dtMx12.Rows(0).Item("InvNo").ToString()
         End If
 
-        stc = "select max(val(mno)) as inv from voucher  where voucher.ReverseChargeBasis=1 and voucher.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        stc = "select max(val(mno)) as inv from voucher  where voucher.ReverseChargeBasis=1 and voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtMx14 = mdlCommon.pmsFillTable(stc, asCon)
 
         If dtMx14.Rows(0).Item("Inv").ToString() = "" Then
@@ -469,7 +469,7 @@ Partial Public Class frmGSTNew
         Else
             nRow.Item(2) = "VHR" & "-" & dtMx14.Rows(0).Item("Inv").ToString()
         End If
-        sta = "select count(mno)as tot from voucher  where voucher.ReverseChargeBasis=1 and voucher.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        sta = "select count(mno)as tot from voucher  where voucher.ReverseChargeBasis=1 and voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtMx15 = mdlCommon.pmsFillTable(sta, asCon)
 
         nRow.Item(3) = dtMx15.Rows(0).Item("tot")
@@ -494,13 +494,13 @@ Partial Public Class frmGSTNew
         dtMx17.Dispose()
         nRow = dtMain.NewRow
         nRow.Item(0) = "Invoice for inward supply from unregistered person"
-        stData = "select min(val(mno)) as invno from  mjournal  where mjournal.ReverseChargeBasis=1 and mjournal.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        stData = "select min(val(mno)) as invno from  mjournal  where mjournal.ReverseChargeBasis=1 and mjournal.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtMx12 = mdlCommon.pmsFillTable(stData, asCon)
         nRow.Item(1) = If(dtMx12.Rows(0).Item("InvNo").ToString() = "", "", "MJRL" & "-" & dtMx12.Rows(0).Item("InvNo").ToString())
-        stc = "select max(val(mno)) as inv from mjournal  where mjournal.ReverseChargeBasis=1 and mjournal.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        stc = "select max(val(mno)) as inv from mjournal  where mjournal.ReverseChargeBasis=1 and mjournal.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtMx14 = mdlCommon.pmsFillTable(stc, asCon)
         nRow.Item(2) = If(dtMx14.Rows(0).Item("Inv").ToString() = "", "", "MJRL" & "-" & dtMx14.Rows(0).Item("Inv").ToString())
-        sta = "select count(mno)as tot from mjournal  where mjournal.ReverseChargeBasis=1 and mjournal.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        sta = "select count(mno)as tot from mjournal  where mjournal.ReverseChargeBasis=1 and mjournal.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtMx15 = mdlCommon.pmsFillTable(sta, asCon)
 
         nRow.Item(3) = dtMx15.Rows(0).Item("tot")
@@ -527,18 +527,18 @@ Partial Public Class frmGSTNew
         nRow.Item(0) = "Receipt voucher"
         ' Like the invoice rows, the csno range and the count at 510 are limited to the period
         ' through mdate.
-        stData = "select min(csno) as invno from [money] where [money].mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        stData = "select min(csno) as invno from [money] where [money].mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtMx12 = mdlCommon.pmsFillTable(stData, asCon)
 
         ' csno only picks which row is the first. The number shown is that row's mno. If the table
         ' is empty, MIN returns null and the condition ends in "csno=", so the query fails and
         ' column 1 stays unset.
-        stc = "select mno as invno2 from [money] where [money].mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and csno=" & dtMx12.Rows(0).Item("invno").ToString()
+        stc = "select mno as invno2 from [money] where [money].mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and csno=" & dtMx12.Rows(0).Item("invno").ToString()
         dtMx14 = mdlCommon.pmsFillTable(stc, asCon)
         nRow.Item(1) = dtMx14.Rows(0).Item("InvNo2")
         stc = ""
         dtMx14.Dispose()
-        stc = "select max(csno) as inv from [money] where [money].mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        stc = "select max(csno) as inv from [money] where [money].mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtMx14 = mdlCommon.pmsFillTable(stc, asCon)
         ' mno is read from the row with the highest csno, using the same two-step lookup as the
         ' first number.
@@ -547,7 +547,7 @@ Partial Public Class frmGSTNew
         nRow.Item(2) = dtMx15.Rows(0).Item("Inv2")
         sta = ""
         dtMx15.Dispose()
-        sta = "select count(mno)as tot from [money] where [money].mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        sta = "select count(mno)as tot from [money] where [money].mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtMx15 = mdlCommon.pmsFillTable(sta, asCon)
 
         nRow.Item(3) = dtMx15.Rows(0).Item("tot")
@@ -574,7 +574,7 @@ Partial Public Class frmGSTNew
         nRow.Item(0) = "Payment Voucher"
         ' AutoInc fixes which voucher is first or last, and mno is the number displayed.
         ' Empty-table behaviour is the same as for receipt vouchers.
-        stData = "select min(AutoInc) as invno from voucher where voucher.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        stData = "select min(AutoInc) as invno from voucher where voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtMx12 = mdlCommon.pmsFillTable(stData, asCon)
 
         stc = "select mno as invno2 from voucher where AutoInc=" & dtMx12.Rows(0).Item("invno").ToString()
@@ -582,14 +582,14 @@ Partial Public Class frmGSTNew
         nRow.Item(1) = dtMx14.Rows(0).Item("InvNo2")
         stc = ""
         dtMx14.Dispose()
-        stc = "select max(AutoInc) as inv from voucher where voucher.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        stc = "select max(AutoInc) as inv from voucher where voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtMx14 = mdlCommon.pmsFillTable(stc, asCon)
         sta = "select mno as inv2 from voucher where AutoInc=" & dtMx14.Rows(0).Item("inv").ToString()
         dtMx15 = mdlCommon.pmsFillTable(sta, asCon)
         nRow.Item(2) = dtMx15.Rows(0).Item("Inv2")
         sta = ""
         dtMx15.Dispose()
-        sta = "select count(AutoInc)as tot from voucher where voucher.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        sta = "select count(AutoInc)as tot from voucher where voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtMx15 = mdlCommon.pmsFillTable(sta, asCon)
 
         nRow.Item(3) = dtMx15.Rows(0).Item("tot")
@@ -616,7 +616,7 @@ Partial Public Class frmGSTNew
         nRow.Item(0) = "Refund Voucher"
         ' Every query in this block repeats the type filter, so the AutoInc found and the mno read
         ' belong to the same refund voucher.
-        stData = "select min(AutoInc) as invno from mjournal where mjournal.type='REFUND VOUCHER' and mjournal.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        stData = "select min(AutoInc) as invno from mjournal where mjournal.type='REFUND VOUCHER' and mjournal.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtMx12 = mdlCommon.pmsFillTable(stData, asCon)
 
         stc = "select mno as invno2 from mjournal where mjournal.type='REFUND VOUCHER' and AutoInc=" & dtMx12.Rows(0).Item("invno").ToString()
@@ -624,14 +624,14 @@ Partial Public Class frmGSTNew
         nRow.Item(1) = dtMx14.Rows(0).Item("InvNo2")
         stc = ""
         dtMx14.Dispose()
-        stc = "select max(AutoInc) as inv from mjournal where mjournal.type='REFUND VOUCHER' and mjournal.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        stc = "select max(AutoInc) as inv from mjournal where mjournal.type='REFUND VOUCHER' and mjournal.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtMx14 = mdlCommon.pmsFillTable(stc, asCon)
         sta = "select mno as inv2 from mjournal where mjournal.type='REFUND VOUCHER' and  AutoInc=" & dtMx14.Rows(0).Item("inv").ToString()
         dtMx15 = mdlCommon.pmsFillTable(sta, asCon)
         nRow.Item(2) = dtMx15.Rows(0).Item("Inv2")
         sta = ""
         dtMx15.Dispose()
-        sta = "select count(mno)as tot from mjournal where mjournal.type='REFUND VOUCHER' and mjournal.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        sta = "select count(mno)as tot from mjournal where mjournal.type='REFUND VOUCHER' and mjournal.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtMx15 = mdlCommon.pmsFillTable(sta, asCon)
 
         nRow.Item(3) = dtMx15.Rows(0).Item("tot")

@@ -97,20 +97,20 @@ Partial Public Class frmGSTNew
                 dr(0) = "invoice for outward supply"
                 ' Quotes in a series name are doubled so the SQL string literal stays intact, e.g.
                 ' O'K becomes O''K.
-                squery = "select min(csno) as inv from sale where seriesname='" & Replace(dt3.Rows(CNo)("seriesname").ToString, "'", "''") & "' and invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+                squery = "select min(csno) as inv from sale where seriesname='" & Replace(dt3.Rows(CNo)("seriesname").ToString, "'", "''") & "' and invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
 
                 dt1 = pmsFillTable(squery, asCon)
                 ' The series name is prefixed to the number, e.g. series "A" with csno 1 gives
                 ' "A1". If the series has no sale in the period, min is Null and only "A" remains.
                 dr(1) = dt3.Rows(CNo)("seriesname").ToString & dt1.Rows(0)("Inv").ToString
 
-                qrysries1 = "select max(csno) as inv from sale where seriesname='" & Replace(dt3.Rows(CNo)("seriesname").ToString, "'", "''") & "' and invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+                qrysries1 = "select max(csno) as inv from sale where seriesname='" & Replace(dt3.Rows(CNo)("seriesname").ToString, "'", "''") & "' and invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
 
                 dt2 = pmsFillTable(qrysries1, asCon)
 
                 dr(2) = dt3.Rows(CNo)("seriesname").ToString & dt2.Rows(0)("Inv").ToString
 
-                qrysries2 = "select count(invno)as tot from sale where seriesname='" & Replace(dt3.Rows(CNo)("seriesname").ToString, "'", "''") & "' and invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+                qrysries2 = "select count(invno)as tot from sale where seriesname='" & Replace(dt3.Rows(CNo)("seriesname").ToString, "'", "''") & "' and invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
                 dtt1 = pmsFillTable(qrysries2, asCon)
 
                 dr(3) = dtt1.Rows(0)("tot")
@@ -118,7 +118,7 @@ Partial Public Class frmGSTNew
                 tot += Val(dtt1.Rows(0)("tot").ToString)
 
                 ' Only rows flagged exactly 'Y' count as cancelled.
-                strIn = "select count(cancel) as inv from sale where seriesname='" & Replace(dt3.Rows(CNo)("seriesname").ToString, "'", "''") & "' and  cancel='Y' and invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+                strIn = "select count(cancel) as inv from sale where seriesname='" & Replace(dt3.Rows(CNo)("seriesname").ToString, "'", "''") & "' and  cancel='Y' and invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
                 dtt2 = pmsFillTable(strIn, asCon)
                 dr(4) = dtt2.Rows(0)("Inv")
 
@@ -160,24 +160,24 @@ Partial Public Class frmGSTNew
             ' with no prefix.
             dr = dtMain.NewRow()
             dr(0) = "invoice for outward supply"
-            squery = "select min(csno) as inv from sale where invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+            squery = "select min(csno) as inv from sale where invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
 
             dt1 = pmsFillTable(squery, asCon)
             dr(1) = dt1.Rows(0)("inv")
 
-            qrysries1 = "select max(csno) as inv from sale where invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+            qrysries1 = "select max(csno) as inv from sale where invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
 
             dt2 = pmsFillTable(qrysries1, asCon)
             dr(2) = dt2.Rows(0)("Inv")
 
-            qrysries2 = "select count(invno)as tot from sale where invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+            qrysries2 = "select count(invno)as tot from sale where invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
             dtt1 = pmsFillTable(qrysries2, asCon)
 
             dr(3) = dtt1.Rows(0)("tot")
 
             tot += Val(dtt1.Rows(0)("tot").ToString)
 
-            strIn = "select count(cancel) as inv from sale where cancel='Y' and invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+            strIn = "select count(cancel) as inv from sale where cancel='Y' and invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
 
             dtt2 = pmsFillTable(strIn, asCon)
             dr(4) = dtt2.Rows(0)("Inv")
@@ -229,17 +229,17 @@ Partial Public Class frmGSTNew
 
                 dr = dtMain.NewRow()
                 dr(0) = "Credit Note"
-                squery = "select min(csno) as InvNo  from credit where seriesname='" & Replace(dt3.Rows(CNo)("seriesname").ToString, "'", "''") & "' and creditdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+                squery = "select min(csno) as InvNo  from credit where seriesname='" & Replace(dt3.Rows(CNo)("seriesname").ToString, "'", "''") & "' and creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
 
                 dt1 = pmsFillTable(squery, asCon)
                 dr(1) = dt3.Rows(CNo)("seriesname").ToString & dt1.Rows(0)("InvNo").ToString
 
-                qrysries1 = "select max(csno) as inv from credit where seriesname='" & Replace(dt3.Rows(CNo)("seriesname").ToString, "'", "''") & "' and  creditdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+                qrysries1 = "select max(csno) as inv from credit where seriesname='" & Replace(dt3.Rows(CNo)("seriesname").ToString, "'", "''") & "' and  creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
 
                 dt2 = pmsFillTable(qrysries1, asCon)
                 dr(2) = dt3.Rows(CNo)("seriesname").ToString & dt2.Rows(0)("Inv").ToString
 
-                qrysries2 = "select count(creditno)as tot from credit where seriesname='" & Replace(dt3.Rows(CNo)("seriesname").ToString, "'", "''") & "' and creditdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+                qrysries2 = "select count(creditno)as tot from credit where seriesname='" & Replace(dt3.Rows(CNo)("seriesname").ToString, "'", "''") & "' and creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
 
                 dtt1 = pmsFillTable(qrysries2, asCon)
                 dr(3) = dtt1.Rows(0)("tot")
@@ -281,17 +281,17 @@ Partial Public Class frmGSTNew
 
             dr = dtMain.NewRow()
             dr(0) = "Credit Note"
-            squery = "select min(csno) as invno from credit where creditdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+            squery = "select min(csno) as invno from credit where creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
 
             dt1 = pmsFillTable(squery, asCon)
             dr(1) = dt1.Rows(0)("InvNo")
 
-            qrysries1 = "select max(csno) as inv from credit where creditdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+            qrysries1 = "select max(csno) as inv from credit where creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
 
             dt2 = pmsFillTable(qrysries1, asCon)
             dr(2) = dt2.Rows(0)("Inv")
 
-            qrysries2 = "select count(creditno)as tot from credit where creditdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+            qrysries2 = "select count(creditno)as tot from credit where creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
             dtt1 = pmsFillTable(qrysries2, asCon)
             dr(3) = dtt1.Rows(0)("tot")
             tot += Val(dtt1.Rows(0)("tot").ToString)
@@ -324,17 +324,17 @@ Partial Public Class frmGSTNew
         dr(0) = "Invoice for inward supply"
         ' Val makes min and max numeric. If sno is stored as text, "10" would sort before "9",
         ' whereas Val gives 9 as the minimum.
-        squery = "select min(val(sno)) as invno from purchase where sdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+        squery = "select min(val(sno)) as invno from purchase where sdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
 
         dt1 = pmsFillTable(squery, asCon)
         dr(1) = dt1.Rows(0)("InvNo")
 
-        qrysries1 = "select max(val(sno)) as inv from purchase where sdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+        qrysries1 = "select max(val(sno)) as inv from purchase where sdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
 
         dt2 = pmsFillTable(qrysries1, asCon)
         dr(2) = dt2.Rows(0)("Inv")
 
-        qrysries2 = "select count(sno)as tot from purchase where sdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+        qrysries2 = "select count(sno)as tot from purchase where sdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
         dtt1 = pmsFillTable(qrysries2, asCon)
         dr(3) = dtt1.Rows(0)("tot")
         tot += Val(dtt1.Rows(0)("tot").ToString)
@@ -368,17 +368,17 @@ Partial Public Class frmGSTNew
         dr = dtMain.NewRow()
         dr(0) = "Debit Note"
         ' Debit notes are numbered by creditno in the debit table and dated by creditdate.
-        squery = "select min(val(creditno)) as invno from debit where creditdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+        squery = "select min(val(creditno)) as invno from debit where creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
 
         dt1 = pmsFillTable(squery, asCon)
         dr(1) = dt1.Rows(0)("InvNo")
 
-        qrysries1 = "select max(val(creditno)) as inv from debit where creditdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+        qrysries1 = "select max(val(creditno)) as inv from debit where creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
 
         dt2 = pmsFillTable(qrysries1, asCon)
         dr(2) = dt2.Rows(0)("Inv")
 
-        qrysries2 = "select count(creditno)as tot from debit where creditdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+        qrysries2 = "select count(creditno)as tot from debit where creditdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
         dtt1 = pmsFillTable(qrysries2, asCon)
         dr(3) = dtt1.Rows(0)("tot")
         tot += Val(dtt1.Rows(0)("tot").ToString)
@@ -412,17 +412,17 @@ Partial Public Class frmGSTNew
         dr(0) = "Delivery Challan for job work"
         ' challantype separates the three challan kinds: 2 is job work, 3 is supply for approval,
         ' and 1 is the plain delivery challan.
-        squery = "select min(val(invno)) as invno from pack where challantype=2 and invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+        squery = "select min(val(invno)) as invno from pack where challantype=2 and invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
 
         dt1 = pmsFillTable(squery, asCon)
         dr(1) = dt1.Rows(0)("InvNo")
 
-        qrysries1 = "select max(val(invno)) as inv from pack where challantype=2 and invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+        qrysries1 = "select max(val(invno)) as inv from pack where challantype=2 and invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
 
         dt2 = pmsFillTable(qrysries1, asCon)
         dr(2) = dt2.Rows(0)("Inv")
 
-        qrysries2 = "select count(invno)as tot from pack where challantype=2 and invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+        qrysries2 = "select count(invno)as tot from pack where challantype=2 and invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
         dtt1 = pmsFillTable(qrysries2, asCon)
         dr(3) = dtt1.Rows(0)("tot")
         tot += Val(dtt1.Rows(0)("tot").ToString)
@@ -450,17 +450,17 @@ Partial Public Class frmGSTNew
 
         dr = dtMain.NewRow()
         dr(0) = "Delivery Challan for supply for Approval"
-        squery = "select min(val(invno)) as invno from pack where challantype=3 and invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+        squery = "select min(val(invno)) as invno from pack where challantype=3 and invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
 
         dt1 = pmsFillTable(squery, asCon)
         dr(1) = dt1.Rows(0)("InvNo")
 
-        qrysries1 = "select max(val(invno)) as inv from pack  where challantype=3 and invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+        qrysries1 = "select max(val(invno)) as inv from pack  where challantype=3 and invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
 
         dt2 = pmsFillTable(qrysries1, asCon)
         dr(2) = dt2.Rows(0)("Inv")
 
-        qrysries2 = "select count(invno)as tot from pack  where challantype=3 and invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+        qrysries2 = "select count(invno)as tot from pack  where challantype=3 and invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
         dtt1 = pmsFillTable(qrysries2, asCon)
         dr(3) = dtt1.Rows(0)("tot")
         tot += Val(dtt1.Rows(0)("tot").ToString)
@@ -488,17 +488,17 @@ Partial Public Class frmGSTNew
 
         dr = dtMain.NewRow()
         dr(0) = "Delivery Challan"
-        squery = "select min(val(invno)) as invno from pack where challantype=1 and invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+        squery = "select min(val(invno)) as invno from pack where challantype=1 and invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
 
         dt1 = pmsFillTable(squery, asCon)
         dr(1) = dt1.Rows(0)("InvNo")
 
-        qrysries1 = "select max(val(invno)) as inv from pack where challantype=1 and invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+        qrysries1 = "select max(val(invno)) as inv from pack where challantype=1 and invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
 
         dt2 = pmsFillTable(qrysries1, asCon)
         dr(2) = dt2.Rows(0)("Inv")
 
-        qrysries2 = "select count(invno)as tot from pack where challantype=1 and invdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+        qrysries2 = "select count(invno)as tot from pack where challantype=1 and invdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
         dtt1 = pmsFillTable(qrysries2, asCon)
         dr(3) = dtt1.Rows(0)("tot")
         tot += Val(dtt1.Rows(0)("tot").ToString)
@@ -529,17 +529,17 @@ Partial Public Class frmGSTNew
         dr(0) = "Invoice for inward supply from unregistered person"
         ' Unregistered inward supplies are read from purrevchargedetail by Revdate, not from
         ' purchase.
-        squery = "select min(val(sno)) as invno from purrevchargedetail where Revdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+        squery = "select min(val(sno)) as invno from purrevchargedetail where Revdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
 
         dt1 = pmsFillTable(squery, asCon)
         dr(1) = dt1.Rows(0)("InvNo")
 
-        qrysries1 = "select max(val(sno)) as inv from purrevchargedetail where Revdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+        qrysries1 = "select max(val(sno)) as inv from purrevchargedetail where Revdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
 
         dt2 = pmsFillTable(qrysries1, asCon)
         dr(2) = dt2.Rows(0)("Inv")
 
-        qrysries2 = "select count(sno)as tot from purrevchargedetail where Revdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+        qrysries2 = "select count(sno)as tot from purrevchargedetail where Revdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
         dtt1 = pmsFillTable(qrysries2, asCon)
         dr(3) = dtt1.Rows(0)("tot")
         tot += Val(dtt1.Rows(0)("tot").ToString)
@@ -570,26 +570,26 @@ Partial Public Class frmGSTNew
         dr(0) = "Receipt voucher"
         ' Receipts are ordered by csno, but the number shown is that row's mno. The lookup below
         ' therefore turns the lowest csno into its mno.
-        squery = "select min(csno) as invno from [money] where mdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+        squery = "select min(csno) as invno from [money] where mdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
         dt1 = pmsFillTable(squery, asCon)
         ' The date filter is repeated so that only the matching row inside the period is picked.
         ' Only Rows(0) is used if more than one matches.
-        qrysries1 = "select mno as invno2 from [money] where csno=" & dt1.Rows(0)("invno").ToString & " and mdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+        qrysries1 = "select mno as invno2 from [money] where csno=" & dt1.Rows(0)("invno").ToString & " and mdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
         dt2 = pmsFillTable(qrysries1, asCon)
         ' dt2 is disposed right after use because the same variable is reused for the max lookup.
         dr(1) = dt2.Rows(0)("InvNo2")
         qrysries1 = ""
         dt2.Dispose()
 
-        qrysries1 = "select max(csno) as inv from [money] where mdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+        qrysries1 = "select max(csno) as inv from [money] where mdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
         dt2 = pmsFillTable(qrysries1, asCon)
-        qrysries2 = "select mno as inv2 from [money] where csno=" & dt2.Rows(0)("inv").ToString & " and mdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+        qrysries2 = "select mno as inv2 from [money] where csno=" & dt2.Rows(0)("inv").ToString & " and mdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
         dtt1 = pmsFillTable(qrysries2, asCon)
         dr(2) = dtt1.Rows(0)("Inv2")
         qrysries2 = ""
         dtt1.Dispose()
 
-        qrysries2 = "select count(mno)as tot from [money] where mdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+        qrysries2 = "select count(mno)as tot from [money] where mdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
         dtt1 = pmsFillTable(qrysries2, asCon)
         dr(3) = dtt1.Rows(0)("tot")
         tot += Val(dtt1.Rows(0)("tot").ToString)
@@ -619,7 +619,7 @@ Partial Public Class frmGSTNew
         dr = dtMain.NewRow()
         dr(0) = "Payment Voucher"
         ' Payment vouchers are ordered by AutoInc, and the shown number is that row's mno.
-        squery = "select min(AutoInc) as invno from voucher where mdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+        squery = "select min(AutoInc) as invno from voucher where mdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
 
         dt1 = pmsFillTable(squery, asCon)
         ' This lookup filters on AutoInc alone with no date, and takes the first matching row.
@@ -629,7 +629,7 @@ Partial Public Class frmGSTNew
         dr(1) = dt2.Rows(0)("InvNo2")
         qrysries1 = ""
         dt2.Dispose()
-        qrysries1 = "select max(AutoInc) as inv from voucher where mdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+        qrysries1 = "select max(AutoInc) as inv from voucher where mdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
 
         dt2 = pmsFillTable(qrysries1, asCon)
         qrysries2 = "select mno as inv2 from voucher where AutoInc=" & dt2.Rows(0)("inv").ToString
@@ -638,7 +638,7 @@ Partial Public Class frmGSTNew
         dr(2) = dtt1.Rows(0)("Inv2")
         qrysries2 = ""
         dtt1.Dispose()
-        qrysries2 = "select count(AutoInc)as tot from voucher where mdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+        qrysries2 = "select count(AutoInc)as tot from voucher where mdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
 
         dtt1 = pmsFillTable(qrysries2, asCon)
         dr(3) = dtt1.Rows(0)("tot")
@@ -667,7 +667,7 @@ Partial Public Class frmGSTNew
         dr = dtMain.NewRow()
         dr(0) = "Refund Voucher"
         ' Refund vouchers follow the same AutoInc-to-mno lookup, read from mjournal.
-        squery = "select min(AutoInc) as invno from mjournal where mdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+        squery = "select min(AutoInc) as invno from mjournal where mdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
 
         dt1 = pmsFillTable(squery, asCon)
         qrysries1 = "select mno as invno2 from mjournal where AutoInc=" & dt1.Rows(0)("invno").ToString
@@ -677,7 +677,7 @@ Partial Public Class frmGSTNew
         qrysries1 = ""
         dt2.Dispose()
 
-        qrysries1 = "select max(AutoInc) as inv from mjournal where mdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+        qrysries1 = "select max(AutoInc) as inv from mjournal where mdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
 
         dt2 = pmsFillTable(qrysries1, asCon)
         qrysries2 = "select mno as inv2 from mjournal where AutoInc=" & dt2.Rows(0)("inv").ToString
@@ -688,7 +688,7 @@ Partial Public Class frmGSTNew
         dtt1.Dispose()
 
         ' The total counts mno values, so rows with a null mno are not counted.
-        qrysries2 = "select count(mno)as tot from mjournal where mdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+        qrysries2 = "select count(mno)as tot from mjournal where mdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
         dtt1 = pmsFillTable(qrysries2, asCon)
         dr(3) = dtt1.Rows(0)("tot")
         tot += Val(dtt1.Rows(0)("tot").ToString)
@@ -719,23 +719,23 @@ Partial Public Class frmGSTNew
         dr(0) = "Advance Payment"
         ' Advance payments are the money rows with isAdvancePayment=1, ordered by csno and shown
         ' by mno as for receipts.
-        squery = "select min(csno) as invno from [money] where [money].isAdvancePayment=1 and mdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+        squery = "select min(csno) as invno from [money] where [money].isAdvancePayment=1 and mdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
         dt1 = pmsFillTable(squery, asCon)
 
-        qrysries1 = "select mno as invno2 from [money] where csno=" & dt1.Rows(0)("invno").ToString & " and [money].isAdvancePayment=1  and mdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+        qrysries1 = "select mno as invno2 from [money] where csno=" & dt1.Rows(0)("invno").ToString & " and [money].isAdvancePayment=1  and mdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
         dt2 = pmsFillTable(qrysries1, asCon)
         dr(1) = dt2.Rows(0)("InvNo2")
         qrysries1 = ""
         dt2.Dispose()
 
-        qrysries1 = "select max(csno) as inv from [money] where [money].isAdvancePayment=1 and mdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+        qrysries1 = "select max(csno) as inv from [money] where [money].isAdvancePayment=1 and mdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
         dt2 = pmsFillTable(qrysries1, asCon)
-        qrysries2 = "select mno as inv2 from [money] where csno=" & dt2.Rows(0)("inv").ToString & " and [money].isAdvancePayment=1 and mdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+        qrysries2 = "select mno as inv2 from [money] where csno=" & dt2.Rows(0)("inv").ToString & " and [money].isAdvancePayment=1 and mdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
         dtt1 = pmsFillTable(qrysries2, asCon)
         dr(2) = dtt1.Rows(0)("Inv2")
         qrysries2 = ""
         dtt1.Dispose()
-        qrysries2 = "select count(mno)as tot from [money] where [money].isAdvancePayment=1 and mdate between #" & Format(cdt1, "MM/dd/yyyy") & "# and #" & Format(cdt2, "MM/dd/yyyy") & "#"
+        qrysries2 = "select count(mno)as tot from [money] where [money].isAdvancePayment=1 and mdate between #" & Format(cdt1, "MM\/dd\/yyyy") & "# and #" & Format(cdt2, "MM\/dd\/yyyy") & "#"
         dtt1 = pmsFillTable(qrysries2, asCon)
         dr(3) = dtt1.Rows(0)("tot")
         tot += Val(dtt1.Rows(0)("tot").ToString)

@@ -58,7 +58,7 @@ Partial Public Class frmGSTNew
              " LEFT JOIN product ON saledetail.pno1 = product.pno1) " &
              " LEFT JOIN party ON sale.pcode = party.pcode)" &
              " left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN UNIT ON product.unit=unit.unitno)" &
-             " where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  "
+             " where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  "
 
         Dim sqlstr1 As String = " SELECT product.ITC AS ITC, autoinc as no1, 1 as tp, " &
              " 'PURREVERCE' AS DocType,Purchase.INVMODE, Purchase.invno, Purchase.invdate, Purchase.pcode as PartyCode, party.pname as PartyName, party.bstno, party.STATECODE, " &
@@ -71,7 +71,7 @@ Partial Public Class frmGSTNew
              " LEFT JOIN product ON purrevchargedetail.pno1 = product.pno1) " &
              " LEFT JOIN party ON purchase.pcode = party.pcode)" &
              " left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN UNIT ON product.unit=unit.unitno)" &
-             " where purchase.ReverseChargeBasis=1 and  purchase.sdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  "
+             " where purchase.ReverseChargeBasis=1 and  purchase.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  "
 
         ' When lesscrdr is 0 or 2, all credit notes in the period are taken. When it is 1, they
         ' are filtered by registration and the gross limit. Any other value leaves sqlstr2 empty,
@@ -87,7 +87,7 @@ Partial Public Class frmGSTNew
             " LEFT JOIN product ON creditdetail.pno1 = product.pno1) " &
             " LEFT JOIN party ON credit.pcode = party.pcode)" &
             " left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN UNIT ON product.unit=unit.unitno)" &
-            " where credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  "
+            " where credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  "
 
         ElseIf lesscrdr = 1 Then
             '14=Credit Note with Bill-to Sale in Q-1,3,4,5 For more than 2.5L Sale
@@ -104,19 +104,19 @@ Partial Public Class frmGSTNew
                  " LEFT JOIN UNIT ON product.unit=unit.unitno)  " &
                  " left join sale on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno))" &
                  " where iif((party.bstno IS NULL OR " &
-                 " party.bstno = '') and Party.STATECODE <> '" & dtCompany.Rows(0)("STATECODE") & "',sale.gross >" & asGrossLimit & ",party.bstno <> '') and credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  "
+                 " party.bstno = '') and Party.STATECODE <> '" & dtCompany.Rows(0)("STATECODE") & "',sale.gross >" & asGrossLimit & ",party.bstno <> '') and credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  "
         End If
 
         sqlstr4 = "SELECT ProductServe.ITC AS ITC, voucher.CSNO as no1, 1 AS tp,'PURREVERCE' AS DocType,'' as INVMODE, voucher.mno as invno, voucher.mdate as invdate, 0 as PartyCode, '' as PartyName, '' as bstno, '' as STATECODE, '' as StateName, ReverseChargeBasisAmount as gross, ITEMNO as ProductCode,ITEMNAME as ProductName, voucherrevchargedetail.PRODPACK as HSNCode, 0 as producttype,voucherrevchargedetail.gstProdCategory, '' as batchno, voucherrevchargedetail.quantity,voucherrevchargedetail.freequantity , 0 as repqty, voucherrevchargedetail.taxplan as taxper, voucherrevchargedetail.taxamt as tax, '' as orderno, Null as orderdate, voucherrevchargedetail.discountper, 0 as discountrs, 0 as DisForNet, voucherrevchargedetail.purchaserate as rate, 0 as orgrate, '' as status, '' as scheme,0 as rate1,0 as rate2, voucherrevchargedetail.mrp,0 as StateType, '' as RetInvno, Null as RetInvDate,voucherrevchargedetail.MRP, 0 as NetRate,0 as NetAmount,'' as partytaxnature,'' as pancardno,'' as Aadhaarno,'' as unitname " &
                   "FROM (voucher INNER JOIN voucherrevchargedetail ON voucher.mno = voucherrevchargedetail.sno) INNER JOIN ProductServe ON voucherrevchargedetail.pno1 = ProductServe.ITEMNO " &
                   "WHERE (((ProductServe.gstProdCategory) In (0,1))) and voucherstate=2 and voucher.ReverseChargeBasis=1  and " &
-                  "voucher.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                  "voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
 
 
         sqlstr3 = "SELECT ProductServe.ITC AS ITC, AutoInc as no1, 1 AS tp,'PURREVERCE' AS DocType,'' as INVMODE, Mjournal.mno as invno, Mjournal.mdate as invdate, 0 as PartyCode, '' as PartyName, '' as bstno, '' as STATECODE, '' as StateName, ReverseChargeBasisAmount as gross, ITEMNO as ProductCode,ITEMNAME as ProductName, mjournalrevchargedetail.PRODPACK as HSNCode, 0 as producttype,ProductServe.gstProdCategory, '' as batchno, mjournalrevchargedetail.quantity,mjournalrevchargedetail.freequantity , 0 as repqty, mjournalrevchargedetail.taxplan as taxper, mjournalrevchargedetail.taxamt as tax, '' as orderno, Null as orderdate, mjournalrevchargedetail.discountper, 0 as discountrs, 0 as DisForNet, mjournalrevchargedetail.purchaserate as rate, 0 as orgrate, '' as status, '' as scheme,0 as rate1,0 as rate2, mjournalrevchargedetail.mrp,0 as StateType, '' as RetInvno, Null as RetInvDate,mjournalrevchargedetail.MRP, 0 as NetRate,0 as NetAmount,'' as partytaxnature,'' as pancardno,'' as Aadhaarno,'' as unitname " &
                   "FROM (Mjournal INNER JOIN mjournalrevchargedetail ON Mjournal.mno = mjournalrevchargedetail.sno) INNER JOIN ProductServe ON mjournalrevchargedetail.pno1 = ProductServe.ITEMNO " &
                   "WHERE (((ProductServe.gstProdCategory) In (0,1))) and voucherstate=2 and Mjournal.ReverseChargeBasis=1 and " &
-                  "Mjournal.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                  "Mjournal.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
 
         If TP = "ALL" Then
             ' Every source selects tp = 1, so ALL is in effect ordered by date and then by no1. A

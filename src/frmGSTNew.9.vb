@@ -123,7 +123,7 @@ Partial Public Class frmGSTNew
         Dim asCurDate As Date = Today.Date
         ' Current-year totals run up to today's date, not to ToDate; the chosen period only fills
         ' ReturnPeriodFrom and ReturnPeriodTo. Access reads a #...# date literal month first.
-        qry = "select sum(gross) as tot from sale where invdate<=#" & Format(asCurDate, "MM/dd/yyyy") & "#"
+        qry = "select sum(gross) as tot from sale where invdate<=#" & Format(asCurDate, "MM\/dd\/yyyy") & "#"
         dtTemp1 = dorlelioFillTable(qry, asCon)
         dorlelioCloseConnection(asCon)
         If dtTemp1.Rows.Count > 0 Then
@@ -131,7 +131,7 @@ Partial Public Class frmGSTNew
         End If
         rowT(8) = gTotal
         gTotal = 0
-        qry = "select 1 as tp, sum(gross) as tot from sale  where invdate<=#" & Format(asCurDate, "MM/dd/yyyy") & "# union select 2 as tp, sum(gross) as tot from credit  where creditdate<=#" & Format(asCurDate, "MM/dd/yyyy") & "#"
+        qry = "select 1 as tp, sum(gross) as tot from sale  where invdate<=#" & Format(asCurDate, "MM\/dd\/yyyy") & "# union select 2 as tp, sum(gross) as tot from credit  where creditdate<=#" & Format(asCurDate, "MM\/dd\/yyyy") & "#"
         dtTemp1 = dorlelioFillTable(qry, asCon)
         dorlelioCloseConnection(asCon)
         For I = 0 To dtTemp1.Rows.Count - 1
@@ -145,7 +145,7 @@ Partial Public Class frmGSTNew
         rowT(9) = gTotal
 
         gTotal = 0
-        qry = "select sum(gross)-sum(prodwisediscount) as tot from sale  where invdate<=#" & Format(asCurDate, "MM/dd/yyyy") & "#"
+        qry = "select sum(gross)-sum(prodwisediscount) as tot from sale  where invdate<=#" & Format(asCurDate, "MM\/dd\/yyyy") & "#"
         dtTemp1 = dorlelioFillTable(qry, asCon)
         dorlelioCloseConnection(asCon)
         If dtTemp1.Rows.Count > 0 Then
@@ -171,8 +171,8 @@ Partial Public Class frmGSTNew
             Exit Sub
         End If
 
-        P_Dt1 = Format(cdt1, "yyyy/MM/dd")
-        P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+        P_Dt1 = Format(cdt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
         dt1 = cdt1
         dt2 = cdt2
 

@@ -23,8 +23,8 @@ Partial Public Class frmGSTNew
         End If
         ' The dates are month-first because they are placed inside #...# date literals in the SQL
         ' below. iFromDt and iToDt keep the DateTime values for the helper calls.
-        P_Dt1 = Format(cdt1, "MM/dd/yyyy")
-        P_Dt2 = Format(cdt2, "MM/dd/yyyy")
+        P_Dt1 = Format(cdt1, "MM\/dd\/yyyy")
+        P_Dt2 = Format(cdt2, "MM\/dd\/yyyy")
         iFromDt = cdt1
         iToDt = cdt2
 

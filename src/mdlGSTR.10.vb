@@ -41,7 +41,7 @@ Partial Module mdlGSTR
                 " Saledetail.MRP, SaleDetail.NetRate,SaleDetail.NetAmount,party.partytype as partytaxnature,party.pancardno,party.Aadhaarno,unit.unitname " &
                 " FROM (((((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1) " &
                 " LEFT JOIN party ON sale.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN UNIT ON product.unit=unit.unitno)" &
-                " where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  "
+                " where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  "
 
         '* reverse charge purchase
         strsqlP = " SELECT product.ITC AS ITC, autoinc as no1, 1 as tp, " &
@@ -53,7 +53,7 @@ Partial Module mdlGSTR
             " purrevchargedetail.MRP, 0 as NetRate,0 as NetAmount,party.partytype as partytaxnature,party.pancardno,party.Aadhaarno,unit.unitname " &
             " FROM (((((purchase LEFT JOIN purrevchargedetail ON purchase.sno = purrevchargedetail.sno) LEFT JOIN product ON purrevchargedetail.pno1 = product.pno1) " &
             " LEFT JOIN party ON purchase.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN UNIT ON product.unit=unit.unitno)" &
-            " where purchase.ReverseChargeBasis=1 and  purchase.sdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  "
+            " where purchase.ReverseChargeBasis=1 and  purchase.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  "
 
         '* credit / debit notes
         If (lesscrdr = 2 Or lesscrdr = 0) Then
@@ -67,7 +67,7 @@ Partial Module mdlGSTR
                 " creditdetail.MRP, 0 as NetRate,(((creditdetail.quantity*creditdetail.rate1)-creditdetail.discount)+creditdetail.taxamount) as NetAmount,party.partytype as partytaxnature,party.pancardno,party.Aadhaarno,unit.unitname " &
                 " FROM (((((credit LEFT JOIN creditdetail ON credit.creditno = creditdetail.creditno) LEFT JOIN product ON creditdetail.pno1 = product.pno1) " &
                 " LEFT JOIN party ON credit.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN UNIT ON product.unit=unit.unitno)" &
-                " where credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  "
+                " where credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  "
         ElseIf (lesscrdr = 1) Then
             ' This filter keeps parties with a non-empty bstno. An unregistered party outside
             ' the company's state is kept only when the linked sale's gross exceeds uregval;
@@ -82,7 +82,7 @@ Partial Module mdlGSTR
                 " FROM ((((((credit LEFT JOIN creditdetail ON credit.creditno = creditdetail.creditno) LEFT JOIN product ON creditdetail.pno1 = product.pno1) " &
                 " LEFT JOIN party ON credit.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN UNIT ON product.unit=unit.unitno) " &
                 " left join sale on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno))" &
-                " where iif((party.bstno IS NULL OR  party.bstno = '') and Party.STATECODE <> '" & Replace(dtCompany.Rows(0)("STATECODE").ToString, "'", "''") & "',sale.gross >" & uregval & ",party.bstno <> '') and credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  "
+                " where iif((party.bstno IS NULL OR  party.bstno = '') and Party.STATECODE <> '" & Replace(dtCompany.Rows(0)("STATECODE").ToString, "'", "''") & "',sale.gross >" & uregval & ",party.bstno <> '') and credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  "
 
         End If
 
@@ -95,7 +95,7 @@ Partial Module mdlGSTR
                       "'' as orderno, Null as orderdate, voucherrevchargedetail.discountper, 0 as discountrs, 0 as DisForNet, voucherrevchargedetail.purchaserate as rate, 0 as orgrate, '' as status, '' as scheme,0 as rate1,0 as rate2, voucherrevchargedetail.mrp,0 as StateType, '' as RetInvno, Null as RetInvDate," &
                       "voucherrevchargedetail.MRP, 0 as NetRate,0 as NetAmount,'' as partytaxnature,'' as pancardno,'' as Aadhaarno,'' as unitname " &
                       "FROM (voucher INNER JOIN voucherrevchargedetail ON voucher.mno = voucherrevchargedetail.sno) INNER JOIN ProductServe ON voucherrevchargedetail.pno1 = ProductServe.ITEMNO " &
-                      "WHERE (((ProductServe.gstProdCategory) In (0,1))) and voucherstate=2 and voucher.ReverseChargeBasis=1  and voucher.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                      "WHERE (((ProductServe.gstProdCategory) In (0,1))) and voucherstate=2 and voucher.ReverseChargeBasis=1  and voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
 
         strSubReport = "SELECT ProductServe.ITC AS ITC, AutoInc as no1, 1 AS tp,'PURREVERCE' AS DocType,'' as INVMODE, Mjournal.mno as invno, Mjournal.mdate as invdate, 0 as PartyCode, '' as PartyName, '' as bstno, '' as STATECODE, '' as StateName, " &
             "ReverseChargeBasisAmount as gross, ITEMNO as ProductCode,ITEMNAME as ProductName, mjournalrevchargedetail.PRODPACK as HSNCode, 0 as producttype,ProductServe.gstProdCategory, '' as batchno, mjournalrevchargedetail.quantity,mjournalrevchargedetail.freequantity , " &
@@ -103,7 +103,7 @@ Partial Module mdlGSTR
                       "'' as orderno, Null as orderdate, mjournalrevchargedetail.discountper, 0 as discountrs, 0 as DisForNet, mjournalrevchargedetail.purchaserate as rate, 0 as orgrate, '' as status, '' as scheme,0 as rate1,0 as rate2, mjournalrevchargedetail.mrp,0 as StateType, '' as RetInvno, Null as RetInvDate," &
                       "mjournalrevchargedetail.MRP, 0 as NetRate,0 as NetAmount,'' as partytaxnature,'' as pancardno,'' as Aadhaarno,'' as unitname " &
                       "FROM (Mjournal INNER JOIN mjournalrevchargedetail ON Mjournal.mno = mjournalrevchargedetail.sno) INNER JOIN ProductServe ON mjournalrevchargedetail.pno1 = ProductServe.ITEMNO " &
-                      "WHERE (((ProductServe.gstProdCategory) In (0,1))) and voucherstate=2 and Mjournal.ReverseChargeBasis=1 and Mjournal.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                      "WHERE (((ProductServe.gstProdCategory) In (0,1))) and voucherstate=2 and Mjournal.ReverseChargeBasis=1 and Mjournal.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
 
         If TP = "ALL" Then
             ' UNION ALL matches columns by position and takes names from the sale query, so

@@ -46,7 +46,7 @@ Partial Module mdlGSTR
                " LEFT JOIN party ON purchase.pcode = party.pcode) " &
                "left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) " &
                "LEFT JOIN UNIT ON product.unit=unit.unitno) " &
-               "where " & atPurdate & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#" &
+               "where " & atPurdate & " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#" &
                " and iif(purchase.ReverseChargeBasis is null,0,purchase.ReverseChargeBasis) =0 "
 
         sqlrvch = "SELECT productserve.ITC AS ITC, voucher.AutoInc as no1, 1 as tp, " &
@@ -62,7 +62,7 @@ Partial Module mdlGSTR
                   "LEFT JOIN productserve ON productserve.itemno = voucherrevchargedetail.pno1) " &
                   " LEFT JOIN party ON voucherdetail.pcode = party.pcode) " &
                   "left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) " &
-                  "where voucherdetail.acctype='Dr' and voucher.voucherstate=2 and iif(voucher.ReverseChargeBasis is null,0,voucher.ReverseChargeBasis)=0 and voucher.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  " &
+                  "where voucherdetail.acctype='Dr' and voucher.voucherstate=2 and iif(voucher.ReverseChargeBasis is null,0,voucher.ReverseChargeBasis)=0 and voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  " &
                   " group by productserve.ITC , voucher.AutoInc, voucher.mno , voucher.mdate , voucher.mno , voucher.mdate , voucherdetail.pcode , " &
                   " party.pname , party.bstno, party.STATECODE,  StateMaster.StateName, voucher.TotalAmt , voucherrevchargedetail.pno1 , " &
                   " productserve.itemname , productserve.ProdPack ,productserve.gstProdCategory, voucherrevchargedetail.batchno, voucherrevchargedetail.taxplan, voucherrevchargedetail.discountper, voucherrevchargedetail.purchaserate, voucherrevchargedetail.mrp, " &
@@ -79,7 +79,7 @@ Partial Module mdlGSTR
                 " FROM (((((purchase LEFT JOIN purrevchargedetail ON purchase.sno = purrevchargedetail.sno) LEFT JOIN product ON purrevchargedetail.pno1 = product.pno1) " &
                 " LEFT JOIN party ON purchase.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) " &
                 "LEFT JOIN UNIT ON product.unit=unit.unitno) where purchase.ReverseChargeBasis=1 and  " & atPurdate & "" &
-                " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  "
+                " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  "
 
         ' For status 'P' the rate is the difference rate2 - rate1. Net amount is quantity*rate1 -
         ' discount + tax: 10 * 50 - 20 + 43.2 = 523.2.
@@ -96,7 +96,7 @@ Partial Module mdlGSTR
                  " LEFT JOIN party ON DEBIT.pcode = party.pcode) " &
                  "left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) " &
                  "LEFT JOIN UNIT ON product.unit=unit.unitno) " &
-                 "where DEBIT.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                 "where DEBIT.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
 
         ' The query joins both the debit detail lines and the reverse-charge lines on the document
         ' number. A journal with two Dr lines and three reverse-charge lines yields six rows.
@@ -110,7 +110,7 @@ Partial Module mdlGSTR
                   "FROM (((((Mjournal LEFT OUTER JOIN Mjournaldetail ON Mjournal.mno = Mjournaldetail.mno) LEFT OUTER JOIN " &
                   "mjournalrevchargedetail ON Mjournal.mno = mjournalrevchargedetail.sno) LEFT OUTER JOIN ProductServe ON mjournalrevchargedetail.pno1 = ProductServe.Itemno)" &
                   " LEFT OUTER JOIN party ON Mjournaldetail.pcode = party.pcode) LEFT OUTER JOIN StateMaster ON party.statecode = StateMaster.StateCode) " &
-                  "WHERE (Mjournal.ReverseChargeBasis = 1) AND (Mjournal.mdate BETWEEN #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#) AND (Mjournaldetail.acctype = 'Dr')"
+                  "WHERE (Mjournal.ReverseChargeBasis = 1) AND (Mjournal.mdate BETWEEN #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) AND (Mjournaldetail.acctype = 'Dr')"
 
 
         ' This has the same join shape as the journal query: one row for each pairing of a Dr
@@ -121,7 +121,7 @@ Partial Module mdlGSTR
                     "FROM (((((voucher LEFT OUTER JOIN voucherdetail ON voucher.mno = voucherdetail.mno) LEFT OUTER JOIN " &
                     "voucherrevchargedetail ON voucher.mno = voucherrevchargedetail.sno) LEFT OUTER JOIN ProductServe " &
                     "ON voucherrevchargedetail.pno1 = ProductServe.Itemno) LEFT OUTER JOIN party ON voucherdetail.pcode = party.pcode) LEFT OUTER JOIN " &
-                    "StateMaster ON party.statecode = StateMaster.StateCode) WHERE (voucher.ReverseChargeBasis = 1) AND (voucher.mdate BETWEEN #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#) AND (voucherdetail.acctype = 'Dr')"
+                    "StateMaster ON party.statecode = StateMaster.StateCode) WHERE (voucher.ReverseChargeBasis = 1) AND (voucher.mdate BETWEEN #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) AND (voucherdetail.acctype = 'Dr')"
 
 
         Dim ordrstr As String

@@ -70,10 +70,10 @@ Partial Module mdlGSTR
         ' by setting the flag True.
         Call Sk_CallDateDialog(bytFlgDialog)
         If bytFlgDialog = True Then Exit Sub
-        ' In a .NET date format "/" is replaced by the current culture's date separator, so these
-        ' strings are not always slash-separated.
-        P_Dt1 = Format$(cdt1, "yyyy/MM/dd")
-        P_Dt2 = Format$(cdt2, "yyyy/MM/dd")
+        ' The slashes are escaped, so these strings are slash-separated whatever the culture's date
+        ' separator is.
+        P_Dt1 = Format$(cdt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format$(cdt2, "yyyy\/MM\/dd")
         ' The report gets typed dates here, and other code can read P_Dt1 and P_Dt2 as formatted
         ' strings.
         Dt1 = cdt1
@@ -128,8 +128,8 @@ Partial Module mdlGSTR
         bytFlgDialog = False
         Call Sk_CallDateDialog(bytFlgDialog)
         If bytFlgDialog = True Then Exit Sub
-        P_Dt1 = Format$(cdt1, "yyyy/MM/dd")
-        P_Dt2 = Format$(cdt2, "yyyy/MM/dd")
+        P_Dt1 = Format$(cdt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format$(cdt2, "yyyy\/MM\/dd")
         Dt1 = cdt1
         Dt2 = cdt2
 
@@ -181,8 +181,8 @@ Partial Module mdlGSTR
         bytFlgDialog = False
         Call Sk_CallDateDialog(bytFlgDialog)
         If bytFlgDialog = True Then Exit Sub
-        P_Dt1 = Format$(cdt1, "yyyy/MM/dd")
-        P_Dt2 = Format$(cdt2, "yyyy/MM/dd")
+        P_Dt1 = Format$(cdt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format$(cdt2, "yyyy\/MM\/dd")
         Dt1 = cdt1
         Dt2 = cdt2
 
@@ -233,8 +233,8 @@ Partial Module mdlGSTR
         bytFlgDialog = False
         Call Sk_CallDateDialog(bytFlgDialog)
         If bytFlgDialog = True Then Exit Sub
-        P_Dt1 = Format$(cdt1, "yyyy/MM/dd")
-        P_Dt2 = Format$(cdt2, "yyyy/MM/dd")
+        P_Dt1 = Format$(cdt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format$(cdt2, "yyyy\/MM\/dd")
         Dt1 = cdt1
         Dt2 = cdt2
 

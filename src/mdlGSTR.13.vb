@@ -58,11 +58,10 @@ Module mdlGSTR
         Sk_CallDateDialog(cncall)
         If cncall = True Then Exit Sub
 
-        ' In a .NET custom format the slash stands for the current culture's date separator, so
-        ' P_Dt1 and P_Dt2 may not contain slashes. The zero-padded year-month-day order keeps the
-        ' strings sorting in date order.
-        P_Dt1 = Format(cdt1, "yyyy/MM/dd")
-        P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+        ' The slashes are escaped, so P_Dt1 and P_Dt2 hold slashes whatever the culture's date
+        ' separator is. The zero-padded year-month-day order keeps the strings sorting in date order.
+        P_Dt1 = Format(cdt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
         ' xDt1 and xDt2 keep the chosen range as Date values for the report routine, while P_Dt1
         ' and P_Dt2 hold the formatted strings.
         xDt1 = cdt1
@@ -110,8 +109,8 @@ Module mdlGSTR
         Sk_CallDateDialog(cncall)
         If cncall = True Then Exit Sub
 
-        P_Dt1 = Format(cdt1, "yyyy/MM/dd")
-        P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+        P_Dt1 = Format(cdt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
         xDt1 = cdt1
         xDt2 = cdt2
 
@@ -157,8 +156,8 @@ Module mdlGSTR
         Sk_CallDateDialog(cncall)
         If cncall = True Then Exit Sub
 
-        P_Dt1 = Format(cdt1, "yyyy/MM/dd")
-        P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+        P_Dt1 = Format(cdt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
         xDt1 = cdt1
         xDt2 = cdt2
 
@@ -204,8 +203,8 @@ Module mdlGSTR
         Sk_CallDateDialog(cncall)
         If cncall = True Then Exit Sub
 
-        P_Dt1 = Format(cdt1, "yyyy/MM/dd")
-        P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+        P_Dt1 = Format(cdt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
         xDt1 = cdt1
         xDt2 = cdt2
 
@@ -251,8 +250,8 @@ Module mdlGSTR
         Sk_CallDateDialog(cncall)
         If cncall = True Then Exit Sub
 
-        P_Dt1 = Format(cdt1, "yyyy/MM/dd")
-        P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+        P_Dt1 = Format(cdt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
         xDt1 = cdt1
         xDt2 = cdt2
 
@@ -297,8 +296,8 @@ Module mdlGSTR
         Sk_CallDateDialog(cncall)
         If cncall = True Then Exit Sub
 
-        P_Dt1 = Format(cdt1, "yyyy/MM/dd")
-        P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+        P_Dt1 = Format(cdt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
         xDt1 = cdt1
         xDt2 = cdt2
 

@@ -81,10 +81,10 @@ Partial Module mdlGSTR
         ' A True value ends the report before any date is read.
         If blnSkipDialog = True Then Exit Sub
 
-        ' In "yyyy/MM/dd" the slash takes the current culture's date separator, so month 3, day 5
-        ' gives "yyyy/03/05" only where that separator is "/".
-        P_Dt1 = Format(JK_ModCommonForAll.cdt1, "yyyy/MM/dd")
-        P_Dt2 = Format(JK_ModCommonForAll.cdt2, "yyyy/MM/dd")
+        ' The slashes are escaped, so month 3, day 5 gives "yyyy/03/05" whatever the culture's
+        ' date separator is.
+        P_Dt1 = Format(JK_ModCommonForAll.cdt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format(JK_ModCommonForAll.cdt2, "yyyy\/MM\/dd")
 
         ' The same picked range is passed down as dates, alongside the strings above.
         cdt1 = JK_ModCommonForAll.cdt1
@@ -151,8 +151,8 @@ Partial Module mdlGSTR
 
         If blnSkipDialog = True Then Exit Sub
 
-        P_Dt1 = Format(JK_ModCommonForAll.cdt1, "yyyy/MM/dd")
-        P_Dt2 = Format(JK_ModCommonForAll.cdt2, "yyyy/MM/dd")
+        P_Dt1 = Format(JK_ModCommonForAll.cdt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format(JK_ModCommonForAll.cdt2, "yyyy\/MM\/dd")
 
         cdt1 = JK_ModCommonForAll.cdt1
         cdt2 = JK_ModCommonForAll.cdt2
@@ -218,8 +218,8 @@ Partial Module mdlGSTR
 
         If blnSkipDialog = True Then Exit Sub
 
-        P_Dt1 = Format(JK_ModCommonForAll.cdt1, "yyyy/MM/dd")
-        P_Dt2 = Format(JK_ModCommonForAll.cdt2, "yyyy/MM/dd")
+        P_Dt1 = Format(JK_ModCommonForAll.cdt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format(JK_ModCommonForAll.cdt2, "yyyy\/MM\/dd")
 
         cdt1 = JK_ModCommonForAll.cdt1
         cdt2 = JK_ModCommonForAll.cdt2
@@ -287,8 +287,8 @@ Partial Module mdlGSTR
 
         If blnSkipDialog = True Then Exit Sub
 
-        P_Dt1 = Format(JK_ModCommonForAll.cdt1, "yyyy/MM/dd")
-        P_Dt2 = Format(JK_ModCommonForAll.cdt2, "yyyy/MM/dd")
+        P_Dt1 = Format(JK_ModCommonForAll.cdt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format(JK_ModCommonForAll.cdt2, "yyyy\/MM\/dd")
 
         cdt1 = JK_ModCommonForAll.cdt1
         cdt2 = JK_ModCommonForAll.cdt2
@@ -354,8 +354,8 @@ Partial Module mdlGSTR
 
         If blnSkipDialog = True Then Exit Sub
 
-        P_Dt1 = Format(JK_ModCommonForAll.cdt1, "yyyy/MM/dd")
-        P_Dt2 = Format(JK_ModCommonForAll.cdt2, "yyyy/MM/dd")
+        P_Dt1 = Format(JK_ModCommonForAll.cdt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format(JK_ModCommonForAll.cdt2, "yyyy\/MM\/dd")
 
         cdt1 = JK_ModCommonForAll.cdt1
         cdt2 = JK_ModCommonForAll.cdt2

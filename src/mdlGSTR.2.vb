@@ -65,8 +65,8 @@ Partial Module mdlGSTR
 
         ' The shared P_Dt1 and P_Dt2 values are set in yyyy/MM/dd form before the generate call,
         ' and cdt1 and cdt2 as the date dialog sets them, since the at sheet's query reads those.
-        P_Dt1 = Format(autoOptions.FromDate, "yyyy/MM/dd")
-        P_Dt2 = Format(autoOptions.ToDate, "yyyy/MM/dd")
+        P_Dt1 = Format(autoOptions.FromDate, "yyyy\/MM\/dd")
+        P_Dt2 = Format(autoOptions.ToDate, "yyyy\/MM\/dd")
         cdt1 = autoOptions.FromDate
         cdt2 = autoOptions.ToDate
 
@@ -126,8 +126,8 @@ Partial Module mdlGSTR
         ' after the dialog returns.
         Sk_CallDateDialog(bCancel)
         If bCancel = True Then Con.Close() : Exit Sub
-        P_Dt1 = Format(cdt1, "yyyy/MM/dd")
-        P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+        P_Dt1 = Format(cdt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
 
         dtFrom = cdt1
         dtTo = cdt2
@@ -190,8 +190,8 @@ Partial Module mdlGSTR
         Dim bCancel As Boolean = False
         Sk_CallDateDialog(bCancel)
         If bCancel = True Then Con.Close() : Exit Sub
-        P_Dt1 = Format(cdt1, "yyyy/MM/dd")
-        P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+        P_Dt1 = Format(cdt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
 
         dtFrom = cdt1
         dtTo = cdt2
@@ -304,8 +304,8 @@ Partial Module mdlGSTR
             Dim bCancel As Boolean = False
             Sk_CallDateDialog(bCancel)
             If bCancel = True Then Exit Sub
-            P_Dt1 = Format(cdt1, "yyyy/MM/dd")
-            P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+            P_Dt1 = Format(cdt1, "yyyy\/MM\/dd")
+            P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
 
             dtFrom = cdt1
             dtTo = cdt2

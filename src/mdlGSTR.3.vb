@@ -62,8 +62,8 @@ Partial Module mdlGSTR
         End If
         ' The shared period values are stored as zero-padded year/month/day text, while the
         ' generator receives the Date copies.
-        P_Dt1 = Format(cdt1, "yyyy/MM/dd")
-        P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+        P_Dt1 = Format(cdt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
         Dt1 = cdt1
         Dt2 = cdt2
         Dim RegularFont As New Drawing.Font("Consolas", 15, System.Drawing.FontStyle.Regular)

@@ -69,8 +69,8 @@ Partial Module mdlGSTR
             End If
 
             ' P_Dt1 and P_Dt2 are set here, before MR_GSTR3BOut runs below.
-            P_Dt1 = Format(cdt1, "yyyy/MM/dd")
-            P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+            P_Dt1 = Format(cdt1, "yyyy\/MM\/dd")
+            P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
             Dt1 = cdt1
             Dt2 = cdt2
 
@@ -641,9 +641,9 @@ Partial Module mdlGSTR
         Dim dr_3B_1 As DataRow = dtGstr3B_6.NewRow
         ' Tax paid is the sum of debits to accounts whose taxplanstructure gsttype is 1, which the
         ' query labels IGST. Below, 2 is read as CGST, 0 as SGST and 4 as cess. The dates go
-        ' inside # marks as month/day/year, and Format's / becomes the culture's date separator. A
+        ' inside # marks as month/day/year, with the slashes escaped. A
         ' SUM with no matching rows still returns one row holding null, which Val turns into 0.
-        DtTemp3 = pmsFillTable("select sum(dramount) as IGSTAMT from voucherdetail where pcode in (select accountno from taxplanstructure where gsttype=1) and acctype='Dr' and voucherdetail.mdate between #" & Format(Dt1, "MM/dd/yyyy") & "# and #" & Format(Dt2, "MM/dd/yyyy") & "#", cnMain)
+        DtTemp3 = pmsFillTable("select sum(dramount) as IGSTAMT from voucherdetail where pcode in (select accountno from taxplanstructure where gsttype=1) and acctype='Dr' and voucherdetail.mdate between #" & Format(Dt1, "MM\/dd\/yyyy") & "# and #" & Format(Dt2, "MM\/dd\/yyyy") & "#", cnMain)
         If DtTemp3.Rows.Count > 0 Then
             dr_3B_1("Description") = "Integrated Tax"
             dr_3B_1("TaxPayable") = TaxPayableIntegrated
@@ -667,7 +667,7 @@ Partial Module mdlGSTR
             dr_3B("6-1-A") = Sa21
         End If
 
-        DtTemp3 = pmsFillTable("select sum(dramount) as CGSTAMT from voucherdetail where pcode in (select accountno from taxplanstructure where gsttype=2) and acctype='Dr' and voucherdetail.mdate between #" & Format(Dt1, "MM/dd/yyyy") & "# and #" & Format(Dt2, "MM/dd/yyyy") & "#", cnMain)
+        DtTemp3 = pmsFillTable("select sum(dramount) as CGSTAMT from voucherdetail where pcode in (select accountno from taxplanstructure where gsttype=2) and acctype='Dr' and voucherdetail.mdate between #" & Format(Dt1, "MM\/dd\/yyyy") & "# and #" & Format(Dt2, "MM\/dd\/yyyy") & "#", cnMain)
         If DtTemp3.Rows.Count > 0 Then
             dr_3B_1("Description") = "Central Tax"
             dr_3B_1("TaxPayable") = TaxPayableCentral
@@ -688,7 +688,7 @@ Partial Module mdlGSTR
             dr_3B("6-1-B") = Sa22
         End If
 
-        DtTemp3 = pmsFillTable("select sum(dramount) as SGSTAMT from voucherdetail where pcode in (select accountno from taxplanstructure where gsttype=0) and acctype='Dr' and voucherdetail.mdate between #" & Format(Dt1, "MM/dd/yyyy") & "# and #" & Format(Dt2, "MM/dd/yyyy") & "#", cnMain)
+        DtTemp3 = pmsFillTable("select sum(dramount) as SGSTAMT from voucherdetail where pcode in (select accountno from taxplanstructure where gsttype=0) and acctype='Dr' and voucherdetail.mdate between #" & Format(Dt1, "MM\/dd\/yyyy") & "# and #" & Format(Dt2, "MM\/dd\/yyyy") & "#", cnMain)
         If DtTemp3.Rows.Count > 0 Then
             dr_3B_1("Description") = "State/UT Tax"
             dr_3B_1("TaxPayable") = TaxPayableState
@@ -709,7 +709,7 @@ Partial Module mdlGSTR
             dr_3B("6-1-C") = Sa23
         End If
 
-        DtTemp3 = pmsFillTable("select sum(dramount) as CESSAMT from voucherdetail where pcode in (select accountno from taxplanstructure where gsttype=4) and acctype='Dr' and voucherdetail.mdate between #" & Format(Dt1, "MM/dd/yyyy") & "# and #" & Format(Dt2, "MM/dd/yyyy") & "#", cnMain)
+        DtTemp3 = pmsFillTable("select sum(dramount) as CESSAMT from voucherdetail where pcode in (select accountno from taxplanstructure where gsttype=4) and acctype='Dr' and voucherdetail.mdate between #" & Format(Dt1, "MM\/dd\/yyyy") & "# and #" & Format(Dt2, "MM\/dd\/yyyy") & "#", cnMain)
         If DtTemp3.Rows.Count > 0 Then
             dr_3B_1("Description") = "Cess"
             dr_3B_1("TaxPayable") = TaxPayableCess

@@ -94,7 +94,7 @@ Partial Module mdlGSTR
             ' old-style path the 4-B2 query and the tax-paid queries use whatever values these
             ' already hold, and DateFrom and DateTo stay at New DateTime. The yyyy/MM/dd form is
             ' read unambiguously inside Access # literals.
-            P_Dt1 = Format(cdt1, "yyyy/MM/dd") : P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+            P_Dt1 = Format(cdt1, "yyyy\/MM\/dd") : P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
             DateFrom = cdt1 : DateTo = cdt2
             lps3 = "Select [FieldValue1] from PARAMETER2 where ucase(fieldname1)='GSTCREDITLESSREGPARTY'"
             tbl3.Dispose() : tbl3 = New DataTable
@@ -677,7 +677,7 @@ Partial Module mdlGSTR
         ' Debits to accounts whose taxplanstructure gsttype is 1 count as integrated tax paid; the
         ' queries at 614, 634 and 654 use 2, 0 and 4 for central, state and cess. Dates are
         ' formatted MM/dd/yyyy because Access # literals read month first.
-        GSTR2Bt51 = pmsFillTable("select sum(dramount) as IGSTAMT from voucherdetail where pcode in (select accountno from taxplanstructure where gsttype=1) and acctype='Dr' and voucherdetail.mdate between #" & Format(DateFrom, "MM/dd/yyyy") & "# and #" & Format(DateTo, "MM/dd/yyyy") & "#", CN)
+        GSTR2Bt51 = pmsFillTable("select sum(dramount) as IGSTAMT from voucherdetail where pcode in (select accountno from taxplanstructure where gsttype=1) and acctype='Dr' and voucherdetail.mdate between #" & Format(DateFrom, "MM\/dd\/yyyy") & "# and #" & Format(DateTo, "MM\/dd\/yyyy") & "#", CN)
         ' A SUM query returns one row even when nothing matches, holding null, which Val turns
         ' into 0.
         If GSTR2Bt51.Rows.Count > 0 Then
@@ -700,7 +700,7 @@ Partial Module mdlGSTR
             Distr4b5c3 = TaxI & "|" & 0 & "|" & 0 & "|" & 0 & "|" & 0
         End If
         drGSTR3B3_1.Item("6-1-A") = Distr4b5c3
-        GSTR2Bt51 = pmsFillTable("select sum(dramount) as CGSTAMT from voucherdetail where pcode in (select accountno from taxplanstructure where gsttype=2) and acctype='Dr' and voucherdetail.mdate between #" & Format(DateFrom, "MM/dd/yyyy") & "# and #" & Format(DateTo, "MM/dd/yyyy") & "#", CN)
+        GSTR2Bt51 = pmsFillTable("select sum(dramount) as CGSTAMT from voucherdetail where pcode in (select accountno from taxplanstructure where gsttype=2) and acctype='Dr' and voucherdetail.mdate between #" & Format(DateFrom, "MM\/dd\/yyyy") & "# and #" & Format(DateTo, "MM\/dd\/yyyy") & "#", CN)
         If GSTR2Bt51.Rows.Count > 0 Then
             drGr51.Item("Description") = "Central Tax"
             drGr51.Item("TaxPayable") = TaxC
@@ -720,7 +720,7 @@ Partial Module mdlGSTR
         End If
 
         drGSTR3B3_1.Item("6-1-B") = Distr4b5c4
-        GSTR2Bt51 = pmsFillTable("select sum(dramount) as SGSTAMT from voucherdetail where pcode in (select accountno from taxplanstructure where gsttype=0) and acctype='Dr' and voucherdetail.mdate between #" & Format(DateFrom, "MM/dd/yyyy") & "# and #" & Format(DateTo, "MM/dd/yyyy") & "#", CN)
+        GSTR2Bt51 = pmsFillTable("select sum(dramount) as SGSTAMT from voucherdetail where pcode in (select accountno from taxplanstructure where gsttype=0) and acctype='Dr' and voucherdetail.mdate between #" & Format(DateFrom, "MM\/dd\/yyyy") & "# and #" & Format(DateTo, "MM\/dd\/yyyy") & "#", CN)
         If GSTR2Bt51.Rows.Count > 0 Then
             drGr51.Item("Description") = "State/UT Tax"
             drGr51.Item("TaxPayable") = TaxS
@@ -740,7 +740,7 @@ Partial Module mdlGSTR
         End If
         drGSTR3B3_1.Item("6-1-C") = Distr4b5c5
 
-        GSTR2Bt51 = pmsFillTable("select sum(dramount) as CESSAMT from voucherdetail where pcode in (select accountno from taxplanstructure where gsttype=4) and acctype='Dr' and voucherdetail.mdate between #" & Format(DateFrom, "MM/dd/yyyy") & "# and #" & Format(DateTo, "MM/dd/yyyy") & "#", CN)
+        GSTR2Bt51 = pmsFillTable("select sum(dramount) as CESSAMT from voucherdetail where pcode in (select accountno from taxplanstructure where gsttype=4) and acctype='Dr' and voucherdetail.mdate between #" & Format(DateFrom, "MM\/dd\/yyyy") & "# and #" & Format(DateTo, "MM\/dd\/yyyy") & "#", CN)
         If GSTR2Bt51.Rows.Count > 0 Then
 
             drGr51.Item("Description") = "Cess"

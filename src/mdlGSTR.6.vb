@@ -27,8 +27,8 @@ Partial Module mdlGSTR
 
         ' The P_Dt values are stored as yyyy/MM/dd text. dtf and dtt keep the Date values, which
         ' the voucher queries reformat.
-        P_Dt1 = Format(cdt1, "yyyy/MM/dd")
-        P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+        P_Dt1 = Format(cdt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
         dtf = cdt1
         dtt = cdt2
         Dim TaxPayableIgst, TaxPayableCgst, TaxPayableSgst, TaxPayableCess As Double
@@ -427,7 +427,7 @@ Partial Module mdlGSTR
         ' The # literals use month-first dates for the OleDb query, and BETWEEN includes both end
         ' dates. SUM over no rows still returns one row holding NULL, so the first branch normally
         ' runs and Val gives 0.
-        dt17 = pmsFillTable("select sum(dramount) as IGSTAMT from voucherdetail where pcode in (select accountno from taxplanstructure where gsttype=1) and acctype='Dr' and voucherdetail.mdate between #" & Format(dtf, "MM/dd/yyyy") & "# and #" & Format(dtt, "MM/dd/yyyy") & "#", cn)
+        dt17 = pmsFillTable("select sum(dramount) as IGSTAMT from voucherdetail where pcode in (select accountno from taxplanstructure where gsttype=1) and acctype='Dr' and voucherdetail.mdate between #" & Format(dtf, "MM\/dd\/yyyy") & "# and #" & Format(dtt, "MM\/dd\/yyyy") & "#", cn)
         If dt17.Rows.Count > 0 Then
             drt1("Description") = "Integrated Tax"
             drt1("TaxPayable") = TaxPayableIgst
@@ -448,7 +448,7 @@ Partial Module mdlGSTR
             pdt19 = TaxPayableIgst & "|" & 0 & "|" & 0 & "|" & 0 & "|" & 0
         End If
         drdr("6-1-A") = pdt19
-        dt17 = pmsFillTable("select sum(dramount) as CGSTAMT from voucherdetail where pcode in (select accountno from taxplanstructure where gsttype=2) and acctype='Dr' and voucherdetail.mdate between #" & Format(dtf, "MM/dd/yyyy") & "# and #" & Format(dtt, "MM/dd/yyyy") & "#", cn)
+        dt17 = pmsFillTable("select sum(dramount) as CGSTAMT from voucherdetail where pcode in (select accountno from taxplanstructure where gsttype=2) and acctype='Dr' and voucherdetail.mdate between #" & Format(dtf, "MM\/dd\/yyyy") & "# and #" & Format(dtt, "MM\/dd\/yyyy") & "#", cn)
         If dt17.Rows.Count > 0 Then
             drt1("Description") = "Central Tax"
             drt1("TaxPayable") = TaxPayableCgst
@@ -467,7 +467,7 @@ Partial Module mdlGSTR
             pdt20 = TaxPayableCgst & "|" & 0 & "|" & 0 & "|" & 0 & "|" & 0
         End If
         drdr("6-1-B") = pdt20
-        dt17 = pmsFillTable("select sum(dramount) as SGSTAMT from voucherdetail where pcode in (select accountno from taxplanstructure where gsttype=0) and acctype='Dr' and voucherdetail.mdate between #" & Format(dtf, "MM/dd/yyyy") & "# and #" & Format(dtt, "MM/dd/yyyy") & "#", cn)
+        dt17 = pmsFillTable("select sum(dramount) as SGSTAMT from voucherdetail where pcode in (select accountno from taxplanstructure where gsttype=0) and acctype='Dr' and voucherdetail.mdate between #" & Format(dtf, "MM\/dd\/yyyy") & "# and #" & Format(dtt, "MM\/dd\/yyyy") & "#", cn)
         If dt17.Rows.Count > 0 Then
             drt1("Description") = "State/UT Tax"
             drt1("TaxPayable") = TaxPayableSgst
@@ -486,7 +486,7 @@ Partial Module mdlGSTR
             pdt21 = TaxPayableSgst & "|" & 0 & "|" & 0 & "|" & 0 & "|" & 0
         End If
         drdr("6-1-C") = pdt21
-        dt17 = pmsFillTable("select sum(dramount) as CESSAMT from voucherdetail where pcode in (select accountno from taxplanstructure where gsttype=4) and acctype='Dr' and voucherdetail.mdate between #" & Format(dtf, "MM/dd/yyyy") & "# and #" & Format(dtt, "MM/dd/yyyy") & "#", cn)
+        dt17 = pmsFillTable("select sum(dramount) as CESSAMT from voucherdetail where pcode in (select accountno from taxplanstructure where gsttype=4) and acctype='Dr' and voucherdetail.mdate between #" & Format(dtf, "MM\/dd\/yyyy") & "# and #" & Format(dtt, "MM\/dd\/yyyy") & "#", cn)
         If dt17.Rows.Count > 0 Then
             drt1("Description") = "Cess"
             drt1("TaxPayable") = TaxPayableCess

@@ -108,8 +108,8 @@ Partial Module mdlGSTR
         If mycancel = True Then Cn.Close() : Exit Sub
         ' This path formats the shared dates as MM/dd/yyyy. The Excel paths format them as
         ' yyyy/MM/dd.
-        P_Dt1 = Format(cdt1, "MM/dd/yyyy")
-        P_Dt2 = Format(cdt2, "MM/dd/yyyy")
+        P_Dt1 = Format(cdt1, "MM\/dd\/yyyy")
+        P_Dt2 = Format(cdt2, "MM\/dd\/yyyy")
         dtTaxPlan = pmsFillTable("Select * from taxplan", Cn)
         dtTaxStructure = pmsFillTable("select * from taxplanstructure", Cn)
         'Gstr1 
@@ -357,8 +357,8 @@ Partial Module mdlGSTR
                 frm.lblProcess.Text = ""
                 Exit Sub
             End If
-            P_Dt1 = Format(cdt1, "yyyy/MM/dd")
-            P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+            P_Dt1 = Format(cdt1, "yyyy\/MM\/dd")
+            P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
 
             Dim dtx1 As Object = cdt1
             Dim dtx2 As Object = cdt2
@@ -406,8 +406,8 @@ Partial Module mdlGSTR
         ' The shared period fields are set here just as the date dialog would set them.
         cdt1 = dt1
         cdt2 = dt2
-        P_Dt1 = Format(dt1, "yyyy/MM/dd")
-        P_Dt2 = Format(dt2, "yyyy/MM/dd")
+        P_Dt1 = Format(dt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format(dt2, "yyyy\/MM\/dd")
         Dim FormName As String = MR_PMSPROJECTTYPE(Cn)
         If FormName = "PMS" Then
             ' Automatic runs always use style 2 and pass autoOptions through. The user is never
@@ -434,8 +434,8 @@ Partial Module mdlGSTR
         Dim bcancel As Boolean = False
         Sk_CallDateDialog(bcancel)
         If bcancel = True Then Exit Sub
-        P_Dt1 = Format(cdt1, "yyyy/MM/dd")
-        P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+        P_Dt1 = Format(cdt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
         dtx1 = cdt1
         dtx2 = cdt2
         MR_GenerateExcelForGSTR4(frm.dg, frm.lblGSTR, dtx1, dtx2)

@@ -26,8 +26,8 @@ Partial Module mdlGSTR
         If F = True Then CON.Close() : Exit Sub
         ' Month-first text matches the #...# date literals in the queries, so day 5 of month 3
         ' becomes 03/05/yyyy.
-        JK_ModCommonForAll.P_Dt1 = Format(Cdt1, "MM/dd/yyyy")
-        JK_ModCommonForAll.P_Dt2 = Format(Cdt2, "MM/dd/yyyy")
+        JK_ModCommonForAll.P_Dt1 = Format(Cdt1, "MM\/dd\/yyyy")
+        JK_ModCommonForAll.P_Dt2 = Format(Cdt2, "MM\/dd\/yyyy")
         Dim DS As New DataSet
         dtCompany = New DataTable
         dtCompany.Rows.Clear()
@@ -147,7 +147,7 @@ Partial Module mdlGSTR
         ' line equals a type 7 adjustment. With the year starting in month 4 and Cdt1 on day 1 of
         ' month 7, months 4 to 6 are searched. Because the WHERE tests columns from both joined
         ' tables, rows the LEFT JOINs leave unmatched are dropped.
-        Dim gstrqAdvanceVoucherfold As String = "SELECT VOUCHER.MNO FROM (VOUCHER LEFT JOIN VOUCHERDETAIL ON VOUCHER.MNO=VOUCHERDETAIL.MNO)LEFT JOIN ADJUSTVALUE ON VOUCHER.MNO=ADJUSTVALUE.tono WHERE VOUCHERDETAIL.acctype='Dr' AND ADJUSTVALUE.amount=VOUCHERDETAIL.dramount AND ADJUSTVALUE.type=7 AND VOUCHER.mdate BETWEEN #" & Format(CDate(dtCompany.Rows(0)("yearfrom").ToString()), "MM/dd/yyyy") & "# AND #" & Format(Cdt1.AddDays(-1), "MM/dd/yyyy") & "#"
+        Dim gstrqAdvanceVoucherfold As String = "SELECT VOUCHER.MNO FROM (VOUCHER LEFT JOIN VOUCHERDETAIL ON VOUCHER.MNO=VOUCHERDETAIL.MNO)LEFT JOIN ADJUSTVALUE ON VOUCHER.MNO=ADJUSTVALUE.tono WHERE VOUCHERDETAIL.acctype='Dr' AND ADJUSTVALUE.amount=VOUCHERDETAIL.dramount AND ADJUSTVALUE.type=7 AND VOUCHER.mdate BETWEEN #" & Format(CDate(dtCompany.Rows(0)("yearfrom").ToString()), "MM\/dd\/yyyy") & "# AND #" & Format(Cdt1.AddDays(-1), "MM\/dd\/yyyy") & "#"
 
         dtTemp = pmsFillTable(gstrqAdvanceVoucherfold, ConB)
         Dim VhrValue As Object
@@ -289,8 +289,8 @@ Partial Module mdlGSTR
         Dim F As Boolean = False
         Call JK_ModCommonForAll.Sk_CallDateDialog(F)
         If F = True Then CON.Close() : Exit Sub
-        JK_ModCommonForAll.P_Dt1 = Format(Cdt1, "MM/dd/yyyy")
-        JK_ModCommonForAll.P_Dt2 = Format(Cdt2, "MM/dd/yyyy")
+        JK_ModCommonForAll.P_Dt1 = Format(Cdt1, "MM\/dd\/yyyy")
+        JK_ModCommonForAll.P_Dt2 = Format(Cdt2, "MM\/dd\/yyyy")
         Dim dtType = "Date Wise,|SL|Month Wise,Year Wise"
         Dim pmsQueryType = "SELECT TYPE"
         Dim pmsQueryWidth = "1000"

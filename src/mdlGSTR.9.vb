@@ -51,8 +51,8 @@ Partial Module mdlGSTR
         ' A True result ends the routine before cdt1 and cdt2 are read or any sheet is built.
         If MR_RetValdate = True Then Exit Sub
         ' Dates are kept as text, e.g. 31 March 2021 becomes "2021/03/31".
-        P_Dt1 = Format(cdt1, "yyyy/MM/dd")
-        P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+        P_Dt1 = Format(cdt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
 
         SDT = cdt1
         EDT = cdt2
@@ -104,8 +104,8 @@ ReDate:
         Dim MR_RetVal As Boolean = False
         Sk_CallDateDialog(MR_RetVal)
         If MR_RetVal = True Then Exit Sub
-        P_Dt1 = Format(cdt1, "yyyy/MM/dd")
-        P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+        P_Dt1 = Format(cdt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
 
         SDT = cdt1
         EDT = cdt2
@@ -186,8 +186,8 @@ ReDate:
         Dim MR_RetVal As Boolean = False
         Sk_CallDateDialog(MR_RetVal)
         If MR_RetVal = True Then Exit Sub
-        P_Dt1 = Format(cdt1, "yyyy/MM/dd")
-        P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+        P_Dt1 = Format(cdt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
 
         SDT = cdt1
         EDT = cdt2

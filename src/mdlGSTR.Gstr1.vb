@@ -82,8 +82,8 @@ Partial Module mdlGSTR
 
         Dim bln As Boolean = False
         Sk_CallDateDialog(bln) : If bln = True Then Exit Sub '' Form Close by Esc Key
-        P_Dt1 = Format(cdt1, "yyyy/MM/dd")
-        P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+        P_Dt1 = Format(cdt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
         Dim dt1 As Date = cdt1
         Dim dt2 As Date = cdt2
 
@@ -113,8 +113,8 @@ Partial Module mdlGSTR
 
         Dim bln As Boolean = False
         Sk_CallDateDialog(bln) : If bln = True Then Exit Sub '' Form Close by Esc Key
-        P_Dt1 = Format(cdt1, "yyyy/MM/dd")
-        P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+        P_Dt1 = Format(cdt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
         Dim dt1 As Date = cdt1
         Dim dt2 As Date = cdt2
 
@@ -144,8 +144,8 @@ Partial Module mdlGSTR
         Dim rptname As String = ""
         Dim blnCallDate As Boolean : Sk_CallDateDialog(blnCallDate)
         If blnCallDate = True Then Exit Sub
-        P_Dt1 = Format(cdt1, "yyyy/MM/dd")
-        P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+        P_Dt1 = Format(cdt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
         rptname = RG_GstException_Main(frm.dg, frm.lblGSTR, cdt1, cdt2)
         frm.dg.Focus()
         frm.lblProcess.Text = ""
@@ -168,8 +168,8 @@ Partial Module mdlGSTR
         Dim bytFlgDialog As Boolean = False
         Call Sk_CallDateDialog(bytFlgDialog)
         If bytFlgDialog = True Then Exit Sub
-        P_Dt1 = Format$(cdt1, "yyyy/MM/dd")
-        P_Dt2 = Format$(cdt2, "yyyy/MM/dd")
+        P_Dt1 = Format$(cdt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format$(cdt2, "yyyy\/MM\/dd")
         Dim Dt1 As Date = cdt1
         Dim Dt2 As Date = cdt2
 
@@ -191,8 +191,8 @@ Partial Module mdlGSTR
 
         Dim bln As Boolean = False
         Sk_CallDateDialog(bln) : If bln = True Then Exit Sub '' Form Close by Esc Key
-        P_Dt1 = Format(cdt1, "yyyy/MM/dd")
-        P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+        P_Dt1 = Format(cdt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
         Dim dt1 As Date = cdt1
         Dim dt2 As Date = cdt2
 

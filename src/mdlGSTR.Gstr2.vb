@@ -40,8 +40,8 @@ Partial Module mdlGSTR
             frm.lblProcess.Text = ""
             Exit Sub
         End If
-        P_Dt1 = Format(cdt1, "yyyy/MM/dd")
-        P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+        P_Dt1 = Format(cdt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
 
         Dim RepName As String = MR_GST2(frm.dg, frm.lblGSTR, cdt1, cdt2)
         If RepName <> "" Then frm.lblSheetName.Text = RepName

@@ -40,8 +40,8 @@ Partial Module mdlGSTR
 
         ' The P_Dt1 and P_Dt2 globals hold the range as "yyyy/MM/dd" text, for example 2023/04/01.
         ' dt1 and dt2 keep the Date values.
-        P_Dt1 = Format(cdt1, "yyyy/MM/dd")
-        P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+        P_Dt1 = Format(cdt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
 
         dt1 = cdt1
         dt2 = cdt2
@@ -100,8 +100,8 @@ Partial Module mdlGSTR
         ' style.
         Sk_CallDateDialog(bln1) : If bln1 = True Then jkbk.Dispose() : Exit Sub '' Form Close by Esc Key
 
-        P_Dt1 = Format(cdt1, "yyyy/MM/dd")
-        P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+        P_Dt1 = Format(cdt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
 
         dt1 = cdt1
         dt2 = cdt2
@@ -202,8 +202,8 @@ Partial Module mdlGSTR
         Dim bln1 As Boolean = False
         Sk_CallDateDialog(bln1) : If bln1 = True Then jkbk.Dispose() : Exit Sub '' Form Close by Esc Key
 
-        P_Dt1 = Format(cdt1, "yyyy/MM/dd")
-        P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+        P_Dt1 = Format(cdt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
 
         dt1 = cdt1
         dt2 = cdt2
@@ -268,8 +268,8 @@ Partial Module mdlGSTR
         Dim bln1 As Boolean = False
         Sk_CallDateDialog(bln1) : If bln1 = True Then jkbk.Dispose() : Exit Sub '' Form Close by Esc Key
 
-        P_Dt1 = Format(cdt1, "yyyy/MM/dd")
-        P_Dt2 = Format(cdt2, "yyyy/MM/dd")
+        P_Dt1 = Format(cdt1, "yyyy\/MM\/dd")
+        P_Dt2 = Format(cdt2, "yyyy\/MM\/dd")
 
         dt1 = cdt1
         dt2 = cdt2

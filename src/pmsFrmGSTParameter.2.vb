@@ -313,7 +313,7 @@ Partial Public Class pmsFrmGSTParameter
         Dim dtblExportCount As New DataTable
         ' The #...# date literal is written month-first so the database reads it in MM/dd order.
         ' Activation is refused if any sale exists on or after the chosen date.
-        dtblExportCount = pmsFillTable("Select count(*) from sale where invdate >=#" & Format(asTempDate, "MM/dd/yyyy") & "#", asCon)
+        dtblExportCount = pmsFillTable("Select count(*) from sale where invdate >=#" & Format(asTempDate, "MM\/dd\/yyyy") & "#", asCon)
         If dtblExportCount.Rows.Count > 0 Then
             If dtblExportCount.Rows(0)(0) > 0 Then
                 MsgBox("You Can Not Modify GST Activation." & vbNewLine & "To Modify GST Activation, You Must Delete Invoices Which Have Been Made After Or On Dated: " & txtGSTDate.Text & ".", vbInformation, "GST Parameter")

@@ -75,8 +75,8 @@ Partial Module pmsMdlGSTReports
         fnamePasor1 = Application.StartupPath & "\OPERATION\GSTUPDATE\" & LTrim(RTrim("Multi_Section_Sheet" & Format(cdt2, "ddMMMyy") & TimeOfDay.ToString("HH:mm:ss").Replace(":", ""))) & ".xlsx"
         ' The period is kept only in these module fields as yyyy/MM/dd text. FromDate and ToDate
         ' are not passed to any section builder below.
-        P_Dt1 = Format(FromDate, "yyyy/MM/dd")
-        P_Dt2 = Format(ToDate, "yyyy/MM/dd")
+        P_Dt1 = Format(FromDate, "yyyy\/MM\/dd")
+        P_Dt2 = Format(ToDate, "yyyy\/MM\/dd")
         ' CreateObject late-binds Excel through COM, so ExcelApplication is typed Object and every
         ' member call on it is resolved at run time.
         ExcelApplication = CreateObject("Excel.Application")

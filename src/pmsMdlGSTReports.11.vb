@@ -89,8 +89,8 @@ Partial Module pmsMdlGSTReports
         ' at different times on the same cdt2 get different names.
         GSTR1Filename1 = Application.StartupPath & "\OPERATION\GSTUPDATE\" + LTrim(RTrim("Multi_Section_SheetGstr2" & Format(cdt2, "ddMMMyy") + TimeOfDay.ToString("HH:mm:ss").Replace(":", ""))) + ".xlsx"
         ' Both dates are stored in shared fields as yyyy/MM/dd text before any section is built.
-        P_Dt1 = Format(FromDate, "yyyy/MM/dd")
-        P_Dt2 = Format(ToDate, "yyyy/MM/dd")
+        P_Dt1 = Format(FromDate, "yyyy\/MM\/dd")
+        P_Dt2 = Format(ToDate, "yyyy\/MM\/dd")
         xlApp = CreateObject("Excel.Application") 'open excel application
 
         Dim res As DialogResult

@@ -313,7 +313,7 @@ Partial Module pmsMdlGSTReports
                            "LEFT JOIN product ON purchasedetail.pno1 = product.pno1)  " & _
                     "LEFT JOIN party ON purchase.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON purchasedetail.taxper = temp.dstring " & _
                            "where (party.bstno IS NULL OR  party.bstno = '') " & _
-                    "and " & SortPrimaryKey3 & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (product.gstProdCategory=1 or product.gstProdCategory=0  or product.gstProdCategory is null ) and temp.dinteger <> 4 " & _
+                    "and " & SortPrimaryKey3 & " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and (product.gstProdCategory=1 or product.gstProdCategory=0  or product.gstProdCategory is null ) and temp.dinteger <> 4 " & _
                     GroupbyInvNoDate3
 
             Tempstr = "SELECT  'TIN' as doctype," & SelectPrimaryKey4 & "  transferin.pcode as PartyCode, party.pname as PartyName, party.bstno, Party.STATECODE,  " & _
@@ -327,7 +327,7 @@ Partial Module pmsMdlGSTReports
                            "LEFT JOIN product ON transferindetail.pno1 = product.pno1)  " & _
                     "LEFT JOIN party ON transferin.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON transferindetail.taxper = temp.dstring " & _
                            "where (party.bstno IS NULL OR  party.bstno = '') " & _
-                    "and " & SortPrimaryKey4 & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  and (product.gstProdCategory=1 or product.gstProdCategory=0  or product.gstProdCategory is null ) and temp.dinteger <> 4 " & GroupbyInvNoDate4
+                    "and " & SortPrimaryKey4 & " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  and (product.gstProdCategory=1 or product.gstProdCategory=0  or product.gstProdCategory is null ) and temp.dinteger <> 4 " & GroupbyInvNoDate4
 
             If optPartyNo = 3 Then
                 'key 2

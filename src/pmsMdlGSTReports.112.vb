@@ -233,7 +233,7 @@ Partial Module pmsMdlGSTReports
             & " StateMaster On party.STATECODE = StateMaster.StateCode)  left JOIN DebitDETAIL On (Debit_TAXaC.INVNO=DebitDETAIL.CreditNO And Debit_TAXaC.PNO1=DebitDETAIL.PNO1 And Debit_TAXaC.BATCHNO=DebitDETAIL.BATCHNO And iif(Debit_taxac.prodpos Is null,0,Debit_taxac.prodpos)=iif(Debitdetail.productpos Is null,0,Debitdetail.productpos)))  " _
             & " left join product On Debitdetail.pno1=product.pno1) left join PURCHASE on (Debitdetail.retinvno & Debitdetail.retinvdate=purchase.invno & purchase.invdate))left join [unit] on product.unit=[unit].unitno where party.bstno <> '' " _
             & " and (product.gstProdCategory=1 or product.gstProdCategory=0  or product.gstProdCategory is null ) and Debit.Creditdate " _
-            & "between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and Product.itc<>2 AND Debitdetail.quantity>0 " _
+            & "between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and Product.itc<>2 AND Debitdetail.quantity>0 " _
             & " group by Debit.creditno,Debit.csno ,Debit.creditdate, Debit.pcode , party.pname , party.bstno, party.STATECODE, " _
             & " StateMaster.StateName, Debit.gross,product.pno1,  Product.pname,product.producttype,product.itc,unit.unitname,product.prodpack ,DebitDETAIL.TAXTYPE ,Debit_taxac.prodpos,Debitdetail.productpos," _
             & "purchase.sno,purchase.sdate, product.producttype,product.gstProdCategory, Debitdetail.batchno," _

@@ -230,7 +230,7 @@ Partial Module pmsMdlGSTReports
             & " Debitdetail.quantityfree as freequantity , 0 as repqty, Debitdetail.taxamount as tax , Debitdetail.discount as discountrs,purchase.sno as RetInvno,purchase.sdate as RetInvDate, '0.00' as DisForNet, " _
             & asql & "," & sumcsgstamount1 & "," & acheck1 & "," & igstcheck & "," & cesscheck _
             & " from (((((( " _
-            & "(Select * from Debit WHERE Debit.Creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#) as Debit left join Debit_TaxAc On Debit.Creditno=Debit_TaxAc.invno )left join party On Debit.pcode=party.pcode)left JOIN StateMaster On party.STATECODE = StateMaster.StateCode) " _
+            & "(Select * from Debit WHERE Debit.Creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) as Debit left join Debit_TaxAc On Debit.Creditno=Debit_TaxAc.invno )left join party On Debit.pcode=party.pcode)left JOIN StateMaster On party.STATECODE = StateMaster.StateCode) " _
             & " left JOIN DebitDETAIL On (Debit_TAXaC.INVNO=DebitDETAIL.CreditNO And Debit_TAXaC.PNO1=DebitDETAIL.PNO1 And Debit_TAXaC.BATCHNO=DebitDETAIL.BATCHNO And iif(Debit_taxac.prodpos Is null,0,Debit_taxac.prodpos)=iif(Debitdetail.productpos Is null,0,Debitdetail.productpos)))  " _
             & " left join product On Debitdetail.pno1=product.pno1) left join PURCHASE on (Debitdetail.retinvno & Debitdetail.retinvdate=purchase.invno & purchase.invdate))left join [unit]" _
             & " on product.unit=[unit].unitno where (party.bstno IS NULL OR " _

@@ -86,7 +86,7 @@ Partial Module pmsMdlGSTReports
                     " '' as orderno, Null as orderdate, Debitdetail.discountper, 0 as discountrs, 0 as DisForNet, Debitdetail.rate1 as rate, Debitdetail.orgrate, Debitdetail.status, Debitdetail.scheme,Debitdetail.rate1,Debitdetail.rate2, Debitdetail.mrp,0 as StateType, Debitdetail.RetInvno, Debitdetail.RetInvDate, "
             Sql = Sql & " Debitdetail.MRP, 0 as NetRate,(((Debitdetail.quantity*Debitdetail.rate1)-Debitdetail.discount)+Debitdetail.taxamount) as NetAmount,party.partytype as partytaxnature,party.pancardno,party.Aadhaarno,unit.unitname " & _
                     " FROM (((((Debit LEFT JOIN Debitdetail ON Debit.creditno = Debitdetail.creditno) LEFT JOIN product ON Debitdetail.pno1 = product.pno1) " & _
-                    " LEFT JOIN party ON Debit.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN UNIT ON product.unit=unit.unitno) where Debit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  "
+                    " LEFT JOIN party ON Debit.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN UNIT ON product.unit=unit.unitno) where Debit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  "
 
 
             dsDetails = pmsFillTable(Sql, asCon)
@@ -104,7 +104,7 @@ Partial Module pmsMdlGSTReports
                         " '' as orderno, Null as orderdate, Debitdetail.discountper, 0 as discountrs, 0 as DisForNet, Debitdetail.rate1 as rate, Debitdetail.orgrate, Debitdetail.status, Debitdetail.scheme,Debitdetail.rate1,Debitdetail.rate2, Debitdetail.mrp,0 as StateType, Debitdetail.RetInvno, Debitdetail.RetInvDate, "
                 Sql = Sql & " Debitdetail.MRP, 0 as NetRate,(((Debitdetail.quantity*Debitdetail.rate1)-Debitdetail.discount)+Debitdetail.taxamount) as NetAmount,party.partytype as partytaxnature,party.pancardno,party.Aadhaarno,unit.unitname " & _
                         " FROM ((((((Debit LEFT JOIN Debitdetail ON Debit.creditno = Debitdetail.creditno) LEFT JOIN product ON Debitdetail.pno1 = product.pno1) " & _
-                        " LEFT JOIN party ON Debit.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN UNIT ON product.unit=unit.unitno) left join PURCHASE on (Debitdetail.retinvno & Debitdetail.retinvdate=purchase.invno & purchase.invdate)) where Debit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  "
+                        " LEFT JOIN party ON Debit.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN UNIT ON product.unit=unit.unitno) left join PURCHASE on (Debitdetail.retinvno & Debitdetail.retinvdate=purchase.invno & purchase.invdate)) where Debit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  "
 
                 dsDetails = pmsFillTable(Sql, asCon)
                 NoCreditNotes = dsDetails.Rows.Count
@@ -117,14 +117,14 @@ Partial Module pmsMdlGSTReports
         PurInter = "select sum(Purchasedetail.netamount) as gross " & _
                    "FROM ((Purchase LEFT JOIN Purchasedetail ON Purchase.sno = Purchasedetail.sno) " & _
                    "LEFT JOIN product ON Purchasedetail.pno1 = product.pno1)left join party on Purchase.pcode=party.pcode  " & _
-                   "where Party.STATECODE <> '" & dtCompany.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=2 and  Purchase.sdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                   "where Party.STATECODE <> '" & dtCompany.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=2 and  Purchase.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dsPurInter = pmsFillTable(PurInter, asCon)
 
         PurIntra = "select sum(Purchasedetail.netamount) " & _
                    "as gross FROM ((Purchase LEFT JOIN Purchasedetail ON Purchase.sno = Purchasedetail.sno) " & _
                    "LEFT JOIN product ON Purchasedetail.pno1 = product.pno1)left join party on Purchase.pcode=party.pcode  " & _
                    "where Party.STATECODE <> '" & dtCompany.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=3 and  Purchase.sdate " & _
-                   "between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                   "between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dsPurIntra = pmsFillTable(PurIntra, asCon)
 
 
@@ -135,7 +135,7 @@ Partial Module pmsMdlGSTReports
                         "FROM ((Purchase LEFT JOIN Purchasedetail ON Purchase.sno = Purchasedetail.sno) " & _
                         "LEFT JOIN product ON Purchasedetail.pno1 = product.pno1)left join party on Purchase.pcode=party.pcode  " & _
                         "where Party.STATECODE <> '" & dtCompany.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=4 and  Purchase.sdate " & _
-                        "between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                        "between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dsPurImport = pmsFillTable(PurImportGross, asCon)
         ' A SUM over no matching lines still returns one row, holding DBNull. ToString turns that
         ' into "" and Val turns it into 0, so an empty period gives 0 rather than an error.
@@ -219,14 +219,14 @@ Partial Module pmsMdlGSTReports
         PurInter = "select sum(Purchasedetail.netamount) as gross " & _
                    "FROM ((Purchase LEFT JOIN Purchasedetail ON Purchase.sno = Purchasedetail.sno) " & _
                    "LEFT JOIN product ON Purchasedetail.pno1 = product.pno1)left join party on Purchase.pcode=party.pcode  " & _
-                   "where Party.STATECODE = '" & dtCompany.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=2 and  Purchase.sdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                   "where Party.STATECODE = '" & dtCompany.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=2 and  Purchase.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dsPurInter = pmsFillTable(PurInter, asCon)
 
         PurIntra = "select sum(Purchasedetail.netamount) " & _
                    "as gross FROM ((Purchase LEFT JOIN Purchasedetail ON Purchase.sno = Purchasedetail.sno) " & _
                    "LEFT JOIN product ON Purchasedetail.pno1 = product.pno1)left join party on Purchase.pcode=party.pcode  " & _
                    "where Party.STATECODE = '" & dtCompany.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=3 and  Purchase.sdate " & _
-                   "between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                   "between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dsPurIntra = pmsFillTable(PurIntra, asCon)
 
 
@@ -235,7 +235,7 @@ Partial Module pmsMdlGSTReports
                         "FROM ((Purchase LEFT JOIN Purchasedetail ON Purchase.sno = Purchasedetail.sno) " & _
                         "LEFT JOIN product ON Purchasedetail.pno1 = product.pno1)left join party on Purchase.pcode=party.pcode  " & _
                         "where Party.STATECODE = '" & dtCompany.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=4 and  Purchase.sdate " & _
-                        "between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                        "between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dsPurImport = pmsFillTable(PurImportGross, asCon)
         If Val(dsPurInter.Rows(0).Item("Gross").ToString) > 0 Then
             totalcol3 = True

@@ -164,31 +164,31 @@ Partial Module pmsMdlGSTReports
                 ' Jet/ACE reads #...# date literals month first, which is why every period filter
                 ' formats dates as MM/dd/yyyy. This query collects the tax ledger accounts used on
                 ' purchase lines in the period.
-                psdctr = "select distinct taxplan.account as acc_cd from (Purchase inner JOIN Purchasedetail ON Purchase.sno = Purchasedetail.sno) inner join taxplan on Purchasedetail.taxper=taxplan.taxname where Purchase.sdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                psdctr = "select distinct taxplan.account as acc_cd from (Purchase inner JOIN Purchasedetail ON Purchase.sno = Purchasedetail.sno) inner join taxplan on Purchasedetail.taxper=taxplan.taxname where Purchase.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
 
                 ' With debit notes included, ledgers that appear only on debit lines still get
                 ' columns in the sums built below.
                 If lcr = True Or lcrall = True Then
-                    psdcis = "select distinct taxplan.account as acc_cd from (Debit inner join Debitdetail on Debit.creditno=Debitdetail.creditno) inner join taxplan on Debitdetail.taxtype=taxplan.taxname where creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                    psdcis = "select distinct taxplan.account as acc_cd from (Debit inner join Debitdetail on Debit.creditno=Debitdetail.creditno) inner join taxplan on Debitdetail.taxtype=taxplan.taxname where creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
 
                     psdctr = psdctr & " UNION " & psdcis
                 End If
             ElseIf spart = 2 Then
-                psdctr = "select distinct taxplan.account as acc_cd from (transferin inner join transferindetail on transferin.sno=transferindetail.sno) inner join taxplan on transferindetail.taxper=taxplan.taxname where transferin.sdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                psdctr = "select distinct taxplan.account as acc_cd from (transferin inner join transferindetail on transferin.sno=transferindetail.sno) inner join taxplan on transferindetail.taxper=taxplan.taxname where transferin.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
 
                 If lcr = True Or lcrall = True Then
-                    psdcis = "select distinct taxplan.account as acc_cd from (Debit inner join Debitdetail on Debit.creditno=Debitdetail.creditno) inner join taxplan on Debitdetail.taxtype=taxplan.taxname where creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                    psdcis = "select distinct taxplan.account as acc_cd from (Debit inner join Debitdetail on Debit.creditno=Debitdetail.creditno) inner join taxplan on Debitdetail.taxtype=taxplan.taxname where creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
                     psdctr = psdctr & " UNION " & psdcis
                 End If
             ElseIf spart = 3 Then
-                sql = "select distinct taxplan.account as acc_cd from (Purchase inner JOIN Purchasedetail ON Purchase.sno = Purchasedetail.sno) inner join taxplan on Purchasedetail.taxper=taxplan.taxname where Purchase.sdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                sql = "select distinct taxplan.account as acc_cd from (Purchase inner JOIN Purchasedetail ON Purchase.sno = Purchasedetail.sno) inner join taxplan on Purchasedetail.taxper=taxplan.taxname where Purchase.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
 
-                sql1 = "select distinct taxplan.account as acc_cd from (transferin inner join transferindetail on transferin.sno=transferindetail.sno) inner join taxplan on transferindetail.taxper=taxplan.taxname where transferin.sdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                sql1 = "select distinct taxplan.account as acc_cd from (transferin inner join transferindetail on transferin.sno=transferindetail.sno) inner join taxplan on transferindetail.taxper=taxplan.taxname where transferin.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
 
                 psdctr = sql & " UNION " & sql1
 
                 If lcr = True Or lcrall = True Then
-                    psdcis = "select distinct taxplan.account as acc_cd from (Debit inner join Debitdetail on Debit.creditno=Debitdetail.creditno) inner join taxplan on Debitdetail.taxtype=taxplan.taxname where creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                    psdcis = "select distinct taxplan.account as acc_cd from (Debit inner join Debitdetail on Debit.creditno=Debitdetail.creditno) inner join taxplan on Debitdetail.taxtype=taxplan.taxname where creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
                     psdctr = psdctr & " UNION " & psdcis
                 End If
 
@@ -229,21 +229,21 @@ Partial Module pmsMdlGSTReports
             mainstr2 = "[SGST]"
             mainstr3 = "[IGST]"
             mainstr4 = "[CESS]"
-            spphsn = "select pno1 from Purchase inner JOIN Purchasedetail ON Purchase.sno = Purchasedetail.sno  where Purchase.sdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+            spphsn = "select pno1 from Purchase inner JOIN Purchasedetail ON Purchase.sno = Purchasedetail.sno  where Purchase.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
             If spart = 1 Then
-                spphsn = "select pno1 from Purchase inner JOIN Purchasedetail ON Purchase.sno = Purchasedetail.sno where Purchase.sdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                spphsn = "select pno1 from Purchase inner JOIN Purchasedetail ON Purchase.sno = Purchasedetail.sno where Purchase.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
                 If lcr = True Or lcrall = True Then
-                    spphsn = spphsn & " UNION select pno1 from Debit inner join Debitdetail on Debit.creditno=Debitdetail.creditno where Debit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                    spphsn = spphsn & " UNION select pno1 from Debit inner join Debitdetail on Debit.creditno=Debitdetail.creditno where Debit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
                 End If
             ElseIf spart = 2 Then
-                spphsn = "select pno1 from transferin inner join transferindetail on transferin.sno=transferindetail.sno where transferin.sdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                spphsn = "select pno1 from transferin inner join transferindetail on transferin.sno=transferindetail.sno where transferin.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
                 If lcr = True Or lcrall = True Then
-                    spphsn = spphsn & " UNION select pno1 from Debit inner join Debitdetail on Debit.creditno=Debitdetail.creditno where creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                    spphsn = spphsn & " UNION select pno1 from Debit inner join Debitdetail on Debit.creditno=Debitdetail.creditno where creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
                 End If
             ElseIf spart = 3 Then
-                spphsn = "select pno1 from Purchase inner JOIN Purchasedetail ON Purchase.sno = Purchasedetail.sno where Purchase.sdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# Union select pno1 from transferin inner join transferindetail on transferin.sno=transferindetail.sno where transferin.sdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                spphsn = "select pno1 from Purchase inner JOIN Purchasedetail ON Purchase.sno = Purchasedetail.sno where Purchase.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# Union select pno1 from transferin inner join transferindetail on transferin.sno=transferindetail.sno where transferin.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
                 If lcr = True Or lcrall = True Then
-                    spphsn = spphsn & " UNION select pno1 from Debit inner join Debitdetail on Debit.creditno=Debitdetail.creditno where creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                    spphsn = spphsn & " UNION select pno1 from Debit inner join Debitdetail on Debit.creditno=Debitdetail.creditno where creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
                 End If
             End If
             spnodel = ""
@@ -492,7 +492,7 @@ Partial Module pmsMdlGSTReports
                 " purchasedetail.qtybilled as quantity," & sqlstrA & "," & sqlstrD & "," & sqlstrC & "," & sqlstrE & "," & sqlstrF & " " & _
                 "from (((((( Purchase left join Pur_TaxAc on Purchase.sno=Pur_TaxAc.invno )left join party on Purchase.pcode=party.pcode)left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) " & _
                 " left JOIN PurchaseDETAIL ON (Pur_TAXaC.INVNO=PurchaseDETAIL.SNO AND Pur_TAXaC.PNO1=PurchaseDETAIL.PNO1 AND Pur_TAXaC.BATCHNO=PurchaseDETAIL.BATCHNO and iif(Pur_taxac.prodpos is null,0,Pur_taxac.prodpos)=iif(Purchasedetail.productpos is null,0,Purchasedetail.productpos))) " & _
-                " left join product on Purchasedetail.pno1=product.pno1)left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)left join [unit] on product.unit=[unit].unitno where IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & spnodel & ") and " & sphsnf2 & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (product.gstProdCategory=1 or product.gstProdCategory=0 " & sExpLdgr & " " & sExpLdgrn & " " & sExpLdgrRR & "  or product.gstProdCategory is null ) and Product.itc<>2 AND purchasedetail.qtybilled > 0  group by " & sphsno & " purchase.AutoInc, purchase.pcode , party.pname , party.bstno, party.STATECODE,party.SEZTYPE, " & _
+                " left join product on Purchasedetail.pno1=product.pno1)left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)left join [unit] on product.unit=[unit].unitno where IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & spnodel & ") and " & sphsnf2 & " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and (product.gstProdCategory=1 or product.gstProdCategory=0 " & sExpLdgr & " " & sExpLdgrn & " " & sExpLdgrRR & "  or product.gstProdCategory is null ) and Product.itc<>2 AND purchasedetail.qtybilled > 0  group by " & sphsno & " purchase.AutoInc, purchase.pcode , party.pname , party.bstno, party.STATECODE,party.SEZTYPE, " & _
                 " StateMaster.StateName, purchase.gross,product.pno1,Product.prodpack,HSNMASTER.description, " & _
                 " Product.pname ,purchasedetail.TAXPER,Pur_taxac.prodpos,purchasedetail.productpos,product.gstProdCategory, purchasedetail.batchno, purchasedetail.qtybilled,unit.unitname  ) As mrsql3" & _
                 " left join (Select taxname, sum(txpercnt) As taxwprcnt " & _
@@ -513,7 +513,7 @@ Partial Module pmsMdlGSTReports
                 " purchasedetail.qtybilled as quantity," & sqlstrA & "," & sqlstrD & "," & sqlstrC & "," & sqlstrE & "," & sqlstrF & " " & _
                 "from (((((( Purchase left join Pur_TaxAc on Purchase.sno=Pur_TaxAc.invno )left join party on Purchase.pcode=party.pcode)left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) " & _
                 " left JOIN PurchaseDETAIL ON (Pur_TAXaC.INVNO=PurchaseDETAIL.SNO AND Pur_TAXaC.PNO1=PurchaseDETAIL.PNO1 AND Pur_TAXaC.BATCHNO=PurchaseDETAIL.BATCHNO and iif(Pur_taxac.prodpos is null,0,Pur_taxac.prodpos)=iif(Purchasedetail.productpos is null,0,Purchasedetail.productpos))) " & _
-                " left join product on Purchasedetail.pno1=product.pno1)left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)left join [unit] on product.unit=[unit].unitno where IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & spnodel & ") and " & sphsnf2 & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (product.gstProdCategory=1 or product.gstProdCategory=0 " & sExpLdgr & " " & sExpLdgrn & " " & sExpLdgrRR & "  or product.gstProdCategory is null ) and Product.itc<>2 AND purchasedetail.qtybilled > 0  group by " & sphsno & " purchase.AutoInc, purchase.pcode , party.pname , party.bstno, party.STATECODE,party.SEZTYPE, " & _
+                " left join product on Purchasedetail.pno1=product.pno1)left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)left join [unit] on product.unit=[unit].unitno where IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & spnodel & ") and " & sphsnf2 & " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and (product.gstProdCategory=1 or product.gstProdCategory=0 " & sExpLdgr & " " & sExpLdgrn & " " & sExpLdgrRR & "  or product.gstProdCategory is null ) and Product.itc<>2 AND purchasedetail.qtybilled > 0  group by " & sphsno & " purchase.AutoInc, purchase.pcode , party.pname , party.bstno, party.STATECODE,party.SEZTYPE, " & _
                 " StateMaster.StateName, purchase.gross,product.pno1,Product.prodpack,HSNMASTER.description, " & _
                 " Product.pname ,purchasedetail.TAXPER,Pur_taxac.prodpos,purchasedetail.productpos,product.gstProdCategory, purchasedetail.batchno, purchasedetail.qtybilled,unit.unitname  ) As mrsql3" & _
                 " left join (Select taxname, sum(txpercnt) As taxwprcnt " & _
@@ -537,7 +537,7 @@ Partial Module pmsMdlGSTReports
                 " '' as StateType, Debitdetail.quantity ,  " & _
                 " Debitdetail.quantityfree as freequantity , 0 as repqty, Debitdetail.taxamount as tax , Debitdetail.discount as discountrs,purchase.sno as RetInvno,purchase.sdate as RetInvDate, '0.00' as DisForNet, " & sqlstrA & "," & sqlstrD & "," & sqlstrC & "," & sqlstrE & "," & sqlstrF & " from (((((( Debit left join Debit_TaxAc On Debit.Creditno=Debit_TaxAc.invno )left join party On Debit.pcode=party.pcode)left JOIN StateMaster On party.STATECODE = StateMaster.StateCode) " & _
                 " left JOIN DebitDETAIL On (Debit_TAXaC.INVNO=DebitDETAIL.CreditNO And Debit_TAXaC.PNO1=DebitDETAIL.PNO1 And Debit_TAXaC.BATCHNO=DebitDETAIL.BATCHNO And iif(Debit_taxac.prodpos Is null,0,Debit_taxac.prodpos)=iif(Debitdetail.productpos Is null,0,Debitdetail.productpos)))  " & _
-                " left join product On Debitdetail.pno1=product.pno1) left join PURCHASE on (Debitdetail.retinvno & Debitdetail.retinvdate=purchase.invno & purchase.invdate))left join [unit] on product.unit=[unit].unitno where party.bstno<>'' AND IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & spnodel & ") and (product.gstProdCategory=1 or product.gstProdCategory=0  or product.gstProdCategory is null ) and Debit.Creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and Product.itc<>2 AND Debitdetail.quantity>0 " & _
+                " left join product On Debitdetail.pno1=product.pno1) left join PURCHASE on (Debitdetail.retinvno & Debitdetail.retinvdate=purchase.invno & purchase.invdate))left join [unit] on product.unit=[unit].unitno where party.bstno<>'' AND IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & spnodel & ") and (product.gstProdCategory=1 or product.gstProdCategory=0  or product.gstProdCategory is null ) and Debit.Creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and Product.itc<>2 AND Debitdetail.quantity>0 " & _
                 " group by Debit.creditno,Debit.csno ,Debit.creditdate, Debit.pcode , party.pname , party.bstno, party.STATECODE, " & _
                 " StateMaster.StateName, Debit.gross,product.pno1, " & _
                 " Product.pname,unit.unitname,product.prodpack ,DebitDETAIL.TAXTYPE ,Debit_taxac.prodpos,Debitdetail.productpos,purchase.sno,purchase.sdate, product.producttype,product.gstProdCategory, Debitdetail.batchno, Debitdetail.quantity , " & _
@@ -561,7 +561,7 @@ Partial Module pmsMdlGSTReports
                 " '' as StateType, Debitdetail.quantity ,  " & _
                 " Debitdetail.quantityfree as freequantity , 0 as repqty, Debitdetail.taxamount as tax , Debitdetail.discount as discountrs,purchase.sno as RetInvno,purchase.sdate as RetInvDate, '0.00' as DisForNet, " & sqlstrA & "," & sqlstrD & "," & sqlstrC & "," & sqlstrE & "," & sqlstrF & " from (((((( Debit left join Debit_TaxAc On Debit.Creditno=Debit_TaxAc.invno )left join party On Debit.pcode=party.pcode)left JOIN StateMaster On party.STATECODE = StateMaster.StateCode) " & _
                 " left JOIN DebitDETAIL On (Debit_TAXaC.INVNO=DebitDETAIL.CreditNO And Debit_TAXaC.PNO1=DebitDETAIL.PNO1 And Debit_TAXaC.BATCHNO=DebitDETAIL.BATCHNO And iif(Debit_taxac.prodpos Is null,0,Debit_taxac.prodpos)=iif(Debitdetail.productpos Is null,0,Debitdetail.productpos)))  " & _
-                " left join product On Debitdetail.pno1=product.pno1) left join PURCHASE on (Debitdetail.retinvno & Debitdetail.retinvdate=purchase.invno & purchase.invdate))left join [unit] on product.unit=[unit].unitno where (party.bstno IS NULL OR  party.bstno = '') AND IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & spnodel & ") and (product.gstProdCategory=1 or product.gstProdCategory=0  or product.gstProdCategory is null ) and Debit.Creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and Product.itc<>2 AND Debitdetail.quantity>0 " & _
+                " left join product On Debitdetail.pno1=product.pno1) left join PURCHASE on (Debitdetail.retinvno & Debitdetail.retinvdate=purchase.invno & purchase.invdate))left join [unit] on product.unit=[unit].unitno where (party.bstno IS NULL OR  party.bstno = '') AND IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & spnodel & ") and (product.gstProdCategory=1 or product.gstProdCategory=0  or product.gstProdCategory is null ) and Debit.Creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and Product.itc<>2 AND Debitdetail.quantity>0 " & _
                 " group by Debit.creditno,Debit.csno ,Debit.creditdate, Debit.pcode , party.pname , party.bstno, party.STATECODE, " & _
                 " StateMaster.StateName, Debit.gross,product.pno1, " & _
                 " Product.pname,unit.unitname,product.prodpack ,DebitDETAIL.TAXTYPE ,Debit_taxac.prodpos,Debitdetail.productpos,purchase.sno,purchase.sdate, product.producttype,product.gstProdCategory, Debitdetail.batchno, Debitdetail.quantity , " & _

@@ -131,12 +131,12 @@ Partial Module pmsMdlGSTReports
         If tranType = 1 Then
             ' Jet SQL reads #...# date literals in month/day/year order, which is why every
             ' range is formatted MM/dd/yyyy. BETWEEN includes both end dates.
-            accSql = "select distinct taxplan.account as acc_cd from (PURCHASE inner join PURCHASEDETAIL on PURCHASE.SNO=PURCHASEDETAIL.Sno) inner join taxplan on PURCHASEDETAIL.taxper=taxplan.taxname where " & purDateField & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+            accSql = "select distinct taxplan.account as acc_cd from (PURCHASE inner join PURCHASEDETAIL on PURCHASE.SNO=PURCHASEDETAIL.Sno) inner join taxplan on PURCHASEDETAIL.taxper=taxplan.taxname where " & purDateField & " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
         ElseIf tranType = 2 Then
-            accSql = "select distinct taxplan.account as acc_cd from (transferIN inner join transferINdetail on transferIN.Sno=transferINdetail.Sno) inner join taxplan on transferINdetail.taxper=taxplan.taxname where " & trfDateField & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+            accSql = "select distinct taxplan.account as acc_cd from (transferIN inner join transferINdetail on transferIN.Sno=transferINdetail.Sno) inner join taxplan on transferINdetail.taxper=taxplan.taxname where " & trfDateField & " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
         ElseIf tranType = 3 Then
-            strsql = "select distinct taxplan.account as acc_cd from (PURCHASE inner join PURCHASEDETAIL on PURCHASE.Sno=PURCHASEDETAIL.Sno) inner join taxplan on PURCHASEDETAIL.taxper=taxplan.taxname where " & purDateField & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
-            strsql1 = "select distinct taxplan.account as acc_cd from (transferIN inner join transferINdetail on transferIN.Sno=transferINdetail.Sno) inner join taxplan on transferINdetail.taxper=taxplan.taxname where " & trfDateField & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+            strsql = "select distinct taxplan.account as acc_cd from (PURCHASE inner join PURCHASEDETAIL on PURCHASE.Sno=PURCHASEDETAIL.Sno) inner join taxplan on PURCHASEDETAIL.taxper=taxplan.taxname where " & purDateField & " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
+            strsql1 = "select distinct taxplan.account as acc_cd from (transferIN inner join transferINdetail on transferIN.Sno=transferINdetail.Sno) inner join taxplan on transferINdetail.taxper=taxplan.taxname where " & trfDateField & " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
             ' UNION drops accounts that appear in both sources, so each account is listed
             ' once.
             accSql = strsql & " UNION " & strsql1
@@ -218,11 +218,11 @@ Partial Module pmsMdlGSTReports
             dtGross = New DataTable
             pnoSql = ""
             If tranType = 1 Then
-                pnoSql = "select pno1 from PURCHASEDETAIL where sno in (select PURCHASE.sno from PURCHASE where " & purDateField & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#) "
+                pnoSql = "select pno1 from PURCHASEDETAIL where sno in (select PURCHASE.sno from PURCHASE where " & purDateField & " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) "
             ElseIf tranType = 2 Then
-                pnoSql = "select pno1 from transferINdetail where sno in (select transferIN.sno from transferin where " & trfDateField & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#) "
+                pnoSql = "select pno1 from transferINdetail where sno in (select transferIN.sno from transferin where " & trfDateField & " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) "
             ElseIf tranType = 3 Then
-                pnoSql = "select pno1 from PURCHASEDETAIL where sno in (select PURCHASE.sno from PURCHASE where " & purDateField & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#) Union select pno1 from transferINdetail where sno in (select transferIN.sno from transferin where " & trfDateField & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#) "
+                pnoSql = "select pno1 from PURCHASEDETAIL where sno in (select PURCHASE.sno from PURCHASE where " & purDateField & " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) Union select pno1 from transferINdetail where sno in (select transferIN.sno from transferin where " & trfDateField & " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) "
             End If
             pnoList = ""
             dtPno = pmsFillTable(pnoSql, asCon)
@@ -287,7 +287,7 @@ Partial Module pmsMdlGSTReports
                 ' In the combined case both the purchase and the transfer-in sums are added
                 ' into the same pack totals.
                 If tranType = 3 Then
-                    dtPurSum = pmsFillTable("select sum(qtybilled) as ss,sum(qtyfree) as ssfree,sum(qtyrepl) as ssrepl,sum(total) as sss,sum(discountamount) as sssdis,sum(qtyfree*NETrate) as esssfree from PURCHASEDETAIL where sno in (select purchase.sno from PURCHASE where " & purDateField & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#) and pno1 in (select pno1 from product where prodpack='" & packSql & "')", asCon)
+                    dtPurSum = pmsFillTable("select sum(qtybilled) as ss,sum(qtyfree) as ssfree,sum(qtyrepl) as ssrepl,sum(total) as sss,sum(discountamount) as sssdis,sum(qtyfree*NETrate) as esssfree from PURCHASEDETAIL where sno in (select purchase.sno from PURCHASE where " & purDateField & " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 in (select pno1 from product where prodpack='" & packSql & "')", asCon)
                     ' A SUM over no matching lines comes back null. ToString turns it into an
                     ' empty string and Val of that is 0, so such a pack adds nothing.
                     If Not IsDBNull(dtPurSum.Rows(0)("ss").ToString()) Then
@@ -308,7 +308,7 @@ Partial Module pmsMdlGSTReports
                     If Not IsDBNull(dtPurSum.Rows(0)("esssfree").ToString()) Then
                         sumFreeAmt += Val(dtPurSum.Rows(0)("esssfree").ToString())
                     End If
-                    dtTrfSum = pmsFillTable("select sum(qtybilled) as ss,sum(qtyfree) as ssfree,sum(qtyrepl) as ssrepl,sum(total) as sss,sum(discountamount) as sssdis,sum(qtyfree*NETrate) as esssfree from transferINdetail where sno in (select transferIN.sno from transferIN where " & trfDateField & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#) and pno1 in (select pno1 from product where prodpack='" & packSql & "')", asCon)
+                    dtTrfSum = pmsFillTable("select sum(qtybilled) as ss,sum(qtyfree) as ssfree,sum(qtyrepl) as ssrepl,sum(total) as sss,sum(discountamount) as sssdis,sum(qtyfree*NETrate) as esssfree from transferINdetail where sno in (select transferIN.sno from transferIN where " & trfDateField & " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 in (select pno1 from product where prodpack='" & packSql & "')", asCon)
                     If Not IsDBNull(dtTrfSum.Rows(0)("ss").ToString()) Then
                         sumQty += Val(dtTrfSum.Rows(0)("ss").ToString())
                     End If
@@ -328,7 +328,7 @@ Partial Module pmsMdlGSTReports
                         sumFreeAmt += Val(dtTrfSum.Rows(0)("esssfree").ToString())
                     End If
                 ElseIf tranType = 1 Then
-                    dtPurSum = pmsFillTable("select sum(qtybilled) as ss,sum(qtyfree) as ssfree,sum(qtyrepl) as ssrepl,sum(total) as sss,sum(discountamount) as sssdis,sum(qtyfree*NETrate) as esssfree from PURCHASEDETAIL where sno in (select purchase.sno from PURCHASE where " & purDateField & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#) and pno1 in (select pno1 from product where prodpack='" & packSql & "')", asCon)
+                    dtPurSum = pmsFillTable("select sum(qtybilled) as ss,sum(qtyfree) as ssfree,sum(qtyrepl) as ssrepl,sum(total) as sss,sum(discountamount) as sssdis,sum(qtyfree*NETrate) as esssfree from PURCHASEDETAIL where sno in (select purchase.sno from PURCHASE where " & purDateField & " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 in (select pno1 from product where prodpack='" & packSql & "')", asCon)
                     If Not IsDBNull(dtPurSum.Rows(0)("ss").ToString()) Then
                         sumQty += Val(dtPurSum.Rows(0)("ss").ToString())
                     End If
@@ -348,7 +348,7 @@ Partial Module pmsMdlGSTReports
                         sumFreeAmt += Val(dtPurSum.Rows(0)("esssfree").ToString())
                     End If
                 ElseIf tranType = 2 Then
-                    dtTrfSum = pmsFillTable("select sum(qtybilled) as ss,sum(qtyfree) as ssfree,sum(qtyrepl) as ssrepl,sum(total) as sss,sum(discountamount) as sssdis,sum(qtyfree*NETrate) as esssfree from transferINdetail where sno in (select transferIN.sno from transferin where " & trfDateField & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#) and pno1 in (select pno1 from product where prodpack='" & packSql & "') ", asCon)
+                    dtTrfSum = pmsFillTable("select sum(qtybilled) as ss,sum(qtyfree) as ssfree,sum(qtyrepl) as ssrepl,sum(total) as sss,sum(discountamount) as sssdis,sum(qtyfree*NETrate) as esssfree from transferINdetail where sno in (select transferIN.sno from transferin where " & trfDateField & " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 in (select pno1 from product where prodpack='" & packSql & "') ", asCon)
                     If Not IsDBNull(dtTrfSum.Rows(0)("ss").ToString()) Then
                         sumQty += Val(dtTrfSum.Rows(0)("ss").ToString())
                     End If
@@ -376,23 +376,23 @@ Partial Module pmsMdlGSTReports
                     If tranType = 3 Then
                         ' In the combined case UNION ALL returns one row per source, and only
                         ' Rows(0) is read below for the name and unit.
-                        strsql = "select last(pname) as ProductName,last([unit].unitname) as unitname from  ((PURCHASE left join PURCHASEDETAIL on PURCHASE.Sno=PURCHASEDETAIL.Sno) LEFT JOIN product ON PURCHASEDETAIL.pno1 = product.pno1) left join [unit] on product.unit=[unit].unitno where " & purDateField & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and PURCHASEDETAIL.pno1 in (select pno1 from product where prodpack='" & packSql & "' ) "
-                        strsql1 = "select last(pname) as ProductName,last([unit].unitname) as unitname from ((transferIN left join transferINdetail on transferIN.Sno=transferINdetail.Sno) LEFT JOIN product ON transferINdetail.pno1 = product.pno1) left join [unit] on product.unit=[unit].unitno where " & trfDateField & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and transferINdetail.pno1 in (select pno1 from product where prodpack='" & packSql & "' ) "
+                        strsql = "select last(pname) as ProductName,last([unit].unitname) as unitname from  ((PURCHASE left join PURCHASEDETAIL on PURCHASE.Sno=PURCHASEDETAIL.Sno) LEFT JOIN product ON PURCHASEDETAIL.pno1 = product.pno1) left join [unit] on product.unit=[unit].unitno where " & purDateField & " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and PURCHASEDETAIL.pno1 in (select pno1 from product where prodpack='" & packSql & "' ) "
+                        strsql1 = "select last(pname) as ProductName,last([unit].unitname) as unitname from ((transferIN left join transferINdetail on transferIN.Sno=transferINdetail.Sno) LEFT JOIN product ON transferINdetail.pno1 = product.pno1) left join [unit] on product.unit=[unit].unitno where " & trfDateField & " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and transferINdetail.pno1 in (select pno1 from product where prodpack='" & packSql & "' ) "
                         strsql = strsql & " UNION ALL " & strsql1
                     ElseIf tranType = 1 Then
-                        strsql = "select last(pname) as ProductName,last([unit].unitname) as unitname from  ((PURCHASE left join PURCHASEDETAIL on PURCHASE.Sno=PURCHASEDETAIL.Sno) LEFT JOIN product ON PURCHASEDETAIL.pno1 = product.pno1) left join [unit] on product.unit=[unit].unitno where " & purDateField & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and PURCHASEDETAIL.pno1 in (select pno1 from product where prodpack='" & packSql & "' ) "
+                        strsql = "select last(pname) as ProductName,last([unit].unitname) as unitname from  ((PURCHASE left join PURCHASEDETAIL on PURCHASE.Sno=PURCHASEDETAIL.Sno) LEFT JOIN product ON PURCHASEDETAIL.pno1 = product.pno1) left join [unit] on product.unit=[unit].unitno where " & purDateField & " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and PURCHASEDETAIL.pno1 in (select pno1 from product where prodpack='" & packSql & "' ) "
                     ElseIf tranType = 2 Then
-                        strsql = "select last(pname) as ProductName,last([unit].unitname) as unitname from ((transferIN left join transferINdetail on transferIN.Sno=transferINdetail.Sno) LEFT JOIN product ON transferINdetail.pno1 = product.pno1) left join [unit] on product.unit=[unit].unitno where " & trfDateField & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and transferINdetail.pno1 in (select pno1 from product where prodpack='" & packSql & "' ) "
+                        strsql = "select last(pname) as ProductName,last([unit].unitname) as unitname from ((transferIN left join transferINdetail on transferIN.Sno=transferINdetail.Sno) LEFT JOIN product ON transferINdetail.pno1 = product.pno1) left join [unit] on product.unit=[unit].unitno where " & trfDateField & " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and transferINdetail.pno1 in (select pno1 from product where prodpack='" & packSql & "' ) "
                     End If
                     dtProdName = pmsFillTable(strsql, asCon)
                     If tranType = 3 Then
-                        strsql = "SELECT  sum(PURCHASEDETAIL.netamount) AS gross from (PURCHASE left join PURCHASEDETAIL on PURCHASE.Sno=PURCHASEDETAIL.Sno) where pno1 in (select pno1 from product where prodpack='" & packSql & "' ) and " & purDateField & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
-                        strsql1 = "SELECT  sum(transferINdetail.netamount) AS gross from (transferIN left join transferINdetail on transferIN.Sno=transferINdetail.Sno) where pno1 in (select pno1 from product where prodpack='" & packSql & "' ) and " & trfDateField & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                        strsql = "SELECT  sum(PURCHASEDETAIL.netamount) AS gross from (PURCHASE left join PURCHASEDETAIL on PURCHASE.Sno=PURCHASEDETAIL.Sno) where pno1 in (select pno1 from product where prodpack='" & packSql & "' ) and " & purDateField & " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
+                        strsql1 = "SELECT  sum(transferINdetail.netamount) AS gross from (transferIN left join transferINdetail on transferIN.Sno=transferINdetail.Sno) where pno1 in (select pno1 from product where prodpack='" & packSql & "' ) and " & trfDateField & " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
                         strsql = "Select sum(gross) as gross from ( " & strsql & " UNION ALL " & strsql1 & " )"
                     ElseIf tranType = 1 Then
-                        strsql = "SELECT  sum(PURCHASEDETAIL.netamount) AS gross from (PURCHASE left join PURCHASEDETAIL on PURCHASE.Sno=PURCHASEDETAIL.Sno) where pno1 in (select pno1 from product where prodpack='" & packSql & "' ) and " & purDateField & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                        strsql = "SELECT  sum(PURCHASEDETAIL.netamount) AS gross from (PURCHASE left join PURCHASEDETAIL on PURCHASE.Sno=PURCHASEDETAIL.Sno) where pno1 in (select pno1 from product where prodpack='" & packSql & "' ) and " & purDateField & " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
                     ElseIf tranType = 2 Then
-                        strsql = "SELECT  sum(transferINdetail.netamount) AS gross from (transferIN left join transferINdetail on transferIN.Sno=transferINdetail.Sno) where pno1 in (select pno1 from product where prodpack='" & packSql & "' ) and " & trfDateField & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                        strsql = "SELECT  sum(transferINdetail.netamount) AS gross from (transferIN left join transferINdetail on transferIN.Sno=transferINdetail.Sno) where pno1 in (select pno1 from product where prodpack='" & packSql & "' ) and " & trfDateField & " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
                     End If
                     dtGross = pmsFillTable(strsql, asCon)
                     ' The product name is shown only for the blank pack, with *, (, ) and /

@@ -190,7 +190,7 @@ Partial Module pmsMdlGSTReports
                     " saledetail.discountper, saledetail.discountrs, 0 AS DisForNet, 0 as rate, 0 as mrp,iif((isnull(sale.TaxAmountOn)=false and sale.TaxAmountOn>0),sale.TaxAmountOn,sale.total) as gtotal, temp.ddouble , temp.dinteger" & _
                     " FROM (((((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN chalan ON saledetail.cnno = chalan.cno)left join chalandetail on chalan.cno=chalandetail.cno) " & _
                     " LEFT JOIN party ON sale.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON sale.TAXPLAN = temp.dstring" & _
-                    " where  sale.taxper<>0 and sale.gross > " & dEtaxamnt & " and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  and temp.dinteger <> 4 "
+                    " where  sale.taxper<>0 and sale.gross > " & dEtaxamnt & " and sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  and temp.dinteger <> 4 "
 
             'Untaxed sale bills above the GST limit, taken at half the B2B tax percent
             StrQry = " select distinct taxname from taxplan where percent=" & Val((Gr3 / 2)) & " order by taxname"
@@ -201,21 +201,21 @@ Partial Module pmsMdlGSTReports
                   " saledetail.discountper, saledetail.discountrs, 0 AS DisForNet, 0 as rate, 0 as mrp,iif((isnull(sale.TaxAmountOn)=false and sale.TaxAmountOn>0),sale.TaxAmountOn,sale.total) as gtotal, " & Val((Gr3 / 2)) & " as ddouble , 0 as dinteger" & _
                   " FROM (((((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN chalan ON saledetail.cnno = chalan.cno)left join chalandetail on chalan.cno=chalandetail.cno)  " & _
                   " LEFT JOIN party ON sale.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) " & _
-                  " where sale.taxper=0 and sale.gross > " & dEtaxamnt & " and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#   "
+                  " where sale.taxper=0 and sale.gross > " & dEtaxamnt & " and sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#   "
 
             'Taxed unbilled chalans above the GST limit
             sh1 = "SELECT distinct 'U' as doctype,chalan.cno as invno,'' as SeriesName,0 AS csno , chalan.cdate as invdate, chalan.ccode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE,  StateMaster.StateName,chalan.rtotal as gross, chalan.Pks AS QUANTITY, 0 as freequantity, 0 as repqty, chalan.TAXPLAN AS TAXPER, 0 as tax, " & _
                    " 0 as discountper, 0 as discountrs, 0 AS DisForNet, 0 as rate, 0 as mrp,chalan.gtotal, temp.ddouble , temp.dinteger" & _
                    " FROM (((chalan LEFT JOIN chalandetail ON chalan.cno = chalandetail.cno)  " & _
                    " LEFT JOIN party ON chalan.ccode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON chalan.TAXPLAN = temp.dstring" & _
-                   " where  chalan.billno='0' and chalan.taxper<>0 and chalan.rtotal > " & dEtaxamnt & " and chalan.cdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  and temp.dinteger <> 4 "
+                   " where  chalan.billno='0' and chalan.taxper<>0 and chalan.rtotal > " & dEtaxamnt & " and chalan.cdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  and temp.dinteger <> 4 "
 
             'Untaxed unbilled chalans above the GST limit
             sh2 = "SELECT distinct 'U' as doctype,chalan.cno as invno,'' as SeriesName,0 AS csno , chalan.cdate as invdate, chalan.ccode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE,  StateMaster.StateName,chalan.rtotal as gross, chalan.Pks AS QUANTITY, 0 as freequantity, 0 as repqty, '" & Replace(halfTaxName, "'", "''") & "'  AS TAXPER, 0 as tax, " & _
                   " 0 as discountper, 0 as discountrs, 0 AS DisForNet, 0 as rate, 0 as mrp,chalan.gtotal, " & Val(Gr3 / 2) & " as ddouble , 0 as dinteger" & _
                   " FROM (((chalan LEFT JOIN chalandetail ON chalan.cno = chalandetail.cno)  " & _
                   " LEFT JOIN party ON chalan.ccode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) " & _
-                  " where  chalan.billno='0' and chalan.taxper=0 and chalan.rtotal > " & dEtaxamnt & " and chalan.cdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#   "
+                  " where  chalan.billno='0' and chalan.taxper=0 and chalan.rtotal > " & dEtaxamnt & " and chalan.cdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#   "
 
             ' When prjname is not TRA, this block is skipped. dtsale then stays empty and every
             ' total ends at 0.

@@ -96,8 +96,8 @@ Partial Module pmsMdlGSTReports
         dg.Columns.Clear()
 
         ' Month-first dates for the #...# literals in the Jet SQL below.
-        Dim sd As String = Format(cdt1, "MM/dd/yyyy")
-        Dim sd2 As String = Format(cdt2, "MM/dd/yyyy")
+        Dim sd As String = Format(cdt1, "MM\/dd\/yyyy")
+        Dim sd2 As String = Format(cdt2, "MM\/dd\/yyyy")
         Dim AMSTFromPur As Boolean
 
         ' Only src 0 shows the chooser. Any other value lists purchases only.

@@ -35,8 +35,8 @@ Partial Module pmsMdlGSTReports
         dg.DataSource = Nothing
         dg.Rows.Clear()
         dg.Columns.Clear()
-        ss = Format(cdt1, "MM/dd/yyyy")
-        ssrc = Format(cdt2, "MM/dd/yyyy")
+        ss = Format(cdt1, "MM\/dd\/yyyy")
+        ssrc = Format(cdt2, "MM\/dd\/yyyy")
 
         Dim dtex As New DataTable
         strsql = "delete * from temp"

@@ -63,8 +63,8 @@ Partial Module pmsMdlGSTReports
 
         ' Access reads #...# date literals as month/day/year, so this order is required regardless
         ' of the regional settings.
-        Date1 = Format(cdt1, "MM/dd/yyyy")
-        Date2 = Format(cdt2, "MM/dd/yyyy")
+        Date1 = Format(cdt1, "MM\/dd\/yyyy")
+        Date2 = Format(cdt2, "MM\/dd\/yyyy")
 
         Dim ShowCusparty As Boolean = False
         ' Only src=0 shows the document picker. Otherwise purchases alone are listed.

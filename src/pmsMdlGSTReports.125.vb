@@ -64,8 +64,8 @@ Partial Module pmsMdlGSTReports
         dg.Columns.Clear()
         ' Jet reads date literals between # signs month first, so both ends of the range are
         ' formatted MM/dd/yyyy whatever the machine culture. BETWEEN includes both end dates.
-        oq = Format(cdt1, "MM/dd/yyyy")
-        nd = Format(cdt2, "MM/dd/yyyy")
+        oq = Format(cdt1, "MM\/dd\/yyyy")
+        nd = Format(cdt2, "MM\/dd\/yyyy")
         Dim incgsttotal, insgsttotal, inigsttotal, incesstotal, cgstamt, sgstamt, igstamt, cessamt, outcgsttotal, outsgsttotal, outigsttotal, outcesstotal, outtaxabletotal, intaxabletotal As Double
         Dim restb2cl, foodb2cl, serviceb2cl, serviceb2cs, advreceipt, cdnrstr, prcmstr, vrcmstr, strtemp1, strtemp2, strtemp3 As String
         Dim zq, zw, za, ct As Double
@@ -114,8 +114,8 @@ Partial Module pmsMdlGSTReports
         ' where the advance is tono and the sale falls in the window, and type 15 entries where it
         ' is fromno. The window runs from the first of cdt1's month up to cdt2, not from cdt1
         ' itself. For a cdt1 on the 10th, adjustments from the 1st onward count.
-        xsqlstr = "select  tono,sum(adjustvalue.amount) as amt from adjustvalue left join sale on (adjustvalue.fromno=sale.invno and adjustvalue.type=11) where adjustvalue.tono in (select mno from [money] where isAdvancePayment=1 and [money].mdate between #" & Format(xSTARTDATE, "MM/dd/yyyy") & "# and #" & nd & "# ) and sale.invdate between #" & Format(xSTARTDATE, "MM/dd/yyyy") & "# and #" & nd & "# group by tono"
-        tq = "select  fromno as tono,sum(adjustvalue.amount) as amt from adjustvalue left join sale on (adjustvalue.tono = sale.invno and adjustvalue.type=15) where adjustvalue.type=15 and adjustvalue.fromno in (select mno from [money] where isAdvancePayment=1 and [money].mdate between #" & Format(xSTARTDATE, "MM/dd/yyyy") & "# and #" & nd & "# )  group by fromno"
+        xsqlstr = "select  tono,sum(adjustvalue.amount) as amt from adjustvalue left join sale on (adjustvalue.fromno=sale.invno and adjustvalue.type=11) where adjustvalue.tono in (select mno from [money] where isAdvancePayment=1 and [money].mdate between #" & Format(xSTARTDATE, "MM\/dd\/yyyy") & "# and #" & nd & "# ) and sale.invdate between #" & Format(xSTARTDATE, "MM\/dd\/yyyy") & "# and #" & nd & "# group by tono"
+        tq = "select  fromno as tono,sum(adjustvalue.amount) as amt from adjustvalue left join sale on (adjustvalue.tono = sale.invno and adjustvalue.type=15) where adjustvalue.type=15 and adjustvalue.fromno in (select mno from [money] where isAdvancePayment=1 and [money].mdate between #" & Format(xSTARTDATE, "MM\/dd\/yyyy") & "# and #" & nd & "# )  group by fromno"
         ' Every advance receipt with no adjustment at all gets an amount of 0, whatever its date.
         ' Without this row the advance query's join to tmp1 finds nothing, AdvanceAmount > NULL is
         ' not true, and unadjusted advances would drop out of the report.
@@ -730,8 +730,8 @@ Partial Module pmsMdlGSTReports
         ' Same calculation for advances paid: vouchers marked isAdvancePayment and dated this
         ' month. It covers type 7 adjustments where the voucher is tono and the purchase falls in
         ' the window, and type 4 adjustments where the voucher is fromno.
-        xsqlstr = "select  tono,sum(amount) as amt from adjustvalue left join purchase on (adjustvalue.fromno=purchase.sno and adjustvalue.type=7) where adjustvalue.tono in (select mno from voucher where isAdvancePayment=1 and voucher.mdate between #" & Format(xSTARTDATE, "MM/dd/yyyy") & "# and #" & nd & "# ) and purchase.sdate between #" & Format(xSTARTDATE, "MM/dd/yyyy") & "# and #" & nd & "# group by tono"
-        tq = "select  fromno as tono,sum(amount) as amt from adjustvalue left join purchase on (adjustvalue.tono=purchase.sno and adjustvalue.type=4) where adjustvalue.fromno in (select mno from voucher where isAdvancePayment=1 and voucher.mdate between #" & Format(xSTARTDATE, "MM/dd/yyyy") & "# and #" & nd & "# )  group by fromno"
+        xsqlstr = "select  tono,sum(amount) as amt from adjustvalue left join purchase on (adjustvalue.fromno=purchase.sno and adjustvalue.type=7) where adjustvalue.tono in (select mno from voucher where isAdvancePayment=1 and voucher.mdate between #" & Format(xSTARTDATE, "MM\/dd\/yyyy") & "# and #" & nd & "# ) and purchase.sdate between #" & Format(xSTARTDATE, "MM\/dd\/yyyy") & "# and #" & nd & "# group by tono"
+        tq = "select  fromno as tono,sum(amount) as amt from adjustvalue left join purchase on (adjustvalue.tono=purchase.sno and adjustvalue.type=4) where adjustvalue.fromno in (select mno from voucher where isAdvancePayment=1 and voucher.mdate between #" & Format(xSTARTDATE, "MM\/dd\/yyyy") & "# and #" & nd & "# )  group by fromno"
         ' As with receipts, unadjusted advance vouchers get a 0 row, so the ADVANCE PAID
         ' comparison against tmp1.ddouble1 has a value to test.
         std = "select mno as tono, 0 as amt from voucher  where voucher.mno not in (select distinct tono from (" + xsqlstr + " union " + tq + ")) and voucher.isadvancepayment=1 "

@@ -47,8 +47,8 @@ Partial Module pmsMdlGSTReports
         dg.Columns.Clear()
         ' Jet/Access #date# literals are read month first, so the period bounds must be MM/dd/yyyy
         ' whatever the UI culture.
-        fromdt = Format(cdt1, "MM/dd/yyyy")
-        todt = Format(cdt2, "MM/dd/yyyy")
+        fromdt = Format(cdt1, "MM\/dd\/yyyy")
+        todt = Format(cdt2, "MM\/dd\/yyyy")
         Dim grossttl, revgrossttl, taxablettl, taxttl, sgstttl, cgstttl, igstttl, cessttl, taxwillbettl, dayrevgross, daysgst, daycgst, dayigst, daycess, rowtax, nextrow, startrow, daytaxwillbe As Double
         Dim tpxp, tpxv, tpxm As String
         Dim grandcount As Integer

@@ -59,8 +59,8 @@ Partial Module pmsMdlGSTReports
 
         ' Jet/ACE date literals between # are read month-first, so the range is formatted
         ' MM/dd/yyyy whatever the regional setting.
-        fdate = Format(cdt1, "MM/dd/yyyy")
-        tdate1 = Format(cdt2, "MM/dd/yyyy")
+        fdate = Format(cdt1, "MM\/dd\/yyyy")
+        tdate1 = Format(cdt2, "MM\/dd\/yyyy")
         Dim Ghead1 As Double = 0
         Dim ghead2 As Double = 0
         Dim ghead3 As Double = 0
@@ -182,7 +182,7 @@ Partial Module pmsMdlGSTReports
             ' doctype/date pair occurs once because the query grouped on them. The detail
             ' queries read dstring back with cdate, so the stored text must convert back to
             ' the same date.
-            qry = "insert into temp(dstring1,dstring,ddouble) values ('" & dt15.Rows(gc)(0).ToString & "',#" & Format(CDate(dt15.Rows(gc)(1).ToString), "MM/dd/yy") & "#," & Val(dt15.Rows(gc)(2).ToString) & ")"
+            qry = "insert into temp(dstring1,dstring,ddouble) values ('" & dt15.Rows(gc)(0).ToString & "',#" & Format(CDate(dt15.Rows(gc)(1).ToString), "MM\/dd\/yy") & "#," & Val(dt15.Rows(gc)(2).ToString) & ")"
             dt4 = pmsFillTable(qry, cn)
         Next
         dt8.Dispose()

@@ -88,8 +88,8 @@ Partial Module pmsMdlGSTReports
          " '' as orderno, Null as orderdate, creditdetail.discountper, 0 as discountrs, 0 as DisForNet, creditdetail.rate1 as rate, creditdetail.orgrate, creditdetail.status, creditdetail.scheme,creditdetail.rate1,creditdetail.rate2, creditdetail.mrp,0 as StateType, creditdetail.RetInvno, creditdetail.RetInvDate,0 as  ReverseChargeBasis,0 as ddouble , 0 as dinteger " &
          "FROM ((((credit LEFT JOIN creditdetail ON credit.creditno = creditdetail.creditno) LEFT JOIN product ON creditdetail.pno1 = product.pno1) " &
          " LEFT JOIN party ON credit.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) " &
-         " where creditdetail.taxamount=0 and party.bstno <> '' " & pp & " AND " & whr & "=1 and credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "#" &
-         " and #" & Format(ToDate, "MM/dd/yyyy") & "# " &
+         " where creditdetail.taxamount=0 and party.bstno <> '' " & pp & " AND " & whr & "=1 and credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "#" &
+         " and #" & Format(ToDate, "MM\/dd\/yyyy") & "# " &
          "  union  SELECT   'Debit Note' as doctype,'01-Sales Return' as REASONOFRETURN,iif(debit.PREGST=0,'No','Yes') as gsttype,debit.creditno as invno,debit.csno , debit.creditdate as invdate  , debit.pcode as PartyCode, party.pname as PartyName, party.bstno, party.STATECODE, " &
          " StateMaster.StateName, debit.gross, debitdetail.pno1 as ProductCode, " &
          " product.pname as ProductName, product.ProdPack as HSNCode, product.producttype,product.gstProdCategory,product.itc, debitdetail.batchno, debitdetail.quantity, " &
@@ -97,8 +97,8 @@ Partial Module pmsMdlGSTReports
          " '' as orderno, Null as orderdate, debitdetail.discountper, 0 as discountrs, 0 as DisForNet, debitdetail.rate1 as rate, debitdetail.orgrate, debitdetail.status, debitdetail.scheme,debitdetail.rate1,debitdetail.rate2, debitdetail.mrp,0 as StateType, debitdetail.RetInvno, debitdetail.RetInvDate,0 as  ReverseChargeBasis,temp.ddouble , temp.dinteger " &
          "FROM ((((debit LEFT JOIN debitdetail ON debit.creditno = debitdetail.creditno) LEFT JOIN product ON debitdetail.pno1 = product.pno1) " &
          " LEFT JOIN party ON debit.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON debitdetail.taxtype = temp.dstring " &
-         " where party.partytype <> 1 and party.bstno <> '' " & pq & " AND " & whr & "=1 and debit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "#" &
-        " and #" & Format(ToDate, "MM/dd/yyyy") & "# and temp.dinteger <> 4 "
+         " where party.partytype <> 1 and party.bstno <> '' " & pq & " AND " & whr & "=1 and debit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "#" &
+        " and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and temp.dinteger <> 4 "
 
         ' The sort keeps the rows of one note together, because both grouping loops compare each
         ' row only with the row before it.
@@ -421,7 +421,7 @@ aaa:
                     End If
                 ElseIf dtm.Rows(ac).Item("A5") = "DEBIT NOTE" Then
                     If ac > 2 Then
-                        ab4 = "Select iif(reversechargebasis=0,'No','Yes') as rcv from purchase where invno='" & Replace(dtMain.Rows(ac).Item(3).ToString, "'", "''") & "' and invdate=#" & Format(CDate(dtMain.Rows(ac).Item(2)), "MM/dd/yyyy") & "#"
+                        ab4 = "Select iif(reversechargebasis=0,'No','Yes') as rcv from purchase where invno='" & Replace(dtMain.Rows(ac).Item(3).ToString, "'", "''") & "' and invdate=#" & Format(CDate(dtMain.Rows(ac).Item(2)), "MM\/dd\/yyyy") & "#"
                         dt5pur = pmsFillTable(ab4, asCon)
                         If dt5pur.Rows.Count > 0 Then
                             dtm.Rows(ac).Item(7) = dt5pur.Rows(0).Item("rcv")

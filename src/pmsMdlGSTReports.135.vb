@@ -223,8 +223,8 @@ Partial Module pmsMdlGSTReports
         Dim stmtssr1 As String
 
 
-        st2ssr1 = Format(cdt1, "MM/dd/yyyy")
-        stmtssr1 = Format(cdt2, "MM/dd/yyyy")
+        st2ssr1 = Format(cdt1, "MM\/dd\/yyyy")
+        stmtssr1 = Format(cdt2, "MM\/dd\/yyyy")
 
         sqlTaxPer = "select distinct adjustvalue.tono from adjustvalue left join sale on (adjustvalue.fromno=sale.invno and adjustvalue.type=11) where SALE.INVDATE between #" & st2ssr1 & "# and #" & stmtssr1 & "#"
         strTaxper = "select distinct  adjustvalue.fromno as tono from adjustvalue left join sale on (adjustvalue.tono = sale.invno and adjustvalue.type=15) where SALE.INVDATE between #" & st2ssr1 & "# and #" & stmtssr1 & "#"
@@ -262,7 +262,7 @@ Partial Module pmsMdlGSTReports
 " saledetail.discountper, sum(saledetail.discountrs)as discountrs , sum(saledetail.DisForNet) as DisForNet, saledetail.rate, saledetail.mrp,sale.invtype as StateType, '' as RetInvno, '' as RetInvDate,0 as  ReverseChargeBasis" & _
 " FROM ((((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1) " & _
 " LEFT JOIN party ON sale.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) " & _
-" where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# AND " & CStr(partytype) & "=1 " & _
+" where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# AND " & CStr(partytype) & "=1 " & _
 " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & _
 " or product.gstProdCategory is null )  " & _
 " group by sale.invno,sale.SeriesName,sale.csno , sale.invdate, sale.pcode , party.pname , party.bstno, Party.STATECODE, StateMaster.StateName, sale.gross, product.pno1 , product.pname , product.ProdPack ," & _
@@ -279,7 +279,7 @@ Partial Module pmsMdlGSTReports
 " creditdetail.discountper, 0 as discountrs, 0 as DisForNet, creditdetail.rate1 as rate, creditdetail.mrp,0 as StateType, creditdetail.RetInvno, creditdetail.RetInvDate,0 as  ReverseChargeBasis" & _
 " FROM ((((credit LEFT JOIN creditdetail ON credit.creditno = creditdetail.creditno) LEFT JOIN product ON creditdetail.pno1 = product.pno1) " & _
 " LEFT JOIN party ON credit.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) " & _
-" where credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# AND " & CStr(partytype) & "=1  " & _
+" where credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# AND " & CStr(partytype) & "=1  " & _
 " group by credit.creditno ,credit.csno , credit.creditdate   , credit.pcode , party.pname , party.bstno, party.STATECODE, StateMaster.StateName, credit.gross, creditdetail.pno1 , product.pname , product.ProdPack ," & _
 " product.producttype,product.gstProdCategory, creditdetail.batchno, creditdetail.taxtype,creditdetail.discountper, creditdetail.rate1 , creditdetail.mrp,creditdetail.RetInvno, creditdetail.RetInvDate "
 
@@ -332,7 +332,7 @@ Partial Module pmsMdlGSTReports
             " LEFT JOIN room ON checkoutdetail.roomno = room.roomno) " & _
             " LEFT JOIN checkin  ON checkout.checkinno = checkin.checkinno) left JOIN StateMaster ON checkin.STATECODE = StateMaster.StateCode)" & _
             " LEFT JOIN temp ON checkoutdetail.TaxPer = temp.dstring" & _
-            " where checkin.bstno <>'' and Checkout.CheckOutDate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# " & _
+            " where checkin.bstno <>'' and Checkout.CheckOutDate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# " & _
              " and (room.gstProdCategory=1 or room.gstProdCategory=0  or room.gstProdCategory is null ) and temp.dinteger <> 4 "
 
             ' The series prefix is stripped before taking the number. With series "RB" and bill
@@ -347,7 +347,7 @@ Partial Module pmsMdlGSTReports
             " left JOIN StateMaster ON restaurentbill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON RestaurentBilldetail.taxper = temp.dstring)" & _
             "LEFT JOIN RESTAURENT ON RestaurentBill.RestaurentNo=RESTAURENT.SNO " & _
             " where restaurentbill.bstno <>'' " & _
-            " AND restaurentbill.Billdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# " & _
+            " AND restaurentbill.Billdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# " & _
             "and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory is null ) and temp.dinteger <> 4 "
 
             ' Wrapping the restaurant query as a derived table lets it be ordered by the bare
@@ -365,7 +365,7 @@ Partial Module pmsMdlGSTReports
             " LEFT JOIN items ON FoodBilldetail.itemno = items.Itemno) " & _
             " left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON FoodBilldetail.taxper = temp.dstring " & _
             "where FoodNServiceBill.bstno <>'' " & _
-            " AND FoodNServiceBill.Billdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# " & _
+            " AND FoodNServiceBill.Billdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# " & _
             "and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory is null ) and temp.dinteger <> 4 "
 
             sstr = " SELECT  'F' as doctype, val(FoodNServiceBill.Billno) as invno , FoodNServiceBill.Billdate as invdate, FoodNServiceBill.bstno, FoodNServiceBill.STATECODE, " & _
@@ -378,7 +378,7 @@ Partial Module pmsMdlGSTReports
            " LEFT JOIN services ON ServiceBilldetail.serviceno = services.serviceno) " & _
            " left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON ServiceBilldetail.taxper = temp.dstring " & _
            "where FoodNServiceBill.bstno <>'' " & _
-           " AND FoodNServiceBill.Billdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# " & _
+           " AND FoodNServiceBill.Billdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# " & _
            "and (services.gstProdCategory=1 or services.gstProdCategory=0 or services.gstProdCategory is null ) and temp.dinteger <> 4 "
             ' Union all keeps a food line and a service line that match in every column.
             prodf = fstr & " union all " & sstr

@@ -227,7 +227,7 @@ Partial Module pmsMdlGSTReports
               " FROM (((((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1) " & _
               " LEFT JOIN party ON sale.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode)left join transmode on sale.transmodeno=transmode.sno) " & _
               " where party.bstno <>'' and (vehicleno<>'' AND vehicleno IS NOT NULL) " & _
-              " and iif(Party.STATECODE <> '" & dtcomp.Rows(0)("STATECODE").ToString.Replace("'", "''") & "',sale.gross > " & intergross & " ,sale.gross > " & intragross & " ) and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#    "
+              " and iif(Party.STATECODE <> '" & dtcomp.Rows(0)("STATECODE").ToString.Replace("'", "''") & "',sale.gross > " & intergross & " ,sale.gross > " & intragross & " ) and sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#    "
 
 
             ' The transfer query returns the same columns in the same order as the sale query,
@@ -238,7 +238,7 @@ Partial Module pmsMdlGSTReports
             " FROM (((((transferout LEFT JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno) LEFT JOIN product ON transferoutdetail.pno1 = product.pno1) " & _
             " LEFT JOIN party ON transferout.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode)left join transmode on transferout.transmodeno=transmode.sno) " & _
             " where party.bstno <>'' and (VehicleNo<>'' AND VehicleNo IS NOT NULL) and transferout.postinginaccount=-1 " & _
-            " and iif(Party.STATECODE <> '" & dtcomp.Rows(0)("STATECODE").ToString.Replace("'", "''") & "',transferout.gross > " & intergross & " ,transferout.gross > " & intragross & " ) AND transferout.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#   "
+            " and iif(Party.STATECODE <> '" & dtcomp.Rows(0)("STATECODE").ToString.Replace("'", "''") & "',transferout.gross > " & intergross & " ,transferout.gross > " & intragross & " ) AND transferout.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#   "
             ' qtype 3 lists sales and transfers, 2 lists transfers only, and 1 lists sales only.
             ' Any other value leaves strsearch empty, so no rows are listed.
             If qtype = 3 Then

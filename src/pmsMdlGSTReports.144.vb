@@ -115,7 +115,7 @@ Partial Module pmsMdlGSTReports
         Dim ldtCurrent As Date = Today.Date
         ' Jet date literals between # are read as month/day/year, so the date is formatted that
         ' way whatever the Windows locale.
-        lsSql = ("select sum(gross) as tot from sale where invdate<=#" & Format(ldtCurrent, "MM/dd/yyyy") & "#")
+        lsSql = ("select sum(gross) as tot from sale where invdate<=#" & Format(ldtCurrent, "MM\/dd\/yyyy") & "#")
         adbtGSTR1 = pmsFillTable(lsSql, asCon)
         pmsCloseConnection(asCon)
         If adbtGSTR1.Rows.Count > 0 Then
@@ -125,10 +125,10 @@ Partial Module pmsMdlGSTReports
         ldbSaleGross = 0
 
         lsSql = "select 1 as tp, sum(gross) as tot from sale " & _
-                " where invdate<=#" & Format(ldtCurrent, "MM/dd/yyyy") & "#" & _
+                " where invdate<=#" & Format(ldtCurrent, "MM\/dd\/yyyy") & "#" & _
                 " union " & _
                 "select 2 as tp, sum(gross) as tot from credit " & _
-                " where creditdate<=#" & Format(ldtCurrent, "MM/dd/yyyy") & "#"
+                " where creditdate<=#" & Format(ldtCurrent, "MM\/dd\/yyyy") & "#"
         adbtGSTR1 = pmsFillTable(lsSql, asCon)
         pmsCloseConnection(asCon)
         For lnI As Integer = 0 To adbtGSTR1.Rows.Count - 1
@@ -144,7 +144,7 @@ Partial Module pmsMdlGSTReports
 
 
         lsSql = ("select sum(gross)-sum(prodwisediscount) as tot from sale " & _
-                 " where invdate<=#" & Format(ldtCurrent, "MM/dd/yyyy") & "#")
+                 " where invdate<=#" & Format(ldtCurrent, "MM\/dd\/yyyy") & "#")
         adbtGSTR1 = pmsFillTable(lsSql, asCon)
         pmsCloseConnection(asCon)
 
@@ -326,8 +326,8 @@ Partial Module pmsMdlGSTReports
         dg.Rows.Clear()
         dg.Columns.Clear()
 
-        lsFdate = Format(cdt1, "MM/dd/yyyy")
-        lsTdate = Format(cdt2, "MM/dd/yyyy")
+        lsFdate = Format(cdt1, "MM\/dd\/yyyy")
+        lsTdate = Format(cdt2, "MM\/dd\/yyyy")
         ' A null or 0 unit means the product has no UQC.
         Dim lsSelect As String = "SELECT DISTINCT sale.invno, sale.invdate, product.pname, saledetail.taxper, product.gstProdCategory,sale.csno FROM (sale INNER JOIN saledetail ON sale.invno = saledetail.invno) INNER JOIN product ON saledetail.pno1 = product.pno1 where sale.invdate between #" & lsFdate & "# and #" & lsTdate & "# AND (product.[unit] is NULL or product.[unit]=0) order by invdate,csno"
         adtaGrid = pmsFillTable(lsSelect, adcon)
@@ -377,8 +377,8 @@ Partial Module pmsMdlGSTReports
         dg.Rows.Clear()
         dg.Columns.Clear()
 
-        lsFdate = Format(cdt1, "MM/dd/yyyy")
-        lsTdate = Format(cdt2, "MM/dd/yyyy")
+        lsFdate = Format(cdt1, "MM\/dd\/yyyy")
+        lsTdate = Format(cdt2, "MM\/dd\/yyyy")
         lsSelect = "SELECT taxplan.taxname FROM taxplanstructure INNER JOIN taxplan ON taxplanstructure.AccountNo = taxplan.account where taxplan.percent=0"
 
         Dim adtaGrid As New DataTable

@@ -16,8 +16,8 @@ Partial Module pmsMdlGSTReports
         dg.Columns.Clear()
         ' Jet date literals between # are read month-first, so the filter dates are built as
         ' MM/dd/yyyy. Display uses dd/MM/yyyy.
-        Dim dt1 As String = Format(cdt1, "MM/dd/yyyy")
-        Dim dt2 As String = Format(cdt2, "MM/dd/yyyy")
+        Dim dt1 As String = Format(cdt1, "MM\/dd\/yyyy")
+        Dim dt2 As String = Format(cdt2, "MM\/dd\/yyyy")
         Dim strQ As String, dtTaxGl As New DataTable, strAccountNo As String
         strQ = "SELECT taxplan.taxname FROM taxplanstructure INNER JOIN taxplan ON taxplanstructure.AccountNo = taxplan.account where taxplan.percent>0"
         dtTaxGl = pmsFillTable(strQ, cn)
@@ -99,7 +99,7 @@ Partial Module pmsMdlGSTReports
         Dim strQ As String
         ' Flags invoice numbers longer than 16 characters. The left join keeps sales with no
         ' matching party, leaving the party columns empty.
-        strQ = "select invno as INVNO,invdate as INVDATE,party.pname as PARTYNAME, party.address1 as ADDRESS,party.bstno as [GST NO],format(gross,'########0.00') as GROSS from sale left join party on sale.pcode=party.pcode where len(invno)>16 and invdate between #" & Format(dt1, "MM/dd/yyyy") & "# and #" & Format(dt2, "MM/dd/yyyy") & "# "
+        strQ = "select invno as INVNO,invdate as INVDATE,party.pname as PARTYNAME, party.address1 as ADDRESS,party.bstno as [GST NO],format(gross,'########0.00') as GROSS from sale left join party on sale.pcode=party.pcode where len(invno)>16 and invdate between #" & Format(dt1, "MM\/dd\/yyyy") & "# and #" & Format(dt2, "MM\/dd\/yyyy") & "# "
         dg.DataSource = pmsFillTable(strQ, cn)
         cn.Dispose()
 
@@ -175,7 +175,7 @@ Partial Module pmsMdlGSTReports
         ' number.
         strQ1 = "SELECT sale.invno AS [INV NO], sale.invdate AS INVDATE, party.pname AS PARTYNAME, product.pname AS [PRODUCT NAME], saledetail.taxper AS [TAX %], format(sale.gross,'########0.00') AS GROSS" _
          & " FROM (((sale LEFT OUTER JOIN party ON sale.pcode = party.pcode) LEFT OUTER JOIN saledetail ON sale.invno = saledetail.invno) LEFT OUTER JOIN product ON saledetail.pno1 = product.pno1)" _
-         & " WHERE (sale.invdate BETWEEN #" & Format(dt1, "MM/dd/yyyy") & "# AND #" & Format(dt2, "MM/dd/yyyy") & "#) and saledetail.taxper not in (" & strAccList & ") and (party.bstno<>'' and isnull(party.bstno)=false ) "
+         & " WHERE (sale.invdate BETWEEN #" & Format(dt1, "MM\/dd\/yyyy") & "# AND #" & Format(dt2, "MM\/dd\/yyyy") & "#) and saledetail.taxper not in (" & strAccList & ") and (party.bstno<>'' and isnull(party.bstno)=false ) "
 
         ' Each invoice yields one row from the taxed branch if it has any line above zero percent,
         ' and one from the zero-percent branch if it has any zero-percent line. After UNION ALL, a
@@ -325,7 +325,7 @@ Partial Module pmsMdlGSTReports
              & " FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno)" _
              & " LEFT JOIN product ON saledetail.pno1 = product.pno1) LEFT JOIN party ON" _
              & " sale.pcode = party.pcode" _
-            & " where saledetail.taxper <> product.SALETAX AND sale.invdate between #" & Format(dt1, "MM/dd/yyyy") & "# and #" & Format(dt2, "MM/dd/yyyy") _
+            & " where saledetail.taxper <> product.SALETAX AND sale.invdate between #" & Format(dt1, "MM\/dd\/yyyy") & "# and #" & Format(dt2, "MM\/dd\/yyyy") _
             & "# order by invdate,sale.csno"
 
 

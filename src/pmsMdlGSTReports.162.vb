@@ -108,7 +108,7 @@ Partial Module pmsMdlGSTReports
             xx = n.Rows(i1)("AdvanceTaxOnAmount").ToString
             pin = n.Rows(i1)("taxamt").ToString
             Str = "INSERT INTO temp4(string2,string3,string1,double1,double2,double3)" &
-                "values('S','" & Format(n.Rows(i1)("mdate"), "yyyy/MM/dd") & "','" & n.Rows(i1)("pname").ToString.Replace("'", "''") & "'," & n.Rows(i1)("pcode").ToString & "," &
+                "values('S','" & Format(n.Rows(i1)("mdate"), "yyyy\/MM\/dd") & "','" & n.Rows(i1)("pname").ToString.Replace("'", "''") & "'," & n.Rows(i1)("pcode").ToString & "," &
                 Format(Val(xx), "########0.00") & "," & Format(Val(pin), "########0.00") & ")"
             pmsFillTable(Str, C)
         Next

@@ -42,8 +42,8 @@ Partial Module pmsMdlGSTReports
 
         ' Jet date literals inside # are read month first, so query dates use MM/dd/yyyy whatever
         ' the machine culture is.
-        Dim frdt As String = Format(cdt1, "MM/dd/yyyy")
-        Dim todt As String = Format(cdt2, "MM/dd/yyyy")
+        Dim frdt As String = Format(cdt1, "MM\/dd\/yyyy")
+        Dim todt As String = Format(cdt2, "MM\/dd\/yyyy")
 
         fddt = cdt1
         ftdt = cdt2
@@ -220,7 +220,7 @@ Partial Module pmsMdlGSTReports
         pmsOpenConnection(cn)
         Dim tmpDr$, tmpCr$
 
-        Dim toDtStr As String = Format(todt, "MM/dd/yyyy")
+        Dim toDtStr As String = Format(todt, "MM\/dd\/yyyy")
         tmpCr = "SELECT sum(cramount) as amount FROM journaldetail INNER JOIN party ON journaldetail.pcode = party.pcode where party.accounttype =20 and mdate between #" & frdt & "# and #" & toDtStr & "#"
         tmpDr = "SELECT sum(dramount)*(-1) as amount FROM voucherdetail INNER JOIN party ON voucherdetail.pcode = party.pcode where party.accounttype =20 and mdate between #" & frdt & "# and #" & toDtStr & "#"
 

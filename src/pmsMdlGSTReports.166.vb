@@ -31,8 +31,8 @@ Partial Module pmsMdlGSTReports
 		memopenbal = 0
 		memclosebal = 0
 		
-		memfrmdate = Format(JK_ModCommonForAll.cdt1, "MM/dd/yyyy")
-		memtodate = Format(JK_ModCommonForAll.cdt2, "MM/dd/yyyy")
+		memfrmdate = Format(JK_ModCommonForAll.cdt1, "MM\/dd\/yyyy")
+		memtodate = Format(JK_ModCommonForAll.cdt2, "MM\/dd\/yyyy")
 		
 		memfrmdate1 = JK_ModCommonForAll.cdt1
 		memtodate1 = JK_ModCommonForAll.cdt2
@@ -43,7 +43,7 @@ Partial Module pmsMdlGSTReports
 		
 		' The last argument is the day before the period, e.g. 01/04/2024 gives 03/31/2024, for
 		' the brought-forward balance. This must fill temp4 before the preview reads it.
-		Call pmsMdlGSTReports.RG_PrepareInvoice_GstTax(memfrmdate, memtodate, memPeriodStr,  , Format(JK_ModCommonForAll.cdt1.AddDays(-1), "MM/dd/yyyy"))
+		Call pmsMdlGSTReports.RG_PrepareInvoice_GstTax(memfrmdate, memtodate, memPeriodStr,  , Format(JK_ModCommonForAll.cdt1.AddDays(-1), "MM\/dd\/yyyy"))
 		
 		
 		Dim query1 As String = "SELECT * FROM company"

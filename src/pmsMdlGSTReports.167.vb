@@ -358,8 +358,8 @@ errHandler:
 
 
         ' Stores the period as yyyy/MM/dd text in P_Dt1 and P_Dt2.
-        P_Dt1 = Format(Fromdate, "yyyy/MM/dd")
-        P_Dt2 = Format(todate, "yyyy/MM/dd")
+        P_Dt1 = Format(Fromdate, "yyyy\/MM\/dd")
+        P_Dt2 = Format(todate, "yyyy\/MM\/dd")
 
         Dim MRglWidth As Double = 570
 

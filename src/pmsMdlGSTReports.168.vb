@@ -46,7 +46,7 @@ Partial Module pmsMdlGSTReports
                                " FROM ((((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno)" & _
                                " LEFT JOIN product ON saledetail.pno1 = product.pno1) " & _
                                " LEFT JOIN party ON sale.pcode = party.pcode) left JOIN StateMaster ON sale.STATECODE = StateMaster.StateCode) where party.bstno <>''" & _
-                               " and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#" & _
+                               " and sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#" & _
                                " Union  SELECT  Purchase.invno , Purchase.invdate, Purchase.pcode as PartyCode, party.pname as PartyName, party.bstno, Purchase.STATECODE, " & _
                                " StateMaster.StateName, Purchase.ReverseChargeBasisAmount as gross, product.pno1 as ProductCode, " & _
                                " product.pname as ProductName, product.ProdPack as HSNCode, product.producttype,product.gstProdCategory, Purchasedetail.batchno, Purchasedetail.qtybilled as quantity, " & _
@@ -54,7 +54,7 @@ Partial Module pmsMdlGSTReports
                                " '' as orderno, Null as orderdate, purchasedetail.discountper, 0 as discountrs, 0 as DisForNet, purchasedetail.purchaserate as rate, purchasedetail.mrp,0 as StateType, '' as RetInvno, Null as RetInvDate,Purchase.ReverseChargeBasis, " & TaxColumns & " FROM ((((purchase LEFT JOIN purchasedetail ON purchase.sno = purchasedetail.sno)" & _
                                " LEFT JOIN product ON purchasedetail.pno1 = product.pno1) " & _
                                " LEFT JOIN party ON purchase.pcode = party.pcode) left JOIN StateMaster ON purchase.STATECODE = StateMaster.StateCode) where party.bstno <>''" & _
-                               " and purchase.ReverseChargeBasis=1 and purchase.sdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# Union  " & _
+                               " and purchase.ReverseChargeBasis=1 and purchase.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# Union  " & _
                                "SELECT  credit.creditno as invno , credit.creditdate as invdate  , credit.pcode as PartyCode, party.pname as PartyName, party.bstno, party.STATECODE, " & _
                                " StateMaster.StateName, credit.gross, creditdetail.pno1 as ProductCode, " & _
                                " product.pname as ProductName, product.ProdPack as HSNCode, product.producttype,product.gstProdCategory, creditdetail.batchno, creditdetail.quantity, " & _
@@ -63,7 +63,7 @@ Partial Module pmsMdlGSTReports
                                " ReverseChargeBasis, " & TaxColumns & " FROM ((((credit LEFT JOIN creditdetail ON credit.creditno = creditdetail.creditno)" & _
                                " LEFT JOIN product ON creditdetail.pno1 = product.pno1) " & _
                                " LEFT JOIN party ON credit.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) where party.bstno <>''" & _
-                               " and credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                               " and credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         Dim PMSComSql As String
         PMSComSql = "select * from company"
         Dim S_Table As New DataTable
@@ -217,14 +217,14 @@ Partial Module pmsMdlGSTReports
                                " FROM ((((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno)" & _
                                " LEFT JOIN product ON saledetail.pno1 = product.pno1) " & _
                                " LEFT JOIN party ON sale.pcode = party.pcode) left JOIN StateMaster ON sale.STATECODE = StateMaster.StateCode) where (party.bstno is null or party.bstno ='') and sale.gross > 250000" & _
-                               " and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#" & _
+                               " and sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#" & _
                                " Union  SELECT  Purchase.invno , Purchase.invdate, Purchase.pcode as PartyCode, party.pname as PartyName, party.bstno, Purchase.STATECODE, " & _
                                " StateMaster.StateName, Purchase.ReverseChargeBasisAmount as gross, product.pno1 as ProductCode, " & _
                                " product.pname as ProductName, product.ProdPack as HSNCode, product.producttype,product.gstProdCategory, Purchasedetail.batchno, Purchasedetail.qtybilled as quantity, " & _
                                " purchasedetail.qtyfree as freequantity, 0 as repqty, purchasedetail.taxper, purchasedetail.tax, " & _
                                " '' as orderno, Null as orderdate, purchasedetail.discountper, 0 as discountrs, 0 as DisForNet, purchasedetail.purchaserate as rate, purchasedetail.mrp,0 as StateType, '' as RetInvno, Null as RetInvDate,Purchase.ReverseChargeBasis, " & TaxColumns & " FROM ((((purchase LEFT JOIN purchasedetail ON purchase.sno = purchasedetail.sno)" & _
                                " LEFT JOIN product ON purchasedetail.pno1 = product.pno1) " & _
-                               " LEFT JOIN party ON purchase.pcode = party.pcode) left JOIN StateMaster ON purchase.STATECODE = StateMaster.StateCode) where (party.bstno is null or party.bstno ='') and Purchase.ReverseChargeBasisAmount > 250000 and purchase.ReverseChargeBasis=1 and purchase.sdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# Union  " & _
+                               " LEFT JOIN party ON purchase.pcode = party.pcode) left JOIN StateMaster ON purchase.STATECODE = StateMaster.StateCode) where (party.bstno is null or party.bstno ='') and Purchase.ReverseChargeBasisAmount > 250000 and purchase.ReverseChargeBasis=1 and purchase.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# Union  " & _
                                "SELECT  credit.creditno as invno , credit.creditdate as invdate , credit.pcode as PartyCode, party.pname as PartyName, party.bstno, party.STATECODE, " & _
                                " StateMaster.StateName, credit.gross, creditdetail.pno1 as ProductCode, " & _
                                " product.pname as ProductName, product.ProdPack as HSNCode, product.producttype,product.gstProdCategory, creditdetail.batchno, creditdetail.quantity, " & _
@@ -233,7 +233,7 @@ Partial Module pmsMdlGSTReports
                                " ReverseChargeBasis, " & TaxColumns & "  FROM ((((credit LEFT JOIN creditdetail ON credit.creditno = creditdetail.creditno)" & _
                                " LEFT JOIN product ON creditdetail.pno1 = product.pno1) " & _
                                " LEFT JOIN party ON credit.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) where (party.bstno is null or party.bstno ='') and credit.gross > 250000" & _
-                               " and credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                               " and credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
 
         Dim PMSComSql As String
         PMSComSql = "select * from company"

@@ -41,19 +41,19 @@ Partial Module pmsMdlGSTReports
                 "party.bstno, party.STATECODE,  StateMaster.StateName, sale.gross, product.pno1 as ProductCode,  product.pname as ProductName, product.ProdPack as HSNCode, product.producttype,product.gstProdCategory, " &
                 "saledetail.batchno, saledetail.quantity,  saledetail.freequantity, saledetail.repqty, saledetail.taxper, saledetail.tax,  sale.orderno, sale.orderdate, saledetail.discountper, saledetail.discountrs, saledetail.DisForNet, saledetail.rate, saledetail.mrp,sale.invtype as StateType, '' as RetInvno, Null as RetInvDate,0 as  ReverseChargeBasis," & Str2 &
                 " FROM ((((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1) " &
-                " LEFT JOIN party ON sale.pcode = party.pcode) left JOIN StateMaster ON sale.STATECODE = StateMaster.StateCode) where (party.bstno is null or party.bstno ='') and sale.gross < 250000 and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#" &
+                " LEFT JOIN party ON sale.pcode = party.pcode) left JOIN StateMaster ON sale.STATECODE = StateMaster.StateCode) where (party.bstno is null or party.bstno ='') and sale.gross < 250000 and sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#" &
                 " Union " &
                 " SELECT  Purchase.invno , Purchase.invdate, Purchase.pcode as PartyCode, party.pname as PartyName, " &
                 "party.bstno, party.STATECODE,  StateMaster.StateName, Purchase.ReverseChargeBasisAmount as gross, product.pno1 as ProductCode,  product.pname as ProductName, product.ProdPack as HSNCode, product.producttype,product.gstProdCategory, " &
                 "Purchasedetail.batchno, Purchasedetail.qtybilled as quantity,  purchasedetail.qtyfree as freequantity, 0 as repqty, purchasedetail.taxper, purchasedetail.tax,  '' as orderno, Null as orderdate, purchasedetail.discountper, 0 as discountrs, 0 as DisForNet, purchasedetail.purchaserate as rate, purchasedetail.mrp,0 as StateType, '' as RetInvno, Null as RetInvDate,Purchase.ReverseChargeBasis ," & Str2 &
                 " FROM ((((purchase LEFT JOIN purchasedetail ON purchase.sno = purchasedetail.sno) LEFT JOIN product ON purchasedetail.pno1 = product.pno1) " &
-                " LEFT JOIN party ON purchase.pcode = party.pcode) left JOIN StateMaster ON purchase.STATECODE = StateMaster.StateCode) where (party.bstno is null or party.bstno ='') and Purchase.ReverseChargeBasisAmount < 250000 and purchase.ReverseChargeBasis=1 and purchase.sdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#" &
+                " LEFT JOIN party ON purchase.pcode = party.pcode) left JOIN StateMaster ON purchase.STATECODE = StateMaster.StateCode) where (party.bstno is null or party.bstno ='') and Purchase.ReverseChargeBasisAmount < 250000 and purchase.ReverseChargeBasis=1 and purchase.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#" &
                 " Union " &
                 " SELECT  credit.creditno as invno , credit.creditdate as invdate  , credit.pcode as PartyCode, party.pname as PartyName, " &
                 "party.bstno, party.STATECODE,  StateMaster.StateName, credit.gross, creditdetail.pno1 as ProductCode,  product.pname as ProductName, product.ProdPack as HSNCode, product.producttype,product.gstProdCategory, " &
                 "creditdetail.batchno, creditdetail.quantity,  creditdetail.quantityfree as freequantity, creditdetail.qtyrepl as repqty, creditdetail.taxtype as taxper, creditdetail.taxamount as tax,  '' as orderno, Null as orderdate, creditdetail.discountper, 0 as discountrs, 0 as DisForNet, creditdetail.rate1 as rate, creditdetail.mrp,0 as StateType, creditdetail.RetInvno, creditdetail.RetInvDate,0 as  ReverseChargeBasis," & Str2 &
                 " FROM ((((credit LEFT JOIN creditdetail ON credit.creditno = creditdetail.creditno) LEFT JOIN product ON creditdetail.pno1 = product.pno1) " &
-                " LEFT JOIN party ON credit.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) where (party.bstno is null or party.bstno ='') and credit.gross < 250000 and credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                " LEFT JOIN party ON credit.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) where (party.bstno is null or party.bstno ='') and credit.gross < 250000 and credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         Dim DetailStr As String
         DetailStr = "select * from company"
 
@@ -230,7 +230,7 @@ Partial Module pmsMdlGSTReports
                 " creditdetail.RetInvno, creditdetail.RetInvDate,0 as  ReverseChargeBasis, " & Str2 &
                 " FROM ((((credit LEFT JOIN creditdetail ON credit.creditno = creditdetail.creditno) LEFT JOIN product ON creditdetail.pno1 = product.pno1) " &
                 " LEFT JOIN party ON credit.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) where " &
-                " credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# " &
+                " credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# " &
                 " union " &
                 " SELECT   'D' as doctype,debitdetail.status,debit.creditno as invno , debit.creditdate as invdate  , debit.pcode as PartyCode, party.pname as PartyName, " &
                 "party.bstno, party.STATECODE,  StateMaster.StateName, debit.gross, debitdetail.pno1 as ProductCode,  product.pname as ProductName, product.ProdPack as HSNCode, product.producttype,product.gstProdCategory, " &
@@ -239,7 +239,7 @@ Partial Module pmsMdlGSTReports
                 " debitdetail.RetInvno, debitdetail.RetInvDate,0 as  ReverseChargeBasis,  " & Str2 &
                 " FROM ((((debit LEFT JOIN debitdetail ON debit.creditno = debitdetail.creditno) LEFT JOIN product ON debitdetail.pno1 = product.pno1) " &
                 " LEFT JOIN party ON debit.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) where " &
-                " debit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                " debit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
 
         Dim DetailStr As String
         DetailStr = "select * from company"

@@ -237,7 +237,7 @@ Partial Module pmsMdlGSTReports
             " from (  " &
             "Select distinct 'S' as doctype,sale.invno,sale.seriesname,sale.csno , sale.invdate, sale.pcode as PartyCode, party.pname as PartyName, party.bstno, party.STATECODE,party.SEZTYPE,  " &
             "StateMaster.StateName, sale.gross,product.pno1 as ProductCode,  product.pname as ProductName,  SALEDETAIL.TAXPER ,sale_taxac.prodpos,saledetail.productpos,product.gstProdCategory, saledetail.batchno,  saledetail.quantity," & lcTaxQryReplaceString & "," & gsttxtotamt & "," & nongsttxtotamt & "," & lcIGST1 & "," & lcCESS1 &
-            " from (((( (Select * from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#) as sale   left join Sale_TaxAc on sale.invno=Sale_TaxAc.invno )left join party on sale.pcode=party.pcode)left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode)  left JOIN SALEDETAIL ON " &
+            " from (((( (Select * from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) as sale   left join Sale_TaxAc on sale.invno=Sale_TaxAc.invno )left join party on sale.pcode=party.pcode)left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode)  left JOIN SALEDETAIL ON " &
             If(Fast, "SALE_TAXaC.RecPos = saledetail.recpos", "(SALE_TAXaC.INVNO=SALEDETAIL.INVNO AND SALE_TAXaC.PNO1=SALEDETAIL.PNO1 AND SALE_TAXaC.BATCHNO=SALEDETAIL.BATCHNO and iif(sale_taxac.prodpos is null,0,sale_taxac.prodpos)=iif(saledetail.productpos is null,0,saledetail.productpos))") &
             ")  left join product on Saledetail.pno1=product.pno1  where  (product.gstProdCategory=1 or product.gstProdCategory=0 or product.gstProdCategory is null )" &
             " AND saledetail.quantity > 0 And sale.invno in (" & BillNo & ")" &
@@ -254,7 +254,7 @@ Partial Module pmsMdlGSTReports
             " from (  " &
             "Select distinct 'S' as doctype,sale.invno,sale.seriesname,sale.csno , sale.invdate, sale.pcode as PartyCode, party.pname as PartyName, party.bstno, party.STATECODE,party.SEZTYPE,  " &
             "StateMaster.StateName, sale.gross,product.pno1 as ProductCode,  product.pname as ProductName,  SALEDETAIL.TAXPER ,sale_taxac.prodpos,saledetail.productpos,product.gstProdCategory, saledetail.batchno,  saledetail.quantity," & lcTaxQryReplaceString & "," & gsttxtotamt & "," & nongsttxtotamt & "," & lcIGST1 & "," & lcCESS1 &
-            " from (((( (Select * from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#) as sale   left join Sale_TaxAc on sale.invno=Sale_TaxAc.invno )left join party on sale.pcode=party.pcode)left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode)  left JOIN SALEDETAIL ON " &
+            " from (((( (Select * from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) as sale   left join Sale_TaxAc on sale.invno=Sale_TaxAc.invno )left join party on sale.pcode=party.pcode)left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode)  left JOIN SALEDETAIL ON " &
             If(Fast, "SALE_TAXaC.RecPos = saledetail.recpos", "(SALE_TAXaC.INVNO=SALEDETAIL.INVNO AND SALE_TAXaC.PNO1=SALEDETAIL.PNO1 AND SALE_TAXaC.BATCHNO=SALEDETAIL.BATCHNO and iif(sale_taxac.prodpos is null,0,sale_taxac.prodpos)=iif(saledetail.productpos is null,0,saledetail.productpos))") &
             ")  left join product on Saledetail.pno1=product.pno1  where  (product.gstProdCategory=1 or product.gstProdCategory=0 or product.gstProdCategory is null )" &
             " AND saledetail.quantity > 0  " & "" &
@@ -288,12 +288,12 @@ Partial Module pmsMdlGSTReports
 
         lcExpQry = "Select sum((saledetail.amount-saledetail.discount)+saledetail.tax) as [Total Value]" &
         " from (sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1" &
-        " where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#" &
+        " where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#" &
         " and (product.gstProdCategory=1 or product.gstProdCategory=0 or product.gstProdCategory is null ) AND saledetail.quantity > 0 "
         If BillNo.Length > 0 Then
             lcExpQry = "Select sum((saledetail.amount-saledetail.discount)+saledetail.tax) as [Total Value]" &
             " from (sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1" &
-            " where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#" &
+            " where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#" &
             " and (product.gstProdCategory=1 or product.gstProdCategory=0 or product.gstProdCategory is null ) AND saledetail.quantity > 0 AND sale.invno in (" & BillNo & ")"
         End If
 

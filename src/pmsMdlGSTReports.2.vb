@@ -17,8 +17,8 @@ Public Function MR_GST(ByVal dg As DataGridView, ByVal lbl As Label, ByVal FromD
     projecttype = MR_PMSPROJECTTYPE(cn)
 
     ' Year-first text sorts and compares as a date would.
-    P_Dt1 = Format(FromDate, "yyyy/MM/dd")
-    P_Dt2 = Format(ToDate, "yyyy/MM/dd")
+    P_Dt1 = Format(FromDate, "yyyy\/MM\/dd")
+    P_Dt2 = Format(ToDate, "yyyy\/MM\/dd")
 
     Dim mnu1 As String, d1, d2, d3 As String
     Dim wh As Double = 570
@@ -239,8 +239,8 @@ Public Function MR_GST(ByVal dg As DataGridView, ByVal lbl As Label, ByVal FromD
         FROMMT = "Multi_Section_Sheet" & MonthName(cdt2.Month) & cdt2.Year & ".xlsx"
         Frompath = Application.StartupPath & "\OPERATION\GSTUPDATE\" & "Multi_Section_Sheet" & MonthName(cdt2.Month) & cdt2.Year & ".xlsx"
 
-        P_Dt1 = Format(FromDate, "yyyy/MM/dd")
-        P_Dt2 = Format(ToDate, "yyyy/MM/dd")
+        P_Dt1 = Format(FromDate, "yyyy\/MM\/dd")
+        P_Dt2 = Format(ToDate, "yyyy\/MM\/dd")
 
         If objapp Is Nothing Then objapp = CreateObject("Excel.Application")
 

@@ -365,7 +365,7 @@ Partial Module pmsMdlGSTReports
                    " left join product on Saledetail.pno1=product.pno1)left join stock on (saledetail.pno1=stock.pno1 and saledetail.batchno=stock.batchno))left join" & _
                    " [unit] on product.unit=[unit].unitno)LEFT JOIN TransportMaster on ltrim(rtrim(sale.Transport))=ltrim(rtrim(TransportMaster.Transportname)))LEFT JOIN statemaster as state1 on" & _
                      " sale.DELIVERYSTATE=state1.statecode)LEFT JOIN statemaster as state2 on sale.STATECODESUPPLY=state2.statecode " & _
-                     " where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#" & _
+                     " where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#" & _
                      " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & exa & " " & exb & " " & exc & "  or product.gstProdCategory is null )" & _
                      " AND saledetail.quantity > 0 " & _
                       ") as mrsql3   " & _
@@ -419,7 +419,7 @@ Partial Module pmsMdlGSTReports
                    " left join product on Saledetail.pno1=product.pno1)left join stock on (saledetail.pno1=stock.pno1 and saledetail.batchno=stock.batchno))left join" & _
                    " [unit] on product.unit=[unit].unitno)LEFT JOIN TransportMaster on ltrim(rtrim(sale.Transport))=ltrim(rtrim(TransportMaster.Transportname)))LEFT JOIN statemaster as state1 on" & _
                      " sale.DELIVERYSTATE=state1.statecode)LEFT JOIN statemaster as state2 on sale.STATECODESUPPLY=state2.statecode " & _
-                     " where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#" & _
+                     " where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#" & _
                      " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & exa & " " & exb & " " & exc & "  or product.gstProdCategory is null )" & _
                      " AND saledetail.quantity > 0 and sale.invno in (" & bill_no & ") ) as mrsql3   " & _
                    " left join (select taxname,afterbefore,first(LessPerOnAmt) as lponamt, sum(txpercnt) as taxwprcnt,GSTTYPE,[cessperorqty] from ( " & _

@@ -17,7 +17,7 @@ Partial Module pmsMdlGSTReports
         Dim pr_PmsProjectType As String = ""
         pr_PmsProjectType = MR_PMSPROJECTTYPE(dbsT)
         ' Dates are passed to the builders as yyyy/MM/dd strings through P_Dt1 and P_Dt2.
-        P_Dt1 = Format(FromDate, "yyyy/MM/dd") : P_Dt2 = Format(ToDate, "yyyy/MM/dd")
+        P_Dt1 = Format(FromDate, "yyyy\/MM\/dd") : P_Dt2 = Format(ToDate, "yyyy\/MM\/dd")
 
         Dim DW As Double = 570
         Dim ftype As String
@@ -224,7 +224,7 @@ Partial Module pmsMdlGSTReports
             ' "Multi_Section_SheetMarch" followed by the year.
             P_EnMoNm = "Multi_Section_Sheet" & MonthName(cdt2.Month) & cdt2.Year & ".xlsx"
             P_ExcelFIleCompletePath = Application.StartupPath & "\OPERATION\GSTUPDATE\Multi_Section_Sheet" & MonthName(cdt2.Month) & cdt2.Year & ".xlsx"
-            P_Dt1 = Format(FromDate, "yyyy/MM/dd") : P_Dt2 = Format(ToDate, "yyyy/MM/dd")
+            P_Dt1 = Format(FromDate, "yyyy\/MM\/dd") : P_Dt2 = Format(ToDate, "yyyy\/MM\/dd")
             If P_ExcelVariable Is Nothing Then P_ExcelVariable = CreateObject("Excel.Application")
             ' Answering No leaves the existing file untouched and writes nothing.
             If File.Exists(P_ExcelFIleCompletePath) Then

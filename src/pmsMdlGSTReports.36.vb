@@ -289,14 +289,14 @@ Partial Module pmsMdlGSTReports
         ' When both plTaxNil and plTax0 are set, the query covering categories 2 and 3 is chosen.
         If plrtno = 1 Then
             If plTaxNil = True And plTax0 = False Then
-                pstr5 = "Select distinct taxname,percent as per1,555 as gsttype from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join taxplan on saledetail.taxper=taxplan.taxname where sale.invdate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "# and  product.gstProdCategory=3 and taxplan.percent=0 and taxplan.TAXINQTY=0 "
+                pstr5 = "Select distinct taxname,percent as per1,555 as gsttype from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join taxplan on saledetail.taxper=taxplan.taxname where sale.invdate between #" + Format(FromDate, "MM\/dd\/yyyy") + "# and #" + Format(ToDate, "MM\/dd\/yyyy") + "# and  product.gstProdCategory=3 and taxplan.percent=0 and taxplan.TAXINQTY=0 "
             Else
                 If plTax0 = True And plTaxNil = False Then
-                    pstr5 = "Select distinct taxname,percent as per1,555 as gsttype from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join taxplan on saledetail.taxper=taxplan.taxname where sale.invdate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "# and product.gstProdCategory=2  and taxplan.percent=0 and taxplan.TAXINQTY=0 "
+                    pstr5 = "Select distinct taxname,percent as per1,555 as gsttype from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join taxplan on saledetail.taxper=taxplan.taxname where sale.invdate between #" + Format(FromDate, "MM\/dd\/yyyy") + "# and #" + Format(ToDate, "MM\/dd\/yyyy") + "# and product.gstProdCategory=2  and taxplan.percent=0 and taxplan.TAXINQTY=0 "
 
                 Else
                     If plTaxNil And plTax0 Then
-                        pstr5 = "Select distinct taxname,percent as per1,555 as gsttype from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join taxplan on saledetail.taxper=taxplan.taxname where sale.invdate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "# and (product.gstProdCategory=2 or product.gstProdCategory=3) and taxplan.percent=0 and taxplan.TAXINQTY=0 "
+                        pstr5 = "Select distinct taxname,percent as per1,555 as gsttype from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join taxplan on saledetail.taxper=taxplan.taxname where sale.invdate between #" + Format(FromDate, "MM\/dd\/yyyy") + "# and #" + Format(ToDate, "MM\/dd\/yyyy") + "# and (product.gstProdCategory=2 or product.gstProdCategory=3) and taxplan.percent=0 and taxplan.TAXINQTY=0 "
                     End If
                 End If
             End If
@@ -305,14 +305,14 @@ Partial Module pmsMdlGSTReports
             pstr10 = pstr5
         ElseIf plrtno = 2 Then
             If plTaxNil = True And plTax0 = False Then
-                pstr6 = "Select distinct taxname,percent as per1,555 as gsttype from ((Transferout left join Transferoutdetail on Transferout.invno=Transferoutdetail.invno)left join product on Transferoutdetail.pno1=product.pno1)left join taxplan on Transferoutdetail.taxper=taxplan.taxname where Transferout.invdate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "# and  product.gstProdCategory=3 and taxplan.percent=0 and taxplan.TAXINQTY=0 "
+                pstr6 = "Select distinct taxname,percent as per1,555 as gsttype from ((Transferout left join Transferoutdetail on Transferout.invno=Transferoutdetail.invno)left join product on Transferoutdetail.pno1=product.pno1)left join taxplan on Transferoutdetail.taxper=taxplan.taxname where Transferout.invdate between #" + Format(FromDate, "MM\/dd\/yyyy") + "# and #" + Format(ToDate, "MM\/dd\/yyyy") + "# and  product.gstProdCategory=3 and taxplan.percent=0 and taxplan.TAXINQTY=0 "
             Else
                 If plTax0 = True And plTaxNil = False Then
-                    pstr6 = "Select distinct taxname,percent as per1,555 as gsttype from ((Transferout left join Transferoutdetail on Transferout.invno=Transferoutdetail.invno)left join product on Transferoutdetail.pno1=product.pno1)left join taxplan on Transferoutdetail.taxper=taxplan.taxname where Transferout.invdate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "# and product.gstProdCategory=2  and taxplan.percent=0 and taxplan.TAXINQTY=0 "
+                    pstr6 = "Select distinct taxname,percent as per1,555 as gsttype from ((Transferout left join Transferoutdetail on Transferout.invno=Transferoutdetail.invno)left join product on Transferoutdetail.pno1=product.pno1)left join taxplan on Transferoutdetail.taxper=taxplan.taxname where Transferout.invdate between #" + Format(FromDate, "MM\/dd\/yyyy") + "# and #" + Format(ToDate, "MM\/dd\/yyyy") + "# and product.gstProdCategory=2  and taxplan.percent=0 and taxplan.TAXINQTY=0 "
 
                 Else
                     If plTaxNil And plTax0 Then
-                        pstr6 = "Select distinct taxname,percent as per1,555 as gsttype from ((Transferout left join Transferoutdetail on Transferout.invno=Transferoutdetail.invno)left join product on Transferoutdetail.pno1=product.pno1)left join taxplan on Transferoutdetail.taxper=taxplan.taxname where Transferout.invdate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "# and (product.gstProdCategory=2 or product.gstProdCategory=3) and taxplan.percent=0 and taxplan.TAXINQTY=0 "
+                        pstr6 = "Select distinct taxname,percent as per1,555 as gsttype from ((Transferout left join Transferoutdetail on Transferout.invno=Transferoutdetail.invno)left join product on Transferoutdetail.pno1=product.pno1)left join taxplan on Transferoutdetail.taxper=taxplan.taxname where Transferout.invdate between #" + Format(FromDate, "MM\/dd\/yyyy") + "# and #" + Format(ToDate, "MM\/dd\/yyyy") + "# and (product.gstProdCategory=2 or product.gstProdCategory=3) and taxplan.percent=0 and taxplan.TAXINQTY=0 "
                     End If
                 End If
             End If
@@ -321,25 +321,25 @@ Partial Module pmsMdlGSTReports
             pstr10 = pstr6
         ElseIf plrtno = 3 Then
             If plTaxNil = True And plTax0 = False Then
-                pstr5 = "Select distinct taxname,percent as per1,555 as gsttype from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join taxplan on saledetail.taxper=taxplan.taxname where sale.invdate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "# and  product.gstProdCategory=3 and taxplan.percent=0 and taxplan.TAXINQTY=0 "
+                pstr5 = "Select distinct taxname,percent as per1,555 as gsttype from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join taxplan on saledetail.taxper=taxplan.taxname where sale.invdate between #" + Format(FromDate, "MM\/dd\/yyyy") + "# and #" + Format(ToDate, "MM\/dd\/yyyy") + "# and  product.gstProdCategory=3 and taxplan.percent=0 and taxplan.TAXINQTY=0 "
             Else
                 If plTax0 = True And plTaxNil = False Then
-                    pstr5 = "Select distinct taxname,percent as per1,555 as gsttype from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join taxplan on saledetail.taxper=taxplan.taxname where sale.invdate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "# and product.gstProdCategory=2  and taxplan.percent=0 and taxplan.TAXINQTY=0 "
+                    pstr5 = "Select distinct taxname,percent as per1,555 as gsttype from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join taxplan on saledetail.taxper=taxplan.taxname where sale.invdate between #" + Format(FromDate, "MM\/dd\/yyyy") + "# and #" + Format(ToDate, "MM\/dd\/yyyy") + "# and product.gstProdCategory=2  and taxplan.percent=0 and taxplan.TAXINQTY=0 "
                 Else
                     If plTaxNil And plTax0 Then
-                        pstr5 = "Select distinct taxname,percent as per1,555 as gsttype from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join taxplan on saledetail.taxper=taxplan.taxname where sale.invdate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "# and (product.gstProdCategory=2 or product.gstProdCategory=3) and taxplan.percent=0  and taxplan.TAXINQTY=0 "
+                        pstr5 = "Select distinct taxname,percent as per1,555 as gsttype from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join taxplan on saledetail.taxper=taxplan.taxname where sale.invdate between #" + Format(FromDate, "MM\/dd\/yyyy") + "# and #" + Format(ToDate, "MM\/dd\/yyyy") + "# and (product.gstProdCategory=2 or product.gstProdCategory=3) and taxplan.percent=0  and taxplan.TAXINQTY=0 "
                     End If
                 End If
             End If
 
             If plTaxNil = True And plTax0 = False Then
-                pstr6 = "Select distinct taxname,percent as per1,555 as gsttype from ((Transferout left join Transferoutdetail on Transferout.invno=Transferoutdetail.invno)left join product on Transferoutdetail.pno1=product.pno1)left join taxplan on Transferoutdetail.taxper=taxplan.taxname where Transferout.invdate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "# and  product.gstProdCategory=3 and taxplan.percent=0 and taxplan.TAXINQTY=0 "
+                pstr6 = "Select distinct taxname,percent as per1,555 as gsttype from ((Transferout left join Transferoutdetail on Transferout.invno=Transferoutdetail.invno)left join product on Transferoutdetail.pno1=product.pno1)left join taxplan on Transferoutdetail.taxper=taxplan.taxname where Transferout.invdate between #" + Format(FromDate, "MM\/dd\/yyyy") + "# and #" + Format(ToDate, "MM\/dd\/yyyy") + "# and  product.gstProdCategory=3 and taxplan.percent=0 and taxplan.TAXINQTY=0 "
             Else
                 If plTax0 = True And plTaxNil = False Then
-                    pstr6 = "Select distinct taxname,percent as per1,555 as gsttype from ((Transferout left join Transferoutdetail on Transferout.invno=Transferoutdetail.invno)left join product on Transferoutdetail.pno1=product.pno1)left join taxplan on Transferoutdetail.taxper=taxplan.taxname where Transferout.invdate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "# and product.gstProdCategory=2  and taxplan.percent=0 and taxplan.TAXINQTY=0 "
+                    pstr6 = "Select distinct taxname,percent as per1,555 as gsttype from ((Transferout left join Transferoutdetail on Transferout.invno=Transferoutdetail.invno)left join product on Transferoutdetail.pno1=product.pno1)left join taxplan on Transferoutdetail.taxper=taxplan.taxname where Transferout.invdate between #" + Format(FromDate, "MM\/dd\/yyyy") + "# and #" + Format(ToDate, "MM\/dd\/yyyy") + "# and product.gstProdCategory=2  and taxplan.percent=0 and taxplan.TAXINQTY=0 "
                 Else
                     If plTaxNil And plTax0 Then
-                        pstr6 = "Select distinct taxname,percent as per1,555 as gsttype from ((Transferout left join Transferoutdetail on Transferout.invno=Transferoutdetail.invno)left join product on Transferoutdetail.pno1=product.pno1)left join taxplan on Transferoutdetail.taxper=taxplan.taxname where Transferout.invdate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "# and (product.gstProdCategory=2 or product.gstProdCategory=3) and taxplan.percent=0 and taxplan.TAXINQTY=0 "
+                        pstr6 = "Select distinct taxname,percent as per1,555 as gsttype from ((Transferout left join Transferoutdetail on Transferout.invno=Transferoutdetail.invno)left join product on Transferoutdetail.pno1=product.pno1)left join taxplan on Transferoutdetail.taxper=taxplan.taxname where Transferout.invdate between #" + Format(FromDate, "MM\/dd\/yyyy") + "# and #" + Format(ToDate, "MM\/dd\/yyyy") + "# and (product.gstProdCategory=2 or product.gstProdCategory=3) and taxplan.percent=0 and taxplan.TAXINQTY=0 "
                     End If
                 End If
             End If
@@ -414,7 +414,7 @@ Partial Module pmsMdlGSTReports
                         " LEFT JOIN party ON sale.pcode = party.pcode)" + _
                         " left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode)" + _
                         " LEFT JOIN temp ON saledetail.taxper = temp.dstring" +
-                        " where party.bstno <>'' and sale.invdate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "# " +
+                        " where party.bstno <>'' and sale.invdate between #" + Format(FromDate, "MM\/dd\/yyyy") + "# and #" + Format(ToDate, "MM\/dd\/yyyy") + "# " +
                         " and (product.gstProdCategory=1 or product.gstProdCategory=0 " + pstr + " " + pstr1 + " " + pstr2 + "  or product.gstProdCategory is null )" +
                         " and temp.dinteger <> 4  " +
                         " group by sale.invno,sale.SeriesName,sale.csno , sale.invdate, sale.pcode , party.pname , party.bstno, Party.STATECODE, StateMaster.StateName, sale.gross, product.pno1 , product.pname , product.ProdPack , product.producttype,product.gstProdCategory, saledetail.batchno, saledetail.taxper,  sale.orderno, sale.orderdate, saledetail.discountper, saledetail.rate, saledetail.mrp,sale.invtype, temp.ddouble , temp.dinteger"
@@ -461,7 +461,7 @@ Partial Module pmsMdlGSTReports
                         " LEFT JOIN party ON transferout.pcode = party.pcode)" + _
                         " left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode)" + _
                         " LEFT JOIN temp ON transferoutdetail.taxper = temp.dstring" +
-                        " where party.bstno <>'' and transferout.postinginaccount=-1 AND transferout.invdate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "#" +
+                        " where party.bstno <>'' and transferout.postinginaccount=-1 AND transferout.invdate between #" + Format(FromDate, "MM\/dd\/yyyy") + "# and #" + Format(ToDate, "MM\/dd\/yyyy") + "#" +
                         " and (product.gstProdCategory=1 or product.gstProdCategory=0 " +
                         pstr + " " + pstr1 + " " + pstr2 + " or product.gstProdCategory is null )" +
                         " and temp.dinteger <> 4 " +
@@ -540,7 +540,7 @@ Partial Module pmsMdlGSTReports
                        " left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode)" +
                        " LEFT JOIN temp ON sale.TAXPLAN = temp.dstring" +
                        " where party.faxno <>'' and sale.taxper<>0 and sale.gross > " & minbftot &
-                       " and sale.invdate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "# " +
+                       " and sale.invdate between #" + Format(FromDate, "MM\/dd\/yyyy") + "# and #" + Format(ToDate, "MM\/dd\/yyyy") + "# " +
                        " and temp.dinteger <> 4 "
 
             ' Half of plst picks the tax name used for untaxed sales and chalans. A plst of 5
@@ -586,7 +586,7 @@ Partial Module pmsMdlGSTReports
                        " left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode)" +
                        " " +
                        " where party.faxno <>'' and sale.taxper=0 and sale.gross > " & minbftot &
-                       " and sale.invdate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "# " +
+                       " and sale.invdate between #" + Format(FromDate, "MM\/dd\/yyyy") + "# and #" + Format(ToDate, "MM\/dd\/yyyy") + "# " +
                        "  "
 
             'Chalan Billno=0 with tax
@@ -621,7 +621,7 @@ Partial Module pmsMdlGSTReports
                        " left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode)" +
                        " LEFT JOIN temp ON chalan.TAXPLAN = temp.dstring" +
                        " where party.faxno <>'' and chalan.billno='0' and chalan.taxper<>0 and chalan.rtotal > " & minbftot &
-                       " and chalan.cdate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "# " +
+                       " and chalan.cdate between #" + Format(FromDate, "MM\/dd\/yyyy") + "# and #" + Format(ToDate, "MM\/dd\/yyyy") + "# " +
                        " and temp.dinteger <> 4 "
 
             'Chalan Billno=0 without tax
@@ -660,7 +660,7 @@ Partial Module pmsMdlGSTReports
                        " left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode)" +
                        " " +
                        " where party.faxno <>'' and chalan.billno='0' and chalan.taxper=0 and chalan.rtotal > " & minbftot &
-                       " and chalan.cdate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "# " +
+                       " and chalan.cdate between #" + Format(FromDate, "MM\/dd\/yyyy") + "# and #" + Format(ToDate, "MM\/dd\/yyyy") + "# " +
                        "  "
 
             ' In TRA the buyer name comes from party.address3 and bstno from party.faxno. Sales
@@ -707,7 +707,7 @@ Partial Module pmsMdlGSTReports
                                " LEFT JOIN checkin  ON checkout.checkinno = checkin.checkinno)" +
                                " left JOIN StateMaster ON checkin.STATECODE = StateMaster.StateCode)" +
                                " LEFT JOIN temp ON checkoutdetail.TaxPer = temp.dstring" +
-                               " where checkin.bstno <>'' and Checkout.CheckOutDate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "# " +
+                               " where checkin.bstno <>'' and Checkout.CheckOutDate between #" + Format(FromDate, "MM\/dd\/yyyy") + "# and #" + Format(ToDate, "MM\/dd\/yyyy") + "# " +
                                " and (room.gstProdCategory=1 or room.gstProdCategory=0  or room.gstProdCategory is null ) " +
                                "and temp.dinteger <> 4 "
             ' The BILLSERIES prefix is cut off a restaurant bill number before Val. BILLSERIES
@@ -738,7 +738,7 @@ Partial Module pmsMdlGSTReports
                            " left JOIN StateMaster ON restaurentbill.STATECODE = StateMaster.StateCode)" +
                            " LEFT JOIN temp ON RestaurentBilldetail.taxper = temp.dstring)LEFT JOIN RESTAURENT ON RestaurentBill.RestaurentNo=RESTAURENT.SNO " +
                            " where restaurentbill.bstno <>'' " +
-                           " AND restaurentbill.Billdate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "#" +
+                           " AND restaurentbill.Billdate between #" + Format(FromDate, "MM\/dd\/yyyy") + "# and #" + Format(ToDate, "MM\/dd\/yyyy") + "#" +
                            " and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory is null ) " +
                            "and temp.dinteger <> 4 "
             strQry1 = "SELECT  doctype, invno , invdate, bstno, PartyName, STATECODE, StateName, gross, quantity, freequantity, taxper,  discountper, discountrs, DisForNet, rate, mrp, ddouble , dinteger from (" + pstr9 + ")as mr"
@@ -769,7 +769,7 @@ Partial Module pmsMdlGSTReports
                            " LEFT JOIN temp ON FoodBilldetail.taxper = temp.dstring" +
                            " where FoodNServiceBill.bstno <>''" +
                            " " +
-                           " AND FoodNServiceBill.Billdate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "#" +
+                           " AND FoodNServiceBill.Billdate between #" + Format(FromDate, "MM\/dd\/yyyy") + "# and #" + Format(ToDate, "MM\/dd\/yyyy") + "#" +
                            " and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory is null ) " + _
                            "and temp.dinteger <> 4 "
 
@@ -799,7 +799,7 @@ Partial Module pmsMdlGSTReports
                            " LEFT JOIN temp ON ServiceBilldetail.taxper = temp.dstring" +
                            " where FoodNServiceBill.bstno <>''" +
                            " " +
-                           " AND FoodNServiceBill.Billdate between #" + Format(FromDate, "MM/dd/yyyy") + "# and #" + Format(ToDate, "MM/dd/yyyy") + "#" +
+                           " AND FoodNServiceBill.Billdate between #" + Format(FromDate, "MM\/dd\/yyyy") + "# and #" + Format(ToDate, "MM\/dd\/yyyy") + "#" +
                            " and (services.gstProdCategory=1 or services.gstProdCategory=0 or services.gstProdCategory is null ) " + _
                            "and temp.dinteger <> 4 "
 

@@ -447,7 +447,7 @@ Partial Module pmsMdlGSTReports
                            " SALEDETAIL.TAXPER ,sale_taxac.prodpos,saledetail.productpos,product.gstProdCategory," &
                            " saledetail.batchno, " &
                            " saledetail.quantity," & qryon & "," & qrycesssum &
-                           " from (((( (Select * from sale WHERE sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# ) as sale" &
+                           " from (((( (Select * from sale WHERE sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# ) as sale" &
                              " left join Sale_TaxAc on sale.invno=Sale_TaxAc.invno )left join party on sale.pcode=party.pcode)left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) " &
                              " left JOIN SALEDETAIL ON (SALE_TAXaC.INVNO=SALEDETAIL.INVNO AND SALE_TAXaC.PNO1=SALEDETAIL.PNO1 AND SALE_TAXaC.BATCHNO=SALEDETAIL.BATCHNO and iif(sale_taxac.prodpos is null,0,sale_taxac.prodpos)=iif(saledetail.productpos is null,0,saledetail.productpos))) " &
                              " left join product on Saledetail.pno1=product.pno1" &
@@ -474,11 +474,11 @@ Partial Module pmsMdlGSTReports
             ssql = " Select distinct 'S' as doctype,Chalan.cno as invno,Chalan.seriesname,0 as csno , Chalan.cdate as invdate, Party.pcode as PartyCode, party.pname as PartyName, party.bstno, party.STATECODE,party.SEZTYPE,  StateMaster.StateName, chalan.rtotal as gross, chalan.TAXPER , chalan.Pks as quantity,chalan.GTotal,chalan.ETaxAmount " &
                    " from (((Chalan left join Chalandetail on Chalan.cno=Chalandetail.cno)left join party on Chalan.ccode=Party.pcode)left join itemgoods on chalandetail.desc=itemgoods.name)left join statemaster on party.statecode=statemaster.statecode where " &
                     "chalan.ctype in('B','P') and (party.bstno IS NULL OR  party.bstno = '') and Party.STATECODE <> '" & Replace(dtcom.Rows(0).Item("STATECODE").ToString, "'", "''") & "' and Chalan.rtotal > " & UnregGSTValueGrossWise & " and " &
-                    " Chalan.cdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  "
+                    " Chalan.cdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  "
 
             strDC = "Select distinct 'S' as doctype,Chalan.cno as invno,Chalan.seriesname,0 as csno , Chalan.cdate as invdate, Party.pcode as PartyCode, party.pname as PartyName, party.bstno, party.STATECODE,party.SEZTYPE,  StateMaster.StateName, chalan.rtotal as gross, chalan.TAXPER , chalan.Pks as quantity,chalan.GTotal,chalan.ETaxAmount " &
                    " from (((Chalan left join Chalandetail on Chalan.cno=Chalandetail.cno)left join party on Chalan.cecode=Party.pcode)left join itemgoods on chalandetail.desc=itemgoods.name)left join statemaster on party.statecode=statemaster.statecode where " &
-                    "chalan.ctype in('T') and (party.bstno IS NULL OR  party.bstno = '') and Party.STATECODE <> '" & Replace(dtcom.Rows(0).Item("STATECODE").ToString, "'", "''") & "' and Chalan.rtotal > " & UnregGSTValueGrossWise & " and Chalan.cdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  "
+                    "chalan.ctype in('T') and (party.bstno IS NULL OR  party.bstno = '') and Party.STATECODE <> '" & Replace(dtcom.Rows(0).Item("STATECODE").ToString, "'", "''") & "' and Chalan.rtotal > " & UnregGSTValueGrossWise & " and Chalan.cdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  "
 
             ' The trailing invdate column only serves the sort. It is dropped below for TMS alone,
             ' so other projects keep it as the last column.

@@ -29,8 +29,8 @@ Partial Module pmsMdlGSTReports
 
         ' The report calls take no date arguments, so the period is stored in these shared values
         ' first, as yyyy/MM/dd strings.
-        P_Dt1 = Format(FromDate, "yyyy/MM/dd")
-        P_Dt2 = Format(ToDate, "yyyy/MM/dd")
+        P_Dt1 = Format(FromDate, "yyyy\/MM\/dd")
+        P_Dt2 = Format(ToDate, "yyyy\/MM\/dd")
 
         MKibi = 570
         Dim RepName As String = ""
@@ -129,8 +129,8 @@ ReportFailed:
         ProjectType = MR_PMSPROJECTTYPE(cn)
 
 
-        P_Dt1 = Format(FromDate, "yyyy/MM/dd")
-        P_Dt2 = Format(ToDate, "yyyy/MM/dd")
+        P_Dt1 = Format(FromDate, "yyyy\/MM\/dd")
+        P_Dt2 = Format(ToDate, "yyyy\/MM\/dd")
 
         MKibi = 570
         Dim RepName As String = ""

@@ -76,8 +76,8 @@ Partial Module pmsMdlGSTReports
 
         ' The section builders below take no date arguments, so the period must be stored in these
         ' fields before any of them runs.
-        P_Dt1 = Format(FromDate, "yyyy/MM/dd")
-        P_Dt2 = Format(ToDate, "yyyy/MM/dd")
+        P_Dt1 = Format(FromDate, "yyyy\/MM\/dd")
+        P_Dt2 = Format(ToDate, "yyyy\/MM\/dd")
 
 
         excelApplication = CreateObject("Excel.Application")

@@ -266,8 +266,8 @@ Partial Module pmsMdlGSTReports
                 " '' as StateType, Creditdetail.quantity ,  " &
                 " Creditdetail.quantityfree as freequantity , Creditdetail.qtyrepl as repqty, Creditdetail.taxamount as tax , Creditdetail.discount as discountrs, '0.00' as DisForNet, " & OnAmtTwoCode & "," & cgstcode & "," & cgscode & "," & igstcode & "," & cesscode &
                 " from ((((((" &
-                " (Select * from Credit WHERE Credit.Creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" &
-                Format(ToDate, "MM/dd/yyyy") & "#) as Credit" &
+                " (Select * from Credit WHERE Credit.Creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" &
+                Format(ToDate, "MM\/dd\/yyyy") & "#) as Credit" &
                 " left join Credit_TaxAc On Credit.Creditno=Credit_TaxAc.invno )left join party On Credit.pcode=party.pcode)left JOIN" &
                 " StateMaster On party.STATECODE = StateMaster.StateCode) " &
                 " left JOIN CreditDETAIL On (Credit_TAXaC.INVNO=CreditDETAIL.CreditNO And Credit_TAXaC.PNO1=CreditDETAIL.PNO1 And Credit_TAXaC.BATCHNO=CreditDETAIL.BATCHNO And iif(Credit_taxac.prodpos Is null,0,Credit_taxac.prodpos)=iif(Creditdetail.productpos Is null,0,Creditdetail.productpos)))  " &

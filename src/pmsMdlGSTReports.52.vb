@@ -92,7 +92,7 @@ Partial Module pmsMdlGSTReports
                 " LEFT JOIN party ON credit.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode)" +
                 " left join sale on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno))" +
                 "LEFT JOIN temp ON creditdetail.taxtype = temp.dstring " +
-                " where (party.bstno IS NULL OR  party.bstno = '') and Party.STATECODE <> '" & Replace(dtCompany.Rows(0)("STATECODE").ToString, "'", "''") & "' and sale.gross > " & MnoAmt & " and credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  and temp.dinteger <> 4 " &
+                " where (party.bstno IS NULL OR  party.bstno = '') and Party.STATECODE <> '" & Replace(dtCompany.Rows(0)("STATECODE").ToString, "'", "''") & "' and sale.gross > " & MnoAmt & " and credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  and temp.dinteger <> 4 " &
                 " union  " &
                 " SELECT 'R' as doctype,'' as invnature,'01-Sales Return' as REASONOFRETURN,iif(mjournal.PREGST=0,'N','Y') as gsttype,mjournal.mno as invno,mjournal.AutoInc as csno , " +
                 " mjournal.mdate as invdate  ,  moneydetail.pcode as PartyCode, party.pname as PartyName, party.bstno,party.STATECODE,StateMaster.StateName, mjournaldetail.drAmount as gross, [money].ProductCode as ProductCode, " &
@@ -107,7 +107,7 @@ Partial Module pmsMdlGSTReports
                 " where (party.bstno IS NULL OR  party.bstno = '') and Party.STATECODE <> '" & Replace(dtCompany.Rows(0)("STATECODE").ToString, "'", "''") & "' " +
                 " and [money].isAdvancePayment=1" +
                 " and moneydetail.acctype='Cr' AND PARTY.ACCOUNTTYPE=1 and mjournaldetail.acctype='DR' and instr(mjournal.type,'REFUND')>0" +
-                " and mjournal.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and temp.dinteger <> 4 "
+                " and mjournal.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and temp.dinteger <> 4 "
 
         ' The sort makes the rows for one output line consecutive, which both loops below rely on.
         dtCreditNote = pmsFillTable(sString3 & " order by invdate,csno,doctype,temp.ddouble,taxper,RetInvno,RetInvDate", asCon)

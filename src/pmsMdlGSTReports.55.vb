@@ -141,14 +141,14 @@ Partial Module pmsMdlGSTReports
                 ' whatever the locale. between includes both end dates.
                 qsale = "select distinct taxplan.account as acc_cd from (sale inner join saledetail on sale.invno=saledetail.invno) " &
                     "inner join taxplan on saledetail.taxper=taxplan.taxname " &
-                    "where invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                    "where invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
 
                 ' Credit-note accounts are added so that a tax account used only by credit
                 ' notes in the period still gets its column in the report query.
                 If lcr = True Or lcrall = True Then
                     qCrNote = "select distinct taxplan.account as acc_cd from (credit inner join creditdetail on credit.creditno=creditdetail.creditno) " &
                                         "inner join taxplan on creditdetail.taxtype=taxplan.taxname " &
-                                        "where creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                                        "where creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
 
                     ' UNION, unlike union all, drops accounts found in both sales and credit
                     ' notes.
@@ -157,12 +157,12 @@ Partial Module pmsMdlGSTReports
             ElseIf selectTab = 2 Then
                 qsale = "select distinct taxplan.account as acc_cd from (transferout inner join transferoutdetail on transferout.invno=transferoutdetail.invno) " &
                                     "inner join taxplan on transferoutdetail.taxper=taxplan.taxname " &
-                                    "where invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                                    "where invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
 
                 If lcr = True Or lcrall = True Then
                     qCrNote = "select distinct taxplan.account as acc_cd from (credit inner join creditdetail on credit.creditno=creditdetail.creditno) " &
                                         "inner join taxplan on creditdetail.taxtype=taxplan.taxname " &
-                                        "where creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                                        "where creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
 
                     qsale = qsale & " UNION " & qCrNote
                 End If
@@ -170,18 +170,18 @@ Partial Module pmsMdlGSTReports
 
                 fullStr = "select distinct taxplan.account as acc_cd from (sale inner join saledetail on sale.invno=saledetail.invno) " &
                     "inner join taxplan on saledetail.taxper=taxplan.taxname " &
-                    "where invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                    "where invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
 
                 str1 = "select distinct taxplan.account as acc_cd from (transferout inner join transferoutdetail on transferout.invno=transferoutdetail.invno) " &
                                     "inner join taxplan on transferoutdetail.taxper=taxplan.taxname " &
-                                    "where invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                                    "where invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
 
                 qsale = fullStr & " UNION " & str1
 
                 If lcr = True Or lcrall = True Then
                     qCrNote = "select distinct taxplan.account as acc_cd from (credit inner join creditdetail on credit.creditno=creditdetail.creditno) " &
                                         "inner join taxplan on creditdetail.taxtype=taxplan.taxname " &
-                                        "where creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                                        "where creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
 
                     qsale = qsale & " UNION " & qCrNote
                 End If
@@ -226,35 +226,35 @@ Partial Module pmsMdlGSTReports
             Dim tcstxt As String = "[CESS]"
 
             qsts = "select pno1 from sale left join saledetail on sale.invno=saledetail.invno " &
-                                    " where invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                                    " where invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
             If selectTab = 1 Then
                 qsts = "select pno1 from sale left join saledetail on sale.invno=saledetail.invno" &
-                                    " where invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                                    " where invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
                 If lcr = True Or lcrall = True Then
                     ' Credit-note products join the list so their HSN codes enter the filter
                     ' as well.
                     qsts1 = "select pno1 from credit left join creditdetail on credit.creditno=creditdetail.creditno" &
-                                        " where credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                                        " where credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
                     qsts = qsts & " UNION " & qsts1
                 End If
             ElseIf selectTab = 2 Then
                 qsts = "select pno1 from transferout left join transferoutdetail on transferout.invno=transferoutdetail.invno" &
-                                    " where transferout.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                                    " where transferout.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
                 If lcr = True Or lcrall = True Then
                     qsts1 = "select pno1 from credit left join creditdetail on credit.creditno=creditdetail.creditno" &
-                                        " where creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                                        " where creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
 
                     qsts = qsts & " UNION " & qsts1
                 End If
             ElseIf selectTab = 3 Then
                 qsts = "select pno1 from sale left join saledetail on sale.invno=saledetail.invno" &
-                                    " where invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# " &
+                                    " where invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# " &
                                     "Union select pno1 from transferout left join transferoutdetail on transferout.invno=transferoutdetail.invno" &
-                                    " where invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                                    " where invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
 
                 If lcr = True Or lcrall = True Then
                     qsts1 = "select pno1 from credit left join creditdetail on credit.creditno=creditdetail.creditno" &
-                                        " where creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                                        " where creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
 
                     qsts = qsts & " UNION " & qsts1
                 End If
@@ -540,7 +540,7 @@ Partial Module pmsMdlGSTReports
                             " saledetail.freequantity , saledetail.repqty, saledetail.tax ," &
                             " saledetail.discountrs, saledetail.DisForNet " &
                             " from (((((( " &
-                            "(Select * from sale WHERE sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#) as sale left join Sale_TaxAc On sale.invno=Sale_TaxAc.invno )" &
+                            "(Select * from sale WHERE sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) as sale left join Sale_TaxAc On sale.invno=Sale_TaxAc.invno )" &
                             "left join party On sale.pcode=party.pcode)left JOIN StateMaster On party.STATECODE = StateMaster.StateCode) " &
                             " left JOIN SALEDETAIL On " & If(Fast, "SALE_TAXaC.RecPos = saledetail.recpos", "(SALE_TAXaC.INVNO=SALEDETAIL.INVNO And SALE_TAXaC.PNO1=SALEDETAIL.PNO1 And SALE_TAXaC.BATCHNO=SALEDETAIL.BATCHNO And iif(sale_taxac.prodpos Is null,0,sale_taxac.prodpos)=iif(saledetail.productpos Is null,0,saledetail.productpos))") & ")  " &
                             " left join product On Saledetail.pno1=product.pno1)left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)left join [unit] on product.unit=[unit].unitno" &
@@ -578,7 +578,7 @@ Partial Module pmsMdlGSTReports
                             " saledetail.freequantity , saledetail.repqty, saledetail.tax ," &
                             " saledetail.discountrs, saledetail.DisForNet " &
                             " from (((((( " &
-                            "(Select * from sale WHERE sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# ) as sale left join Sale_TaxAc On sale.invno=Sale_TaxAc.invno )" &
+                            "(Select * from sale WHERE sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# ) as sale left join Sale_TaxAc On sale.invno=Sale_TaxAc.invno )" &
                             "left join party On sale.pcode=party.pcode)left JOIN StateMaster On party.STATECODE = StateMaster.StateCode) " &
                             " left JOIN SALEDETAIL On " & If(Fast, "SALE_TAXaC.RecPos = saledetail.recpos", "(SALE_TAXaC.INVNO=SALEDETAIL.INVNO And SALE_TAXaC.PNO1=SALEDETAIL.PNO1 And SALE_TAXaC.BATCHNO=SALEDETAIL.BATCHNO And iif(sale_taxac.prodpos Is null,0,sale_taxac.prodpos)=iif(saledetail.productpos Is null,0,saledetail.productpos))") & ")  " &
                             " left join product On Saledetail.pno1=product.pno1)left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)left join [unit] on product.unit=[unit].unitno" &
@@ -614,7 +614,7 @@ Partial Module pmsMdlGSTReports
                             " Creditdetail.discount as discountrs, " &
                             "'0.00' as DisForNet " &
                             " from (((((( " &
-                            "(Select * from Credit WHERE Credit.Creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#) as Credit left join Credit_TaxAc On Credit.Creditno=Credit_TaxAc.invno )" &
+                            "(Select * from Credit WHERE Credit.Creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) as Credit left join Credit_TaxAc On Credit.Creditno=Credit_TaxAc.invno )" &
                             "left join party On Credit.pcode=party.pcode)left JOIN StateMaster On party.STATECODE = StateMaster.StateCode) " &
                             " left JOIN CreditDETAIL On " & If(Fast, "Credit_TaxAc.RecPos= creditdetail.AutoInc ", "(Credit_TAXaC.INVNO=CreditDETAIL.CreditNO And Credit_TAXaC.PNO1=CreditDETAIL.PNO1 And Credit_TAXaC.BATCHNO=CreditDETAIL.BATCHNO And iif(Credit_taxac.prodpos Is null,0,Credit_taxac.prodpos)=iif(Creditdetail.productpos Is null,0,Creditdetail.productpos))") & ")  " &
                             " left join product On Creditdetail.pno1=product.pno1)" & If(Fast, "  left join (select 'SALE-'+sale.invno as invno,gross from  sale) as sale on creditdetail.retinvno=sale.invno)  ", " left join sale on (IIF(Left(creditdetail.retinvno, 5) = 'SALE-', Mid(creditdetail.retinvno, 6), creditdetail.retinvno)=sale.invno or creditdetail.retinvno=sale.invno))") & " left join [unit] on product.unit=[unit].unitno" &
@@ -650,7 +650,7 @@ Partial Module pmsMdlGSTReports
                             " Creditdetail.discount as discountrs, " &
                             "'0.00' as DisForNet " &
                             " from (((((( " &
-                            "(Select * from Credit WHERE Credit.Creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# ) as Credit left join Credit_TaxAc On Credit.Creditno=Credit_TaxAc.invno )" &
+                            "(Select * from Credit WHERE Credit.Creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# ) as Credit left join Credit_TaxAc On Credit.Creditno=Credit_TaxAc.invno )" &
                             "left join party On Credit.pcode=party.pcode)left JOIN StateMaster On party.STATECODE = StateMaster.StateCode) " &
                             " left JOIN CreditDETAIL On " & If(Fast, " Credit_TaxAc.RecPos= creditdetail.AutoInc ", "(Credit_TAXaC.INVNO=CreditDETAIL.CreditNO And Credit_TAXaC.PNO1=CreditDETAIL.PNO1 And Credit_TAXaC.BATCHNO=CreditDETAIL.BATCHNO And iif(Credit_taxac.prodpos Is null,0,Credit_taxac.prodpos)=iif(Creditdetail.productpos Is null,0,Creditdetail.productpos))") & ")  " &
                             " left join product On Creditdetail.pno1=product.pno1) " & If(Fast, "  left join (select 'SALE-'+sale.invno as invno,gross from  sale) as sale on creditdetail.retinvno=sale.invno)  ", " left join sale on (IIF(Left(creditdetail.retinvno, 5) = 'SALE-', Mid(creditdetail.retinvno, 6), creditdetail.retinvno)=sale.invno or creditdetail.retinvno=sale.invno))") & " left join [unit] on product.unit=[unit].unitno" &
@@ -737,7 +737,7 @@ Partial Module pmsMdlGSTReports
                     " saledetail.freequantity , saledetail.repqty, saledetail.tax ," &
                     " saledetail.discountrs, saledetail.DisForNet, " & structNamUp & "," & rstr & "," & rstc & "," & rsti & "," & rstu & ",iif(len(trim(party.bstno)) > 0,1,0) as Isbstn" &
                     " from (((((( " &
-                    "(Select * from sale WHERE sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#) as sale left join Sale_TaxAc On sale.invno=Sale_TaxAc.invno )" &
+                    "(Select * from sale WHERE sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) as sale left join Sale_TaxAc On sale.invno=Sale_TaxAc.invno )" &
                     "left join party On sale.pcode=party.pcode)left JOIN StateMaster On party.STATECODE = StateMaster.StateCode) " &
                     " left JOIN SALEDETAIL On " & If(Fast, "SALE_TAXaC.RecPos = saledetail.recpos", "(SALE_TAXaC.INVNO=SALEDETAIL.INVNO And SALE_TAXaC.PNO1=SALEDETAIL.PNO1 And SALE_TAXaC.BATCHNO=SALEDETAIL.BATCHNO And iif(sale_taxac.prodpos Is null,0,sale_taxac.prodpos)=iif(saledetail.productpos Is null,0,saledetail.productpos))") & ")  " &
                     " left join product On Saledetail.pno1=product.pno1)left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)left join [unit] on product.unit=[unit].unitno" &
@@ -782,7 +782,7 @@ Partial Module pmsMdlGSTReports
                     " sale.invtype as StateType, saledetail.quantity ,  " &
                     " saledetail.freequantity , saledetail.repqty, saledetail.tax ," &
                     " saledetail.discountrs, saledetail.DisForNet, " & structNamUp & "," & rstr & "," & rstc & "," & rsti & "," & rstu & ",iif(len(trim(party.bstno)) > 0,1,0) as Isbstn from (((((( " &
-                    "(Select * from sale WHERE sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# ) as sale  left join Sale_TaxAc On sale.invno=Sale_TaxAc.invno )" &
+                    "(Select * from sale WHERE sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# ) as sale  left join Sale_TaxAc On sale.invno=Sale_TaxAc.invno )" &
                     "left join party On sale.pcode=party.pcode)left JOIN StateMaster On party.STATECODE = StateMaster.StateCode) " &
                     " left JOIN SALEDETAIL On " & If(Fast, "SALE_TAXaC.RecPos = saledetail.recpos", "(SALE_TAXaC.INVNO=SALEDETAIL.INVNO And SALE_TAXaC.PNO1=SALEDETAIL.PNO1 And SALE_TAXaC.BATCHNO=SALEDETAIL.BATCHNO And iif(sale_taxac.prodpos Is null,0,sale_taxac.prodpos)=iif(saledetail.productpos Is null,0,saledetail.productpos))") & ")  " &
                     " left join product On Saledetail.pno1=product.pno1)left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)left join [unit] on product.unit=[unit].unitno" &
@@ -824,7 +824,7 @@ Partial Module pmsMdlGSTReports
                     " Creditdetail.quantityfree as freequantity , Creditdetail.qtyrepl as repqty, Creditdetail.taxamount as tax ," &
                     " Creditdetail.discount as discountrs, " &
                     "'0.00' as DisForNet, " & structNamUp & "," & rstr & "," & rstc & "," & rsti & "," & rstu & ",iif(len(trim(party.bstno)) > 0,1,0) as Isbstn from ((((((( " &
-                    "(Select * from Credit WHERE Credit.Creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# ) as Credit left join Credit_TaxAc On Credit.Creditno=Credit_TaxAc.invno )" &
+                    "(Select * from Credit WHERE Credit.Creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# ) as Credit left join Credit_TaxAc On Credit.Creditno=Credit_TaxAc.invno )" &
                     "left join party On Credit.pcode=party.pcode)left JOIN StateMaster On party.STATECODE = StateMaster.StateCode) " &
                     " left JOIN CreditDETAIL On " & If(Fast, " Credit_TaxAc.RecPos= creditdetail.AutoInc ", "(Credit_TAXaC.INVNO=CreditDETAIL.CreditNO And Credit_TAXaC.PNO1=CreditDETAIL.PNO1 And Credit_TAXaC.BATCHNO=CreditDETAIL.BATCHNO And iif(Credit_taxac.prodpos Is null,0,Credit_taxac.prodpos)=iif(Creditdetail.productpos Is null,0,Creditdetail.productpos))") & " )  " &
                     " left join product On Creditdetail.pno1=product.pno1)left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)" & If(Fast, "  left join (select 'SALE-'+sale.invno as invno,gross from  sale) as sale on creditdetail.retinvno=sale.invno)  ", " left join sale on (IIF(Left(creditdetail.retinvno, 5) = 'SALE-', Mid(creditdetail.retinvno, 6), creditdetail.retinvno)=sale.invno or creditdetail.retinvno=sale.invno))") & " left join [unit] on product.unit=[unit].unitno" &
@@ -865,7 +865,7 @@ Partial Module pmsMdlGSTReports
                     " Creditdetail.quantityfree as freequantity , Creditdetail.qtyrepl as repqty, Creditdetail.taxamount as tax ," &
                     " Creditdetail.discount as discountrs, " &
                     "'0.00' as DisForNet, " & structNamUp & "," & rstr & "," & rstc & "," & rsti & "," & rstu & ",iif(len(trim(party.bstno)) > 0,1,0) as Isbstn from ((((((( " &
-                    "(Select * from Credit WHERE Credit.Creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#) as Credit left join Credit_TaxAc On Credit.Creditno=Credit_TaxAc.invno )" &
+                    "(Select * from Credit WHERE Credit.Creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) as Credit left join Credit_TaxAc On Credit.Creditno=Credit_TaxAc.invno )" &
                     "left join party On Credit.pcode=party.pcode)left JOIN StateMaster On party.STATECODE = StateMaster.StateCode) " &
                     " left JOIN CreditDETAIL On " & If(Fast, " Credit_TaxAc.RecPos= creditdetail.AutoInc ", "(Credit_TAXaC.INVNO=CreditDETAIL.CreditNO And Credit_TAXaC.PNO1=CreditDETAIL.PNO1 And Credit_TAXaC.BATCHNO=CreditDETAIL.BATCHNO And iif(Credit_taxac.prodpos Is null,0,Credit_taxac.prodpos)=iif(Creditdetail.productpos Is null,0,Creditdetail.productpos))") & " )  " &
                     " left join product On Creditdetail.pno1=product.pno1)left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)" & If(Fast, "  left join (select 'SALE-'+sale.invno as invno,gross from  sale) as sale on creditdetail.retinvno=sale.invno)  ", " left join sale On (IIF(Left(creditdetail.retinvno, 5) = 'SALE-', Mid(creditdetail.retinvno, 6), creditdetail.retinvno) = sale.invno Or creditdetail.retinvno = sale.invno))") & " left join [unit] On product.unit=[unit].unitno" &
@@ -941,7 +941,7 @@ Partial Module pmsMdlGSTReports
                     " Chalan.TAXPER as Ctaxper, '' as StateType, chalan.Pks as quantity, Chalan.GTotal as [Taxable Value2],Chalan.rbreversecharge,Chalan.reversechargetax,Chalan.rbtaxapplicable," &
                     " Chalan.ETaxAmount as [CESS] " &
                     " from ((Chalan left join Chalandetail On Chalan.cno=Chalandetail.cno)left join party On Chalan.ccode=Party.pcode)left join statemaster On party.statecode=statemaster.statecode " &
-                    " where chalan.ctype in('B','P') and Chalan.cdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  )))" &
+                    " where chalan.ctype in('B','P') and Chalan.cdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  )))" &
                     "group by HSNCODE,invno,quantity,[Taxable Value2],[CGST],[SGST],[IGST],[CESS] "
 
             'Job work Returns
@@ -965,7 +965,7 @@ Partial Module pmsMdlGSTReports
                     " Chalan.TAXPER as Ctaxper, '' as StateType, chalan.Pks as quantity, Chalan.GTotal as [Taxable Value2],Chalan.rbreversecharge,Chalan.reversechargetax,Chalan.rbtaxapplicable," &
                     " Chalan.ETaxAmount as [CESS] " &
                     " from ((Chalan left join Chalandetail On Chalan.cno=Chalandetail.cno)left join party On Chalan.ccode=Party.pcode)left join statemaster On party.statecode=statemaster.statecode " &
-                    " where chalan.ctype in('T') and Chalan.cdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  )))" &
+                    " where chalan.ctype in('T') and Chalan.cdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  )))" &
                     "group by HSNCODE,invno,quantity,[Taxable Value2],[CGST],[SGST],[IGST],[CESS] "
 
             ' Challans and job work returns (type T) are added together. With HSN always blank

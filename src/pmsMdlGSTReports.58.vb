@@ -194,8 +194,8 @@ Partial Module pmsMdlGSTReports
         Dim strsql As String = ""
         ' Access reads date literals between # signs month first, so every date put into SQL uses
         ' MM/dd/yyyy.
-        strdtFrom = Format(cdt1, "MM/dd/yyyy")
-        strdtto = Format(cdt2, "MM/dd/yyyy")
+        strdtFrom = Format(cdt1, "MM\/dd\/yyyy")
+        strdtto = Format(cdt2, "MM\/dd\/yyyy")
         FromDate = CDate(P_Dt1)
         ToDate = CDate(P_Dt2)
         Dim strsql1, strsql2, strsql3, strsql4 As String
@@ -255,8 +255,8 @@ Partial Module pmsMdlGSTReports
 
         ' Type 11 adjustments carry the receipt in tono and type 15 in fromno. Both are returned
         ' as tono so they can be summed together per receipt.
-        SQL = "select  tono,sum(adjustvalue.amount) as amt from adjustvalue left join sale on (adjustvalue.fromno=sale.invno and adjustvalue.type=11) where adjustvalue.tono in (select mno from [money] where isAdvancePayment=1 and [money].mdate between #" & Format(sdateFrom, "MM/dd/yyyy") & "# and #" & strdtto & "# ) and sale.invdate between #" & Format(sdateFrom, "MM/dd/yyyy") & "# and #" & strdtto & "# group by tono"
-        strsql3 = "select  fromno as tono,sum(adjustvalue.amount) as amt from adjustvalue left join sale on (adjustvalue.tono = sale.invno and adjustvalue.type=15) where adjustvalue.type=15 and adjustvalue.fromno in (select mno from [money] where isAdvancePayment=1 and [money].mdate between #" & Format(sdateFrom, "MM/dd/yyyy") & "# and #" & strdtto & "# )  group by fromno"
+        SQL = "select  tono,sum(adjustvalue.amount) as amt from adjustvalue left join sale on (adjustvalue.fromno=sale.invno and adjustvalue.type=11) where adjustvalue.tono in (select mno from [money] where isAdvancePayment=1 and [money].mdate between #" & Format(sdateFrom, "MM\/dd\/yyyy") & "# and #" & strdtto & "# ) and sale.invdate between #" & Format(sdateFrom, "MM\/dd\/yyyy") & "# and #" & strdtto & "# group by tono"
+        strsql3 = "select  fromno as tono,sum(adjustvalue.amount) as amt from adjustvalue left join sale on (adjustvalue.tono = sale.invno and adjustvalue.type=15) where adjustvalue.type=15 and adjustvalue.fromno in (select mno from [money] where isAdvancePayment=1 and [money].mdate between #" & Format(sdateFrom, "MM\/dd\/yyyy") & "# and #" & strdtto & "# )  group by fromno"
         ' Gives every advance receipt a zero row when it has no adjustment. Without it,
         ' tmp1.ddouble1 would be Null for that receipt and the AdvanceAmount comparison below
         ' would drop it.

@@ -96,7 +96,7 @@ Partial Module pmsMdlGSTReports
                                     " LEFT JOIN party ON credit.pcode = party.pcode)" &
                                     " left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode)" &
                                     " LEFT JOIN UNIT ON product.unit=unit.unitno)" &
-                                    " where credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  "
+                                    " where credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  "
             dtgstGrp1RateOnly = pmsFillTable(lccnfgst, asCon)
             DPCode = dtgstGrp1RateOnly.Rows.Count
         ElseIf lcr = True Then
@@ -122,7 +122,7 @@ Partial Module pmsMdlGSTReports
                                     " LEFT JOIN UNIT ON product.unit=unit.unitno) " &
                                     " left join sale on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno)" &
                                     ") where iif((party.bstno IS NULL OR " &
-                                    " party.bstno = '') and Party.STATECODE <> '" & dtcCompST.Rows(0).Item("STATECODE") & "',sale.gross >" & vunreggst & ",party.bstno <> '') and credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  "
+                                    " party.bstno = '') and Party.STATECODE <> '" & dtcCompST.Rows(0).Item("STATECODE") & "',sale.gross >" & vunreggst & ",party.bstno <> '') and credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  "
             dtgstGrp1RateOnly = pmsFillTable(lccnfgst, asCon)
             DPCode = dtgstGrp1RateOnly.Rows.Count
         End If
@@ -131,7 +131,7 @@ Partial Module pmsMdlGSTReports
         " FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno)" &
         " LEFT JOIN product ON saledetail.pno1 = product.pno1)left join party on sale.pcode=party.pcode " &
         " where Party.bstno <> '' and Party.STATECODE <> '" & dtcCompST.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=2 and " &
-        " sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        " sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         ' First block covers registered buyers (non-empty bstno) in a state other than the
         ' company's. A sale with no party, or a party with a Null STATECODE, fails both the = and
         ' <> state tests, so it appears in no block.
@@ -141,7 +141,7 @@ Partial Module pmsMdlGSTReports
        " FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno)" &
        " LEFT JOIN product ON saledetail.pno1 = product.pno1)left join party on sale.pcode=party.pcode " &
        " where Party.bstno <> '' and Party.STATECODE <> '" & dtcCompST.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=3 and " &
-       " sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+       " sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtCR = pmsFillTable(strSQLGST, asCon)
         ' Category 4 lines are fetched one by one instead of summed, because their value comes
         ' from pmsCalTaxAmt per line.
@@ -150,7 +150,7 @@ Partial Module pmsMdlGSTReports
                                    " FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno)" &
                                    " LEFT JOIN product ON saledetail.pno1 = product.pno1)left join party on sale.pcode=party.pcode " &
                                    " where Party.bstno <> '' and Party.STATECODE <> '" & dtcCompST.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=4 and " &
-                                   " sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                                   " sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtAjd = pmsFillTable(strSQLGST, asCon)
         ' A row is added only if the category 2 or 3 sum is positive, or any category 4 line
         ' exists. A block with no sales gets no row even if it has credit notes. sum() returns one
@@ -234,7 +234,7 @@ Partial Module pmsMdlGSTReports
         " FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno)" &
         " LEFT JOIN product ON saledetail.pno1 = product.pno1)left join party on sale.pcode=party.pcode " &
         " where Party.bstno <> '' and Party.STATECODE = '" & dtcCompST.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=2 and " &
-        " sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        " sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         ' Second block covers registered buyers in the company's own state.
         dtSR = pmsFillTable(strSQLGST, asCon)
         '*********** CN ********
@@ -242,14 +242,14 @@ Partial Module pmsMdlGSTReports
        " FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno)" &
        " LEFT JOIN product ON saledetail.pno1 = product.pno1)left join party on sale.pcode=party.pcode " &
        " where Party.bstno <> '' and Party.STATECODE = '" & dtcCompST.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=3 and " &
-       " sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+       " sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtCR = pmsFillTable(strSQLGST, asCon)
         strSQLGST = "SELECT saledetail.quantity,saledetail.freequantity," &
                                    " saledetail.taxper,saledetail.discountper, saledetail.discountrs, saledetail.DisForNet, saledetail.rate, saledetail.mrp" &
                                    " FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno)" &
                                    " LEFT JOIN product ON saledetail.pno1 = product.pno1)left join party on sale.pcode=party.pcode " &
                                    " where Party.bstno <> '' and Party.STATECODE = '" & dtcCompST.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=4 and " &
-                                   " sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                                   " sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtAjd = pmsFillTable(strSQLGST, asCon)
         If Val(dtSR.Rows(0).Item("Gross").ToString) > 0 Then
             bTot1 = True
@@ -318,7 +318,7 @@ Partial Module pmsMdlGSTReports
         " FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno)" &
         " LEFT JOIN product ON saledetail.pno1 = product.pno1)left join party on sale.pcode=party.pcode " &
         " where (party.bstno is null or party.bstno ='') and Party.STATECODE <> '" & dtcCompST.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=2 and " &
-        " sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        " sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         ' Third block covers buyers whose bstno is Null or empty, in a state other than the
         ' company's. Null bstno counts as unregistered here, because it fails the <> '' test of
         ' the registered blocks.
@@ -328,14 +328,14 @@ Partial Module pmsMdlGSTReports
        " FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno)" &
        " LEFT JOIN product ON saledetail.pno1 = product.pno1)left join party on sale.pcode=party.pcode " &
        " where (party.bstno is null or party.bstno ='') and Party.STATECODE <> '" & dtcCompST.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=3 and " &
-       " sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+       " sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtCR = pmsFillTable(strSQLGST, asCon)
         strSQLGST = "SELECT saledetail.quantity,saledetail.freequantity," &
                                    " saledetail.taxper,saledetail.discountper, saledetail.discountrs, saledetail.DisForNet, saledetail.rate, saledetail.mrp" &
                                    " FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno)" &
                                    " LEFT JOIN product ON saledetail.pno1 = product.pno1)left join party on sale.pcode=party.pcode " &
                                    " where (party.bstno is null or party.bstno ='') and Party.STATECODE <> '" & dtcCompST.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=4 and " &
-                                   " sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                                   " sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtAjd = pmsFillTable(strSQLGST, asCon)
         If Val(dtSR.Rows(0).Item("Gross").ToString) > 0 Then
             bTot1 = True
@@ -401,7 +401,7 @@ Partial Module pmsMdlGSTReports
         " FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno)" &
         " LEFT JOIN product ON saledetail.pno1 = product.pno1)left join party on sale.pcode=party.pcode " &
         " where (party.bstno is null or party.bstno ='') and Party.STATECODE = '" & dtcCompST.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=2 and " &
-        " sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        " sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         ' Fourth block covers unregistered buyers in the company's own state.
         dtSR = pmsFillTable(strSQLGST, asCon)
         '*********** CN ********
@@ -409,14 +409,14 @@ Partial Module pmsMdlGSTReports
        " FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno)" &
        " LEFT JOIN product ON saledetail.pno1 = product.pno1)left join party on sale.pcode=party.pcode " &
        " where (party.bstno is null or party.bstno ='') and Party.STATECODE = '" & dtcCompST.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=3 and " &
-       " sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+       " sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtCR = pmsFillTable(strSQLGST, asCon)
         strSQLGST = "SELECT saledetail.quantity,saledetail.freequantity," &
                                    " saledetail.taxper,saledetail.discountper, saledetail.discountrs, saledetail.DisForNet, saledetail.rate, saledetail.mrp" &
                                    " FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno)" &
                                    " LEFT JOIN product ON saledetail.pno1 = product.pno1)left join party on sale.pcode=party.pcode " &
                                    " where (party.bstno is null or party.bstno ='') and Party.STATECODE = '" & dtcCompST.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=4 and " &
-                                   " sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                                   " sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtAjd = pmsFillTable(strSQLGST, asCon)
         If Val(dtSR.Rows(0).Item("Gross").ToString) > 0 Then
             bTot1 = True

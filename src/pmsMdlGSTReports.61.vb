@@ -57,12 +57,12 @@ Partial Module pmsMdlGSTReports
             dtInv.Dispose()
             ' Date literals are written as #MM/dd/yyyy#, month first, whatever the machine's
             ' regional format. BETWEEN includes both end dates.
-            sql = "select distinct seriesname from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+            sql = "select distinct seriesname from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
             dtInv = pmsFillTable(sql, asCon)
             While Not i > dtInv.Rows.Count - 1
                 ' Single quotes in the series name are doubled so the name stays inside the SQL
                 ' string literal.
-                sq1 = "select min(csno) as inv from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and seriesname='" & Replace(dtInv.Rows(i).Item("seriesname").ToString, "'", "''") & "'"
+                sq1 = "select min(csno) as inv from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and seriesname='" & Replace(dtInv.Rows(i).Item("seriesname").ToString, "'", "''") & "'"
                 dtmin = pmsFillTable(sq1, asCon)
                 If dtmin.Rows.Count > 0 Then
                     If Not IsDBNull(dtInv.Rows(i).Item("seriesname").ToString & dtmin.Rows(0).Item("Inv").ToString) Then
@@ -84,16 +84,16 @@ Partial Module pmsMdlGSTReports
                     drNew(0) = "Invoices for outward supply"
                     ' For example, series "A" with lowest csno 101 shows as "A101".
                     drNew(1) = dtInv.Rows(i).Item("seriesname").ToString & dtmin.Rows(0).Item("Inv").ToString
-                    sq2 = "select max(csno) as inv from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and seriesname='" & Replace(dtInv.Rows(i).Item("seriesname").ToString, "'", "''") & "'"
+                    sq2 = "select max(csno) as inv from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and seriesname='" & Replace(dtInv.Rows(i).Item("seriesname").ToString, "'", "''") & "'"
                     dtMax = pmsFillTable(sq2, asCon)
                     drNew(2) = dtInv.Rows(i).Item("seriesname").ToString & dtMax.Rows(0).Item("Inv").ToString
-                    sq3 = "select count(invno)as tot from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and seriesname='" & Replace(dtInv.Rows(i).Item("seriesname").ToString, "'", "''") & "'"
+                    sq3 = "select count(invno)as tot from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and seriesname='" & Replace(dtInv.Rows(i).Item("seriesname").ToString, "'", "''") & "'"
                     dtdiff = pmsFillTable(sq3, asCon)
                     drNew(3) = dtdiff.Rows(0).Item("tot")
                     ' tInvPcs collects the document counts of every section for the grand total.
                     tInvPcs = tInvPcs + Val(dtdiff.Rows(0).Item("tot").ToString)
                     ' Only invoices marked cancel='Y' are counted, and they add to tInvQty.
-                    sq5 = "select count(cancel) as inv from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and seriesname='" & Replace(dtInv.Rows(i).Item("seriesname").ToString, "'", "''") & "' and  cancel='Y'"
+                    sq5 = "select count(cancel) as inv from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and seriesname='" & Replace(dtInv.Rows(i).Item("seriesname").ToString, "'", "''") & "' and  cancel='Y'"
                     dtCarno = pmsFillTable(sq5, asCon)
                     drNew(4) = dtCarno.Rows(0).Item("Inv")
                     tInvQty = tInvQty + Val(dtCarno.Rows(0).Item("Inv").ToString)
@@ -111,7 +111,7 @@ Partial Module pmsMdlGSTReports
         Else
             ' With no series defined, min and max run over all sales in the range, and the numbers
             ' are shown without a prefix.
-            sq1 = "select min(csno) as inv from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+            sq1 = "select min(csno) as inv from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
             dtmin = pmsFillTable(sq1, asCon)
             If dtmin.Rows.Count > 0 Then
                 If Not IsDBNull(dtmin.Rows(0).Item("inv")) Then
@@ -130,14 +130,14 @@ Partial Module pmsMdlGSTReports
                 drNew = dtMain.NewRow()
                 drNew(0) = "Invoices for outward supply"
                 drNew(1) = dtmin.Rows(0).Item("inv")
-                sq2 = "select max(csno) as inv from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                sq2 = "select max(csno) as inv from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
                 dtMax = pmsFillTable(sq2, asCon)
                 drNew(2) = dtMax.Rows(0).Item("Inv")
-                sq3 = "select count(invno)as tot from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                sq3 = "select count(invno)as tot from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
                 dtdiff = pmsFillTable(sq3, asCon)
                 drNew(3) = dtdiff.Rows(0).Item("tot")
                 tInvPcs = tInvPcs + Val(dtdiff.Rows(0).Item("tot").ToString)
-                sq5 = "select count(cancel) as inv from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and cancel='Y'"
+                sq5 = "select count(cancel) as inv from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and cancel='Y'"
                 dtCarno = pmsFillTable(sq5, asCon)
                 drNew(4) = dtCarno.Rows(0).Item("Inv")
                 tInvQty = tInvQty + Val(dtCarno.Rows(0).Item("Inv").ToString)
@@ -152,7 +152,7 @@ Partial Module pmsMdlGSTReports
             FLAGINV = False
         End If
         '**********FOR UNREGISTERED whole sail inward supplies
-        sq3 = "select count(mno)as tot from voucher  where voucher.ReverseChargeBasis=1 and voucher.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        sq3 = "select count(mno)as tot from voucher  where voucher.ReverseChargeBasis=1 and voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtdiff = pmsFillTable(sq3, asCon)
         Dim vhrcount As Double = 0
         ' The reverse-charge row is built only when at least one reverse-charge voucher falls in
@@ -163,7 +163,7 @@ Partial Module pmsMdlGSTReports
         If vhrcount > 0 Then
             ' val() makes the minimum numeric, so mno values "9" and "10" give "VHR-9" as first
             ' and "VHR-10" as last. A text minimum would pick "10".
-            sq1 = "select min(val(mno)) as invno from  voucher  where voucher.ReverseChargeBasis=1 and voucher.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+            sq1 = "select min(val(mno)) as invno from  voucher  where voucher.ReverseChargeBasis=1 and voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
             dtmin = pmsFillTable(sq1, asCon)
             If dtmin.Rows.Count > 0 Then
                 ' The first number is shown with the prefix "VHR-". An empty result yields an
@@ -184,10 +184,10 @@ Partial Module pmsMdlGSTReports
                 drNew = dtMain.NewRow()
                 drNew(0) = "Invoices for inward supply from unregistered person"
                 drNew(1) = IIf(Not IsDBNull(dtmin.Rows(0).Item("InvNo").ToString) And dtmin.Rows(0).Item("InvNo").ToString <> "", "VHR-" & dtmin.Rows(0).Item("InvNo").ToString, "")
-                sq2 = "select max(val(mno)) as inv from voucher  where voucher.ReverseChargeBasis=1 and voucher.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                sq2 = "select max(val(mno)) as inv from voucher  where voucher.ReverseChargeBasis=1 and voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
                 dtMax = pmsFillTable(sq2, asCon)
                 drNew(2) = IIf(Not IsDBNull(dtMax.Rows(0).Item("Inv").ToString) And dtMax.Rows(0).Item("Inv").ToString <> "", "VHR-" & dtMax.Rows(0).Item("Inv").ToString, "")
-                sq3 = "select count(mno)as tot from voucher  where voucher.ReverseChargeBasis=1 and voucher.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                sq3 = "select count(mno)as tot from voucher  where voucher.ReverseChargeBasis=1 and voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
                 dtdiff = pmsFillTable(sq3, asCon)
                 drNew(3) = dtdiff.Rows(0).Item("tot")
                 tInvPcs = tInvPcs + Val(dtdiff.Rows(0).Item("tot").ToString)
@@ -210,7 +210,7 @@ Partial Module pmsMdlGSTReports
         drNew(0) = "Revised Invoice"
         dtMain.Rows.Add(drNew)
         '*************FOR DEBIT NOTE
-        sq1 = "select min(val(csno)) as invno from debit where debit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        sq1 = "select min(val(csno)) as invno from debit where debit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtmin = pmsFillTable(sq1, asCon)
         If Val(dtmin.Rows.Count) > 0 Then
             If Not IsDBNull(dtmin.Rows(0).Item("InvNo")) Then
@@ -229,10 +229,10 @@ Partial Module pmsMdlGSTReports
             drNew = dtMain.NewRow()
             drNew(0) = "Debit Note"
             drNew(1) = dtmin.Rows(0).Item("InvNo")
-            sq2 = "select max(val(csno)) as inv from debit where debit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+            sq2 = "select max(val(csno)) as inv from debit where debit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
             dtMax = pmsFillTable(sq2, asCon)
             drNew(2) = dtMax.Rows(0).Item("Inv")
-            sq3 = "select count(creditno)as tot from debit where debit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+            sq3 = "select count(creditno)as tot from debit where debit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
             dtdiff = pmsFillTable(sq3, asCon)
             drNew(3) = dtdiff.Rows(0).Item("tot")
             tInvPcs = tInvPcs + Val(dtdiff.Rows(0).Item("tot").ToString)
@@ -259,10 +259,10 @@ Partial Module pmsMdlGSTReports
             dtInv.Dispose()
             ' Series are taken from credit notes dated in the range, so a series with no credit
             ' notes then gets no row.
-            sql = "select distinct seriesname from credit where credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+            sql = "select distinct seriesname from credit where credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
             dtInv = pmsFillTable(sql, asCon)
             While Not i > dtInv.Rows.Count - 1
-                sq1 = "select min(csno) as InvNo  from credit where credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  and seriesname='" & Replace(dtInv.Rows(i).Item("seriesname").ToString, "'", "''") & "'"
+                sq1 = "select min(csno) as InvNo  from credit where credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  and seriesname='" & Replace(dtInv.Rows(i).Item("seriesname").ToString, "'", "''") & "'"
                 dtmin = pmsFillTable(sq1, asCon)
                 If dtmin.Rows.Count > 0 Then
                     If Not IsDBNull(dtInv.Rows(i).Item("seriesname").ToString & dtmin.Rows(0).Item("InvNo").ToString) Then
@@ -282,10 +282,10 @@ Partial Module pmsMdlGSTReports
                     drNew(0) = "Credit Note"
                     ' The credit note number is the series name followed by csno, as for sales.
                     drNew(1) = dtInv.Rows(i).Item("seriesname").ToString & dtmin.Rows(0).Item("InvNo").ToString
-                    sq2 = "select max(csno) as inv from credit where credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  and seriesname='" & Replace(dtInv.Rows(i).Item("seriesname").ToString, "'", "''") & "'"
+                    sq2 = "select max(csno) as inv from credit where credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  and seriesname='" & Replace(dtInv.Rows(i).Item("seriesname").ToString, "'", "''") & "'"
                     dtMax = pmsFillTable(sq2, asCon)
                     drNew(2) = dtInv.Rows(i).Item("seriesname").ToString & dtMax.Rows(0).Item("Inv").ToString
-                    sq3 = "select count(creditno)as tot from credit where credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  and seriesname='" & Replace(dtInv.Rows(i).Item("seriesname").ToString, "'", "''") & "'"
+                    sq3 = "select count(creditno)as tot from credit where credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  and seriesname='" & Replace(dtInv.Rows(i).Item("seriesname").ToString, "'", "''") & "'"
                     dtdiff = pmsFillTable(sq3, asCon)
                     drNew(3) = dtdiff.Rows(0).Item("tot")
                     tInvPcs = tInvPcs + Val(dtdiff.Rows(0).Item("tot").ToString)
@@ -303,7 +303,7 @@ Partial Module pmsMdlGSTReports
             carno = ""
             FLAGINV = False
         Else
-            sq1 = "select min(csno) as invno from credit where credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+            sq1 = "select min(csno) as invno from credit where credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
             dtmin = pmsFillTable(sq1, asCon)
             If dtmin.Rows.Count > 0 Then
                 If Not IsDBNull(dtmin.Rows(0).Item("InvNo")) Then
@@ -322,10 +322,10 @@ Partial Module pmsMdlGSTReports
                 drNew = dtMain.NewRow()
                 drNew(0) = "Credit Note"
                 drNew(1) = dtmin.Rows(0).Item("InvNo")
-                sq2 = "select max(csno) as inv from credit where credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                sq2 = "select max(csno) as inv from credit where credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
                 dtMax = pmsFillTable(sq2, asCon)
                 drNew(2) = dtMax.Rows(0).Item("Inv")
-                sq3 = "select count(creditno)as tot from credit where credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                sq3 = "select count(creditno)as tot from credit where credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
                 dtdiff = pmsFillTable(sq3, asCon)
                 drNew(3) = dtdiff.Rows(0).Item("tot")
                 tInvPcs = tInvPcs + Val(dtdiff.Rows(0).Item("tot").ToString)
@@ -343,12 +343,12 @@ Partial Module pmsMdlGSTReports
         End If
         ' Receipts are ordered by csno, but the number shown is the mno of the record with the
         ' lowest csno.
-        sq1 = "select min(csno) as invno from [money] where [money].mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        sq1 = "select min(csno) as invno from [money] where [money].mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtmin = pmsFillTable(sq1, asCon)
         If dtmin.Rows.Count > 0 Then
             If Not IsDBNull(dtmin.Rows(0).Item("invno")) Then
                 ' csno is joined without quotes, so it is treated as a numeric column.
-                sq2 = "select mno as invno2 from [money] where [money].mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and csno=" & dtmin.Rows(0).Item("invno")
+                sq2 = "select mno as invno2 from [money] where [money].mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and csno=" & dtmin.Rows(0).Item("invno")
                 dtMax = pmsFillTable(sq2, asCon)
                 If Len(dtMax.Rows(0).Item("InvNo2")) > 0 Then
                     FLAGINV = True
@@ -367,7 +367,7 @@ Partial Module pmsMdlGSTReports
             drNew(1) = dtMax.Rows(0).Item("InvNo2")
             sq2 = ""
             dtMax.Dispose()
-            sq2 = "select max(csno) as inv from [money]  where [money].mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+            sq2 = "select max(csno) as inv from [money]  where [money].mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
             dtMax = pmsFillTable(sq2, asCon)
             ' The mno of the highest csno is looked up by csno alone, without the date filter.
             sq3 = "select mno as inv2 from [money] where csno=" & dtMax.Rows(0).Item("inv").ToString
@@ -376,7 +376,7 @@ Partial Module pmsMdlGSTReports
             sq3 = ""
             dtdiff.Dispose()
             ' Counts receipts in the range that have a non-null mno.
-            sq3 = "select count(mno)as tot from [money]  where [money].mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+            sq3 = "select count(mno)as tot from [money]  where [money].mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
             dtdiff = pmsFillTable(sq3, asCon)
             drNew(3) = dtdiff.Rows(0).Item("tot")
             tInvPcs = tInvPcs + Val(dtdiff.Rows(0).Item("tot").ToString)
@@ -393,11 +393,11 @@ Partial Module pmsMdlGSTReports
         FLAGINV = False
         ' Payment vouchers are ordered by AutoInc. First and last show the mno of the lowest and
         ' highest AutoInc in the range.
-        sq1 = "select min(AutoInc) as invno from voucher where voucher.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        sq1 = "select min(AutoInc) as invno from voucher where voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtmin = pmsFillTable(sq1, asCon)
         If dtmin.Rows.Count > 0 Then
             If Not IsDBNull(dtmin.Rows(0).Item("invno")) Then
-                sq2 = "select mno as invno2 from voucher where voucher.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# AND AutoInc=" & dtmin.Rows(0).Item("invno")
+                sq2 = "select mno as invno2 from voucher where voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# AND AutoInc=" & dtmin.Rows(0).Item("invno")
                 dtMax = pmsFillTable(sq2, asCon)
                 If Len(dtMax.Rows(0).Item("InvNo2")) > 0 Then
                     FLAGINV = True
@@ -416,7 +416,7 @@ Partial Module pmsMdlGSTReports
             drNew(1) = dtMax.Rows(0).Item("InvNo2")
             sq2 = ""
             dtMax.Dispose()
-            sq2 = "select max(AutoInc) as inv from voucher  where voucher.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+            sq2 = "select max(AutoInc) as inv from voucher  where voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
             dtMax = pmsFillTable(sq2, asCon)
             sq3 = "select mno as inv2 from voucher where AutoInc=" & dtMax.Rows(0).Item("inv").ToString
             dtdiff = pmsFillTable(sq3, asCon)
@@ -424,7 +424,7 @@ Partial Module pmsMdlGSTReports
             sq3 = ""
             dtdiff.Dispose()
             ' This counts every voucher in the range, whatever its ReverseChargeBasis.
-            sq3 = "select count(AutoInc)as tot from voucher  where voucher.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+            sq3 = "select count(AutoInc)as tot from voucher  where voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
 
             dtdiff = pmsFillTable(sq3, asCon)
             drNew(3) = dtdiff.Rows(0).Item("tot")
@@ -442,11 +442,11 @@ Partial Module pmsMdlGSTReports
         FLAGINV = False
         ' Refunds are journal entries whose type contains "REFUND". The row shows the mno of the
         ' lowest and highest AutoInc among them.
-        sq1 = "select min(AutoInc) as invno from mjournal where  mjournal.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and instr(type,'REFUND')>0 "
+        sq1 = "select min(AutoInc) as invno from mjournal where  mjournal.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and instr(type,'REFUND')>0 "
         dtmin = pmsFillTable(sq1, asCon)
         If dtmin.Rows.Count > 0 Then
             If Not IsDBNull(dtmin.Rows(0).Item("invno")) Then
-                sq2 = "select mno as invno2 from mjournal where  mjournal.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and instr(type,'REFUND')>0 and AutoInc=" & dtmin.Rows(0).Item("invno")
+                sq2 = "select mno as invno2 from mjournal where  mjournal.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and instr(type,'REFUND')>0 and AutoInc=" & dtmin.Rows(0).Item("invno")
                 dtMax = pmsFillTable(sq2, asCon)
                 If Len(dtMax.Rows(0).Item("InvNo2")) > 0 Then
                     FLAGINV = True
@@ -465,16 +465,16 @@ Partial Module pmsMdlGSTReports
             drNew(1) = dtMax.Rows(0).Item("InvNo2")
             sq2 = ""
             dtMax.Dispose()
-            sq2 = "select max(AutoInc) as inv from mjournal where mjournal.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and instr(type,'REFUND')>0 "
+            sq2 = "select max(AutoInc) as inv from mjournal where mjournal.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and instr(type,'REFUND')>0 "
             dtMax = pmsFillTable(sq2, asCon)
             ' Unlike receipts and payments, the last-number lookup repeats the date and type
             ' filters.
-            sq3 = "select mno as inv2 from mjournal where mjournal.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and instr(type,'REFUND')>0 and  AutoInc=" & dtMax.Rows(0).Item("inv").ToString
+            sq3 = "select mno as inv2 from mjournal where mjournal.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and instr(type,'REFUND')>0 and  AutoInc=" & dtMax.Rows(0).Item("inv").ToString
             dtdiff = pmsFillTable(sq3, asCon)
             drNew(2) = dtdiff.Rows(0).Item("Inv2")
             sq3 = ""
             dtdiff.Dispose()
-            sq3 = "select count(mno)as tot from mjournal where mjournal.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and instr(type,'REFUND')>0 "
+            sq3 = "select count(mno)as tot from mjournal where mjournal.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and instr(type,'REFUND')>0 "
             dtdiff = pmsFillTable(sq3, asCon)
             drNew(3) = dtdiff.Rows(0).Item("tot")
             tInvPcs = tInvPcs + Val(dtdiff.Rows(0).Item("tot").ToString)
@@ -491,7 +491,7 @@ Partial Module pmsMdlGSTReports
         FLAGINV = False
         ' Pack rows with challantype 2 are reported as job work challans. val() orders their
         ' numbers numerically.
-        sq1 = "select min(val(invno)) as invno from pack where pack.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and challantype=2"
+        sq1 = "select min(val(invno)) as invno from pack where pack.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and challantype=2"
         dtmin = pmsFillTable(sq1, asCon)
         If dtmin.Rows.Count > 0 Then
             If Not IsDBNull(dtmin.Rows(0).Item("InvNo")) Then
@@ -511,10 +511,10 @@ Partial Module pmsMdlGSTReports
             drNew = dtMain.NewRow()
             drNew(0) = "Delivery Challan for job work"
             drNew(1) = dtmin.Rows(0).Item("InvNo")
-            sq2 = "select max(val(invno)) as inv from pack where pack.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and challantype=2"
+            sq2 = "select max(val(invno)) as inv from pack where pack.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and challantype=2"
             dtMax = pmsFillTable(sq2, asCon)
             drNew(2) = dtMax.Rows(0).Item("Inv")
-            sq3 = "select count(invno)as tot from pack where pack.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and challantype=2"
+            sq3 = "select count(invno)as tot from pack where pack.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and challantype=2"
             dtdiff = pmsFillTable(sq3, asCon)
             drNew(3) = dtdiff.Rows(0).Item("tot")
             tInvPcs = tInvPcs + Val(dtdiff.Rows(0).Item("tot").ToString)
@@ -529,7 +529,7 @@ Partial Module pmsMdlGSTReports
         carno = ""
         FLAGINV = False
         '*************FOR DELIVERY CHALLAN FOR APPROVAL
-        sq1 = "select min(val(invno)) as invno from pack where pack.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and challantype=3"
+        sq1 = "select min(val(invno)) as invno from pack where pack.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and challantype=3"
         dtmin = pmsFillTable(sq1, asCon)
         If dtmin.Rows.Count > 0 Then
             If Not IsDBNull(dtmin.Rows(0).Item("InvNo")) Then
@@ -548,10 +548,10 @@ Partial Module pmsMdlGSTReports
             drNew = dtMain.NewRow()
             drNew(0) = "Delivery Challan for supply on approval"
             drNew(1) = dtmin.Rows(0).Item("InvNo")
-            sq2 = "select max(val(invno)) as inv from pack  where pack.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and challantype=3"
+            sq2 = "select max(val(invno)) as inv from pack  where pack.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and challantype=3"
             dtMax = pmsFillTable(sq2, asCon)
             drNew(2) = dtMax.Rows(0).Item("Inv")
-            sq3 = "select count(invno)as tot from pack  where pack.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and challantype=3"
+            sq3 = "select count(invno)as tot from pack  where pack.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and challantype=3"
             dtdiff = pmsFillTable(sq3, asCon)
             drNew(3) = dtdiff.Rows(0).Item("tot")
             tInvPcs = tInvPcs + Val(dtdiff.Rows(0).Item("tot").ToString)

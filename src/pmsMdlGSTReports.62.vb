@@ -52,36 +52,36 @@ Partial Module pmsMdlGSTReports
             ' Only series that have sales in the period get a row, so a series with none is left
             ' out.
             mFromStr = "select distinct seriesname from sale where sale.invdate between #" _
-                & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
             rsr11 = pmsFillTable(mFromStr, asCon)
             '****************************************************
             While kk <= rsr11.Rows.Count - 1
                 nRow = dtMain.NewRow
                 nRow.Item(0) = "Invoices for outward supply"
                 '2nd
-                mQureystr = "select min(csno) as inv from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                            & "# and #" & Format(ToDate, "MM/dd/yyyy") _
-                            & "# and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                            & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and seriesname='" & Replace(rsr11.Rows(kk).Item("seriesname").ToString, "'", "''") & "'"
+                mQureystr = "select min(csno) as inv from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                            & "# and #" & Format(ToDate, "MM\/dd\/yyyy") _
+                            & "# and sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                            & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and seriesname='" & Replace(rsr11.Rows(kk).Item("seriesname").ToString, "'", "''") & "'"
                 ' Quotes in the series name are doubled so the name stays one SQL string literal.
                 rsR0 = pmsFillTable(mQureystr, asCon)
                 ' The series name is prefixed to the number. Example: series "A" with lowest csno
                 ' 101 gives "A101".
                 nRow.Item(1) = rsr11.Rows(kk).Item("seriesname").ToString & rsR0.Rows(0).Item("Inv").ToString
                 '3rd
-                mQureystr = "select max(csno) as inv from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                                            & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and seriesname='" & Replace(rsr11.Rows(kk).Item("seriesname").ToString, "'", "''") & "'"
+                mQureystr = "select max(csno) as inv from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                                            & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and seriesname='" & Replace(rsr11.Rows(kk).Item("seriesname").ToString, "'", "''") & "'"
                 rsR1 = pmsFillTable(mQureystr, asCon)
                 nRow.Item(2) = rsr11.Rows(kk).Item("seriesname").ToString & rsR1.Rows(0).Item("Inv").ToString
                 '4th
-                mQureystr = "select count(invno)as tot from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                                        & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and seriesname='" & Replace(rsr11.Rows(kk).Item("seriesname").ToString, "'", "''") & "'"
+                mQureystr = "select count(invno)as tot from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                                        & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and seriesname='" & Replace(rsr11.Rows(kk).Item("seriesname").ToString, "'", "''") & "'"
                 rsR6 = pmsFillTable(mQureystr, asCon)
                 nRow.Item(3) = rsR6.Rows(0).Item("tot")
                 l1 = l1 + Val(rsR6.Rows(0).Item("tot").ToString)
                 '5th
-                mQureystr = "select count(cancel) as inv from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                                    & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and seriesname='" & Replace(rsr11.Rows(kk).Item("seriesname").ToString, "'", "''") & "' and  cancel='Y'"
+                mQureystr = "select count(cancel) as inv from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                                    & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and seriesname='" & Replace(rsr11.Rows(kk).Item("seriesname").ToString, "'", "''") & "' and  cancel='Y'"
                 ' Only sales report cancellations, as rows with cancel='Y'. Every other row puts 0
                 ' in column 4.
                 rsR7 = pmsFillTable(mQureystr, asCon)
@@ -100,24 +100,24 @@ Partial Module pmsMdlGSTReports
 
             nRow = dtMain.NewRow
             nRow.Item(0) = "Invoices for outward supply"
-            mQureystr = "select min(csno) as inv from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                        & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+            mQureystr = "select min(csno) as inv from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                        & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
             rsR0 = pmsFillTable(mQureystr, asCon)
             nRow.Item(1) = rsR0.Rows(0).Item("inv")
             '2nd
-            mQureystr = "select max(csno) as inv from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                                        & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+            mQureystr = "select max(csno) as inv from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                                        & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
             rsR1 = pmsFillTable(mQureystr, asCon)
             nRow.Item(2) = rsR1.Rows(0).Item("Inv")
             '4th
-            mQureystr = "select count(invno)as tot from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                                    & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+            mQureystr = "select count(invno)as tot from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                                    & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
             rsR6 = pmsFillTable(mQureystr, asCon)
             nRow.Item(3) = rsR6.Rows(0).Item("tot")
             l1 = l1 + Val(rsR6.Rows(0).Item("tot").ToString)
             '5th
-            mQureystr = "select count(cancel) as inv from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                                & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and cancel='Y'"
+            mQureystr = "select count(cancel) as inv from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                                & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and cancel='Y'"
             rsR7 = pmsFillTable(mQureystr, asCon)
             nRow.Item(4) = rsR7.Rows(0).Item("Inv")
             m1 = m1 + Val(rsR7.Rows(0).Item("Inv").ToString)
@@ -134,8 +134,8 @@ Partial Module pmsMdlGSTReports
 
         '************************ if invoices for inward supply from unregistered person
 
-        mQureystr = "select count(mno)as tot from voucher  where voucher.ReverseChargeBasis=1 and voucher.mdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                                        & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        mQureystr = "select count(mno)as tot from voucher  where voucher.ReverseChargeBasis=1 and voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                                        & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         rsR6 = pmsFillTable(mQureystr, asCon)
         Dim contInw As Double = 0.0
         contInw = rsR6.Rows(0).Item("tot")
@@ -150,18 +150,18 @@ Partial Module pmsMdlGSTReports
             ' val(mno) makes min and max compare as numbers, so "10" ranks above "9". The result
             ' is shown as "VHR-" plus the number, e.g. 12 gives "VHR-12". If the value is empty,
             ' the cell gets an empty string.
-            mQureystr = "select min(val(mno)) as invno from  voucher  where voucher.ReverseChargeBasis=1 and voucher.mdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                        & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+            mQureystr = "select min(val(mno)) as invno from  voucher  where voucher.ReverseChargeBasis=1 and voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                        & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
             rsR0 = pmsFillTable(mQureystr, asCon)
             nRow.Item(1) = IIf((IsDBNull(rsR0.Rows(0).Item("InvNo").ToString) = False) And (rsR0.Rows(0).Item("InvNo").ToString <> ""), "VHR-" & rsR0.Rows(0).Item("InvNo").ToString, "")
             '2nd
-            mQureystr = "select max(val(mno)) as inv from voucher  where voucher.ReverseChargeBasis=1 and voucher.mdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                                        & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+            mQureystr = "select max(val(mno)) as inv from voucher  where voucher.ReverseChargeBasis=1 and voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                                        & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
             rsR1 = pmsFillTable(mQureystr, asCon)
             nRow.Item(2) = IIf((IsDBNull(rsR1.Rows(0).Item("Inv").ToString) = False) And (rsR1.Rows(0).Item("Inv").ToString <> ""), "VHR-" & rsR1.Rows(0).Item("Inv").ToString, "")
             '4th
-            mQureystr = "select count(mno)as tot from voucher  where voucher.ReverseChargeBasis=1 and voucher.mdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                                    & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+            mQureystr = "select count(mno)as tot from voucher  where voucher.ReverseChargeBasis=1 and voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                                    & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
             rsR6 = pmsFillTable(mQureystr, asCon)
             nRow.Item(3) = rsR6.Rows(0).Item("tot")
             l1 = l1 + Val(rsR6.Rows(0).Item("tot").ToString)
@@ -188,18 +188,18 @@ Partial Module pmsMdlGSTReports
         nRow = dtMain.NewRow
         nRow.Item(0) = "Debit Note"
         ' val(csno) orders debit notes numerically rather than as text.
-        mQureystr = "select min(val(csno)) as invno from debit where debit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                        & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        mQureystr = "select min(val(csno)) as invno from debit where debit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                        & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         rsR0 = pmsFillTable(mQureystr, asCon)
         nRow.Item(1) = rsR0.Rows(0).Item("InvNo")
         '2nd
-        mQureystr = "select max(val(csno)) as inv from debit where debit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                                    & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        mQureystr = "select max(val(csno)) as inv from debit where debit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                                    & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         rsR1 = pmsFillTable(mQureystr, asCon)
         nRow.Item(2) = rsR1.Rows(0).Item("Inv")
         '4th
-        mQureystr = "select count(creditno)as tot from debit where debit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                                & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        mQureystr = "select count(creditno)as tot from debit where debit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                                & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         rsR6 = pmsFillTable(mQureystr, asCon)
         nRow.Item(3) = rsR6.Rows(0).Item("tot")
         l1 = l1 + Val(rsR6.Rows(0).Item("tot").ToString)
@@ -224,26 +224,26 @@ Partial Module pmsMdlGSTReports
             ' Credit notes are grouped by the series names found in credit within the period,
             ' under the same billseries test as sales.
             mFromStr = "select distinct seriesname from credit where credit.creditdate between #" _
-                & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
             rsr11 = pmsFillTable(mFromStr, asCon)
             '****************************************************
             While kk <= rsr11.Rows.Count - 1
                 nRow = dtMain.NewRow
                 nRow.Item(0) = "Credit Note"
                 '2nd
-                mQureystr = "select min(csno) as InvNo  from credit where credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                                & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  and seriesname='" & Replace(rsr11.Rows(kk).Item("seriesname").ToString, "'", "''") & "'"
+                mQureystr = "select min(csno) as InvNo  from credit where credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                                & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  and seriesname='" & Replace(rsr11.Rows(kk).Item("seriesname").ToString, "'", "''") & "'"
                 rsR0 = pmsFillTable(mQureystr, asCon)
                 ' As with sales, the series name is prefixed to the credit-note number.
                 nRow.Item(1) = rsr11.Rows(kk).Item("seriesname").ToString & rsR0.Rows(0).Item("InvNo").ToString
                 '3rd
-                mQureystr = "select max(csno) as inv from credit where credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                                            & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  and seriesname='" & Replace(rsr11.Rows(kk).Item("seriesname").ToString, "'", "''") & "'"
+                mQureystr = "select max(csno) as inv from credit where credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                                            & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  and seriesname='" & Replace(rsr11.Rows(kk).Item("seriesname").ToString, "'", "''") & "'"
                 rsR1 = pmsFillTable(mQureystr, asCon)
                 nRow.Item(2) = rsr11.Rows(kk).Item("seriesname").ToString & rsR1.Rows(0).Item("Inv").ToString
                 '4th
-                mQureystr = "select count(creditno)as tot from credit where credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                                        & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  and seriesname='" & Replace(rsr11.Rows(kk).Item("seriesname").ToString, "'", "''") & "'"
+                mQureystr = "select count(creditno)as tot from credit where credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                                        & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  and seriesname='" & Replace(rsr11.Rows(kk).Item("seriesname").ToString, "'", "''") & "'"
                 rsR6 = pmsFillTable(mQureystr, asCon)
                 nRow.Item(3) = rsR6.Rows(0).Item("tot")
                 l1 = l1 + Val(rsR6.Rows(0).Item("tot").ToString)
@@ -263,18 +263,18 @@ Partial Module pmsMdlGSTReports
             nRow.Item(0) = "Credit Note"
             ' With no series defined, a single credit-note row shows the raw csno values without a
             ' prefix.
-            mQureystr = "select min(csno) as invno from credit where credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                            & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+            mQureystr = "select min(csno) as invno from credit where credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                            & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
             rsR0 = pmsFillTable(mQureystr, asCon)
             nRow.Item(1) = rsR0.Rows(0).Item("InvNo")
             '2nd
-            mQureystr = "select max(csno) as inv from credit where credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                                        & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+            mQureystr = "select max(csno) as inv from credit where credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                                        & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
             rsR1 = pmsFillTable(mQureystr, asCon)
             nRow.Item(2) = rsR1.Rows(0).Item("Inv")
             '4th
-            mQureystr = "select count(creditno)as tot from credit where credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                                    & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+            mQureystr = "select count(creditno)as tot from credit where credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                                    & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
             rsR6 = pmsFillTable(mQureystr, asCon)
             nRow.Item(3) = rsR6.Rows(0).Item("tot")
             l1 = l1 + Val(rsR6.Rows(0).Item("tot").ToString)
@@ -290,23 +290,23 @@ Partial Module pmsMdlGSTReports
         End If
         nRow = dtMain.NewRow
         nRow.Item(0) = "Receipt Voucher"
-        mQureystr = "select min(csno) as invno from [money] where [money].mdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                        & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        mQureystr = "select min(csno) as invno from [money] where [money].mdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                        & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         rsR0 = pmsFillTable(mQureystr, asCon)
 
         ' Receipts are ranged by csno but shown by mno. The lowest csno in the period picks the
         ' row whose mno is displayed. With no receipts in the period the min is null, nothing
         ' follows csno= and this query fails, so the first-number cell stays unset.
-        mFromStr1 = "select mno as invno2 from [money] where [money].mdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                        & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and csno=" & rsR0.Rows(0).Item("invno")
+        mFromStr1 = "select mno as invno2 from [money] where [money].mdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                        & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and csno=" & rsR0.Rows(0).Item("invno")
 
         rsR2 = pmsFillTable(mFromStr1, asCon)
         nRow.Item(1) = rsR2.Rows(0).Item("InvNo2")
         '2nd
         mFromStr1 = ""
         rsR2.Dispose()
-        mFromStr1 = "select max(csno) as inv from [money]  where [money].mdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                                    & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        mFromStr1 = "select max(csno) as inv from [money]  where [money].mdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                                    & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         rsR1 = pmsFillTable(mFromStr1, asCon)
 
         ' The highest csno found above picks the receipt whose mno is shown as the last number.
@@ -318,8 +318,8 @@ Partial Module pmsMdlGSTReports
 
         ContCount = ""
         rsR3.Dispose()
-        ContCount = "select count(mno)as tot from [money]  where [money].mdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                                & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        ContCount = "select count(mno)as tot from [money]  where [money].mdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                                & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         rsR3 = pmsFillTable(ContCount, asCon)
         nRow.Item(3) = rsR3.Rows(0).Item("tot")
         l1 = l1 + Val(rsR3.Rows(0).Item("tot").ToString)
@@ -340,12 +340,12 @@ Partial Module pmsMdlGSTReports
         nRow.Item(0) = "Payment Voucher"
         ' Payment vouchers are ranged by AutoInc and shown by mno. This covers every voucher in
         ' the period, reverse-charge ones included.
-        mQureystr = "select min(AutoInc) as invno from voucher where voucher.mdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                        & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        mQureystr = "select min(AutoInc) as invno from voucher where voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                        & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         rsR0 = pmsFillTable(mQureystr, asCon)
 
-        mFromStr1 = "select mno as invno2 from voucher where voucher.mdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                        & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# AND AutoInc=" & rsR0.Rows(0).Item("invno")
+        mFromStr1 = "select mno as invno2 from voucher where voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                        & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# AND AutoInc=" & rsR0.Rows(0).Item("invno")
 
         rsR2 = pmsFillTable(mFromStr1, asCon)
         nRow.Item(1) = rsR2.Rows(0).Item("InvNo2")
@@ -353,8 +353,8 @@ Partial Module pmsMdlGSTReports
 
         mFromStr1 = ""
         rsR2.Dispose()
-        mFromStr1 = "select max(AutoInc) as inv from voucher  where voucher.mdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                                    & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        mFromStr1 = "select max(AutoInc) as inv from voucher  where voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                                    & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         rsR1 = pmsFillTable(mFromStr1, asCon)
 
         ' The highest AutoInc found above picks the voucher whose mno is shown as the last number.
@@ -366,8 +366,8 @@ Partial Module pmsMdlGSTReports
 
         ContCount = ""
         rsR3.Dispose()
-        ContCount = "select count(AutoInc)as tot from voucher  where voucher.mdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                                & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        ContCount = "select count(AutoInc)as tot from voucher  where voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                                & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         rsR3 = pmsFillTable(ContCount, asCon)
         nRow.Item(3) = rsR3.Rows(0).Item("tot")
         l1 = l1 + Val(rsR3.Rows(0).Item("tot").ToString)
@@ -385,12 +385,12 @@ Partial Module pmsMdlGSTReports
         nRow.Item(0) = "Refund Voucher"
         ' Refund vouchers are mjournal rows whose type contains REFUND anywhere; instr returns 0
         ' when it is absent. As with payments, AutoInc picks the row and mno is displayed.
-        mQureystr = "select min(AutoInc) as invno from mjournal where  mjournal.mdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                        & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and instr(type,'REFUND')>0 "
+        mQureystr = "select min(AutoInc) as invno from mjournal where  mjournal.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                        & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and instr(type,'REFUND')>0 "
         rsR0 = pmsFillTable(mQureystr, asCon)
 
-        mFromStr1 = "select mno as invno2 from mjournal where  mjournal.mdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                        & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and instr(type,'REFUND')>0 and AutoInc=" & rsR0.Rows(0).Item("invno")
+        mFromStr1 = "select mno as invno2 from mjournal where  mjournal.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                        & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and instr(type,'REFUND')>0 and AutoInc=" & rsR0.Rows(0).Item("invno")
 
         rsR2 = pmsFillTable(mFromStr1, asCon)
         nRow.Item(1) = rsR2.Rows(0).Item("InvNo2")
@@ -398,12 +398,12 @@ Partial Module pmsMdlGSTReports
 
         mFromStr1 = ""
         rsR2.Dispose()
-        mFromStr1 = "select max(AutoInc) as inv from mjournal where mjournal.mdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                                    & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and instr(type,'REFUND')>0 "
+        mFromStr1 = "select max(AutoInc) as inv from mjournal where mjournal.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                                    & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and instr(type,'REFUND')>0 "
         rsR1 = pmsFillTable(mFromStr1, asCon)
 
-        ContCount = "select mno as inv2 from mjournal where mjournal.mdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                                    & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and instr(type,'REFUND')>0 and  AutoInc=" & rsR1.Rows(0).Item("inv").ToString
+        ContCount = "select mno as inv2 from mjournal where mjournal.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                                    & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and instr(type,'REFUND')>0 and  AutoInc=" & rsR1.Rows(0).Item("inv").ToString
         rsR3 = pmsFillTable(ContCount, asCon)
 
         nRow.Item(2) = rsR3.Rows(0).Item("Inv2")
@@ -411,8 +411,8 @@ Partial Module pmsMdlGSTReports
 
         ContCount = ""
         rsR3.Dispose()
-        ContCount = "select count(mno)as tot from mjournal where mjournal.mdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                                & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and instr(type,'REFUND')>0 "
+        ContCount = "select count(mno)as tot from mjournal where mjournal.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                                & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and instr(type,'REFUND')>0 "
         rsR3 = pmsFillTable(ContCount, asCon)
         nRow.Item(3) = rsR3.Rows(0).Item("tot")
         l1 = l1 + Val(rsR3.Rows(0).Item("tot").ToString)
@@ -431,18 +431,18 @@ Partial Module pmsMdlGSTReports
         nRow.Item(0) = "Delivery Challan for job work"
         ' Pack rows with challantype 2 form this job-work line, and type 3 forms the
         ' supply-on-approval line below. Numbers are compared through val.
-        mQureystr = "select min(val(invno)) as invno from pack where pack.invdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                        & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and challantype=2"
+        mQureystr = "select min(val(invno)) as invno from pack where pack.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                        & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and challantype=2"
         rsR0 = pmsFillTable(mQureystr, asCon)
         nRow.Item(1) = rsR0.Rows(0).Item("InvNo")
         '2nd
-        mQureystr = "select max(val(invno)) as inv from pack where pack.invdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                                    & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and challantype=2"
+        mQureystr = "select max(val(invno)) as inv from pack where pack.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                                    & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and challantype=2"
         rsR1 = pmsFillTable(mQureystr, asCon)
         nRow.Item(2) = rsR1.Rows(0).Item("Inv")
         '4th
-        mQureystr = "select count(invno)as tot from pack where pack.invdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                                & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and challantype=2"
+        mQureystr = "select count(invno)as tot from pack where pack.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                                & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and challantype=2"
         rsR6 = pmsFillTable(mQureystr, asCon)
         nRow.Item(3) = rsR6.Rows(0).Item("tot")
         l1 = l1 + Val(rsR6.Rows(0).Item("tot").ToString)
@@ -459,18 +459,18 @@ Partial Module pmsMdlGSTReports
         mFromStr = ""
         nRow = dtMain.NewRow
         nRow.Item(0) = "Delivery Challan for supply on approval"
-        mQureystr = "select min(val(invno)) as invno from pack where pack.invdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                        & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and challantype=3"
+        mQureystr = "select min(val(invno)) as invno from pack where pack.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                        & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and challantype=3"
         rsR0 = pmsFillTable(mQureystr, asCon)
         nRow.Item(1) = rsR0.Rows(0).Item("InvNo")
         '2nd
-        mQureystr = "select max(val(invno)) as inv from pack  where pack.invdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                                    & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and challantype=3"
+        mQureystr = "select max(val(invno)) as inv from pack  where pack.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                                    & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and challantype=3"
         rsR1 = pmsFillTable(mQureystr, asCon)
         nRow.Item(2) = rsR1.Rows(0).Item("Inv")
         '4th
-        mQureystr = "select count(invno)as tot from pack  where pack.invdate between #" & Format(FromDate, "MM/dd/yyyy") _
-                                & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and challantype=3"
+        mQureystr = "select count(invno)as tot from pack  where pack.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                                & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and challantype=3"
         rsR6 = pmsFillTable(mQureystr, asCon)
         nRow.Item(3) = rsR6.Rows(0).Item("tot")
         l1 = l1 + Val(rsR6.Rows(0).Item("tot").ToString)

@@ -295,7 +295,7 @@ Partial Module pmsMdlGSTReports
                 "0 as  ReverseChargeBasis, temp.ddouble, temp.dinteger FROM ((((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) " &
         "LEFT JOIN product ON saledetail.pno1 = product.pno1)  LEFT JOIN party ON sale.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN temp " &
                     "ON saledetail.taxper = temp.dstring where (party.bstno IS NULL OR  party.bstno = '') and Party.STATECODE <> '" & dtcompany.Rows(0)("STATECODE").ToString.Replace("'", "''") & "' and sale.gross > " & unreggrosstotal &
-                    " and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# " &
+                    " and sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# " &
         " and (product.gstProdCategory=1 or product.gstProdCategory=0 or product.gstProdCategory is null ) and temp.dinteger <> 4 " &
         " group by sale.invno,sale.SeriesName,sale.csno , sale.invdate, sale.pcode , party.pname , party.bstno, Party.STATECODE, StateMaster.StateName, sale.gross, product.pno1 , product.pname , product.ProdPack , " &
         "product.producttype,product.gstProdCategory, saledetail.batchno, saledetail.taxper, " &
@@ -313,7 +313,7 @@ Partial Module pmsMdlGSTReports
             "0 as  ReverseChargeBasis, temp.ddouble, temp.dinteger FROM ((((transferout LEFT JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno) " &
     "LEFT JOIN product ON transferoutdetail.pno1 = product.pno1)  LEFT JOIN party ON transferout.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN temp " &
                     "ON transferoutdetail.taxper = temp.dstring where (party.bstno IS NULL OR  party.bstno = '') and Party.STATECODE <> '" & dtcompany.Rows(0)("STATECODE").ToString.Replace("'", "''") & "' and transferout.gross > " & unreggrosstotal &
-            "  and transferout.postinginaccount=-1 and transferout.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# " &
+            "  and transferout.postinginaccount=-1 and transferout.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# " &
     "  and (product.gstProdCategory=1 or product.gstProdCategory=0 or product.gstProdCategory is null) and temp.dinteger <> 4 " &
     " group by transferout.invno,transferout.csno , transferout.invdate, transferout.pcode , party.pname , party.bstno, Party.STATECODE, StateMaster.StateName, transferout.gross, product.pno1 , product.pname , product.ProdPack , " &
     "product.producttype,product.gstProdCategory, transferoutdetail.batchno, transferoutdetail.taxper, " &
@@ -366,7 +366,7 @@ Partial Module pmsMdlGSTReports
               "LEFT JOIN chalan ON saledetail.cnno = chalan.cno)left join chalandetail on chalan.cno=chalandetail.cno)  " &
               "LEFT JOIN party ON sale.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN temp " &
               "ON sale.TAXPLAN = temp.dstring where (party.faxno IS NULL OR  party.faxno = '') and Party.STATECODE <> '" & dtcompany.Rows(0)("STATECODE").ToString.Replace("'", "''") & "' and sale.gross > " & unreggrosstotal &
-              " and sale.taxper<>0  and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# " &
+              " and sale.taxper<>0  and sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# " &
               " and temp.dinteger <> 4 "
             ' The first plan name, alphabetically, whose percent equals that half rate is stamped
             ' on the untaxed bills and chalans below.
@@ -386,7 +386,7 @@ Partial Module pmsMdlGSTReports
           "LEFT JOIN chalan ON saledetail.cnno = chalan.cno)left join chalandetail on chalan.cno=chalandetail.cno)  " &
           " LEFT JOIN party ON sale.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) " &
           " where (party.faxno IS NULL OR  party.faxno = '') and Party.STATECODE <> '" & dtcompany.Rows(0)("STATECODE").ToString.Replace("'", "''") & "' and sale.gross > " & unreggrosstotal &
-          " and sale.taxper=0  and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#   "
+          " and sale.taxper=0  and sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#   "
 
             '//cnotes
             strlastssaccount = "SELECT distinct 'U' as doctype,chalan.cno as invno,'' as SeriesName,0 AS csno , chalan.cdate as invdate, chalan.ccode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE,  StateMaster.StateName,chalan.rtotal as gross, chalan.Pks AS QUANTITY, 0 as freequantity, " &
@@ -395,7 +395,7 @@ Partial Module pmsMdlGSTReports
                                         " FROM (((chalan LEFT JOIN chalandetail ON chalan.cno = chalandetail.cno)  " &
                                         " LEFT JOIN party ON chalan.ccode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN temp " &
                                         "ON chalan.TAXPLAN = temp.dstring where (party.faxno IS NULL OR  party.faxno = '') and Party.STATECODE <> '" & dtcompany.Rows(0)("STATECODE").ToString.Replace("'", "''") & "' and chalan.rtotal > " & unreggrosstotal &
-                                    " and chalan.billno='0' and chalan.taxper<>0 and  chalan.cdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# " &
+                                    " and chalan.billno='0' and chalan.taxper<>0 and  chalan.cdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# " &
                                     " and temp.dinteger <> 4 "
             ' Chalans are included only while unbilled (billno='0'), with rtotal taken as gross.
             ' This query covers untaxed chalans and does not join temp, so ddouble is the half B2B
@@ -406,7 +406,7 @@ Partial Module pmsMdlGSTReports
                                         " FROM (((chalan LEFT JOIN chalandetail ON chalan.cno = chalandetail.cno)  " &
                                         " LEFT JOIN party ON chalan.ccode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) " &
                                         " where (party.faxno IS NULL OR  party.faxno = '') and Party.STATECODE <> '" & dtcompany.Rows(0)("STATECODE").ToString.Replace("'", "''") & "' and chalan.rtotal > " & unreggrosstotal &
-                                    " and chalan.billno='0' and chalan.taxper=0  and chalan.cdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#   "
+                                    " and chalan.billno='0' and chalan.taxper=0  and chalan.cdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#   "
 
             ' Each document type is the union of its taxed and untaxed parts, so every choice
             ' covers both.
@@ -430,7 +430,7 @@ Partial Module pmsMdlGSTReports
               "FROM ((((checkout LEFT JOIN checkoutdetail ON checkout.CheckOutNo = checkoutdetail.CheckOutNo) LEFT JOIN room ON checkoutdetail.roomno = room.roomno)  " &
               "LEFT JOIN checkin  ON checkout.checkinno = checkin.checkinno) left JOIN StateMaster ON checkin.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON checkoutdetail.TaxPer = temp.dstring " &
               "where (checkin.bstno IS NULL OR checkin.bstno='') and checkin.STATECODE <> '" & dtcompany.Rows(0)("STATECODE").ToString.Replace("'", "''") & "' and Checkout.gross > " & unreggrosstotal &
-              " and Checkout.CheckOutDate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  and (room.gstProdCategory=1 or room.gstProdCategory=0  or room.gstProdCategory is null ) and temp.dinteger <> 4 "
+              " and Checkout.CheckOutDate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  and (room.gstProdCategory=1 or room.gstProdCategory=0  or room.gstProdCategory is null ) and temp.dinteger <> 4 "
 
             '#########################################################################################
             '//restaurent query for hms
@@ -439,7 +439,7 @@ Partial Module pmsMdlGSTReports
               "0 as discountrs, 0 as DisForNet, RestaurentBilldetail.rate, RestaurentBilldetail.rate as mrp, temp.ddouble , temp.dinteger " &
                          "FROM ((((RestaurentBill LEFT JOIN RestaurentBilldetail ON RestaurentBill.Billno = RestaurentBilldetail.Billno) LEFT JOIN items ON RestaurentBilldetail.itemno = items.Itemno)  left JOIN StateMaster ON restaurentbill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON RestaurentBilldetail.taxper = temp.dstring)LEFT JOIN RESTAURENT ON RestaurentBill.RestaurentNo=RESTAURENT.SNO  " &
                          "where (restaurentbill.bstno IS NULL OR restaurentbill.bstno='') and restaurentbill.STATECODE <> '" & dtcompany.Rows(0)("STATECODE").ToString.Replace("'", "''") & "' and RestaurentBill.gross > " & unreggrosstotal &
-                         " AND restaurentbill.Billdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory is null ) and temp.dinteger <> 4 "
+                         " AND restaurentbill.Billdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory is null ) and temp.dinteger <> 4 "
 
             '#########################################################################
             '//food and service
@@ -451,7 +451,7 @@ Partial Module pmsMdlGSTReports
                          "FROM (((FoodNServiceBill LEFT JOIN FoodBilldetail ON FoodNServiceBill.Billno = FoodBilldetail.Billno) LEFT JOIN items ON FoodBilldetail.itemno = items.Itemno) " &
                          " left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON FoodBilldetail.taxper = temp.dstring " &
                          "where (FoodNServiceBill.bstno IS NULL OR FoodNServiceBill.bstno='') and FoodNServiceBill.STATECODE <> '" & dtcompany.Rows(0)("STATECODE").ToString.Replace("'", "''") & "' and FoodNServiceBill.gross > " & unreggrosstotal &
-                         " AND FoodNServiceBill.Billdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory is null ) and temp.dinteger <> 4 "
+                         " AND FoodNServiceBill.Billdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory is null ) and temp.dinteger <> 4 "
             '//food cum service
             strqryservice = " SELECT  'F' as doctype,val(FoodNServiceBill.Billno) as invno , FoodNServiceBill.Billdate as invdate, FoodNServiceBill.bstno, FoodNServiceBill.STATECODE,  StateMaster.StateName, " &
               "FoodNServiceBill.gross, ServiceBilldetail.qty as quantity,   0  as freequantity, ServiceBilldetail.taxper,  ServiceBilldetail.Disper as discountper, " &
@@ -459,7 +459,7 @@ Partial Module pmsMdlGSTReports
                         "FROM (((FoodNServiceBill LEFT JOIN ServiceBilldetail ON FoodNServiceBill.Billno = ServiceBilldetail.Billno) LEFT JOIN services ON ServiceBilldetail.serviceno = services.serviceno) " &
                         " left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON ServiceBilldetail.taxper = temp.dstring " &
                         "where (FoodNServiceBill.bstno IS NULL OR FoodNServiceBill.bstno='') and FoodNServiceBill.STATECODE <> '" & dtcompany.Rows(0)("STATECODE").ToString.Replace("'", "''") & "' and FoodNServiceBill.gross > " & unreggrosstotal &
-                        " AND FoodNServiceBill.Billdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (services.gstProdCategory=1 or services.gstProdCategory=0 or services.gstProdCategory is null ) and temp.dinteger <> 4 "
+                        " AND FoodNServiceBill.Billdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and (services.gstProdCategory=1 or services.gstProdCategory=0 or services.gstProdCategory is null ) and temp.dinteger <> 4 "
 
             ' Food lines and service lines of the same bill are merged with UNION ALL, which keeps
             ' repeated rows. strqryservice is then reused to hold the final statement.

@@ -70,7 +70,7 @@ Partial Module pmsMdlGSTReports
         Dim JqMyrs As DataTable = Nothing
         ' These are the module-level period bounds in yyyy/MM/dd form. They are set before any
         ' section routine is called.
-        P_Dt1 = Format(FromDate, "yyyy/MM/dd") : P_Dt2 = Format(ToDate, "yyyy/MM/dd")
+        P_Dt1 = Format(FromDate, "yyyy\/MM\/dd") : P_Dt2 = Format(ToDate, "yyyy\/MM\/dd")
         ' Answering No returns before the workbook is opened or the connection is made. The prompt
         ' is not gated on AutoMode.
         If File.Exists(DestFileGst) Then

@@ -442,7 +442,7 @@ Partial Module pmsMdlGSTReports
             & " left JOIN SALEDETAIL ON (SALE_TAXaC.INVNO=SALEDETAIL.INVNO AND SALE_TAXaC.PNO1=SALEDETAIL.PNO1 AND SALE_TAXaC.BATCHNO=SALEDETAIL.BATCHNO and iif(sale_taxac.prodpos is null,0,sale_taxac.prodpos)=iif(saledetail.productpos is null,0,saledetail.productpos))) " _
             & " left join product on Saledetail.pno1=product.pno1" _
             & " where (party.bstno IS NULL OR  party.bstno = '') and iif((Party.STATECODE = '" & Unit.Rows(0)("STATECODE") & "'),sale.gross > 0,sale.gross <= " & uamt _
-            & ") and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") _
+            & ") and sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") _
             & "# and (product.gstProdCategory=1 or product.gstProdCategory=0 " & condop & " " & condopn & " " & condopi & "  or product.gstProdCategory is null ) AND saledetail.quantity > 0 " _
             & " group by SALE.invno,sale.seriesname,sale.csno , sale.invdate, sale.pcode , party.pname , party.bstno, party.STATECODE,  StateMaster.StateName, sale.gross,product.pno1, " _
             & " Product.pname ,SALEDETAIL.TAXPER ,sale_taxac.prodpos,saledetail.productpos,product.gstProdCategory, saledetail.batchno, " _
@@ -465,7 +465,7 @@ Partial Module pmsMdlGSTReports
             & " left JOIN SALEDETAIL ON (SALE_TAXaC.INVNO=SALEDETAIL.INVNO AND SALE_TAXaC.PNO1=SALEDETAIL.PNO1 AND SALE_TAXaC.BATCHNO=SALEDETAIL.BATCHNO and iif(sale_taxac.prodpos is null,0,sale_taxac.prodpos)=iif(saledetail.productpos is null,0,saledetail.productpos))) " _
             & " left join product on Saledetail.pno1=product.pno1" _
             & " where (party.bstno IS NULL OR  party.bstno = '') and iif((Party.STATECODE = '" & Unit.Rows(0)("STATECODE") & "'),sale.gross > 0,sale.gross <= " & uamt _
-            & ") and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") _
+            & ") and sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") _
             & "# and (product.gstProdCategory=1 or product.gstProdCategory=0 " & condop & " " & condopn & " " & condopi & "  or product.gstProdCategory is null ) AND saledetail.quantity > 0 " _
             & " group by SALE.invno,sale.seriesname,sale.csno , sale.invdate, sale.pcode , party.pname , party.bstno, party.STATECODE,  StateMaster.StateName, sale.gross,product.pno1, " _
             & " Product.pname ,SALEDETAIL.TAXPER ,sale_taxac.prodpos,saledetail.productpos,product.gstProdCategory, saledetail.batchno, " _
@@ -494,7 +494,7 @@ Partial Module pmsMdlGSTReports
             & "  left join product On Creditdetail.pno1=product.pno1) left join sale on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno))left join [unit] on product.unit=[unit].unitno" _
             & " where (party.bstno IS NULL OR  party.bstno = '') and iif((Party.STATECODE = '" & Unit.Rows(0)("STATECODE") & "'),credit.gross > 0,credit.gross <= " & uamt _
             & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & condop & " " & condopn & " " & condopi & "  or product.gstProdCategory is null ) and Credit.Creditdate between #" _
-            & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# AND Creditdetail.quantity>0 " _
+            & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# AND Creditdetail.quantity>0 " _
             & " group by Credit.creditno,Credit.csno ,Credit.creditdate, Credit.pcode , party.pname , party.bstno, party.STATECODE,  StateMaster.StateName, Credit.gross,product.pno1, " _
             & " Product.pname,unit.unitname,product.prodpack ,CreditDETAIL.TAXTYPE ,Credit_taxac.prodpos,Creditdetail.productpos, product.producttype,product.gstProdCategory, Creditdetail.batchno, Creditdetail.quantity ,  Creditdetail.quantityfree , Creditdetail.qtyrepl, Creditdetail.taxamount , Creditdetail.discount ) As mrsql3 " _
             & "left join (Select taxname,first(LessPerOnAmt) as lponamt, sum(txpercnt) As taxwprcnt " _

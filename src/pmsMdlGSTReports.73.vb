@@ -249,7 +249,7 @@ Partial Module pmsMdlGSTReports
                & " LEFT JOIN product ON saledetail.pno1 = product.pno1) " _
           & " LEFT JOIN party ON sale.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON saledetail.taxper = temp.dstring where (party.bstno IS NULL OR " _
           & " party.bstno = '') and iif((Party.STATECODE = '" & dtPjcompany.Rows(0)!STATECODE & "'),sale.gross > 0,sale.gross <= " & UnBlkLMT & ") and saledetail.quantity > 0 " _
-          & " and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# " _
+          & " and sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# " _
           & " and (product.gstProdCategory=1 or product.gstProdCategory=0 or product.gstProdCategory is null) and temp.dinteger <> 4 " _
           & " group by sale.invno,sale.SeriesName,sale.csno , sale.invdate, sale.pcode , party.pname , party.bstno, Party.STATECODE, StateMaster.StateName, sale.gross, product.pno1 , product.pname , product.ProdPack , product.producttype,product.gstProdCategory, saledetail.batchno, saledetail.taxper, " _
          & " sale.orderno, sale.orderdate, saledetail.discountper, saledetail.rate, saledetail.mrp,sale.invtype, temp.ddouble , temp.dinteger"
@@ -264,7 +264,7 @@ Partial Module pmsMdlGSTReports
                & " FROM ((((transferout LEFT JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno)" _
                & " LEFT JOIN product ON transferoutdetail.pno1 = product.pno1) " _
           & " LEFT JOIN party ON transferout.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON transferoutdetail.taxper = temp.dstring where (party.bstno IS NULL OR " _
-          & " party.bstno = '') and iif((Party.STATECODE = '" & dtPjcompany.Rows(0)!STATECODE & "'),transferout.gross > 0,transferout.gross <= " & UnBlkLMT & ") and transferoutdetail.quantity > 0 and transferout.postinginaccount=-1 and transferoutdetail.quantity > 0 and transferout.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# " _
+          & " party.bstno = '') and iif((Party.STATECODE = '" & dtPjcompany.Rows(0)!STATECODE & "'),transferout.gross > 0,transferout.gross <= " & UnBlkLMT & ") and transferoutdetail.quantity > 0 and transferout.postinginaccount=-1 and transferoutdetail.quantity > 0 and transferout.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# " _
           & "  and (product.gstProdCategory=1 or product.gstProdCategory=0 or product.gstProdCategory is null) and temp.dinteger <> 4 " _
           & " group by transferout.invno,transferout.csno , transferout.invdate, transferout.pcode , party.pname , party.bstno, Party.STATECODE, StateMaster.StateName, transferout.gross, product.pno1 , product.pname , product.ProdPack , product.producttype,product.gstProdCategory, transferoutdetail.batchno, transferoutdetail.taxper, " _
          & " transferout.orderno, transferout.orderdate, transferoutdetail.discountper, transferoutdetail.rate, transferoutdetail.mrp,transferout.invtype, temp.ddouble , temp.dinteger"
@@ -283,7 +283,7 @@ Partial Module pmsMdlGSTReports
           & " LEFT JOIN party ON credit.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN UNIT ON product.unit=unit.unitno) " _
           & " left join sale on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno)) LEFT JOIN temp ON creditdetail.taxtype = temp.dstring where (party.bstno IS NULL OR " _
           & " party.bstno = '') and iif((Party.STATECODE = '" & dtPjcompany.Rows(0)!STATECODE & "'),sale.gross > 0,sale.gross <= " & UnBlkLMT & ") and creditdetail.quantity > 0 " _
-          & " and credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (product.gstProdCategory=1 or product.gstProdCategory=0 " & ajs15 & " " & ajs18 & " " & ajs17 & "   or product.gstProdCategory is null ) " _
+          & " and credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and (product.gstProdCategory=1 or product.gstProdCategory=0 " & ajs15 & " " & ajs18 & " " & ajs17 & "   or product.gstProdCategory is null ) " _
           & " group by product.ITC, credit.CSNO,credit.INVMODE, credit.creditno , credit.creditdate, credit.pcode , party.pname, " _
           & " party.bstno, party.STATECODE, " _
           & " StateMaster.StateName, credit.gross, creditdetail.pno1 , product.pname , product.ProdPack , product.producttype,product.gstProdCategory, creditdetail.batchno, " _
@@ -336,7 +336,7 @@ Partial Module pmsMdlGSTReports
               & " LEFT JOIN chalan ON saledetail.cnno = chalan.cno)left join chalandetail on chalan.cno=chalandetail.cno) " _
          & " LEFT JOIN party ON sale.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON sale.TAXPLAN = temp.dstring where (party.faxno IS NULL OR " _
                 & " party.faxno = '') and iif((Party.STATECODE = '" & dtPjcompany.Rows(0)!STATECODE & "'),sale.gross > " & amtupto5 & ", sale.gross > " & amtupto5 & " and sale.gross <= " & UnBlkLMT & ") and sale.taxper<>0 " _
-                & " and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  and temp.dinteger <> 4 "
+                & " and sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  and temp.dinteger <> 4 "
 
             ' For tper5 = 5 this looks for a plan of percent 2.5. Only the first name found is
             ' used in the zero-tax queries.
@@ -354,7 +354,7 @@ Partial Module pmsMdlGSTReports
               & " LEFT JOIN party ON sale.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) " _
          & " where (party.faxno IS NULL OR " _
                 & " party.faxno = '') and iif((Party.STATECODE = '" & dtPjcompany.Rows(0)!STATECODE & "'),sale.gross > " & amtupto5 & ",sale.gross > " & amtupto5 & " and sale.gross <= " & UnBlkLMT & ") and sale.taxper=0 " _
-                & " and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#   "
+                & " and sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#   "
 
             'chalan In Missing
 
@@ -364,7 +364,7 @@ Partial Module pmsMdlGSTReports
             & " FROM (((chalan LEFT JOIN chalandetail ON chalan.cno = chalandetail.cno)  " _
          & " LEFT JOIN party ON chalan.ccode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON chalan.TAXPLAN = temp.dstring where (party.faxno IS NULL OR " _
                 & " party.faxno = '') and iif((Party.STATECODE = '" & dtPjcompany.Rows(0)!STATECODE & "'),chalan.rtotal > " & amtupto5 & ", chalan.rtotal > " & amtupto5 & " and chalan.rtotal <= " & UnBlkLMT & ") and chalan.billno='0' and chalan.taxper<>0 " _
-                & " and chalan.cdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  and temp.dinteger <> 4 "
+                & " and chalan.cdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  and temp.dinteger <> 4 "
 
             ' Only challans whose billno is '0' are included, as doctype 'U'.
             ajs32 = "SELECT distinct 'U' as doctype,chalan.cno as invno,'' as SeriesName,0 AS csno , chalan.cdate as invdate, chalan.ccode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE, " _
@@ -375,7 +375,7 @@ Partial Module pmsMdlGSTReports
          & " LEFT JOIN party ON chalan.ccode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) " _
          & " where (party.faxno IS NULL OR " _
                 & " party.faxno = '') and iif((Party.STATECODE = '" & dtPjcompany.Rows(0)!STATECODE & "'),chalan.rtotal > " & amtupto5 & ", chalan.rtotal > " & amtupto5 & " and chalan.rtotal <= " & UnBlkLMT & ") and chalan.billno='0' and chalan.taxper=0" _
-                & " and chalan.cdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#   "
+                & " and chalan.cdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#   "
             If pjCusTye = 3 Then
                 strunionSale = ajs7 & " union all " & ajs25 & " union all " & ajs16 & " union all " & ajs32
             ElseIf pjCusTye = 2 Then
@@ -393,7 +393,7 @@ Partial Module pmsMdlGSTReports
             & " 0 as freequantity, checkoutdetail.TaxPer,  checkoutdetail.Disper as discountper, 0 as discountrs, 0 as DisForNet, checkoutdetail.Rate, checkoutdetail.Rate as mrp,temp.ddouble , temp.dinteger" _
             & " FROM ((((checkout LEFT JOIN checkoutdetail ON checkout.CheckOutNo = checkoutdetail.CheckOutNo)" _
             & " LEFT JOIN room ON checkoutdetail.roomno = room.roomno) " _
-            & " LEFT JOIN checkin  ON checkout.checkinno = checkin.checkinno) left JOIN StateMaster ON checkin.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON checkoutdetail.TaxPer = temp.dstring where (checkin.bstno IS NULL OR checkin.bstno='') and iif((checkin.STATECODE = '" & dtPjcompany.Rows(0)!STATECODE & "'),Checkout.gross > 0,Checkout.gross <= " & UnBlkLMT & ") and Checkout.CheckOutDate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# " _
+            & " LEFT JOIN checkin  ON checkout.checkinno = checkin.checkinno) left JOIN StateMaster ON checkin.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON checkoutdetail.TaxPer = temp.dstring where (checkin.bstno IS NULL OR checkin.bstno='') and iif((checkin.STATECODE = '" & dtPjcompany.Rows(0)!STATECODE & "'),Checkout.gross > 0,Checkout.gross <= " & UnBlkLMT & ") and Checkout.CheckOutDate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# " _
             & " and (room.gstProdCategory=1 or room.gstProdCategory=0  or room.gstProdCategory is null ) and temp.dinteger <> 4 "
 
 
@@ -403,7 +403,7 @@ Partial Module pmsMdlGSTReports
             & " FROM (((RestaurentBill LEFT JOIN RestaurentBilldetail ON RestaurentBill.Billno = RestaurentBilldetail.Billno)" _
             & " LEFT JOIN items ON RestaurentBilldetail.itemno = items.Itemno) " _
             & " left JOIN StateMaster ON restaurentbill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON RestaurentBilldetail.taxper = temp.dstring where (restaurentbill.bstno IS NULL OR restaurentbill.bstno='') and iif((restaurentbill.STATECODE = '" & dtPjcompany.Rows(0)!STATECODE & "'),RestaurentBill.gross > 0,RestaurentBill.gross <= " & UnBlkLMT & ") " _
-            & " AND restaurentbill.Billdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory is null ) and temp.dinteger <> 4 "
+            & " AND restaurentbill.Billdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory is null ) and temp.dinteger <> 4 "
 
             ajs31 = " SELECT  'F1' as doctype,'F&S-' & FoodNServiceBill.Billno as invno , FoodNServiceBill.Billdate as invdate, FoodNServiceBill.bstno, FoodNServiceBill.STATECODE, " _
             & " StateMaster.StateName, FoodNServiceBill.gross, Foodbilldetail.qty as quantity,  " _
@@ -411,7 +411,7 @@ Partial Module pmsMdlGSTReports
             & " FROM (((FoodNServiceBill LEFT JOIN FoodBilldetail ON FoodNServiceBill.Billno = FoodBilldetail.Billno)" _
             & " LEFT JOIN items ON FoodBilldetail.itemno = items.Itemno) " _
             & " left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON FoodBilldetail.taxper = temp.dstring where (FoodNServiceBill.bstno IS NULL OR FoodNServiceBill.bstno='') and iif((FoodNServiceBill.STATECODE = '" & dtPjcompany.Rows(0)!STATECODE & "'),FoodNServiceBill.gross > 0,FoodNServiceBill.gross <= " & UnBlkLMT & ") " _
-            & " AND FoodNServiceBill.Billdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory is null ) and temp.dinteger <> 4 "
+            & " AND FoodNServiceBill.Billdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory is null ) and temp.dinteger <> 4 "
 
             ajs26 = " SELECT  'F2' as doctype,'F&S-' & FoodNServiceBill.Billno as invno , FoodNServiceBill.Billdate as invdate, FoodNServiceBill.bstno, FoodNServiceBill.STATECODE, " _
             & " StateMaster.StateName, FoodNServiceBill.gross, ServiceBilldetail.qty as quantity,  " _
@@ -419,7 +419,7 @@ Partial Module pmsMdlGSTReports
             & " FROM (((FoodNServiceBill LEFT JOIN ServiceBilldetail ON FoodNServiceBill.Billno = ServiceBilldetail.Billno)" _
             & " LEFT JOIN services ON ServiceBilldetail.serviceno = services.serviceno) " _
             & " left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON ServiceBilldetail.taxper = temp.dstring where (FoodNServiceBill.bstno IS NULL OR FoodNServiceBill.bstno='') and iif((FoodNServiceBill.STATECODE = '" & dtPjcompany.Rows(0)!STATECODE & "'),FoodNServiceBill.gross > 0,FoodNServiceBill.gross <= " & UnBlkLMT & ") " _
-            & " AND FoodNServiceBill.Billdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (services.gstProdCategory=1 or services.gstProdCategory=0 or services.gstProdCategory is null ) and temp.dinteger <> 4 "
+            & " AND FoodNServiceBill.Billdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and (services.gstProdCategory=1 or services.gstProdCategory=0 or services.gstProdCategory is null ) and temp.dinteger <> 4 "
             ' This is UNION ALL, so identical food and service rows from one bill all appear.
             ajs31 = ajs31 & " union all " & ajs26
 

@@ -95,7 +95,7 @@ Partial Module pmsMdlGSTReports
              & " ReverseChargeBasis,temp.ddouble , temp.dinteger FROM ((((credit LEFT JOIN creditdetail ON credit.creditno = creditdetail.creditno)" _
              & " LEFT JOIN product ON creditdetail.pno1 = product.pno1) " _
              & " LEFT JOIN party ON credit.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN temp" _
-             & " ON creditdetail.taxtype = temp.dstring  where party.bstno <> '' and credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and temp.dinteger <> 4 " _
+             & " ON creditdetail.taxtype = temp.dstring  where party.bstno <> '' and credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and temp.dinteger <> 4 " _
              & " union  SELECT 'R' as doctype,'01-Sales Return' as REASONOFRETURN,iif(mjournal.PREGST=0,'N','Y') as gsttype,mjournal.mno as invno,mjournal.AutoInc as csno , " _
              & " mjournal.mdate as invdate  ,  moneydetail.pcode as PartyCode, party.pname as PartyName, party.bstno, party.STATECODE," _
              & "StateMaster.StateName, mjournaldetail.drAmount as gross, [money].ProductCode as ProductCode, " _
@@ -111,7 +111,7 @@ Partial Module pmsMdlGSTReports
              & "  left join adjustvalue on ((adjustvalue.tono = [money].mno and adjustvalue.type=11) or (adjustvalue.fromno = [money].mno and adjustvalue.type=15))) left join mjournal on [money].mno=mjournal.refundref)" _
              & "left join mjournaldetail on mjournal.mno=mjournaldetail.mno)LEFT JOIN temp ON " _
              & " [money].TaxPlanAdvance = temp.dstring    where party.bstno <> '' and [money].isAdvancePayment=1 and moneydetail.acctype='Cr' AND PARTY.ACCOUNTTYPE=1 and mjournaldetail.acctype='DR'" _
-             & " and instr(mjournal.type,'REFUND')>0 and mjournal.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and temp.dinteger <> 4 "
+             & " and instr(mjournal.type,'REFUND')>0 and mjournal.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and temp.dinteger <> 4 "
         ' The grouping passes rely on this order. Rows of one note and rate must be adjacent, or
         ' the same note is split over several output rows.
         dtGSTCons = pmsFillTable(asQry & " order by invdate,csno,doctype,temp.ddouble,taxper,RetInvno,RetInvDate", asCon)

@@ -44,8 +44,8 @@ Partial Module pmsMdlGSTReports
         Dim newfilenameMulitSheet As String = Application.StartupPath & "\OPERATION\GSTUPDATE\" & LTrim(RTrim("Multi_Section_Sheet" & Format(cdt2, "ddMMMyy") & TimeOfDay.ToString("HH:mm:ss").Replace(":", "")))
         newfilenameMulitSheet = newfilenameMulitSheet & ".xlsx"
         ' The period bounds are stored as yyyy/MM/dd text before any section builder is called.
-        P_Dt1 = Format(FromDate, "yyyy/MM/dd")
-        P_Dt2 = Format(ToDate, "yyyy/MM/dd")
+        P_Dt1 = Format(FromDate, "yyyy\/MM\/dd")
+        P_Dt2 = Format(ToDate, "yyyy\/MM\/dd")
         Dim excelapp As Object
         ' Excel is created late-bound through COM, so Excel must be installed on the machine. It
         ' is started before the overwrite prompt.

@@ -220,8 +220,8 @@ Partial Module pmsMdlGSTReports
         Dim strFinal As String
         strFinal = ""
         ' The # date literals in these queries are read month first, hence MM/dd/yyyy.
-        pdt1 = Format(cdt1, "MM/dd/yyyy")
-        pdt2 = Format(cdt2, "MM/dd/yyyy")
+        pdt1 = Format(cdt1, "MM\/dd\/yyyy")
+        pdt2 = Format(cdt2, "MM\/dd\/yyyy")
         FromDate = P_Dt1
         ToDate = P_Dt2
         Dim strMonth As String
@@ -283,8 +283,8 @@ Partial Module pmsMdlGSTReports
         ' This part sums adjustments where the advance is tono and a type 11 sale dated in the
         ' window matches. The next part sums adjustments where the advance is fromno, with no sale
         ' date test.
-        a = "select  tono,sum(adjustvalue.amount) as amt from adjustvalue left join sale on (adjustvalue.fromno=sale.invno and adjustvalue.type=11) where adjustvalue.tono in (select mno from [money] where isAdvancePayment=1 and [money].mdate between #" & Format(dt, "MM/dd/yyyy") & "# and #" & pdt2 & "# ) and sale.invdate between #" & Format(dt, "MM/dd/yyyy") & "# and #" & pdt2 & "# group by tono"
-        s = "select  fromno as tono,sum(adjustvalue.amount) as amt from adjustvalue left join sale on (adjustvalue.tono = sale.invno and adjustvalue.type=15) where adjustvalue.type=15 and adjustvalue.fromno in (select mno from [money] where isAdvancePayment=1 and [money].mdate between #" & Format(dt, "MM/dd/yyyy") & "# and #" & pdt2 & "# )  group by fromno"
+        a = "select  tono,sum(adjustvalue.amount) as amt from adjustvalue left join sale on (adjustvalue.fromno=sale.invno and adjustvalue.type=11) where adjustvalue.tono in (select mno from [money] where isAdvancePayment=1 and [money].mdate between #" & Format(dt, "MM\/dd\/yyyy") & "# and #" & pdt2 & "# ) and sale.invdate between #" & Format(dt, "MM\/dd\/yyyy") & "# and #" & pdt2 & "# group by tono"
+        s = "select  fromno as tono,sum(adjustvalue.amount) as amt from adjustvalue left join sale on (adjustvalue.tono = sale.invno and adjustvalue.type=15) where adjustvalue.type=15 and adjustvalue.fromno in (select mno from [money] where isAdvancePayment=1 and [money].mdate between #" & Format(dt, "MM\/dd\/yyyy") & "# and #" & pdt2 & "# )  group by fromno"
         ' Every advance with no matching adjustment gets a row with amount 0 here. Without it the
         ' join on tmp1 would give a Null ddouble1, the "AdvanceAmount > tmp1.ddouble1" test would
         ' fail, and wholly unadjusted advances would drop out of the report.

@@ -43,8 +43,8 @@ Partial Module pmsMdlGSTReports
         dtpartyt = pmsFillTable("select * from Party", asCon)
         dtCompanyt = pmsFillTable("select * from Company", asCon)
         Dim str0 As String = ""
-        str3 = Format(cdt1, "MM/dd/yyyy")
-        str4 = Format(cdt2, "MM/dd/yyyy")
+        str3 = Format(cdt1, "MM\/dd\/yyyy")
+        str4 = Format(cdt2, "MM\/dd\/yyyy")
         FromDate = P_Dt1
         ToDate = P_Dt2
         Dim month1 As Date
@@ -118,16 +118,16 @@ Partial Module pmsMdlGSTReports
         month1 = Nothing
         ' From here str3 and str4 no longer bound the sales period; advances are taken from the
         ' financial year start up to the date t.
-        str3 = Format(CDate(dtCompanyt.Rows(0).Item("yearfrom")), "MM/dd/yy")
-        strMonth = Format(CDate(dtCompanyt.Rows(0).Item("yearfrom")), "MM/dd/yy")
-        strYear = Format(cdt1, "MM/dd/yy")
+        str3 = Format(CDate(dtCompanyt.Rows(0).Item("yearfrom")), "MM\/dd\/yy")
+        strMonth = Format(CDate(dtCompanyt.Rows(0).Item("yearfrom")), "MM\/dd\/yy")
+        strYear = Format(cdt1, "MM\/dd\/yy")
         strMonth = IIf(strMonth = strYear, Month(cdt1) - 1, Month(cdt1) - 1)
         strYear = Year(cdt1)
         ' This builds the first day of the month before cdt1 as text and hands it to ReturnDate,
         ' which sets s and t.
         month1 = Format(CDate("01" & "/" & LTrim(RTrim(Str(strMonth))) & "/" & LTrim(RTrim(Str(strYear)))), "dd/MM/yyyy")
         ReturnDate(month1, s, t)
-        str4 = Format(t, "MM/dd/yy")
+        str4 = Format(t, "MM\/dd\/yy")
         ' The test on temp.dinteger also drops advances with no matching temp row, because a null
         ' dinteger fails the <> 4 comparison.
         str0 = "SELECT  [money].mno as invno ,  [money].mdate as invdate  ,  moneydetail.pcode as PartyCode, party.pname as PartyName, party.bstno, StateMaster.STATECODE,  StateMaster.StateName, [money].AdvanceAmount, [money].ProductCode as ProductCode,  product.pname as ProductName, product.ProdPack as HSNCode, product.producttype,product.gstProdCategory,1 AS QUANTITY,  0 as freequantity, [money].TaxPlanAdvance as taxper,  [money].AdvanceTaxAmount as tax,[money].AdvanceTaxOnAmount,[money].AdvanceTaxOnAmount AS RATE,[money].AdvanceTaxOnAmount AS MRP ,   '' as orderno, Null as orderdate, 0 as discountper, 0 as discountrs, 0 as DisForNet,0 as StateType ,temp.ddouble, temp.dinteger FROM ((((((temp1 left join [money] on temp1.dstring=[money].mno) LEFT JOIN moneydetail ON [money].mno = moneydetail.mno) LEFT JOIN product ON [money].ProductCode = product.pno1)  LEFT JOIN party ON moneydetail.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON  [money].TaxPlanAdvance = temp.dstring) LEFT JOIN temp as tmp1 ON [money].mno = tmp1.dstring1  where [money].isAdvancePayment=1 and moneydetail.acctype='Cr' and  [money].mdate between  #" & str3 & "# and #" & str4 & "#  and temp.dinteger <> 4 "

@@ -95,7 +95,7 @@ Partial Module pmsMdlGSTReports
                 & "creditdetail.RetInvDate,  creditdetail.MRP, 0 as NetRate,(((creditdetail.quantity*creditdetail.rate1)-creditdetail.discount)+creditdetail.taxamount) as NetAmount,party.partytype as partytaxnature,party.pancardno,party.Aadhaarno,unit.unitname " _
                 & " FROM (((((credit LEFT JOIN creditdetail ON credit.creditno = creditdetail.creditno) LEFT JOIN product ON creditdetail.pno1 = product.pno1) " _
                 & " LEFT JOIN party ON credit.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN UNIT ON product.unit=unit.unitno) " _
-                & "where credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  "
+                & "where credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  "
             dtunitems = mdlCommon.pmsFillTable(xstr, asCon)
             rpt3 = dtunitems.Rows.Count
         Else
@@ -112,7 +112,7 @@ Partial Module pmsMdlGSTReports
                 & " FROM ((((((credit LEFT JOIN creditdetail ON credit.creditno = creditdetail.creditno) LEFT JOIN product ON creditdetail.pno1 = product.pno1) " _
                 & " LEFT JOIN party ON credit.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN UNIT ON product.unit=unit.unitno) " _
                 & " left join sale on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno)) " _
-                & "where iif((party.bstno IS NULL OR  party.bstno = '') and Party.STATECODE <> '" & dtcomp.Rows(0).Item("STATECODE") & "',sale.gross >" & bk & ",party.bstno <> '') and credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  "
+                & "where iif((party.bstno IS NULL OR  party.bstno = '') and Party.STATECODE <> '" & dtcomp.Rows(0).Item("STATECODE") & "',sale.gross >" & bk & ",party.bstno <> '') and credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  "
                 dtunitems = mdlCommon.pmsFillTable(xstr, asCon)
                 rpt3 = dtunitems.Rows.Count
             End If
@@ -125,13 +125,13 @@ Partial Module pmsMdlGSTReports
         ' and product also drop sale lines with no matching party or product, despite the LEFT
         ' JOINs.
         ss1 = "select sum(saledetail.netamount) as gross FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = " _
-                 & "product.pno1)left join party on sale.pcode=party.pcode  where Party.bstno <> '' and Party.STATECODE <> '" & dtcomp.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=2 and  sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                 & "product.pno1)left join party on sale.pcode=party.pcode  where Party.bstno <> '' and Party.STATECODE <> '" & dtcomp.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=2 and  sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dt2 = mdlCommon.pmsFillTable(ss1, asCon)
         ss2 = "select sum(saledetail.netamount) as gross FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = " _
-                & "product.pno1)left join party on sale.pcode=party.pcode  where Party.bstno <> '' and Party.STATECODE <> '" & dtcomp.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=3 and  sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                & "product.pno1)left join party on sale.pcode=party.pcode  where Party.bstno <> '' and Party.STATECODE <> '" & dtcomp.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=3 and  sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dt4 = mdlCommon.pmsFillTable(ss2, asCon)
         ss3 = "SELECT saledetail.quantity,saledetail.freequantity, saledetail.taxper,saledetail.discountper, saledetail.discountrs, saledetail.DisForNet, " _
-               & "saledetail.rate, saledetail.mrp FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1)left join party on sale.pcode=party.pcode  where Party.bstno <> '' and Party.STATECODE <> '" & dtcomp.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=4 and  sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+               & "saledetail.rate, saledetail.mrp FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1)left join party on sale.pcode=party.pcode  where Party.bstno <> '' and Party.STATECODE <> '" & dtcomp.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=4 and  sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dt6 = mdlCommon.pmsFillTable(ss3, asCon)
         ' A SUM over no rows still returns one row with a null gross, which becomes 0 through Val
         ' of its empty string. The group's row is added only when category 2 or 3 is positive or
@@ -214,13 +214,13 @@ Partial Module pmsMdlGSTReports
         ' category 4 value.
         tx2 = 0
         ss1 = "select sum(saledetail.netamount) as gross FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = " _
-                 & "product.pno1)left join party on sale.pcode=party.pcode  where Party.bstno <> '' and Party.STATECODE = '" & dtcomp.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=2 and  sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                 & "product.pno1)left join party on sale.pcode=party.pcode  where Party.bstno <> '' and Party.STATECODE = '" & dtcomp.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=2 and  sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dt2 = mdlCommon.pmsFillTable(ss1, asCon)
         ss2 = "select sum(saledetail.netamount) as gross FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = " _
-                & "product.pno1)left join party on sale.pcode=party.pcode  where Party.bstno <> '' and Party.STATECODE = '" & dtcomp.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=3 and  sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                & "product.pno1)left join party on sale.pcode=party.pcode  where Party.bstno <> '' and Party.STATECODE = '" & dtcomp.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=3 and  sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dt4 = mdlCommon.pmsFillTable(ss2, asCon)
         ss3 = "SELECT saledetail.quantity,saledetail.freequantity, saledetail.taxper,saledetail.discountper, saledetail.discountrs, saledetail.DisForNet, " _
-               & "saledetail.rate, saledetail.mrp FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1)left join party on sale.pcode=party.pcode  where Party.bstno <> '' and Party.STATECODE = '" & dtcomp.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=4 and  sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+               & "saledetail.rate, saledetail.mrp FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1)left join party on sale.pcode=party.pcode  where Party.bstno <> '' and Party.STATECODE = '" & dtcomp.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=4 and  sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dt6 = mdlCommon.pmsFillTable(ss3, asCon)
         If Val(dt2.Rows(0).Item("Gross").ToString) > 0 Then
             xxcol1 = True
@@ -283,13 +283,13 @@ Partial Module pmsMdlGSTReports
         xxcol1 = False
         tx2 = 0
         ss1 = "select sum(saledetail.netamount) as gross FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = " _
-                 & "product.pno1)left join party on sale.pcode=party.pcode  where (party.bstno is null or party.bstno ='') and Party.STATECODE <> '" & dtcomp.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=2 and  sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                 & "product.pno1)left join party on sale.pcode=party.pcode  where (party.bstno is null or party.bstno ='') and Party.STATECODE <> '" & dtcomp.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=2 and  sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dt2 = mdlCommon.pmsFillTable(ss1, asCon)
         ss2 = "select sum(saledetail.netamount) as gross FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = " _
-                & "product.pno1)left join party on sale.pcode=party.pcode  where (party.bstno is null or party.bstno ='') and Party.STATECODE <> '" & dtcomp.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=3 and  sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                & "product.pno1)left join party on sale.pcode=party.pcode  where (party.bstno is null or party.bstno ='') and Party.STATECODE <> '" & dtcomp.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=3 and  sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dt4 = mdlCommon.pmsFillTable(ss2, asCon)
         ss3 = "SELECT saledetail.quantity,saledetail.freequantity, saledetail.taxper,saledetail.discountper, saledetail.discountrs, saledetail.DisForNet, " _
-               & "saledetail.rate, saledetail.mrp FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1)left join party on sale.pcode=party.pcode  where (party.bstno is null or party.bstno ='') and Party.STATECODE <> '" & dtcomp.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=4 and  sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+               & "saledetail.rate, saledetail.mrp FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1)left join party on sale.pcode=party.pcode  where (party.bstno is null or party.bstno ='') and Party.STATECODE <> '" & dtcomp.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=4 and  sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dt6 = mdlCommon.pmsFillTable(ss3, asCon)
         If Val(dt2.Rows(0).Item("Gross").ToString) > 0 Then
             xxcol1 = True
@@ -352,13 +352,13 @@ Partial Module pmsMdlGSTReports
         xxcol1 = False
         tx2 = 0
         ss1 = "select sum(saledetail.netamount) as gross FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = " _
-                & "product.pno1)left join party on sale.pcode=party.pcode  where (party.bstno is null or party.bstno ='') and Party.STATECODE = '" & dtcomp.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=2 and  sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                & "product.pno1)left join party on sale.pcode=party.pcode  where (party.bstno is null or party.bstno ='') and Party.STATECODE = '" & dtcomp.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=2 and  sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dt2 = mdlCommon.pmsFillTable(ss1, asCon)
         ss2 = "select sum(saledetail.netamount) as gross FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = " _
-                & "product.pno1)left join party on sale.pcode=party.pcode  where (party.bstno is null or party.bstno ='') and Party.STATECODE = '" & dtcomp.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=3 and  sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                & "product.pno1)left join party on sale.pcode=party.pcode  where (party.bstno is null or party.bstno ='') and Party.STATECODE = '" & dtcomp.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=3 and  sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dt4 = mdlCommon.pmsFillTable(ss2, asCon)
         ss3 = "SELECT saledetail.quantity,saledetail.freequantity, saledetail.taxper,saledetail.discountper, saledetail.discountrs, saledetail.DisForNet, " _
-               & "saledetail.rate, saledetail.mrp FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1)left join party on sale.pcode=party.pcode  where (party.bstno is null or party.bstno ='') and Party.STATECODE = '" & dtcomp.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=4 and  sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+               & "saledetail.rate, saledetail.mrp FROM ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1)left join party on sale.pcode=party.pcode  where (party.bstno is null or party.bstno ='') and Party.STATECODE = '" & dtcomp.Rows(0).Item("STATECODE") & "' and product.gstProdCategory=4 and  sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dt6 = mdlCommon.pmsFillTable(ss3, asCon)
         If Val(dt2.Rows(0).Item("Gross").ToString) > 0 Then
             xxcol1 = True

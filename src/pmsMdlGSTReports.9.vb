@@ -48,8 +48,8 @@ Partial Module pmsMdlGSTReports
         ' becomes "152509". A name that repeats reaches the replace prompt below.
         mFOLDER = Application.StartupPath & "\OPERATION\" & "GSTUPDATE\" & LTrim(RTrim("Multi_Section_Sheet" & Format(cdt2, "ddMMMyy") & TimeOfDay.ToString("HH:mm:ss").Replace(":", ""))) & ".xlsx"
 
-        P_Dt1 = Format(FromDate, "yyyy/MM/dd")
-        P_Dt2 = Format(ToDate, "yyyy/MM/dd")
+        P_Dt1 = Format(FromDate, "yyyy\/MM\/dd")
+        P_Dt2 = Format(ToDate, "yyyy\/MM\/dd")
         objExcel = CreateObject("Excel.Application")
         Dim Msg As DialogResult
         Dim lastcolname As String

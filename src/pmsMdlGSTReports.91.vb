@@ -64,14 +64,14 @@ Partial Module pmsMdlGSTReports
 
             ' Jet date literals inside # are read month-first whatever the machine's locale, so
             ' the MM/dd/yyyy format must stay. BETWEEN includes both the from and to dates.
-            Qry1 = "select distinct seriesname from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+            Qry1 = "select distinct seriesname from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
             dtBillSeries = pmsFillTable(Qry1, asCon)
 
 
             While InvCount1 <= dtBillSeries.Rows.Count - 1
                 ' Single quotes in the series name are doubled so the name stays inside the SQL
                 ' string literal.
-                Qry2 = "select min(csno) as inv from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and seriesname='" & Replace(dtBillSeries.Rows(InvCount1).Item("seriesname").ToString, "'", "''") & "'"
+                Qry2 = "select min(csno) as inv from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and seriesname='" & Replace(dtBillSeries.Rows(InvCount1).Item("seriesname").ToString, "'", "''") & "'"
                 dtTemp1 = pmsFillTable(Qry2, asCon)
                 If dtTemp1.Rows.Count > 0 Then
                     If IsDBNull(dtBillSeries.Rows(InvCount1).Item("seriesname").ToString & dtTemp1.Rows(0).Item("Inv").ToString) = False Then
@@ -95,12 +95,12 @@ Partial Module pmsMdlGSTReports
                     ' series "A" with csno 12 to 40 shows "A12" and "A40".
                     dRw(1) = dtBillSeries.Rows(InvCount1).Item("seriesname").ToString() & dtTemp1.Rows(0).Item("Inv").ToString()
 
-                    Qry3 = "select max(csno) as inv from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and seriesname='" & Replace(dtBillSeries.Rows(InvCount1).Item("seriesname").ToString, "'", "''") & "'"
+                    Qry3 = "select max(csno) as inv from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and seriesname='" & Replace(dtBillSeries.Rows(InvCount1).Item("seriesname").ToString, "'", "''") & "'"
                     dtTemp3 = pmsFillTable(Qry3, asCon)
 
                     dRw(2) = dtBillSeries.Rows(InvCount1).Item("seriesname").ToString() & dtTemp3.Rows(0).Item("Inv").ToString()
 
-                    Qry4 = "select count(invno)as tot from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and seriesname='" & Replace(dtBillSeries.Rows(InvCount1).Item("seriesname").ToString, "'", "''") & "'"
+                    Qry4 = "select count(invno)as tot from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and seriesname='" & Replace(dtBillSeries.Rows(InvCount1).Item("seriesname").ToString, "'", "''") & "'"
                     dtTemp4 = pmsFillTable(Qry4, asCon)
                     ' count(invno) counts every sale in the range with a non-null invno, cancelled
                     ' ones included, so column 3 is always at least column 4.
@@ -109,7 +109,7 @@ Partial Module pmsMdlGSTReports
 
                     ' Only sales marked cancel='Y' are counted here. Example: 50 sales, 3 of them
                     ' cancelled, gives 50 in column 3 and 3 in column 4.
-                    Qry5 = "select count(cancel) as inv from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and seriesname='" & Replace(dtBillSeries.Rows(InvCount1).Item("seriesname").ToString, "'", "''") & "' and  cancel='Y'"
+                    Qry5 = "select count(cancel) as inv from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and seriesname='" & Replace(dtBillSeries.Rows(InvCount1).Item("seriesname").ToString, "'", "''") & "' and  cancel='Y'"
                     dtTemp5 = pmsFillTable(Qry5, asCon)
                     dRw(4) = dtTemp5.Rows(0).Item("Inv")
                     tCount7 = tCount7 + Val(dtTemp5.Rows(0).Item("Inv").ToString())
@@ -133,7 +133,7 @@ Partial Module pmsMdlGSTReports
 
             ' Without series, min and max run over all sales in the range, and csno is shown as
             ' stored.
-            Qry2 = "select min(csno) as inv from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+            Qry2 = "select min(csno) as inv from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
             dtTemp1 = pmsFillTable(Qry2, asCon)
             If dtTemp1.Rows.Count > 0 Then
                 If IsDBNull(dtTemp1.Rows(0).Item("inv")) = False Then
@@ -153,17 +153,17 @@ Partial Module pmsMdlGSTReports
                 dRw(0) = "Invoices for outward supply"
                 dRw(1) = dtTemp1.Rows(0).Item("inv")
 
-                Qry3 = "select max(csno) as inv from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                Qry3 = "select max(csno) as inv from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
                 dtTemp3 = pmsFillTable(Qry3, asCon)
 
                 dRw(2) = dtTemp3.Rows(0).Item("Inv")
 
-                Qry4 = "select count(invno)as tot from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                Qry4 = "select count(invno)as tot from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
                 dtTemp4 = pmsFillTable(Qry4, asCon)
                 dRw(3) = dtTemp4.Rows(0).Item("tot")
                 tCount6 = tCount6 + Val(dtTemp4.Rows(0).Item("tot").ToString())
 
-                Qry5 = "select count(cancel) as inv from sale where sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and cancel='Y'"
+                Qry5 = "select count(cancel) as inv from sale where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and cancel='Y'"
                 dtTemp5 = pmsFillTable(Qry5, asCon)
                 dRw(4) = dtTemp5.Rows(0).Item("Inv")
                 tCount7 = tCount7 + Val(dtTemp5.Rows(0).Item("Inv").ToString())
@@ -183,7 +183,7 @@ Partial Module pmsMdlGSTReports
 
         End If
         'inword
-        Qry4 = "select count(mno)as tot from voucher  where voucher.ReverseChargeBasis=1 and voucher.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        Qry4 = "select count(mno)as tot from voucher  where voucher.ReverseChargeBasis=1 and voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtTemp4 = pmsFillTable(Qry4, asCon)
         tCount5 = 0
         ' Reverse-charge vouchers (ReverseChargeBasis=1) are counted first. The inward-supply row
@@ -197,7 +197,7 @@ Partial Module pmsMdlGSTReports
 
             ' val() makes mno compare as a number, so "10" sorts after "9" rather than before it
             ' as text would.
-            Qry2 = "select min(val(mno)) as invno from  voucher  where voucher.ReverseChargeBasis=1 and voucher.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+            Qry2 = "select min(val(mno)) as invno from  voucher  where voucher.ReverseChargeBasis=1 and voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
             dtTemp1 = pmsFillTable(Qry2, asCon)
 
             If dtTemp1.Rows.Count > 0 Then
@@ -220,11 +220,11 @@ Partial Module pmsMdlGSTReports
                 dRw = dtMain.NewRow()
                 dRw(0) = "Invoices for inward supply from unregistered person"
                 dRw(1) = IIf(IsDBNull(dtTemp1.Rows(0).Item("InvNo").ToString) = False And dtTemp1.Rows(0).Item("InvNo").ToString <> "", "VHR-" & dtTemp1.Rows(0).Item("InvNo").ToString, "")
-                Qry3 = "select max(val(mno)) as inv from voucher  where voucher.ReverseChargeBasis=1 and voucher.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                Qry3 = "select max(val(mno)) as inv from voucher  where voucher.ReverseChargeBasis=1 and voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
                 dtTemp3 = pmsFillTable(Qry3, asCon)
                 dRw(2) = IIf(IsDBNull(dtTemp3.Rows(0).Item("Inv").ToString) = False And dtTemp3.Rows(0).Item("Inv").ToString <> "", "VHR-" & dtTemp3.Rows(0).Item("Inv").ToString, "")
 
-                Qry4 = "select count(mno)as tot from voucher  where voucher.ReverseChargeBasis=1 and voucher.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                Qry4 = "select count(mno)as tot from voucher  where voucher.ReverseChargeBasis=1 and voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
                 dtTemp4 = pmsFillTable(Qry4, asCon)
                 dRw(3) = dtTemp4.Rows(0).Item("tot")
                 tCount6 = tCount6 + Val(dtTemp4.Rows(0).Item("tot").ToString())
@@ -257,7 +257,7 @@ Partial Module pmsMdlGSTReports
 
         ' Debit notes are filtered on creditdate and ordered by the numeric value of csno. They
         ' have no series prefix.
-        Qry2 = "select min(val(csno)) as invno from debit where debit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        Qry2 = "select min(val(csno)) as invno from debit where debit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtTemp1 = pmsFillTable(Qry2, asCon)
 
         ' Val of the row count is just the count, so the check is whether the aggregate query
@@ -280,12 +280,12 @@ Partial Module pmsMdlGSTReports
             dRw(0) = "Debit Note"
             dRw(1) = dtTemp1.Rows(0).Item("InvNo")
 
-            Qry3 = "select max(val(csno)) as inv from debit where debit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+            Qry3 = "select max(val(csno)) as inv from debit where debit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
             dtTemp3 = pmsFillTable(Qry3, asCon)
 
             dRw(2) = dtTemp3.Rows(0).Item("Inv")
 
-            Qry4 = "select count(creditno)as tot from debit where debit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+            Qry4 = "select count(creditno)as tot from debit where debit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
             dtTemp4 = pmsFillTable(Qry4, asCon)
             dRw(3) = dtTemp4.Rows(0).Item("tot")
             tCount6 = tCount6 + Val(dtTemp4.Rows(0).Item("tot").ToString())
@@ -317,14 +317,14 @@ Partial Module pmsMdlGSTReports
 
             dtBillSeries.Dispose()
 
-            Qry1 = "select distinct seriesname from credit where credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+            Qry1 = "select distinct seriesname from credit where credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
             dtBillSeries = pmsFillTable(Qry1, asCon)
 
 
             While InvCount1 <= dtBillSeries.Rows.Count - 1
                 ' The prefix comes from the credit note's own seriesname. Example: series "CN"
                 ' with csno 3 to 9 shows "CN3" and "CN9".
-                Qry2 = "select min(csno) as InvNo  from credit where credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  and seriesname='" & Replace(dtBillSeries.Rows(InvCount1).Item("seriesname").ToString, "'", "''") & "'"
+                Qry2 = "select min(csno) as InvNo  from credit where credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  and seriesname='" & Replace(dtBillSeries.Rows(InvCount1).Item("seriesname").ToString, "'", "''") & "'"
                 dtTemp1 = pmsFillTable(Qry2, asCon)
                 If dtTemp1.Rows.Count > 0 Then
                     If IsDBNull(dtBillSeries.Rows(InvCount1).Item("seriesname").ToString & dtTemp1.Rows(0).Item("InvNo").ToString) = False Then
@@ -344,12 +344,12 @@ Partial Module pmsMdlGSTReports
                     dRw(0) = "Credit Note"
                     dRw(1) = dtBillSeries.Rows(InvCount1).Item("seriesname").ToString() & dtTemp1.Rows(0).Item("InvNo").ToString()
 
-                    Qry3 = "select max(csno) as inv from credit where credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  and seriesname='" & Replace(dtBillSeries.Rows(InvCount1).Item("seriesname").ToString, "'", "''") & "'"
+                    Qry3 = "select max(csno) as inv from credit where credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  and seriesname='" & Replace(dtBillSeries.Rows(InvCount1).Item("seriesname").ToString, "'", "''") & "'"
                     dtTemp3 = pmsFillTable(Qry3, asCon)
 
                     dRw(2) = dtBillSeries.Rows(InvCount1).Item("seriesname").ToString() & dtTemp3.Rows(0).Item("Inv").ToString()
 
-                    Qry4 = "select count(creditno)as tot from credit where credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#  and seriesname='" & Replace(dtBillSeries.Rows(InvCount1).Item("seriesname").ToString, "'", "''") & "'"
+                    Qry4 = "select count(creditno)as tot from credit where credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  and seriesname='" & Replace(dtBillSeries.Rows(InvCount1).Item("seriesname").ToString, "'", "''") & "'"
                     dtTemp4 = pmsFillTable(Qry4, asCon)
                     dRw(3) = dtTemp4.Rows(0).Item("tot")
                     tCount6 = tCount6 + Val(dtTemp4.Rows(0).Item("tot").ToString())
@@ -371,7 +371,7 @@ Partial Module pmsMdlGSTReports
             Cnt = False
 
         Else
-            Qry2 = "select min(csno) as invno from credit where credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+            Qry2 = "select min(csno) as invno from credit where credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
             dtTemp1 = pmsFillTable(Qry2, asCon)
             If dtTemp1.Rows.Count > 0 Then
                 If IsDBNull(dtTemp1.Rows(0).Item("InvNo")) = False Then
@@ -391,12 +391,12 @@ Partial Module pmsMdlGSTReports
                 dRw(0) = "Credit Note"
                 dRw(1) = dtTemp1.Rows(0).Item("InvNo")
 
-                Qry3 = "select max(csno) as inv from credit where credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                Qry3 = "select max(csno) as inv from credit where credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
                 dtTemp3 = pmsFillTable(Qry3, asCon)
 
                 dRw(2) = dtTemp3.Rows(0).Item("Inv")
 
-                Qry4 = "select count(creditno)as tot from credit where credit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+                Qry4 = "select count(creditno)as tot from credit where credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
                 dtTemp4 = pmsFillTable(Qry4, asCon)
                 dRw(3) = dtTemp4.Rows(0).Item("tot")
                 tCount6 = tCount6 + Val(dtTemp4.Rows(0).Item("tot").ToString())
@@ -419,13 +419,13 @@ Partial Module pmsMdlGSTReports
 
         ' Receipts are ordered by csno, but the number shown is the mno of the row holding the
         ' lowest or highest csno.
-        Qry2 = "select min(csno) as invno from [money] where [money].mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        Qry2 = "select min(csno) as invno from [money] where [money].mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtTemp1 = pmsFillTable(Qry2, asCon)
 
         If dtTemp1.Rows.Count > 0 Then
             If IsDBNull(dtTemp1.Rows(0).Item("invno")) = False Then
                 ' csno is appended unquoted, so it must be numeric for this query to parse.
-                Qry3 = "select mno as invno2 from [money] where [money].mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and csno=" & dtTemp1.Rows(0).Item("invno")
+                Qry3 = "select mno as invno2 from [money] where [money].mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and csno=" & dtTemp1.Rows(0).Item("invno")
                 dtTemp3 = pmsFillTable(Qry3, asCon)
 
                 ' An mno of zero length means no receipt row is added even when a csno was found.
@@ -449,7 +449,7 @@ Partial Module pmsMdlGSTReports
             Qry3 = ""
             dtTemp3.Dispose()
 
-            Qry3 = "select max(csno) as inv from [money]  where [money].mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+            Qry3 = "select max(csno) as inv from [money]  where [money].mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
             dtTemp3 = pmsFillTable(Qry3, asCon)
 
             ' This lookup has no date filter; it finds the row by the highest csno from the
@@ -461,7 +461,7 @@ Partial Module pmsMdlGSTReports
             Qry4 = ""
             dtTemp4.Dispose()
 
-            Qry4 = "select count(mno)as tot from [money]  where [money].mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+            Qry4 = "select count(mno)as tot from [money]  where [money].mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
             dtTemp4 = pmsFillTable(Qry4, asCon)
             dRw(3) = dtTemp4.Rows(0).Item("tot")
             tCount6 = tCount6 + Val(dtTemp4.Rows(0).Item("tot").ToString())
@@ -483,12 +483,12 @@ Partial Module pmsMdlGSTReports
         ' Payment vouchers are ordered by AutoInc, and the shown number is that row's mno.
         ' Example: AutoInc 101 to 130 might show mno "P7" and "P36". The count covers every
         ' voucher row in the range regardless of ReverseChargeBasis.
-        Qry2 = "select min(AutoInc) as invno from voucher where voucher.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+        Qry2 = "select min(AutoInc) as invno from voucher where voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         dtTemp1 = pmsFillTable(Qry2, asCon)
 
         If dtTemp1.Rows.Count > 0 Then
             If IsDBNull(dtTemp1.Rows(0).Item("invno")) = False Then
-                Qry3 = "select mno as invno2 from voucher where voucher.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# AND AutoInc=" & dtTemp1.Rows(0).Item("invno")
+                Qry3 = "select mno as invno2 from voucher where voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# AND AutoInc=" & dtTemp1.Rows(0).Item("invno")
                 dtTemp3 = pmsFillTable(Qry3, asCon)
 
                 If Len(dtTemp3.Rows(0).Item("InvNo2")) > 0 Then
@@ -511,7 +511,7 @@ Partial Module pmsMdlGSTReports
             Qry3 = ""
             dtTemp3.Dispose()
 
-            Qry3 = "select max(AutoInc) as inv from voucher  where voucher.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+            Qry3 = "select max(AutoInc) as inv from voucher  where voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
             dtTemp3 = pmsFillTable(Qry3, asCon)
 
             Qry4 = "select mno as inv2 from voucher where AutoInc=" & dtTemp3.Rows(0).Item("inv").ToString()
@@ -521,7 +521,7 @@ Partial Module pmsMdlGSTReports
             Qry4 = ""
             dtTemp4.Dispose()
 
-            Qry4 = "select count(AutoInc)as tot from voucher  where voucher.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+            Qry4 = "select count(AutoInc)as tot from voucher  where voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
             dtTemp4 = pmsFillTable(Qry4, asCon)
             dRw(3) = dtTemp4.Rows(0).Item("tot")
             tCount6 = tCount6 + Val(dtTemp4.Rows(0).Item("tot").ToString())
@@ -543,12 +543,12 @@ Partial Module pmsMdlGSTReports
 
         ' Refunds are the mjournal rows whose type contains "REFUND". They are ordered by AutoInc
         ' and shown by mno.
-        Qry2 = "select min(AutoInc) as invno from mjournal where  mjournal.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and instr(type,'REFUND')>0 "
+        Qry2 = "select min(AutoInc) as invno from mjournal where  mjournal.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and instr(type,'REFUND')>0 "
         dtTemp1 = pmsFillTable(Qry2, asCon)
 
         If dtTemp1.Rows.Count > 0 Then
             If IsDBNull(dtTemp1.Rows(0).Item("invno")) = False Then
-                Qry3 = "select mno as invno2 from mjournal where  mjournal.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and instr(type,'REFUND')>0 and AutoInc=" & dtTemp1.Rows(0).Item("invno")
+                Qry3 = "select mno as invno2 from mjournal where  mjournal.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and instr(type,'REFUND')>0 and AutoInc=" & dtTemp1.Rows(0).Item("invno")
                 dtTemp3 = pmsFillTable(Qry3, asCon)
 
                 If Len(dtTemp3.Rows(0).Item("InvNo2")) > 0 Then
@@ -571,17 +571,17 @@ Partial Module pmsMdlGSTReports
             Qry3 = ""
             dtTemp3.Dispose()
 
-            Qry3 = "select max(AutoInc) as inv from mjournal where mjournal.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and instr(type,'REFUND')>0 "
+            Qry3 = "select max(AutoInc) as inv from mjournal where mjournal.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and instr(type,'REFUND')>0 "
             dtTemp3 = pmsFillTable(Qry3, asCon)
 
-            Qry4 = "select mno as inv2 from mjournal where mjournal.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and instr(type,'REFUND')>0 and  AutoInc=" & dtTemp3.Rows(0).Item("inv").ToString()
+            Qry4 = "select mno as inv2 from mjournal where mjournal.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and instr(type,'REFUND')>0 and  AutoInc=" & dtTemp3.Rows(0).Item("inv").ToString()
             dtTemp4 = pmsFillTable(Qry4, asCon)
             dRw(2) = dtTemp4.Rows(0).Item("Inv2")
 
             Qry4 = ""
             dtTemp4.Dispose()
 
-            Qry4 = "select count(mno)as tot from mjournal where mjournal.mdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and instr(type,'REFUND')>0 "
+            Qry4 = "select count(mno)as tot from mjournal where mjournal.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and instr(type,'REFUND')>0 "
             dtTemp4 = pmsFillTable(Qry4, asCon)
             ' Column 4 is never assigned for refund rows, so it keeps whatever the table's default
             ' is.
@@ -604,7 +604,7 @@ Partial Module pmsMdlGSTReports
         Cnt = False
 
         ' challantype 2 is reported as job-work challans, numbered by the numeric value of invno.
-        Qry2 = "select min(val(invno)) as invno from pack where pack.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and challantype=2"
+        Qry2 = "select min(val(invno)) as invno from pack where pack.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and challantype=2"
         dtTemp1 = pmsFillTable(Qry2, asCon)
 
         If dtTemp1.Rows.Count > 0 Then
@@ -625,11 +625,11 @@ Partial Module pmsMdlGSTReports
             dRw = dtMain.NewRow()
             dRw(0) = "Delivery Challan for job work"
             dRw(1) = dtTemp1.Rows(0).Item("InvNo")
-            Qry3 = "select max(val(invno)) as inv from pack where pack.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and challantype=2"
+            Qry3 = "select max(val(invno)) as inv from pack where pack.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and challantype=2"
             dtTemp3 = pmsFillTable(Qry3, asCon)
             dRw(2) = dtTemp3.Rows(0).Item("Inv")
 
-            Qry4 = "select count(invno)as tot from pack where pack.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and challantype=2"
+            Qry4 = "select count(invno)as tot from pack where pack.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and challantype=2"
             dtTemp4 = pmsFillTable(Qry4, asCon)
             dRw(3) = dtTemp4.Rows(0).Item("tot")
             tCount6 = tCount6 + Val(dtTemp4.Rows(0).Item("tot").ToString())
@@ -650,7 +650,7 @@ Partial Module pmsMdlGSTReports
 
         ' challantype 3 is reported as supply-on-approval challans, with the same numbering rule
         ' as job work.
-        Qry2 = "select min(val(invno)) as invno from pack where pack.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and challantype=3"
+        Qry2 = "select min(val(invno)) as invno from pack where pack.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and challantype=3"
         dtTemp1 = pmsFillTable(Qry2, asCon)
 
         If dtTemp1.Rows.Count > 0 Then
@@ -672,11 +672,11 @@ Partial Module pmsMdlGSTReports
             dRw(0) = "Delivery Challan for supply on approval"
             dRw(1) = dtTemp1.Rows(0).Item("InvNo")
 
-            Qry3 = "select max(val(invno)) as inv from pack  where pack.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and challantype=3"
+            Qry3 = "select max(val(invno)) as inv from pack  where pack.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and challantype=3"
             dtTemp3 = pmsFillTable(Qry3, asCon)
             dRw(2) = dtTemp3.Rows(0).Item("Inv")
 
-            Qry4 = "select count(invno)as tot from pack  where pack.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and challantype=3"
+            Qry4 = "select count(invno)as tot from pack  where pack.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and challantype=3"
             dtTemp4 = pmsFillTable(Qry4, asCon)
             dRw(3) = dtTemp4.Rows(0).Item("tot")
             tCount6 = tCount6 + Val(dtTemp4.Rows(0).Item("tot").ToString())

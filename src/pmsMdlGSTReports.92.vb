@@ -312,7 +312,7 @@ Partial Module pmsMdlGSTReports
                " FROM (((((((advancetax left join [money] on (advancetax.mno=[money].mno and advancetax.invtype=[money].type))left join adjustvalue on [money].mno=adjustvalue.tono)left  " &
                " join  sale on adjustvalue.fromno=sale.invno )LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product ON saledetail.pno1 = product.pno1)   " &
                "  LEFT JOIN party ON sale.pcode = party.pcode) left JOIN StateMaster ON sale.STATECODE = StateMaster.StateCode)  " &
-               " where adjustvalue.type=11 and [money].mdate   between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#"
+               " where adjustvalue.type=11 and [money].mdate   between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
 
         ' DISTINCT covers every listed column, line-level ones included. An invoice therefore
         ' yields one row per differing sale line, and each of those rows repeats sale.gross.

@@ -191,26 +191,26 @@ Partial Module pmsMdlGSTReports
         If iForI = 1 Then
             ' Collects the tax accounts used by purchase lines in the range; debit notes are added
             ' when either debit flag is set. UNION keeps each account once.
-            qrstr = "select distinct taxplan.account as acc_cd from (purchase inner join purchasedetail on purchase.sno=purchasedetail.sno) inner join taxplan on purchasedetail.taxper=taxplan.taxname where " & sAsReportname & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+            qrstr = "select distinct taxplan.account as acc_cd from (purchase inner join purchasedetail on purchase.sno=purchasedetail.sno) inner join taxplan on purchasedetail.taxper=taxplan.taxname where " & sAsReportname & " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
             If lcr = True Or lcrall = True Then
-                sqlrstr2 = "select distinct taxplan.account as acc_cd from (debit inner join debitdetail on debit.creditno=debitdetail.creditno) inner join taxplan on debitdetail.taxtype=taxplan.taxname where creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                sqlrstr2 = "select distinct taxplan.account as acc_cd from (debit inner join debitdetail on debit.creditno=debitdetail.creditno) inner join taxplan on debitdetail.taxtype=taxplan.taxname where creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
                 qrstr = qrstr & " UNION " & sqlrstr2
             End If
 
         Else
             If iForI = 2 Then
-                qrstr = "select distinct taxplan.account as acc_cd from (transferin inner join transferindetail on transferin.sno=transferindetail.sno) inner join taxplan on transferindetail.taxper=taxplan.taxname where " & asMrcode & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                qrstr = "select distinct taxplan.account as acc_cd from (transferin inner join transferindetail on transferin.sno=transferindetail.sno) inner join taxplan on transferindetail.taxper=taxplan.taxname where " & asMrcode & " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
                 If lcr = True Or lcrall = True Then
-                    sqlrstr2 = "select distinct taxplan.account as acc_cd from (debit inner join debitdetail on debit.creditno=debitdetail.creditno) inner join taxplan on debitdetail.taxtype=taxplan.taxname where creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                    sqlrstr2 = "select distinct taxplan.account as acc_cd from (debit inner join debitdetail on debit.creditno=debitdetail.creditno) inner join taxplan on debitdetail.taxtype=taxplan.taxname where creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
                     qrstr = qrstr & " UNION " & sqlrstr2
                 End If
             Else
                 If iForI = 3 Then
-                    sMainSql1 = "select distinct taxplan.account as acc_cd from (purchase inner join purchasedetail on purchase.sno=purchasedetail.sno) inner join taxplan on purchasedetail.taxper=taxplan.taxname where " & sAsReportname & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
-                    sMainSql2 = "select distinct taxplan.account as acc_cd from (transferin inner join transferindetail on transferin.sno=transferindetail.sno) inner join taxplan on transferindetail.taxper=taxplan.taxname where " & asMrcode & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                    sMainSql1 = "select distinct taxplan.account as acc_cd from (purchase inner join purchasedetail on purchase.sno=purchasedetail.sno) inner join taxplan on purchasedetail.taxper=taxplan.taxname where " & sAsReportname & " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
+                    sMainSql2 = "select distinct taxplan.account as acc_cd from (transferin inner join transferindetail on transferin.sno=transferindetail.sno) inner join taxplan on transferindetail.taxper=taxplan.taxname where " & asMrcode & " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
                     qrstr = sMainSql1 & " UNION " & sMainSql2
                     If lcr = True Or lcrall = True Then
-                        sqlrstr2 = "select distinct taxplan.account as acc_cd from (debit inner join debitdetail on debit.creditno=debitdetail.creditno) inner join taxplan on debitdetail.taxtype=taxplan.taxname where creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                        sqlrstr2 = "select distinct taxplan.account as acc_cd from (debit inner join debitdetail on debit.creditno=debitdetail.creditno) inner join taxplan on debitdetail.taxtype=taxplan.taxname where creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
                         qrstr = qrstr & " UNION " & sqlrstr2
                     End If
                 End If
@@ -274,31 +274,31 @@ Partial Module pmsMdlGSTReports
             taxpnameigst = "[IGST]"
             taxpnamecess = "[CESS]"
 
-            qrstr = "select pno1 from purchase left join purchasedetail on purchase.sno=purchasedetail.sno  where " & sAsReportname & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+            qrstr = "select pno1 from purchase left join purchasedetail on purchase.sno=purchasedetail.sno  where " & sAsReportname & " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
 
 
             If iForI = 1 Then
-                qrstr = "select pno1 from purchase left join purchasedetail on purchase.sno=purchasedetail.sno where " & sAsReportname & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                qrstr = "select pno1 from purchase left join purchasedetail on purchase.sno=purchasedetail.sno where " & sAsReportname & " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
 
                 If lcr = True Or lcrall = True Then
-                    sqlrstr2 = "select pno1 from debit left join debitdetail on debit.creditno=debitdetail.creditno where debit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                    sqlrstr2 = "select pno1 from debit left join debitdetail on debit.creditno=debitdetail.creditno where debit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
                     qrstr = qrstr & " UNION " & sqlrstr2
                 End If
 
             Else
                 If iForI = 2 Then
-                    qrstr = "select pno1 from transferin left join transferindetail on transferin.sno=transferindetail.sno where " & asMrcode & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                    qrstr = "select pno1 from transferin left join transferindetail on transferin.sno=transferindetail.sno where " & asMrcode & " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
 
                     If lcr = True Or lcrall = True Then
-                        sqlrstr2 = "select pno1 from debit left join debitdetail on debit.creditno=debitdetail.creditno where debit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                        sqlrstr2 = "select pno1 from debit left join debitdetail on debit.creditno=debitdetail.creditno where debit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
                         qrstr = qrstr & " UNION " & sqlrstr2
                     End If
                 Else
                     If iForI = 3 Then
-                        qrstr = "select pno1 from purchase left join purchasedetail on purchase.sno=purchasedetail.sno where " & sAsReportname & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# Union select pno1 from transferin left join transferindetail on transferin.sno=transferindetail.sno where " & asMrcode & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                        qrstr = "select pno1 from purchase left join purchasedetail on purchase.sno=purchasedetail.sno where " & sAsReportname & " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# Union select pno1 from transferin left join transferindetail on transferin.sno=transferindetail.sno where " & asMrcode & " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
 
                         If lcr = True Or lcrall = True Then
-                            sqlrstr2 = "select pno1 from debit left join debitdetail on debit.creditno=debitdetail.creditno where debit.creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# "
+                            sqlrstr2 = "select pno1 from debit left join debitdetail on debit.creditno=debitdetail.creditno where debit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
                             qrstr = qrstr & " UNION " & sqlrstr2
                         End If
                     End If
@@ -558,7 +558,7 @@ Partial Module pmsMdlGSTReports
                 "(Pur_TAXaC.INVNO=purchaseDETAIL.sNO And Pur_TAXaC.PNO1=purchaseDETAIL.PNO1 And Pur_TAXaC.BATCHNO=purchaseDETAIL.BATCHNO And iif(Pur_taxac.prodpos Is null,0,Pur_taxac.prodpos)=iif(purchasedetail.productpos Is null,0,purchasedetail.productpos)))   " &
                 "left join product On purchasedetail.pno1=product.pno1)left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)left join [unit] on product.unit=[unit].unitno " &
                 "where  IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & sPnoList & ") " &
-                "and " & sAsReportname & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (product.gstProdCategory=1 or product.gstProdCategory=0 " & nilallstr & " " & nilonly & " " & exmptall & "  or product.gstProdCategory is null ) " &
+                "and " & sAsReportname & " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and (product.gstProdCategory=1 or product.gstProdCategory=0 " & nilallstr & " " & nilonly & " " & exmptall & "  or product.gstProdCategory is null ) " &
                 "AND purchasedetail.qtybilled > 0  " &
                 "group by purchase.sno,purchase.sdate,purchase.invno,purchase.AutoInc , " &
                 "purchase.invdate, purchase.pcode , party.pname , party.bstno, party.STATECODE,  " &
@@ -596,7 +596,7 @@ Partial Module pmsMdlGSTReports
                 "(Pur_TAXaC.INVNO=purchaseDETAIL.sNO And Pur_TAXaC.PNO1=purchaseDETAIL.PNO1 And Pur_TAXaC.BATCHNO=purchaseDETAIL.BATCHNO And iif(Pur_taxac.prodpos Is null,0,Pur_taxac.prodpos)=iif(purchasedetail.productpos Is null,0,purchasedetail.productpos)))   " &
                 "left join product On purchasedetail.pno1=product.pno1)left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)left join [unit] on product.unit=[unit].unitno " &
                 "where IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & sPnoList & ") " &
-                "and " & sAsReportname & " between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and (product.gstProdCategory=1 or product.gstProdCategory=0 " & nilallstr & " " & nilonly & " " & exmptall & "  or product.gstProdCategory is null ) " &
+                "and " & sAsReportname & " between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and (product.gstProdCategory=1 or product.gstProdCategory=0 " & nilallstr & " " & nilonly & " " & exmptall & "  or product.gstProdCategory is null ) " &
                 "AND purchasedetail.qtybilled > 0  " &
                 "group by purchase.sno,purchase.sdate,purchase.invno,purchase.AutoInc , " &
                 "purchase.invdate, purchase.pcode , party.pname , party.bstno, party.STATECODE,  " &
@@ -630,7 +630,7 @@ Partial Module pmsMdlGSTReports
                 "left JOIN DebitDETAIL On " &
                 "(Debit_TAXaC.INVNO=DebitDETAIL.CreditNO And Debit_TAXaC.PNO1=DebitDETAIL.PNO1 And Debit_TAXaC.BATCHNO=DebitDETAIL.BATCHNO And iif(Debit_taxac.prodpos Is null,0,Debit_taxac.prodpos)=iif(Debitdetail.productpos Is null,0,Debitdetail.productpos)))   " &
                 "left join product On Debitdetail.pno1=product.pno1) left join purchase on (Debitdetail.retinvno & Debitdetail.retinvdate=purchase.invno & purchase.invdate))left join [unit] on product.unit=[unit].unitno " &
-                "where party.bstno<>'' AND IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & sPnoList & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & nilallstr & " " & nilonly & " " & exmptall & "  or product.gstProdCategory is null ) AND Debit.Creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# and Debitdetail.quantity>0  " &
+                "where party.bstno<>'' AND IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & sPnoList & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & nilallstr & " " & nilonly & " " & exmptall & "  or product.gstProdCategory is null ) AND Debit.Creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and Debitdetail.quantity>0  " &
                 "group by Debit.creditno,Debit.csno ,Debit.creditdate, Debit.pcode , party.pname , party.bstno, party.STATECODE,  " &
                 "StateMaster.StateName, Debit.gross,product.pno1,  " &
                 "Product.pname,unit.unitname,product.prodpack ,DebitDETAIL.TAXTYPE ,Debit_taxac.prodpos,Debitdetail.productpos, product.producttype,product.gstProdCategory, " &
@@ -663,7 +663,7 @@ Partial Module pmsMdlGSTReports
                 "left JOIN DebitDETAIL On " &
                 "(Debit_TAXaC.INVNO=DebitDETAIL.CreditNO And Debit_TAXaC.PNO1=DebitDETAIL.PNO1 And Debit_TAXaC.BATCHNO=DebitDETAIL.BATCHNO And iif(Debit_taxac.prodpos Is null,0,Debit_taxac.prodpos)=iif(Debitdetail.productpos Is null,0,Debitdetail.productpos)))   " &
                 "left join product On Debitdetail.pno1=product.pno1) left join purchase on (Debitdetail.retinvno & Debitdetail.retinvdate=purchase.invno & purchase.invdate))left join [unit] on product.unit=[unit].unitno " &
-                "where (party.bstno IS NULL OR  party.bstno = '') AND IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & sPnoList & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & nilallstr & " " & nilonly & " " & exmptall & "  or product.gstProdCategory is null ) AND Debit.Creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "# AND Debitdetail.quantity>0  " &
+                "where (party.bstno IS NULL OR  party.bstno = '') AND IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & sPnoList & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & nilallstr & " " & nilonly & " " & exmptall & "  or product.gstProdCategory is null ) AND Debit.Creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# AND Debitdetail.quantity>0  " &
                 "group by Debit.creditno,Debit.csno ,Debit.creditdate, Debit.pcode , party.pname , party.bstno, party.STATECODE,  " &
                 "StateMaster.StateName, Debit.gross,product.pno1,  " &
                 "Product.pname,unit.unitname,product.prodpack ,DebitDETAIL.TAXTYPE ,Debit_taxac.prodpos,Debitdetail.productpos, product.producttype,product.gstProdCategory, " &

@@ -478,7 +478,7 @@ Partial Module pmsMdlGSTReports
         Dim cn As New OleDbConnection
         pmsOpenConnection(cn)
         cdt1 = fromdate : cdt2 = todate
-        P_Dt1 = Format(fromdate, "yyyy/MM/dd") : P_Dt2 = Format(todate, "yyyy/MM/dd")
+        P_Dt1 = Format(fromdate, "yyyy\/MM\/dd") : P_Dt2 = Format(todate, "yyyy\/MM\/dd")
 
         ' The sale rows are copied before the inward routine empties the shared dtMain.
         frm1.MR_GSTR3BOut("ALL", 1, Nothing, 3)
@@ -562,8 +562,8 @@ Partial Module pmsMdlGSTReports
         On Error Resume Next
         Dim cn As New OleDbConnection
         pmsOpenConnection(cn)
-        Dim d1 As String = Format(cdt1, "MM/dd/yyyy")
-        Dim d2 As String = Format(cdt2, "MM/dd/yyyy")
+        Dim d1 As String = Format(cdt1, "MM\/dd\/yyyy")
+        Dim d2 As String = Format(cdt2, "MM\/dd\/yyyy")
         RG_PrepareInputTax(d1, d2)
         Dim dgWork As New DataGridView
         RG_PrepareOutputTax(dgWork, d1, d2)
@@ -620,8 +620,8 @@ Partial Module pmsMdlGSTReports
             Dim yf As Date = CDate(dtc.Rows(0)("yearfrom"))
             ' OpDate comes as MM/dd/yyyy whatever the machine's culture.
             If yf <= Date.ParseExact(OpDate, "MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture) Then
-                RG_PrepareInputTax(Format(yf, "MM/dd/yyyy"), OpDate)
-                RG_PrepareOutputTax(dgWork, Format(yf, "MM/dd/yyyy"), OpDate)
+                RG_PrepareInputTax(Format(yf, "MM\/dd\/yyyy"), OpDate)
+                RG_PrepareOutputTax(dgWork, Format(yf, "MM\/dd\/yyyy"), OpDate)
                 Dim dtOp As DataTable = pmsFillTable("select string2, double4, sum(double3) as tax from temp4 group by string2, double4", cn)
                 For Each r As DataRow In dtOp.Rows
                     Dim k As Integer = MR_GstTypeSlot(r("double4"))
@@ -677,7 +677,7 @@ Partial Module pmsMdlGSTReports
         pmsCalTaxAmt(cn, taxper, qty, rate, mrp, freeQty, discPer, addl, 0, 0, rsDis, brk, dtTaxPlan, dtTaxStr, "PMS", 0, Nothing)
         If brk = "" Then Exit Sub
         Dim dText As String = ""
-        If IsDate(lineDate) Then dText = Format(CDate(lineDate), "yyyy/MM/dd")
+        If IsDate(lineDate) Then dText = Format(CDate(lineDate), "yyyy\/MM\/dd")
         For Each en As String In Split(brk, "|PMS|")
             Dim f() As String = Split(en, ";")
             If f.Length < 6 Then Continue For

@@ -67,7 +67,7 @@ Partial Module pmsMdlGSTReports
         ' with an empty HSN or a quantity of 0 or less are dropped. DISTINCT leaves one row per
         ' HSN and rate pair.
         Return "Select distinct IIF(Product.prodpack is null or product.prodpack='','',product.prodpack) AS HSNNO,mrsql4.taxwprcnt as [Rate] " &
-               " from ((((Select invno,invdate,pcode from sale WHERE sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#) as sale " &
+               " from ((((Select invno,invdate,pcode from sale WHERE sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) as sale " &
                " left join Sale_TaxAc On sale.invno=Sale_TaxAc.invno) left JOIN SALEDETAIL On " & SaleTaxConCheck & ") " &
                " left join product On Saledetail.pno1=product.pno1) left join " & MR_GSTR1TaxRateSql(1) & " As mrsql4 On saledetail.taxper=mrsql4.taxname " &
                " where IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack )<>'' and " & MR_GSTR1HsnCategoryFilter(gststr1, gststr2, gststr3) & " AND saledetail.quantity > 0"
@@ -94,7 +94,7 @@ Partial Module pmsMdlGSTReports
             "',Credit.gross >0,(party.bstno IS NULL OR trim(party.bstno) = ''))"
 
         Return "Select distinct IIF(Product.prodpack is null or product.prodpack='','',product.prodpack) AS HSNNO,mrsql4.taxwprcnt as [Rate] " &
-            " from ((((((Select creditno,creditdate,pcode,gross from Credit WHERE Credit.Creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#) as Credit " &
+            " from ((((((Select creditno,creditdate,pcode,gross from Credit WHERE Credit.Creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) as Credit " &
             " left join Credit_TaxAc On Credit.Creditno=Credit_TaxAc.invno) left join party On Credit.pcode=party.pcode) left JOIN CreditDETAIL On " & CrTaxConCheck & ") " &
             " left join product On Creditdetail.pno1=product.pno1)" & CrSalCon & " left join " & MR_GSTR1TaxRateSql(1) & " As mrsql4 On CreditDETAIL.taxtype=mrsql4.taxname " &
             " where " & FilterCreditNote & " AND IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack )<>'' and " & MR_GSTR1HsnCategoryFilter(gststr1, gststr2, gststr3) & " AND Creditdetail.quantity>0"
@@ -108,7 +108,7 @@ Partial Module pmsMdlGSTReports
         Dim SaleTaxConCheck As String = If(Fast, "SALE_TAXaC.RecPos = saledetail.recpos",
             "(SALE_TAXaC.INVNO=SALEDETAIL.INVNO And SALE_TAXaC.PNO1=SALEDETAIL.PNO1 And SALE_TAXaC.BATCHNO=SALEDETAIL.BATCHNO And iif(sale_taxac.prodpos Is null,0,sale_taxac.prodpos)=iif(saledetail.productpos Is null,0,saledetail.productpos))")
         Return "Select distinct sale.invno AS INVNO,sale.invdate AS INVDATE,product.pname AS ProductName,IIF(Product.prodpack is null or product.prodpack='','',product.prodpack) AS HSNNO,mrsql4.taxwprcnt as [Rate] " &
-            " from ((((Select invno,invdate,pcode from sale WHERE sale.invdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#) as sale " &
+            " from ((((Select invno,invdate,pcode from sale WHERE sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) as sale " &
             " left join Sale_TaxAc On sale.invno=Sale_TaxAc.invno) left JOIN SALEDETAIL On " & SaleTaxConCheck & ") " &
             " left join product On Saledetail.pno1=product.pno1) left join " & MR_GSTR1TaxRateSql(1) & " As mrsql4 On saledetail.taxper=mrsql4.taxname " &
             " where IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack )<>'' and " & MR_GSTR1HsnCategoryFilter(gststr1, gststr2, gststr3) & " AND saledetail.quantity > 0"
@@ -132,7 +132,7 @@ Partial Module pmsMdlGSTReports
             "',sale.gross >" & ugross & ",(party.bstno IS NULL OR trim(party.bstno) = ''))"
 
         Return "Select distinct Credit.creditno AS INVNO,Credit.creditdate AS INVDATE,product.pname AS ProductName,IIF(Product.prodpack is null or product.prodpack='','',product.prodpack) AS HSNNO,mrsql4.taxwprcnt as [Rate] " &
-            " from ((((((Select creditno,creditdate,pcode,gross from Credit WHERE Credit.Creditdate between #" & Format(FromDate, "MM/dd/yyyy") & "# and #" & Format(ToDate, "MM/dd/yyyy") & "#) as Credit " &
+            " from ((((((Select creditno,creditdate,pcode,gross from Credit WHERE Credit.Creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) as Credit " &
             " left join Credit_TaxAc On Credit.Creditno=Credit_TaxAc.invno) left join party On Credit.pcode=party.pcode) left JOIN CreditDETAIL On " & CrTaxConCheck & ") " &
             " left join product On Creditdetail.pno1=product.pno1)" & CrSalCon & " left join " & MR_GSTR1TaxRateSql(1) & " As mrsql4 On CreditDETAIL.taxtype=mrsql4.taxname " &
             " where " & FilterCreditNote & " AND IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack )<>'' and " & MR_GSTR1HsnCategoryFilter(gststr1, gststr2, gststr3) & " AND Creditdetail.quantity>0"
