@@ -67,8 +67,7 @@ Partial Module pmsMdlGSTReports
             ' Answering No returns Nothing, whereas a full run returns "". Callers that test the
             ' result see the two cases differently.
             If namesarray = DialogResult.No Then
-                MR_QuitExcel(lobjExcel)
-                objOleDBConnection.Close()
+                dmEndGstRun(lobjExcel, objOleDBConnection)
                 Exit Function
             End If
         End If
@@ -115,8 +114,7 @@ Partial Module pmsMdlGSTReports
                 ' By this point the form workbook has already been copied over the dated file, so
                 ' leaving here still leaves that copy in place.
                 If My.Forms.JK_FrmCusparty.JK_Close = True Then
-                    MR_QuitExcel(lobjExcel)
-                    objOleDBConnection.Close()
+                    dmEndGstRun(lobjExcel, objOleDBConnection)
                     Exit Function
                 End If
 
@@ -220,8 +218,7 @@ Partial Module pmsMdlGSTReports
                 namesarray = MessageBox.Show(" eWayBillProducts_Offline_Utility all ready exist." & vbNewLine & "Do you want to replace?", "PMS", MessageBoxButtons.YesNo, MessageBoxIcon.Warning)
                 If namesarray = DialogResult.No Then
                     ' Declining here also skips the system workbook, because the function ends.
-                    MR_QuitExcel(lobjExcel)
-                    objOleDBConnection.Close()
+                    dmEndGstRun(lobjExcel, objOleDBConnection)
                     Exit Function
                 End If
             End If
@@ -275,8 +272,7 @@ Partial Module pmsMdlGSTReports
                 Dim namesarray As DialogResult
                 namesarray = MessageBox.Show(" eWayBillSystem_Offline_Utility all ready exist." & vbNewLine & "Do you want to replace?", "PMS", MessageBoxButtons.YesNo, MessageBoxIcon.Warning)
                 If namesarray = DialogResult.No Then
-                    MR_QuitExcel(lobjExcel)
-                    objOleDBConnection.Close()
+                    dmEndGstRun(lobjExcel, objOleDBConnection)
                     Exit Function
                 End If
             End If
@@ -369,8 +365,7 @@ Partial Module pmsMdlGSTReports
             Dim namesarray As DialogResult
             namesarray = MessageBox.Show("GST Returns:- PMSGstr9_SHEET Already Exist." & vbNewLine & "Do you want to replace?", "PMS", MessageBoxButtons.YesNo, MessageBoxIcon.Warning)
             If namesarray = DialogResult.No Then
-                MR_QuitExcel(lobjExcel)
-                objOleDBConnection.Close()
+                dmEndGstRun(lobjExcel, objOleDBConnection)
                 Exit Function
             End If
         End If

@@ -94,7 +94,7 @@ Partial Module pmsMdlGSTReports
         If File.Exists(fname) = True Then
             Dim vfile As DialogResult = MessageBox.Show("GST Returns:- PMSGstr9(v1.2)_SHEET Already Exist." & vbNewLine & "Do you want to replace?", "PMS", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation)
             If vfile = Windows.Forms.DialogResult.No Then
-                MR_QuitExcel(xlapp) : cnn.Close()
+                dmEndGstRun(xlapp, cnn)
                 Exit Function
             End If
         End If
@@ -106,7 +106,7 @@ Partial Module pmsMdlGSTReports
         xlapp.Workbooks.Open(fname)
         If Err.Number <> 0 Then
             MessageBox.Show("FILE: " & fname & " Could not be created or opened.")
-            MR_QuitExcel(xlapp) : cnn.Close()
+            dmEndGstRun(xlapp, cnn)
             Exit Function
         End If
         Dim dtTemp As DataTable
@@ -123,22 +123,22 @@ Partial Module pmsMdlGSTReports
         Call MR_CopyToExcelGST9v1_2(dg, dtGSTSee, dtHSN, dtHSN_12, "Home", "", xlapp, False, 2, "", "", frm1)
         ' A True result ends the export here. Sheets not yet written keep the template contents.
         If JK_ReSetProgressbar("GSTR-9 Report ", "Preparing...", 0, 0, "", -1L) = True Then
-            MR_QuitExcel(xlapp) : cnn.Close()
+            dmEndGstRun(xlapp, cnn)
             Exit Function
         End If
         Call MR_CopyToExcelGST9v1_2(dg, dtGSTSee, dtHSN, dtHSN_12, "4 Outward", "", xlapp, False, 3, "", "", frm1) '--- GSTR9
         If JK_ReSetProgressbar("GSTR-9 Report ", "Preparing...", 0, 0, "", -1L) = True Then
-            MR_QuitExcel(xlapp) : cnn.Close()
+            dmEndGstRun(xlapp, cnn)
             Exit Function
         End If
         Call MR_CopyToExcelGST9v1_2(dg, dtGSTSee, dtHSN, dtHSN_12, "5 Outward", "", xlapp, False, 4, "", "", frm1) '--- GSTR9
         If JK_ReSetProgressbar("GSTR-9 Report ", "Preparing...", 0, 0, "", -1L) = True Then
-            MR_QuitExcel(xlapp) : cnn.Close()
+            dmEndGstRun(xlapp, cnn)
             Exit Function
         End If
         Call MR_CopyToExcelGST9v1_2(dg, dtGSTSee, dtHSN, dtHSN_12, "16 Comp DS & Goods sent on appr", "", xlapp, False, 12, "", "", Nothing)
         If JK_ReSetProgressbar("GSTR-9 Report ", "Preparing...", 0, 0, "", -1L) = True Then
-            MR_QuitExcel(xlapp) : cnn.Close()
+            dmEndGstRun(xlapp, cnn)
             Exit Function
         End If
         Call MR_CopyToExcelGST9v1_2(dg, dtGSTSee, dtHSN, dtHSN_12, "17 HSN Outward", "", xlapp, False, 13, "", "", frm1) '---HSN
@@ -202,7 +202,7 @@ Partial Module pmsMdlGSTReports
         If File.Exists(fname) = True Then
             Dim vfile As DialogResult = MessageBox.Show("GST Returns:- PMSGstr9_SHEET Already Exist." & vbNewLine & "Do you want to replace?", "PMS", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation)
             If vfile = Windows.Forms.DialogResult.No Then
-                MR_QuitExcel(xlapp) : cnn.Close()
+                dmEndGstRun(xlapp, cnn)
                 Exit Function
             End If
         End If

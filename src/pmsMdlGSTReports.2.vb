@@ -217,13 +217,11 @@ Public Function MR_GST(ByVal dg As DataGridView, ByVal lbl As Label, ByVal FromD
         If System.IO.File.Exists(Application.StartupPath & "\OPERATION\GSTR1_Excel_Workbook_Template_V1.5.xlsx") = False Then
             If System.IO.File.Exists(Application.StartupPath & "\pmsGSTR1_Excel_Workbook_Template-V1.1.xlsx") = False And System.IO.File.Exists(Application.StartupPath & "\pmsGSTR1_Excel_Workbook_Template-V1.4.xlsx") = False And System.IO.File.Exists(Application.StartupPath & "\pmsGSTR1_Excel_Workbook_Template-V1.5.xlsx") = False And System.IO.File.Exists(Application.StartupPath & "\GSTR1_Excel_Workbook_Template_V1.5.xlsx") = False Then
                 MessageBox.Show("FILE: GSTR1_Excel_Workbook_Template_V1.5.xlsx Not Exist in PMS." & vbNewLine & "Please copy this file under folder:-" & Application.StartupPath)
-                objapp.Quit()
-                cn.Close()
+                dmEndGstRun(objapp, cn)
                 Exit Function
             ElseIf (System.IO.File.Exists(Application.StartupPath & "\pmsGSTR1_Excel_Workbook_Template-V1.1.xlsx") Or System.IO.File.Exists(Application.StartupPath & "\pmsGSTR1_Excel_Workbook_Template-V1.4.xlsx") Or System.IO.File.Exists(Application.StartupPath & "\pmsGSTR1_Excel_Workbook_Template-V1.5.xlsx")) And System.IO.File.Exists(Application.StartupPath & "\GSTR1_Excel_Workbook_Template_V1.5.xlsx") = False Then
                 MessageBox.Show(" You have older Version of Excel " & vbNewLine & "FILE: GSTR1_Excel_Workbook_Template_V1.5.xlsx Not Exist in PMS." & vbNewLine & "Please copy this file under folder:-" & Application.StartupPath)
-                objapp.Quit()
-                cn.Close()
+                dmEndGstRun(objapp, cn)
                 Exit Function
             Else
                 System.IO.Directory.CreateDirectory(Application.StartupPath & "\OPERATION")
@@ -242,15 +240,13 @@ Public Function MR_GST(ByVal dg As DataGridView, ByVal lbl As Label, ByVal FromD
         P_Dt1 = Format(FromDate, "yyyy\/MM\/dd")
         P_Dt2 = Format(ToDate, "yyyy\/MM\/dd")
 
-        If objapp Is Nothing Then objapp = CreateObject("Excel.Application")
 
         ' Answering No leaves the existing file untouched; Yes lets the copy below overwrite it.
         If System.IO.File.Exists(Frompath) = True Then
             Dim ds1 As New DialogResult
             ds1 = MessageBox.Show("GST Returns:- Multi Section Excel File Already Exist." & vbNewLine & "Do you want to replace?", "PMS", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation)
             If ds1 = vbNo Then
-                objapp.Quit()
-                cn.Close()
+                dmEndGstRun(objapp, cn)
                 Exit Function
             End If
         End If

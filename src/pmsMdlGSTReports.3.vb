@@ -201,13 +201,11 @@ Partial Module pmsMdlGSTReports
 
                 If File.Exists(Application.StartupPath & "\pmsGSTR1_Excel_Workbook_Template-V1.1.xlsx") = False And File.Exists(Application.StartupPath & "\pmsGSTR1_Excel_Workbook_Template-V1.4.xlsx") = False And File.Exists(Application.StartupPath & "\pmsGSTR1_Excel_Workbook_Template-V1.5.xlsx") = False And File.Exists(Application.StartupPath & "\GSTR1_Excel_Workbook_Template_V1.5.xlsx") = False Then
                     MessageBox.Show("FILE: GSTR1_Excel_Workbook_Template_V1.5.xlsx Not Exist in PMS." & vbNewLine & "Please copy this file under folder:-" & Application.StartupPath)
-                    P_ExcelVariable.Quit()
-                    dbsT.Close()
+                    dmEndGstRun(P_ExcelVariable, dbsT)
                     Exit Function
                 ElseIf (File.Exists(Application.StartupPath & "\pmsGSTR1_Excel_Workbook_Template-V1.1.xlsx") = True Or File.Exists(Application.StartupPath & "\pmsGSTR1_Excel_Workbook_Template-V1.4.xlsx") = True Or File.Exists(Application.StartupPath & "\pmsGSTR1_Excel_Workbook_Template-V1.5.xlsx") = True) And File.Exists(Application.StartupPath & "\GSTR1_Excel_Workbook_Template_V1.5.xlsx") = False Then
                     MessageBox.Show(" You have older Version of Excel " & vbNewLine & "FILE: GSTR1_Excel_Workbook_Template_V1.5.xlsx Not Exist in PMS." & vbNewLine & "Please copy this file under folder:-" & Application.StartupPath)
-                    P_ExcelVariable.Quit()
-                    dbsT.Close()
+                    dmEndGstRun(P_ExcelVariable, dbsT)
                     Exit Function
                 End If
                 Directory.CreateDirectory(Application.StartupPath & "\OPERATION")
@@ -225,14 +223,12 @@ Partial Module pmsMdlGSTReports
             P_EnMoNm = "Multi_Section_Sheet" & MonthName(cdt2.Month) & cdt2.Year & ".xlsx"
             P_ExcelFIleCompletePath = Application.StartupPath & "\OPERATION\GSTUPDATE\Multi_Section_Sheet" & MonthName(cdt2.Month) & cdt2.Year & ".xlsx"
             P_Dt1 = Format(FromDate, "yyyy\/MM\/dd") : P_Dt2 = Format(ToDate, "yyyy\/MM\/dd")
-            If P_ExcelVariable Is Nothing Then P_ExcelVariable = CreateObject("Excel.Application")
             ' Answering No leaves the existing file untouched and writes nothing.
             If File.Exists(P_ExcelFIleCompletePath) Then
                 Dim P_Ans As DialogResult
                 P_Ans = MessageBox.Show("GST Returns:- Multi Section Excel File Already Exist." & vbNewLine & "Do you want to replace?", "PMS", MessageBoxButtons.YesNo, MessageBoxIcon.Warning)
                 If P_Ans = DialogResult.No Then
-                    P_ExcelVariable.Quit()
-                    dbsT.Close()
+                    dmEndGstRun(P_ExcelVariable, dbsT)
                     Exit Function
                 End If
             End If

@@ -741,9 +741,4 @@ err_er:
         Resume Next
     End Function
 
-    Private Sub dmEndGstRun(ByVal xlApp As Object, ByVal conn As OleDb.OleDbConnection)
-        MR_QuitExcel(xlApp)
-        If conn IsNot Nothing Then conn.Close()
-    End Sub
-
 End Module
