@@ -168,7 +168,7 @@ Partial Module pmsMdlGSTReports
                 ' nothing instead of reusing the previous line's text.
                 v_dtls = ""
                 Dim taxableNetAmount As Double = 0
-                taxableNetAmount = dtSR.Rows(RowIx).Item("discountrs") + dtSR.Rows(RowIx).Item("DisForNet")
+                taxableNetAmount = dtAjd.Rows(RowIx).Item("discountrs") + dtAjd.Rows(RowIx).Item("DisForNet")
                 Dim AdjAmt As Double = mdlCommon.pmsCalTaxAmt(asCon, dtAjd.Rows(RowIx).Item("taxper"), dtAjd.Rows(RowIx).Item("quantity"), dtAjd.Rows(RowIx).Item("rate"), dtAjd.Rows(RowIx).Item("mrp"), dtAjd.Rows(RowIx).Item("freequantity"), dtAjd.Rows(RowIx).Item("discountper"), 0, 0, 0, taxableNetAmount, v_dtls, dtTaxPlanST, dtTaxPlanSTStr, "PMS", 0, Nothing)
                 Dim ITCG1 As Double = 0
                 Dim ITCG2 As Double = 0
@@ -263,7 +263,7 @@ Partial Module pmsMdlGSTReports
             For RowIx = 0 To dtAjd.Rows.Count - 1
                 v_dtls = ""
                 Dim taxableNetAmount As Double = 0
-                taxableNetAmount = dtSR.Rows(RowIx).Item("discountrs") + dtSR.Rows(RowIx).Item("DisForNet")
+                taxableNetAmount = dtAjd.Rows(RowIx).Item("discountrs") + dtAjd.Rows(RowIx).Item("DisForNet")
                 Dim AdjAmt As Double = mdlCommon.pmsCalTaxAmt(asCon, dtAjd.Rows(RowIx).Item("taxper"), dtAjd.Rows(RowIx).Item("quantity"), dtAjd.Rows(RowIx).Item("rate"), dtAjd.Rows(RowIx).Item("mrp"), dtAjd.Rows(RowIx).Item("freequantity"), dtAjd.Rows(RowIx).Item("discountper"), 0, 0, 0, taxableNetAmount, v_dtls, dtTaxPlanST, dtTaxPlanSTStr, "PMS", 0, Nothing)
 
                 Dim ITCG1 As Double = 0
@@ -348,7 +348,7 @@ Partial Module pmsMdlGSTReports
             For RowIx = 0 To dtAjd.Rows.Count - 1
                 v_dtls = ""
                 Dim taxableNetAmount As Double = 0
-                taxableNetAmount = dtSR.Rows(RowIx).Item("discountrs") + dtSR.Rows(RowIx).Item("DisForNet")
+                taxableNetAmount = dtAjd.Rows(RowIx).Item("discountrs") + dtAjd.Rows(RowIx).Item("DisForNet")
                 Dim AdjAmt As Double = mdlCommon.pmsCalTaxAmt(asCon, dtAjd.Rows(RowIx).Item("taxper"), dtAjd.Rows(RowIx).Item("quantity"), dtAjd.Rows(RowIx).Item("rate"), dtAjd.Rows(RowIx).Item("mrp"), dtAjd.Rows(RowIx).Item("freequantity"), dtAjd.Rows(RowIx).Item("discountper"), 0, 0, 0, taxableNetAmount, v_dtls, dtTaxPlanST, dtTaxPlanSTStr, "PMS", 0, Nothing)
                 Dim ITCG1 As Double = 0
                 Dim ITCG2 As Double = 0
@@ -373,21 +373,21 @@ Partial Module pmsMdlGSTReports
             dr = dtMain.NewRow
             dr.Item(0) = "Inter-State supplies to unregistered persons"
             NetAmountOtherTotal = 0
-            ' Deductions here keep only credit notes with an empty GSTIN in another state.
+            ' Deductions here keep only credit notes with an empty or Null GSTIN in another state.
             If DPCode > 0 Then
-                NetAmountOtherTotal = Val(dtgstGrp1RateOnly.Compute("sum(netamount)", "productcategory in(2) and DocumentType='CREDIT' and statecode<>'" & dtcCompST.Rows(0).Item("STATECODE") & "' and GSTIN=''").ToString)
+                NetAmountOtherTotal = Val(dtgstGrp1RateOnly.Compute("sum(netamount)", "productcategory in(2) and DocumentType='CREDIT' and statecode<>'" & dtcCompST.Rows(0).Item("STATECODE") & "' and ISNULL(GSTIN,'')=''").ToString)
             End If
             dr.Item(1) = Format(Val(dtSR.Rows(0).Item("Gross").ToString) - NetAmountOtherTotal, "########0.00")
             GrossAmt1 = GrossAmt1 + Val(dtSR.Rows(0).Item("Gross").ToString) - NetAmountOtherTotal
             NetAmountOtherTotal = 0
             If DPCode > 0 Then
-                NetAmountOtherTotal = Val(dtgstGrp1RateOnly.Compute("sum(netamount)", "productcategory in(3) and DocumentType='CREDIT' and statecode<>'" & dtcCompST.Rows(0).Item("STATECODE") & "' and GSTIN=''").ToString)
+                NetAmountOtherTotal = Val(dtgstGrp1RateOnly.Compute("sum(netamount)", "productcategory in(3) and DocumentType='CREDIT' and statecode<>'" & dtcCompST.Rows(0).Item("STATECODE") & "' and ISNULL(GSTIN,'')=''").ToString)
             End If
             dr.Item(2) = Format(Val(dtCR.Rows(0).Item("Gross").ToString) - NetAmountOtherTotal, "########0.00")
             GrossAmt2 = GrossAmt2 + Val(dtCR.Rows(0).Item("Gross").ToString) - NetAmountOtherTotal
             NetAmountOtherTotal = 0
             If DPCode > 0 Then
-                NetAmountOtherTotal = Val(dtgstGrp1RateOnly.Compute("sum(netamount)", "productcategory in(4) and DocumentType='CREDIT' and statecode<>'" & dtcCompST.Rows(0).Item("STATECODE") & "' and GSTIN=''").ToString)
+                NetAmountOtherTotal = Val(dtgstGrp1RateOnly.Compute("sum(netamount)", "productcategory in(4) and DocumentType='CREDIT' and statecode<>'" & dtcCompST.Rows(0).Item("STATECODE") & "' and ISNULL(GSTIN,'')=''").ToString)
             End If
             dr.Item(3) = Format(Val(GrossAmt6) - NetAmountOtherTotal, "########0.00")
             GrossAmt3 = GrossAmt3 + Val(GrossAmt6) - NetAmountOtherTotal
@@ -430,13 +430,13 @@ Partial Module pmsMdlGSTReports
                 v_dtls = ""
                 Dim taxableNetAmount As Double = 0
 
-                ' dtSR holds only the gross column from the sum query, so both checks fail and
-                ' taxableNetAmount stays 0 for every line in this block.
-                If dtSR.Columns.Contains("discountrs") Then
-                    taxableNetAmount = taxableNetAmount + dtSR.Rows(RowIx).Item("discountrs")
+                ' discountrs and DisForNet are read from the category 4 line when the columns
+                ' are present.
+                If dtAjd.Columns.Contains("discountrs") Then
+                    taxableNetAmount = taxableNetAmount + dtAjd.Rows(RowIx).Item("discountrs")
                 End If
-                If dtSR.Columns.Contains("DisForNet") Then
-                    taxableNetAmount = taxableNetAmount + dtSR.Rows(RowIx).Item("DisForNet")
+                If dtAjd.Columns.Contains("DisForNet") Then
+                    taxableNetAmount = taxableNetAmount + dtAjd.Rows(RowIx).Item("DisForNet")
                 End If
 
                 Dim AdjAmt As Double = mdlCommon.pmsCalTaxAmt(asCon, dtAjd.Rows(RowIx).Item("taxper"), dtAjd.Rows(RowIx).Item("quantity"), dtAjd.Rows(RowIx).Item("rate"), dtAjd.Rows(RowIx).Item("mrp"), dtAjd.Rows(RowIx).Item("freequantity"), dtAjd.Rows(RowIx).Item("discountper"), 0, 0, 0, taxableNetAmount, v_dtls, dtTaxPlanST, dtTaxPlanSTStr, "PMS", 0, Nothing)
@@ -467,20 +467,24 @@ Partial Module pmsMdlGSTReports
             If DPCode > 0 Then
                 ' Under lcr, such credit notes are already filtered out by the query, so these
                 ' deductions only find rows under lcrall.
-                NetAmountOtherTotal = Val(dtgstGrp1RateOnly.Compute("sum(netamount)", "productcategory in(2) and DocumentType='CREDIT' and statecode='" & dtcCompST.Rows(0).Item("STATECODE") & "' and GSTIN=''").ToString)
+                NetAmountOtherTotal = Val(dtgstGrp1RateOnly.Compute("sum(netamount)", "productcategory in(2) and DocumentType='CREDIT' and statecode='" & dtcCompST.Rows(0).Item("STATECODE") & "' and ISNULL(GSTIN,'')=''").ToString)
             End If
             dr.Item(1) = Format(Val(dtSR.Rows(0).Item("Gross").ToString) - NetAmountOtherTotal, "########0.00")
             GrossAmt1 = GrossAmt1 + Val(dtSR.Rows(0).Item("Gross").ToString) - NetAmountOtherTotal
             NetAmountOtherTotal = 0
             If DPCode > 0 Then
-                NetAmountOtherTotal = Val(dtgstGrp1RateOnly.Compute("sum(netamount)", "productcategory in(3) and DocumentType='CREDIT' and statecode='" & dtcCompST.Rows(0).Item("STATECODE") & "' and GSTIN=''").ToString)
+                NetAmountOtherTotal = Val(dtgstGrp1RateOnly.Compute("sum(netamount)", "productcategory in(3) and DocumentType='CREDIT' and statecode='" & dtcCompST.Rows(0).Item("STATECODE") & "' and ISNULL(GSTIN,'')=''").ToString)
             End If
             dr.Item(2) = Format(Val(dtCR.Rows(0).Item("Gross").ToString) - NetAmountOtherTotal, "########0.00")
             GrossAmt2 = GrossAmt2 + Val(dtCR.Rows(0).Item("Gross").ToString) - NetAmountOtherTotal
-            ' Unlike the other three rows, column 3 here takes GrossAmt6 without a credit-note
-            ' deduction, and GrossAmt3 follows the same rule.
-            dr.Item(3) = Format(Val(GrossAmt6), "########0.00")
-            GrossAmt3 = GrossAmt3 + Val(GrossAmt6)
+            ' As in the other three rows, column 3 here takes GrossAmt6 less the matching credit
+            ' notes, and GrossAmt3 follows the same rule.
+            NetAmountOtherTotal = 0
+            If DPCode > 0 Then
+                NetAmountOtherTotal = Val(dtgstGrp1RateOnly.Compute("sum(netamount)", "productcategory in(4) and DocumentType='CREDIT' and statecode='" & dtcCompST.Rows(0).Item("STATECODE") & "' and ISNULL(GSTIN,'')=''").ToString)
+            End If
+            dr.Item(3) = Format(Val(GrossAmt6) - NetAmountOtherTotal, "########0.00")
+            GrossAmt3 = GrossAmt3 + Val(GrossAmt6) - NetAmountOtherTotal
             dtMain.Rows.Add(dr)
         End If
         bTot1 = False
