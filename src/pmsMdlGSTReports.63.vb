@@ -173,18 +173,11 @@ Partial Module pmsMdlGSTReports
         For counter = 0 To dttemp.Rows.Count - 1
             dr = dtMain.NewRow
             dtMain.Rows.Add(dr)
-            dr(0) = dttemp.Rows(counter)("InvNo")
-            ' The invoice date is shown day-first. The mdate in column 4 is written as the query
-            ' returned it.
-            dr(1) = Format(CDate(dttemp.Rows(counter)("InvDate")), "dd/MM/yyyy")
+            dr(1) = dttemp.Rows(counter)("InvNo")
+            ' The invoice date is shown day-first.
+            dr(2) = Format(CDate(dttemp.Rows(counter)("InvDate")), "dd/MM/yyyy")
 
-            dr(2) = dttemp.Rows(counter)("bstno")
-
-            dr(3) = dttemp.Rows(counter)("mno")
-            dr(4) = dttemp.Rows(counter)("mdate")
-
-            dr(5) = Format(dttemp.Rows(counter)("gross"), "#######0.00")
-            dr(6) = "OE"
+            dr(3) = Format(dttemp.Rows(counter)("gross"), "#######0.00")
             Dim StrTax As String = ""
             Dim TaxableValue As Double = 0
             ' The value passed to pmsCalTaxAmt as the taxable amount is the line's discountrs plus
@@ -195,7 +188,7 @@ Partial Module pmsMdlGSTReports
             Dim StTaxPer As Double = 0
             Dim StTaxAmt As Double = 0
 
-            ' StrTax is read after the call. When it is empty, the row keeps only columns 0–6 and
+            ' StrTax is read after the call. When it is empty, the row keeps only columns 1–3 and
             ' the tax columns stay blank.
             If (StrTax <> "") Then
                 Dim spCalc() As String
@@ -216,9 +209,10 @@ Partial Module pmsMdlGSTReports
                     If (StTaxPer = 0) Then
                         StTaxPer = Val(spCalcSp(0))
                     End If
-                    ' Field 5 picks the column pair: 0 fills 11–12, 1 fills 7–8, 2 fills 9–10 and
-                    ' 3 fills 13–14. Any other value writes nothing. A later segment with the same
-                    ' code overwrites an earlier one instead of adding to it.
+                    ' Field 5 picks the column pair: 0 fills 11–12, 1 (IGST) fills 7–8 with its rate
+                    ' and taxable value, 2 fills 9–10 and 3 fills 13–14. Any other value writes
+                    ' nothing. A later segment with the same code overwrites an earlier one instead of
+                    ' adding to it.
                     If (Val(spCalcSp(5)) = 0) Then
                         dr(11) = Val(spCalcSp(1))
                         ' "#######0.00" always shows two decimals and at least one integer digit,
@@ -228,7 +222,7 @@ Partial Module pmsMdlGSTReports
 
                     ElseIf (Val(spCalcSp(5)) = 1) Then
                         dr(7) = Val(spCalcSp(1))
-                        dr(8) = Format(Val(spCalcSp(2)), "#######0.00")
+                        dr(8) = Format(Val(spCalcSp(0)), "#######0.00")
                     ElseIf (Val(spCalcSp(5)) = 2) Then
 
                         dr(9) = Val(spCalcSp(1))
