@@ -87,10 +87,10 @@ Partial Module pmsMdlGSTReports
     Public Sub MR_B2BGST_Vr1_5(ByVal dg As DataGridView, prjname As String, Optional ByVal src As Integer = 0, Optional ByVal ExNilAll As Boolean = False _
                        , Optional ByVal ExNilHsn As Boolean = False, Optional ByVal ExAll As Boolean = False, Optional ByVal ExHsn As Boolean = False, Optional ByVal NilAll As Boolean = False _
                        , Optional ByVal NilHsn As Boolean = False, Optional ByVal NonGstAll As Boolean = False, Optional ByVal NonGstHsn As Boolean = False, Optional ByVal NonOpt As Boolean = False)
-        ' Every failure below is ignored and execution moves to the next statement. A missing
-        ' company row, a short table or a failed query therefore still ends with a partly
-        ' formatted grid and the connection closed.
-        On Error Resume Next
+        ' A failure before the data is prepared, e.g. a missing company row, is shown once. After
+        ' it every failure is ignored and execution moves to the next statement, so a short table
+        ' or a failed query still ends with a partly formatted grid and the connection closed.
+        On Error GoTo DataFailed
 
         Dim cn As New OleDb.OleDbConnection
         pmsOpenConnection(cn)
@@ -132,6 +132,8 @@ Partial Module pmsMdlGSTReports
         Else
             MR_PrepairDataTableWithqueryGSTR1_Vr1_5(dtMain, CDate(dtTemp2.Rows(0)("yearfrom")), CDate(dtTemp2.Rows(0)("yearto")), prjname, cn, False, ExNilAll, ExNilHsn, ExAll, ExHsn, NilAll, NilHsn, NonGstAll, NonGstHsn, NonOpt)
         End If
+DataPrepared:
+        On Error Resume Next
 
         ' The grid is unbound before Rows.Clear, because clearing rows on a data-bound
         ' DataGridView throws, and that error would be swallowed here.
@@ -236,6 +238,12 @@ Partial Module pmsMdlGSTReports
         ' Reached even after earlier errors, since every failing statement is skipped.
         cn.Close()
         prjname = Nothing
+        Exit Sub
+DataFailed:
+        ' The loader's own skipped errors do not come here. The grid is still bound, as the
+        ' callers copy it to the b2b sheet.
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
+        Resume DataPrepared
     End Sub
 
 
