@@ -82,6 +82,7 @@ Partial Module pmsMdlGSTReports
         ' On Error Resume Next
         Dim cn As New OleDbConnection
         pmsOpenConnection(cn)
+        Try
 
         Dim dsInv As New DataTable
         Dim dsInvNew As New DataTable
@@ -193,7 +194,9 @@ Partial Module pmsMdlGSTReports
         dg.Rows(2).Cells(4).Style.WrapMode = DataGridViewTriState.True
         dg.Rows(2).Height = 30
 
+        Finally
         cn.Close()
+        End Try
     End Sub
 #End Region
 End Module
