@@ -52,6 +52,7 @@ Partial Module pmsMdlGSTReports
         ' Putting a new template in place means replacing that copy.
         If System.IO.File.Exists(MultiExcSheetFile) = False Then
             If System.IO.File.Exists(DestFileName) Then
+                Directory.CreateDirectory(System.IO.Path.GetDirectoryName(MultiExcSheetFile))
                 System.IO.File.Copy(DestFileName, MultiExcSheetFile, True)
             Else
                 MessageBox.Show("FILE: " & ExcFileName & " Not Exist in PMS." & vbCrLf & "Please copy this file under folder:-" & System.IO.Path.Combine(Application.StartupPath, "OPERATION"))
@@ -91,17 +92,18 @@ Partial Module pmsMdlGSTReports
         End If
         System.IO.File.Copy(templatePath, DestFileGst, True)
         If AutoMode Then Gstr1AutoPerfLog("PHASE template-copied target=" & DestFileGst)
-        ' This thread polls every 200 ms with no exit condition. As a background thread it ends
-        ' only when the process does, and every call of this function starts another one.
+        ' This thread polls every 200 ms until phantomStop is set at EXITPMS, so it ends with the
+        ' run of this function.
+        Dim phantomStop As New System.Threading.ManualResetEvent(False)
         Dim threadPhantom As New System.Threading.Thread(
-            Sub()
-                Do While True
+            Sub(stopState As Object)
+                Dim stopEvt As System.Threading.ManualResetEvent = DirectCast(stopState, System.Threading.ManualResetEvent)
+                Do
                     WindowSuppressor.SuppressPrinterDialogs()
-                    System.Threading.Thread.Sleep(200)
-                Loop
+                Loop Until stopEvt.WaitOne(200)
             End Sub)
         threadPhantom.IsBackground = True
-        threadPhantom.Start()
+        threadPhantom.Start(phantomStop)
 
         Dim excelOpen = False
         Dim excelOpenError As String = ""
@@ -783,6 +785,7 @@ EXITPMS:
         ' Resume Next keeps cleanup going after a failure here. Without it, an error during
         ' cleanup would go to ERRHANDLER and back to EXITPMS again.
         On Error Resume Next : If defval = 2 Then JK_CloseProgressbar(True)
+        If Not phantomStop Is Nothing Then phantomStop.Set()
         ' myconn1 is Nothing when the run ends before the connection is created.
         If Not myconn1 Is Nothing AndAlso myconn1.State = ConnectionState.Open Then
             myconn1.Close()
