@@ -2,9 +2,10 @@ Imports System.Data.OleDb
 
 Partial Module pmsMdlGSTReports
     Public Sub MR_GST4_Vr1_5(ByVal dg As DataGridView)
-        ' Any failing statement is skipped and the next one runs. A grid with fewer than 14
-        ' columns or 3 rows, or an empty company table, does not stop the styling that follows.
-        On Error Resume Next
+        ' A failure before the data is prepared, e.g. an empty company table, is shown once and the
+        ' grid is still set up. After that any failing statement is skipped and the next one runs,
+        ' so a grid with fewer than 14 columns or 3 rows does not stop the styling that follows.
+        On Error GoTo DataFailed
 
         Dim SetTable As New DataTable
         Dim SetTable1 As New DataTable
@@ -37,6 +38,8 @@ Partial Module pmsMdlGSTReports
         MR_CreateColumnForAdvanceDetailsGSTR44_Vr1_5(SaleTable)
         MR_CreateColumnForAdvanceDetailsGSTR4_Vr1_5(SaleTable)
         MR_PrepairDataTableWithqueryGSTR4_Vr1_5(SaleTable, CDate(CompTable.Rows(0)("yearfrom")), CDate(CompTable.Rows(0)("yearto")), CN)
+DataPrepared:
+        On Error Resume Next
 
         ' DataSource must be released before Rows.Clear and Columns.Clear. A data-bound grid
         ' rejects clearing its rows directly.
@@ -159,5 +162,12 @@ Partial Module pmsMdlGSTReports
 
         ' This closes the connection opened at the start of this routine.
         CN.Close()
+        Exit Sub
+
+DataFailed:
+        ' The loader's own skipped errors do not come here; the grid is still bound, as the
+        ' callers copy it to the next sheet.
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
+        Resume DataPrepared
     End Sub
 End Module
