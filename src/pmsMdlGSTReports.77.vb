@@ -104,7 +104,7 @@ Partial Module pmsMdlGSTReports
     End Sub
 
     Public Sub MR_CDNURGST_MAIN_Vr1_5(ByVal dg As System.Windows.Forms.DataGridView, Optional ByVal mrflag As Boolean = False)
-        On Error Resume Next
+        On Error GoTo DataFailed
         Dim dt As New DataTable
         Dim dtSeries As New DataTable
         Dim dtWork As New DataTable
@@ -134,9 +134,11 @@ Partial Module pmsMdlGSTReports
         Call MR_CDNURCOLUMN1_Vr1_5(dtShow)
         Call MR_CDNURCOLUMN2_Vr1_5(dtShow)
         ' If the company table has no row or yearfrom/yearto is null, Rows(0) or CDate raises an
-        ' error and On Error Resume Next skips this whole call, so the grid shows only what the
-        ' two column routines built.
+        ' error that is shown and this whole call is skipped, so the grid shows only what the two
+        ' column routines built.
         Call MR_CDNURGSTREPORT_Vr1_5(dtShow, CDate(dtCompany.Rows(0).Item("yearfrom")), CDate(dtCompany.Rows(0).Item("yearto")), cn, mrflag)
+DataPrepared:
+        On Error Resume Next
 
         dg.DataSource = Nothing
         dg.Rows.Clear()
@@ -257,6 +259,12 @@ Partial Module pmsMdlGSTReports
         ' On Error Resume Next continues past each failing statement, so this close is still
         ' reached when earlier steps fail.
         cn.Close()
+        Exit Sub
+DataFailed:
+        ' The loader's own skipped errors do not come here. The grid is still bound, as the
+        ' callers copy it to the cdnur sheet.
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
+        Resume DataPrepared
     End Sub
 
 
