@@ -276,7 +276,7 @@ Partial Module pmsMdlGSTReports
         ' appear once per percent and structure.
         str = "select pname,pcode,percent,gsttype from" & _
              "(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from " & _
-             "( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20 and party.pcode in (" & aPartyArr & ")) order by pcode"
+             "( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20 and party.pcode in (" & aPartyArr & ")) order by pcode,percent"
         dtacnt = pmsFillTable(str, asCon)
 
         If dtacnt.Rows.Count > 0 Then
@@ -286,6 +286,9 @@ Partial Module pmsMdlGSTReports
             gt = dtacnt.Select("gsttype=2 and percent>0").Length
             gt1 = dtacnt.Select("gsttype=0 and percent>0").Length
             For i = 0 To dtacnt.Rows.Count - 1
+                ' Rows are ordered by pcode and percent, so only the first row of each ledger adds
+                ' its columns, and a ledger that a plan uses at 0 percent keeps its taxable column.
+                If i > 0 AndAlso dtacnt.Rows(i).Item("pcode").ToString = dtacnt.Rows(i - 1).Item("pcode").ToString Then Continue For
                 tamt = dtacnt.Rows(i).Item("pname").ToString
                 ' Column names are built from the ledger code and name. Code 105 named "Out GST
                 ' 2.5" gives [105_OutGST2@5] for the tax and [105_ON_AMT_OutGST2@5] for its
@@ -444,8 +447,8 @@ Partial Module pmsMdlGSTReports
             "# and (product.gstProdCategory=1 or product.gstProdCategory=0 " & gaAfterExemp & " " & lcaftercr & " " & gaAfterNilrat & "  or product.gstProdCategory is null ) AND saledetail.quantity > 0  group by SALE.invno,sale.seriesname,sale.csno , sale.invdate, sale.pcode , party.pname , party.bstno, party.STATECODE,  StateMaster.StateName, sale.gross,product.pno1,  Product.pname,unit.unitname,product.prodpack ,SALEDETAIL.TAXPER ,sale_taxac.prodpos,saledetail.productpos, product.producttype,product.gstProdCategory, saledetail.batchno,  sale.invtype, saledetail.quantity ,  saledetail.freequantity , saledetail.repqty, saledetail.tax , saledetail.discountrs, saledetail.DisForNet ) As mrsql3 " & _
             "left join (Select taxname, sum(txpercnt) As taxwprcnt  from (  Select distinct  taxplan.*,iif((taxplanstructure.GSTTYPE=0 Or taxplanstructure.GSTTYPE=1 Or taxplanstructure.GSTTYPE=2),taxplan.percent,0) As txpercnt  ,party.pname As tx,  taxplanstructure.GSTTYPE from (  taxplan inner join party On taxplan.account=party.pcode) LEFT JOIN taxplanstructure On party.pcode = taxplanstructure.AccountNo where applicablefor=1 order by orderby)  group by taxname) As mrsql4 On mrsql3.taxper=mrsql4.taxname where HSNCODE IN(" & pPartyArr & ") group by HSNCODE"
         ' Credit notes are negated, so adding them to sales lowers each HSN's quantity and values.
-        ' The category test sits in the product join, so a credit line whose product fails it
-        ' still yields a row, with empty product fields and HSNCODE 'BLANK'. An unregistered party
+        ' The category test sits in the product join, and a credit line whose product fails it
+        ' is dropped by the product.pno1 test in the where clause. An unregistered party
         ' from a state other than the first Company row's counts only when the linked sale's gross
         ' exceeds ugross. With 250000, a 300000 sale counts and a 200000 one does not. Otherwise
         ' only parties with a bstno count. The linked sale matches retinvno as is, or from its 6th
@@ -455,7 +458,7 @@ Partial Module pmsMdlGSTReports
             taxingid & "," & cgststr & "," & sgststr & "," & igststr & "," & cessstr & _
             " from (((((( Credit left join Credit_TaxAc On Credit.Creditno=Credit_TaxAc.invno )left join party On Credit.pcode=party.pcode)left JOIN StateMaster On party.STATECODE = StateMaster.StateCode)  left JOIN CreditDETAIL On (Credit_TAXaC.INVNO=CreditDETAIL.CreditNO And Credit_TAXaC.PNO1=CreditDETAIL.PNO1 And Credit_TAXaC.BATCHNO=CreditDETAIL.BATCHNO And iif(Credit_taxac.prodpos Is null,0,Credit_taxac.prodpos)=iif(Creditdetail.productpos Is null,0,Creditdetail.productpos)))   left join product On (Creditdetail.pno1=product.pno1 and (product.gstProdCategory=1 or product.gstProdCategory=0 " & gaAfterExemp & " " & lcaftercr & " " & gaAfterNilrat & _
             "  or product.gstProdCategory is null ))) left join sale on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno))left join [unit] on product.unit=[unit].unitno where Credit.Creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & _
-            "# and iif((party.bstno IS NULL OR  party.bstno = '') and Party.STATECODE <> '" & dtcompany.Rows(0).Item("STATECODE") & "',sale.gross >" & ugross & ",party.bstno <> '') AND Creditdetail.quantity>0 " & _
+            "# and iif((party.bstno IS NULL OR  party.bstno = '') and Party.STATECODE <> '" & dtcompany.Rows(0).Item("STATECODE") & "',sale.gross >" & ugross & ",party.bstno <> '') AND Creditdetail.quantity>0 AND product.pno1 is not null " & _
             " group by Credit.creditno,Credit.csno ,Credit.creditdate, Credit.pcode , party.pname , party.bstno, party.STATECODE,  StateMaster.StateName, Credit.gross,product.pno1,  Product.pname,unit.unitname,product.prodpack ,CreditDETAIL.TAXTYPE ,Credit_taxac.prodpos,Creditdetail.productpos, product.producttype,product.gstProdCategory, Creditdetail.batchno, Creditdetail.quantity ,  Creditdetail.quantityfree , Creditdetail.qtyrepl, Creditdetail.taxamount , Creditdetail.discount ) As mrsql3 left join (Select taxname, sum(txpercnt) As taxwprcnt " & _
             " from (  Select distinct  taxplan.*,iif((taxplanstructure.GSTTYPE=0 Or taxplanstructure.GSTTYPE=1 Or taxplanstructure.GSTTYPE=2),taxplan.percent,0) As txpercnt  ,party.pname As tx,  taxplanstructure.GSTTYPE from (  taxplan inner join party On taxplan.account=party.pcode) LEFT JOIN taxplanstructure On party.pcode = taxplanstructure.AccountNo where applicablefor=1 order by orderby)  group by taxname) As mrsql4 On mrsql3.taxper=mrsql4.taxname where HSNCODE IN(" & pPartyArr & ") group by HSNCODE"
         ' Same credit query without the party filter; used when lcrall is set.
@@ -464,7 +467,7 @@ Partial Module pmsMdlGSTReports
             taxingid & "," & cgststr & "," & sgststr & "," & igststr & "," & cessstr & _
             " from (((((( Credit left join Credit_TaxAc On Credit.Creditno=Credit_TaxAc.invno )left join party On Credit.pcode=party.pcode)left JOIN StateMaster On party.STATECODE = StateMaster.StateCode)  left JOIN CreditDETAIL On (Credit_TAXaC.INVNO=CreditDETAIL.CreditNO And Credit_TAXaC.PNO1=CreditDETAIL.PNO1 And Credit_TAXaC.BATCHNO=CreditDETAIL.BATCHNO And iif(Credit_taxac.prodpos Is null,0,Credit_taxac.prodpos)=iif(Creditdetail.productpos Is null,0,Creditdetail.productpos)))   left join product On (Creditdetail.pno1=product.pno1 and (product.gstProdCategory=1 or product.gstProdCategory=0 " & gaAfterExemp & " " & lcaftercr & " " & gaAfterNilrat & _
             "  or product.gstProdCategory is null ))) left join sale on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno))left join [unit] on product.unit=[unit].unitno where Credit.Creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & _
-            "# AND Creditdetail.quantity>0  group by Credit.creditno,Credit.csno ,Credit.creditdate, Credit.pcode , party.pname , party.bstno, party.STATECODE,  StateMaster.StateName, Credit.gross,product.pno1,  Product.pname,unit.unitname,product.prodpack ,CreditDETAIL.TAXTYPE ,Credit_taxac.prodpos,Creditdetail.productpos, product.producttype,product.gstProdCategory, Creditdetail.batchno, Creditdetail.quantity ,  Creditdetail.quantityfree , Creditdetail.qtyrepl, Creditdetail.taxamount , Creditdetail.discount ) As mrsql3 left join (Select taxname, sum(txpercnt) As taxwprcnt " & _
+            "# AND Creditdetail.quantity>0 AND product.pno1 is not null  group by Credit.creditno,Credit.csno ,Credit.creditdate, Credit.pcode , party.pname , party.bstno, party.STATECODE,  StateMaster.StateName, Credit.gross,product.pno1,  Product.pname,unit.unitname,product.prodpack ,CreditDETAIL.TAXTYPE ,Credit_taxac.prodpos,Creditdetail.productpos, product.producttype,product.gstProdCategory, Creditdetail.batchno, Creditdetail.quantity ,  Creditdetail.quantityfree , Creditdetail.qtyrepl, Creditdetail.taxamount , Creditdetail.discount ) As mrsql3 left join (Select taxname, sum(txpercnt) As taxwprcnt " & _
             " from (  Select distinct  taxplan.*,iif((taxplanstructure.GSTTYPE=0 Or taxplanstructure.GSTTYPE=1 Or taxplanstructure.GSTTYPE=2),taxplan.percent,0) As txpercnt  ,party.pname As tx,  taxplanstructure.GSTTYPE from (  taxplan inner join party On taxplan.account=party.pcode) LEFT JOIN taxplanstructure On party.pcode = taxplanstructure.AccountNo where applicablefor=1 order by orderby)  group by taxname) As mrsql4 On mrsql3.taxper=mrsql4.taxname where HSNCODE IN(" & pPartyArr & ") group by HSNCODE"
         ' lcrall takes every credit note in the period, while lcr takes only the filtered ones. If
         ' both are set, lcrall wins. If neither is set, the sale-only query built above is kept.
