@@ -331,19 +331,19 @@ Partial Module pmsMdlGSTReports
             aRow(0) = "Inter-State supplies to unregistered persons"
             xx1 = 0
             If rpt3 > 0 Then
-                xx1 = Val(dtunitems.Compute("sum(netamount)", "productcategory in(2) and DocumentType='CREDIT' and statecode<>'" & dtcomp.Rows(0).Item("STATECODE") & "' and GSTIN=''").ToString)
+                xx1 = Val(dtunitems.Compute("sum(netamount)", "productcategory in(2) and DocumentType='CREDIT' and statecode<>'" & dtcomp.Rows(0).Item("STATECODE") & "' and (GSTIN='' or GSTIN is null)").ToString)
             End If
             aRow(1) = Format(Val(dt2.Rows(0).Item("Gross").ToString) - xx1, "########0.00")
             tx4 = tx4 + (Val(dt2.Rows(0).Item("Gross").ToString) - xx1)
             xx1 = 0
             If rpt3 > 0 Then
-                xx1 = Val(dtunitems.Compute("sum(netamount)", "productcategory in(3) and DocumentType='CREDIT' and statecode<>'" & dtcomp.Rows(0).Item("STATECODE") & "' and GSTIN=''").ToString)
+                xx1 = Val(dtunitems.Compute("sum(netamount)", "productcategory in(3) and DocumentType='CREDIT' and statecode<>'" & dtcomp.Rows(0).Item("STATECODE") & "' and (GSTIN='' or GSTIN is null)").ToString)
             End If
             aRow(2) = Format(Val(dt4.Rows(0).Item("Gross").ToString) - xx1, "########0.00")
             tx3 = tx3 + (Val(dt4.Rows(0).Item("Gross").ToString) - xx1)
             xx1 = 0
             If rpt3 > 0 Then
-                xx1 = Val(dtunitems.Compute("sum(netamount)", "productcategory in(4) and DocumentType='CREDIT' and statecode<>'" & dtcomp.Rows(0).Item("STATECODE") & "' and GSTIN=''").ToString)
+                xx1 = Val(dtunitems.Compute("sum(netamount)", "productcategory in(4) and DocumentType='CREDIT' and statecode<>'" & dtcomp.Rows(0).Item("STATECODE") & "' and (GSTIN='' or GSTIN is null)").ToString)
             End If
             aRow(3) = Format((Val(tx2) - xx1), "########0.00")
             tx1 = tx1 + (Val(tx2) - xx1)
@@ -400,18 +400,22 @@ Partial Module pmsMdlGSTReports
             aRow(0) = "Intra-State supplies to unregistered persons"
             xx1 = 0
             If rpt3 > 0 Then
-                xx1 = Val(dtunitems.Compute("sum(netamount)", "productcategory in(2) and DocumentType='CREDIT' and statecode='" & dtcomp.Rows(0).Item("STATECODE") & "' and GSTIN=''").ToString)
+                xx1 = Val(dtunitems.Compute("sum(netamount)", "productcategory in(2) and DocumentType='CREDIT' and statecode='" & dtcomp.Rows(0).Item("STATECODE") & "' and (GSTIN='' or GSTIN is null)").ToString)
             End If
             aRow(1) = Format(Val(dt2.Rows(0).Item("Gross").ToString) - xx1, "########0.00")
             tx4 = tx4 + (Val(dt2.Rows(0).Item("Gross").ToString) - xx1)
             xx1 = 0
             If rpt3 > 0 Then
-                xx1 = Val(dtunitems.Compute("sum(netamount)", "productcategory in(3) and DocumentType='CREDIT' and statecode='" & dtcomp.Rows(0).Item("STATECODE") & "' and GSTIN=''").ToString)
+                xx1 = Val(dtunitems.Compute("sum(netamount)", "productcategory in(3) and DocumentType='CREDIT' and statecode='" & dtcomp.Rows(0).Item("STATECODE") & "' and (GSTIN='' or GSTIN is null)").ToString)
             End If
             aRow(2) = Format(Val(dt4.Rows(0).Item("Gross").ToString) - xx1, "########0.00")
             tx3 = tx3 + (Val(dt4.Rows(0).Item("Gross").ToString) - xx1)
-            aRow(3) = Format(Val(tx2), "########0.00")
-            tx1 = tx1 + Val(tx2)
+            xx1 = 0
+            If rpt3 > 0 Then
+                xx1 = Val(dtunitems.Compute("sum(netamount)", "productcategory in(4) and DocumentType='CREDIT' and statecode='" & dtcomp.Rows(0).Item("STATECODE") & "' and (GSTIN='' or GSTIN is null)").ToString)
+            End If
+            aRow(3) = Format((Val(tx2) - xx1), "########0.00")
+            tx1 = tx1 + (Val(tx2) - xx1)
             dtMain.Rows.Add(aRow)
         End If
         xxcol1 = False
