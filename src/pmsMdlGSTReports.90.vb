@@ -44,7 +44,7 @@ Partial Module pmsMdlGSTReports
 
     End Sub
     Public Sub MR_DOCS_Vr1_5(ByVal dg As DataGridView, Optional ByVal mrflag As Boolean = False)
-        On Error Resume Next
+        On Error GoTo LoadFailed
         Dim prGSTdt1 As New DataTable
         Dim prGSTdt2 As New DataTable
         Dim prGSTdt3 As New DataTable
@@ -69,6 +69,8 @@ Partial Module pmsMdlGSTReports
         MR_CreateColumnForAdvanceDetailsGSTR12_Vr1_5(dtAdv)
         ' The report period comes from the first company row's yearfrom and yearto.
         MR_PrepairDataTableWithqueryGSTR12_Vr1_5(dtAdv, CDate(prGSTCompanySetting.Rows(0)("yearfrom")), CDate(prGSTCompanySetting.Rows(0)("yearto")), cnAdmin)
+DataPrepared:
+        On Error Resume Next
         ' The data source must be detached first, because clearing the rows or columns of a bound
         ' DataGridView throws.
         dg.DataSource = Nothing
@@ -116,5 +118,12 @@ Partial Module pmsMdlGSTReports
         ' This is the only place the connection is closed. Resume Next keeps errors above from
         ' skipping it.
         cnAdmin.Close()
+        Exit Sub
+LoadFailed:
+        ' A failure before the data is prepared, e.g. an empty company table, is shown once; the
+        ' loader's own skipped errors do not come here. The grid is still bound, as the callers
+        ' copy it to the docs sheet.
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
+        Resume DataPrepared
     End Sub
 End Module
