@@ -92,6 +92,7 @@ Partial Module pmsMdlGSTReports
 
         Dim cnn As New OleDbConnection
         mdlCommon.pmsOpenConnection(cnn)
+        Try
         Dim dtb9 As New DataTable
         Dim dtb As New DataTable
         Dim dtExp As New DataTable
@@ -154,8 +155,10 @@ Partial Module pmsMdlGSTReports
                 k = k + 1
             Loop
         End If
-        cnn.Close()
         k = 0 : l = 0
+        Finally
+            cnn.Close()
+        End Try
 
     End Sub
 
