@@ -136,24 +136,24 @@ Partial Module pmsMdlGSTReports
         If Not hsntable2 Is Nothing Then
             Dim rw As DataRow
 
-            ' One row is added here before the loop, and the loop adds one more per copied row.
-            ' With an empty hsntable2 and 8 rows in dtType, rows 3 to 7 fill hsntable2 rows 0 to
-            ' 4, and row 5 stays empty. Rows already in hsntable2 are overwritten from index 0.
+            ' Rows of an earlier report are dropped, as the other HSN summaries do. A new row is
+            ' prepared here before the loop, and each copied row is appended. With 8 rows in
+            ' dtType, rows 3 to 7 give five rows.
+            hsntable2.Clear()
             rw = hsntable2.NewRow
-            hsntable2.Rows.Add(rw)
             rowindex = 3
             cols = 0
             While rowindex <= dtType.Rows.Count - 1
                 cols = 0
-                rw = hsntable2.NewRow
-                hsntable2.Rows.Add(rw)
                 While cols <= dtType.Columns.Count - 1
-                    ' The copy writes each dtType row from index 3 onward into hsntable2 row
-                    ' (rowindex - 3), by column position. hsntable2 needs at least as many columns
+                    ' The copy writes each dtType row from index 3 onward into a new hsntable2
+                    ' row, by column position. hsntable2 needs at least as many columns
                     ' as dtType. Writes into missing columns are skipped silently.
-                    hsntable2.Rows(rowindex - 3)(cols) = dtType.Rows(rowindex)(cols)
+                    rw(cols) = dtType.Rows(rowindex)(cols)
                     cols = cols + 1
                 End While
+                hsntable2.Rows.Add(rw)
+                rw = hsntable2.NewRow
                 rowindex = rowindex + 1
             End While
         End If
