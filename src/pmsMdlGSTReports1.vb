@@ -8,10 +8,10 @@ Imports Newtonsoft.Json
 Imports System.Web.Script.Serialization
 Partial Module pmsMdlGSTReports
     Public Sub MR_CDUNREGISTERED(ByVal dg As DataGridView)
-        ' Any failing statement is skipped and execution carries on with the next one. A missing
-        ' company row or a short table therefore leaves the grid partly formatted instead of
-        ' raising an error.
-        On Error Resume Next
+        ' An error while connecting or before the report data is prepared is shown once, and the
+        ' grid is still set up. During the grid formatting below, a failing statement is skipped,
+        ' so a short table leaves the grid partly formatted instead of raising an error.
+        On Error GoTo ErrPrepare
         Dim dtT As New DataTable
         Dim dtT01 As New DataTable
         Dim dtT02 As New DataTable
@@ -46,9 +46,11 @@ Partial Module pmsMdlGSTReports
         ' these two calls add columns decides which column gets each width and alignment.
         MR_CreateColumnForAdvanceDetailsGSTR1010(dTTable)
         MR_CreateColumnForAdvanceDetailsGSTR10(dTTable)
-        ' If the company table has no rows, Rows(0) fails and this whole call is skipped. The grid
-        ' then shows only the column layout.
+        ' If the company table has no rows, Rows(0) fails, this whole call is skipped and the error
+        ' is shown. The grid then shows only the column layout.
         MR_PrepairDataTableWithqueryGSTR10(dTTable, dtCOM.Rows(0)("yearfrom"), dtCOM.Rows(0)("yearto"), cn)
+DataPrepared:
+        On Error Resume Next
 
         ' The grid must be unbound before Rows.Clear. Clearing rows of a data-bound DataGridView
         ' throws.
@@ -182,6 +184,12 @@ Partial Module pmsMdlGSTReports
         ' This is reached even after earlier errors, because execution resumes at the next
         ' statement.
         cn.Close()
+        Exit Sub
+ErrPrepare:
+        ' The loader's own skipped errors do not come here. The grid is still bound, as the
+        ' callers copy it to the cdnur sheet.
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
+        Resume DataPrepared
     End Sub
 
 End Module
