@@ -5,7 +5,7 @@ Partial Module pmsMdlGSTReports
     ''' <summary>
     ''' Fills dtMain with one row per invoice and rate for interstate sales to unregistered buyers
     ''' above the gross threshold. Row 1 holds the summary. Columns: 0 invoice, 1 date, 2 gross, 3
-    ''' state, 4 field-6 percentage, 5 taxable value, 6 rate, 7 tax, 8 e-commerce GSTIN, 9 reverse
+    ''' state, 4 field-6 percentage, 5 rate, 6 taxable value, 7 cess, 8 e-commerce GSTIN, 9 reverse
     ''' charge.
     ''' </summary>
     Private Sub MR_PrepairDataTableWithqueryGSTR2_Vr1_5(ByVal dtMain As DataTable, ByVal FromDate As Date, ByVal ToDate As Date, ByVal prjname As String, ByVal asCon As OleDb.OleDbConnection, Optional ByVal useCusParty As Boolean = True)
@@ -369,7 +369,7 @@ Partial Module pmsMdlGSTReports
               " and sale.taxper<>0  and sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# " &
               " and temp.dinteger <> 4 "
             ' The first plan name, alphabetically, whose percent equals that half rate is stamped
-            ' on the untaxed bills and chalans below.
+            ' on the untaxed bills and chalans below; with no such plan they carry no name.
             strqry2 = " select distinct taxname from taxplan where percent=" & Val(intTaxPercentageAmountForB2B / 2) & " order by taxname"
 
             ' In the TRA queries, the buyer's GSTIN is read from party.faxno and the name from
@@ -379,7 +379,7 @@ Partial Module pmsMdlGSTReports
             '-----------------------------------------
             strqryservice = "SELECT distinct  'S' as doctype,sale.invno,sale.SeriesName,val(sale.invno) AS csno , " &
             "sale.invdate, sale.pcode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE,  StateMaster.StateName, " &
-          "sale.gross, sale.TotalPks AS QUANTITY, saledetail.freequantity, saledetail.repqty, '" & dtParam3.Rows(0)("taxname").ToString.Replace("'", "''") & "'  AS TAXPER, saledetail.tax, " &
+          "sale.gross, sale.TotalPks AS QUANTITY, saledetail.freequantity, saledetail.repqty, '" & If(dtParam3.Rows.Count > 0, dtParam3.Rows(0)("taxname").ToString, "").Replace("'", "''") & "'  AS TAXPER, saledetail.tax, " &
           " saledetail.discountper, saledetail.discountrs, 0 AS DisForNet, 0 as rate, 0 as mrp,iif((isnull(sale.TaxAmountOn)=false " &
           "and sale.TaxAmountOn>0),sale.TaxAmountOn,sale.total) as gtotal,0 as  ReverseChargeBasis, " & Val(intTaxPercentageAmountForB2B / 2) & " as ddouble , 0 as dinteger" &
           " FROM (((((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) " &
@@ -401,7 +401,7 @@ Partial Module pmsMdlGSTReports
             ' This query covers untaxed chalans and does not join temp, so ddouble is the half B2B
             ' rate and dinteger is 0.
             strqryservice2 = "SELECT distinct 'U' as doctype,chalan.cno as invno,'' as SeriesName,0 AS csno , chalan.cdate as invdate, chalan.ccode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE,  StateMaster.StateName,chalan.rtotal as gross, chalan.Pks AS QUANTITY, 0 as freequantity, " &
-                                        "0 as repqty, '" & dtParam3.Rows(0)("taxname").ToString.Replace("'", "''") & "'  AS TAXPER, 0 as tax, " &
+                                        "0 as repqty, '" & If(dtParam3.Rows.Count > 0, dtParam3.Rows(0)("taxname").ToString, "").Replace("'", "''") & "'  AS TAXPER, 0 as tax, " &
                                         " 0 as discountper, 0 as discountrs, 0 AS DisForNet, 0 as rate, 0 as mrp,chalan.gtotal,0 as  ReverseChargeBasis, " & Val(intTaxPercentageAmountForB2B / 2) & " as ddouble , 0 as dinteger" &
                                         " FROM (((chalan LEFT JOIN chalandetail ON chalan.cno = chalandetail.cno)  " &
                                         " LEFT JOIN party ON chalan.ccode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) " &
@@ -570,7 +570,7 @@ Partial Module pmsMdlGSTReports
             lastinvnono = dt3.Rows(intlast).Item("InvNo").ToString & " " & dt3.Rows(intlast).Item("Gross") & " " & dt3.Rows(intlast).Item("ddouble")
 
             gtotalamt = 0
-            If UCase(prjname) = "PMS" Or UCase(prjname) = "JMS" Then
+            If UCase(prjname) = "PMS" Or UCase(prjname) = "JMS" Or UCase(prjname) = "TRA" Then
                 ' Column 0 gets the invoice number. HMS prefixes the number with the document type
                 ' so checkout, restaurant and food numbers that collide stay distinguishable.
                 dtMain.Rows(lastinvrow).Item(0) = dt3.Rows(intlast).Item("InvNo")
@@ -642,7 +642,7 @@ Partial Module pmsMdlGSTReports
                     strtaxpartycode = asFilterParty(dtparty, CLng(Val(arrayTaxAmount2(3))))
 
                     totaltaxamtnonloc = totaltaxamtnonloc + Val(arrayTaxAmount2(1))
-                    ' Only the first entry's field 0 is kept as this line's rate figure. The
+                    ' Only the first entry's field 0 is kept as this line's taxable value. The
                     ' fields of later entries do not change it.
                     If pertotal = 0 Then
                         pertotal = Val(arrayTaxAmount2(0))
@@ -652,8 +652,8 @@ Partial Module pmsMdlGSTReports
                     If Val(arrayTaxAmount2(6)) > 0 Then
                         dtMain.Rows(lastinvrow).Item(4) = Format(100 - Val(arrayTaxAmount2(6)), "#######0.00")
                     End If
-                    ' Field 5 decides where an entry's amount goes. Values 0 and 2 add field 1
-                    ' into the taxable value for this source line, and value 1 writes field 1
+                    ' Field 5 decides where an entry's percent (field 1) goes. Values 0 and 2 add it
+                    ' into the rate of this source line, so 9 and 9 give 18, and value 1 writes it
                     ' alone. gtotalamt restarts at zero for every source row.
                     If (Val(arrayTaxAmount2(5)) = 0 Or Val(arrayTaxAmount2(5)) = 2) And arrayTaxAmount2(5) <> "" Then
                         gtotalamt = gtotalamt + Val(arrayTaxAmount2(1))
@@ -663,8 +663,8 @@ Partial Module pmsMdlGSTReports
                         dtMain.Rows(lastinvrow).Item(5) = Format(Val(arrayTaxAmount2(1)), "#######0.00")
 
                     End If
-                    ' Values 3 and 4 in field 5 add field 2 to the group's tax column and to the
-                    ' grand tax total. An empty field 5 is skipped, because Val("") would read as
+                    ' Values 3 and 4 in field 5 add field 2 to the group's cess column and to the
+                    ' grand cess total. An empty field 5 is skipped, because Val("") would read as
                     ' 0.
                     If arrayTaxAmount2(5) <> "" Then
                         If Val(arrayTaxAmount2(5)) = 4 Or Val(arrayTaxAmount2(5)) = 3 Then
@@ -683,16 +683,16 @@ Partial Module pmsMdlGSTReports
                 Next
             End If
 
-            ' Column 6 adds each source row's first rate figure across the group. For example, two
-            ' lines each at 9 show 18.00.
+            ' Column 6 adds each source row's taxable value across the group. For example, two
+            ' lines of 1000 show 2000.00.
             lasttotalTax = lasttotalTax + pertotal
             dtMain.Rows(lastinvrow).Item(6) = Format(lasttotalTax, "#######0.00")
-            ' The same rate figures, summed over every source row, become the summary value in row
-            ' 1, column 6.
+            ' The same taxable values, summed over every source row, become the summary value in
+            ' row 1, column 6.
             reversechargetotal = reversechargetotal + Val(pertotal)
         Next
 
-        ' Row 1 is the summary row: invoice count, gross total, rate total and tax total.
+        ' Row 1 is the summary row: invoice count, gross total, taxable total and cess total.
         dtMain.Rows(1).Item(0) = intstatecode
         dtMain.Rows(1).Item(2) = Format(grosstotal, "#######0.00")
         dtMain.Rows(1).Item(6) = Format(reversechargetotal, "#######0.00")
