@@ -299,39 +299,39 @@ Partial Module pmsMdlGSTReports
         strCgstSgstTaxPlan = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) and percent > 0 order by per1,taxname"
 
         If tp = 1 Then 'for sale only 
-            If blExNill = True Then
+            If blExNill = True And blNill = False Then
                 ' Zero-rate plans with TAXINQTY 0 that were used on exempt or nil products in
                 ' the period are added with type 555. The report queries filter on
                 ' temp.dinteger <> 4, and that test drops rows with no temp match, so these
                 ' lines need a temp row to stay in the report.
                 strNillSalePlan = "Select distinct taxname,percent as per1,555 as gsttype from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join taxplan on saledetail.taxper=taxplan.taxname where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and  product.gstProdCategory=3 and taxplan.percent=0 and taxplan.TAXINQTY=0 "
-            ElseIf blNill = True Then
+            ElseIf blNill = True And blExNill = False Then
                 strNillSalePlan = "Select distinct taxname,percent as per1,555 as gsttype from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join taxplan on saledetail.taxper=taxplan.taxname where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and product.gstProdCategory=2  and taxplan.percent=0 and taxplan.TAXINQTY=0 "
             ElseIf blExNill = True And blNill = True Then
                 strNillSalePlan = "Select distinct taxname,percent as per1,555 as gsttype from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join taxplan on saledetail.taxper=taxplan.taxname where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and (product.gstProdCategory=2 or product.gstProdCategory=3) and taxplan.percent=0 and taxplan.TAXINQTY=0 "
             End If
             strExNillTaxPlan = strNillSalePlan
         ElseIf tp = 2 Then 'for Transferout only
-            If blExNill = True Then
+            If blExNill = True And blNill = False Then
                 strNillChalanPlan = "Select distinct taxname,percent as per1,555 as gsttype from ((Transferout left join Transferoutdetail on Transferout.invno=Transferoutdetail.invno)left join product on Transferoutdetail.pno1=product.pno1)left join taxplan on Transferoutdetail.taxper=taxplan.taxname where Transferout.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and  product.gstProdCategory=3 and taxplan.percent=0 and taxplan.TAXINQTY=0 "
-            ElseIf blNill = True Then
+            ElseIf blNill = True And blExNill = False Then
                 strNillChalanPlan = "Select distinct taxname,percent as per1,555 as gsttype from ((Transferout left join Transferoutdetail on Transferout.invno=Transferoutdetail.invno)left join product on Transferoutdetail.pno1=product.pno1)left join taxplan on Transferoutdetail.taxper=taxplan.taxname where Transferout.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and product.gstProdCategory=2  and taxplan.percent=0 and taxplan.TAXINQTY=0 "
             ElseIf blExNill = True And blNill = True Then
                 strNillChalanPlan = "Select distinct taxname,percent as per1,555 as gsttype from ((Transferout left join Transferoutdetail on Transferout.invno=Transferoutdetail.invno)left join product on Transferoutdetail.pno1=product.pno1)left join taxplan on Transferoutdetail.taxper=taxplan.taxname where Transferout.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and (product.gstProdCategory=2 or product.gstProdCategory=3) and taxplan.percent=0 and taxplan.TAXINQTY=0 "
             End If
             strExNillTaxPlan = strNillChalanPlan
         ElseIf tp = 3 Then 'for Both Sale and Transferout 
-            If blExNill = True Then
+            If blExNill = True And blNill = False Then
                 strNillSalePlan = "Select distinct taxname,percent as per1,555 as gsttype from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join taxplan on saledetail.taxper=taxplan.taxname where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and  product.gstProdCategory=3 and taxplan.percent=0 and taxplan.TAXINQTY=0 "
-            ElseIf blNill = True Then
+            ElseIf blNill = True And blExNill = False Then
                 strNillSalePlan = "Select distinct taxname,percent as per1,555 as gsttype from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join taxplan on saledetail.taxper=taxplan.taxname where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and product.gstProdCategory=2  and taxplan.percent=0 and taxplan.TAXINQTY=0 "
             ElseIf blExNill = True And blNill = True Then
                 strNillSalePlan = "Select distinct taxname,percent as per1,555 as gsttype from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join taxplan on saledetail.taxper=taxplan.taxname where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and (product.gstProdCategory=2 or product.gstProdCategory=3) and taxplan.percent=0  and taxplan.TAXINQTY=0 "
             End If
 
-            If blExNill = True Then
+            If blExNill = True And blNill = False Then
                 strNillChalanPlan = "Select distinct taxname,percent as per1,555 as gsttype from ((Transferout left join Transferoutdetail on Transferout.invno=Transferoutdetail.invno)left join product on Transferoutdetail.pno1=product.pno1)left join taxplan on Transferoutdetail.taxper=taxplan.taxname where Transferout.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and  product.gstProdCategory=3 and taxplan.percent=0 and taxplan.TAXINQTY=0 "
-            ElseIf blNill = True Then
+            ElseIf blNill = True And blExNill = False Then
                 strNillChalanPlan = "Select distinct taxname,percent as per1,555 as gsttype from ((Transferout left join Transferoutdetail on Transferout.invno=Transferoutdetail.invno)left join product on Transferoutdetail.pno1=product.pno1)left join taxplan on Transferoutdetail.taxper=taxplan.taxname where Transferout.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and product.gstProdCategory=2  and taxplan.percent=0 and taxplan.TAXINQTY=0 "
             ElseIf blExNill = True And blNill = True Then
                 strNillChalanPlan = "Select distinct taxname,percent as per1,555 as gsttype from ((Transferout left join Transferoutdetail on Transferout.invno=Transferoutdetail.invno)left join product on Transferoutdetail.pno1=product.pno1)left join taxplan on Transferoutdetail.taxper=taxplan.taxname where Transferout.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and (product.gstProdCategory=2 or product.gstProdCategory=3) and taxplan.percent=0 and taxplan.TAXINQTY=0 "
@@ -656,6 +656,7 @@ Partial Module pmsMdlGSTReports
                             ' running taxable total, and the result is written back to row k -
                             ' 1. Example: sales 10000.00 and credits 1200.00 leave 8800.00.
                             dtMain.Rows(k - 1).Item(4) = Format(Val(TaxableAmt) - Val(CessAmt), "#######0.00")
+                            GstNetAmt = GstNetAmt - Val(CessAmt)
                             CessAmt = 0
                         End If
                     End If
@@ -796,8 +797,8 @@ Partial Module pmsMdlGSTReports
                     Next
                     CessAmt = Format(CessAmt, "#######0.00")
                     ' The last group has no following key change, so its credit notes are
-                    ' netted here, on row k, after the loop. In the shown code this is the
-                    ' only step where credits also reduce GstNetAmt.
+                    ' netted here, on row k, after the loop. As for the other groups, credits
+                    ' also reduce GstNetAmt.
                     dtMain.Rows(k).Item(4) = Format(Val(dtMain.Rows(k).Item(4)) - Val(CessAmt), "#######0.00")
                     GstNetAmt = GstNetAmt - Val(CessAmt)
                     ' ExcessIGST collects field 2 of type 4 credit parts across all groups. It
