@@ -342,11 +342,13 @@ Partial Module pmsMdlGSTReports
             ' used in the zero-tax queries.
             ajs1 = " select distinct taxname from taxplan where percent=" & Val(tper5 / 2) & " order by taxname"
             dtReg1 = pmsFillTable(ajs1, asCon)
+            Dim ajtaxname As String = ""
+            If dtReg1.Rows.Count > 0 Then ajtaxname = dtReg1.Rows(0).Item("taxname").ToString
 
             ' Sales with taxper 0 are reported under that tax name at rate tper5/2 with dinteger
             ' 0, without joining temp.
             ajs25 = "SELECT distinct  'S' as doctype,sale.invno,sale.SeriesName,val(sale.invno) AS csno , sale.invdate, sale.pcode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE, " _
-         & " StateMaster.StateName, sale.gross, sale.TotalPks AS QUANTITY, saledetail.freequantity, saledetail.repqty, '" & dtReg1.Rows(0)!taxname & "'" _
+         & " StateMaster.StateName, sale.gross, sale.TotalPks AS QUANTITY, saledetail.freequantity, saledetail.repqty, '" & ajtaxname & "'" _
          & "  AS TAXPER, saledetail.tax, " _
          & " saledetail.discountper, saledetail.discountrs, 0 AS DisForNet, 0 as rate, 0 as mrp,iif((isnull(sale.TaxAmountOn)=false and sale.TaxAmountOn>0),sale.TaxAmountOn,sale.total) as gtotal, " & Val(tper5 / 2) & " as ddouble , 0 as dinteger" _
             & " FROM (((((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno)" _
@@ -368,7 +370,7 @@ Partial Module pmsMdlGSTReports
 
             ' Only challans whose billno is '0' are included, as doctype 'U'.
             ajs32 = "SELECT distinct 'U' as doctype,chalan.cno as invno,'' as SeriesName,0 AS csno , chalan.cdate as invdate, chalan.ccode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE, " _
-         & " StateMaster.StateName,chalan.rtotal as gross, chalan.Pks AS QUANTITY, 0 as freequantity, 0 as repqty, '" & dtReg1.Rows(0)!taxname & "'" _
+         & " StateMaster.StateName,chalan.rtotal as gross, chalan.Pks AS QUANTITY, 0 as freequantity, 0 as repqty, '" & ajtaxname & "'" _
          & "  AS TAXPER, 0 as tax, " _
          & " 0 as discountper, 0 as discountrs, 0 AS DisForNet, 0 as rate, 0 as mrp,chalan.gtotal, " & Val(tper5 / 2) & " as ddouble , 0 as dinteger" _
             & " FROM (((chalan LEFT JOIN chalandetail ON chalan.cno = chalandetail.cno)  " _
@@ -621,6 +623,7 @@ Partial Module pmsMdlGSTReports
                 ajdbl3 = pmsCalTaxAmt(asCon, dttemp4.Rows(0).Item("taxper"), dttemp4.Rows(0).Item("quantity"), dttemp4.Rows(0).Item("rate"), dttemp4.Rows(0).Item("mrp"), dttemp4.Rows(0).Item("freequantity"), dttemp4.Rows(0).Item("discountper"), 0, 0, 0, ajdbl391, ajparty1, dtpjstr, dtPjStructure, prjname, ajdbl4, dtTaxPlan1)
                 Dim ajdbl321 As Double = 0
                 Dim ajdbl331 As Double = 0
+                ajcesscr = 0
                 ajdbl31 = 0
                 If ajparty1 <> "" Then
                     Dim ajsa1() As String = Split(ajparty1, "|PMS|")
