@@ -84,7 +84,7 @@ Partial Module pmsMdlGSTReports
 
         ' 'C' rows come from credit notes and 'R' rows from refund journals on advance payments.
         ' Both keep only parties with a GSTIN, dates inside the period, and taxes whose gsttype is
-        ' not 4. UNION also drops rows that are exact duplicates.
+        ' not 4. Refund rows that are exact duplicates are dropped.
         asQry = " SELECT   'C' as doctype,'01-Sales Return' as REASONOFRETURN,iif(credit.PREGST=0,'N','Y') as gsttype,credit.creditno as invno,credit.csno , credit.creditdate as invdate  ," _
              & " credit.pcode as PartyCode, party.pname as PartyName, party.bstno, party.STATECODE," _
              & "  StateMaster.StateName, credit.gross, creditdetail.pno1 as ProductCode, " _
@@ -96,7 +96,7 @@ Partial Module pmsMdlGSTReports
              & " LEFT JOIN product ON creditdetail.pno1 = product.pno1) " _
              & " LEFT JOIN party ON credit.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN temp" _
              & " ON creditdetail.taxtype = temp.dstring  where party.bstno <> '' and credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and temp.dinteger <> 4 " _
-             & " union  SELECT 'R' as doctype,'01-Sales Return' as REASONOFRETURN,iif(mjournal.PREGST=0,'N','Y') as gsttype,mjournal.mno as invno,mjournal.AutoInc as csno , " _
+             & " union all SELECT DISTINCT 'R' as doctype,'01-Sales Return' as REASONOFRETURN,iif(mjournal.PREGST=0,'N','Y') as gsttype,mjournal.mno as invno,mjournal.AutoInc as csno , " _
              & " mjournal.mdate as invdate  ,  moneydetail.pcode as PartyCode, party.pname as PartyName, party.bstno, party.STATECODE," _
              & "StateMaster.StateName, mjournaldetail.drAmount as gross, [money].ProductCode as ProductCode, " _
              & " product.pname as ProductName, product.ProdPack as HSNCode, product.producttype,product.gstProdCategory, '' as batchno,1 as quantity,0 as freequantity, 0 as repqty," _
@@ -236,7 +236,7 @@ Partial Module pmsMdlGSTReports
 
             ' For statuses F, B and E the rate is spread over paid and free units. With scheme
             ' "10+2", rate1 100 and quantity 12, the value is 10*100/12*12 = 1000 and dRate =
-            ' 1000/12 = 83.33. An empty scheme gives rate1 * quantity.
+            ' 1000/12 = 83.33. An empty scheme, or one without "+", gives rate1 * quantity.
             If dtGSTCons.Rows(iRow).Item("status") = "F" Or dtGSTCons.Rows(iRow).Item("status") = "B" Or dtGSTCons.Rows(iRow).Item("status") = "E" Then
 
                 asSchemes = dtGSTCons.Rows(iRow).Item("scheme")
