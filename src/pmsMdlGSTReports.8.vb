@@ -171,7 +171,7 @@ Partial Module pmsMdlGSTReports
                                     0, 0, 0, 0, 0, 0, 0)
                     ' JK_Close True ends the run before any sheet is written.
                     If JK_FrmCusparty.JK_Close = True Then
-                        MR_QuitExcel(excelapp)
+                        dmEndGstRun(excelapp, connection1)
                         excelapp = Nothing
                         Exit Function
                     End If
@@ -199,7 +199,7 @@ Partial Module pmsMdlGSTReports
                             crform.MdiParent = MdiForm
                             MRV_CreditSetting4regunregparty(crform, connection1.ConnectionString)
                             crform.Show()
-                            MR_QuitExcel(excelapp)
+                            dmEndGstRun(excelapp, connection1)
                             Return False
                         End If
                     End If
@@ -240,7 +240,7 @@ Partial Module pmsMdlGSTReports
                     ' In this branch no dialog is shown, so every option flag is forced off.
                     ' b2bsetting1 and hsnsetting1 keep their initial False.
                     If JK_FrmCusparty.JK_Close = True Then
-                        MR_QuitExcel(excelapp)
+                        dmEndGstRun(excelapp, connection1)
                         excelapp = Nothing
                         Exit Function
                     End If
@@ -276,7 +276,7 @@ Partial Module pmsMdlGSTReports
                                 "Less Credit From B2CS", CallLstBox, 1, "Select:", "1800", "1", 2, connection1, "", 0, "", "", "", 0, Nothing,
                                 "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0)
                 If JK_FrmCusparty.JK_Close = True Then
-                    MR_QuitExcel(excelapp)
+                    dmEndGstRun(excelapp, connection1)
                     excelapp = Nothing
                     Exit Function
                 Else
@@ -334,7 +334,7 @@ gstvalidation:
             ' The validation routine returns "EXITPMS" when the run must stop. Nothing has been
             ' written to the workbook at this point.
             If cnt = "EXITPMS" Then
-                MR_QuitExcel(excelapp)
+                dmEndGstRun(excelapp, connection1)
                 Return 0
             End If
             ' More than one row means the validation found exceptions. Exactly one row matches
@@ -347,14 +347,14 @@ gstvalidation:
                         "Do You Want To Generate GSTR-1 Report Anyway?", "GSTR1", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
                 ' No stops here. The caller's grid still shows the exceptions.
                 If dr = vbNo Then
-                    MR_QuitExcel(excelapp)
+                    dmEndGstRun(excelapp, connection1)
                     Return 0
                 End If
             ElseIf dg.RowCount <= 0 And gbool = False Then
                 dr = MessageBox.Show("No Error Found!!" & vbNewLine &
                         "Proceed To Generate GSTR-1 Report", "GSTR1", MessageBoxButtons.OKCancel, MessageBoxIcon.None)
                 If dr = vbCancel Then
-                    MR_QuitExcel(excelapp)
+                    dmEndGstRun(excelapp, connection1)
                     Exit Function
                 Else
                     frm1.SplitContainer1.Panel2.Visible = True
@@ -386,7 +386,7 @@ gstvalidation:
                     ' A True result ends the function at once. Later sheets are not written, and
                     ' the docs step that receives the file name never runs.
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...", 0, 0, "", -1) Then
-                        MR_QuitExcel(excelapp)
+                        dmEndGstRun(excelapp, connection1)
                         Exit Function
                     End If
                 End If
@@ -408,7 +408,7 @@ gstvalidation:
                 End If
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...", 0, 0, "", -1) Then
-                        MR_QuitExcel(excelapp)
+                        dmEndGstRun(excelapp, connection1)
                         Exit Function
                     End If
                 End If
@@ -425,7 +425,7 @@ gstvalidation:
                 End If
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...", 0, 0, "", -1) Then
-                        MR_QuitExcel(excelapp)
+                        dmEndGstRun(excelapp, connection1)
                         Exit Function
                     End If
                 End If
@@ -445,7 +445,7 @@ gstvalidation:
                 End If
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...", 0, 0, "", -1) Then
-                        MR_QuitExcel(excelapp)
+                        dmEndGstRun(excelapp, connection1)
                         Exit Function
                     End If
                 End If
@@ -462,7 +462,7 @@ gstvalidation:
                 End If
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...", 0, 0, "", -1) Then
-                        MR_QuitExcel(excelapp)
+                        dmEndGstRun(excelapp, connection1)
                         Exit Function
                     End If
                 End If
@@ -487,7 +487,7 @@ gstvalidation:
                 End If
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...", 0, 0, "", -1) Then
-                        MR_QuitExcel(excelapp)
+                        dmEndGstRun(excelapp, connection1)
                         Exit Function
                     End If
                 End If
@@ -504,7 +504,7 @@ gstvalidation:
                 End If
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...", 0, 0, "", -1) Then
-                        MR_QuitExcel(excelapp)
+                        dmEndGstRun(excelapp, connection1)
                         Exit Function
                     End If
                 End If
@@ -523,7 +523,7 @@ gstvalidation:
                 End If
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...", 0, 0, "", -1) Then
-                        MR_QuitExcel(excelapp)
+                        dmEndGstRun(excelapp, connection1)
                         Exit Function
                     End If
                 End If
@@ -559,7 +559,7 @@ hsndocs:
         End If
         If defval = 2 Then
             If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...", 0, 0, "", -1) Then
-                MR_QuitExcel(excelapp)
+                dmEndGstRun(excelapp, connection1)
                 Exit Function
             End If
         End If
@@ -579,6 +579,7 @@ hsndocs:
         End If
         If defval = 2 Then
             If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...", 0, 0, "", -1) Then
+                connection1.Close()
                 Exit Function
             End If
         End If
