@@ -92,16 +92,16 @@ Partial Module pmsMdlGSTReports
         idtTemp.Dispose()
         Dim asOthQ As String = ""
 
-        ' A credit detail links to its sale either by the full RetInvno or by RetInvno minus its
-        ' first five characters, such as a "SALE-" prefix. A tax type with no row in temp gives a
-        ' null dinteger, which fails "<> 4", so that line is dropped.
+        ' A credit detail links to its sale either by the full RetInvno or by RetInvno minus a
+        ' "SALE-" or "TOUT-" prefix. A tax type with no row in temp gives a null dinteger, which
+        ' fails "<> 4", so that line is dropped.
         asOthQ = " SELECT 'C' as doctype,'' as invnature,'01-Sales Return' as REASONOFRETURN,iif(credit.PREGST=0,'N','Y') as gsttype,credit.creditno as invno,credit.csno , credit.creditdate as invdate  , credit.pcode as PartyCode, party.pname as PartyName, party.bstno, party.STATECODE,  " &
   " StateMaster.StateName, credit.gross, creditdetail.pno1 as ProductCode,  " &
   " product.pname as ProductName, product.ProdPack as HSNCode, product.producttype,product.gstProdCategory, creditdetail.batchno, creditdetail.quantity, " &
   " creditdetail.quantityfree as freequantity, creditdetail.qtyrepl as repqty, creditdetail.taxtype as taxper, creditdetail.taxamount as tax,creditdetail.amount, " &
   " '' as orderno, Null as orderdate, creditdetail.discountper, 0 as discountrs, 0 as DisForNet, creditdetail.rate1 as rate, creditdetail.orgrate, creditdetail.status, creditdetail.scheme,creditdetail.rate1,creditdetail.rate2, creditdetail.mrp,0 as StateType, " &
   " creditdetail.RetInvno, creditdetail.RetInvDate,0 as  ReverseChargeBasis,temp.ddouble , temp.dinteger FROM (((((credit LEFT JOIN creditdetail ON credit.creditno = creditdetail.creditno) LEFT JOIN product ON creditdetail.pno1 = product.pno1) " &
-  "  LEFT JOIN party ON credit.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) left join sale on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno))LEFT JOIN temp ON creditdetail.taxtype = temp.dstring " &
+  "  LEFT JOIN party ON credit.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) left join sale on (((ucase(left(creditdetail.retinvno,5))='SALE-' or ucase(left(creditdetail.retinvno,5))='TOUT-') and mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno) or creditdetail.retinvno=sale.invno))LEFT JOIN temp ON creditdetail.taxtype = temp.dstring " &
   " where (party.bstno IS NULL OR  party.bstno = '') and Party.STATECODE <> '" & Replace(dtCompany.Rows(0)("STATECODE").ToString, "'", "''") & "' and sale.gross > " & ds & " and credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  and temp.dinteger <> 4 " &
   " union  " &
   " SELECT 'R' as doctype,'' as invnature,'01-Sales Return' as REASONOFRETURN,iif(mjournal.PREGST=0,'N','Y') as gsttype,mjournal.mno as invno,mjournal.AutoInc as csno ,  mjournal.mdate as invdate  ,  moneydetail.pcode as PartyCode, party.pname as PartyName, party.bstno,party.STATECODE,StateMaster.StateName, mjournaldetail.drAmount as gross, [money].ProductCode as ProductCode, " &
@@ -247,7 +247,9 @@ Partial Module pmsMdlGSTReports
                         AftDis = (k * dtParaDetail.Rows(iRow).Item("rate1")) / (schemeqty) * dtParaDetail.Rows(iRow).Item("quantity")
                     End If
                 End If
-                sale = AftDis / (dtParaDetail.Rows(iRow).Item("quantity"))
+                If dtParaDetail.Rows(iRow).Item("quantity") <> 0 Then
+                    sale = AftDis / (dtParaDetail.Rows(iRow).Item("quantity"))
+                End If
             Else
                 If dtParaDetail.Rows(iRow).Item("status") = "P" Then
                     sale = dtParaDetail.Rows(iRow).Item("rate2") - dtParaDetail.Rows(iRow).Item("rate1")
