@@ -236,7 +236,7 @@ Partial Module pmsMdlGSTReports
         dt2 = New DataTable
         ' A separate connection is built from asCon's connection string. Fill opens it for the
         ' query and closes it again.
-        Using adpt As New OleDbDataAdapter(rtstr, New OleDbConnection(asCon.ConnectionString.ToString))
+        Using cn As New OleDbConnection(asCon.ConnectionString.ToString), adpt As New OleDbDataAdapter(rtstr, cn)
             adpt.Fill(dt2)
         End Using
         accStr = "0"
@@ -330,7 +330,7 @@ Partial Module pmsMdlGSTReports
         ' UNION branches.
         strunreg1 = "Select distinct pno1 from (" & strunreg & ") where len(pno1)>0"
         dtunreg = New DataTable
-        Using adpt As New OleDbDataAdapter(strunreg1, New OleDbConnection(asCon.ConnectionString.ToString))
+        Using cn As New OleDbConnection(asCon.ConnectionString.ToString), adpt As New OleDbDataAdapter(strunreg1, cn)
             adpt.Fill(dtunreg)
         End Using
         accunreg = "0"
@@ -346,7 +346,7 @@ Partial Module pmsMdlGSTReports
         strunreg1 = "select distinct prodpack from (SELECT  iif(isnull(product.ProdPack) or product.ProdPack ='','',product.ProdPack ) as ProdPack  FROM product where product.pno1 in (" & unregl & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & var_f & " " & var_s & " " & var_t & "  or product.gstProdCategory is null ) order by ProdPack  ) order by prodpack "
 
         dtunreg = New DataTable
-        Using adpt As New OleDbDataAdapter(strunreg1, New OleDbConnection(asCon.ConnectionString.ToString))
+        Using cn As New OleDbConnection(asCon.ConnectionString.ToString), adpt As New OleDbDataAdapter(strunreg1, cn)
             adpt.Fill(dtunreg)
         End Using
         accunreg = "0"
@@ -458,7 +458,7 @@ Partial Module pmsMdlGSTReports
                         ' gsttype is null, or when gsttype is 0 with a zero percent. A type-0
                         ' account with a percent adds its base only when no type-2 account with a
                         ' percent exists (unregG = 0, nunregG >= 1).
-                        If dtunregunit.Rows(i1).Item("gsttype") = 2 Or dtunregunit.Rows(i1).Item("gsttype") = 1 Or (unregG = 0 And nunregG >= 1) Then
+                        If dtunregunit.Rows(i1).Item("gsttype") = 2 Or dtunregunit.Rows(i1).Item("gsttype") = 1 Or (dtunregunit.Rows(i1).Item("gsttype") = 0 And unregG = 0 And nunregG >= 1) Then
                             unreg_p_on_amt = "iif(SUM([" & gop & "_ON_AMT_" & pname & "]) is null,0,SUM([" & gop & "_ON_AMT_" & pname & "]))"
                         Else
                             If Val(dtunregunit.Rows(i1).Item("gsttype").ToString) = 0 And Val(dtunregunit.Rows(i1).Item("percent").ToString) = 0 Then
@@ -471,7 +471,7 @@ Partial Module pmsMdlGSTReports
                 Else
                     unreg_p_on_amt_s = unreg_p_on_amt_s & "+" & "iif(SUM([" & gop & "_" & pname & "])is null,0,SUM([" & gop & "_" & pname & "]))"
                     If IsDBNull(dtunregunit.Rows(i1).Item("gsttype")) = False Then
-                        If dtunregunit.Rows(i1).Item("gsttype") = 2 Or dtunregunit.Rows(i1).Item("gsttype") = 1 Or (unregG = 0 And nunregG >= 1) Then
+                        If dtunregunit.Rows(i1).Item("gsttype") = 2 Or dtunregunit.Rows(i1).Item("gsttype") = 1 Or (dtunregunit.Rows(i1).Item("gsttype") = 0 And unregG = 0 And nunregG >= 1) Then
                             unreg_p_on_amt = unreg_p_on_amt & "+" & "iif(SUM([" & gop & "_ON_AMT_" & pname & "]) is null,0,SUM([" & gop & "_ON_AMT_" & pname & "]))"
                         Else
                             If Val(dtunregunit.Rows(i1).Item("gsttype").ToString) = 0 And Val(dtunregunit.Rows(i1).Item("percent").ToString) = 0 Then
