@@ -121,8 +121,8 @@ Partial Module pmsMdlGSTReports
         str3 = Format(CDate(dtCompanyt.Rows(0).Item("yearfrom")), "MM\/dd\/yy")
         strMonth = Format(CDate(dtCompanyt.Rows(0).Item("yearfrom")), "MM\/dd\/yy")
         strYear = Format(cdt1, "MM\/dd\/yy")
-        strMonth = IIf(strMonth = strYear, Month(cdt1) - 1, Month(cdt1) - 1)
-        strYear = Year(cdt1)
+        strMonth = IIf(Month(cdt1) = 1, 12, Month(cdt1) - 1)
+        strYear = IIf(Month(cdt1) = 1, Year(cdt1) - 1, Year(cdt1))
         ' This builds the first day of the month before cdt1 as text and hands it to ReturnDate,
         ' which sets s and t.
         month1 = Format(CDate("01" & "/" & LTrim(RTrim(Str(strMonth))) & "/" & LTrim(RTrim(Str(strYear)))), "dd/MM/yyyy")
