@@ -34,6 +34,9 @@ Partial Module pmsMdlGSTReports
             ElseIf (System.IO.File.Exists((Application.StartupPath & "\" & "pmsGSTR1_Excel_Workbook_Template-V1.1.xlsx")) Or System.IO.File.Exists((Application.StartupPath & "\" & "pmsGSTR1_Excel_Workbook_Template-V1.4.xlsx")) Or System.IO.File.Exists((Application.StartupPath & "\" & "pmsGSTR1_Excel_Workbook_Template-V1.5.xlsx"))) And System.IO.File.Exists((Application.StartupPath & "\" & "GSTR1_Excel_Workbook_Template_V1.5.xlsx")) = False And System.IO.File.Exists((Application.StartupPath & "\" & "GSTR1_Excel_Workbook_Template_V1.8.xlsx")) = False Then
                 MessageBox.Show(" You have older Version of Excel " & vbNewLine & "FILE: GSTR1_Excel_Workbook_Template_V1.5.xlsx Not Exist in PMS." & vbNewLine & "Please copy this file under folder:-" & Application.StartupPath())
                 Exit Function
+            ElseIf System.IO.File.Exists((Application.StartupPath & "\" & "GSTR1_Excel_Workbook_Template_V1.8.xlsx")) = False Then
+                MessageBox.Show("FILE: GSTR1_Excel_Workbook_Template_V1.8.xlsx Not Exist in PMS." & vbNewLine & "Please copy this file under folder:-" & Application.StartupPath())
+                Exit Function
             End If
             ' The template is moved, not copied, so later runs find it in OPERATION and skip this
             ' block.
@@ -165,7 +168,7 @@ Partial Module pmsMdlGSTReports
 
                     JK_LoadCusparty(vform2Begin, 1, vform2End, vform2Width, vForm2GridType, 1, objcon, 1, "", "", "", 0, "", "", "", 0, Nothing, vform2List, 1, "Select:", "600", "1", 2, objcon, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0)
                     If JK_FrmCusparty.JK_Close Then
-                        MR_QuitExcel(objExcel)
+                        dmEndGstRun(objExcel, objcon)
                         objExcel = Nothing
                         Exit Function
                     End If
@@ -192,7 +195,7 @@ Partial Module pmsMdlGSTReports
                             frmXX.MdiParent = MdiForm
                             MRV_CreditSetting4regunregparty(frmXX, objcon.ConnectionString)
                             frmXX.Show()
-                            MR_QuitExcel(objExcel)
+                            dmEndGstRun(objExcel, objcon)
                             Return False
                         End If
                     End If
@@ -232,7 +235,7 @@ Partial Module pmsMdlGSTReports
                     End If
                 Else
                     If JK_FrmCusparty.JK_Close Then
-                        MR_QuitExcel(objExcel)
+                        dmEndGstRun(objExcel, objcon)
                         objExcel = Nothing
                         Exit Function
                     End If
@@ -256,7 +259,7 @@ Partial Module pmsMdlGSTReports
                 vform2List = "|SL|Include None,Include Exempted & Nilrated In B2B & B2CL & B2CS And HSN,Include Exempted & Nilrated Only In HSN,Include Only Exempted In B2B & B2CL & B2CS And HSN,Include Exempted Only In HSN,Include Only Nilrated In B2B & B2CL & B2CS And HSN,Include NilratedOnly In HSN,Include Only Non-Gst In B2B & B2CL & B2CS And HSN,Include Non-Gst Only In HSN"
                 JK_LoadCusparty(vform2Begin, 1, vform2End, vform2Width, vForm2GridType, 2, objcon, 0, "", "Less Credit From B2CS", vform2List, 1, "Select:", "1800", "1", 2, objcon, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0)
                 If JK_FrmCusparty.JK_Close Then
-                    MR_QuitExcel(objExcel)
+                    dmEndGstRun(objExcel, objcon)
                     objExcel = Nothing
                     Exit Function
                 End If
@@ -314,20 +317,20 @@ Returntxt:
             ' Validation runs only for PMS, and its exceptions are listed in dg on the form.
             ch3 = MRV_GstValidationReport_Main(dg, lbl, True, FromDate, ToDate, Date.MinValue, Date.MinValue, False, False, Nothing, "", "GST_VALIDATION", 1, frm1, False, "", Nothing, "Register Wise", False)
             If ch3 = "EXITPMS" Then
-                MR_QuitExcel(objExcel)
+                dmEndGstRun(objExcel, objcon)
                 Return 0
             ElseIf dg.RowCount > 1 Then
                 frm1.SplitContainer1.Panel2.Visible = False
                 frm1.SplitContainer1.Panel1.Dock = DockStyle.Fill
                 ans = MessageBox.Show("Exception Found In Data!!" & vbNewLine & "Do You Want To Generate GSTR-1 Report Anyway?", "GSTR1", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
                 If ans = vbNo Then
-                    MR_QuitExcel(objExcel)
+                    dmEndGstRun(objExcel, objcon)
                     Return 0
                 End If
             ElseIf gbool = False And dg.RowCount <= 0 Then
                 ans = MessageBox.Show("No Error Found!!" & vbNewLine & "Proceed To Generate GSTR-1 Report", "GSTR1", MessageBoxButtons.OKCancel, MessageBoxIcon.None)
                 If ans = vbCancel Then
-                    MR_QuitExcel(objExcel)
+                    dmEndGstRun(objExcel, objcon)
                     Exit Function
                 End If
                 frm1.SplitContainer1.Panel2.Visible = True
@@ -362,7 +365,7 @@ Returntxt:
                     ' A True result ends the run here. Later sheets are not filled, and the
                     ' closing steps after MCLstprc are skipped.
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...", 0, 0, "", -1) Then
-                        MR_QuitExcel(objExcel)
+                        dmEndGstRun(objExcel, objcon)
                         Exit Function
                     End If
                 End If
@@ -384,7 +387,7 @@ Returntxt:
 
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...", 0, 0, "", -1) Then
-                        MR_QuitExcel(objExcel)
+                        dmEndGstRun(objExcel, objcon)
                         Exit Function
                     End If
                 End If
@@ -402,7 +405,7 @@ Returntxt:
 
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...", 0, 0, "", -1) Then
-                        MR_QuitExcel(objExcel)
+                        dmEndGstRun(objExcel, objcon)
                         Exit Function
                     End If
                 End If
@@ -422,7 +425,7 @@ Returntxt:
 
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...", 0, 0, "", -1) Then
-                        MR_QuitExcel(objExcel)
+                        dmEndGstRun(objExcel, objcon)
                         Exit Function
                     End If
                 End If
@@ -442,7 +445,7 @@ Returntxt:
 
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...", 0, 0, "", -1) Then
-                        MR_QuitExcel(objExcel)
+                        dmEndGstRun(objExcel, objcon)
                         Exit Function
                     End If
                 End If
@@ -469,7 +472,7 @@ Returntxt:
 
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...", 0, 0, "", -1) Then
-                        MR_QuitExcel(objExcel)
+                        dmEndGstRun(objExcel, objcon)
                         Exit Function
                     End If
                 End If
@@ -487,7 +490,7 @@ Returntxt:
 
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...", 0, 0, "", -1) Then
-                        MR_QuitExcel(objExcel)
+                        dmEndGstRun(objExcel, objcon)
                         Exit Function
                     End If
                 End If
@@ -507,7 +510,7 @@ Returntxt:
 
                 If defval = 2 Then
                     If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...", 0, 0, "", -1) Then
-                        MR_QuitExcel(objExcel)
+                        dmEndGstRun(objExcel, objcon)
                         Exit Function
                     End If
                 End If
@@ -550,7 +553,7 @@ lblhsn:
 
         If defval = 2 Then
             If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...", 0, 0, "", -1) Then
-                MR_QuitExcel(objExcel)
+                dmEndGstRun(objExcel, objcon)
                 Exit Function
             End If
         End If
@@ -573,6 +576,7 @@ lblhsn:
 
         If defval = 2 Then
             If JK_ReSetProgressbar("GSTR-1 Report ", "Preparing...", 0, 0, "", -1) Then
+                objcon.Close()
                 Exit Function
             End If
         End If
@@ -606,8 +610,8 @@ lbliheader:
         End If
 
         dg.DataSource = Nothing
-        ' The connection opened at the start is closed only on this path. Early exits and the
-        ' return after the settings form skip it.
+        ' The connection opened at the start is closed here. The early exits close it, and quit
+        ' Excel, through dmEndGstRun.
         objcon.Close()
         vform2Begin = Nothing
         vform2End = Nothing
