@@ -471,7 +471,7 @@ Partial Module pmsMdlGSTReports
                         ' and 1 accounts, from gsttype 0 accounts with a zero percent, and from
                         ' accounts with no gsttype. Taxed gsttype 0 accounts add theirs only when
                         ' no taxed gsttype 2 account exists (rsc = 0 and rscount >= 1).
-                        If dttemp.Rows(i)("gsttype") = 2 Or dttemp.Rows(i)("gsttype") = 1 Or (rsc = 0 And rscount >= 1) Then
+                        If dttemp.Rows(i)("gsttype") = 2 Or dttemp.Rows(i)("gsttype") = 1 Or (dttemp.Rows(i)("gsttype") = 0 And rsc = 0 And rscount >= 1) Then
                             s_TaxStrucOnAssessV = "iif(SUM([" & saccode & "_ON_AMT_" & s_party & "]) is null,0,SUM([" & saccode & "_ON_AMT_" & s_party & "]))"
                         ElseIf (Val(dttemp.Rows(i)("gsttype").ToString) = 0) And (Val(dttemp.Rows(i)("percent").ToString) = 0) Then
                             s_TaxStrucOnAssessV = "iif(SUM([" & saccode & "_ON_AMT_" & s_party & "]) is null,0,SUM([" & saccode & "_ON_AMT_" & s_party & "]))"
@@ -486,7 +486,7 @@ Partial Module pmsMdlGSTReports
                     '00 = 0. Reg to Unreg transaction  2=1. Reg to Reg Transaction  1= 3. SEZ & Imports   4= 4. Exempted
                     '   3= nil rated supplies,  4 =No Supplies
                     If Not IsDBNull(dttemp.Rows(i)("gsttype")) Then
-                        If dttemp.Rows(i)("gsttype") = 2 Or dttemp.Rows(i)("gsttype") = 1 Or (rsc = 0 And rscount >= 1) Then
+                        If dttemp.Rows(i)("gsttype") = 2 Or dttemp.Rows(i)("gsttype") = 1 Or (dttemp.Rows(i)("gsttype") = 0 And rsc = 0 And rscount >= 1) Then
                             s_TaxStrucOnAssessV = s_TaxStrucOnAssessV & "+iif(SUM([" & saccode & "_ON_AMT_" & s_party & "]) is null,0,SUM([" & saccode & "_ON_AMT_" & s_party & "]))"
                         ElseIf (Val(dttemp.Rows(i)("gsttype").ToString) = 0) And (Val(dttemp.Rows(i)("percent").ToString) = 0) Then
                             s_TaxStrucOnAssessV = s_TaxStrucOnAssessV & "+iif(SUM([" & saccode & "_ON_AMT_" & s_party & "]) is null,0,SUM([" & saccode & "_ON_AMT_" & s_party & "]))"
@@ -662,8 +662,8 @@ Partial Module pmsMdlGSTReports
         S_Sql2 = sql
         ' Credit notes of registered parties (non-empty bstno), negated so they net against sales.
         ' The sale join matches retinvno either whole or from its sixth character on. Description
-        ' is '' for every coded HSN here.
-        S_Sql3 = "Select IIF(HSNCODE='','BLANK',HSNCODE) AS HSNNO,IIF(HSNCODE='',FIRST(ProductName),'') AS [Description],FIRST(unitname) as [UQC_1], sum(quantity)*(-1) as [Total Quantity2],(" _
+        ' comes from the HSN master, as in the sales query.
+        S_Sql3 = "Select IIF(HSNCODE='','BLANK',HSNCODE) AS HSNNO,IIF(HSNCODE='',FIRST(ProductName),iif(hsndesc is null or hsndesc='','',hsndesc)) AS [Description],FIRST(unitname) as [UQC_1], sum(quantity)*(-1) as [Total Quantity2],(" _
                             & s14 & " + " & s12 & " + " & s10 & " + " & s11 & " + " & s13 & ")*(-1) AS [Total Value2] , " _
                             & s14 & "*(-1) as [Taxable Value2], " _
                             & s12 & "*(-1) as [Integrated Tax Amount2], " _
@@ -674,7 +674,7 @@ Partial Module pmsMdlGSTReports
                             & " Select distinct 'S' as doctype, Credit.creditno as invno,'' as seriesname,credit.csno ,Credit.creditdate as invdate, Credit.pcode as PartyCode, party.pname as PartyName, party.bstno, party.STATECODE, " _
                             & " StateMaster.StateName, Credit.gross,product.pno1 as ProductCode, " _
                             & " product.pname as ProductName,unit.unitname, " _
-                            & " IIF(Product.prodpack is null or product.prodpack='','',product.prodpack) as HSNCODE, " _
+                            & " IIF(Product.prodpack is null or product.prodpack='','',product.prodpack) as HSNCODE,HSNMASTER.description as hsndesc, " _
                             & " CreditDETAIL.taxtype as TAXPER ,Credit_taxac.prodpos,Creditdetail.productpos, product.producttype,product.gstProdCategory, Creditdetail.batchno, " _
                             & " '' as StateType, Creditdetail.quantity ,  " _
                             & " Creditdetail.quantityfree as freequantity , Creditdetail.qtyrepl as repqty, Creditdetail.taxamount as tax , Creditdetail.discount as discountrs, '0.00' as DisForNet, " _
@@ -683,17 +683,17 @@ Partial Module pmsMdlGSTReports
                             & s_TaxStrucCGST & "," _
                             & s_TaxStrucIGST & "," _
                             & s_TaxStrucCESS _
-                            & " from (((((( Credit left join Credit_TaxAc On Credit.Creditno=Credit_TaxAc.invno )left join party On Credit.pcode=party.pcode)left JOIN " _
+                            & " from ((((((( Credit left join Credit_TaxAc On Credit.Creditno=Credit_TaxAc.invno )left join party On Credit.pcode=party.pcode)left JOIN " _
                             & "StateMaster On party.STATECODE = StateMaster.StateCode) " _
                             & " left JOIN CreditDETAIL On (Credit_TAXaC.INVNO=CreditDETAIL.CreditNO And Credit_TAXaC.PNO1=CreditDETAIL.PNO1 And Credit_TAXaC.BATCHNO=CreditDETAIL.BATCHNO" _
                             & " And iif(Credit_taxac.prodpos Is null,0,Credit_taxac.prodpos)=iif(Creditdetail.productpos Is null,0,Creditdetail.productpos)))  " _
-                            & " left join product On Creditdetail.pno1=product.pno1) left join sale on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno))left join [unit] on product.unit=[unit].unitno where party.bstno <> '' AND " _
+                            & " left join product On Creditdetail.pno1=product.pno1) left join sale on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno))left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)left join [unit] on product.unit=[unit].unitno where party.bstno <> '' AND " _
                             & "IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" + FinalSaleSql + ")" _
                             & " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & ss11 & " " & ss12 & " " & ss13 & "  or product.gstProdCategory is null )" _
                             & " AND Credit.Creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and Creditdetail.quantity>0 " _
                             & " group by Credit.creditno,Credit.csno ,Credit.creditdate, Credit.pcode , party.pname , party.bstno, party.STATECODE, " _
                             & " StateMaster.StateName, Credit.gross,product.pno1, " _
-                            & " Product.pname,unit.unitname,product.prodpack ,CreditDETAIL.TAXTYPE ,Credit_taxac.prodpos,Creditdetail.productpos, product.producttype,product.gstProdCategory, Creditdetail.batchno, " _
+                            & " Product.pname,unit.unitname,product.prodpack ,HSNMASTER.description ,CreditDETAIL.TAXTYPE ,Credit_taxac.prodpos,Creditdetail.productpos, product.producttype,product.gstProdCategory, Creditdetail.batchno, " _
                             & "Creditdetail.quantity , " _
                             & " Creditdetail.quantityfree , Creditdetail.qtyrepl, Creditdetail.taxamount , Creditdetail.discount ) As mrsql3" _
                             & " left join (Select taxname, sum(txpercnt) As taxwprcnt " _
@@ -705,7 +705,7 @@ Partial Module pmsMdlGSTReports
                             & " taxplan inner join party On taxplan.account=party.pcode) LEFT JOIN taxplanstructure On party.pcode = taxplanstructure.AccountNo" _
                             & " where applicablefor=1 order by orderby) " _
                             & " group by taxname) As mrsql4 On mrsql3.taxper=mrsql4.taxname" _
-                            & " group by HSNCODE,mrsql4.taxwprcnt"
+                            & " group by HSNCODE,hsndesc,mrsql4.taxwprcnt"
 
         sql = ""
         ' Credit notes of unregistered parties (null or empty bstno), negated so they net against
@@ -714,7 +714,7 @@ Partial Module pmsMdlGSTReports
         ' of 300000 is taken and one of 200000 is not. A credit with no matching sale has a Null
         ' gross and is dropped. For registered parties the iif is false. The company state comes
         ' from the first Company row, so that table must hold at least one row.
-        sql = "Select IIF(HSNCODE='','BLANK',HSNCODE) AS HSNNO,IIF(HSNCODE='',FIRST(ProductName),'') AS [Description],FIRST(unitname) as [UQC_1], sum(quantity)*(-1) as [Total Quantity2],(" _
+        sql = "Select IIF(HSNCODE='','BLANK',HSNCODE) AS HSNNO,IIF(HSNCODE='',FIRST(ProductName),iif(hsndesc is null or hsndesc='','',hsndesc)) AS [Description],FIRST(unitname) as [UQC_1], sum(quantity)*(-1) as [Total Quantity2],(" _
                             & s14 & " + " & s12 & " + " & s10 & " + " & s11 & " + " & s13 & ")*(-1) AS [Total Value2] , " _
                             & s14 & "*(-1) as [Taxable Value2], " _
                             & s12 & "*(-1) as [Integrated Tax Amount2], " _
@@ -725,7 +725,7 @@ Partial Module pmsMdlGSTReports
                             & " Select distinct 'S' as doctype, Credit.creditno as invno,'' as seriesname,credit.csno ,Credit.creditdate as invdate, Credit.pcode as PartyCode, party.pname as PartyName, party.bstno, party.STATECODE, " _
                             & " StateMaster.StateName, Credit.gross,product.pno1 as ProductCode, " _
                             & " product.pname as ProductName,unit.unitname, " _
-                            & " IIF(Product.prodpack is null or product.prodpack='','',product.prodpack) as HSNCODE, " _
+                            & " IIF(Product.prodpack is null or product.prodpack='','',product.prodpack) as HSNCODE,HSNMASTER.description as hsndesc, " _
                             & " CreditDETAIL.taxtype as TAXPER ,Credit_taxac.prodpos,Creditdetail.productpos, product.producttype,product.gstProdCategory, Creditdetail.batchno, " _
                             & " '' as StateType, Creditdetail.quantity ,  " _
                             & " Creditdetail.quantityfree as freequantity , Creditdetail.qtyrepl as repqty, Creditdetail.taxamount as tax , Creditdetail.discount as discountrs, '0.00' as DisForNet, " _
@@ -734,18 +734,18 @@ Partial Module pmsMdlGSTReports
                             & s_TaxStrucCGST & "," _
                             & s_TaxStrucIGST & "," _
                             & s_TaxStrucCESS _
-                            & " from (((((( Credit left join Credit_TaxAc On Credit.Creditno=Credit_TaxAc.invno )left join party On Credit.pcode=party.pcode)left JOIN " _
+                            & " from ((((((( Credit left join Credit_TaxAc On Credit.Creditno=Credit_TaxAc.invno )left join party On Credit.pcode=party.pcode)left JOIN " _
                             & "StateMaster On party.STATECODE = StateMaster.StateCode) " _
                             & " left JOIN CreditDETAIL On (Credit_TAXaC.INVNO=CreditDETAIL.CreditNO And Credit_TAXaC.PNO1=CreditDETAIL.PNO1 And Credit_TAXaC.BATCHNO=CreditDETAIL.BATCHNO" _
                             & " And iif(Credit_taxac.prodpos Is null,0,Credit_taxac.prodpos)=iif(Creditdetail.productpos Is null,0,Creditdetail.productpos)))  " _
-                            & " left join product On Creditdetail.pno1=product.pno1) left join sale on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno))left join [unit] on product.unit=[unit].unitno where " _
+                            & " left join product On Creditdetail.pno1=product.pno1) left join sale on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno))left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)left join [unit] on product.unit=[unit].unitno where " _
                             & "iif((party.bstno IS NULL OR  party.bstno = '') and Party.STATECODE <> '" & dtcomp.Rows(0)("STATECODE").ToString.Replace("'", "''") & "',sale.gross >" & usg & ",(party.bstno IS NULL OR  party.bstno = ''))" _
                             & " AND IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" + FinalSaleSql + ")" _
                             & " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & ss11 & " " & ss12 & " " & ss13 & "  or product.gstProdCategory is null )" _
                             & " AND Credit.Creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# AND Creditdetail.quantity>0 " _
                             & " group by Credit.creditno,Credit.csno ,Credit.creditdate, Credit.pcode , party.pname , party.bstno, party.STATECODE, " _
                             & " StateMaster.StateName, Credit.gross,product.pno1, " _
-                            & " Product.pname,unit.unitname,product.prodpack ,CreditDETAIL.TAXTYPE ,Credit_taxac.prodpos,Creditdetail.productpos, product.producttype,product.gstProdCategory, Creditdetail.batchno, " _
+                            & " Product.pname,unit.unitname,product.prodpack ,HSNMASTER.description ,CreditDETAIL.TAXTYPE ,Credit_taxac.prodpos,Creditdetail.productpos, product.producttype,product.gstProdCategory, Creditdetail.batchno, " _
                             & "Creditdetail.quantity , " _
                             & " Creditdetail.quantityfree , Creditdetail.qtyrepl, Creditdetail.taxamount , Creditdetail.discount ) As mrsql3" _
                             & " left join (Select taxname, sum(txpercnt) As taxwprcnt " _
@@ -757,7 +757,7 @@ Partial Module pmsMdlGSTReports
                             & " taxplan inner join party On taxplan.account=party.pcode) LEFT JOIN taxplanstructure On party.pcode = taxplanstructure.AccountNo" _
                             & " where applicablefor=1 order by orderby) " _
                             & " group by taxname) As mrsql4 On mrsql3.taxper=mrsql4.taxname" _
-                            & " group by HSNCODE,mrsql4.taxwprcnt"
+                            & " group by HSNCODE,hsndesc,mrsql4.taxwprcnt"
 
         S_Sql4 = sql
 
