@@ -140,6 +140,20 @@ Public Class ExcelTests
         Assert.Equal({"27EEEEE4444E1Z5", "24FFFFF5555F1Z5"}, Sheet(files.Single(Function(f) Path.GetFileName(f).StartsWith("Multi_Section_SheetGstr2")), "b2b").Skip(3).Select(Function(r) r.Split("|"c)(0)))
     End Sub
 
+    ''' <summary>The same first run for the 2.x job, which copies the template into OPERATION.</summary>
+    <Fact>
+    Public Sub FirstRunVr22_CopiesTheTemplateIntoANewOperationFolder_AndWritesTheWorkbook()
+        NewDatabase()
+        Const template As String = "GSTR1_Excel_Workbook_Template_V2.2.xlsx"
+        Dim files = RunJob(Sub(f)
+                               Directory.Delete(Path.Combine(Application.StartupPath, "OPERATION"), True)
+                               File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "OPERATION", template), Path.Combine(Application.StartupPath, template), True)
+                               mdlGSTR.GSTR1_GenerateExcelForOfflineUtilityV22(f)
+                           End Sub)
+        Assert.True(File.Exists(Path.Combine(Application.StartupPath, "OPERATION", template)))
+        Assert.Contains(Sheet(files.Single(Function(f) Path.GetFileName(f).StartsWith("Multi_Section_Sheet31Jul17")), "b2b,sez,de"), Function(r) r.StartsWith("24CCCCC2222C1Z5|"))
+    End Sub
+
     <Fact>
     Public Sub Gstr4OfflineUtility_FillsTheXlsUtilityWithThePurchases()
         NewDatabase()
