@@ -27,6 +27,7 @@ Partial Module pmsMdlGSTReports
         ' Key "3" set to True means stop before any template is copied or Excel is started. Keys
         ' "1" and "2" hold the data and column tables.
         If dct.Item("3") = True Then
+            adccb.Close()
             Return ""
         End If
         dt = dct.Item("1")
@@ -39,6 +40,7 @@ Partial Module pmsMdlGSTReports
         If File.Exists(Application.StartupPath + "\" + "OPERATION" + "\" + "GSTR3B_Excel_Utility_V4.0.xlsm") = False Then
             If File.Exists(Application.StartupPath + "\" + "GSTR3B_Excel_Utility_V4.0.xlsm") = False Then
                 MessageBox.Show("FILE: GSTR3B_Excel_Utility_V4.0.xlsm Not Exist in PMS." & vbCrLf & "Please copy this file under folder:-" & Application.StartupPath)
+                adccb.Close()
                 Exit Function
             Else
                 Directory.CreateDirectory(Application.StartupPath + "\" + "OPERATION")
@@ -58,7 +60,7 @@ Partial Module pmsMdlGSTReports
             Dim dr As DialogResult
             dr = MessageBox.Show("GST Returns:- GSTR3B_EXCEL_SHEET Already Exist." & vbCrLf & "Do you want to replace?", "PMS", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation)
             If dr = vbNo Then
-                MR_QuitExcel(ExcelApp)
+                dmEndGstRun(ExcelApp, adccb)
                 Exit Function
             End If
         End If
@@ -108,12 +110,14 @@ Partial Module pmsMdlGSTReports
             ' folder.
             If File.Exists(Application.StartupPath + "\" + "GSTR_4_Offline_Utility_v2.1.xls") = False And File.Exists(Application.StartupPath + "\" + "GSTR_4_Offline_Utility_v2.2.xls") = False And File.Exists(Application.StartupPath + "\" + "GSTR_4_Offline_Utility_v2.3.xls") = False And File.Exists(Application.StartupPath + "\" + "GSTR_4_Offline_Utility_v3.2.xls") = False And File.Exists(Application.StartupPath + "\" + "GSTR_4_Offline_Utility_v3.3.xls") = False Then
                 MessageBox.Show("FILE: GSTR_4_Offline_Utility_v3.3.xls Not Exist in PMS." & vbCrLf & "Please copy this file under folder:-" & Application.StartupPath)
+                adccb.Close()
                 Exit Function
             Else
                 ' If only 2.x versions are present, with no 3.2 or 3.3, the user is told the Excel
                 ' is too old and nothing is filled.
                 If (File.Exists(Application.StartupPath + "\" + "GSTR_4_Offline_Utility_v2.1.xls") = True Or File.Exists(Application.StartupPath + "\" + "GSTR_4_Offline_Utility_v2.2.xls") = True Or File.Exists(Application.StartupPath + "\" + "GSTR_4_Offline_Utility_v2.3.xls") = True) And File.Exists(Application.StartupPath + "\" + "GSTR_4_Offline_Utility_v3.2.xls") = False And File.Exists(Application.StartupPath + "\" + "GSTR_4_Offline_Utility_v3.3.xls") = False Then
                     MessageBox.Show(" You have older Version of Excel " & vbCrLf & "FILE: GSTR_4_Offline_Utility_v3.3.xls Not Exist in PMS." & vbCrLf & "Please copy this file under folder:-" & Application.StartupPath)
+                    adccb.Close()
                     Exit Function
                 End If
                 Directory.CreateDirectory(Application.StartupPath + "\" + "OPERATION")
@@ -130,7 +134,7 @@ Partial Module pmsMdlGSTReports
             Dim dr As DialogResult
             dr = MessageBox.Show("GST Returns:- GSTR4_EXCEL_SHEET Already Exist." & vbCrLf & "Do you want to replace?", "PMS", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation)
             If dr = vbNo Then
-                MR_QuitExcel(ExcelApp)
+                dmEndGstRun(ExcelApp, adccb)
                 Exit Function
             End If
         End If
@@ -155,6 +159,7 @@ Partial Module pmsMdlGSTReports
 
             ExcelApp = Nothing
 
+            adccb.Close()
             Exit Function
 
         End If
@@ -182,7 +187,7 @@ Partial Module pmsMdlGSTReports
             JK_LoadCusparty(str__Pick_Acceptance, 1, str_Select_All__Select_All, str_3000__3000, str_1__1, 2, adccb, 0, "", "", "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, "", "", "", 0, Nothing, "", 0, 0, 0, 0, 0, 0, 0)
             '******************************
             If JK_FrmCusparty.JK_Close = True Then
-                MR_QuitExcel(ExcelApp)
+                dmEndGstRun(ExcelApp, adccb)
                 Exit Function
             Else
                 ' The first three grid rows each set one flag: 1 when ticked, 0 otherwise. The
