@@ -188,7 +188,7 @@ Partial Module pmsMdlGSTReports
         dtptcode = New DataTable
         ' Each query runs on a new connection built from asCon's connection string; the adapter
         ' opens and closes it itself.
-        Using dhadp As New OleDb.OleDbDataAdapter(strAcc, New OleDb.OleDbConnection(asCon.ConnectionString.ToString))
+        Using cn As New OleDb.OleDbConnection(asCon.ConnectionString.ToString), dhadp As New OleDb.OleDbDataAdapter(strAcc, cn)
             dhadp.Fill(dtptcode)
         End Using
         aPartyArr = "0"
@@ -248,7 +248,7 @@ Partial Module pmsMdlGSTReports
         ' len(pno1)>0 drops left-join rows that have no detail line.
         strqry = "Select distinct pno1 from (" & queryst1 & ")" & " where len(pno1)>0"
         dtgstno = New DataTable
-        Using dhadp As New OleDb.OleDbDataAdapter(strqry, New OleDb.OleDbConnection(asCon.ConnectionString.ToString))
+        Using cn As New OleDb.OleDbConnection(asCon.ConnectionString.ToString), dhadp As New OleDb.OleDbDataAdapter(strqry, cn)
             dhadp.Fill(dtgstno)
         End Using
         pPartyArr = "0"
@@ -259,7 +259,7 @@ Partial Module pmsMdlGSTReports
         '**************Selection of Product Type According to pno1****************************************************************
         str = "select distinct prodpack from (SELECT  iif(isnull(product.ProdPack) or product.ProdPack ='','BLANK',product.ProdPack ) as ProdPack " & " FROM product where product.pno1 in (" & pPartyArr & ") " & "and (product.gstProdCategory=1 or product.gstProdCategory=0 " & gaAfterExemp & " " & lcaftercr & " " & gaAfterNilrat & "  or product.gstProdCategory is null ) " & "order by ProdPack  ) order by prodpack "
         dtgstno = New DataTable
-        Using dhadp As New OleDb.OleDbDataAdapter(str, New OleDb.OleDbConnection(asCon.ConnectionString.ToString))
+        Using cn As New OleDb.OleDbConnection(asCon.ConnectionString.ToString), dhadp As New OleDb.OleDbDataAdapter(str, cn)
             dhadp.Fill(dtgstno)
         End Using
         pPartyArr = "0"
@@ -334,12 +334,12 @@ Partial Module pmsMdlGSTReports
                 If taxingid = "" Then
                     taxingexp = "iif(SUM([" & j & "_" & tamt & "])is null,0,SUM([" & j & "_" & tamt & "]))"
                     If Not IsDBNull(dtacnt.Rows(i).Item("gsttype")) Then
-                        ' VB's And binds tighter than Or, so this reads: central or integrated
-                        ' ledger, or (no positive-rate central ledger and at least one
-                        ' positive-rate state ledger). Only ledgers passing this add their taxable
+                        ' Central or integrated ledger, or a state ledger when there is no
+                        ' positive-rate central ledger and at least one positive-rate state
+                        ' ledger. Only ledgers passing this add their taxable
                         ' column, so a base that appears under both a central and a state ledger
                         ' is counted once.
-                        If dtacnt.Rows(i).Item("gsttype") = 2 Or dtacnt.Rows(i).Item("gsttype") = 1 Or gt = 0 And gt1 >= 1 Then
+                        If dtacnt.Rows(i).Item("gsttype") = 2 Or dtacnt.Rows(i).Item("gsttype") = 1 Or (dtacnt.Rows(i).Item("gsttype") = 0 And gt = 0 And gt1 >= 1) Then
                             taxingid = "iif(SUM([" & j & "_ON_AMT_" & tamt & "]) is null,0,SUM([" & j & "_ON_AMT_" & tamt & "]))"
                         Else
                             ' A state-type ledger at 0 percent still adds its taxable column, so
@@ -357,7 +357,7 @@ Partial Module pmsMdlGSTReports
                     taxingexp = taxingexp & "+iif(SUM([" & j & "_" & tamt & "])is null,0,SUM([" & j & "_" & tamt & "]))"
                     If Not IsDBNull(dtacnt.Rows(i).Item("gsttype")) Then
                         ' Same rule as for the first ledger; here the term is appended with "+".
-                        If dtacnt.Rows(i).Item("gsttype") = 2 Or dtacnt.Rows(i).Item("gsttype") = 1 Or gt = 0 And gt1 >= 1 Then
+                        If dtacnt.Rows(i).Item("gsttype") = 2 Or dtacnt.Rows(i).Item("gsttype") = 1 Or (dtacnt.Rows(i).Item("gsttype") = 0 And gt = 0 And gt1 >= 1) Then
                             taxingid = taxingid & "+iif(SUM([" & j & "_ON_AMT_" & tamt & "]) is null,0,SUM([" & j & "_ON_AMT_" & tamt & "]))"
                         Else
                             If Val(dtacnt.Rows(i).Item("gsttype").ToString) = 0 And Val(dtacnt.Rows(i).Item("percent").ToString) = 0 Then
