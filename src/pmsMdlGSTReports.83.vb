@@ -390,7 +390,7 @@ Partial Module pmsMdlGSTReports
         ' Only tax accounts (accounttype 20) actually used in the period become tax columns.
         ' unregG and nunregG count type-2 and type-0 accounts with a positive percent, for the
         ' rule at 416.
-        strunreg1 = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20 and party.pcode in (" & strInQry & ")) order by pcode"
+        strunreg1 = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20 and party.pcode in (" & strInQry & ")) order by pcode,percent"
 
         dtunregunit = pmsFillTable(strunreg1, asCon)
         If dtunregunit.Rows.Count > 0 Then      ' unreg sales
@@ -404,6 +404,10 @@ Partial Module pmsMdlGSTReports
             nunregG = foundRows.Length
 
             For i1 = 0 To dtunregunit.Rows.Count - 1
+                ' A ledger has a row per percent and structure. Rows are ordered by pcode and
+                ' percent, so only the first row of each ledger adds its columns, and a ledger
+                ' that a plan uses at 0 percent keeps its taxable column.
+                If i1 > 0 AndAlso dtunregunit.Rows(i1).Item("pcode").ToString = dtunregunit.Rows(i1 - 1).Item("pcode").ToString Then Continue For
                 pname = dtunregunit.Rows(i1).Item("pname").ToString
                 ' Tax amounts are read from columns named pcode_name and ON_AMT_ columns named
                 ' pcode_ON_AMT_name. The name has "." turned into "@" and spaces removed: pcode
