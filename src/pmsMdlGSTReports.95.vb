@@ -394,7 +394,7 @@ Partial Module pmsMdlGSTReports
         ' Tax ledgers (accounttype 20) among the codes found above, with their percent and
         ' gsttype, in pcode order.
         sql = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account)" _
-                & " LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20 and party.pcode in (" + S_Sql1 + ")) order by pcode"
+                & " LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20 and party.pcode in (" + S_Sql1 + ")) order by pcode,percent"
         dttemp = pmsFillTable(sql, asCon)
         If dttemp.Rows.Count > 0 Then
 
@@ -408,6 +408,10 @@ Partial Module pmsMdlGSTReports
 
 
             For i = 0 To dttemp.Rows.Count - 1
+                ' A ledger has a row per percent and structure. Rows are ordered by pcode and
+                ' percent, so only the first row of each ledger adds its columns, and a ledger
+                ' that a plan uses at 0 percent keeps its taxable column.
+                If i > 0 AndAlso dttemp.Rows(i)("pcode").ToString = dttemp.Rows(i - 1)("pcode").ToString Then Continue For
                 Dim s_party As String
                 Dim saccode As Long
                 s_party = dttemp.Rows(i)("pname").ToString
