@@ -288,7 +288,7 @@ Partial Module pmsMdlGSTReports
         Dim party_sale As New DataTable
         ' The fill runs through a separate connection built from asCon's connection string. The
         ' adapter opens and closes that connection itself, so the state of asCon is not changed.
-        Using sDa As New OleDbDataAdapter(S_Sql1, New OleDbConnection(asCon.ConnectionString.ToString))
+        Using cn As New OleDbConnection(asCon.ConnectionString.ToString), sDa As New OleDbDataAdapter(S_Sql1, cn)
             sDa.Fill(party_sale)
         End Using
         fstr1 = "0"
@@ -363,7 +363,7 @@ Partial Module pmsMdlGSTReports
         ' pno1, which len(pno1)>0 drops.
         FinalSaleSql = "Select distinct pno1 from (" & SQLCommon & ") where len(pno1)>0"
         Dim dtpname As New DataTable
-        Using sDa As New OleDbDataAdapter(FinalSaleSql, New OleDbConnection(asCon.ConnectionString.ToString))
+        Using cn As New OleDbConnection(asCon.ConnectionString.ToString), sDa As New OleDbDataAdapter(FinalSaleSql, cn)
             sDa.Fill(dtpname)
         End Using
         fstr7 = "0"
@@ -378,7 +378,7 @@ Partial Module pmsMdlGSTReports
         sql = "select distinct prodpack from (SELECT  iif(isnull(product.ProdPack) or product.ProdPack ='','',product.ProdPack ) as ProdPack  FROM product where product.pno1 in (" & FinalSaleSql & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & ss11 & " " & ss12 & " " & ss13 & "  or product.gstProdCategory is null ) order by ProdPack  ) order by prodpack "
 
         Dim dhsn As New DataTable
-        Using sDa As New OleDbDataAdapter(sql, New OleDbConnection(asCon.ConnectionString.ToString))
+        Using cn As New OleDbConnection(asCon.ConnectionString.ToString), sDa As New OleDbDataAdapter(sql, cn)
             sDa.Fill(dhsn)
         End Using
         fstr15 = "0"
