@@ -432,6 +432,46 @@ Public Class Gstr1Tests
         Assert.Contains(Sheet(file, "hsn"), Function(r) r.StartsWith("8471|"))
     End Sub
 
+    <Fact>
+    Public Sub NilExemptedNonGst_DiscountsAndUnregisteredCreditNotes_AreNetted()
+        ' Non-GST (category 4) Tarpaulin: 1000 less a 100 discount to the Gujarat dealer, 300 to a
+        ' local buyer less a 100 note; nil-rated (category 2) Grain: 500 to a Delhi buyer, less a
+        ' 100 note. The two buyers have no GSTIN at all (Null).
+        Dim note = "insert into CreditDETAIL(creditno,pno1,batchno,taxtype,quantity,quantityfree,qtyrepl,rate1,discount,taxamount) values"
+        NewDatabase("insert into product(pno1,pno,pname,prodpack,unit,gstProdCategory) values(2,'P2','Tarpaulin','6306',1,4)",
+                    "insert into product(pno1,pno,pname,prodpack,unit,gstProdCategory) values(3,'P3','Grain','1001',1,2)",
+                    "insert into party(pcode,pname,STATECODE,accounttype) values(6,'Delhi Walk-in','07',1)",
+                    "insert into party(pcode,pname,STATECODE,accounttype) values(7,'Pune Walk-in','27',1)",
+                    "insert into sale(invno,invdate,pcode) values('S5',#2024/04/06#,1)",
+                    "insert into SALEDETAIL(invno,pno1,TAXPER,quantity,freequantity,rate,mrp,discountper,discountrs,DisForNet,netamount) values('S5',2,'IGST18%',10,0,100,0,0,100,0,900)",
+                    "insert into sale(invno,invdate,pcode) values('S6',#2024/04/07#,6)",
+                    "insert into SALEDETAIL(invno,pno1,TAXPER,quantity,freequantity,rate,mrp,discountper,discountrs,DisForNet,netamount) values('S6',3,'IGST18%',5,0,100,0,0,0,0,500)",
+                    "insert into sale(invno,invdate,pcode) values('S7',#2024/04/08#,7)",
+                    "insert into SALEDETAIL(invno,pno1,TAXPER,quantity,freequantity,rate,mrp,discountper,discountrs,DisForNet,netamount) values('S7',2,'GST18%',3,0,100,0,0,0,0,300)",
+                    "insert into Credit(creditno,creditdate,pcode) values('C3',#2024/04/16#,6)", note & "('C3',3,'B1','IGST18%',1,0,0,100,0,0)",
+                    "insert into Credit(creditno,creditdate,pcode) values('C4',#2024/04/17#,7)", note & "('C4',2,'B1','GST18%',1,0,0,100,0,0)")
+        ' The GSTR-1 builders (2.x and 1.5), all credit notes taken.
+        For Each build As Action(Of DataGridView) In {Sub(dg) dorlelioMdlGSTReports.MR_NILEXEMPTEDNONGSTSUPPLIES(dg, False, True), Sub(dg) pmsMdlGSTReports.MR_NILEXEMPTEDNONGSTSUPPLIES_Vr1_5(dg, False, True)}
+            Using dg As New DataGridView
+                build(dg)
+                Assert.Equal({";400.00;0.00;1100.00", "Inter-State supplies to registered persons;0.00;0.00;900.00", "Inter-State supplies to unregistered persons;400.00;0.00;0.00", "Intra-State supplies to unregistered persons;0.00;0.00;200.00"},
+                             GridText(dg).Split("|"c).Where(Function(r, i) i = 1 OrElse i > 2))
+            End Using
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub Export_RowsSitUnderTheirCaptions()
+        ' Advance M1 is adjusted (type 11) against the B2C large invoice S2.
+        NewDatabase("update money set type=1", "insert into advancetax(mno,invtype) values('M1',1)",
+                    "insert into adjustvalue(tono,type,fromno,totype,amount,orderby) values('M1',11,'S2','Sale',1180,1)")
+        Using dg As New DataGridView
+            pmsMdlGSTReports.MR_EXPORT(dg)
+            Dim r = DirectCast(dg.DataSource, DataTable).Rows(3)
+            Assert.Equal({"", "S2", "354000.00", "", "", "", "18", "300000.00"}, {0, 1, 3, 4, 5, 6, 7, 8}.Select(Function(c) r(c).ToString))
+        End Using
+    End Sub
+
     ''' <summary>
     ''' The "HSN DETAIL" table that an HSN summary builder leaves in gsthsn for the Excel sheets, with
     ''' the message box of a failed build answered.
