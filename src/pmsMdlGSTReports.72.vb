@@ -424,8 +424,8 @@ Partial Module pmsMdlGSTReports
 
             Y = 5
             ' Y is a percent, 5 by default. Bills and chalans with taxper 0 are reported under
-            ' the first plan whose percent is Y / 2, so with Y = 5 that is 2.5. dtTaxName must
-            ' return a row for the queries below.
+            ' the first plan whose percent is Y / 2, so with Y = 5 that is 2.5; with no such plan
+            ' they carry no plan name.
             dtLedNo = pmsFillTable("select FieldValue1 from parameter2 where ucase(FieldName1)='TAXPERCENTFORB2B' AND FieldValue1 IS NOT NULL", asCon)
             If dtLedNo.Rows.Count > 0 Then
                 If dtLedNo.Rows(0).Item("FieldValue1").ToString <> "" Then
@@ -449,7 +449,7 @@ Partial Module pmsMdlGSTReports
 
             ' Bills with taxper 0 get the forced plan name and the rate Y / 2, with dinteger
             ' 0, so they group beside taxed bills of that rate.
-            strselectCfor3b = "SELECT distinct  'S' as doctype,sale.invno,sale.SeriesName,val(sale.invno) AS csno , sale.invdate, sale.pcode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE,  StateMaster.StateName, sale.gross, sale.TotalPks AS QUANTITY, saledetail.freequantity, saledetail.repqty, '" & Replace(dtTaxName.Rows(0).Item("taxname").ToString, "'", "''") & "'  AS TAXPER, saledetail.tax, " &
+            strselectCfor3b = "SELECT distinct  'S' as doctype,sale.invno,sale.SeriesName,val(sale.invno) AS csno , sale.invdate, sale.pcode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE,  StateMaster.StateName, sale.gross, sale.TotalPks AS QUANTITY, saledetail.freequantity, saledetail.repqty, '" & Replace(If(dtTaxName.Rows.Count > 0, dtTaxName.Rows(0).Item("taxname").ToString, ""), "'", "''") & "'  AS TAXPER, saledetail.tax, " &
                         " saledetail.discountper, saledetail.discountrs, 0 AS DisForNet, 0 as rate, 0 as mrp,iif((isnull(sale.TaxAmountOn)=false and sale.TaxAmountOn>0),sale.TaxAmountOn,sale.total) as gtotal, " &
                         Val(Y / 2) & " as ddouble , 0 as dinteger" &
                         " FROM (((((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN chalan ON saledetail.cnno = chalan.cno)left join chalandetail on chalan.cno=chalandetail.cno)  " &
@@ -462,7 +462,7 @@ Partial Module pmsMdlGSTReports
                         "FROM (((chalan LEFT JOIN chalandetail ON chalan.cno = chalandetail.cno)   LEFT JOIN party ON chalan.ccode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON chalan.TAXPLAN = temp.dstring " &
                         "where (party.faxno IS NULL OR  party.faxno = '') and iif((Party.STATECODE = '" & Replace(rsgstin.Rows(0).Item("STATECODE").ToString, "'", "''") & "'),chalan.rtotal > " & j & ", chalan.rtotal > " & j & " and chalan.rtotal <= " & dGSTUNRegInvAmt & ") and chalan.billno='0' and chalan.taxper<>0  and chalan.cdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  and temp.dinteger <> 4 "
 
-            strSelectchalanCfor3b = "SELECT distinct 'U' as doctype,chalan.cno as invno,'' as SeriesName,0 AS csno , chalan.cdate as invdate, chalan.ccode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE,  StateMaster.StateName,chalan.rtotal as gross, chalan.Pks AS QUANTITY, 0 as freequantity, 0 as repqty, '" & Replace(dtTaxName.Rows(0).Item("taxname").ToString, "'", "''") & "'  AS TAXPER, 0 as tax, " &
+            strSelectchalanCfor3b = "SELECT distinct 'U' as doctype,chalan.cno as invno,'' as SeriesName,0 AS csno , chalan.cdate as invdate, chalan.ccode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE,  StateMaster.StateName,chalan.rtotal as gross, chalan.Pks AS QUANTITY, 0 as freequantity, 0 as repqty, '" & Replace(If(dtTaxName.Rows.Count > 0, dtTaxName.Rows(0).Item("taxname").ToString, ""), "'", "''") & "'  AS TAXPER, 0 as tax, " &
                         " 0 as discountper, 0 as discountrs, 0 AS DisForNet, 0 as rate, 0 as mrp,chalan.gtotal, " &
                         Val(Y / 2) & " as ddouble , 0 as dinteger" &
                         " FROM (((chalan LEFT JOIN chalandetail ON chalan.cno = chalandetail.cno)  " &
