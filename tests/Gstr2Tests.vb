@@ -313,6 +313,40 @@ Public Class Gstr2Tests
     End Sub
 
     <Fact>
+    Public Sub B2csVr15_ExemptAndNilLessCredit_ListsNilSaleAndNetsTheTotal()
+        NewDatabase()
+        ' A nil-rated local sale of 1000 beside S1 (Gujarat, 3000), and a credit note of 1000 on S1.
+        Query("insert into taxplan(taxname,applicablefor,account,percent,taxsur,afterbefore,orderby,printname,TaxOnRate,TaxOnFree,CalculateOn,LessPerOnAmt,TAXINQTY,schemewisetaxplan) values('NIL0%',1,101,0,1,1,1,'0%',1,0,2,0,0,0)")
+        Query("insert into product(pno1,pno,pname,prodpack,unit,gstProdCategory,itc,producttype) values(2,'P2','Rice','1006',1,2,1,'G')")
+        Query("insert into party(pcode,pname,bstno,STATECODE,accounttype,partytype) values(9,'Walk-in','','27',1,0)")
+        Query("insert into sale(invno,seriesname,csno,invdate,pcode,gross,total,TAXPLAN,TotalPks) values('S5','A','5',#2024/04/23#,9,1000,1000,'NIL0%',10)")
+        Query("insert into SALEDETAIL(invno,pno1,batchno,TAXPER,quantity,freequantity,rate,mrp,discountper,discountrs,DisForNet,amount,netamount,productpos) values('S5',2,'R1','NIL0%',10,0,100,100,0,0,0,1000,1000,1)")
+        Query("insert into Credit(creditno,csno,creditdate,pcode,gross,amount) values('C1','1',#2024/04/24#,4,1180,1180)")
+        Query("insert into CreditDETAIL(creditno,pno1,batchno,taxtype,quantity,quantityfree,qtyrepl,rate1,rate2,orgrate,mrp,discountper,discount,amount,taxamount,retinvno,retinvdate,status,scheme) values('C1',1,'B2','IGST18%',1,0,0,1000,0,0,1500,0,0,1000,180,'S1',#2024/04/22#,'0','')")
+        ' Less Credit From B2CS, and Include Exempted & Nilrated, as MR_GST_Vr1_5 passes them.
+        Using frm = RunJob(Sub(f) pmsMdlGSTReports.MR_B2CSGST_Vr1_5(f.dg, "PMS", 1, True, True))
+            Dim dt As DataTable = GridTable(frm)
+            Assert.Equal({"24-Gujarat", "2000.00"}, {dt.Rows(3)(1).ToString, dt.Rows(3)(4).ToString})
+            Assert.Equal({"27-Maharashtra", "1000.00"}, {dt.Rows(4)(1).ToString, dt.Rows(4)(4).ToString})
+            Assert.Equal("3000.00", dt.Rows(1)(4))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AdvanceAdjustedVr15_January_ListsTheAdvanceOfTheMonthsBefore()
+        NewDatabase()
+        ' Advance M1 (April 2024, 2000 at IGST) is adjusted in January 2025 against sale S9.
+        Query("insert into sale(invno,seriesname,csno,invdate,pcode,gross,total,TAXPLAN,TotalPks) values('S9','A','9',#2025/01/15#,4,2360,2360,'IGST18%',20)")
+        Query("insert into adjustvalue(tono,type,fromno,totype,amount,orderby) values('M1',11,'S9','Sale',2360,1)")
+        JK_ModCommonForAll.cdt1 = #1/1/2025# : JK_ModCommonForAll.cdt2 = #1/31/2025#
+        JK_ModCommonForAll.P_Dt1 = "2025/01/01" : JK_ModCommonForAll.P_Dt2 = "2025/01/31"
+        Using frm = RunJob(Sub(f) pmsMdlGSTReports.MR_ADVANCEADJUSTED_Vr1_5(f.dg, True))
+            Dim dt As DataTable = GridTable(frm)
+            Assert.Equal({"24-Gujarat", "2000.00"}, {dt.Rows(3)(0).ToString, dt.Rows(3)(3).ToString})
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Gstr9_SummaryOfOutwardInwardAndTaxPayable()
         NewDatabase()
         Dim ld As ListDictionary = Nothing
