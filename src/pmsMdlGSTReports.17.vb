@@ -78,7 +78,7 @@ Partial Module pmsMdlGSTReports
         Dim nongsttxtotamt As String
 
         'Accounts without an applicable percent are taken too, to keep the cess, cgst, igst, sgst ordering
-        lcExpQry = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode"
+        lcExpQry = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode,percent"
 
         Dim lcTaxVerifyTable = pmsFillTable(lcExpQry, asCon)
         Gstr1AutoPerfLog("PHASE tax-verify tax-account-join rows=" & lcTaxVerifyTable.Rows.Count.ToString())
@@ -91,6 +91,10 @@ Partial Module pmsMdlGSTReports
 
             '----For verifying taxes are already filled in tax table or not
             For I As Integer = 0 To lcTaxVerifyTable.Rows.Count - 1 Step 1
+                ' A ledger has a row per percent and structure. Rows are ordered by pcode and
+                ' percent, so only the first row of each ledger adds its columns, and a ledger
+                ' that a plan uses at 0 percent keeps its taxable column.
+                If I > 0 AndAlso lcTaxVerifyTable.Rows(I)("pcode").ToString = lcTaxVerifyTable.Rows(I - 1)("pcode").ToString Then Continue For
                 If JK_ReSetProgressbar("Verifying Your Tax... ", "Plz Wait...", 0, 0, "", -1) = True Then Return False
                 pname = lcTaxVerifyTable.Rows(I).Item("pname").ToString
                 pname = pname.Replace(".", "@").Replace(" ", "")
@@ -136,7 +140,7 @@ Partial Module pmsMdlGSTReports
                     lcTaxQrySumString = "iif(SUM([" & pcode & "_" & pname & "]) is null,0,SUM([" & pcode & "_" & pname & "]))"
                     If (Not IsDBNull(lcTaxVerifyTable.Rows(I).Item("gsttype"))) Then
 
-                        If ((lcTaxVerifyTable.Rows(I).Item("gsttype") = 2) Or (lcTaxVerifyTable.Rows(I).Item("gsttype") = 1) Or (lcgsttaxcount = 0 And lcnongsttaxcount >= 1)) Then
+                        If ((lcTaxVerifyTable.Rows(I).Item("gsttype") = 2) Or (lcTaxVerifyTable.Rows(I).Item("gsttype") = 1) Or (lcTaxVerifyTable.Rows(I).Item("gsttype") = 0 And lcgsttaxcount = 0 And lcnongsttaxcount >= 1)) Then
                             lcTaxQryReplaceString = "iif(SUM([" & pcode & "_ON_AMT_" & pname & "]) is null,0,SUM([" & pcode & "_ON_AMT_" & pname & "]))"
                         Else
                             If Val(lcTaxVerifyTable.Rows(I).Item("gsttype").ToString) = 0 And Val(lcTaxVerifyTable.Rows(I).Item("percent").ToString) = 0 Then
@@ -150,7 +154,7 @@ Partial Module pmsMdlGSTReports
 
                     lcTaxQrySumString = lcTaxQrySumString & "+iif(SUM([" & pcode & "_" & pname & "]) is null,0,SUM([" & pcode & "_" & pname & "]))"
                     If (Not IsDBNull(lcTaxVerifyTable.Rows(I).Item("gsttype"))) Then
-                        If ((lcTaxVerifyTable.Rows(I).Item("gsttype") = 2) Or (lcTaxVerifyTable.Rows(I).Item("gsttype") = 1) Or (lcgsttaxcount = 0 And lcnongsttaxcount >= 1)) Then
+                        If ((lcTaxVerifyTable.Rows(I).Item("gsttype") = 2) Or (lcTaxVerifyTable.Rows(I).Item("gsttype") = 1) Or (lcTaxVerifyTable.Rows(I).Item("gsttype") = 0 And lcgsttaxcount = 0 And lcnongsttaxcount >= 1)) Then
                             lcTaxQryReplaceString = lcTaxQryReplaceString & "+iif(SUM([" & pcode & "_ON_AMT_" & pname & "]) is null,0,SUM([" & pcode & "_ON_AMT_" & pname & "]))"
                         Else
                             If Val(lcTaxVerifyTable.Rows(I).Item("gsttype").ToString) = 0 And Val(lcTaxVerifyTable.Rows(I).Item("percent").ToString) = 0 Then
