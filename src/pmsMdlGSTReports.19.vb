@@ -110,7 +110,7 @@ Partial Module pmsMdlGSTReports
             Dim tblnew As New DataTable
             Dim CGSTCOUNT, SGSTCOUNT As Long
             CGSTCOUNT = 0 : SGSTCOUNT = 0
-            sql = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode"
+            sql = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode,percent"
             tblnew = pmsFillTable(sql, asCon)
             If tblnew.Rows.Count > 0 Then
                 Dim cr As DataRow()
@@ -119,6 +119,10 @@ Partial Module pmsMdlGSTReports
                 cr = tblnew.Select("gsttype=0 and percent>0")
                 SGSTCOUNT = cr.Length
                 For i As Integer = 0 To tblnew.Rows.Count - 1 Step 1
+                    ' A ledger has a row per percent and structure. Rows are ordered by pcode and
+                    ' percent, so only the first row of each ledger adds its columns, and a ledger
+                    ' that a plan uses at 0 percent keeps its taxable column.
+                    If i > 0 AndAlso tblnew.Rows(i)("pcode").ToString = tblnew.Rows(i - 1)("pcode").ToString Then Continue For
                     Dim partyname As String
                     partyname = tblnew.Rows(i).Item("pname").ToString
                     partyname = partyname.Replace(".", "@").Replace(" ", "")
@@ -176,7 +180,7 @@ Partial Module pmsMdlGSTReports
                     If GrossVal = "" Then
                         GrossFig = "iif(SUM([" & cgstpor & "_" & partyname & "])is null,0,SUM([" & cgstpor & "_" & partyname & "]))"
                         If Not IsDBNull(tblnew.Rows(i).Item("gsttype")) Then
-                            If tblnew.Rows(i).Item("gsttype") = 2 Or tblnew.Rows(i).Item("gsttype") = 1 Or (CGSTCOUNT = 0 And SGSTCOUNT >= 1) Then
+                            If tblnew.Rows(i).Item("gsttype") = 2 Or tblnew.Rows(i).Item("gsttype") = 1 Or (tblnew.Rows(i).Item("gsttype") = 0 And CGSTCOUNT = 0 And SGSTCOUNT >= 1) Then
                                 GrossVal = "iif(SUM([" & cgstpor & "_ON_AMT_" & partyname & "]) is null,0,SUM([" & cgstpor & "_ON_AMT_" & partyname & "]))"
                             Else
                                 If Val(tblnew.Rows(i).Item("gsttype").ToString) = 0 And Val(tblnew.Rows(i).Item("percent").ToString) = 0 Then
@@ -190,7 +194,7 @@ Partial Module pmsMdlGSTReports
                     Else
                         GrossFig = GrossFig & "+iif(SUM([" & cgstpor & "_" & partyname & "])is null,0,SUM([" & cgstpor & "_" & partyname & "]))"
                         If Not IsDBNull(tblnew.Rows(i).Item("gsttype")) Then
-                            If tblnew.Rows(i).Item("gsttype") = 2 Or tblnew.Rows(i).Item("gsttype") = 1 Or (CGSTCOUNT = 0 And SGSTCOUNT >= 1) Then
+                            If tblnew.Rows(i).Item("gsttype") = 2 Or tblnew.Rows(i).Item("gsttype") = 1 Or (tblnew.Rows(i).Item("gsttype") = 0 And CGSTCOUNT = 0 And SGSTCOUNT >= 1) Then
                                 GrossVal = GrossVal & "+iif(SUM([" & cgstpor & "_ON_AMT_" & partyname & "]) is null,0,SUM([" & cgstpor & "_ON_AMT_" & partyname & "]))"
                             Else
                                 If Val(tblnew.Rows(i).Item("gsttype").ToString) = 0 And Val(tblnew.Rows(i).Item("percent").ToString) = 0 Then
