@@ -186,7 +186,7 @@ Partial Module pmsMdlGSTReports
             adlcessColumnName = "[ADL CESS]"
             vl1 = 0 : vl2 = 0
 
-            taxtypesql = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode"
+            taxtypesql = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode,percent"
             taxtypedt = pmsFillTable(taxtypesql, asCon)
             If taxtypedt.Rows.Count > 0 Then
                 rwop = taxtypedt.Select("gsttype=2 and percent>0")
@@ -194,6 +194,10 @@ Partial Module pmsMdlGSTReports
                 rwop = taxtypedt.Select("gsttype=0 and percent>0")
                 vl2 = rwop.Length
                 For ty = 0 To taxtypedt.Rows.Count - 1
+                    ' A ledger has a row per percent and structure. Rows are ordered by pcode and
+                    ' percent, so only the first row of each ledger adds its columns, and a ledger
+                    ' that a plan uses at 0 percent keeps its taxable column.
+                    If ty > 0 AndAlso taxtypedt.Rows(ty)("pcode").ToString = taxtypedt.Rows(ty - 1)("pcode").ToString Then Continue For
                     partyleg = taxtypedt.Rows(ty).Item("pname").ToString : partyleg = partyleg.Replace(".", "@").Replace(" ", "")
                     vl = Val(taxtypedt.Rows(ty).Item("pcode").ToString)
                     If Not IsDBNull(taxtypedt.Rows(ty).Item("gsttype")) Then
@@ -243,7 +247,7 @@ Partial Module pmsMdlGSTReports
                     If cessOnColumnSum = "" Then
                         onAmtColumnsum = "iif(SUM([" & vl & "_" & partyleg & "])is null,0,SUM([" & vl & "_" & partyleg & "]))"
                         If Not IsDBNull(taxtypedt.Rows(ty).Item("gsttype")) Then
-                            If taxtypedt.Rows(ty).Item("gsttype") = 2 Or taxtypedt.Rows(ty).Item("gsttype") = 1 Or (vl1 = 0 And vl2 >= 1) Then
+                            If taxtypedt.Rows(ty).Item("gsttype") = 2 Or taxtypedt.Rows(ty).Item("gsttype") = 1 Or (taxtypedt.Rows(ty).Item("gsttype") = 0 And vl1 = 0 And vl2 >= 1) Then
                                 cessOnColumnSum = "iif(SUM([" & vl & "_ON_AMT_" & partyleg & "]) is null,0,SUM([" & vl & "_ON_AMT_" & partyleg & "]))"
                             Else
                                 If Val(taxtypedt.Rows(ty).Item("gsttype").ToString) = 0 And Val(taxtypedt.Rows(ty).Item("percent").ToString) = 0 Then
@@ -256,7 +260,7 @@ Partial Module pmsMdlGSTReports
                     Else
                         onAmtColumnsum = onAmtColumnsum & "+iif(SUM([" & vl & "_" & partyleg & "])is null,0,SUM([" & vl & "_" & partyleg & "]))"
                         If Not IsDBNull(taxtypedt.Rows(ty).Item("gsttype")) Then
-                            If taxtypedt.Rows(ty).Item("gsttype") = 2 Or taxtypedt.Rows(ty).Item("gsttype") = 1 Or (vl1 = 0 And vl2 >= 1) Then
+                            If taxtypedt.Rows(ty).Item("gsttype") = 2 Or taxtypedt.Rows(ty).Item("gsttype") = 1 Or (taxtypedt.Rows(ty).Item("gsttype") = 0 And vl1 = 0 And vl2 >= 1) Then
                                 cessOnColumnSum = cessOnColumnSum & "+iif(SUM([" & vl & "_ON_AMT_" & partyleg & "]) is null,0,SUM([" & vl & "_ON_AMT_" & partyleg & "]))"
                             Else
                                 If Val(taxtypedt.Rows(ty).Item("gsttype").ToString) = 0 And Val(taxtypedt.Rows(ty).Item("percent").ToString) = 0 Then
