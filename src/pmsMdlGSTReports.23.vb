@@ -194,7 +194,7 @@ Partial Module pmsMdlGSTReports
             Dim pvalcount As Long = 0
             Dim pvalcountnon As Long = 0
             Dim pcashname As Long
-            mrq1 = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode"
+            mrq1 = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode,percent"
 
             mrc111 = pmsFillTable(mrq1, asCon)
             If mrc111.Rows.Count > 0 Then
@@ -205,6 +205,13 @@ Partial Module pmsMdlGSTReports
                 pvalcountnon = drow.Length
                 i = 0
                 While i <= mrc111.Rows.Count - 1
+                    ' A ledger has a row per percent and structure. Rows are ordered by pcode and
+                    ' percent, so only the first row of each ledger adds its columns, and a ledger
+                    ' that a plan uses at 0 percent keeps its taxable column.
+                    If i > 0 AndAlso mrc111.Rows(i)("pcode").ToString = mrc111.Rows(i - 1)("pcode").ToString Then
+                        i = i + 1
+                        Continue While
+                    End If
                     pname1 = mrc111.Rows(i).Item("pname").ToString
                     pname1 = pname1.Replace(".", "@").Replace(" ", "")
                     pcashname = Val(mrc111.Rows(i).Item("pcode").ToString)
@@ -271,7 +278,7 @@ Partial Module pmsMdlGSTReports
                     If CmpCriStr = "" Then
                         OnAmtAllPer = "iif(SUM([" & pcashname & "_" & pname1 & "])is null,0,SUM([" & pcashname & "_" & pname1 & "]))"
                         If Not IsDBNull(mrc111.Rows(i).Item("gsttype")) Then
-                            If mrc111.Rows(i).Item("gsttype") = 2 Or mrc111.Rows(i).Item("gsttype") = 1 Or (pvalcount = 0 And pvalcountnon >= 1) Then
+                            If mrc111.Rows(i).Item("gsttype") = 2 Or mrc111.Rows(i).Item("gsttype") = 1 Or (mrc111.Rows(i).Item("gsttype") = 0 And pvalcount = 0 And pvalcountnon >= 1) Then
                                 CmpCriStr = "iif(SUM([" & pcashname & "_ON_AMT_" & pname1 & "]) is null,0,SUM([" & pcashname & "_ON_AMT_" & pname1 & "]))"
                             Else
                                 If Val(mrc111.Rows(i).Item("gsttype").ToString) = 0 And Val(mrc111.Rows(i).Item("percent").ToString) = 0 Then
@@ -287,7 +294,7 @@ Partial Module pmsMdlGSTReports
 
                         OnAmtAllPer = OnAmtAllPer & "+iif(SUM([" & pcashname & "_" & pname1 & "])is null,0,SUM([" & pcashname & "_" & pname1 & "]))"
                         If Not IsDBNull(mrc111.Rows(i).Item("gsttype")) Then
-                            If mrc111.Rows(i).Item("gsttype") = 2 Or mrc111.Rows(i).Item("gsttype") = 1 Or (pvalcount = 0 And pvalcountnon >= 1) Then
+                            If mrc111.Rows(i).Item("gsttype") = 2 Or mrc111.Rows(i).Item("gsttype") = 1 Or (mrc111.Rows(i).Item("gsttype") = 0 And pvalcount = 0 And pvalcountnon >= 1) Then
                                 CmpCriStr = CmpCriStr & "+iif(SUM([" & pcashname & "_ON_AMT_" & pname1 & "]) is null,0,SUM([" & pcashname & "_ON_AMT_" & pname1 & "]))"
                             Else
                                 If Val(mrc111.Rows(i).Item("gsttype").ToString) = 0 And Val(mrc111.Rows(i).Item("percent").ToString) = 0 Then
