@@ -221,7 +221,7 @@ Partial Module pmsMdlGSTReports
             counnume1 = 0
             counnumeex1 = 0
             Dim sql As String
-            sql = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode"
+            sql = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode,percent"
             dtplnstrucrateee = mdlCommon.pmsFillTable(sql, asCon)
             If dtplnstrucrateee.Rows.Count > 0 Then
 
@@ -231,6 +231,13 @@ Partial Module pmsMdlGSTReports
                 counnumeex1 = xtxrs.Length
                 rowNo = 0
                 While rowNo <= dtplnstrucrateee.Rows.Count - 1
+                    ' A ledger has a row per percent and structure. Rows are ordered by pcode and
+                    ' percent, so only the first row of each ledger adds its columns, and a ledger
+                    ' that a plan uses at 0 percent keeps its taxable column.
+                    If rowNo > 0 AndAlso dtplnstrucrateee.Rows(rowNo)("pcode").ToString = dtplnstrucrateee.Rows(rowNo - 1)("pcode").ToString Then
+                        rowNo = rowNo + 1
+                        Continue While
+                    End If
 
 
                     Fstr11 = (dtplnstrucrateee.Rows(rowNo)("pname").ToString).Replace(".", "@").Replace(" ", "")
@@ -287,7 +294,7 @@ Partial Module pmsMdlGSTReports
                         Fstr3 = "iif(SUM([" & counnume & "_" & Fstr11 & "])is null,0,SUM([" & counnume & "_" & Fstr11 & "]))"
 
                         If IsDBNull(dtplnstrucrateee.Rows(rowNo)("gsttype")) = False Then
-                            If dtplnstrucrateee.Rows(rowNo)("gsttype") = 2 Or dtplnstrucrateee.Rows(rowNo)("gsttype") = 1 Or (counnume1 = 0 And counnumeex1 >= 1) Then
+                            If dtplnstrucrateee.Rows(rowNo)("gsttype") = 2 Or dtplnstrucrateee.Rows(rowNo)("gsttype") = 1 Or (dtplnstrucrateee.Rows(rowNo)("gsttype") = 0 And counnume1 = 0 And counnumeex1 >= 1) Then
                                 Fstr = "iif(SUM([" & counnume & "_ON_AMT_" & Fstr11 & "]) is null,0,SUM([" & counnume & "_ON_AMT_" & Fstr11 & "]))"
                             Else
                                 If Val(dtplnstrucrateee.Rows(rowNo)("gsttype").ToString) = 0 And Val(dtplnstrucrateee.Rows(rowNo)("percent").ToString) = 0 Then
@@ -302,7 +309,7 @@ Partial Module pmsMdlGSTReports
 
                         Fstr3 = Fstr3 + "+iif(SUM([" & counnume & "_" & Fstr11 & "])is null,0,SUM([" & counnume & "_" & Fstr11 & "]))"
                         If IsDBNull(dtplnstrucrateee.Rows(rowNo)("gsttype")) = False Then
-                            If dtplnstrucrateee.Rows(rowNo)("gsttype") = 2 Or dtplnstrucrateee.Rows(rowNo)("gsttype") = 1 Or (counnume1 = 0 And counnumeex1 >= 1) Then
+                            If dtplnstrucrateee.Rows(rowNo)("gsttype") = 2 Or dtplnstrucrateee.Rows(rowNo)("gsttype") = 1 Or (dtplnstrucrateee.Rows(rowNo)("gsttype") = 0 And counnume1 = 0 And counnumeex1 >= 1) Then
                                 Fstr = Fstr + "+iif(SUM([" & counnume & "_ON_AMT_" & Fstr11 & "]) is null,0,SUM([" & counnume & "_ON_AMT_" & Fstr11 & "]))"
                             Else
                                 If Val(dtplnstrucrateee.Rows(rowNo)("gsttype").ToString) = 0 And Val(dtplnstrucrateee.Rows(rowNo)("percent").ToString) = 0 Then
