@@ -180,7 +180,7 @@ Partial Module pmsMdlGSTReports
             ADLCESS = "[ADL CESS]"
             cgstCnt = 0
             sgstCnt = 0
-            sq = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode"
+            sq = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode,percent"
             dtTax = pmsFillTable(sq, asCon)
             If dtTax.Rows.Count > 0 Then
                 ' cgstCnt counts CGST-type accounts with a positive rate, and sgstCnt counts
@@ -193,6 +193,10 @@ Partial Module pmsMdlGSTReports
                 ' (ox), 4 to CESS (oy) and 3 to ADL CESS (pa). Accounts with a null gsttype feed
                 ' only the on-amount sum.
                 For rowIdx = 0 To dtTax.Rows.Count - 1
+                    ' A ledger has a row per percent and structure. Rows are ordered by pcode and
+                    ' percent, so only the first row of each ledger adds its columns, and a ledger
+                    ' that a plan uses at 0 percent keeps its taxable column.
+                    If rowIdx > 0 AndAlso dtTax.Rows(rowIdx)("pcode").ToString = dtTax.Rows(rowIdx - 1)("pcode").ToString Then Continue For
                     taxName = dtTax.Rows(rowIdx)("pname").ToString
                     ' The column name is the account code, an underscore, and the account name
                     ' with dots turned into "@" and spaces removed, since Jet field names cannot
@@ -256,7 +260,7 @@ Partial Module pmsMdlGSTReports
                             ' accounts with no GST type. SGST (0) accounts add theirs only when no
                             ' CGST account has a positive rate, or when their own rate is 0. This
                             ' takes a shared taxable base from one side only.
-                            If dtTax.Rows(rowIdx)("gsttype") = 2 Or dtTax.Rows(rowIdx)("gsttype") = 1 Or (cgstCnt = 0 And sgstCnt >= 1) Then
+                            If dtTax.Rows(rowIdx)("gsttype") = 2 Or dtTax.Rows(rowIdx)("gsttype") = 1 Or (dtTax.Rows(rowIdx)("gsttype") = 0 And cgstCnt = 0 And sgstCnt >= 1) Then
                                 oq = "iif(SUM([" & taxCode & "_ON_AMT_" & taxName & "]) is null,0,SUM([" & taxCode & "_ON_AMT_" & taxName & "]))"
                             Else
                                 If Val(dtTax.Rows(rowIdx)("gsttype").ToString) = 0 And Val(dtTax.Rows(rowIdx)("percent").ToString) = 0 Then
@@ -269,7 +273,7 @@ Partial Module pmsMdlGSTReports
                     Else
                         taxSumStr = taxSumStr & "+iif(SUM([" & taxCode & "_" & taxName & "])is null,0,SUM([" & taxCode & "_" & taxName & "]))"
                         If Not IsDBNull(dtTax.Rows(rowIdx)("gsttype")) Then
-                            If dtTax.Rows(rowIdx)("gsttype") = 2 Or dtTax.Rows(rowIdx)("gsttype") = 1 Or (cgstCnt = 0 And sgstCnt >= 1) Then
+                            If dtTax.Rows(rowIdx)("gsttype") = 2 Or dtTax.Rows(rowIdx)("gsttype") = 1 Or (dtTax.Rows(rowIdx)("gsttype") = 0 And cgstCnt = 0 And sgstCnt >= 1) Then
                                 oq = oq & "+iif(SUM([" & taxCode & "_ON_AMT_" & taxName & "]) is null,0,SUM([" & taxCode & "_ON_AMT_" & taxName & "]))"
                             Else
                                 If Val(dtTax.Rows(rowIdx)("gsttype").ToString) = 0 And Val(dtTax.Rows(rowIdx)("percent").ToString) = 0 Then
