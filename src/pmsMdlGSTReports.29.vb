@@ -170,7 +170,7 @@ Partial Module pmsMdlGSTReports
             Dim gt1, gt2 As Long, db1, mstr As String
             gt1 = 0
             gt2 = 0
-            db1 = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode"
+            db1 = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode,percent"
             gstdtab1 = pmsFillTable(db1, asCon)
             If gstdtab1.Rows.Count > 0 Then
                 bgetype = gstdtab1.Select("gsttype=2 and percent>0")
@@ -178,6 +178,10 @@ Partial Module pmsMdlGSTReports
                 bgetype = gstdtab1.Select("gsttype=0 and percent>0")
                 gt2 = bgetype.Length
                 For z As Integer = 0 To gstdtab1.Rows.Count - 1
+                    ' A ledger has a row per percent and structure. Rows are ordered by pcode and
+                    ' percent, so only the first row of each ledger adds its columns, and a ledger
+                    ' that a plan uses at 0 percent keeps its taxable column.
+                    If z > 0 AndAlso gstdtab1.Rows(z)("pcode").ToString = gstdtab1.Rows(z - 1)("pcode").ToString Then Continue For
                     mstr = gstdtab1.Rows(z).Item("pname").ToString
                     mstr = mstr.Replace(".", "@").Replace(" ", "")
                     cin = Val(gstdtab1.Rows(z).Item("pcode").ToString)
@@ -227,7 +231,7 @@ Partial Module pmsMdlGSTReports
                     If zenmevex5 = "" Then
                         zenmevex2 = "iif(SUM([" & cin & "_" & mstr & "])is null,0,SUM([" & cin & "_" & mstr & "]))"
                         If IsDBNull(gstdtab1.Rows(z).Item("gsttype")) = False Then
-                            If gstdtab1.Rows(z).Item("gsttype") = 2 Or gstdtab1.Rows(z).Item("gsttype") = 1 Or (gt1 = 0 And gt2 >= 1) Then
+                            If gstdtab1.Rows(z).Item("gsttype") = 2 Or gstdtab1.Rows(z).Item("gsttype") = 1 Or (gstdtab1.Rows(z).Item("gsttype") = 0 And gt1 = 0 And gt2 >= 1) Then
                                 zenmevex5 = "iif(SUM([" & cin & "_ON_AMT_" & mstr & "]) is null,0,SUM([" & cin & "_ON_AMT_" & mstr & "]))"
                             Else
                                 If Val(gstdtab1.Rows(z).Item("gsttype").ToString) = 0 And Val(gstdtab1.Rows(z).Item("percent").ToString) = 0 Then
@@ -240,7 +244,7 @@ Partial Module pmsMdlGSTReports
                     Else
                         zenmevex2 = zenmevex2 & "+iif(SUM([" & cin & "_" & mstr & "])is null,0,SUM([" & cin & "_" & mstr & "]))"
                         If IsDBNull(gstdtab1.Rows(z).Item("gsttype")) = False Then
-                            If gstdtab1.Rows(z).Item("gsttype") = 2 Or gstdtab1.Rows(z).Item("gsttype") = 1 Or (gt1 = 0 And gt2 >= 1) Then
+                            If gstdtab1.Rows(z).Item("gsttype") = 2 Or gstdtab1.Rows(z).Item("gsttype") = 1 Or (gstdtab1.Rows(z).Item("gsttype") = 0 And gt1 = 0 And gt2 >= 1) Then
                                 zenmevex5 = zenmevex5 & "+iif(SUM([" & cin & "_ON_AMT_" & mstr & "]) is null,0,SUM([" & cin & "_ON_AMT_" & mstr & "]))"
                             Else
                                 If Val(gstdtab1.Rows(z).Item("gsttype").ToString) = 0 And Val(gstdtab1.Rows(z).Item("percent").ToString) = 0 Then
