@@ -197,7 +197,7 @@ Partial Module pmsMdlGSTReports
             Dim qry As String
 
             qry = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party " &
-           "left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode"
+           "left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode,percent"
 
             mgsthsnq = pmsFillTable(qry, asCon)
             If mgsthsnq.Rows.Count > 0 Then
@@ -212,6 +212,13 @@ Partial Module pmsMdlGSTReports
 
                 Dim n As Integer = 0
                 Do While n <= mgsthsnq.Rows.Count - 1
+                    ' A ledger has a row per percent and structure. Rows are ordered by pcode and
+                    ' percent, so only the first row of each ledger adds its columns, and a ledger
+                    ' that a plan uses at 0 percent keeps its taxable column.
+                    If n > 0 AndAlso mgsthsnq.Rows(n)("pcode").ToString = mgsthsnq.Rows(n - 1)("pcode").ToString Then
+                        n = n + 1
+                        Continue Do
+                    End If
 
                     Dim pname = mgsthsnq.Rows(n)("pname").ToString
                     ' Party names become part of the tax column names: dots turn into @ and spaces
@@ -262,11 +269,11 @@ Partial Module pmsMdlGSTReports
                         qrytaxsum = "iif(SUM([" & pcode & "_" & pname & "])is null,0,SUM([" & pcode & "_" & pname & "]))"
                         If IsDBNull(mgsthsnq.Rows(n)("gsttype")) = False Then
                             ' Adds the taxable base of central (2) and integrated (1) accounts.
-                            ' When no central account has a rate, it adds every account that has a
-                            ' type. A state account with a nonzero rate is left out whenever a
+                            ' When no central account has a rate, it adds every state account
+                            ' too. A state account with a nonzero rate is left out whenever a
                             ' central account exists, so its base is not added again. Accounts
                             ' with no type always add their base.
-                            If (mgsthsnq.Rows(n)("gsttype") = 2 Or mgsthsnq.Rows(n)("gsttype") = 1 Or (centp = 0 And statep >= 1)) Then
+                            If (mgsthsnq.Rows(n)("gsttype") = 2 Or mgsthsnq.Rows(n)("gsttype") = 1 Or (mgsthsnq.Rows(n)("gsttype") = 0 And centp = 0 And statep >= 1)) Then
                                 qryksum = "iif(SUM([" & pcode & "_ON_AMT_" & pname & "]) is null,0,SUM([" & pcode & "_ON_AMT_" & pname & "]))"
                             Else
                                 If Val(mgsthsnq.Rows(n)("gsttype").ToString) = 0 And Val(mgsthsnq.Rows(n)("percent").ToString) = 0 Then
@@ -279,7 +286,7 @@ Partial Module pmsMdlGSTReports
                     Else
                         qrytaxsum = qrytaxsum & "+iif(SUM([" & pcode & "_" & pname & "])is null,0,SUM([" & pcode & "_" & pname & "]))"
                         If IsDBNull(mgsthsnq.Rows(n)("gsttype")) = False Then
-                            If (mgsthsnq.Rows(n)("gsttype") = 2 Or mgsthsnq.Rows(n)("gsttype") = 1 Or (centp = 0 And statep >= 1)) Then
+                            If (mgsthsnq.Rows(n)("gsttype") = 2 Or mgsthsnq.Rows(n)("gsttype") = 1 Or (mgsthsnq.Rows(n)("gsttype") = 0 And centp = 0 And statep >= 1)) Then
                                 qryksum = qryksum & "+iif(SUM([" & pcode & "_ON_AMT_" & pname & "]) is null,0,SUM([" & pcode & "_ON_AMT_" & pname & "]))"
                             Else
                                 If Val(mgsthsnq.Rows(n)("gsttype").ToString) = 0 And Val(mgsthsnq.Rows(n)("percent").ToString) = 0 Then
