@@ -174,7 +174,7 @@ Partial Module pmsMdlGSTReports
             Dim chigst As String
             Dim chcess As String
             Dim cou As String
-            tabname = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode"
+            tabname = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode,percent"
             odtGstTp = pmsFillTable(tabname, asCon)
             If odtGstTp.Rows.Count > 0 Then
                 ' noindtax counts gsttype 2 accounts with a nonzero percent, and indtax counts
@@ -185,6 +185,10 @@ Partial Module pmsMdlGSTReports
                 indtax = dr4.Length
 
                 For b = 0 To odtGstTp.Rows.Count - 1
+                    ' A ledger has a row per percent and structure. Rows are ordered by pcode and
+                    ' percent, so only the first row of each ledger adds its columns, and a ledger
+                    ' that a plan uses at 0 percent keeps its taxable column.
+                    If b > 0 AndAlso odtGstTp.Rows(b)("pcode").ToString = odtGstTp.Rows(b - 1)("pcode").ToString Then Continue For
                     lstacqu = odtGstTp.Rows(b)("pname").ToString()
                     ' Tax account columns are named from pcode, an underscore and pname with "."
                     ' turned into "@" and spaces removed. For example, pcode 12 and "Out. Tax 5"
@@ -237,10 +241,10 @@ Partial Module pmsMdlGSTReports
                         If IsDBNull(odtGstTp.Rows(b)("gsttype")) = False Then
 
                             ' If no gsttype 2 account has a percent and at least one gsttype 0
-                            ' account does, every account's on-amount goes into the taxable sum.
+                            ' account does, every gsttype 0 on-amount goes into the taxable sum.
                             ' Otherwise only gsttype 1 or 2, zero-percent gsttype 0, or accounts
                             ' with no gsttype are counted.
-                            If (((odtGstTp.Rows(b)("gsttype") = 2) Or (odtGstTp.Rows(b)("gsttype") = 1)) Or (noindtax = 0 And indtax >= 1)) Then
+                            If (((odtGstTp.Rows(b)("gsttype") = 2) Or (odtGstTp.Rows(b)("gsttype") = 1)) Or (odtGstTp.Rows(b)("gsttype") = 0 And noindtax = 0 And indtax >= 1)) Then
 
                                 iss = "iif(SUM([" & pcode & "_ON_AMT_" & lstacqu & "]) is null,0,SUM([" & pcode & "_ON_AMT_" & lstacqu & "]))"
 
@@ -258,7 +262,7 @@ Partial Module pmsMdlGSTReports
                         Proditem += "+iif(SUM([" & pcode & "_" & lstacqu & "])is null,0,SUM([" & pcode & "_" & lstacqu & "]))"
                         If IsDBNull(odtGstTp.Rows(b)("gsttype")) = False Then
 
-                            If (((odtGstTp.Rows(b)("gsttype") = 2) Or (odtGstTp.Rows(b)("gsttype") = 1)) Or (noindtax = 0 And indtax >= 1)) Then
+                            If (((odtGstTp.Rows(b)("gsttype") = 2) Or (odtGstTp.Rows(b)("gsttype") = 1)) Or (odtGstTp.Rows(b)("gsttype") = 0 And noindtax = 0 And indtax >= 1)) Then
 
                                 iss += "+iif(SUM([" & pcode & "_ON_AMT_" & lstacqu & "]) is null,0,SUM([" & pcode & "_ON_AMT_" & lstacqu & "]))"
 
