@@ -277,7 +277,7 @@ Partial Module pmsMdlGSTReports
             taxlcgst = 0
 
 
-            strsql = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode"
+            strsql = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode,percent"
 
             taxpl = pmsFillTable(strsql, asCon)
             If taxpl.Rows.Count > 0 Then
@@ -288,6 +288,10 @@ Partial Module pmsMdlGSTReports
                 taxlcgst = taxplanper.Length
 
                 For j = 0 To taxpl.Rows.Count - 1
+                    ' A ledger has a row per percent and structure. Rows are ordered by pcode and
+                    ' percent, so only the first row of each ledger adds its columns, and a ledger
+                    ' that a plan uses at 0 percent keeps its taxable column.
+                    If j > 0 AndAlso taxpl.Rows(j)("pcode").ToString = taxpl.Rows(j - 1)("pcode").ToString Then Continue For
 
                     tname = taxpl.Rows(j).Item("pname").ToString
 
@@ -339,10 +343,9 @@ Partial Module pmsMdlGSTReports
 
 
                         If Not IsDBNull(taxpl.Rows(j).Item("gsttype")) Then
-                            ' And binds tighter than Or, so this reads as gsttype 2, or gsttype 1,
-                            ' or (no gsttype-2 account with a rate and at least one gsttype-0
-                            ' account with a rate).
-                            If taxpl.Rows(j).Item("gsttype") = 2 Or taxpl.Rows(j).Item("gsttype") = 1 Or (taxlsgst = 0) And taxlcgst >= 1 Then 'IGST
+                            ' This reads as gsttype 2, or gsttype 1, or (gsttype 0, no gsttype-2
+                            ' account with a rate and at least one gsttype-0 account with a rate).
+                            If taxpl.Rows(j).Item("gsttype") = 2 Or taxpl.Rows(j).Item("gsttype") = 1 Or (taxpl.Rows(j).Item("gsttype") = 0 And taxlsgst = 0 And taxlcgst >= 1) Then 'IGST
                                 qryon = "iif(SUM([" & partycd & "_ON_AMT_" & tname & "]) is null,0,SUM([" & partycd & "_ON_AMT_" & tname & "]))"
                             Else
                                 If Val(taxpl.Rows(j).Item("gsttype").ToString) = 0 And Val(taxpl.Rows(j).Item("percent").ToString) = 0 Then
@@ -356,7 +359,7 @@ Partial Module pmsMdlGSTReports
                         qryonper = qryonper & "+iif(SUM([" & partycd & "_" & tname & "])is null,0,SUM([" & partycd & "_" & tname & "]))"
 
                         If Not IsDBNull(taxpl.Rows(j).Item("gsttype")) Then
-                            If taxpl.Rows(j).Item("gsttype") = 2 Or taxpl.Rows(j).Item("gsttype") = 1 Or (taxlsgst = 0) And taxlcgst >= 1 Then 'IGST
+                            If taxpl.Rows(j).Item("gsttype") = 2 Or taxpl.Rows(j).Item("gsttype") = 1 Or (taxpl.Rows(j).Item("gsttype") = 0 And taxlsgst = 0 And taxlcgst >= 1) Then 'IGST
                                 qryon = qryon & "+iif(SUM([" & partycd & "_ON_AMT_" & tname & "]) is null,0,SUM([" & partycd & "_ON_AMT_" & tname & "]))"
                             Else
                                 If Val(taxpl.Rows(j).Item("gsttype").ToString) = 0 And Val(taxpl.Rows(j).Item("percent").ToString) = 0 Then
