@@ -211,8 +211,8 @@ Partial Module pmsMdlGSTReports
             pigstcode = 0
             psgstcode = 0
             ' One row per distinct tax account (accounttype 20), rate and structure, in pcode
-            ' order. The order sets the order of the terms in each built sum.
-            selectstr = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode"
+            ' and rate order. The order sets the order of the terms in each built sum.
+            selectstr = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode,percent"
             ltaxac = pmsFillTable(selectstr, asCon)
 
             If ltaxac.Rows.Count > 0 Then
@@ -226,6 +226,13 @@ Partial Module pmsMdlGSTReports
 
                 pcgstidx = 0
                 Do While pcgstidx <= ltaxac.Rows.Count - 1
+                    ' A ledger has a row per percent and structure. Rows are ordered by pcode and
+                    ' percent, so only the first row of each ledger adds its columns, and a ledger
+                    ' that a plan uses at 0 percent keeps its taxable column.
+                    If pcgstidx > 0 AndAlso ltaxac.Rows(pcgstidx)("pcode").ToString = ltaxac.Rows(pcgstidx - 1)("pcode").ToString Then
+                        pcgstidx = pcgstidx + 1
+                        Continue Do
+                    End If
                     pPartyNameWithoutSpace = ltaxac.Rows(pcgstidx)("pname").ToString
                     ' Tax columns in Sale_TaxAc and Credit_TaxAc are addressed as pcode_name, with
                     ' dots turned into @ and spaces removed. For example, pcode 105 with name
@@ -275,11 +282,10 @@ Partial Module pmsMdlGSTReports
                     If onamt = "" Then
                         onamtsum = "iif(SUM([" & pcgstcode & "_" & pPartyNameWithoutSpace & "])is null,0,SUM([" & pcgstcode & "_" & pPartyNameWithoutSpace & "]))"
                         If Not IsDBNull(ltaxac.Rows(pcgstidx)("gsttype")) Then
-                            ' VB gives And priority over Or. This test reads: gsttype 2, or
-                            ' gsttype 1, or (no gsttype 2 account with a rate and at least one
-                            ' gsttype 0 account with a rate). Changing that grouping changes which
-                            ' ON_AMT columns make up the taxable value.
-                            If ltaxac.Rows(pcgstidx)("gsttype") = 2 Or ltaxac.Rows(pcgstidx)("gsttype") = 1 Or pigstcode = 0 And psgstcode >= 1 Then
+                            ' This test reads: gsttype 2, or gsttype 1, or (gsttype 0, no gsttype 2
+                            ' account with a rate and at least one gsttype 0 account with a rate).
+                            ' Changing it changes which ON_AMT columns make up the taxable value.
+                            If ltaxac.Rows(pcgstidx)("gsttype") = 2 Or ltaxac.Rows(pcgstidx)("gsttype") = 1 Or (ltaxac.Rows(pcgstidx)("gsttype") = 0 And pigstcode = 0 And psgstcode >= 1) Then
                                 onamt = "iif(SUM([" & pcgstcode & "_ON_AMT_" & pPartyNameWithoutSpace & "]) is null,0,SUM([" & pcgstcode & "_ON_AMT_" & pPartyNameWithoutSpace & "]))"
                             Else
                                 ' When the test above fails, the ON_AMT column is still used for a
@@ -296,7 +302,7 @@ Partial Module pmsMdlGSTReports
                     Else
                         onamtsum = onamtsum & "+iif(SUM([" & pcgstcode & "_" & pPartyNameWithoutSpace & "])is null,0,SUM([" & pcgstcode & "_" & pPartyNameWithoutSpace & "]))"
                         If Not IsDBNull(ltaxac.Rows(pcgstidx)("gsttype")) Then
-                            If ltaxac.Rows(pcgstidx)("gsttype") = 2 Or ltaxac.Rows(pcgstidx)("gsttype") = 1 Or pigstcode = 0 And psgstcode >= 1 Then
+                            If ltaxac.Rows(pcgstidx)("gsttype") = 2 Or ltaxac.Rows(pcgstidx)("gsttype") = 1 Or (ltaxac.Rows(pcgstidx)("gsttype") = 0 And pigstcode = 0 And psgstcode >= 1) Then
                                 onamt = onamt & "+iif(SUM([" & pcgstcode & "_ON_AMT_" & pPartyNameWithoutSpace & "]) is null,0,SUM([" & pcgstcode & "_ON_AMT_" & pPartyNameWithoutSpace & "]))"
                             Else
                                 If Val(ltaxac.Rows(pcgstidx)("gsttype").ToString) = 0 And Val(ltaxac.Rows(pcgstidx)("percent").ToString) = 0 Then
