@@ -66,7 +66,7 @@ Partial Module pmsMdlGSTReports
         ' Each tax account party (accounttype 20) becomes a pair of per-account columns read by
         ' the note query. For pcode 12 and pname "C.GST 9" these are [12_C@GST9] for tax and
         ' [12_ON_AMT_C@GST9] for the amount it was charged on.
-        sqlstring = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode"
+        sqlstring = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode,percent"
         dtTaxStructureErr = pmsFillTable(sqlstring, asCon)
         If dtTaxStructureErr.Rows.Count > 0 Then
             ' These counts of CGST accounts (gsttype 2) and SGST accounts (gsttype 0) with a
@@ -77,6 +77,13 @@ Partial Module pmsMdlGSTReports
             sgstcntrecd = qryrate.Length
             i = 0
             While i <= dtTaxStructureErr.Rows.Count - 1
+                ' A ledger has a row per percent and structure. Rows are ordered by pcode and
+                ' percent, so only the first row of each ledger adds its columns, and a ledger
+                ' that a plan uses at 0 percent keeps its taxable column.
+                If i > 0 AndAlso dtTaxStructureErr.Rows(i)("pcode").ToString = dtTaxStructureErr.Rows(i - 1)("pcode").ToString Then
+                    i += 1
+                    Continue While
+                End If
                 accountar = dtTaxStructureErr.Rows(i)("pname").ToString
                 accountar = accountar.Replace(".", "@").Replace(" ", "")
                 productid = Val(dtTaxStructureErr.Rows(i)("pcode").ToString)
@@ -118,9 +125,9 @@ Partial Module pmsMdlGSTReports
                     If Not IsDBNull(dtTaxStructureErr.Rows(i)("gsttype")) Then
                         ' Only CGST and IGST bases are added, so a line charged both CGST and SGST
                         ' counts its base once. When no CGST account has a rate but SGST accounts
-                        ' do, every base is added. Zero-rate SGST accounts and accounts with no
+                        ' do, SGST bases are added too. Zero-rate SGST accounts and accounts with no
                         ' gsttype are also included.
-                        If dtTaxStructureErr.Rows(i)("gsttype") = 2 Or dtTaxStructureErr.Rows(i)("gsttype") = 1 Or (cgstcntrecd = 0 And sgstcntrecd >= 1) Then
+                        If dtTaxStructureErr.Rows(i)("gsttype") = 2 Or dtTaxStructureErr.Rows(i)("gsttype") = 1 Or (dtTaxStructureErr.Rows(i)("gsttype") = 0 And cgstcntrecd = 0 And sgstcntrecd >= 1) Then
                             taxtypecollect = "iif(SUM([" & productid & "_ON_AMT_" & accountar & "]) is null,0,SUM([" & productid & "_ON_AMT_" & accountar & "]))"
                         Else
                             If Val(dtTaxStructureErr.Rows(i)("gsttype").ToString) = 0 And Val(dtTaxStructureErr.Rows(i)("percent").ToString) = 0 Then
@@ -133,7 +140,7 @@ Partial Module pmsMdlGSTReports
                 Else
                     AmountColumnName = AmountColumnName & "+iif(SUM([" & productid & "_" & accountar & "])is null,0,SUM([" & productid & "_" & accountar & "]))"
                     If Not IsDBNull(dtTaxStructureErr.Rows(i)("gsttype")) Then
-                        If dtTaxStructureErr.Rows(i)("gsttype") = 2 Or dtTaxStructureErr.Rows(i)("gsttype") = 1 Or (cgstcntrecd = 0 And sgstcntrecd >= 1) Then
+                        If dtTaxStructureErr.Rows(i)("gsttype") = 2 Or dtTaxStructureErr.Rows(i)("gsttype") = 1 Or (dtTaxStructureErr.Rows(i)("gsttype") = 0 And cgstcntrecd = 0 And sgstcntrecd >= 1) Then
                             taxtypecollect = taxtypecollect & "+iif(SUM([" & productid & "_ON_AMT_" & accountar & "]) is null,0,SUM([" & productid & "_ON_AMT_" & accountar & "]))"
                         Else
                             If Val(dtTaxStructureErr.Rows(i)("gsttype").ToString) = 0 And Val(dtTaxStructureErr.Rows(i)("percent").ToString) = 0 Then
