@@ -173,7 +173,7 @@ Partial Module pmsMdlGSTReports
 
             ' Only accounts of type 20 are read. Each one adds its own tax and base columns to the
             ' expressions built below.
-            cog = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode"
+            cog = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode,percent"
 
             dtSP = pmsFillTable(cog, asCon)
 
@@ -189,6 +189,13 @@ Partial Module pmsMdlGSTReports
                 i = 0
 
                 Do While i <= (dtSP.Rows.Count - 1)
+                    ' A ledger has a row per percent and structure. Rows are ordered by pcode and
+                    ' percent, so only the first row of each ledger adds its columns, and a ledger
+                    ' that a plan uses at 0 percent keeps its taxable column.
+                    If i > 0 AndAlso dtSP.Rows(i)("pcode").ToString = dtSP.Rows(i - 1)("pcode").ToString Then
+                        i = i + 1
+                        Continue Do
+                    End If
 
                     cname = dtSP.Rows(i)("pname").ToString 'pname
 
@@ -251,7 +258,7 @@ Partial Module pmsMdlGSTReports
                             ' nonzero rate, or when their own rate is zero. Types 1 and 2 and a
                             ' null type always add theirs. This keeps a paired type 0 and type 2
                             ' base on the same sale from being summed twice into Taxable Value.
-                            If dtSP.Rows(i)("gsttype") = 2 Or dtSP.Rows(i)("gsttype") = 1 Or (da = 0 And da1 >= 1) Then
+                            If dtSP.Rows(i)("gsttype") = 2 Or dtSP.Rows(i)("gsttype") = 1 Or (dtSP.Rows(i)("gsttype") = 0 And da = 0 And da1 >= 1) Then
                                 cog1 = "iif(SUM([" & pcode & "_ON_AMT_" & cname & "]) is null,0,SUM([" & pcode & "_ON_AMT_" & cname & "]))"
                             ElseIf Val(dtSP.Rows(i)("gsttype").ToString) = 0 And Val(dtSP.Rows(i)("percent").ToString) = 0 Then
                                 cog1 = "iif(SUM([" & pcode & "_ON_AMT_" & cname & "]) is null,0,SUM([" & pcode & "_ON_AMT_" & cname & "]))"
@@ -263,7 +270,7 @@ Partial Module pmsMdlGSTReports
                         If IsDBNull(dtSP.Rows(i)("gsttype")) = True Then
                             cog1 = cog1 & "+iif(SUM([" & pcode & "_ON_AMT_" & cname & "]) is null,0,SUM([" & pcode & "_ON_AMT_" & cname & "]))"
                         Else
-                            If dtSP.Rows(i)("gsttype") = 2 Or dtSP.Rows(i)("gsttype") = 1 Or (da = 0 And da1 >= 1) Then
+                            If dtSP.Rows(i)("gsttype") = 2 Or dtSP.Rows(i)("gsttype") = 1 Or (dtSP.Rows(i)("gsttype") = 0 And da = 0 And da1 >= 1) Then
                                 cog1 = cog1 & "+iif(SUM([" & pcode & "_ON_AMT_" & cname & "]) is null,0,SUM([" & pcode & "_ON_AMT_" & cname & "]))"
                             ElseIf Val(dtSP.Rows(i)("gsttype").ToString) = 0 And Val(dtSP.Rows(i)("percent").ToString) = 0 Then
                                 cog1 = cog1 & "+iif(SUM([" & pcode & "_ON_AMT_" & cname & "]) is null,0,SUM([" & pcode & "_ON_AMT_" & cname & "]))"
