@@ -149,7 +149,7 @@ Partial Module pmsMdlGSTReports
             typeAcdt = New DataTable
             ' OleDbDataAdapter.Fill opens a closed connection and closes it again afterwards.
             ' asCon itself is only used for its connection string here.
-            Using da As New OleDbDataAdapter(sqlStrTypeac, New OleDbConnection(asCon.ConnectionString.ToString()))
+            Using cn As New OleDbConnection(asCon.ConnectionString.ToString()), da As New OleDbDataAdapter(sqlStrTypeac, cn)
                 da.Fill(typeAcdt)
             End Using
             cdwhn = "0"
@@ -218,7 +218,7 @@ Partial Module pmsMdlGSTReports
             ' detail lines, and any empty codes.
             assqlstrpno1 = "Select distinct pno1 from (" & assqlstr & ") where len(pno1)>0"
             dtToPno1 = New DataTable
-            Using da As New OleDbDataAdapter(assqlstrpno1, New OleDbConnection(asCon.ConnectionString.ToString()))
+            Using cn As New OleDbConnection(asCon.ConnectionString.ToString()), da As New OleDbDataAdapter(assqlstrpno1, cn)
                 da.Fill(dtToPno1)
             End Using
             resultMainpno1 = "0"
@@ -234,7 +234,7 @@ Partial Module pmsMdlGSTReports
             assqlstrpack = "select distinct prodpack from (SELECT  iif(isnull(product.ProdPack) or product.ProdPack ='','',product.ProdPack ) as ProdPack  FROM product where product.pno1 in (" & assqlstrmainpno1 & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & tflt2 & " " & tflt3 & " " & spnc & "  or product.gstProdCategory is null ) order by ProdPack "
             assqlstrpack = assqlstrpack & " ) order by prodpack "
             dtToPprodpack1 = New DataTable
-            Using da As New OleDbDataAdapter(assqlstrpack, New OleDbConnection(asCon.ConnectionString.ToString()))
+            Using cn As New OleDbConnection(asCon.ConnectionString.ToString()), da As New OleDbDataAdapter(assqlstrpack, cn)
                 da.Fill(dtToPprodpack1)
             End Using
             assqlstrmainpno1 = "0"
@@ -251,9 +251,9 @@ Partial Module pmsMdlGSTReports
 
             ' Tax-ledger parties (accounttype 20) among the accounts in use, with the rate from
             ' taxplan and gsttype from taxplanstructure. A party appears once per distinct
-            ' combination of rate, structure name and gsttype. The left joins allow a null rate or
-            ' gsttype.
-            dtGstInAc = pmsFillTable("select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20 and party.pcode in (" & cdwhn & ")) order by pcode", asCon)
+            ' combination of rate, structure name and gsttype, lowest rate first. The left joins
+            ' allow a null rate or gsttype.
+            dtGstInAc = pmsFillTable("select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20 and party.pcode in (" & cdwhn & ")) order by pcode,percent", asCon)
 
 
             ' The tax column expressions are built only when at least one tax-ledger party was
@@ -271,6 +271,10 @@ Partial Module pmsMdlGSTReports
                 vldcrdtno = dtrgst2.Length
 
                 For J As Integer = 0 To dtGstInAc.Rows.Count - 1
+                    ' A ledger has a row per percent and structure. Rows are ordered by pcode and
+                    ' percent, so only the first row of each ledger adds its columns, and a ledger
+                    ' that a plan uses at 0 percent keeps its taxable column.
+                    If J > 0 AndAlso dtGstInAc.Rows(J)("pcode").ToString = dtGstInAc.Rows(J - 1)("pcode").ToString Then Continue For
                     assqlstrpno = dtGstInAc.Rows(J)("pname").ToString()
                     ' The code and name together form SQL column names that must exist in the
                     ' joined sale or credit tables. The code is used as a whole number. The name
@@ -323,13 +327,13 @@ Partial Module pmsMdlGSTReports
                         If IsDBNull(dtGstInAc.Rows(J)("gsttype")) = False Then
                             ' An account's base column (its _ON_AMT_ column) joins the taxable
                             ' value when its gsttype is 2 or 1, or when it is gsttype 0 with a
-                            ' zero rate, or when there is no gsttype-2 account with a rate but at
-                            ' least one gsttype-0 account with a rate. A gsttype-0 account with a
-                            ' rate is otherwise left out. An account with a null gsttype is always
-                            ' included. Example: accounts A (type 2, 9%), B (type 0, 9%) and C
-                            ' (type 1, 18%) give A's base plus C's base. With only B (type 0, 9%)
-                            ' present, B's base is used.
-                            If dtGstInAc.Rows(J)("gsttype") = 2 Or dtGstInAc.Rows(J)("gsttype") = 1 Or (vldinvano = 0 And vldcrdtno >= 1) Then
+                            ' zero rate, or gsttype 0 when there is no gsttype-2 account with a
+                            ' rate but at least one gsttype-0 account with a rate. A gsttype-0
+                            ' account with a rate is otherwise left out. An account with a null
+                            ' gsttype is always included. Example: accounts A (type 2, 9%), B
+                            ' (type 0, 9%) and C (type 1, 18%) give A's base plus C's base. With
+                            ' only B (type 0, 9%) present, B's base is used.
+                            If dtGstInAc.Rows(J)("gsttype") = 2 Or dtGstInAc.Rows(J)("gsttype") = 1 Or (dtGstInAc.Rows(J)("gsttype") = 0 And vldinvano = 0 And vldcrdtno >= 1) Then
                                 cgstdis = "iif(SUM([" & assqlstrpno1 & "_ON_AMT_" & assqlstrpno & "]) is null,0,SUM([" & assqlstrpno1 & "_ON_AMT_" & assqlstrpno & "]))"
                             Else
                                 If Val(dtGstInAc.Rows(J)("gsttype").ToString()) = 0 And Val(dtGstInAc.Rows(J)("percent").ToString()) = 0 Then
@@ -344,7 +348,7 @@ Partial Module pmsMdlGSTReports
                         If IsDBNull(dtGstInAc.Rows(J)("gsttype")) = False Then
                             ' Same inclusion rules as the first-term branch above. Only the
                             ' leading plus differs.
-                            If dtGstInAc.Rows(J)("gsttype") = 2 Or dtGstInAc.Rows(J)("gsttype") = 1 Or (vldinvano = 0 And vldcrdtno >= 1) Then
+                            If dtGstInAc.Rows(J)("gsttype") = 2 Or dtGstInAc.Rows(J)("gsttype") = 1 Or (dtGstInAc.Rows(J)("gsttype") = 0 And vldinvano = 0 And vldcrdtno >= 1) Then
                                 cgstdis = cgstdis & "+iif(SUM([" & assqlstrpno1 & "_ON_AMT_" & assqlstrpno & "]) is null,0,SUM([" & assqlstrpno1 & "_ON_AMT_" & assqlstrpno & "]))"
                             Else
                                 If Val(dtGstInAc.Rows(J)("gsttype").ToString()) = 0 And Val(dtGstInAc.Rows(J)("percent").ToString()) = 0 Then
