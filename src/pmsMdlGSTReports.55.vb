@@ -191,7 +191,7 @@ Partial Module pmsMdlGSTReports
             dtacc_cd = New DataTable
             ' The adapter gets its own connection built from asCon's connection string. Fill
             ' opens and closes it, so the state of asCon does not matter here.
-            Using adp As OleDbDataAdapter = New OleDbDataAdapter(qsale, New OleDbConnection(asCon.ConnectionString.ToString))
+            Using cn As New OleDbConnection(asCon.ConnectionString.ToString), adp As OleDbDataAdapter = New OleDbDataAdapter(qsale, cn)
                 adp.Fill(dtacc_cd)
             End Using
 
@@ -270,7 +270,7 @@ Partial Module pmsMdlGSTReports
             prdAccd = "Select distinct pno1 from (" & qsts & ") where len(pno1)>0"
 
             dtacc_cd1 = New DataTable
-            Using adp As OleDbDataAdapter = New OleDbDataAdapter(prdAccd, New OleDbConnection(asCon.ConnectionString.ToString))
+            Using cn As New OleDbConnection(asCon.ConnectionString.ToString), adp As OleDbDataAdapter = New OleDbDataAdapter(prdAccd, cn)
                 adp.Fill(dtacc_cd1)
             End Using
 
@@ -293,7 +293,7 @@ Partial Module pmsMdlGSTReports
                         " ) order by prodpack "
 
             dtacc_cd1 = New DataTable
-            Using adp As OleDbDataAdapter = New OleDbDataAdapter(fullStr, New OleDbConnection(asCon.ConnectionString.ToString))
+            Using cn As New OleDbConnection(asCon.ConnectionString.ToString), adp As OleDbDataAdapter = New OleDbDataAdapter(fullStr, cn)
                 adp.Fill(dtacc_cd1)
             End Using
 
@@ -320,7 +320,7 @@ Partial Module pmsMdlGSTReports
                          "select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on " &
                          "party.pcode=taxplan.account) LEFT JOIN taxplanstructure " &
                          "ON party.pcode = taxplanstructure.AccountNo" &
-                         " where accounttype=20 and party.pcode in (" & dvalacc_cd & ")) order by pcode"
+                         " where accounttype=20 and party.pcode in (" & dvalacc_cd & ")) order by pcode,percent"
             dthsn_Cr_Dr = mdlCommon.pmsFillTable(fullStr, asCon)
 
             If dthsn_Cr_Dr.Rows.Count > 0 Then
@@ -334,6 +334,10 @@ Partial Module pmsMdlGSTReports
                 cSgstCount = col.Length
 
                 For dvall = 0 To dthsn_Cr_Dr.Rows.Count - 1
+                    ' A ledger has a row per percent and structure. Rows are ordered by pcode and
+                    ' percent, so only the first row of each ledger adds its columns, and a ledger
+                    ' that a plan uses at 0 percent keeps its taxable column.
+                    If dvall > 0 AndAlso dthsn_Cr_Dr.Rows(dvall)("pcode").ToString = dthsn_Cr_Dr.Rows(dvall - 1)("pcode").ToString Then Continue For
                     structName = dthsn_Cr_Dr.Rows(dvall)("pname").ToString
                     ' The SQL column name is the account code, an underscore, then the account
                     ' name with dots turned into @ and spaces removed. For example, code 512
@@ -391,7 +395,7 @@ Partial Module pmsMdlGSTReports
                     If structNamUp = "" Then
                         upAmt = "iif(SUM([" & P_Account & "_" & structName & "])is null,0,SUM([" & P_Account & "_" & structName & "]))"
                         If Not IsDBNull(dthsn_Cr_Dr.Rows(dvall)("gsttype")) Then
-                            If dthsn_Cr_Dr.Rows(dvall)("gsttype") = 2 Or dthsn_Cr_Dr.Rows(dvall)("gsttype") = 1 Or (cStrcount = 0 And cSgstCount >= 1) Then
+                            If dthsn_Cr_Dr.Rows(dvall)("gsttype") = 2 Or dthsn_Cr_Dr.Rows(dvall)("gsttype") = 1 Or (dthsn_Cr_Dr.Rows(dvall)("gsttype") = 0 And cStrcount = 0 And cSgstCount >= 1) Then
                                 structNamUp = "iif(SUM([" & P_Account & "_ON_AMT_" & structName & "]) is null,0,SUM([" & P_Account & "_ON_AMT_" & structName & "]))"
                             ElseIf Val(dthsn_Cr_Dr.Rows(dvall)("gsttype").ToString) = 0 And Val(dthsn_Cr_Dr.Rows(dvall)("percent").ToString) = 0 Then
                                 structNamUp = "iif(SUM([" & P_Account & "_ON_AMT_" & structName & "]) is null,0,SUM([" & P_Account & "_ON_AMT_" & structName & "]))"
@@ -402,7 +406,7 @@ Partial Module pmsMdlGSTReports
                     Else
                         upAmt = upAmt & "+iif(SUM([" & P_Account & "_" & structName & "])is null,0,SUM([" & P_Account & "_" & structName & "]))"
                         If Not IsDBNull(dthsn_Cr_Dr.Rows(dvall)("gsttype")) Then
-                            If dthsn_Cr_Dr.Rows(dvall)("gsttype") = 2 Or dthsn_Cr_Dr.Rows(dvall)("gsttype") = 1 Or (cStrcount = 0 And cSgstCount >= 1) Then
+                            If dthsn_Cr_Dr.Rows(dvall)("gsttype") = 2 Or dthsn_Cr_Dr.Rows(dvall)("gsttype") = 1 Or (dthsn_Cr_Dr.Rows(dvall)("gsttype") = 0 And cStrcount = 0 And cSgstCount >= 1) Then
                                 structNamUp = structNamUp & "+iif(SUM([" & P_Account & "_ON_AMT_" & structName & "]) is null,0,SUM([" & P_Account & "_ON_AMT_" & structName & "]))"
                             ElseIf Val(dthsn_Cr_Dr.Rows(dvall)("gsttype").ToString) = 0 And Val(dthsn_Cr_Dr.Rows(dvall)("percent").ToString) = 0 Then
                                 structNamUp = structNamUp & "+iif(SUM([" & P_Account & "_ON_AMT_" & structName & "]) is null,0,SUM([" & P_Account & "_ON_AMT_" & structName & "]))"
