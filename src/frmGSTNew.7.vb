@@ -110,7 +110,7 @@ Partial Public Class frmGSTNew
         ' structure. The left joins keep accounts that have no plan or structure; their percent
         ' and gsttype are Null. Ordering by pcode fixes the order of the terms in every generated
         ' sum.
-        strgrsamt_unreg = "select pname,pcode,percent,gsttype,StructureName from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode"
+        strgrsamt_unreg = "select pname,pcode,percent,gsttype,StructureName from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode,percent"
 
 
         dttax = pmsFillTable(strgrsamt_unreg, asCon)
@@ -131,6 +131,10 @@ Partial Public Class frmGSTNew
             ' holds the tax and "<code>_ON_AMT_<name>" holds the taxable amount. These names must
             ' resolve in the FROM list of every query the fragments are spliced into.
             For I = 0 To dttax.Rows.Count - 1
+                ' A ledger has a row per percent and structure. Rows are ordered by pcode and
+                ' percent, so only the first row of each ledger adds its columns, and a ledger
+                ' that a plan uses at 0 percent keeps its taxable column.
+                If I > 0 AndAlso dttax.Rows(I)("pcode").ToString = dttax.Rows(I - 1)("pcode").ToString Then Continue For
                 SouceState = dttax.Rows(I)("pname").ToString
                 ' Dots become @ and spaces are removed. For example, pname "Out Tax 2.5" becomes
                 ' "OutTax2@5".
@@ -213,10 +217,10 @@ Partial Public Class frmGSTNew
                     If Not IsDBNull(dttax.Rows(I)("gsttype")) Then
                         ' Accounts of gsttype 2 or 1 are always included. When no gsttype 2
                         ' account has a positive rate but some gsttype 0 account does, every
-                        ' account is included. Example: A (gsttype 2, 9%), B (gsttype 0, 9%) and C
-                        ' (gsttype 1, 18%) give a total of ON_AMT A + ON_AMT C, because TaxOn1 is
-                        ' 1.
-                        If (dttax.Rows(I)("gsttype") = 2 Or dttax.Rows(I)("gsttype") = 1) Or (TaxOn1 = 0 And TaxOn2 >= 1) Then
+                        ' gsttype 0 account is included too. Example: A (gsttype 2, 9%), B
+                        ' (gsttype 0, 9%) and C (gsttype 1, 18%) give a total of ON_AMT A +
+                        ' ON_AMT C, because TaxOn1 is 1.
+                        If (dttax.Rows(I)("gsttype") = 2 Or dttax.Rows(I)("gsttype") = 1) Or (dttax.Rows(I)("gsttype") = 0 And TaxOn1 = 0 And TaxOn2 >= 1) Then
                             L1agOnAmt = "iif(SUM([" & GSTSatateCode & "_" & "ON_AMT_" & SouceState & "]) is null,0,SUM([" & GSTSatateCode & "_" & "ON_AMT_" & SouceState & "]))"
                         Else
                             ' Otherwise a gsttype 0 account counts only at 0%. gsttype 0 accounts
@@ -235,7 +239,7 @@ Partial Public Class frmGSTNew
                 Else
                     MainString = MainString & "+iif(SUM([" & GSTSatateCode & "_" & SouceState & "])is null,0,SUM([" & GSTSatateCode & "_" & SouceState & "]))"
                     If Not IsDBNull(dttax.Rows(I)("gsttype")) Then
-                        If (dttax.Rows(I)("gsttype") = 2 Or dttax.Rows(I)("gsttype") = 1) Or (TaxOn1 = 0 And TaxOn2 >= 1) Then
+                        If (dttax.Rows(I)("gsttype") = 2 Or dttax.Rows(I)("gsttype") = 1) Or (dttax.Rows(I)("gsttype") = 0 And TaxOn1 = 0 And TaxOn2 >= 1) Then
                             L1agOnAmt = L1agOnAmt & "+iif(SUM([" & GSTSatateCode & "_" & "ON_AMT_" & SouceState & "]) is null,0,SUM([" & GSTSatateCode & "_" & "ON_AMT_" & SouceState & "]))"
                         Else
                             If Val(dttax.Rows(I)("gsttype").ToString()) = 0 And Val(dttax.Rows(I)("percent").ToString()) = 0 Then
