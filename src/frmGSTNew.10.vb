@@ -117,9 +117,8 @@ Partial Public Class frmGSTNew
         ' Lists every account of type 20 with its tax percent and structure. Both joins are left
         ' joins, so an account with no tax plan or no structure still appears, with Null percent
         ' or gsttype. Each distinct combination is one row, so an account tied to two percents or
-        ' two structures appears twice. Its column is then added twice to every expression built
-        ' from these rows.
-        strSQL = "select pname,pcode,percent,gsttype,StructureName from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode"
+        ' two structures appears twice; the loop below adds its columns once.
+        strSQL = "select pname,pcode,percent,gsttype,StructureName from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode,percent"
 
         dt = pmsFillTable(strSQL, asCon)
 
@@ -139,6 +138,13 @@ Partial Public Class frmGSTNew
 
             i = 0
             Do While i <= dt.Rows.Count - 1
+                ' A ledger has a row per percent and structure. Rows are ordered by pcode and
+                ' percent, so only the first row of each ledger adds its columns, and a ledger
+                ' that a plan uses at 0 percent keeps its taxable column.
+                If i > 0 AndAlso dt.Rows(i)("pcode").ToString = dt.Rows(i - 1)("pcode").ToString Then
+                    i = i + 1
+                    Continue Do
+                End If
                 pname = dt.Rows(i).Item("pname").ToString
                 ' The tax columns are named <pcode>_<name> and <pcode>_ON_AMT_<name>, so the
                 ' tax-account tables joined below must expose columns under exactly these names.
@@ -219,11 +225,11 @@ Partial Public Class frmGSTNew
                     TotalAmt = "iif(SUM([" & pcode & "_" & pname & "])is null,0,SUM([" & pcode & "_" & pname & "]))"
                     If Not (IsDBNull(dt.Rows(i).Item("gsttype"))) Then
                         ' A typed row adds its taxable column to TotalOnAmt when its gsttype is 1
-                        ' or 2. It is also added when no positive-rate gsttype 2 account exists
-                        ' and at least one positive-rate gsttype 0 account does. With two positive
-                        ' gsttype 2 accounts, a positive-rate gsttype 0 row stays out of the
-                        ' total; with none, it goes in.
-                        If (dt.Rows(i).Item("gsttype") = 2 Or dt.Rows(i).Item("gsttype") = 1 Or (iteration = 0 And loopcounter >= 1)) Then
+                        ' or 2. A gsttype 0 row also adds it when no positive-rate gsttype 2
+                        ' account exists and at least one positive-rate gsttype 0 account does.
+                        ' With two positive gsttype 2 accounts, a positive-rate gsttype 0 row
+                        ' stays out of the total; with none, it goes in.
+                        If (dt.Rows(i).Item("gsttype") = 2 Or dt.Rows(i).Item("gsttype") = 1 Or (dt.Rows(i).Item("gsttype") = 0 And iteration = 0 And loopcounter >= 1)) Then
                             TotalOnAmt = "iif(SUM([" & pcode & "_" & "ON_AMT_" & pname & "]) is null,0,SUM([" & pcode & "_" & "ON_AMT_" & pname & "]))"
                         ElseIf Val(dt.Rows(i).Item("gsttype").ToString) = 0 And Val(dt.Rows(i).Item("percent").ToString) = 0 Then
                             TotalOnAmt = "iif(SUM([" & pcode & "_" & "ON_AMT_" & pname & "]) is null,0,SUM([" & pcode & "_" & "ON_AMT_" & pname & "]))"
@@ -234,7 +240,7 @@ Partial Public Class frmGSTNew
                 Else
                     TotalAmt = TotalAmt & "+" & "iif(SUM([" & pcode & "_" & pname & "])is null,0,SUM([" & pcode & "_" & pname & "]))"
                     If Not (IsDBNull(dt.Rows(i).Item("gsttype"))) Then
-                        If (dt.Rows(i).Item("gsttype") = 2 Or dt.Rows(i).Item("gsttype") = 1 Or (iteration = 0 And loopcounter >= 1)) Then
+                        If (dt.Rows(i).Item("gsttype") = 2 Or dt.Rows(i).Item("gsttype") = 1 Or (dt.Rows(i).Item("gsttype") = 0 And iteration = 0 And loopcounter >= 1)) Then
                             TotalOnAmt = TotalOnAmt & "+" & "iif(SUM([" & pcode & "_" & "ON_AMT_" & pname & "]) is null,0,SUM([" & pcode & "_" & "ON_AMT_" & pname & "]))"
                         ElseIf Val(dt.Rows(i).Item("gsttype").ToString) = 0 And Val(dt.Rows(i).Item("percent").ToString) = 0 Then
                             TotalOnAmt = TotalOnAmt & "+" & "iif(SUM([" & pcode & "_" & "ON_AMT_" & pname & "]) is null,0,SUM([" & pcode & "_" & "ON_AMT_" & pname & "]))"
