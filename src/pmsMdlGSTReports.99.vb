@@ -154,8 +154,10 @@ Partial Module pmsMdlGSTReports
 
             Dim dr As DataRow
 
+            ' Rows of an earlier report are dropped, as the other HSN summaries do. A new row is
+            ' prepared here before the loop, and each copied row is appended.
+            hsntable2.Clear()
             dr = hsntable2.NewRow()
-            hsntable2.Rows.Add(dr)
 
 
             rowcount = 3
@@ -165,23 +167,21 @@ Partial Module pmsMdlGSTReports
 
                 columncount = 0
 
-                ' Each pass adds one row and writes to index rowcount - 3, so the blank row added
-                ' above ends up last when hsntable2 starts empty. For example, 5 source rows give
-                ' copies of rows 3 and 4 at indexes 0 and 1, plus an empty row at index 2. Rows 0
-                ' to 2 of newDtHsn are never copied.
-                dr = hsntable2.NewRow
-                hsntable2.Rows.Add(dr)
+                ' Each pass copies one source row into a new hsntable2 row. For example, 5 source
+                ' rows give copies of rows 3 and 4. Rows 0 to 2 of newDtHsn are never copied.
 
                 While columncount <= newDtHsn.Columns.Count - 1
 
                     ' Columns are matched by position, so hsntable2 needs at least as many columns
                     ' as newDtHsn. A missing index raises an error that On Error Resume Next
                     ' skips, which drops that cell.
-                    hsntable2.Rows(rowcount - 3)(columncount) = newDtHsn.Rows(rowcount)(columncount)
+                    dr(columncount) = newDtHsn.Rows(rowcount)(columncount)
 
                     columncount = columncount + 1
 
                 End While
+                hsntable2.Rows.Add(dr)
+                dr = hsntable2.NewRow
 
                 rowcount = rowcount + 1
 
