@@ -147,13 +147,13 @@ Partial Module pmsMdlGSTReports
 
                 OnAmtName = "[ON AMT(T)]"
                 ' An account's ON_AMT column enters the taxable value in four cases. These are
-                ' gsttype 1 or 2; any gsttype when no gsttype 2 account has a positive percent and
+                ' gsttype 1 or 2; gsttype 0 when no gsttype 2 account has a positive percent and
                 ' at least one gsttype 0 account does; gsttype 0 with zero percent; and always
                 ' when gsttype is null.
                 If OnAmtTwoCode = "" Then
                     cessum = "iif(SUM([" & str2 & "_" & str1 & "])is null,0,SUM([" & str2 & "_" & str1 & "]))"
                     If Not dtPCode.Rows(col1)("gsttype") Is DBNull.Value Then
-                        If dtPCode.Rows(col1)("gsttype") = 2 Or dtPCode.Rows(col1)("gsttype") = 1 Or (blankgstcount = 0 And UnBlankgstcount >= 1) Then
+                        If dtPCode.Rows(col1)("gsttype") = 2 Or dtPCode.Rows(col1)("gsttype") = 1 Or (dtPCode.Rows(col1)("gsttype") = 0 And blankgstcount = 0 And UnBlankgstcount >= 1) Then
                             OnAmtTwoCode = "iif(SUM([" & str2 & "_ON_AMT_" & str1 & "]) is null,0,SUM([" & str2 & "_ON_AMT_" & str1 & "]))"
                         Else
                             If Val(dtPCode.Rows(col1)("gsttype").ToString) = 0 And Val(dtPCode.Rows(col1)("percent").ToString) = 0 Then
@@ -166,7 +166,7 @@ Partial Module pmsMdlGSTReports
                 Else
                     cessum = cessum + "+" & "iif(SUM([" & str2 & "_" & str1 & "])is null,0,SUM([" & str2 & "_" & str1 & "]))"
                     If Not dtPCode.Rows(col1)("gsttype") Is DBNull.Value Then
-                        If dtPCode.Rows(col1)("gsttype") = 2 Or dtPCode.Rows(col1)("gsttype") = 1 Or (blankgstcount = 0 And UnBlankgstcount >= 1) Then
+                        If dtPCode.Rows(col1)("gsttype") = 2 Or dtPCode.Rows(col1)("gsttype") = 1 Or (dtPCode.Rows(col1)("gsttype") = 0 And blankgstcount = 0 And UnBlankgstcount >= 1) Then
                             OnAmtTwoCode = OnAmtTwoCode + "+" & "iif(SUM([" & str2 & "_ON_AMT_" & str1 & "]) is null,0,SUM([" & str2 & "_ON_AMT_" & str1 & "]))"
                         Else
                             If Val(dtPCode.Rows(col1)("gsttype").ToString) = 0 And Val(dtPCode.Rows(col1)("percent").ToString) = 0 Then
