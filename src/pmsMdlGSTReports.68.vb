@@ -76,7 +76,7 @@ Partial Module pmsMdlGSTReports
 
     ''' <summary>
     ''' When src is 0 the query builder gets True, and any other value gives False. The date range
-    ''' comes from the first company row, so an empty company table throws.
+    ''' comes from the first company row; without one the error is shown and no data is filled.
     ''' </summary>
     Public Sub MR_B2CLGST_Vr1_5(dg As DataGridView, prjname As String, Optional src As Integer = 0)
         ' On Error Resume Next
@@ -110,11 +110,17 @@ Partial Module pmsMdlGSTReports
         pmsLoadGrossGSTR1(cn)
         MR_CreateColumnForAdvanceDetailsGSTR22_Vr1_5(dtAdv)
         MR_CreateColumnForAdvanceDetailsGSTR2_Vr1_5(dtAdv)
+        ' An empty company table or a null year date is shown once, and the grid is still set up
+        ' below, as the callers copy it to the b2cl sheet.
+        Try
         If src = 0 Then
             MR_PrepairDataTableWithqueryGSTR2_Vr1_5(dtAdv, CDate(dtCom.Rows(0)("yearfrom")), CDate(dtCom.Rows(0)("yearto")), prjname, cn, True)
         Else
             MR_PrepairDataTableWithqueryGSTR2_Vr1_5(dtAdv, CDate(dtCom.Rows(0)("yearfrom")), CDate(dtCom.Rows(0)("yearto")), prjname, cn, False)
         End If
+        Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.Exclamation)
+        End Try
         ' The grid is unbound first because a data-bound grid throws when its rows are cleared
         ' directly.
         dg.DataSource = Nothing
