@@ -387,7 +387,7 @@ Partial Module pmsMdlGSTReports
     ''' value passes False.
     ''' </summary>
     Public Sub MR_HSNSUMMARYIN(ByVal dg As DataGridView, Optional ByVal src As Integer = 0)
-        On Error Resume Next
+        On Error GoTo DataFailed
         Dim dtBProd As New DataTable
         Dim dtDRDtl As New DataTable
         Dim dtProd As New DataTable
@@ -416,6 +416,8 @@ Partial Module pmsMdlGSTReports
         Else
             MR_PrepairDataTableIN(dtMain, asCompDt.Rows(0).Item("yearfrom"), asCompDt.Rows(0).Item("yearto"), asCon, False)
         End If
+DataPrepared:
+        On Error Resume Next
 
 
         ' Same order as in the other reports: unbind, then clear rows and columns, then bind.
@@ -489,6 +491,12 @@ Partial Module pmsMdlGSTReports
         End If
 
         asCon.Close()
+        Exit Sub
+DataFailed:
+        ' A failure before the data is prepared, e.g. an empty company table, is shown once; the
+        ' loader's own skipped errors do not come here. The grid is still set up below.
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
+        Resume DataPrepared
     End Sub
 
 End Module
