@@ -538,4 +538,30 @@ Public Class Gstr1Tests
         Dim hsn = HsnDetail(Sub(dg) pmsMdlGSTReports.MR_HSNSUMMARYGST_MAIN_Vr1_5(dg, src:=1))
         Assert.Equal({"8471|310500|55800|45|5"}, hsn.Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", {"HSNNO", "Taxable Value", "Integrated Tax Amount", "State/UT Tax Amount", "Cess Amount"}.Select(Function(c) r(c)))))
     End Sub
+
+    <Fact>
+    Public Sub SectionBuilders_CompanyWithoutYear_SayItOnceAndStillLayOutTheirSection()
+        NewDatabase("update Company set yearfrom=null, yearto=null")
+        Dim shown As Integer = 0
+        Using frm As New frmGSTNew, answers As New ReportsTests.DialogAnswers(Function(f)
+                                                                                  If Not f.GetType().Name.Contains("MessageBox") Then Return False
+                                                                                  shown += 1 : f.Close() : Return True
+                                                                              End Function)
+            frm.Show()
+            ' Each builder as its caller calls it, on a grid still holding the section before (the
+            ' Export All jobs copy the grid to the section's sheet whatever it holds).
+            For Each build As Action(Of DataGridView) In {Sub(dg) pmsMdlGSTReports.MR_B2BGST_Vr1_5(dg, "PMS", 1), Sub(dg) pmsMdlGSTReports.MR_B2CLGST_Vr1_5(dg, "PMS", 1),
+                                                          Sub(dg) pmsMdlGSTReports.MR_GST4_Vr1_5(dg), Sub(dg) pmsMdlGSTReports.MR_CDNURGST_MAIN_Vr1_5(dg, False),
+                                                          Sub(dg) pmsMdlGSTReports.MR_CDUNREGISTERED(dg), Sub(dg) pmsMdlGSTReports.MR_DOCS_Vr1_5(dg, False),
+                                                          Sub(dg) pmsMdlGSTReports.MR_HSNSUMMARYIN(dg, 0)}
+                Dim before As New DataTable
+                before.Columns.Add("Previous section")
+                frm.dg.DataSource = before
+                shown = 0
+                build(frm.dg)
+                Assert.Equal(1, shown)
+                Assert.NotSame(before, frm.dg.DataSource)
+            Next
+        End Using
+    End Sub
 End Class
