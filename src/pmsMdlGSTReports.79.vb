@@ -114,7 +114,7 @@ Partial Module pmsMdlGSTReports
                                                 " '' as orderno, Null as orderdate, creditdetail.discountper, 0 as discountrs, 0 as DisForNet, creditdetail.rate1 as rate, creditdetail.orgrate, creditdetail.status, creditdetail.scheme,creditdetail.rate1,creditdetail.rate2, creditdetail.mrp,0 as StateType, " & _
                                                 " creditdetail.RetInvno, creditdetail.RetInvDate,0 as  ReverseChargeBasis,temp.ddouble , temp.dinteger FROM (((((credit LEFT JOIN creditdetail ON credit.creditno = creditdetail.creditno)" & _
                                                 " LEFT JOIN product ON creditdetail.pno1 = product.pno1)  " & _
-                                                " LEFT JOIN party ON credit.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) left join sale on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno))LEFT JOIN temp ON creditdetail.taxtype = temp.dstring " & _
+                                                " LEFT JOIN party ON credit.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) left join sale on (((ucase(left(creditdetail.retinvno,5))='SALE-' or ucase(left(creditdetail.retinvno,5))='TOUT-') and mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno) or creditdetail.retinvno=sale.invno))LEFT JOIN temp ON creditdetail.taxtype = temp.dstring " & _
                                                 " where (party.bstno IS NULL OR  party.bstno = '') and Party.STATECODE <> '" & dtcomp.Rows(0).Item("STATECODE").ToString.Replace("'", "''") & "' and sale.gross > " & gross & " and credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  and temp.dinteger <> 4 " & _
                                                  " union  " & _
                                                 " SELECT 'R' as doctype,'' as invnature,'01-Sales Return' as REASONOFRETURN,iif(mjournal.PREGST=0,'N','Y') as gsttype,mjournal.mno as invno,mjournal.AutoInc as csno ,  " & _
@@ -255,7 +255,9 @@ Partial Module pmsMdlGSTReports
                         CrSchAmt = mSC1 * dtCredit.Rows(i)("rate1") / TotAll * dtCredit.Rows(i)("quantity")
                     End If
                 End If
-                mCalRate = CrSchAmt / dtCredit.Rows(i)("quantity")
+                If dtCredit.Rows(i)("quantity") <> 0 Then
+                    mCalRate = CrSchAmt / dtCredit.Rows(i)("quantity")
+                End If
             Else
                 If dtCredit.Rows(i)("status") = "P" Then
                     ' Status P uses the difference rate2 - rate1 as the rate.
