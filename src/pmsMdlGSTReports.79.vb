@@ -101,8 +101,8 @@ Partial Module pmsMdlGSTReports
 
 
         ' Credit notes ('C') and advance refunds ('R') share one column list, so both branches
-        ' must keep the same columns in the same order. UNION also drops rows that are exact
-        ' duplicates.
+        ' must keep the same columns in the same order. Refund rows that are exact duplicates are
+        ' dropped.
         filter = " SELECT 'C' as doctype,'' as invnature,'01-Sales Return' as REASONOFRETURN,iif(credit.PREGST=0,'N','Y') as gsttype,credit.creditno as invno,credit.csno , " & _
                                                 "credit.creditdate as invdate  , " & _
                                                 "credit.pcode as PartyCode, party.pname as PartyName, party.bstno, party.STATECODE,  " & _
@@ -116,8 +116,8 @@ Partial Module pmsMdlGSTReports
                                                 " LEFT JOIN product ON creditdetail.pno1 = product.pno1)  " & _
                                                 " LEFT JOIN party ON credit.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) left join sale on (((ucase(left(creditdetail.retinvno,5))='SALE-' or ucase(left(creditdetail.retinvno,5))='TOUT-') and mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno) or creditdetail.retinvno=sale.invno))LEFT JOIN temp ON creditdetail.taxtype = temp.dstring " & _
                                                 " where (party.bstno IS NULL OR  party.bstno = '') and Party.STATECODE <> '" & dtcomp.Rows(0).Item("STATECODE").ToString.Replace("'", "''") & "' and sale.gross > " & gross & " and credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  and temp.dinteger <> 4 " & _
-                                                 " union  " & _
-                                                " SELECT 'R' as doctype,'' as invnature,'01-Sales Return' as REASONOFRETURN,iif(mjournal.PREGST=0,'N','Y') as gsttype,mjournal.mno as invno,mjournal.AutoInc as csno ,  " & _
+                                                 " union all " & _
+                                                " SELECT DISTINCT 'R' as doctype,'' as invnature,'01-Sales Return' as REASONOFRETURN,iif(mjournal.PREGST=0,'N','Y') as gsttype,mjournal.mno as invno,mjournal.AutoInc as csno ,  " & _
                                                 "mjournal.mdate as invdate  ,  " & _
                                                 "moneydetail.pcode as PartyCode, party.pname as PartyName, party.bstno,party.STATECODE,StateMaster.StateName, mjournaldetail.drAmount as gross, " & _
                                                 "[money].ProductCode as ProductCode, " & _
