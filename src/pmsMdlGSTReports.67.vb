@@ -415,16 +415,18 @@ Partial Module pmsMdlGSTReports
                     "FROM (((((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN chalan ON saledetail.cnno = chalan.cno)left join chalandetail on chalan.cno=chalandetail.cno)  LEFT JOIN party ON sale.pcode = party.pcode)" &
                     " left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON sale.TAXPLAN = temp.dstring" &
                     " where party.faxno <>'' and sale.taxper<>0 and sale.gross > " & imingross & " and sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  and temp.dinteger <> 4 "
-                ' At least one tax plan with percent equal to half of itaxB2B has to exist.
-                ' Rows(0) below reads the first such name in name order. With the default of 5,
-                ' the lookup is percent=2.5.
+                ' The first tax plan, in name order, with percent equal to half of itaxB2B names
+                ' the rows below; with none, their tax name is empty. With the default of 5, the
+                ' lookup is percent=2.5.
                 Inipara = " select distinct taxname from taxplan where percent=" & Val(itaxB2B / 2) & " order by taxname"
                 dtadditionaltable = mdlCommon.pmsFillTable(Inipara, asCon)
+                Dim shalftaxname As String = ""
+                If dtadditionaltable.Rows.Count > 0 Then shalftaxname = Replace(dtadditionaltable.Rows(0).Item("taxname").ToString, "'", "''")
                 ' This covers sales stored with taxper 0. They are listed under the B2B tax name
                 ' with ddouble at half the B2B rate (2.5 by default) and dinteger 0. There is no
                 ' join to temp, so the dinteger <> 4 filter does not apply.
                 invtypestate = "SELECT distinct  'S' as doctype,sale.invno,sale.SeriesName,val(sale.invno) AS csno , sale.invdate, sale.pcode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE, " &
-                    " StateMaster.StateName, sale.gross, sale.TotalPks AS QUANTITY, saledetail.freequantity, saledetail.repqty, '" & Replace(dtadditionaltable.Rows(0).Item("taxname").ToString, "'", "''") & "'  AS TAXPER, saledetail.tax, " &
+                    " StateMaster.StateName, sale.gross, sale.TotalPks AS QUANTITY, saledetail.freequantity, saledetail.repqty, '" & shalftaxname & "'  AS TAXPER, saledetail.tax, " &
                     " saledetail.discountper, saledetail.discountrs, 0 AS DisForNet, 0 as rate, 0 as mrp,iif((isnull(sale.TaxAmountOn)=false and sale.TaxAmountOn>0),sale.TaxAmountOn,sale.total) as gtotal,0 as  ReverseChargeBasis, " & Val(itaxB2B / 2) & " as ddouble , 0 as dinteger" &
                     " FROM (((((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN chalan ON saledetail.cnno = chalan.cno)left join chalandetail on chalan.cno=chalandetail.cno)  " &
                     " LEFT JOIN party ON sale.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) " &
@@ -438,7 +440,7 @@ Partial Module pmsMdlGSTReports
                 ' This is the same substitution for unbilled challans with taxper 0, using the
                 ' same name and half rate.
                 invecrtypestate = "SELECT distinct 'U' as doctype,chalan.cno as invno,'' as SeriesName,0 AS csno , chalan.cdate as invdate, chalan.ccode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE, " &
-                    " StateMaster.StateName,chalan.rtotal as gross, chalan.Pks AS QUANTITY, 0 as freequantity, 0 as repqty, '" & Replace(dtadditionaltable.Rows(0).Item("taxname").ToString, "'", "''") & "'  AS TAXPER, 0 as tax, " &
+                    " StateMaster.StateName,chalan.rtotal as gross, chalan.Pks AS QUANTITY, 0 as freequantity, 0 as repqty, '" & shalftaxname & "'  AS TAXPER, 0 as tax, " &
                     " 0 as discountper, 0 as discountrs, 0 AS DisForNet, 0 as rate, 0 as mrp,chalan.gtotal,0 as  ReverseChargeBasis, " & Val(itaxB2B / 2) & " as ddouble , 0 as dinteger" &
                     " FROM (((chalan LEFT JOIN chalandetail ON chalan.cno = chalandetail.cno)  " &
                     " LEFT JOIN party ON chalan.ccode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) " &
