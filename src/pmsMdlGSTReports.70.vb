@@ -268,7 +268,7 @@ Partial Module pmsMdlGSTReports
             "from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype " & _
             "from ( party left join taxplan on party.pcode=taxplan.account) " & _
             "LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo " & _
-            "where accounttype=20) order by pcode"
+            "where accounttype=20) order by pcode,percent"
 
         TaxAccount = pmsFillTable(SQL, asCon)
         If TaxAccount.Rows.Count > 0 Then
@@ -282,6 +282,12 @@ Partial Module pmsMdlGSTReports
             a = 0
 
             While a <= TaxAccount.Rows.Count - 1
+                ' A ledger in several plans has a row per percent, lowest first; its columns are added
+                ' once, from its first row.
+                If a > 0 AndAlso TaxAccount.Rows(a)("pcode").ToString = TaxAccount.Rows(a - 1)("pcode").ToString Then
+                    a = a + 1
+                    Continue While
+                End If
                 dtPartyCod1 = TaxAccount.Rows(a)("pname").ToString
                 ' Tax columns are addressed as pcode_pname, with "." replaced by "@" and
                 ' spaces removed. For example, pcode 12 with name "C.GST 9" gives [12_C@GST9].
