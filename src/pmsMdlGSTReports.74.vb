@@ -62,7 +62,7 @@ Partial Module pmsMdlGSTReports
         IGSTCNT = 0
         ' Lists accounts of type 20 with their rate and gsttype. Each one has its own tax and
         ' ON_AMT columns in the credit data.
-        sqlstr = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode"
+        sqlstr = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode,percent"
         dtGSTTaxPlanStructure = pmsFillTable(sqlstr, asCon)
         ' M1Str, CESSSum, SumM3Str and the four tax-column expressions are only set inside this
         ' block, and the detail query below is built from them.
@@ -76,6 +76,12 @@ Partial Module pmsMdlGSTReports
 
             CNT = 0
             While CNT <= dtGSTTaxPlanStructure.Rows.Count - 1
+                ' A ledger in several plans has a row per percent, lowest first; its columns are added
+                ' once, from its first row.
+                If CNT > 0 AndAlso dtGSTTaxPlanStructure.Rows(CNT)("pcode").ToString = dtGSTTaxPlanStructure.Rows(CNT - 1)("pcode").ToString Then
+                    CNT = CNT + 1
+                    Continue While
+                End If
                 Dim Tilde_colname As String = dtGSTTaxPlanStructure.Rows(CNT)("pname").ToString
                 ' Builds the per-account column name used in the credit tables. For example, pcode
                 ' 101 with name "Out. Tax 9" gives [101_Out@Tax9] and [101_ON_AMT_Out@Tax9].
