@@ -64,7 +64,7 @@ Partial Module pmsMdlGSTReports
 
         ' Tax accounts are parties with accounttype 20. Ordering by pcode fixes the order of the
         ' terms in the summed expressions built below.
-        Tx1 = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode"
+        Tx1 = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode,percent"
         Dim taxtbl As New DataTable
         taxtbl = mdlCommon.pmsFillTable(Tx1, asCon)
         If taxtbl.Rows.Count > 0 Then
@@ -74,6 +74,12 @@ Partial Module pmsMdlGSTReports
             igsts = Company.Length
             Dim cntr1 As Integer = 0
             While (Not cntr1 > (taxtbl.Rows.Count - 1))
+                ' A ledger in several plans has a row per percent, lowest first; its columns are added
+                ' once, from its first row.
+                If cntr1 > 0 AndAlso taxtbl.Rows(cntr1).Item("pcode").ToString = taxtbl.Rows(cntr1 - 1).Item("pcode").ToString Then
+                    cntr1 = cntr1 + 1
+                    Continue While
+                End If
                 Tx1 = taxtbl.Rows(cntr1).Item("pname").ToString
                 ' This builds the per-account column name pcode_name. Dots in the name become "@"
                 ' and spaces are removed, so pcode 15 with name "Out. GST 5" gives [15_Out@GST5]
