@@ -273,7 +273,7 @@ Partial Module pmsMdlGSTReports
         TaxAccount = pmsFillTable(SQL, asCon)
         If TaxAccount.Rows.Count > 0 Then
             ' These counts drive the rule below. When no gsttype 2 account has a positive
-            ' percent but some gsttype 0 account does, every account's on-amount column is
+            ' percent but some gsttype 0 account does, every gsttype 0 account's on-amount column is
             ' added into the taxable value.
             dtRow = TaxAccount.Select("gsttype=2 and percent>0")
             dtlIgst = dtRow.Length
@@ -336,9 +336,9 @@ Partial Module pmsMdlGSTReports
                     sgstcondstr1 = "iif(SUM([" & dtPartyCodeL & "_" & dtPartyCod1 & "])is null,0,SUM([" & dtPartyCodeL & "_" & dtPartyCod1 & "]))"
                     If Not IsDBNull(TaxAccount.Rows(a)("gsttype")) Then
                         ' An account's on-amount is counted when its gsttype is 1 or 2, or
-                        ' when there are no positive gsttype 2 accounts but at least one
-                        ' gsttype 0 account.
-                        If TaxAccount.Rows(a)("gsttype") = 2 Or TaxAccount.Rows(a)("gsttype") = 1 Or (dtlIgst = 0 And dtlsgst >= 1) Then
+                        ' when its gsttype is 0 and there are no positive gsttype 2 accounts
+                        ' but at least one positive gsttype 0 account.
+                        If TaxAccount.Rows(a)("gsttype") = 2 Or TaxAccount.Rows(a)("gsttype") = 1 Or (TaxAccount.Rows(a)("gsttype") = 0 And dtlIgst = 0 And dtlsgst >= 1) Then
                             igstcondstr1 = "iif(SUM([" & dtPartyCodeL & "_ON_AMT_" & dtPartyCod1 & "]) is null,0,SUM([" & dtPartyCodeL & "_ON_AMT_" & dtPartyCod1 & "]))"
                         Else
                             ' A gsttype 0 account at zero percent also contributes its
@@ -353,7 +353,7 @@ Partial Module pmsMdlGSTReports
                 Else
                     sgstcondstr1 = sgstcondstr1 & "+iif(SUM([" & dtPartyCodeL & "_" & dtPartyCod1 & "])is null,0,SUM([" & dtPartyCodeL & "_" & dtPartyCod1 & "]))"
                     If Not IsDBNull(TaxAccount.Rows(a)("gsttype")) Then
-                        If TaxAccount.Rows(a)("gsttype") = 2 Or TaxAccount.Rows(a)("gsttype") = 1 Or (dtlIgst = 0 And dtlsgst >= 1) Then
+                        If TaxAccount.Rows(a)("gsttype") = 2 Or TaxAccount.Rows(a)("gsttype") = 1 Or (TaxAccount.Rows(a)("gsttype") = 0 And dtlIgst = 0 And dtlsgst >= 1) Then
                             igstcondstr1 = igstcondstr1 & "+iif(SUM([" & dtPartyCodeL & "_ON_AMT_" & dtPartyCod1 & "]) is null,0,SUM([" & dtPartyCodeL & "_ON_AMT_" & dtPartyCod1 & "]))"
                         Else
                             If Val(TaxAccount.Rows(a)("gsttype").ToString) = 0 And Val(TaxAccount.Rows(a)("percent").ToString) = 0 Then
