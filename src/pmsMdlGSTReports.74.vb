@@ -131,11 +131,11 @@ Partial Module pmsMdlGSTReports
                 If SumM3Str = "" Then
                     SumM2Str = "iif(SUM([" & Tildecode & "_" & Tilde_colname & "])is null,0,SUM([" & Tildecode & "_" & Tilde_colname & "]))"
                     If Not IsDBNull(dtGSTTaxPlanStructure.Rows(CNT)("gsttype")) Then
-                        ' And binds tighter than Or here, so the test is: gsttype 2, or gsttype 1,
-                        ' or (no gsttype-2 account has a rate and at least one gsttype-0 account
-                        ' does). A gsttype-0 account with a nonzero rate adds its ON_AMT column
-                        ' only in that last case.
-                        If dtGSTTaxPlanStructure.Rows(CNT)("gsttype") = 2 Or dtGSTTaxPlanStructure.Rows(CNT)("gsttype") = 1 Or CGSTCNT = 0 And IGSTCNT >= 1 Then
+                        ' The test is: gsttype 2, or gsttype 1, or a gsttype-0 account when no
+                        ' gsttype-2 account has a rate and at least one gsttype-0 account does. A
+                        ' gsttype-0 account with a nonzero rate adds its ON_AMT column only in
+                        ' that last case.
+                        If dtGSTTaxPlanStructure.Rows(CNT)("gsttype") = 2 Or dtGSTTaxPlanStructure.Rows(CNT)("gsttype") = 1 Or (dtGSTTaxPlanStructure.Rows(CNT)("gsttype") = 0 And CGSTCNT = 0 And IGSTCNT >= 1) Then
 
                             SumM3Str = "iif(SUM([" & Tildecode & "_ON_AMT_" & Tilde_colname & "]) is null,0,SUM([" & Tildecode & "_ON_AMT_" & Tilde_colname & "]))"
                         Else
@@ -149,7 +149,7 @@ Partial Module pmsMdlGSTReports
                 Else
                     SumM2Str = SumM2Str & "+" & "iif(SUM([" & Tildecode & "_" & Tilde_colname & "])is null,0,SUM([" & Tildecode & "_" & Tilde_colname & "]))"
                     If Not IsDBNull(dtGSTTaxPlanStructure.Rows(CNT)("gsttype")) Then
-                        If dtGSTTaxPlanStructure.Rows(CNT)("gsttype") = 2 Or dtGSTTaxPlanStructure.Rows(CNT)("gsttype") = 1 Or CGSTCNT = 0 And IGSTCNT >= 1 Then
+                        If dtGSTTaxPlanStructure.Rows(CNT)("gsttype") = 2 Or dtGSTTaxPlanStructure.Rows(CNT)("gsttype") = 1 Or (dtGSTTaxPlanStructure.Rows(CNT)("gsttype") = 0 And CGSTCNT = 0 And IGSTCNT >= 1) Then
 
                             SumM3Str = SumM3Str & "+" & "iif(SUM([" & Tildecode & "_ON_AMT_" & Tilde_colname & "]) is null,0,SUM([" & Tildecode & "_ON_AMT_" & Tilde_colname & "]))"
                         Else
