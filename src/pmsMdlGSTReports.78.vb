@@ -127,10 +127,10 @@ Partial Module pmsMdlGSTReports
                     If Not IsDBNull(taxtbl.Rows(cntr1).Item("gsttype")) Then
                         ' The taxable sum takes the ON_AMT column of gsttype 1 and 2 accounts,
                         ' zero-rated gsttype 0 accounts and accounts with no gsttype. It takes
-                        ' every account when no positive gsttype 2 rate exists but a positive
+                        ' every gsttype 0 account when no positive gsttype 2 rate exists but a positive
                         ' gsttype 0 rate does. Positive-rate gsttype 0 accounts are otherwise left
                         ' out, so their bases are not added on top of the gsttype 2 ones.
-                        If taxtbl.Rows(cntr1).Item("gsttype") = 2 Or taxtbl.Rows(cntr1).Item("gsttype") = 1 Or (cgsts = 0 And igsts >= 1) Then
+                        If taxtbl.Rows(cntr1).Item("gsttype") = 2 Or taxtbl.Rows(cntr1).Item("gsttype") = 1 Or (taxtbl.Rows(cntr1).Item("gsttype") = 0 And cgsts = 0 And igsts >= 1) Then
                             TmepSum = "iif(SUM([" & py & "_ON_AMT_" & Tx1 & "]) is null,0,SUM([" & py & "_ON_AMT_" & Tx1 & "]))"
                         Else
                             If Val(taxtbl.Rows(cntr1).Item("gsttype").ToString) = 0 And Val(taxtbl.Rows(cntr1).Item("percent").ToString) = 0 Then
@@ -143,7 +143,7 @@ Partial Module pmsMdlGSTReports
                 Else
                     TempSum = TempSum & "+iif(SUM([" & py & "_" & Tx1 & "])is null,0,SUM([" & py & "_" & Tx1 & "]))"
                     If Not IsDBNull(taxtbl.Rows(cntr1).Item("gsttype")) Then
-                        If taxtbl.Rows(cntr1).Item("gsttype") = 2 Or taxtbl.Rows(cntr1).Item("gsttype") = 1 Or (cgsts = 0 And igsts >= 1) Then
+                        If taxtbl.Rows(cntr1).Item("gsttype") = 2 Or taxtbl.Rows(cntr1).Item("gsttype") = 1 Or (taxtbl.Rows(cntr1).Item("gsttype") = 0 And cgsts = 0 And igsts >= 1) Then
                             TmepSum = TmepSum & "+iif(SUM([" & py & "_ON_AMT_" & Tx1 & "]) is null,0,SUM([" & py & "_ON_AMT_" & Tx1 & "]))"
                         Else
                             If Val(taxtbl.Rows(cntr1).Item("gsttype").ToString) = 0 And Val(taxtbl.Rows(cntr1).Item("percent").ToString) = 0 Then
