@@ -290,6 +290,39 @@ Public Class Gstr1Tests
     End Sub
 
     <Fact>
+    Public Sub WindowReportsVr15_Cdnur_NoteFollowsItsOwnInvoice_IdenticalLinesBothCount()
+        ' To the Delhi buyer: C2 against the small invoice 100007 (a B2CS return; sale 7 of
+        ' another party is large), C3 against S2 with two identical lines of 1000, and C4 against
+        ' S2 returning 2 free units only (paid quantity 0) of a plan taxing free goods.
+        Dim cols As String = "insert into CreditDETAIL(creditno,pno1,batchno,taxtype,quantity,quantityfree,qtyrepl,rate1,rate2,orgrate,mrp,discountper,discount,amount,taxamount,retinvno,retinvdate,status,scheme) values"
+        Dim sale As String = "insert into sale(invno,seriesname,csno,invdate,pcode,gross,total,TAXPLAN,invtype) values"
+        Dim note As String = "insert into Credit(creditno,csno,creditdate,pcode,gross,amount,postinginaccount) values"
+        NewDatabase(sale & "('100007','A','7',#2024/04/11#,2,1180,1180,'IGST18%',2)", sale & "('7','A','8',#2024/04/11#,1,300000,300000,'IGST18%',2)",
+                    "update taxplan set TaxOnFree=1 where taxname='IGST18%'",
+                    note & "('C2','2',#2024/04/16#,2,1180,1180,-1)", cols & "('C2',1,'B1','IGST18%',1,0,0,1000,0,0,1500,0,0,1000,180,'100007',#2024/04/11#,'0','')",
+                    note & "('C3','3',#2024/04/17#,2,2360,2360,-1)", cols & "('C3',1,'B1','IGST18%',1,0,0,1000,0,0,1500,0,0,1000,180,'S2',#2024/04/10#,'0','')",
+                    cols & "('C3',1,'B1','IGST18%',1,0,0,1000,0,0,1500,0,0,1000,180,'S2',#2024/04/10#,'0','')",
+                    note & "('C4','4',#2024/04/18#,2,2360,2360,-1)", cols & "('C4',1,'B1','IGST18%',0,2,0,1000,0,0,1500,0,0,0,360,'S2',#2024/04/10#,'F','')")
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_WindowReports_Vr1_5(f), Tick("CDNUR"))
+            Dim rows = DirectCast(frm.dg.DataSource, DataTable).Rows.Cast(Of DataRow)().Skip(3)
+            Assert.Equal({"C3;2000.00", "C4;2000.00"}, rows.Select(Function(r) r(1).ToString & ";" & r(10).ToString))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CdnurNewStyleVr15_LedgerOfTwoPlans_CountsItsTaxableValueOnce()
+        ' IGST ledger 103 also serves a 5% plan; note C2 of 1000 at 18% to the Delhi buyer
+        ' against S2. The Excel V1.5 export (new style) takes the note from "CDNUR DETAIL".
+        NewDatabase("insert into taxplan(taxname,applicablefor,account,percent,taxsur,afterbefore,orderby,printname,TaxOnRate,TaxOnFree,CalculateOn,LessPerOnAmt,TAXINQTY,schemewisetaxplan) values('IGST5%',1,103,5,1,1,1,'5%',1,0,2,0,0,0)",
+                    "insert into Credit(creditno,csno,creditdate,pcode,gross,amount,postinginaccount) values('C2','2',#2024/04/16#,2,1180,1180,-1)",
+                    "insert into CreditDETAIL(creditno,pno1,batchno,taxtype,quantity,quantityfree,qtyrepl,rate1,rate2,orgrate,mrp,discountper,discount,amount,taxamount,retinvno,retinvdate,status,scheme,productpos) values('C2',1,'B1','IGST18%',1,0,0,1000,0,0,1500,0,0,1000,180,'S2',#2024/04/10#,'0','',1)",
+                    "insert into Credit_TaxAc(invno,PNO1,BATCHNO,prodpos,RecPos,[103_IGST],[103_ON_AMT_IGST],[103_NET_SALE_IGST]) values('C2',1,'B1',1,2,180,1000,1180)")
+        pmsMdlGSTReports.gsthsn.Tables.Clear()
+        RunJob(Sub(f) pmsMdlGSTReports.MR_CDNURGST_MAIN_Vr1_5(f.dg, False)).Dispose()
+        Assert.Equal(1000.0, CDbl(pmsMdlGSTReports.gsthsn.Tables("CDNUR DETAIL").Rows(0)("Taxable Value")))
+    End Sub
+
+    <Fact>
     Public Sub WindowReports_At_AdjustmentOfAnotherTypeLeavesTheAdvanceUnadjusted()
         ' A type 5 adjustment that names advance M1 as fromno is no type 15 adjustment of it.
         NewDatabase("insert into adjustvalue(tono,type,fromno,totype,amount,orderby) values('X1',5,'M1','Sale',1180,1)")
