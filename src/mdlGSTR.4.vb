@@ -364,13 +364,13 @@ Partial Module mdlGSTR
             If Val(seDt("statecode").ToString) = 0 Then Continue For
 
             If Val(seDt("statecode").ToString) = CDbl(PartyState) Or seDt("statecode").ToString = "" Then Continue For
-            ' Each state gets three buckets, all built from IGST on taxable sales. A blank GSTIN
-            ' goes to a (unregistered). Partytaxnature 1 with a GSTIN goes to b (composition).
+            ' Each state gets three buckets, all built from IGST on taxable sales. A blank or Null
+            ' GSTIN goes to a (unregistered). Partytaxnature 1 with a GSTIN goes to b (composition).
             ' Partytaxnature 4 goes to c (UIN holder) whatever the GSTIN, so a row with
             ' partytaxnature 4 and a blank GSTIN counts in both a and c. A bucket is written only
             ' when its IGST is above zero.
-            dTotal = Val(Dtb.Compute("sum(IntegratedTaxOnAmount)", "productcategory in(1,0) and DocumentType='SALE' and statecode='" & seDt("statecode") & "' and GSTIN=''").ToString)
-            Integratedtax = Val(Dtb.Compute("sum(IntegratedTaxAmount)", "productcategory in(1,0) and DocumentType='SALE' and statecode='" & seDt("statecode") & "' and GSTIN=''").ToString)
+            dTotal = Val(Dtb.Compute("sum(IntegratedTaxOnAmount)", "productcategory in(1,0) and DocumentType='SALE' and statecode='" & seDt("statecode") & "' and ISNULL(GSTIN,'')=''").ToString)
+            Integratedtax = Val(Dtb.Compute("sum(IntegratedTaxAmount)", "productcategory in(1,0) and DocumentType='SALE' and statecode='" & seDt("statecode") & "' and ISNULL(GSTIN,'')=''").ToString)
             Dim dTotal1 As Double = Val(Dtb.Compute("sum(IntegratedTaxOnAmount)", "productcategory in(1,0) and DocumentType='SALE' and statecode='" & seDt("statecode") & "' and partytaxnature =1 and GSTIN <> ''").ToString)
             Dim Integratedtax1 As Double = Val(Dtb.Compute("sum(IntegratedTaxAmount)", "productcategory in(1,0) and DocumentType='SALE' and statecode='" & seDt("statecode") & "' and  partytaxnature =1 and GSTIN <> ''").ToString)
             Dim dTotal2 As Double = Val(Dtb.Compute("sum(IntegratedTaxOnAmount)", "productcategory in(1,0) and DocumentType='SALE' and partytaxnature =4 and  statecode='" & seDt("statecode") & "'").ToString)
