@@ -401,10 +401,10 @@ Partial Module mdlGSTR
             ' other states' supplies are listed.
             If Val(r.Item("statecode").ToString) = ptx Or r.Item("statecode").ToString = "" Then Continue For
 
-            ' Unregistered means an empty GSTIN. Composition needs partytaxnature 1 with a GSTIN.
-            ' UIN holders need partytaxnature 4, whatever the GSTIN.
-            SctotI31 = Val(dt3.Compute("sum(IntegratedTaxOnAmount)", "productcategory in(1,0) and DocumentType='SALE' and statecode='" & r.Item("statecode") & "' and GSTIN=''").ToString)
-            ScTItax31 = Val(dt3.Compute("sum(IntegratedTaxAmount)", "productcategory in(1,0) and DocumentType='SALE' and statecode='" & r.Item("statecode") & "' and GSTIN=''").ToString)
+            ' Unregistered means an empty or Null GSTIN. Composition needs partytaxnature 1 with a
+            ' GSTIN. UIN holders need partytaxnature 4, whatever the GSTIN.
+            SctotI31 = Val(dt3.Compute("sum(IntegratedTaxOnAmount)", "productcategory in(1,0) and DocumentType='SALE' and statecode='" & r.Item("statecode") & "' and ISNULL(GSTIN,'')=''").ToString)
+            ScTItax31 = Val(dt3.Compute("sum(IntegratedTaxAmount)", "productcategory in(1,0) and DocumentType='SALE' and statecode='" & r.Item("statecode") & "' and ISNULL(GSTIN,'')=''").ToString)
             Dim bt32i As Double = Val(dt3.Compute("sum(IntegratedTaxOnAmount)", "productcategory in(1,0) and DocumentType='SALE' and statecode='" & r.Item("statecode") & "' and partytaxnature ='1' and GSTIN <> ''").ToString)
             Dim bt32It As Double = Val(dt3.Compute("sum(IntegratedTaxAmount)", "productcategory in(1,0) and DocumentType='SALE' and statecode='" & r.Item("statecode") & "' and  partytaxnature ='1' and GSTIN <> ''").ToString)
             Dim bt32ci As Double = Val(dt3.Compute("sum(IntegratedTaxOnAmount)", "productcategory in(1,0) and DocumentType='SALE' and partytaxnature ='4' and  statecode='" & r.Item("statecode") & "'").ToString)
