@@ -272,7 +272,7 @@ Partial Module pmsMdlGSTReports
             Dim sc As String = r.Item("statecode").ToString
             If sc = "" OrElse Val(sc) = 0 OrElse Val(sc) = Val(ptx) Then Continue For
             Dim fb As String = "productcategory in(1,0) and DocumentType='SALE' and statecode='" & sc & "'"
-            Dim parts()() As String = {New String() {"a", fb & " and GSTIN=''"}, New String() {"b", fb & " and partytaxnature ='1' and GSTIN <> ''"}, New String() {"c", fb & " and partytaxnature ='4'"}}
+            Dim parts()() As String = {New String() {"a", fb & " and ISNULL(GSTIN,'')=''"}, New String() {"b", fb & " and partytaxnature ='1' and GSTIN <> ''"}, New String() {"c", fb & " and partytaxnature ='4'"}}
             For Each p As String() In parts
                 Dim tx As Double = MR_GSTR3BSum(dt3, "sum(IntegratedTaxAmount)", p(1))
                 If tx > 0 Then
@@ -519,7 +519,7 @@ Partial Module pmsMdlGSTReports
         dt.Columns.Add("Taxable Value", GetType(Double)) : dt.Columns.Add("Central Tax", GetType(Double))
         dt.Columns.Add("State Tax / UT Tax", GetType(Double)) : dt.Columns.Add("Integrated Tax", GetType(Double))
         dt.Columns.Add("Cess", GetType(Double))
-        MR_GSTR9AddRow(dt, "4A", "Supplies made to un-registered persons (B2C)", dtSale, "productcategory in(1,0) and DocumentType='SALE' and GSTIN=''", "")
+        MR_GSTR9AddRow(dt, "4A", "Supplies made to un-registered persons (B2C)", dtSale, "productcategory in(1,0) and DocumentType='SALE' and ISNULL(GSTIN,'')=''", "")
         MR_GSTR9AddRow(dt, "4B", "Supplies made to registered persons (B2B)", dtSale, "productcategory in(1,0) and DocumentType='SALE' and GSTIN<>''", "")
         MR_GSTR9AddRow(dt, "4G", "Inward supplies on which tax is to be paid on reverse charge basis", dtSale, "DocumentType='PURREVERCE'", "")
         MR_GSTR9AddRow(dt, "4I", "Credit Notes issued (-)", dtSale, "productcategory in(1,0) and DocumentType='CREDIT'", "")
@@ -527,7 +527,7 @@ Partial Module pmsMdlGSTReports
         MR_GSTR9AddRow(dt, "5E", "Nil Rated", dtSale, "productcategory=2 and DocumentType='SALE'", "NetAmount")
         MR_GSTR9AddRow(dt, "5F", "Non-GST supply", dtSale, "productcategory=4 and DocumentType='SALE'", "NetAmount")
         MR_GSTR9AddRow(dt, "6B", "Inward supplies (other than imports and inward supplies liable to reverse charge)", dtPur, "(DocumentType='PUR' or DocumentType='vchinv') and productcategory in(1,0) AND ITC<>2", "")
-        MR_GSTR9AddRow(dt, "6C", "Inward supplies received from unregistered persons liable to reverse charge", dtSale, "DocumentType='PURREVERCE' AND ITC<>2 and GSTIN=''", "")
+        MR_GSTR9AddRow(dt, "6C", "Inward supplies received from unregistered persons liable to reverse charge", dtSale, "DocumentType='PURREVERCE' AND ITC<>2 and ISNULL(GSTIN,'')=''", "")
         MR_GSTR9AddRow(dt, "6D", "Inward supplies received from registered persons liable to reverse charge", dtSale, "DocumentType='PURREVERCE' AND ITC<>2 and GSTIN<>''", "")
         MR_GSTR9AddRow(dt, "6H", "Debit notes received (-)", dtPur, "productcategory in(1,0) and DocumentType='DEBIT'", "")
         ' 9: tax payable = 4A + 4B + 4G - 4I.
