@@ -385,6 +385,24 @@ Public Class Gstr2Tests
     End Sub
 
     <Fact>
+    Public Sub Gstr3BAndGstr9_BuyerWithNullGstinCountsAsUnregistered()
+        NewDatabase()
+        ' The Gujarat buyer of S1 (3000 at IGST 540) has no bstno at all (null), not ''.
+        Query("update party set bstno=null where pcode=4")
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR3_GSTR3BReport(f, "All"))
+            Dim st As DataTable = Previewed.Single(Function(t) t.Columns.Contains("3-2A"))
+            Assert.Equal({"a", "Gujarat 24", "3000", "540"}, st.Rows(0).ItemArray.Select(Function(v) v.ToString).ToArray())
+        End Using
+        Dim ld As ListDictionary = Nothing
+        Using frm = RunJob(Sub(f) ld = pmsMdlGSTReports.MR_GSTR3B(f, f.dg, f.lblGSTR, 2, New GSTR3BAutoGenerateOptions With {.FromDate = D1, .ToDate = D2}))
+            Assert.Equal({"a", "Gujarat 24", "3000", "540"}, DirectCast(ld("2"), DataTable).Rows(0).ItemArray.Select(Function(v) v.ToString).ToArray())
+        End Using
+        Using frm = RunJob(Sub(f) ld = pmsMdlGSTReports.MR_GSTR9FinancialYear(f.dg, D1, D2))
+            Assert.Equal(3000.0, DirectCast(ld("1"), DataTable).Select("Pt='4A'").Single()("Taxable Value"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub GstReport_TaxStructureHsnAdvancePaymentAndInterStateGrids()
         NewDatabase()
         Using frm = RunJob(Sub(f) mdlGSTR.GSTR_TaxStructureListReport(f))
