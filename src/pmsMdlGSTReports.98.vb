@@ -224,7 +224,7 @@ Partial Module pmsMdlGSTReports
         rspur = New DataTable
         ' The adapter gets its own connection built from the same connection string. Fill opens
         ' and closes it, so asCon's state is not touched.
-        Using da As New OleDbDataAdapter(qrstr, (New OleDbConnection(asCon.ConnectionString.ToString())))
+        Using cn As New OleDbConnection(asCon.ConnectionString.ToString()), da As New OleDbDataAdapter(qrstr, cn)
             da.Fill(rspur)
         End Using
 
@@ -311,7 +311,7 @@ Partial Module pmsMdlGSTReports
             ' purchases, transfers and debit notes.
             sSql = "Select distinct pno1 from (" & qrstr & ") where len(pno1)>0"
             pnodtpur = New DataTable
-            Using da As New OleDbDataAdapter(sSql, (New OleDbConnection(asCon.ConnectionString.ToString())))
+            Using cn As New OleDbConnection(asCon.ConnectionString.ToString()), da As New OleDbDataAdapter(sSql, cn)
                 da.Fill(pnodtpur)
             End Using
 
@@ -330,7 +330,7 @@ Partial Module pmsMdlGSTReports
             sSql = "select distinct prodpack from (SELECT  iif(isnull(product.ProdPack) or product.ProdPack ='','',product.ProdPack ) as ProdPack  FROM product where product.pno1 in (" & sPnoList & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & nilallstr & " " & nilonly & " " & exmptall & "  or product.gstProdCategory is null ) order by ProdPack  ) order by prodpack "
 
             Dim rsPnoSet22 As DataTable = New DataTable
-            Using da As New OleDbDataAdapter(sSql, (New OleDbConnection(asCon.ConnectionString.ToString())))
+            Using cn As New OleDbConnection(asCon.ConnectionString.ToString()), da As New OleDbDataAdapter(sSql, cn)
                 da.Fill(rsPnoSet22)
             End Using
 
@@ -349,7 +349,7 @@ Partial Module pmsMdlGSTReports
             iCGst = 0
             iSGst = 0
 
-            sSql = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20 and party.pcode in (" & sTaxPer & ")) order by pcode"
+            sSql = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20 and party.pcode in (" & sTaxPer & ")) order by pcode,percent"
             dtParty22 = pmsFillTable(sSql, asCon)
             If dtParty22.Rows.Count > 0 Then
                 ' These counts decide, inside the loop below, whether SGST accounts carry the
@@ -363,6 +363,10 @@ Partial Module pmsMdlGSTReports
 
 
                 For asloop = 0 To dtParty22.Rows.Count - 1
+                    ' A ledger has a row per percent and structure. Rows are ordered by pcode and
+                    ' percent, so only the first row of each ledger adds its columns, and a ledger
+                    ' that a plan uses at 0 percent keeps its taxable column.
+                    If asloop > 0 AndAlso dtParty22.Rows(asloop)("pcode").ToString() = dtParty22.Rows(asloop - 1)("pcode").ToString() Then Continue For
 
                     pnamesearch = dtParty22.Rows(asloop)("pname").ToString()
                     ' Builds the per-account column name as pcode_pname, with dots turned into @
@@ -421,12 +425,12 @@ Partial Module pmsMdlGSTReports
 
                         If Not IsDBNull(dtParty22.Rows(asloop)("gsttype")) Then
                             ' A tax account's ON_AMT base is added to taxable value only for CGST
-                            ' (type 2) or IGST (type 1) accounts, or for every account when no
-                            ' positive-rate CGST account exists but an SGST one does. CGST and
+                            ' (type 2) or IGST (type 1) accounts, or for SGST (type 0) accounts when
+                            ' no positive-rate CGST account exists but an SGST one does. CGST and
                             ' SGST are charged on the same base, so this adds the base of an
                             ' intra-state pair once. Example: CGST 9% and SGST 9% on a 1000 base
                             ' give 1000 taxable, not 2000.
-                            If ((dtParty22.Rows(asloop)("gsttype") = 2) Or (dtParty22.Rows(asloop)("gsttype") = 1)) Or (iCGst = 0 And iSGst >= 1) Then
+                            If ((dtParty22.Rows(asloop)("gsttype") = 2) Or (dtParty22.Rows(asloop)("gsttype") = 1)) Or (dtParty22.Rows(asloop)("gsttype") = 0 And iCGst = 0 And iSGst >= 1) Then
 
                                 sDescription = "iif(SUM([" & pcodepcgst & "_ON_AMT_" & pnamesearch & "]) is null,0,SUM([" & pcodepcgst & "_ON_AMT_" & pnamesearch & "]))"
 
@@ -449,7 +453,7 @@ Partial Module pmsMdlGSTReports
                         asStr = asStr & "+iif(SUM([" & pcodepcgst & "_" & pnamesearch & "])is null,0,SUM([" & pcodepcgst & "_" & pnamesearch & "]))"
 
                         If Not IsDBNull(dtParty22.Rows(asloop)("gsttype")) Then
-                            If (dtParty22.Rows(asloop)("gsttype") = 2 Or dtParty22.Rows(asloop)("gsttype") = 1) Or (iCGst = 0 And iSGst >= 1) Then
+                            If (dtParty22.Rows(asloop)("gsttype") = 2 Or dtParty22.Rows(asloop)("gsttype") = 1) Or (dtParty22.Rows(asloop)("gsttype") = 0 And iCGst = 0 And iSGst >= 1) Then
 
                                 sDescription = sDescription & "+iif(SUM([" & pcodepcgst & "_ON_AMT_" & pnamesearch & "]) is null,0,SUM([" & pcodepcgst & "_ON_AMT_" & pnamesearch & "]))"
                             Else
