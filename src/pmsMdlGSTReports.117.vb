@@ -198,7 +198,7 @@ Partial Module pmsMdlGSTReports
             dtaccs = New DataTable
             ' Each fill uses its own connection built from asCon's connection string; the adapter
             ' opens and closes that connection itself, so asCon's state is left untouched.
-            Using adap As New OleDbDataAdapter(psdctr, New OleDbConnection(asCon.ConnectionString.ToString))
+            Using cn As New OleDbConnection(asCon.ConnectionString.ToString), adap As New OleDbDataAdapter(psdctr, cn)
                 adap.Fill(dtaccs)
             End Using
             accs = "0"
@@ -253,7 +253,7 @@ Partial Module pmsMdlGSTReports
             ' are dropped so they do not produce an empty entry in the IN list.
             ssppo = "Select distinct pno1 from (" & spphsn & ") where len(pno1)>0"
             dtprodpack1 = New DataTable
-            Using adap As New OleDbDataAdapter(ssppo, New OleDbConnection(asCon.ConnectionString.ToString))
+            Using cn As New OleDbConnection(asCon.ConnectionString.ToString), adap As New OleDbDataAdapter(ssppo, cn)
                 adap.Fill(dtprodpack1)
             End Using
             spnodel = "0"
@@ -265,7 +265,7 @@ Partial Module pmsMdlGSTReports
             ' list and are later grouped as BLANK.
             sql = "select distinct prodpack from (SELECT  iif(isnull(product.ProdPack) or product.ProdPack ='','',product.ProdPack ) as ProdPack  FROM product where product.pno1 in (" & spnodel & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & sExpLdgr & " " & sExpLdgrn & " " & sExpLdgrRR & "  or product.gstProdCategory is null ) order by ProdPack  ) order by prodpack "
             dtprodpack = New DataTable
-            Using adap As New OleDbDataAdapter(sql, New OleDbConnection(asCon.ConnectionString.ToString))
+            Using cn As New OleDbConnection(asCon.ConnectionString.ToString), adap As New OleDbDataAdapter(sql, cn)
                 adap.Fill(dtprodpack)
             End Using
             spnodel = "0"
@@ -283,7 +283,7 @@ Partial Module pmsMdlGSTReports
             iis = 0
             ' Lists the tax ledgers (accounttype 20) among the accounts found above, with their
             ' rate and gsttype. Each one becomes a pair of columns in the sums below.
-            sql = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20 and party.pcode in (" & accs & ")) order by pcode"
+            sql = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20 and party.pcode in (" & accs & ")) order by pcode,percent"
             dtmainstr = pmsFillTable(sql, asCon)
             If dtmainstr.Rows.Count > 0 Then
                 Dim dcrow() As DataRow
@@ -294,6 +294,10 @@ Partial Module pmsMdlGSTReports
                 dcrow = dtmainstr.Select("gsttype=0 and percent>0")
                 iis = dcrow.Length
                 For i = 0 To dtmainstr.Rows.Count - 1
+                    ' A ledger has a row per percent and structure. Rows are ordered by pcode and
+                    ' percent, so only the first row of each ledger adds its columns, and a ledger
+                    ' that a plan uses at 0 percent keeps its taxable column.
+                    If i > 0 AndAlso dtmainstr.Rows(i).Item("pcode").ToString = dtmainstr.Rows(i - 1).Item("pcode").ToString Then Continue For
 
                     ' Column names are derived from the ledger: "<pcode>_<pname with '.' as '@'
                     ' and spaces removed>" for tax, and "<pcode>_ON_AMT_<same>" for its base. For
@@ -342,12 +346,12 @@ Partial Module pmsMdlGSTReports
                     If sqlstrA = "" Then
                         sqlstrB = "iif(SUM([" & sn & "_" & sql & "])is null,0,SUM([" & sn & "_" & sql & "]))"
                         If IsDBNull(dtmainstr.Rows(i).Item("gsttype")) = False Then
-                            ' The base is added for gsttype 2 and 1 ledgers, and for every ledger
+                            ' The base is added for gsttype 2 and 1 ledgers, and for type-0 ledgers
                             ' when there is no positive type-2 ledger but at least one positive
                             ' type-0 one. Otherwise a type-0 ledger adds its base only at a zero
                             ' rate. This way a line carrying both type-2 and type-0 tax counts its
                             ' base once, from the type-2 side.
-                            If (dtmainstr.Rows(i).Item("gsttype") = 2 Or dtmainstr.Rows(i).Item("gsttype") = 1) Or (iic = 0 And iis >= 1) Then
+                            If (dtmainstr.Rows(i).Item("gsttype") = 2 Or dtmainstr.Rows(i).Item("gsttype") = 1) Or (dtmainstr.Rows(i).Item("gsttype") = 0 And iic = 0 And iis >= 1) Then
                                 sqlstrA = "iif(SUM([" & sn & "_ON_AMT_" & sql & "]) is null,0,SUM([" & sn & "_ON_AMT_" & sql & "]))"
                             Else
                                 If Val(dtmainstr.Rows(i).Item("gsttype").ToString) = 0 And Val(dtmainstr.Rows(i).Item("percent").ToString) = 0 Then
@@ -361,7 +365,7 @@ Partial Module pmsMdlGSTReports
                     Else
                         sqlstrB = sqlstrB & "+iif(SUM([" & sn & "_" & sql & "])is null,0,SUM([" & sn & "_" & sql & "]))"
                         If IsDBNull(dtmainstr.Rows(i).Item("gsttype")) = False Then
-                            If (dtmainstr.Rows(i).Item("gsttype") = 2 Or dtmainstr.Rows(i).Item("gsttype") = 1) Or (iic = 0 And iis >= 1) Then
+                            If (dtmainstr.Rows(i).Item("gsttype") = 2 Or dtmainstr.Rows(i).Item("gsttype") = 1) Or (dtmainstr.Rows(i).Item("gsttype") = 0 And iic = 0 And iis >= 1) Then
                                 sqlstrA = sqlstrA & "+iif(SUM([" & sn & "_ON_AMT_" & sql & "]) is null,0,SUM([" & sn & "_ON_AMT_" & sql & "]))"
                             Else
                                 If Val(dtmainstr.Rows(i).Item("gsttype").ToString) = 0 And Val(dtmainstr.Rows(i).Item("percent").ToString) = 0 Then
