@@ -144,7 +144,7 @@ Partial Module pmsMdlGSTReports
 
         ' Each fill uses a fresh connection built from asCon's connection string. The adapter
         ' opens and closes it itself.
-        Using adpt As OleDbDataAdapter = New OleDbDataAdapter(accs, New OleDbConnection(asCon.ConnectionString.ToString))
+        Using cn As New OleDbConnection(asCon.ConnectionString.ToString), adpt As New OleDbDataAdapter(accs, cn)
             adpt.Fill(dtord1)
         End Using
         ' A True result from JK_ReSetProgressbar ends the report wherever it is checked. Here it
@@ -197,7 +197,7 @@ Partial Module pmsMdlGSTReports
             ' fails the test.
             rByPartyPack = "Select distinct pno1 from (" & sByPartyPackSal & ") where len(pno1)>0"
             dtByPartyPack = New DataTable
-            Using adpt As OleDbDataAdapter = New OleDbDataAdapter(rByPartyPack, New OleDbConnection(asCon.ConnectionString.ToString))
+            Using cn As New OleDbConnection(asCon.ConnectionString.ToString), adpt As New OleDbDataAdapter(rByPartyPack, cn)
                 adpt.Fill(dtByPartyPack)
             End Using
             If JK_Modprogress.JK_ReSetProgressbar("HSN BILL COPY REPORT ", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
@@ -214,7 +214,7 @@ Partial Module pmsMdlGSTReports
            " FROM product where product.pno1 in (" & rbypno1 & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & cndt & " " & cndtd & " " & cndte & "  or product.gstProdCategory is null )" +
            " order by ProdPack  ) order by prodpack "
             dtByPartyPack = New DataTable
-            Using adpt As OleDbDataAdapter = New OleDbDataAdapter(qry, New OleDbConnection(asCon.ConnectionString.ToString))
+            Using cn As New OleDbConnection(asCon.ConnectionString.ToString), adpt As New OleDbDataAdapter(qry, cn)
                 adpt.Fill(dtByPartyPack)
             End Using
             If JK_Modprogress.JK_ReSetProgressbar("HSN BILL COPY REPORT ", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
@@ -229,9 +229,11 @@ Partial Module pmsMdlGSTReports
             sFQty = 0
             sNQty = 0
             ' Tax ledgers are parties of accounttype 20 whose code is in chk. Ordering by pcode
-            ' fixes the order of the per-ledger columns in every query and in the grid.
+            ' fixes the order of the per-ledger columns in every query and in the grid. A ledger
+            ' has a row per percent and structure; only its first row, at its lowest percent, is
+            ' used below.
             qry = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype" +
-                       " from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20 and party.pcode in (" & chk & ")) order by pcode"
+                       " from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20 and party.pcode in (" & chk & ")) order by pcode,percent"
             dtBill = pmsFillTable(qry, asCon)
             gt = 0
             ' Everything below assumes at least one ledger row. With none, the column lists stay
@@ -246,6 +248,10 @@ Partial Module pmsMdlGSTReports
                 gt = 0
                 While gt <= dtBill.Rows.Count - 1
                     If JK_Modprogress.JK_ReSetProgressbar("HSN BILL COPY REPORT ", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
+                    If gt > 0 AndAlso dtBill.Rows(gt).Item("pcode").ToString = dtBill.Rows(gt - 1).Item("pcode").ToString Then
+                        gt = gt + 1
+                        Continue While
+                    End If
                     taxName = dtBill.Rows(gt).Item("pname").ToString
                     ' Ledger names become part of bracketed Access column names, which cannot
                     ' contain a period, so "." becomes "@" and spaces are dropped. With pcode 101
@@ -312,12 +318,12 @@ Partial Module pmsMdlGSTReports
                                 ' net-sale totals only in these cases: its gsttype is 2 or 1; it
                                 ' is gsttype 0 at a zero percent; or the period has no gsttype-2
                                 ' ledger with a positive percent but has at least one positive
-                                ' gsttype-0 ledger, in which case every typed ledger joins. So a
+                                ' gsttype-0 ledger, in which case every gsttype-0 ledger joins. So a
                                 ' positive gsttype-0 ledger is left out whenever a positive
                                 ' gsttype-2 ledger exists. sFQty and sNQty count the whole ledger
                                 ' list, so the result depends on which ledgers occur in the
                                 ' period, not on each line.
-                                If dtBill.Rows(gt).Item("gsttype") = 2 Or dtBill.Rows(gt).Item("gsttype") = 1 Or (sFQty = 0 And sNQty >= 1) Then
+                                If dtBill.Rows(gt).Item("gsttype") = 2 Or dtBill.Rows(gt).Item("gsttype") = 1 Or (dtBill.Rows(gt).Item("gsttype") = 0 And sFQty = 0 And sNQty >= 1) Then
                                     taxableSum = "iif(SUM([" & pcodeNo & "_ON_AMT_" & taxName & "])is null,0,SUM([" & pcodeNo & "_ON_AMT_" & taxName & "]))"
                                     netSaleSum = "iif(SUM([" & pcodeNo & "_NET_SALE_" & taxName & "])is null,0,SUM([" & pcodeNo & "_NET_SALE_" & taxName & "]))"
                                 Else
@@ -334,7 +340,7 @@ Partial Module pmsMdlGSTReports
                             End If
                         Else
                             If IsDBNull(dtBill.Rows(gt).Item("gsttype")) = False Then
-                                If dtBill.Rows(gt).Item("gsttype") = 2 Or dtBill.Rows(gt).Item("gsttype") = 1 Or (sFQty = 0 And sNQty >= 1) Then
+                                If dtBill.Rows(gt).Item("gsttype") = 2 Or dtBill.Rows(gt).Item("gsttype") = 1 Or (dtBill.Rows(gt).Item("gsttype") = 0 And sFQty = 0 And sNQty >= 1) Then
                                     taxableSum = taxableSum & "+iif(SUM([" & pcodeNo & "_ON_AMT_" & taxName & "])is null,0,SUM([" & pcodeNo & "_ON_AMT_" & taxName & "]))"
                                     netSaleSum = netSaleSum & "+iif(SUM([" & pcodeNo & "_NET_SALE_" & taxName & "])is null,0,SUM([" & pcodeNo & "_NET_SALE_" & taxName & "]))"
                                 Else
@@ -360,7 +366,7 @@ Partial Module pmsMdlGSTReports
                         creditCols = creditCols & ",SUM([" & pcodeNo & "_NET_SALE_" & taxName & "]) AS [NET_SALE_" & taxName & "PMS4],SUM([" & pcodeNo & "_ON_AMT_" & taxName & "]) AS [ON_AMT_" & taxName & "PMS4],SUM([" & pcodeNo & "_" & taxName & "]) AS [" & taxName & "PMS4]"
                         If taxableSum = "" Then
                             If IsDBNull(dtBill.Rows(gt).Item("gsttype")) = False Then
-                                If dtBill.Rows(gt).Item("gsttype") = 2 Or dtBill.Rows(gt).Item("gsttype") = 1 Or (sFQty = 0 And sNQty >= 1) Then
+                                If dtBill.Rows(gt).Item("gsttype") = 2 Or dtBill.Rows(gt).Item("gsttype") = 1 Or (dtBill.Rows(gt).Item("gsttype") = 0 And sFQty = 0 And sNQty >= 1) Then
                                     taxableSum = "iif(SUM([" & pcodeNo & "_ON_AMT_" & taxName & "])is null,0,SUM([" & pcodeNo & "_ON_AMT_" & taxName & "]))"
                                     netSaleSum = "iif(SUM([" & pcodeNo & "_NET_SALE_" & taxName & "])is null,0,SUM([" & pcodeNo & "_NET_SALE_" & taxName & "]))"
                                 Else
@@ -375,7 +381,7 @@ Partial Module pmsMdlGSTReports
                             End If
                         Else
                             If IsDBNull(dtBill.Rows(gt).Item("gsttype")) = False Then
-                                If dtBill.Rows(gt).Item("gsttype") = 2 Or dtBill.Rows(gt).Item("gsttype") = 1 Or (sFQty = 0 And sNQty >= 1) Then
+                                If dtBill.Rows(gt).Item("gsttype") = 2 Or dtBill.Rows(gt).Item("gsttype") = 1 Or (dtBill.Rows(gt).Item("gsttype") = 0 And sFQty = 0 And sNQty >= 1) Then
                                     taxableSum = taxableSum & "+iif(SUM([" & pcodeNo & "_ON_AMT_" & taxName & "])is null,0,SUM([" & pcodeNo & "_ON_AMT_" & taxName & "]))"
                                     netSaleSum = netSaleSum & "+iif(SUM([" & pcodeNo & "_NET_SALE_" & taxName & "])is null,0,SUM([" & pcodeNo & "_NET_SALE_" & taxName & "]))"
                                 Else
