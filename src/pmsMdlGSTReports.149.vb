@@ -152,7 +152,7 @@ Partial Module pmsMdlGSTReports
         tblAcc = New DataTable
         ' The adapter gets its own connection built from the same connection string. Fill
         ' opens it and closes it again, because it starts closed.
-        Using da As New OleDbDataAdapter(accSql, New OleDbConnection(asCon.ConnectionString.ToString()))
+        Using cn As New OleDbConnection(asCon.ConnectionString.ToString()), da As New OleDbDataAdapter(accSql, cn)
             da.Fill(tblAcc)
         End Using
         If JK_ReSetProgressbar("HSN BILL COPY REPORT ", "Preparing...", 0, 0, "", -1) Then Exit Sub
@@ -201,7 +201,7 @@ Partial Module pmsMdlGSTReports
         ' sale, transfer and credit parts share.
         distinctPnoSql = "Select distinct pno1 from (" & pnoSql & ") where len(pno1)>0"
         tblPno = New DataTable
-        Using da2 As New OleDbDataAdapter(distinctPnoSql, New OleDbConnection(asCon.ConnectionString.ToString()))
+        Using cn As New OleDbConnection(asCon.ConnectionString.ToString()), da2 As New OleDbDataAdapter(distinctPnoSql, cn)
             da2.Fill(tblPno)
         End Using
         If JK_ReSetProgressbar("HSN BILL COPY REPORT ", "Preparing...", 0, 0, "", -1) Then Exit Sub
@@ -219,7 +219,7 @@ Partial Module pmsMdlGSTReports
         ' single blank group.
         Sqlstr10 = "select distinct prodpack from (SELECT  iif(isnull(product.ProdPack) or product.ProdPack ='','',product.ProdPack ) as ProdPack  FROM product where product.pno1 in (" & pnoList & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & exemptCond & " " & nilCond & " " & nonGstCond & "  or product.gstProdCategory is null ) order by ProdPack  ) order by prodpack "
         tblPno = New DataTable
-        Using da3 As New OleDbDataAdapter(Sqlstr10, New OleDbConnection(asCon.ConnectionString.ToString()))
+        Using cn As New OleDbConnection(asCon.ConnectionString.ToString()), da3 As New OleDbDataAdapter(Sqlstr10, cn)
             da3.Fill(tblPno)
         End Using
 
@@ -234,10 +234,11 @@ Partial Module pmsMdlGSTReports
 
         interCount = 0
         intraCount = 0
-        ' One row per tax account (accounttype 20) found above, with its taxplan percent and
+        ' A row per tax account (accounttype 20) found above and per taxplan percent and
         ' taxplanstructure gsttype. Ordering by pcode fixes the left-to-right order of the
-        ' per-account columns in the report.
-        Sqlstr10 = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20 and party.pcode in (" & accList & ")) order by pcode"
+        ' per-account columns in the report; only an account's first row, at its lowest
+        ' percent, is used below.
+        Sqlstr10 = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20 and party.pcode in (" & accList & ")) order by pcode,percent"
         tblTaxAc = pmsFillTable(Sqlstr10, asCon)
         lp = 0
         If Val(tblTaxAc.Rows.Count) > 0 Then
@@ -248,6 +249,7 @@ Partial Module pmsMdlGSTReports
             foundRows = tblTaxAc.Select("gsttype=0 and percent>0")
             intraCount = foundRows.Length
             For lp = 0 To tblTaxAc.Rows.Count - 1
+                If lp > 0 AndAlso tblTaxAc.Rows(lp)("pcode").ToString() = tblTaxAc.Rows(lp - 1)("pcode").ToString() Then Continue For
                 accName = tblTaxAc.Rows(lp)("pname").ToString()
                 ' The account name becomes part of bracketed column names, with dots turned
                 ' into @ and spaces removed. For example, pcode 101 named "Out. Tax 5" gives
@@ -308,11 +310,10 @@ Partial Module pmsMdlGSTReports
                         If Not IsDBNull(tblTaxAc.Rows(lp)("gsttype")) Then
                             ' Taxable value and net sale are summed from gsttype 2 and 1
                             ' accounts, gsttype 0 accounts with a zero percent, and accounts
-                            ' without a gsttype. All other accounts, including rated gsttype 0
-                            ' and cess accounts, add to them only when no rated gsttype 2
-                            ' account exists (interCount 0) and at least one rated gsttype 0
-                            ' account does.
-                            If tblTaxAc.Rows(lp)("gsttype") = 2 Or tblTaxAc.Rows(lp)("gsttype") = 1 Or (interCount = 0 And intraCount >= 1) Then
+                            ' without a gsttype. Rated gsttype 0 accounts add to them only when
+                            ' no rated gsttype 2 account exists (interCount 0) and at least one
+                            ' rated gsttype 0 account does. Cess accounts never add.
+                            If tblTaxAc.Rows(lp)("gsttype") = 2 Or tblTaxAc.Rows(lp)("gsttype") = 1 Or (tblTaxAc.Rows(lp)("gsttype") = 0 And interCount = 0 And intraCount >= 1) Then
                                 onAmtSum = "iif(SUM([" & pcode & "_ON_AMT_" & accName & "])is null,0,SUM([" & pcode & "_ON_AMT_" & accName & "]))"
                                 netSaleSum = "iif(SUM([" & pcode & "_NET_SALE_" & accName & "])is null,0,SUM([" & pcode & "_NET_SALE_" & accName & "]))"
                             ElseIf Val(tblTaxAc.Rows(lp)("gsttype").ToString()) = 0 And Val(tblTaxAc.Rows(lp)("percent").ToString()) = 0 Then
@@ -325,7 +326,7 @@ Partial Module pmsMdlGSTReports
                         End If
                     Else
                         If Not IsDBNull(tblTaxAc.Rows(lp)("gsttype")) Then
-                            If tblTaxAc.Rows(lp)("gsttype") = 2 Or tblTaxAc.Rows(lp)("gsttype") = 1 Or (interCount = 0 And intraCount >= 1) Then
+                            If tblTaxAc.Rows(lp)("gsttype") = 2 Or tblTaxAc.Rows(lp)("gsttype") = 1 Or (tblTaxAc.Rows(lp)("gsttype") = 0 And interCount = 0 And intraCount >= 1) Then
                                 onAmtSum = onAmtSum & "+iif(SUM([" & pcode & "_ON_AMT_" & accName & "])is null,0,SUM([" & pcode & "_ON_AMT_" & accName & "]))"
                                 netSaleSum = netSaleSum & "+iif(SUM([" & pcode & "_NET_SALE_" & accName & "])is null,0,SUM([" & pcode & "_NET_SALE_" & accName & "]))"
                             ElseIf Val(tblTaxAc.Rows(lp)("gsttype").ToString()) = 0 And Val(tblTaxAc.Rows(lp)("percent").ToString()) = 0 Then
@@ -357,7 +358,7 @@ Partial Module pmsMdlGSTReports
                     creditSumCols = creditSumCols & ",SUM([" & pcode & "_NET_SALE_" & accName & "]) AS [NET_SALE_" & accName & "PMS4],SUM([" & pcode & "_ON_AMT_" & accName & "]) AS [ON_AMT_" & accName & "PMS4],SUM([" & pcode & "_" & accName & "]) AS [" & accName & "PMS4]"
                     If onAmtSum = "" Then
                         If Not IsDBNull(tblTaxAc.Rows(lp)("gsttype")) Then
-                            If tblTaxAc.Rows(lp)("gsttype") = 2 Or tblTaxAc.Rows(lp)("gsttype") = 1 Or (interCount = 0 And intraCount >= 1) Then
+                            If tblTaxAc.Rows(lp)("gsttype") = 2 Or tblTaxAc.Rows(lp)("gsttype") = 1 Or (tblTaxAc.Rows(lp)("gsttype") = 0 And interCount = 0 And intraCount >= 1) Then
                                 onAmtSum = "iif(SUM([" & pcode & "_ON_AMT_" & accName & "])is null,0,SUM([" & pcode & "_ON_AMT_" & accName & "]))"
                                 netSaleSum = "iif(SUM([" & pcode & "_NET_SALE_" & accName & "])is null,0,SUM([" & pcode & "_NET_SALE_" & accName & "]))"
                             ElseIf Val(tblTaxAc.Rows(lp)("gsttype").ToString()) = 0 And Val(tblTaxAc.Rows(lp)("percent").ToString()) = 0 Then
@@ -370,7 +371,7 @@ Partial Module pmsMdlGSTReports
                         End If
                     Else
                         If Not IsDBNull(tblTaxAc.Rows(lp)("gsttype")) Then
-                            If tblTaxAc.Rows(lp)("gsttype") = 2 Or tblTaxAc.Rows(lp)("gsttype") = 1 Or (interCount = 0 And intraCount >= 1) Then
+                            If tblTaxAc.Rows(lp)("gsttype") = 2 Or tblTaxAc.Rows(lp)("gsttype") = 1 Or (tblTaxAc.Rows(lp)("gsttype") = 0 And interCount = 0 And intraCount >= 1) Then
                                 onAmtSum = onAmtSum & "+iif(SUM([" & pcode & "_ON_AMT_" & accName & "])is null,0,SUM([" & pcode & "_ON_AMT_" & accName & "]))"
                                 netSaleSum = netSaleSum & "+iif(SUM([" & pcode & "_NET_SALE_" & accName & "])is null,0,SUM([" & pcode & "_NET_SALE_" & accName & "]))"
                             ElseIf Val(tblTaxAc.Rows(lp)("gsttype").ToString()) = 0 And Val(tblTaxAc.Rows(lp)("percent").ToString()) = 0 Then
