@@ -165,7 +165,7 @@ Partial Module pmsMdlGSTReports
         Dim pcode, cgstCount, sgstCount As Long
         ' Fill opens and closes the new connection it is given, built from asCon's connection
         ' string.
-        Using da As New OleDbDataAdapter(accSql, New OleDbConnection(asCon.ConnectionString.ToString()))
+        Using cn As New OleDbConnection(asCon.ConnectionString.ToString()), da As New OleDbDataAdapter(accSql, cn)
             da.Fill(dtAcc)
         End Using
         ' A True return from JK_ReSetProgressbar ends the method at once. At this point dtMain and
@@ -223,7 +223,7 @@ Partial Module pmsMdlGSTReports
         ' without matching detail lines.
         pnoSql = "Select distinct pno1 from (" & pnoUnion & ") where len(pno1)>0"
         dtList = New DataTable
-        Using da As New OleDbDataAdapter(pnoSql, New OleDbConnection(asCon.ConnectionString.ToString()))
+        Using cn As New OleDbConnection(asCon.ConnectionString.ToString()), da As New OleDbDataAdapter(pnoSql, cn)
             da.Fill(dtList)
         End Using
         If JK_Modprogress.JK_ReSetProgressbar("HSN BILL COPY REPORT ", "Preparing...", 0, 0, "", -1) Then Exit Sub
@@ -237,7 +237,7 @@ Partial Module pmsMdlGSTReports
         ' blank-HSN products stay in the list and are shown as BLANK later.
         sqlStr = "select distinct prodpack from (SELECT  iif(isnull(product.ProdPack) or product.ProdPack ='','',product.ProdPack ) as ProdPack  FROM product where product.pno1 in (" & inList & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & exemptCond & " " & nilCond & " " & nonGstCond & "  or product.gstProdCategory is null ) order by ProdPack  ) order by prodpack "
         dtList = New DataTable
-        Using da As New OleDbDataAdapter(sqlStr, New OleDbConnection(asCon.ConnectionString.ToString()))
+        Using cn As New OleDbConnection(asCon.ConnectionString.ToString()), da As New OleDbDataAdapter(sqlStr, cn)
             da.Fill(dtList)
         End Using
         If JK_Modprogress.JK_ReSetProgressbar("HSN BILL COPY REPORT ", "Preparing...", 0, 0, "", -1) Then Exit Sub
@@ -251,9 +251,10 @@ Partial Module pmsMdlGSTReports
         cgstCount = 0
         sgstCount = 0
         ' Selects the tax ledgers (party rows with accounttype=20) among the accounts found above,
-        ' with their rate and gsttype. The ORDER BY pcode fixes the order of the per-rate column
-        ' groups in the output.
-        sqlStr = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20 and party.pcode in (" & accList & ")) order by pcode"
+        ' with their rate and gsttype. The ORDER BY pcode fixes the order of the per-ledger column
+        ' groups in the output. A ledger has a row per percent and structure; only its first row,
+        ' at its lowest percent, is used below.
+        sqlStr = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20 and party.pcode in (" & accList & ")) order by pcode,percent"
         dtTax = mdlCommon.pmsFillTable(sqlStr, asCon)
         lopI = 0
         If Val(dtTax.Rows.Count) > 0 Then
@@ -266,6 +267,10 @@ Partial Module pmsMdlGSTReports
             lopI = 0
             Do Until lopI > dtTax.Rows.Count - 1
                 If JK_Modprogress.JK_ReSetProgressbar("HSN BILL COPY REPORT ", "Preparing...", 0, 0, "", -1) Then Exit Sub
+                If lopI > 0 AndAlso dtTax.Rows(lopI)("pcode").ToString() = dtTax.Rows(lopI - 1)("pcode").ToString() Then
+                    lopI = lopI + 1
+                    Continue Do
+                End If
                 taxName = dtTax.Rows(lopI)("pname").ToString()
                 ' Turns the ledger name into the column-name form, with '.' written as '@' and
                 ' spaces dropped. With pcode 105 and name 'Tax 2.5', the columns read are
@@ -344,12 +349,12 @@ Partial Module pmsMdlGSTReports
                     ' by several ledgers is not counted once per ledger. They come from CGST (2)
                     ' and IGST (1) ledgers, from an SGST ledger with a zero rate, and from ledgers
                     ' with no gsttype. When no CGST ledger has a rate but some SGST ledger has,
-                    ' every ledger contributes. Example: if a 1000 line records 1000 under both a
+                    ' every SGST ledger contributes. Example: if a 1000 line records 1000 under both a
                     ' CGST 2.5 and an SGST 2.5 ledger, TAXABLE VALUE gets 1000 from the CGST
                     ' ledger, not 2000.
                     If onAmtSum = "" Then
                         If Not IsDBNull(dtTax.Rows(lopI)("gsttype")) Then
-                            If dtTax.Rows(lopI)("gsttype") = 2 Or dtTax.Rows(lopI)("gsttype") = 1 Or (cgstCount = 0 And sgstCount >= 1) Then
+                            If dtTax.Rows(lopI)("gsttype") = 2 Or dtTax.Rows(lopI)("gsttype") = 1 Or (dtTax.Rows(lopI)("gsttype") = 0 And cgstCount = 0 And sgstCount >= 1) Then
                                 onAmtSum = "iif(SUM([" & pcode & "_ON_AMT_" & taxName & "])is null,0,SUM([" & pcode & "_ON_AMT_" & taxName & "]))"
                                 netSaleSum = "iif(SUM([" & pcode & "_NET_SALE_" & taxName & "])is null,0,SUM([" & pcode & "_NET_SALE_" & taxName & "]))"
                             ElseIf Val(dtTax.Rows(lopI)("gsttype").ToString()) = 0 And Val(dtTax.Rows(lopI)("percent").ToString()) = 0 Then
@@ -362,7 +367,7 @@ Partial Module pmsMdlGSTReports
                         End If
                     Else
                         If Not IsDBNull(dtTax.Rows(lopI)("gsttype")) Then
-                            If dtTax.Rows(lopI)("gsttype") = 2 Or dtTax.Rows(lopI)("gsttype") = 1 Or (cgstCount = 0 And sgstCount >= 1) Then
+                            If dtTax.Rows(lopI)("gsttype") = 2 Or dtTax.Rows(lopI)("gsttype") = 1 Or (dtTax.Rows(lopI)("gsttype") = 0 And cgstCount = 0 And sgstCount >= 1) Then
                                 onAmtSum = onAmtSum & "+iif(SUM([" & pcode & "_ON_AMT_" & taxName & "])is null,0,SUM([" & pcode & "_ON_AMT_" & taxName & "]))"
                                 netSaleSum = netSaleSum & "+iif(SUM([" & pcode & "_NET_SALE_" & taxName & "])is null,0,SUM([" & pcode & "_NET_SALE_" & taxName & "]))"
                             ElseIf Val(dtTax.Rows(lopI)("gsttype").ToString()) = 0 And Val(dtTax.Rows(lopI)("percent").ToString()) = 0 Then
@@ -397,7 +402,7 @@ Partial Module pmsMdlGSTReports
                     ' come later in dtTax.
                     If onAmtSum = "" Then
                         If Not IsDBNull(dtTax.Rows(lopI)("gsttype")) Then
-                            If dtTax.Rows(lopI)("gsttype") = 2 Or dtTax.Rows(lopI)("gsttype") = 1 Or (cgstCount = 0 And sgstCount >= 1) Then
+                            If dtTax.Rows(lopI)("gsttype") = 2 Or dtTax.Rows(lopI)("gsttype") = 1 Or (dtTax.Rows(lopI)("gsttype") = 0 And cgstCount = 0 And sgstCount >= 1) Then
                                 onAmtSum = "iif(SUM([" & pcode & "_ON_AMT_" & taxName & "])is null,0,SUM([" & pcode & "_ON_AMT_" & taxName & "]))"
                                 netSaleSum = "iif(SUM([" & pcode & "_NET_SALE_" & taxName & "])is null,0,SUM([" & pcode & "_NET_SALE_" & taxName & "]))"
                             ElseIf Val(dtTax.Rows(lopI)("gsttype").ToString()) = 0 And Val(dtTax.Rows(lopI)("percent").ToString()) = 0 Then
@@ -410,7 +415,7 @@ Partial Module pmsMdlGSTReports
                         End If
                     Else
                         If Not IsDBNull(dtTax.Rows(lopI)("gsttype")) Then
-                            If dtTax.Rows(lopI)("gsttype") = 2 Or dtTax.Rows(lopI)("gsttype") = 1 Or (cgstCount = 0 And sgstCount >= 1) Then
+                            If dtTax.Rows(lopI)("gsttype") = 2 Or dtTax.Rows(lopI)("gsttype") = 1 Or (dtTax.Rows(lopI)("gsttype") = 0 And cgstCount = 0 And sgstCount >= 1) Then
                                 onAmtSum = onAmtSum & "+iif(SUM([" & pcode & "_ON_AMT_" & taxName & "])is null,0,SUM([" & pcode & "_ON_AMT_" & taxName & "]))"
                                 netSaleSum = netSaleSum & "+iif(SUM([" & pcode & "_NET_SALE_" & taxName & "])is null,0,SUM([" & pcode & "_NET_SALE_" & taxName & "]))"
                             ElseIf Val(dtTax.Rows(lopI)("gsttype").ToString()) = 0 And Val(dtTax.Rows(lopI)("percent").ToString()) = 0 Then
