@@ -191,7 +191,7 @@ Partial Module pmsMdlGSTReports
 
         ' The adapter opens and closes its own connection built from asCon's connection
         ' string, so asCon's open or closed state is left as it was.
-        Using adp As New OleDb.OleDbDataAdapter(billqry, New OleDb.OleDbConnection(asCon.ConnectionString.ToString))
+        Using cn As New OleDb.OleDbConnection(asCon.ConnectionString.ToString), adp As New OleDb.OleDbDataAdapter(billqry, cn)
             adp.Fill(dtbcomb)
         End Using
 
@@ -245,7 +245,7 @@ Partial Module pmsMdlGSTReports
         ' Distinct, non-empty product codes, used to find the HSN codes in scope.
         qurstra = "Select distinct pno1 from (" & qrprd & ") where len(pno1)>0"
         dtb1 = New DataTable
-        Using adp As New OleDb.OleDbDataAdapter(qurstra, New OleDb.OleDbConnection(asCon.ConnectionString.ToString))
+        Using cn As New OleDb.OleDbConnection(asCon.ConnectionString.ToString), adp As New OleDb.OleDbDataAdapter(qurstra, cn)
             adp.Fill(dtb1)
         End Using
 
@@ -264,7 +264,7 @@ Partial Module pmsMdlGSTReports
         ' collapsed to ''.
         qurstr = "select distinct prodpack from (SELECT  iif(isnull(product.ProdPack) or product.ProdPack ='','',product.ProdPack ) as ProdPack  FROM product where product.pno1 in (" & strgroup & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & str1 & " " & str2 & " " & str3 & "  or product.gstProdCategory is null ) order by ProdPack  ) order by prodpack "
         dtb1 = New DataTable
-        Using adp As New OleDb.OleDbDataAdapter(qurstr, New OleDb.OleDbConnection(asCon.ConnectionString.ToString))
+        Using cn As New OleDb.OleDbConnection(asCon.ConnectionString.ToString), adp As New OleDb.OleDbDataAdapter(qurstr, cn)
             adp.Fill(dtb1)
         End Using
         strgroup = "0"
@@ -283,9 +283,10 @@ Partial Module pmsMdlGSTReports
         Dim cgstcnt As Long = 0
         Dim sgstcnt As Long = 0
         Dim rwchk() As DataRow
-        ' One row per tax account (accounttype 20) used in the period, with its rate and
-        ' gsttype. Ordering by pcode keeps the per-account column order stable between runs.
-        qurstr = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20 and party.pcode in (" & strin & ")) order by pcode"
+        ' A row per tax account (accounttype 20) used in the period and per rate and gsttype.
+        ' Ordering by pcode keeps the per-account column order stable between runs; only an
+        ' account's first row, at its lowest rate, is used below.
+        qurstr = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20 and party.pcode in (" & strin & ")) order by pcode,percent"
         dtpar = mdlCommon.pmsFillTable(qurstr, asCon)
         j = 0
         If Val(dtpar.Rows.Count) > 0 Then
@@ -297,6 +298,10 @@ Partial Module pmsMdlGSTReports
             sgstcnt = rwchk.Length
             j = 0
             Do While j <= dtpar.Rows.Count - 1
+                If j > 0 AndAlso dtpar.Rows(j)("pcode").ToString = dtpar.Rows(j - 1)("pcode").ToString Then
+                    j = j + 1
+                    Continue Do
+                End If
                 partyTag = dtpar.Rows(j)("pname").ToString
                 ' The tag becomes part of bracketed column names, so dots become @ and spaces
                 ' are removed. An account named "S.G.S.T 9%" with pcode 12 is read from
@@ -361,12 +366,12 @@ Partial Module pmsMdlGSTReports
                         If Not IsDBNull(dtpar.Rows(j)("gsttype")) Then
                             ' Taxable value and net sale are summed only from some accounts:
                             ' IGST (1), CGST (2), SGST (0) with a zero percent, accounts with
-                            ' no gsttype, or any typed account when no CGST account has a
+                            ' no gsttype, or any SGST account when no CGST account has a
                             ' positive rate but an SGST one does. SGST accounts with a
                             ' positive rate are skipped while a positive CGST account exists.
                             ' If a bill's CGST and SGST columns both carry a base of 100, the
                             ' taxable value stays 100 rather than 200.
-                            If dtpar.Rows(j)("gsttype") = 2 Or dtpar.Rows(j)("gsttype") = 1 Or (cgstcnt = 0 And sgstcnt >= 1) Then
+                            If dtpar.Rows(j)("gsttype") = 2 Or dtpar.Rows(j)("gsttype") = 1 Or (dtpar.Rows(j)("gsttype") = 0 And cgstcnt = 0 And sgstcnt >= 1) Then
                                 onAmtExpr = "iif(SUM([" & pcodeval & "_ON_AMT_" & partyTag & "])is null,0,SUM([" & pcodeval & "_ON_AMT_" & partyTag & "]))"
                                 netSaleExpr = "iif(SUM([" & pcodeval & "_NET_SALE_" & partyTag & "])is null,0,SUM([" & pcodeval & "_NET_SALE_" & partyTag & "]))"
                             ElseIf Val(dtpar.Rows(j)("gsttype").ToString) = 0 And Val(dtpar.Rows(j)("percent").ToString) = 0 Then
@@ -379,7 +384,7 @@ Partial Module pmsMdlGSTReports
                         End If
                     Else
                         If Not IsDBNull(dtpar.Rows(j)("gsttype")) Then
-                            If dtpar.Rows(j)("gsttype") = 2 Or dtpar.Rows(j)("gsttype") = 1 Or (cgstcnt = 0 And sgstcnt >= 1) Then
+                            If dtpar.Rows(j)("gsttype") = 2 Or dtpar.Rows(j)("gsttype") = 1 Or (dtpar.Rows(j)("gsttype") = 0 And cgstcnt = 0 And sgstcnt >= 1) Then
                                 onAmtExpr = onAmtExpr & "+iif(SUM([" & pcodeval & "_ON_AMT_" & partyTag & "])is null,0,SUM([" & pcodeval & "_ON_AMT_" & partyTag & "]))"
                                 netSaleExpr = netSaleExpr & "+iif(SUM([" & pcodeval & "_NET_SALE_" & partyTag & "])is null,0,SUM([" & pcodeval & "_NET_SALE_" & partyTag & "]))"
                             ElseIf Val(dtpar.Rows(j)("gsttype").ToString) = 0 And Val(dtpar.Rows(j)("percent").ToString) = 0 Then
@@ -405,7 +410,7 @@ Partial Module pmsMdlGSTReports
                     sumPms4Debit = sumPms4Debit & ",SUM([" & pcodeval & "_NET_SALE_" & partyTag & "]) AS [NET_SALE_" & partyTag & "PMS4],SUM([" & pcodeval & "_ON_AMT_" & partyTag & "]) AS [ON_AMT_" & partyTag & "PMS4],SUM([" & pcodeval & "_" & partyTag & "]) AS [" & partyTag & "PMS4]"
                     If onAmtExpr = "" Then
                         If Not IsDBNull(dtpar.Rows(j)("gsttype")) Then
-                            If dtpar.Rows(j)("gsttype") = 2 Or dtpar.Rows(j)("gsttype") = 1 Or (cgstcnt = 0 And sgstcnt >= 1) Then
+                            If dtpar.Rows(j)("gsttype") = 2 Or dtpar.Rows(j)("gsttype") = 1 Or (dtpar.Rows(j)("gsttype") = 0 And cgstcnt = 0 And sgstcnt >= 1) Then
                                 onAmtExpr = "iif(SUM([" & pcodeval & "_ON_AMT_" & partyTag & "])is null,0,SUM([" & pcodeval & "_ON_AMT_" & partyTag & "]))"
                                 netSaleExpr = "iif(SUM([" & pcodeval & "_NET_SALE_" & partyTag & "])is null,0,SUM([" & pcodeval & "_NET_SALE_" & partyTag & "]))"
                             ElseIf Val(dtpar.Rows(j)("gsttype").ToString) = 0 And Val(dtpar.Rows(j)("percent").ToString) = 0 Then
@@ -418,7 +423,7 @@ Partial Module pmsMdlGSTReports
                         End If
                     Else
                         If Not IsDBNull(dtpar.Rows(j)("gsttype")) Then
-                            If dtpar.Rows(j)("gsttype") = 2 Or dtpar.Rows(j)("gsttype") = 1 Or (cgstcnt = 0 And sgstcnt >= 1) Then
+                            If dtpar.Rows(j)("gsttype") = 2 Or dtpar.Rows(j)("gsttype") = 1 Or (dtpar.Rows(j)("gsttype") = 0 And cgstcnt = 0 And sgstcnt >= 1) Then
                                 onAmtExpr = onAmtExpr & "+iif(SUM([" & pcodeval & "_ON_AMT_" & partyTag & "])is null,0,SUM([" & pcodeval & "_ON_AMT_" & partyTag & "]))"
                                 netSaleExpr = netSaleExpr & "+iif(SUM([" & pcodeval & "_NET_SALE_" & partyTag & "])is null,0,SUM([" & pcodeval & "_NET_SALE_" & partyTag & "]))"
                             ElseIf Val(dtpar.Rows(j)("gsttype").ToString) = 0 And Val(dtpar.Rows(j)("percent").ToString) = 0 Then
