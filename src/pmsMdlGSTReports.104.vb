@@ -161,7 +161,7 @@ Partial Module pmsMdlGSTReports
             Dim TrnsCnt2 As Long = 0
 
             Dim GetBillTrns1 As String
-            GetBillTrns1 = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode"
+            GetBillTrns1 = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode,percent"
             Dim PartyTrns1 As New DataTable
             PartyTrns1 = pmsFillTable(GetBillTrns1, asCon)
             Dim DTIGSTPP1() As DataRow
@@ -174,6 +174,10 @@ Partial Module pmsMdlGSTReports
                 TrnsCnt2 = DTIGSTPP1.Length
 
                 For zq As Integer = 0 To PartyTrns1.Rows.Count - 1
+                    ' A party has a row per percent and structure. Rows are ordered by pcode and
+                    ' percent, so only the first row of each party adds its columns, and a party
+                    ' that a plan uses at 0 percent keeps its taxable column.
+                    If zq > 0 AndAlso PartyTrns1.Rows(zq)("pcode").ToString = PartyTrns1.Rows(zq - 1)("pcode").ToString Then Continue For
                     PartyName = PartyTrns1.Rows(zq)("pname").ToString
                     ' Per-party tax columns are named code_name, with dots turned to @ and spaces
                     ' removed. For example, pcode 12 with name "C. G S T" reads column [12_C@GST]
@@ -182,8 +186,7 @@ Partial Module pmsMdlGSTReports
                     PartyCode = Val(PartyTrns1.Rows(zq)("pcode").ToString)
                     If Not IsDBNull(PartyTrns1.Rows(zq)("gsttype")) Then
                         ' Types map as 0 to SGST, 2 to CGST, 1 to IGST and 4 to cess; any other
-                        ' gsttype adds no tax term. A party listed under several rows appends its
-                        ' term once per row.
+                        ' gsttype adds no tax term.
                         If PartyTrns1.Rows(zq)("gsttype") = 0 Then
                             If ChrComSGST = "" Then
                                 ' Each term wraps SUM in iif(... is null,0,...) because in Jet SQL
@@ -227,7 +230,7 @@ Partial Module pmsMdlGSTReports
                             ' gsttype 1 or 2, untyped parties, and gsttype 0 at 0 percent. Rated
                             ' gsttype-0 parties count only when no rated gsttype-2 party exists
                             ' (TrnsCnt = 0 and TrnsCnt2 >= 1).
-                            If ((PartyTrns1.Rows(zq)("gsttype") = 2 Or PartyTrns1.Rows(zq)("gsttype") = 1) Or (TrnsCnt = 0 And TrnsCnt2 >= 1)) Then
+                            If ((PartyTrns1.Rows(zq)("gsttype") = 2 Or PartyTrns1.Rows(zq)("gsttype") = 1) Or (PartyTrns1.Rows(zq)("gsttype") = 0 And TrnsCnt = 0 And TrnsCnt2 >= 1)) Then
                                 InsPercent = "iif(SUM([" & PartyCode & "_ON_AMT_" & PartyName & "]) is null,0,SUM([" & PartyCode & "_ON_AMT_" & PartyName & "]))"
                             Else
                                 If Val(PartyTrns1.Rows(zq)("gsttype").ToString) = 0 And Val(PartyTrns1.Rows(zq)("percent").ToString) = 0 Then
@@ -240,7 +243,7 @@ Partial Module pmsMdlGSTReports
                     Else
                         InsAmtPer = InsAmtPer + "+iif(SUM([" & PartyCode & "_" & PartyName & "])is null,0,SUM([" & PartyCode & "_" & PartyName & "]))"
                         If Not IsDBNull(PartyTrns1.Rows(zq)("gsttype")) Then
-                            If ((PartyTrns1.Rows(zq)("gsttype") = 2 Or PartyTrns1.Rows(zq)("gsttype") = 1) Or (TrnsCnt = 0 And TrnsCnt2 >= 1)) Then
+                            If ((PartyTrns1.Rows(zq)("gsttype") = 2 Or PartyTrns1.Rows(zq)("gsttype") = 1) Or (PartyTrns1.Rows(zq)("gsttype") = 0 And TrnsCnt = 0 And TrnsCnt2 >= 1)) Then
                                 InsPercent = InsPercent & "+iif(SUM([" & PartyCode & "_ON_AMT_" & PartyName & "]) is null,0,SUM([" & PartyCode & "_ON_AMT_" & PartyName & "]))"
                             Else
                                 If Val(PartyTrns1.Rows(zq)("gsttype").ToString) = 0 And Val(PartyTrns1.Rows(zq)("percent").ToString) = 0 Then
