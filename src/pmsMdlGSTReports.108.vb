@@ -221,7 +221,7 @@ Partial Module pmsMdlGSTReports
 
             Dim sbCGSTCnt As Long = 0, sbSGSTCnt As Long = 0
 
-            dt = pmsFillTable("select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode", asCon)
+            dt = pmsFillTable("select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode,percent", asCon)
             If dt.Rows.Count > 0 Then
                 Dim drR() As DataRow
 
@@ -233,6 +233,13 @@ Partial Module pmsMdlGSTReports
                 sbSGSTCnt = drR.Length
                 istRow = 0
                 Do While istRow <= dt.Rows.Count - 1
+                    ' An account has a row per percent and structure. Rows are ordered by pcode
+                    ' and percent, so only the first row of each account adds its columns, and an
+                    ' account that a plan uses at 0 percent keeps its taxable column.
+                    If istRow > 0 AndAlso dt.Rows(istRow)("pcode").ToString = dt.Rows(istRow - 1)("pcode").ToString Then
+                        istRow = istRow + 1
+                        Continue Do
+                    End If
                     as1 = dt.Rows(istRow)("pname").ToString
                     ' Column names are built from pcode and name, with dots turned into @ and
                     ' spaces removed. For example, pcode 12 and name "C.G.S.T 9" give
@@ -291,7 +298,7 @@ Partial Module pmsMdlGSTReports
                             ' and from every State/UT account when no positive-percent CGST
                             ' account exists. Otherwise positive-percent State/UT accounts add no
                             ' ON_AMT column.
-                            If dt.Rows(istRow)("gsttype") = 2 Or dt.Rows(istRow)("gsttype") = 1 Or (sbCGSTCnt = 0 And sbSGSTCnt >= 1) Then
+                            If dt.Rows(istRow)("gsttype") = 2 Or dt.Rows(istRow)("gsttype") = 1 Or (dt.Rows(istRow)("gsttype") = 0 And sbCGSTCnt = 0 And sbSGSTCnt >= 1) Then
                                 sbSlbr = "iif(SUM([" & as2 & "_ON_AMT_" & as1 & "]) is null,0,SUM([" & as2 & "_ON_AMT_" & as1 & "]))"
                             Else
                                 If Val(dt.Rows(istRow)("gsttype").ToString) = 0 And Val(dt.Rows(istRow)("percent").ToString) = 0 Then
@@ -305,7 +312,7 @@ Partial Module pmsMdlGSTReports
                         sc16r2 = sc16r2 & "+iif(SUM([" & as2 & "_" & as1 & "])is null,0,SUM([" & as2 & "_" & as1 & "]))"
                         If Not IsDBNull(dt.Rows(istRow)("gsttype")) Then
 
-                            If dt.Rows(istRow)("gsttype") = 2 Or dt.Rows(istRow)("gsttype") = 1 Or (sbCGSTCnt = 0 And sbSGSTCnt >= 1) Then
+                            If dt.Rows(istRow)("gsttype") = 2 Or dt.Rows(istRow)("gsttype") = 1 Or (dt.Rows(istRow)("gsttype") = 0 And sbCGSTCnt = 0 And sbSGSTCnt >= 1) Then
                                 sbSlbr = sbSlbr & "+iif(SUM([" & as2 & "_ON_AMT_" & as1 & "]) is null,0,SUM([" & as2 & "_ON_AMT_" & as1 & "]))"
                             Else
                                 If Val(dt.Rows(istRow)("gsttype").ToString) = 0 And Val(dt.Rows(istRow)("percent").ToString) = 0 Then
