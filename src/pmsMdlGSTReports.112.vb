@@ -54,7 +54,7 @@ Partial Module pmsMdlGSTReports
         ' Each tax account (accounttype 20) has its own amount column named pcode_pname, with "."
         ' turned into "@" and spaces removed. For example, pcode 105 named "C.G.S.T 9" gives
         ' [105_C@G@S@T9], and its base amount is in [105_ON_AMT_C@G@S@T9].
-        asSql = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode"
+        asSql = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode,percent"
         dtcdnot = pmsFillTable(asSql, asCon)
         If dtcdnot.Rows.Count > 0 Then
             ' These counts decide which ON_AMT columns make up the taxable value.
@@ -62,6 +62,13 @@ Partial Module pmsMdlGSTReports
             rowcnt6 = dtcdnot.Select("gsttype=0 and percent>0").Length
             Dim i5 As Integer = 0
             While i5 <= dtcdnot.Rows.Count - 1
+                ' An account has a row per percent and structure. Rows are ordered by pcode and
+                ' percent, so only the first row of each account adds its columns, and an
+                ' account that a plan uses at 0 percent keeps its taxable column.
+                If i5 > 0 AndAlso dtcdnot.Rows(i5)("pcode").ToString = dtcdnot.Rows(i5 - 1)("pcode").ToString Then
+                    i5 = i5 + 1
+                    Continue While
+                End If
                 sCol3 = dtcdnot.Rows(i5)("pname").ToString
                 sCol3 = sCol3.Replace(".", "@").Replace(" ", "")
                 sPCode = Val(dtcdnot.Rows(i5)("pcode").ToString)
@@ -107,11 +114,11 @@ Partial Module pmsMdlGSTReports
                 If sCol = "" Then
                     sGR = "iif(SUM([" & sPCode & "_" & sCol3 & "])is null,0,SUM([" & sPCode & "_" & sCol3 & "]))"
                     If Not IsDBNull(dtcdnot.Rows(i5)("gsttype")) Then
-                        ' Every account adds its base when there is no positive-rate gsttype 2
-                        ' account but at least one gsttype 0. Otherwise only gsttype 1 and 2
-                        ' accounts, zero-percent gsttype 0 accounts and accounts with no structure
-                        ' add to the taxable value.
-                        If (dtcdnot.Rows(i5)("gsttype")) = 2 Or (dtcdnot.Rows(i5)("gsttype")) = 1 Or (rowcnt2 = 0 And rowcnt6 >= 1) Then
+                        ' Every gsttype 0 account adds its base when there is no positive-rate
+                        ' gsttype 2 account but at least one gsttype 0. Otherwise only gsttype 1
+                        ' and 2 accounts, zero-percent gsttype 0 accounts and accounts with no
+                        ' structure add to the taxable value.
+                        If (dtcdnot.Rows(i5)("gsttype")) = 2 Or (dtcdnot.Rows(i5)("gsttype")) = 1 Or ((dtcdnot.Rows(i5)("gsttype")) = 0 And rowcnt2 = 0 And rowcnt6 >= 1) Then
                             sCol = "iif(SUM([" & sPCode & "_" & "ON_AMT_" & sCol3 & "]) is null,0,SUM([" & sPCode & "_" & "ON_AMT_" & sCol3 & "]))"
                         Else
                             If Val(dtcdnot.Rows(i5)("gsttype").ToString) = 0 And Val(dtcdnot.Rows(i5)("percent").ToString) = 0 Then
@@ -124,7 +131,7 @@ Partial Module pmsMdlGSTReports
                 Else
                     sGR = sGR & "+" & "iif(SUM([" & sPCode & "_" & sCol3 & "])is null,0,SUM([" & sPCode & "_" & sCol3 & "]))"
                     If Not IsDBNull(dtcdnot.Rows(i5)("gsttype")) Then
-                        If (dtcdnot.Rows(i5)("gsttype")) = 2 Or (dtcdnot.Rows(i5)("gsttype")) = 1 Or (rowcnt2 = 0 And rowcnt6 >= 1) Then
+                        If (dtcdnot.Rows(i5)("gsttype")) = 2 Or (dtcdnot.Rows(i5)("gsttype")) = 1 Or ((dtcdnot.Rows(i5)("gsttype")) = 0 And rowcnt2 = 0 And rowcnt6 >= 1) Then
                             sCol = sCol & "+" & "iif(SUM([" & sPCode & "_" & "ON_AMT_" & sCol3 & "]) is null,0,SUM([" & sPCode & "_" & "ON_AMT_" & sCol3 & "]))"
                         Else
                             If Val(dtcdnot.Rows(i5)("gsttype").ToString) = 0 And Val(dtcdnot.Rows(i5)("percent").ToString) = 0 Then
