@@ -60,7 +60,7 @@ Partial Module pmsMdlGSTReports
         Dim rowoursCGST As DataRow()
         Dim rowoursSGST As DataRow()
         k = 0 : y = 0
-        query = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode"
+        query = "select pname,pcode,percent,gsttype from(select distinct party.pname,party.pcode,taxplan.percent,taxplanstructure.StructureName,taxplanstructure.gsttype from ( party left join taxplan on party.pcode=taxplan.account) LEFT JOIN taxplanstructure ON party.pcode = taxplanstructure.AccountNo where accounttype=20) order by pcode,percent"
         dtpur = pmsFillTable(query, asCon)
         If dtpur.Rows.Count > 0 Then
             ' k and y count the CGST-type and SGST-type accounts with a rate above zero. Below,
@@ -71,6 +71,13 @@ Partial Module pmsMdlGSTReports
             y = rowoursSGST.Length
             pdifff = 0
             Do While pdifff <= (dtpur.Rows.Count - 1)
+                ' An account has a row per percent and structure. Rows are ordered by pcode and
+                ' percent, so only the first row of each account adds its columns, and an
+                ' account that a plan uses at 0 percent keeps its taxable column.
+                If pdifff > 0 AndAlso dtpur.Rows(pdifff)("pcode").ToString = dtpur.Rows(pdifff - 1)("pcode").ToString Then
+                    pdifff = pdifff + 1
+                    Continue Do
+                End If
                 ch1 = dtpur.Rows(pdifff)("pname").ToString
                 ' Each account becomes a pair of Jet column names. The names are built from the
                 ' account code and the account name, with dots turned into @ and spaces dropped.
@@ -124,7 +131,7 @@ Partial Module pmsMdlGSTReports
                         ' zero, or when their own rate is zero, so a CGST and SGST pair on one
                         ' line does not add the same base twice. Cess-type (4) accounts never add
                         ' it.
-                        If (dtpur.Rows(pdifff)("gsttype") = 2 Or dtpur.Rows(pdifff)("gsttype") = 1 Or (k = 0 And y >= 1)) Then
+                        If (dtpur.Rows(pdifff)("gsttype") = 2 Or dtpur.Rows(pdifff)("gsttype") = 1 Or (dtpur.Rows(pdifff)("gsttype") = 0 And k = 0 And y >= 1)) Then
                             asql = "iif(SUM([" & taxpercent & "_ON_AMT_" & ch1 & "]) is null,0,SUM([" & taxpercent & "_ON_AMT_" & ch1 & "]))"
                         ElseIf Val(dtpur.Rows(pdifff)("gsttype").ToString) = 0 And Val(dtpur.Rows(pdifff)("percent").ToString) = 0 Then
                             asql = "iif(SUM([" & taxpercent & "_ON_AMT_" & ch1 & "]) is null,0,SUM([" & taxpercent & "_ON_AMT_" & ch1 & "]))"
@@ -136,7 +143,7 @@ Partial Module pmsMdlGSTReports
                 Else
                     acheck2 = acheck2 & "+iif(SUM([" & taxpercent & "_" & ch1 & "])is null,0,SUM([" & taxpercent & "_" & ch1 & "]))"
                     If IsDBNull(dtpur.Rows(pdifff)("gsttype")) = False Then       ' Purchase of non-GST product
-                        If (dtpur.Rows(pdifff)("gsttype") = 2 Or dtpur.Rows(pdifff)("gsttype") = 1 Or (k = 0 And y >= 1)) Then
+                        If (dtpur.Rows(pdifff)("gsttype") = 2 Or dtpur.Rows(pdifff)("gsttype") = 1 Or (dtpur.Rows(pdifff)("gsttype") = 0 And k = 0 And y >= 1)) Then
                             asql = asql & "+iif(SUM([" & taxpercent & "_ON_AMT_" & ch1 & "]) is null,0,SUM([" & taxpercent & "_ON_AMT_" & ch1 & "]))"
                         ElseIf Val(dtpur.Rows(pdifff)("gsttype").ToString) = 0 And Val(dtpur.Rows(pdifff)("percent").ToString) = 0 Then
                             asql = asql & "+iif(SUM([" & taxpercent & "_ON_AMT_" & ch1 & "]) is null,0,SUM([" & taxpercent & "_ON_AMT_" & ch1 & "]))"
