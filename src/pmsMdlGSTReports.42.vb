@@ -427,7 +427,7 @@ Partial Module pmsMdlGSTReports
                 "left JOIN StateMaster On party.STATECODE = StateMaster.StateCode) " &
                 " left JOIN CreditDETAIL On " & If(Fast, " Credit_TaxAc.RecPos= creditdetail.AutoInc", "(Credit_TAXaC.INVNO=CreditDETAIL.CreditNO And Credit_TAXaC.PNO1=CreditDETAIL.PNO1 And Credit_TAXaC.BATCHNO=CreditDETAIL.BATCHNO And iif(Credit_taxac.prodpos Is null,0,Credit_taxac.prodpos)=iif(Creditdetail.productpos Is null,0,Creditdetail.productpos))") & ")  " & " " &
                 "left join product On Creditdetail.pno1=product.pno1)" &
-                "" & If(Fast, " left join (select 'SALE-'+sale.invno as invno,gross from  sale) as sale on creditdetail.retinvno=sale.invno) ", " left join sale on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno))") &
+                "" & If(Fast, " left join (select 'SALE-'+sale.invno as invno,gross from  sale) as sale on creditdetail.retinvno=sale.invno) ", " left join sale on (((ucase(left(creditdetail.retinvno,5))='SALE-' or ucase(left(creditdetail.retinvno,5))='TOUT-') and mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno) or creditdetail.retinvno=sale.invno))") &
                 " left join [unit] on product.unit=[unit].unitno where (party.bstno IS NULL OR  len(trim(party.bstno)) = 0) and iif((Party.STATECODE = '" & lt.Rows(0)("STATECODE").ToString.Replace("'", "''") & "'),credit.gross > 0,credit.gross <= " & lupperlimit & ")" &
                 " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & GoodsCond & " " & ServiceCond & " " & CFilter & "  or product.gstProdCategory is null )  AND Creditdetail.quantity > 0  " &
                 " " &
@@ -444,7 +444,7 @@ Partial Module pmsMdlGSTReports
             ' into onamt4msg. For example, sales of 10000 and credits of 1500 at one state and
             ' rate give a Taxable Value of 8500 and an onamt4msg of 1500. Credit notes are tested
             ' against credit.gross, not the sale's gross. Their retinvno is matched to the sale
-            ' either as "SALE-"+invno or by dropping the first five characters, so "SALE-1042"
+            ' either as "SALE-"+invno or by dropping a "SALE-" or "TOUT-" prefix, so "SALE-1042"
             ' matches invno 1042.
             If b2cscdnr = True Then
                 qrymain = "Select [Type] ,[Place Of Supply],[Applicable % of Tax Rate2] as [Applicable % of Tax Rate],[Rate], sum([Taxable Value2]) as [Taxable Value], sum([Cess Amount2]) as [Cess Amount],[E-Commerce GSTIN],sum([Taxable Value3]) as [onamt4msg]  from( " & qrymain1 & " union all " & qrymain2 & ") group by [Type] ,[Place Of Supply],[Rate],[Applicable % of Tax Rate2],[E-Commerce GSTIN] order by [Place Of Supply],[Rate]"
