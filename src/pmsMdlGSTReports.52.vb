@@ -78,7 +78,7 @@ Partial Module pmsMdlGSTReports
 
         ' Rows with no temp match, or with GST type 4, drop out, because the comparison with a
         ' null dinteger fails. The credit note's original invoice joins to sale with or without
-        ' its five-character prefix. Refunds are not checked against the invoice value limit.
+        ' a "SALE-" or "TOUT-" prefix. Refunds are not checked against the invoice value limit.
         sString3 = "" +
                 " SELECT 'C' as doctype,'' as invnature,'01-Sales Return' as REASONOFRETURN,iif(credit.PREGST=0,'N','Y') as gsttype,credit.creditno as invno,credit.csno , credit.creditdate as invdate " +
                 " , credit.pcode as PartyCode, party.pname as PartyName, party.bstno, party.STATECODE,   StateMaster.StateName, credit.gross, creditdetail.pno1 as ProductCode,  " +
@@ -90,7 +90,7 @@ Partial Module pmsMdlGSTReports
                 " FROM (((((credit LEFT JOIN creditdetail ON credit.creditno = creditdetail.creditno)" +
                 " LEFT JOIN product ON creditdetail.pno1 = product.pno1)  " +
                 " LEFT JOIN party ON credit.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode)" +
-                " left join sale on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno))" +
+                " left join sale on (((ucase(left(creditdetail.retinvno,5))='SALE-' or ucase(left(creditdetail.retinvno,5))='TOUT-') and mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno) or creditdetail.retinvno=sale.invno))" +
                 "LEFT JOIN temp ON creditdetail.taxtype = temp.dstring " +
                 " where (party.bstno IS NULL OR  party.bstno = '') and Party.STATECODE <> '" & Replace(dtCompany.Rows(0)("STATECODE").ToString, "'", "''") & "' and sale.gross > " & MnoAmt & " and credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  and temp.dinteger <> 4 " &
                 " union  " &
