@@ -103,8 +103,8 @@ Partial Module pmsMdlGSTReports
             ' With lcr, a credit note is kept only if its party has a GSTIN, or if the party has
             ' no GSTIN, is in another state and its matched sale's gross exceeds vunreggst. Under
             ' this filter, unregistered parties in the company's own state never contribute a
-            ' deduction. RetInvno matches sale.invno either whole or from its sixth character on,
-            ' so "XXXXX1042" also matches invoice "1042".
+            ' deduction. RetInvno matches sale.invno either whole or less a "SALE-" or "TOUT-"
+            ' prefix, so "SALE-1042" also matches invoice "1042".
             lccnfgst = " SELECT product.ITC AS ITC, credit.CSNO as no1, 1 as tp, 'CREDIT' as DocumentType," &
                                     "credit.INVMODE, credit.creditno as invno, credit.creditdate as invdate, credit.pcode as PartyCode, party.pname as PartyName, party.bstno as GSTIN, party.STATECODE, " &
                                     " StateMaster.StateName, credit.gross, creditdetail.pno1 as ProductCode, " &
@@ -120,7 +120,7 @@ Partial Module pmsMdlGSTReports
                                     " LEFT JOIN party ON credit.pcode = party.pcode)" &
                                     " left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode)" &
                                     " LEFT JOIN UNIT ON product.unit=unit.unitno) " &
-                                    " left join sale on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno)" &
+                                    " left join sale on (((ucase(left(creditdetail.retinvno,5))='SALE-' or ucase(left(creditdetail.retinvno,5))='TOUT-') and mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno) or creditdetail.retinvno=sale.invno)" &
                                     ") where iif((party.bstno IS NULL OR " &
                                     " party.bstno = '') and Party.STATECODE <> '" & dtcCompST.Rows(0).Item("STATECODE") & "',sale.gross >" & vunreggst & ",party.bstno <> '') and credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  "
             dtgstGrp1RateOnly = pmsFillTable(lccnfgst, asCon)
