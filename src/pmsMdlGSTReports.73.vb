@@ -281,7 +281,7 @@ Partial Module pmsMdlGSTReports
                & " FROM ((((((credit LEFT JOIN creditdetail ON credit.creditno = creditdetail.creditno)" _
                & " LEFT JOIN product ON creditdetail.pno1 = product.pno1) " _
           & " LEFT JOIN party ON credit.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN UNIT ON product.unit=unit.unitno) " _
-          & " left join sale on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno)) LEFT JOIN temp ON creditdetail.taxtype = temp.dstring where (party.bstno IS NULL OR " _
+          & " left join sale on (((ucase(left(creditdetail.retinvno,5))='SALE-' or ucase(left(creditdetail.retinvno,5))='TOUT-') and mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno) or creditdetail.retinvno=sale.invno)) LEFT JOIN temp ON creditdetail.taxtype = temp.dstring where (party.bstno IS NULL OR " _
           & " party.bstno = '') and iif((Party.STATECODE = '" & dtPjcompany.Rows(0)!STATECODE & "'),sale.gross > 0,sale.gross <= " & UnBlkLMT & ") and creditdetail.quantity > 0 " _
           & " and credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and (product.gstProdCategory=1 or product.gstProdCategory=0 " & ajs15 & " " & ajs18 & " " & ajs17 & "   or product.gstProdCategory is null ) " _
           & " group by product.ITC, credit.CSNO,credit.INVMODE, credit.creditno , credit.creditdate, credit.pcode , party.pname, " _
