@@ -665,7 +665,7 @@ Partial Module pmsMdlGSTReports
 
         S_Sql2 = sql
         ' Credit notes of registered parties (non-empty bstno), negated so they net against sales.
-        ' The sale join matches retinvno either whole or from its sixth character on. Description
+        ' The sale join matches retinvno either whole or less a "SALE-" or "TOUT-" prefix. Description
         ' comes from the HSN master, as in the sales query.
         S_Sql3 = "Select IIF(HSNCODE='','BLANK',HSNCODE) AS HSNNO,IIF(HSNCODE='',FIRST(ProductName),iif(hsndesc is null or hsndesc='','',hsndesc)) AS [Description],FIRST(unitname) as [UQC_1], sum(quantity)*(-1) as [Total Quantity2],(" _
                             & s14 & " + " & s12 & " + " & s10 & " + " & s11 & " + " & s13 & ")*(-1) AS [Total Value2] , " _
@@ -691,7 +691,7 @@ Partial Module pmsMdlGSTReports
                             & "StateMaster On party.STATECODE = StateMaster.StateCode) " _
                             & " left JOIN CreditDETAIL On (Credit_TAXaC.INVNO=CreditDETAIL.CreditNO And Credit_TAXaC.PNO1=CreditDETAIL.PNO1 And Credit_TAXaC.BATCHNO=CreditDETAIL.BATCHNO" _
                             & " And iif(Credit_taxac.prodpos Is null,0,Credit_taxac.prodpos)=iif(Creditdetail.productpos Is null,0,Creditdetail.productpos)))  " _
-                            & " left join product On Creditdetail.pno1=product.pno1) left join sale on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno))left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)left join [unit] on product.unit=[unit].unitno where party.bstno <> '' AND " _
+                            & " left join product On Creditdetail.pno1=product.pno1) left join sale on (((ucase(left(creditdetail.retinvno,5))='SALE-' or ucase(left(creditdetail.retinvno,5))='TOUT-') and mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno) or creditdetail.retinvno=sale.invno))left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)left join [unit] on product.unit=[unit].unitno where party.bstno <> '' AND " _
                             & "IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" + FinalSaleSql + ")" _
                             & " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & ss11 & " " & ss12 & " " & ss13 & "  or product.gstProdCategory is null )" _
                             & " AND Credit.Creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and Creditdetail.quantity>0 " _
@@ -742,7 +742,7 @@ Partial Module pmsMdlGSTReports
                             & "StateMaster On party.STATECODE = StateMaster.StateCode) " _
                             & " left JOIN CreditDETAIL On (Credit_TAXaC.INVNO=CreditDETAIL.CreditNO And Credit_TAXaC.PNO1=CreditDETAIL.PNO1 And Credit_TAXaC.BATCHNO=CreditDETAIL.BATCHNO" _
                             & " And iif(Credit_taxac.prodpos Is null,0,Credit_taxac.prodpos)=iif(Creditdetail.productpos Is null,0,Creditdetail.productpos)))  " _
-                            & " left join product On Creditdetail.pno1=product.pno1) left join sale on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno))left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)left join [unit] on product.unit=[unit].unitno where " _
+                            & " left join product On Creditdetail.pno1=product.pno1) left join sale on (((ucase(left(creditdetail.retinvno,5))='SALE-' or ucase(left(creditdetail.retinvno,5))='TOUT-') and mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno) or creditdetail.retinvno=sale.invno))left join HSNMASTER on Product.prodpack=HSNMASTER.hsnno)left join [unit] on product.unit=[unit].unitno where " _
                             & "iif((party.bstno IS NULL OR  party.bstno = '') and Party.STATECODE <> '" & dtcomp.Rows(0)("STATECODE").ToString.Replace("'", "''") & "',sale.gross >" & usg & ",(party.bstno IS NULL OR  party.bstno = ''))" _
                             & " AND IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" + FinalSaleSql + ")" _
                             & " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & ss11 & " " & ss12 & " " & ss13 & "  or product.gstProdCategory is null )" _
