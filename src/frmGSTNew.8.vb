@@ -102,7 +102,7 @@ Partial Public Class frmGSTNew
                  " LEFT JOIN party ON credit.pcode = party.pcode)" &
                  " left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) " &
                  " LEFT JOIN UNIT ON product.unit=unit.unitno)  " &
-                 " left join sale on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno))" &
+                 " left join sale on (((ucase(left(creditdetail.retinvno,5))='SALE-' or ucase(left(creditdetail.retinvno,5))='TOUT-') and mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno) or creditdetail.retinvno=sale.invno))" &
                  " where iif((party.bstno IS NULL OR " &
                  " party.bstno = '') and Party.STATECODE <> '" & dtCompany.Rows(0)("STATECODE") & "',sale.gross >" & asGrossLimit & ",party.bstno <> '') and credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  "
         End If
