@@ -290,6 +290,23 @@ Public Class Gstr1Tests
     End Sub
 
     <Fact>
+    Public Sub WindowReports_Cdnur_NoteFollowsItsOwnInvoice_IdenticalLinesBothCount()
+        ' To the Delhi buyer: C2 against the small invoice 100007 (a B2CS return; sale 7 of
+        ' another party is large) and C3 against S2 with two identical lines of 1000.
+        Dim cols As String = "insert into CreditDETAIL(creditno,pno1,batchno,taxtype,quantity,quantityfree,qtyrepl,rate1,rate2,orgrate,mrp,discountper,discount,amount,taxamount,retinvno,retinvdate,status,scheme) values"
+        Dim sale As String = "insert into sale(invno,seriesname,csno,invdate,pcode,gross,total,TAXPLAN,invtype) values"
+        Dim note As String = "insert into Credit(creditno,csno,creditdate,pcode,gross,amount,postinginaccount) values"
+        NewDatabase(sale & "('100007','A','7',#2024/04/11#,2,1180,1180,'IGST18%',2)", sale & "('7','A','8',#2024/04/11#,1,300000,300000,'IGST18%',2)",
+                    note & "('C2','2',#2024/04/16#,2,1180,1180,-1)", cols & "('C2',1,'B1','IGST18%',1,0,0,1000,0,0,1500,0,0,1000,180,'100007',#2024/04/11#,'0','')",
+                    note & "('C3','3',#2024/04/17#,2,2360,2360,-1)", cols & "('C3',1,'B1','IGST18%',1,0,0,1000,0,0,1500,0,0,1000,180,'S2',#2024/04/10#,'0','')",
+                    cols & "('C3',1,'B1','IGST18%',1,0,0,1000,0,0,1500,0,0,1000,180,'S2',#2024/04/10#,'0','')")
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_WindowReports(f), Tick("CDNUR"))
+            Dim rows = DirectCast(frm.dg.DataSource, DataTable).Rows.Cast(Of DataRow)().Skip(3)
+            Assert.Equal({"C3;2000.00"}, rows.Select(Function(r) r(1).ToString & ";" & r(10).ToString))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub WindowReportsVr15_Cdnur_NoteFollowsItsOwnInvoice_IdenticalLinesBothCount()
         ' To the Delhi buyer: C2 against the small invoice 100007 (a B2CS return; sale 7 of
         ' another party is large), C3 against S2 with two identical lines of 1000, and C4 against
