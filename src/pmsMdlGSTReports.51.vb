@@ -250,8 +250,8 @@ Partial Module pmsMdlGSTReports
         ' Selects credit notes whose party has a null or blank bstno and a STATECODE different
         ' from the first Company row. The linked sale must have a gross strictly above
         ' TotUnregInvVal, so with 250000 a sale of exactly 250000 is left out. The sale is matched
-        ' on the whole retinvno or on retinvno from its sixth character, so "XXXXX1052" also
-        ' matches invoice "1052". Only detail lines with quantity above zero count. Dates go month
+        ' on the whole retinvno or on retinvno less a "SALE-" or "TOUT-" prefix, so "SALE-1052"
+        ' also matches invoice "1052". Only detail lines with quantity above zero count. Dates go month
         ' first inside # marks, and BETWEEN includes both ends. Rate sums the percent of gsttype
         ' 0, 1 and 2 accounts per taxname, e.g. 9 and 9 give 18; gsttype 4 adds nothing.
         ' Applicable % shows 100 less the first LessPerOnAmt when that is above zero (35 gives
@@ -272,7 +272,7 @@ Partial Module pmsMdlGSTReports
                 " StateMaster On party.STATECODE = StateMaster.StateCode) " &
                 " left JOIN CreditDETAIL On (Credit_TAXaC.INVNO=CreditDETAIL.CreditNO And Credit_TAXaC.PNO1=CreditDETAIL.PNO1 And Credit_TAXaC.BATCHNO=CreditDETAIL.BATCHNO And iif(Credit_taxac.prodpos Is null,0,Credit_taxac.prodpos)=iif(Creditdetail.productpos Is null,0,Creditdetail.productpos)))  " &
                 " left join product On Creditdetail.pno1=product.pno1) left join sale" &
-                " on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno))left join [unit] on product.unit=[unit].unitno where (party.bstno IS NULL OR  trim(party.bstno) = '') and Party.STATECODE <> '" & dtCompany.Rows(0)("STATECODE") & "' and sale.gross > " & TotUnregInvVal &
+                " on (((ucase(left(creditdetail.retinvno,5))='SALE-' or ucase(left(creditdetail.retinvno,5))='TOUT-') and mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno) or creditdetail.retinvno=sale.invno))left join [unit] on product.unit=[unit].unitno where (party.bstno IS NULL OR  trim(party.bstno) = '') and Party.STATECODE <> '" & dtCompany.Rows(0)("STATECODE") & "' and sale.gross > " & TotUnregInvVal &
                  "  and (product.gstProdCategory=1 or product.gstProdCategory=0 or product.gstProdCategory is null ) AND Creditdetail.quantity>0 " &
                 " group by Credit.creditno,Credit.csno ,Credit.creditdate, Credit.pcode , party.pname , party.bstno, party.STATECODE, " &
                 " StateMaster.StateName, Credit.gross ,credit.PREGST,product.pno1, " &
