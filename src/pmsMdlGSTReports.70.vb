@@ -497,7 +497,7 @@ Partial Module pmsMdlGSTReports
             & igstcondstr1 & "," & cstcgst1 & "," & cstsgst1 & "," & cstigst1 & "," & cstcess1 _
             & " from (((((( Credit left join Credit_TaxAc On Credit.Creditno=Credit_TaxAc.invno )left join party On Credit.pcode=party.pcode)left JOIN StateMaster On party.STATECODE = StateMaster.StateCode) " _
             & " left JOIN CreditDETAIL On (Credit_TAXaC.INVNO=CreditDETAIL.CreditNO And Credit_TAXaC.PNO1=CreditDETAIL.PNO1 And Credit_TAXaC.BATCHNO=CreditDETAIL.BATCHNO And iif(Credit_taxac.prodpos Is null,0,Credit_taxac.prodpos)=iif(Creditdetail.productpos Is null,0,Creditdetail.productpos))) " _
-            & "  left join product On Creditdetail.pno1=product.pno1) left join sale on (mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno or creditdetail.retinvno=sale.invno))left join [unit] on product.unit=[unit].unitno" _
+            & "  left join product On Creditdetail.pno1=product.pno1) left join sale on (((ucase(left(creditdetail.retinvno,5))='SALE-' or ucase(left(creditdetail.retinvno,5))='TOUT-') and mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno) or creditdetail.retinvno=sale.invno))left join [unit] on product.unit=[unit].unitno" _
             & " where (party.bstno IS NULL OR  party.bstno = '') and iif((Party.STATECODE = '" & Unit.Rows(0)("STATECODE") & "'),credit.gross > 0,credit.gross <= " & uamt _
             & ") and (product.gstProdCategory=1 or product.gstProdCategory=0 " & condop & " " & condopn & " " & condopi & "  or product.gstProdCategory is null ) and Credit.Creditdate between #" _
             & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# AND Creditdetail.quantity>0 " _
