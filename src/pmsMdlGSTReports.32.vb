@@ -50,13 +50,14 @@ Module pmsMdlGSTReports
 
         ' src = 0 passes True to the report builder and any other value passes False; the two
         ' calls differ in nothing else.
+        On Error GoTo DataFailed
         If src = 0 Then
             Call MR_B2BGSTREPORT(dtb2b, CDate(dtcurr.Rows(0).Item("yearfrom")), CDate(dtcurr.Rows(0).Item("yearto")), conn, True, ExNilAll, ExNilHsn, ExAll, ExHsn, NilAll, NilHsn, NonGstAll, NonGstHsn, NonOpt, mrflag, prjnm)
         Else
             Call MR_B2BGSTREPORT(dtb2b, CDate(dtcurr.Rows(0).Item("yearfrom")), CDate(dtcurr.Rows(0).Item("yearto")), conn, False, ExNilAll, ExNilHsn, ExAll, ExHsn, NilAll, NilHsn, NonGstAll, NonGstHsn, NonOpt, mrflag, prjnm)
         End If
-        ' A failed build is shown once; the grid is still bound below, as the callers copy it.
-        If Err.Number <> 0 Then MsgBox(Err.Description, MsgBoxStyle.Exclamation) : Err.Clear()
+DataPrepared:
+        On Error Resume Next
         ' The old binding is cleared first, because Rows.Clear on a data-bound grid throws instead
         ' of clearing.
         dg.DataSource = Nothing
@@ -159,5 +160,11 @@ Module pmsMdlGSTReports
         conn.Close()
         prjname = Nothing
 
+        Exit Sub
+DataFailed:
+        ' The loader's own skipped errors do not come here. The grid is still bound, as the
+        ' callers copy it.
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
+        Resume DataPrepared
     End Sub
 End Module
