@@ -101,15 +101,14 @@ Partial Module pmsMdlGSTReports
         MR_CreateColumnForAdvanceDetailsGSTR2(dtAdv1)
         ' The only difference between the two calls is the Boolean after cn: True when src is 0,
         ' False for any other src.
+        On Error GoTo DataFailed
         If src = 0 Then
             MR_PrepairDataTableWithqueryGSTR2(dtAdv1, CDate(compdt.Rows(0)("yearfrom")), CDate(compdt.Rows(0)("yearto")), prjname, cn, True, ExNilAll, ExNilHsn, ExAll, ExHsn, NilAll, NilHsn, NonGstAll, NonGstHsn, NonOpt)
         Else
             MR_PrepairDataTableWithqueryGSTR2(dtAdv1, CDate(compdt.Rows(0)("yearfrom")), CDate(compdt.Rows(0)("yearto")), prjname, cn, False, ExNilAll, ExNilHsn, ExAll, ExHsn, NilAll, NilHsn, NonGstAll, NonGstHsn, NonOpt)
         End If
-        If Err.Number <> 0 Then
-            MsgBox("The B2CL report could not be prepared: " & Err.Description, MsgBoxStyle.Exclamation)
-            Err.Clear()
-        End If
+DataPrepared:
+        On Error Resume Next
 
         ' Unbinding must come first, because Rows.Clear throws on a data-bound DataGridView. That
         ' line would be skipped and old rows left behind.
@@ -191,6 +190,12 @@ Partial Module pmsMdlGSTReports
         dg.Rows(2).Height = 30
 
         cn.Close()
+        Exit Sub
+DataFailed:
+        ' The loader's own skipped errors do not come here. The grid is still bound, as the
+        ' callers copy it.
+        MsgBox("The B2CL report could not be prepared: " & Err.Description, MsgBoxStyle.Exclamation)
+        Resume DataPrepared
     End Sub
 
 
