@@ -118,13 +118,14 @@ Partial Module pmsMdlGSTReports
         MR_B2CSCOLUMN1(dtBody)
         MR_B2CSCOLUMN2(dtBody)
         ' A src of 0 passes True to the report; any other value passes False.
+        On Error GoTo DataFailed
         If src = 0 Then
             MR_B2CSGSTREPORT(dtBody, CDate(dt4.Rows(0)("yearfrom")), CDate(dt4.Rows(0)("yearto")), cn, True, b2cscdnr, ExNilAll, ExNilHsn, ExAll, ExHsn, NilAll, NilHsn, NonGstAll, NonGstHsn, NonOpt, mrflag, prjnm)
         Else
             MR_B2CSGSTREPORT(dtBody, CDate(dt4.Rows(0)("yearfrom")), CDate(dt4.Rows(0)("yearto")), cn, False, b2cscdnr, ExNilAll, ExNilHsn, ExAll, ExHsn, NilAll, NilHsn, NonGstAll, NonGstHsn, NonOpt, mrflag, prjnm)
         End If
-        ' A failed build is shown once; the grid is still bound below, as the callers copy it.
-        If Err.Number <> 0 Then MsgBox(Err.Description, MsgBoxStyle.Exclamation) : Err.Clear()
+DataPrepared:
+        On Error Resume Next
 
         ' Unbinding must come first, because Rows.Clear throws on a data-bound grid.
         dg.DataSource = Nothing
@@ -185,6 +186,12 @@ Partial Module pmsMdlGSTReports
         End If
         ' Still runs after any earlier error, because execution resumes at the next statement.
         cn.Close()
+        Exit Sub
+DataFailed:
+        ' The loader's own skipped errors do not come here. The grid is still bound, as the
+        ' callers copy it.
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
+        Resume DataPrepared
     End Sub
 
 End Module
