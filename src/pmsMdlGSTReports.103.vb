@@ -136,16 +136,15 @@ err_Renamed:
 
         ' The only difference between the branches is the fifth argument: src = 0 passes True, and
         ' any other value passes False.
+        On Error GoTo DataFailed
         If src = 0 Then
             MR_B2BGST2(dtMain, dtMain1.Rows(0).Item("yearfrom"), dtMain1.Rows(0).Item("yearto"), cn, True, ssno1, ssno2, ExNilAll, ExNilHsn, ExAll, ExHsn, NilAll, NilHsn, NonGstAll, NonGstHsn, NonOpt, mrflag, prjnm)
         Else
             MR_B2BGST2(dtMain, dtMain1.Rows(0).Item("yearfrom"), dtMain1.Rows(0).Item("yearto"), cn, False, ssno1, ssno2, ExNilAll, ExNilHsn, ExAll, ExHsn, NilAll, NilHsn, NonGstAll, NonGstHsn, NonOpt, mrflag, prjnm)
         End If
 
-        If Err.Number <> 0 Then
-            MsgBox(Err.Description, MsgBoxStyle.Exclamation)
-            Err.Clear()
-        End If
+DataPrepared:
+        On Error Resume Next
 
         ' Rows.Clear throws on a data-bound grid, so the old source is detached first.
         dg.DataSource = Nothing
@@ -259,6 +258,11 @@ err_Renamed:
         cn.Close()
 
         Exit Sub
+DataFailed:
+        ' The loader's own skipped errors do not come here. The grid is still bound, as the
+        ' callers copy it.
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
+        Resume DataPrepared
 err_Renamed:
     End Sub
 
