@@ -614,4 +614,24 @@ Public Class Gstr1Tests
             Next
         End Using
     End Sub
+
+    <Fact>
+    Public Sub B2BMain_SecondRunInASession_ShowsNoError()
+        NewDatabase()
+        pmsMdlGSTReports.gsthsn.Tables.Clear()
+        Dim shown As New List(Of String)
+        Using frm As New frmGSTNew, answers As New ReportsTests.DialogAnswers(Function(f)
+                                                                                  If Not f.GetType().Name.Contains("MessageBox") Then Return False
+                                                                                  shown.Add(f.Text) : f.Close() : Return True
+                                                                              End Function)
+            frm.Show()
+            ' As the B2B button calls it (pmsMdlGSTReports.2.vb), twice: the second run finds its
+            ' 'B2B DETAIL' table already in gsthsn, which the builder skips on purpose.
+            For i = 1 To 2
+                pmsMdlGSTReports.MR_B2BGST_MAIN(frm.dg, "PMS", 1, mrflag:=True)
+                Application.DoEvents()
+                Assert.Empty(shown)
+            Next
+        End Using
+    End Sub
 End Class
