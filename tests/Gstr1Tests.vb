@@ -152,6 +152,15 @@ Public Class Gstr1Tests
     End Sub
 
     <Fact>
+    Public Sub Gstr1All_SaleLineWithARupeeDiscountAndNoDisForNet_IsTaxedOnTheDiscountedValue()
+        ' S1 less a 1000 rupee discount, its DisForNet never set (Null): IGST 18% of 9000.
+        NewDatabase("update SALEDETAIL set discountrs=1000, DisForNet=Null where invno='S1'")
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_All(f, "All", Nothing))
+            Assert.Equal(1620.0, DirectCast(frm.dg.DataSource, DataTable).Select("InvNo='S1'").Single()("IntegratedTaxAmount"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Gstr1CreditDebitNote_ListsOnlyCreditNotes()
         NewDatabase()
         Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_All(f, "Credit / Debit Note", Nothing))
