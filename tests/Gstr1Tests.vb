@@ -560,6 +560,8 @@ Public Class Gstr1Tests
             Dim hsn = HsnDetail(build)
             Assert.Equal({310500.0, 55800.0}, {CDbl(hsn.Compute("sum([Taxable Value])", "")), CDbl(hsn.Compute("sum([Integrated Tax Amount])", ""))})
         Next
+        Dim vr15 = HsnDetail(Sub(dg) pmsMdlGSTReports.MR_HSNSUMMARYGST_MAIN_Vr1_5(dg, src:=1))
+        Assert.Equal({"8471|310500|55800|45|5"}, vr15.Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", {"HSNNO", "Taxable Value", "Integrated Tax Amount", "State/UT Tax Amount", "Cess Amount"}.Select(Function(c) r(c)))))
     End Sub
 
     <Fact>
@@ -580,22 +582,6 @@ Public Class Gstr1Tests
         Assert.Equal({"BLANK|Widget|314"}, hsn.Rows.Cast(Of DataRow)().Select(Function(r) r("HSNNO") & "|" & r("Description") & "|" & r("Total Quantity")))
         hsn = HsnDetail(Sub(dg) pmsMdlGSTReports.MR_HSNSUMMARYGST_MAIN_B2B_B2C(dg, src:=1, lcr:=True))
         Assert.Equal({"BLANK|Widget|9"}, hsn.Select("Isbstn=1").Select(Function(r) r("HSNNO") & "|" & r("Description") & "|" & r("Total Quantity")))
-    End Sub
-
-    <Fact>
-    Public Sub HsnSummaryVr15_CessLedgerAndIgstLedgerOfTwoPlans_CountedOnce()
-        ' S3 goes on SGST 9% plus a 1% cess (no central ledger), and the IGST ledger also serves
-        ' a 12% plan. Taxable: S1 10000 + S2 300000 + S3 500; IGST 1800 + 54000.
-        NewDatabase("insert into party(pcode,pname,accounttype) values(104,'CESS',20)",
-                    "insert into taxplanstructure(AccountNo,GSTTYPE,StructureName) values(104,4,'CESS')",
-                    "insert into taxplan(taxname,applicablefor,account,percent,orderby) values('SGST9%',1,101,9,1)",
-                    "insert into taxplan(taxname,applicablefor,account,percent,orderby) values('SGST9%',1,104,1,2)",
-                    "insert into taxplan(taxname,applicablefor,account,percent,orderby) values('IGST12%',1,103,12,1)",
-                    "alter table Sale_TaxAc add column [104_CESS] REAL", "alter table Sale_TaxAc add column [104_ON_AMT_CESS] REAL",
-                    "update SALEDETAIL set TAXPER='SGST9%' where invno='S3'",
-                    "update Sale_TaxAc set [102_CGST]=null,[102_ON_AMT_CGST]=null,[104_CESS]=5,[104_ON_AMT_CESS]=500 where invno='S3'")
-        Dim hsn = HsnDetail(Sub(dg) pmsMdlGSTReports.MR_HSNSUMMARYGST_MAIN_Vr1_5(dg, src:=1))
-        Assert.Equal({"8471|310500|55800|45|5"}, hsn.Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", {"HSNNO", "Taxable Value", "Integrated Tax Amount", "State/UT Tax Amount", "Cess Amount"}.Select(Function(c) r(c)))))
     End Sub
 
     <Fact>
