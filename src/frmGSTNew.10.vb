@@ -138,10 +138,7 @@ Partial Public Class frmGSTNew
 
             i = 0
             Do While i <= dt.Rows.Count - 1
-                ' A ledger has a row per percent and structure. Rows are ordered by pcode and
-                ' percent, so only the first row of each ledger adds its columns, and a ledger
-                ' that a plan uses at 0 percent keeps its taxable column.
-                If i > 0 AndAlso dt.Rows(i)("pcode").ToString = dt.Rows(i - 1)("pcode").ToString Then
+                If MR_SameLedgerAsRowBefore(dt, i) Then
                     i = i + 1
                     Continue Do
                 End If

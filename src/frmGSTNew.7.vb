@@ -131,10 +131,7 @@ Partial Public Class frmGSTNew
             ' holds the tax and "<code>_ON_AMT_<name>" holds the taxable amount. These names must
             ' resolve in the FROM list of every query the fragments are spliced into.
             For I = 0 To dttax.Rows.Count - 1
-                ' A ledger has a row per percent and structure. Rows are ordered by pcode and
-                ' percent, so only the first row of each ledger adds its columns, and a ledger
-                ' that a plan uses at 0 percent keeps its taxable column.
-                If I > 0 AndAlso dttax.Rows(I)("pcode").ToString = dttax.Rows(I - 1)("pcode").ToString Then Continue For
+                If MR_SameLedgerAsRowBefore(dttax, I) Then Continue For
                 SouceState = dttax.Rows(I)("pname").ToString
                 ' Dots become @ and spaces are removed. For example, pname "Out Tax 2.5" becomes
                 ' "OutTax2@5".

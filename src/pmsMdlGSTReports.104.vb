@@ -174,10 +174,7 @@ Partial Module pmsMdlGSTReports
                 TrnsCnt2 = DTIGSTPP1.Length
 
                 For zq As Integer = 0 To PartyTrns1.Rows.Count - 1
-                    ' A party has a row per percent and structure. Rows are ordered by pcode and
-                    ' percent, so only the first row of each party adds its columns, and a party
-                    ' that a plan uses at 0 percent keeps its taxable column.
-                    If zq > 0 AndAlso PartyTrns1.Rows(zq)("pcode").ToString = PartyTrns1.Rows(zq - 1)("pcode").ToString Then Continue For
+                    If MR_SameLedgerAsRowBefore(PartyTrns1, zq) Then Continue For
                     PartyName = PartyTrns1.Rows(zq)("pname").ToString
                     ' Per-party tax columns are named code_name, with dots turned to @ and spaces
                     ' removed. For example, pcode 12 with name "C. G S T" reads column [12_C@GST]

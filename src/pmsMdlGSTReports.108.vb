@@ -233,10 +233,7 @@ Partial Module pmsMdlGSTReports
                 sbSGSTCnt = drR.Length
                 istRow = 0
                 Do While istRow <= dt.Rows.Count - 1
-                    ' An account has a row per percent and structure. Rows are ordered by pcode
-                    ' and percent, so only the first row of each account adds its columns, and an
-                    ' account that a plan uses at 0 percent keeps its taxable column.
-                    If istRow > 0 AndAlso dt.Rows(istRow)("pcode").ToString = dt.Rows(istRow - 1)("pcode").ToString Then
+                    If MR_SameLedgerAsRowBefore(dt, istRow) Then
                         istRow = istRow + 1
                         Continue Do
                     End If

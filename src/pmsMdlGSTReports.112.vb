@@ -62,10 +62,7 @@ Partial Module pmsMdlGSTReports
             rowcnt6 = dtcdnot.Select("gsttype=0 and percent>0").Length
             Dim i5 As Integer = 0
             While i5 <= dtcdnot.Rows.Count - 1
-                ' An account has a row per percent and structure. Rows are ordered by pcode and
-                ' percent, so only the first row of each account adds its columns, and an
-                ' account that a plan uses at 0 percent keeps its taxable column.
-                If i5 > 0 AndAlso dtcdnot.Rows(i5)("pcode").ToString = dtcdnot.Rows(i5 - 1)("pcode").ToString Then
+                If MR_SameLedgerAsRowBefore(dtcdnot, i5) Then
                     i5 = i5 + 1
                     Continue While
                 End If

@@ -71,10 +71,7 @@ Partial Module pmsMdlGSTReports
             y = rowoursSGST.Length
             pdifff = 0
             Do While pdifff <= (dtpur.Rows.Count - 1)
-                ' An account has a row per percent and structure. Rows are ordered by pcode and
-                ' percent, so only the first row of each account adds its columns, and an
-                ' account that a plan uses at 0 percent keeps its taxable column.
-                If pdifff > 0 AndAlso dtpur.Rows(pdifff)("pcode").ToString = dtpur.Rows(pdifff - 1)("pcode").ToString Then
+                If MR_SameLedgerAsRowBefore(dtpur, pdifff) Then
                     pdifff = pdifff + 1
                     Continue Do
                 End If

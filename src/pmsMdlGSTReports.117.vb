@@ -294,10 +294,7 @@ Partial Module pmsMdlGSTReports
                 dcrow = dtmainstr.Select("gsttype=0 and percent>0")
                 iis = dcrow.Length
                 For i = 0 To dtmainstr.Rows.Count - 1
-                    ' A ledger has a row per percent and structure. Rows are ordered by pcode and
-                    ' percent, so only the first row of each ledger adds its columns, and a ledger
-                    ' that a plan uses at 0 percent keeps its taxable column.
-                    If i > 0 AndAlso dtmainstr.Rows(i).Item("pcode").ToString = dtmainstr.Rows(i - 1).Item("pcode").ToString Then Continue For
+                    If MR_SameLedgerAsRowBefore(dtmainstr, i) Then Continue For
 
                     ' Column names are derived from the ledger: "<pcode>_<pname with '.' as '@'
                     ' and spaces removed>" for tax, and "<pcode>_ON_AMT_<same>" for its base. For

@@ -248,7 +248,7 @@ Partial Module pmsMdlGSTReports
                 gt = 0
                 While gt <= dtBill.Rows.Count - 1
                     If JK_Modprogress.JK_ReSetProgressbar("HSN BILL COPY REPORT ", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
-                    If gt > 0 AndAlso dtBill.Rows(gt).Item("pcode").ToString = dtBill.Rows(gt - 1).Item("pcode").ToString Then
+                    If MR_SameLedgerAsRowBefore(dtBill, gt) Then
                         gt = gt + 1
                         Continue While
                     End If

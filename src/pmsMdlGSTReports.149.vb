@@ -249,7 +249,7 @@ Partial Module pmsMdlGSTReports
             foundRows = tblTaxAc.Select("gsttype=0 and percent>0")
             intraCount = foundRows.Length
             For lp = 0 To tblTaxAc.Rows.Count - 1
-                If lp > 0 AndAlso tblTaxAc.Rows(lp)("pcode").ToString() = tblTaxAc.Rows(lp - 1)("pcode").ToString() Then Continue For
+                If MR_SameLedgerAsRowBefore(tblTaxAc, lp) Then Continue For
                 accName = tblTaxAc.Rows(lp)("pname").ToString()
                 ' The account name becomes part of bracketed column names, with dots turned
                 ' into @ and spaces removed. For example, pcode 101 named "Out. Tax 5" gives

@@ -267,7 +267,7 @@ Partial Module pmsMdlGSTReports
             lopI = 0
             Do Until lopI > dtTax.Rows.Count - 1
                 If JK_Modprogress.JK_ReSetProgressbar("HSN BILL COPY REPORT ", "Preparing...", 0, 0, "", -1) Then Exit Sub
-                If lopI > 0 AndAlso dtTax.Rows(lopI)("pcode").ToString() = dtTax.Rows(lopI - 1)("pcode").ToString() Then
+                If MR_SameLedgerAsRowBefore(dtTax, lopI) Then
                     lopI = lopI + 1
                     Continue Do
                 End If

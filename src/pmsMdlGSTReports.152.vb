@@ -298,7 +298,7 @@ Partial Module pmsMdlGSTReports
             sgstcnt = rwchk.Length
             j = 0
             Do While j <= dtpar.Rows.Count - 1
-                If j > 0 AndAlso dtpar.Rows(j)("pcode").ToString = dtpar.Rows(j - 1)("pcode").ToString Then
+                If MR_SameLedgerAsRowBefore(dtpar, j) Then
                     j = j + 1
                     Continue Do
                 End If

@@ -91,10 +91,7 @@ Partial Module pmsMdlGSTReports
 
             '----For verifying taxes are already filled in tax table or not
             For I As Integer = 0 To lcTaxVerifyTable.Rows.Count - 1 Step 1
-                ' A ledger has a row per percent and structure. Rows are ordered by pcode and
-                ' percent, so only the first row of each ledger adds its columns, and a ledger
-                ' that a plan uses at 0 percent keeps its taxable column.
-                If I > 0 AndAlso lcTaxVerifyTable.Rows(I)("pcode").ToString = lcTaxVerifyTable.Rows(I - 1)("pcode").ToString Then Continue For
+                If MR_SameLedgerAsRowBefore(lcTaxVerifyTable, I) Then Continue For
                 If JK_ReSetProgressbar("Verifying Your Tax... ", "Plz Wait...", 0, 0, "", -1) = True Then Return False
                 pname = lcTaxVerifyTable.Rows(I).Item("pname").ToString
                 pname = pname.Replace(".", "@").Replace(" ", "")

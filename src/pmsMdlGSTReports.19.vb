@@ -119,10 +119,7 @@ Partial Module pmsMdlGSTReports
                 cr = tblnew.Select("gsttype=0 and percent>0")
                 SGSTCOUNT = cr.Length
                 For i As Integer = 0 To tblnew.Rows.Count - 1 Step 1
-                    ' A ledger has a row per percent and structure. Rows are ordered by pcode and
-                    ' percent, so only the first row of each ledger adds its columns, and a ledger
-                    ' that a plan uses at 0 percent keeps its taxable column.
-                    If i > 0 AndAlso tblnew.Rows(i)("pcode").ToString = tblnew.Rows(i - 1)("pcode").ToString Then Continue For
+                    If MR_SameLedgerAsRowBefore(tblnew, i) Then Continue For
                     Dim partyname As String
                     partyname = tblnew.Rows(i).Item("pname").ToString
                     partyname = partyname.Replace(".", "@").Replace(" ", "")

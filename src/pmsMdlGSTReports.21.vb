@@ -194,10 +194,7 @@ Partial Module pmsMdlGSTReports
                 rwop = taxtypedt.Select("gsttype=0 and percent>0")
                 vl2 = rwop.Length
                 For ty = 0 To taxtypedt.Rows.Count - 1
-                    ' A ledger has a row per percent and structure. Rows are ordered by pcode and
-                    ' percent, so only the first row of each ledger adds its columns, and a ledger
-                    ' that a plan uses at 0 percent keeps its taxable column.
-                    If ty > 0 AndAlso taxtypedt.Rows(ty)("pcode").ToString = taxtypedt.Rows(ty - 1)("pcode").ToString Then Continue For
+                    If MR_SameLedgerAsRowBefore(taxtypedt, ty) Then Continue For
                     partyleg = taxtypedt.Rows(ty).Item("pname").ToString : partyleg = partyleg.Replace(".", "@").Replace(" ", "")
                     vl = Val(taxtypedt.Rows(ty).Item("pcode").ToString)
                     If Not IsDBNull(taxtypedt.Rows(ty).Item("gsttype")) Then

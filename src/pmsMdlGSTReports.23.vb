@@ -205,10 +205,7 @@ Partial Module pmsMdlGSTReports
                 pvalcountnon = drow.Length
                 i = 0
                 While i <= mrc111.Rows.Count - 1
-                    ' A ledger has a row per percent and structure. Rows are ordered by pcode and
-                    ' percent, so only the first row of each ledger adds its columns, and a ledger
-                    ' that a plan uses at 0 percent keeps its taxable column.
-                    If i > 0 AndAlso mrc111.Rows(i)("pcode").ToString = mrc111.Rows(i - 1)("pcode").ToString Then
+                    If MR_SameLedgerAsRowBefore(mrc111, i) Then
                         i = i + 1
                         Continue While
                     End If

@@ -231,10 +231,7 @@ Partial Module pmsMdlGSTReports
                 counnumeex1 = xtxrs.Length
                 rowNo = 0
                 While rowNo <= dtplnstrucrateee.Rows.Count - 1
-                    ' A ledger has a row per percent and structure. Rows are ordered by pcode and
-                    ' percent, so only the first row of each ledger adds its columns, and a ledger
-                    ' that a plan uses at 0 percent keeps its taxable column.
-                    If rowNo > 0 AndAlso dtplnstrucrateee.Rows(rowNo)("pcode").ToString = dtplnstrucrateee.Rows(rowNo - 1)("pcode").ToString Then
+                    If MR_SameLedgerAsRowBefore(dtplnstrucrateee, rowNo) Then
                         rowNo = rowNo + 1
                         Continue While
                     End If

@@ -193,10 +193,7 @@ Partial Module pmsMdlGSTReports
                 ' (ox), 4 to CESS (oy) and 3 to ADL CESS (pa). Accounts with a null gsttype feed
                 ' only the on-amount sum.
                 For rowIdx = 0 To dtTax.Rows.Count - 1
-                    ' A ledger has a row per percent and structure. Rows are ordered by pcode and
-                    ' percent, so only the first row of each ledger adds its columns, and a ledger
-                    ' that a plan uses at 0 percent keeps its taxable column.
-                    If rowIdx > 0 AndAlso dtTax.Rows(rowIdx)("pcode").ToString = dtTax.Rows(rowIdx - 1)("pcode").ToString Then Continue For
+                    If MR_SameLedgerAsRowBefore(dtTax, rowIdx) Then Continue For
                     taxName = dtTax.Rows(rowIdx)("pname").ToString
                     ' The column name is the account code, an underscore, and the account name
                     ' with dots turned into "@" and spaces removed, since Jet field names cannot

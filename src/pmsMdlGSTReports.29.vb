@@ -178,10 +178,7 @@ Partial Module pmsMdlGSTReports
                 bgetype = gstdtab1.Select("gsttype=0 and percent>0")
                 gt2 = bgetype.Length
                 For z As Integer = 0 To gstdtab1.Rows.Count - 1
-                    ' A ledger has a row per percent and structure. Rows are ordered by pcode and
-                    ' percent, so only the first row of each ledger adds its columns, and a ledger
-                    ' that a plan uses at 0 percent keeps its taxable column.
-                    If z > 0 AndAlso gstdtab1.Rows(z)("pcode").ToString = gstdtab1.Rows(z - 1)("pcode").ToString Then Continue For
+                    If MR_SameLedgerAsRowBefore(gstdtab1, z) Then Continue For
                     mstr = gstdtab1.Rows(z).Item("pname").ToString
                     mstr = mstr.Replace(".", "@").Replace(" ", "")
                     cin = Val(gstdtab1.Rows(z).Item("pcode").ToString)

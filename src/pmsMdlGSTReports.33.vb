@@ -212,10 +212,7 @@ Partial Module pmsMdlGSTReports
 
                 Dim n As Integer = 0
                 Do While n <= mgsthsnq.Rows.Count - 1
-                    ' A ledger has a row per percent and structure. Rows are ordered by pcode and
-                    ' percent, so only the first row of each ledger adds its columns, and a ledger
-                    ' that a plan uses at 0 percent keeps its taxable column.
-                    If n > 0 AndAlso mgsthsnq.Rows(n)("pcode").ToString = mgsthsnq.Rows(n - 1)("pcode").ToString Then
+                    If MR_SameLedgerAsRowBefore(mgsthsnq, n) Then
                         n = n + 1
                         Continue Do
                     End If

@@ -185,10 +185,7 @@ Partial Module pmsMdlGSTReports
                 indtax = dr4.Length
 
                 For b = 0 To odtGstTp.Rows.Count - 1
-                    ' A ledger has a row per percent and structure. Rows are ordered by pcode and
-                    ' percent, so only the first row of each ledger adds its columns, and a ledger
-                    ' that a plan uses at 0 percent keeps its taxable column.
-                    If b > 0 AndAlso odtGstTp.Rows(b)("pcode").ToString = odtGstTp.Rows(b - 1)("pcode").ToString Then Continue For
+                    If MR_SameLedgerAsRowBefore(odtGstTp, b) Then Continue For
                     lstacqu = odtGstTp.Rows(b)("pname").ToString()
                     ' Tax account columns are named from pcode, an underscore and pname with "."
                     ' turned into "@" and spaces removed. For example, pcode 12 and "Out. Tax 5"

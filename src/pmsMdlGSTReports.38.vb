@@ -288,10 +288,7 @@ Partial Module pmsMdlGSTReports
                 taxlcgst = taxplanper.Length
 
                 For j = 0 To taxpl.Rows.Count - 1
-                    ' A ledger has a row per percent and structure. Rows are ordered by pcode and
-                    ' percent, so only the first row of each ledger adds its columns, and a ledger
-                    ' that a plan uses at 0 percent keeps its taxable column.
-                    If j > 0 AndAlso taxpl.Rows(j)("pcode").ToString = taxpl.Rows(j - 1)("pcode").ToString Then Continue For
+                    If MR_SameLedgerAsRowBefore(taxpl, j) Then Continue For
 
                     tname = taxpl.Rows(j).Item("pname").ToString
 

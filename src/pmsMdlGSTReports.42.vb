@@ -226,10 +226,7 @@ Partial Module pmsMdlGSTReports
 
                 pcgstidx = 0
                 Do While pcgstidx <= ltaxac.Rows.Count - 1
-                    ' A ledger has a row per percent and structure. Rows are ordered by pcode and
-                    ' percent, so only the first row of each ledger adds its columns, and a ledger
-                    ' that a plan uses at 0 percent keeps its taxable column.
-                    If pcgstidx > 0 AndAlso ltaxac.Rows(pcgstidx)("pcode").ToString = ltaxac.Rows(pcgstidx - 1)("pcode").ToString Then
+                    If MR_SameLedgerAsRowBefore(ltaxac, pcgstidx) Then
                         pcgstidx = pcgstidx + 1
                         Continue Do
                     End If

@@ -77,10 +77,7 @@ Partial Module pmsMdlGSTReports
             sgstcntrecd = qryrate.Length
             i = 0
             While i <= dtTaxStructureErr.Rows.Count - 1
-                ' A ledger has a row per percent and structure. Rows are ordered by pcode and
-                ' percent, so only the first row of each ledger adds its columns, and a ledger
-                ' that a plan uses at 0 percent keeps its taxable column.
-                If i > 0 AndAlso dtTaxStructureErr.Rows(i)("pcode").ToString = dtTaxStructureErr.Rows(i - 1)("pcode").ToString Then
+                If MR_SameLedgerAsRowBefore(dtTaxStructureErr, i) Then
                     i += 1
                     Continue While
                 End If

@@ -271,10 +271,7 @@ Partial Module pmsMdlGSTReports
                 vldcrdtno = dtrgst2.Length
 
                 For J As Integer = 0 To dtGstInAc.Rows.Count - 1
-                    ' A ledger has a row per percent and structure. Rows are ordered by pcode and
-                    ' percent, so only the first row of each ledger adds its columns, and a ledger
-                    ' that a plan uses at 0 percent keeps its taxable column.
-                    If J > 0 AndAlso dtGstInAc.Rows(J)("pcode").ToString = dtGstInAc.Rows(J - 1)("pcode").ToString Then Continue For
+                    If MR_SameLedgerAsRowBefore(dtGstInAc, J) Then Continue For
                     assqlstrpno = dtGstInAc.Rows(J)("pname").ToString()
                     ' The code and name together form SQL column names that must exist in the
                     ' joined sale or credit tables. The code is used as a whole number. The name

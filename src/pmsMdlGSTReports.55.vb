@@ -334,10 +334,7 @@ Partial Module pmsMdlGSTReports
                 cSgstCount = col.Length
 
                 For dvall = 0 To dthsn_Cr_Dr.Rows.Count - 1
-                    ' A ledger has a row per percent and structure. Rows are ordered by pcode and
-                    ' percent, so only the first row of each ledger adds its columns, and a ledger
-                    ' that a plan uses at 0 percent keeps its taxable column.
-                    If dvall > 0 AndAlso dthsn_Cr_Dr.Rows(dvall)("pcode").ToString = dthsn_Cr_Dr.Rows(dvall - 1)("pcode").ToString Then Continue For
+                    If MR_SameLedgerAsRowBefore(dthsn_Cr_Dr, dvall) Then Continue For
                     structName = dthsn_Cr_Dr.Rows(dvall)("pname").ToString
                     ' The SQL column name is the account code, an underscore, then the account
                     ' name with dots turned into @ and spaces removed. For example, code 512

@@ -189,10 +189,7 @@ Partial Module pmsMdlGSTReports
                 i = 0
 
                 Do While i <= (dtSP.Rows.Count - 1)
-                    ' A ledger has a row per percent and structure. Rows are ordered by pcode and
-                    ' percent, so only the first row of each ledger adds its columns, and a ledger
-                    ' that a plan uses at 0 percent keeps its taxable column.
-                    If i > 0 AndAlso dtSP.Rows(i)("pcode").ToString = dtSP.Rows(i - 1)("pcode").ToString Then
+                    If MR_SameLedgerAsRowBefore(dtSP, i) Then
                         i = i + 1
                         Continue Do
                     End If

@@ -282,9 +282,7 @@ Partial Module pmsMdlGSTReports
             a = 0
 
             While a <= TaxAccount.Rows.Count - 1
-                ' A ledger in several plans has a row per percent, lowest first; its columns are added
-                ' once, from its first row.
-                If a > 0 AndAlso TaxAccount.Rows(a)("pcode").ToString = TaxAccount.Rows(a - 1)("pcode").ToString Then
+                If MR_SameLedgerAsRowBefore(TaxAccount, a) Then
                     a = a + 1
                     Continue While
                 End If

@@ -76,9 +76,7 @@ Partial Module pmsMdlGSTReports
 
             CNT = 0
             While CNT <= dtGSTTaxPlanStructure.Rows.Count - 1
-                ' A ledger in several plans has a row per percent, lowest first; its columns are added
-                ' once, from its first row.
-                If CNT > 0 AndAlso dtGSTTaxPlanStructure.Rows(CNT)("pcode").ToString = dtGSTTaxPlanStructure.Rows(CNT - 1)("pcode").ToString Then
+                If MR_SameLedgerAsRowBefore(dtGSTTaxPlanStructure, CNT) Then
                     CNT = CNT + 1
                     Continue While
                 End If

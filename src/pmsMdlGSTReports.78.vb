@@ -74,9 +74,7 @@ Partial Module pmsMdlGSTReports
             igsts = Company.Length
             Dim cntr1 As Integer = 0
             While (Not cntr1 > (taxtbl.Rows.Count - 1))
-                ' A ledger in several plans has a row per percent, lowest first; its columns are added
-                ' once, from its first row.
-                If cntr1 > 0 AndAlso taxtbl.Rows(cntr1).Item("pcode").ToString = taxtbl.Rows(cntr1 - 1).Item("pcode").ToString Then
+                If MR_SameLedgerAsRowBefore(taxtbl, cntr1) Then
                     cntr1 = cntr1 + 1
                     Continue While
                 End If

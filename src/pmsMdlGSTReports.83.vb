@@ -404,10 +404,7 @@ Partial Module pmsMdlGSTReports
             nunregG = foundRows.Length
 
             For i1 = 0 To dtunregunit.Rows.Count - 1
-                ' A ledger has a row per percent and structure. Rows are ordered by pcode and
-                ' percent, so only the first row of each ledger adds its columns, and a ledger
-                ' that a plan uses at 0 percent keeps its taxable column.
-                If i1 > 0 AndAlso dtunregunit.Rows(i1).Item("pcode").ToString = dtunregunit.Rows(i1 - 1).Item("pcode").ToString Then Continue For
+                If MR_SameLedgerAsRowBefore(dtunregunit, i1) Then Continue For
                 pname = dtunregunit.Rows(i1).Item("pname").ToString
                 ' Tax amounts are read from columns named pcode_name and ON_AMT_ columns named
                 ' pcode_ON_AMT_name. The name has "." turned into "@" and spaces removed: pcode

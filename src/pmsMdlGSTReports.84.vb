@@ -286,9 +286,7 @@ Partial Module pmsMdlGSTReports
             gt = dtacnt.Select("gsttype=2 and percent>0").Length
             gt1 = dtacnt.Select("gsttype=0 and percent>0").Length
             For i = 0 To dtacnt.Rows.Count - 1
-                ' Rows are ordered by pcode and percent, so only the first row of each ledger adds
-                ' its columns, and a ledger that a plan uses at 0 percent keeps its taxable column.
-                If i > 0 AndAlso dtacnt.Rows(i).Item("pcode").ToString = dtacnt.Rows(i - 1).Item("pcode").ToString Then Continue For
+                If MR_SameLedgerAsRowBefore(dtacnt, i) Then Continue For
                 tamt = dtacnt.Rows(i).Item("pname").ToString
                 ' Column names are built from the ledger code and name. Code 105 named "Out GST
                 ' 2.5" gives [105_OutGST2@5] for the tax and [105_ON_AMT_OutGST2@5] for its

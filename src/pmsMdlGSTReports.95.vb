@@ -408,10 +408,7 @@ Partial Module pmsMdlGSTReports
 
 
             For i = 0 To dttemp.Rows.Count - 1
-                ' A ledger has a row per percent and structure. Rows are ordered by pcode and
-                ' percent, so only the first row of each ledger adds its columns, and a ledger
-                ' that a plan uses at 0 percent keeps its taxable column.
-                If i > 0 AndAlso dttemp.Rows(i)("pcode").ToString = dttemp.Rows(i - 1)("pcode").ToString Then Continue For
+                If MR_SameLedgerAsRowBefore(dttemp, i) Then Continue For
                 Dim s_party As String
                 Dim saccode As Long
                 s_party = dttemp.Rows(i)("pname").ToString

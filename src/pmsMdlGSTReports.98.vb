@@ -363,10 +363,7 @@ Partial Module pmsMdlGSTReports
 
 
                 For asloop = 0 To dtParty22.Rows.Count - 1
-                    ' A ledger has a row per percent and structure. Rows are ordered by pcode and
-                    ' percent, so only the first row of each ledger adds its columns, and a ledger
-                    ' that a plan uses at 0 percent keeps its taxable column.
-                    If asloop > 0 AndAlso dtParty22.Rows(asloop)("pcode").ToString() = dtParty22.Rows(asloop - 1)("pcode").ToString() Then Continue For
+                    If MR_SameLedgerAsRowBefore(dtParty22, asloop) Then Continue For
 
                     pnamesearch = dtParty22.Rows(asloop)("pname").ToString()
                     ' Builds the per-account column name as pcode_pname, with dots turned into @

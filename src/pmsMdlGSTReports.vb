@@ -33,6 +33,16 @@ Partial Module pmsMdlGSTReports
 
     Public vldhsn As String = "", vldhsnData As DataTable = Nothing, HSNVLD As Boolean = False
 
+    ''' <summary>
+    ''' True when row i of a tax ledger list names the same ledger (pcode) as the row before.
+    ''' The list has a row per percent and structure, ordered by pcode and percent, so a loop
+    ''' that skips these rows adds each ledger's columns once, from its lowest percent, and a
+    ''' ledger that a plan uses at 0 percent keeps its taxable column.
+    ''' </summary>
+    Public Function MR_SameLedgerAsRowBefore(ByVal dt As DataTable, ByVal i As Integer) As Boolean
+        Return i > 0 AndAlso dt.Rows(i)("pcode").ToString = dt.Rows(i - 1)("pcode").ToString
+    End Function
+
 #End Region
 
     Private Fast As Boolean = False
