@@ -227,7 +227,7 @@ Public Class asFrmGST
 
             'IN TAXED RATES
             Dim dTotalTaxable As Double = 0
-            dTotalTaxable = If(IsDBNull(drSale("discountrs")), 0, CDbl(drSale("discountrs"))) + If(IsDBNull(drSale("DisForNet")), 0, CDbl(drSale("DisForNet")))
+            dTotalTaxable = txcNum(drSale("discountrs")) + txcNum(drSale("DisForNet"))
             Dim asBreakups As String = ""
 
             lnTmpTaxAmount = 0
@@ -1426,7 +1426,7 @@ Public Class asFrmGST
             asTax = ""
             Dim total1 As Double = 0
 
-            total1 = If(IsDBNull(dr("discountrs")), 0, CDbl(dr("discountrs"))) + If(IsDBNull(dr("disfornet")), 0, CDbl(dr("disfornet")))
+            total1 = txcNum(dr("discountrs")) + txcNum(dr("disfornet"))
 
             pmsCalTaxAmt(asCon, dr("Tax"), dr("Qty"), dr("rate"),
                                         dr("mrp"), dr("FreeQty"),

@@ -254,7 +254,7 @@ Partial Module dorlelioMdlGSTReports
             prvBillNo = dtDetail.Rows(Cntr)("InvNo")
             filtertax = ""
             dblDisc = 0
-            dblDisc = If(IsDBNull(dtDetail.Rows(Cntr)("discountrs")), 0, CDbl(dtDetail.Rows(Cntr)("discountrs"))) + If(IsDBNull(dtDetail.Rows(Cntr)("DisForNet")), 0, CDbl(dtDetail.Rows(Cntr)("DisForNet")))
+            dblDisc = txcNum(dtDetail.Rows(Cntr)("discountrs")) + txcNum(dtDetail.Rows(Cntr)("DisForNet"))
             dblLineTaxAmount = dorlelioCalTaxAmt(asCon, dtDetail.Rows(Cntr)("taxper"), dtDetail.Rows(Cntr)("quantity"), dtDetail.Rows(Cntr)("rate"), dtDetail.Rows(Cntr)("mrp"),
                                                 dtDetail.Rows(Cntr)("freequantity"), dtDetail.Rows(Cntr)("discountper"), 0, 0, 0, dblDisc, filtertax, dtTaxPlan, dtTaxPlanStructure, prjname, asvrno, Nothing)
             Dim TaxableValue As Double = 0
@@ -363,7 +363,7 @@ Partial Module dorlelioMdlGSTReports
             prvBillNo = dtDetail.Rows(Cntr)("InvNo")
             filtertax = ""
             dblDisc = 0
-            dblDisc = If(IsDBNull(dtDetail.Rows(Cntr)("discountrs")), 0, CDbl(dtDetail.Rows(Cntr)("discountrs"))) + If(IsDBNull(dtDetail.Rows(Cntr)("DisForNet")), 0, CDbl(dtDetail.Rows(Cntr)("DisForNet")))
+            dblDisc = txcNum(dtDetail.Rows(Cntr)("discountrs")) + txcNum(dtDetail.Rows(Cntr)("DisForNet"))
             dblLineTaxAmount = dorlelioCalTaxAmt(asCon, dtDetail.Rows(Cntr)("taxper"), dtDetail.Rows(Cntr)("quantity"), dtDetail.Rows(Cntr)("rate"), dtDetail.Rows(Cntr)("mrp"),
                                                 dtDetail.Rows(Cntr)("freequantity"), dtDetail.Rows(Cntr)("discountper"), 0, 0, 0, dblDisc, filtertax, dtTaxPlan, dtTaxPlanStructure, prjname, asvrno, Nothing)
             Dim TaxableValue As Double = 0
@@ -519,7 +519,7 @@ Partial Module dorlelioMdlGSTReports
             filtertax = ""
             dblDisc = 0
 
-            dblDisc = If(IsDBNull(dtDetail.Rows(Cntr)("discountrs")), 0, CDbl(dtDetail.Rows(Cntr)("discountrs"))) + If(IsDBNull(dtDetail.Rows(Cntr)("DisForNet")), 0, CDbl(dtDetail.Rows(Cntr)("DisForNet")))
+            dblDisc = txcNum(dtDetail.Rows(Cntr)("discountrs")) + txcNum(dtDetail.Rows(Cntr)("DisForNet"))
             dblLineTaxAmount = dorlelioCalTaxAmt(asCon, dtDetail.Rows(Cntr)("taxper"), dtDetail.Rows(Cntr)("quantity"), dtDetail.Rows(Cntr)("rate"), dtDetail.Rows(Cntr)("mrp"),
                                                 dtDetail.Rows(Cntr)("freequantity"), dtDetail.Rows(Cntr)("discountper"), 0, 0, 0, dblDisc, filtertax, dtTaxPlan, dtTaxPlanStructure, prjname, asvrno, Nothing)
             Dim TaxableValue As Double = 0

@@ -253,7 +253,7 @@ Partial Public Class frmGSTNew
             Dim asEvoucherAmt As Double = 0
             ' Only sales carry non-zero discountrs and DisForNet. All other sources select 0 for
             ' both.
-            asEvoucherAmt = If(IsDBNull(asdtmain.Rows(i)("discountrs")), 0, CDbl(asdtmain.Rows(i)("discountrs"))) + If(IsDBNull(asdtmain.Rows(i)("DisForNet")), 0, CDbl(asdtmain.Rows(i)("DisForNet")))
+            asEvoucherAmt = txcNum(asdtmain.Rows(i)("discountrs")) + txcNum(asdtmain.Rows(i)("DisForNet"))
             ' The tax routine returns its breakdown in mMainStrip. Entries are separated by
             ' "|PMS|" and fields by ";". Field 5 picks the column group. Field 1 adds to the
             ' taxable total. Field 0 supplies the row rate. Field 2 is the amount. Field 3 is

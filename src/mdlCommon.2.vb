@@ -218,7 +218,8 @@ Partial Module mdlCommon
 
     ' ---- small helpers of the lookups above ----
 
-    Private Function txcNum(ByVal v As Object) As Double
+    ' A missing or null (DBNull) value reads as 0; the GST reports read discount fields with it.
+    Public Function txcNum(ByVal v As Object) As Double
         If v Is Nothing OrElse IsDBNull(v) Then Return 0
         If TypeOf v Is String Then Return Val(v)
         Return CDbl(v)

@@ -219,7 +219,7 @@ Partial Module mdlGSTR
             Dim asBillType As String = ""
             Dim xdiscountrs As Double = 0
             ' Both rupee discounts are combined into one amount for pmsCalTaxAmt.
-            xdiscountrs = If(IsDBNull(dtb.Rows(I)("discountrs")), 0, CDbl(dtb.Rows(I)("discountrs"))) + If(IsDBNull(dtb.Rows(I)("DisForNet")), 0, CDbl(dtb.Rows(I)("DisForNet")))
+            xdiscountrs = txcNum(dtb.Rows(I)("discountrs")) + txcNum(dtb.Rows(I)("DisForNet"))
             Dim xDisamount As Double = pmsCalTaxAmt(asCon, dtb.Rows(I)("taxper"), dtb.Rows(I)("quantity"),
                                       NetRate, dtb.Rows(I)("mrp"), dtb.Rows(I)("freequantity"),
                                       dtb.Rows(I)("discountper"), 0,

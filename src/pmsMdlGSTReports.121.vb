@@ -292,7 +292,7 @@ Partial Module pmsMdlGSTReports
 
             Prtax = ""
             ' DisForNet is always 0 from the queries, so Addr equals discountrs.
-            Addr = If(IsDBNull(dtsale.Rows(a).Item("discountrs")), 0, CDbl(dtsale.Rows(a).Item("discountrs"))) + If(IsDBNull(dtsale.Rows(a).Item("DisForNet")), 0, CDbl(dtsale.Rows(a).Item("DisForNet")))
+            Addr = txcNum(dtsale.Rows(a).Item("discountrs")) + txcNum(dtsale.Rows(a).Item("DisForNet"))
 
 
             ' Prtax is cleared before each call. The code below reads it as entries separated by

@@ -285,7 +285,7 @@ Partial Module pmsMdlGSTReports
             Dim Discount As Double = 0
             ' DisForNet is always 0 in both queries, so only the line's discount amount reaches
             ' the tax calculation.
-            Discount = If(IsDBNull(DTMain.Rows(rowcount)("discountrs")), 0, CDbl(DTMain.Rows(rowcount)("discountrs"))) + If(IsDBNull(DTMain.Rows(rowcount)("DisForNet")), 0, CDbl(DTMain.Rows(rowcount)("DisForNet")))
+            Discount = txcNum(DTMain.Rows(rowcount)("discountrs")) + txcNum(DTMain.Rows(rowcount)("DisForNet"))
             Dim TaxAmt As Double = pmsCalTaxAmt(con, CStr(DTMain.Rows(rowcount)("taxper")), CDbl(DTMain.Rows(rowcount)("qtybilled")), CDbl(DTMain.Rows(rowcount)("purchaserate")), CDbl(DTMain.Rows(rowcount)("mrp")), CDbl(DTMain.Rows(rowcount)("qtyfree")), CDbl(DTMain.Rows(rowcount)("discountper")), 0, 0, 0, Discount, TaxString, DtTaxPlan, DtTaxPlanStructure, "PMS", 0, Nothing)
             Dim TaxTotal As Double = 0
             Dim TaxableValue As Double = 0

@@ -473,7 +473,7 @@ Partial Module pmsMdlGSTReports
             netamt = 0
             ' discountrs and DisForNet are added into the net amount passed for the tax
             ' calculation. Every query except PMS sales supplies 0 for both.
-            netamt = If(IsDBNull(tmptable.Rows(cx).Item("discountrs")), 0, CDbl(tmptable.Rows(cx).Item("discountrs"))) + If(IsDBNull(tmptable.Rows(cx).Item("DisForNet")), 0, CDbl(tmptable.Rows(cx).Item("DisForNet")))
+            netamt = txcNum(tmptable.Rows(cx).Item("discountrs")) + txcNum(tmptable.Rows(cx).Item("DisForNet"))
             '09.02.2016
             xtaxamt = pmsCalTaxAmt(cn, tmptable.Rows(cx).Item("taxper"), tmptable.Rows(cx).Item("quantity"), tmptable.Rows(cx).Item("rate"), tmptable.Rows(cx).Item("mrp"), tmptable.Rows(cx).Item("freequantity"), tmptable.Rows(cx).Item("discountper"), 0, 0, 0, netamt, xtaxstr, taxplan, taxplanstructure, "PMS", 0, Nothing)
             Igstval = 0

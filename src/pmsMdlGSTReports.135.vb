@@ -562,7 +562,7 @@ Partial Module pmsMdlGSTReports
 
             ' The rupee discount and the net discount are passed to the tax calculation as one
             ' amount.
-            dtamt = If(IsDBNull(dts.Rows(j).Item("discountrs")), 0, CDbl(dts.Rows(j).Item("discountrs"))) + If(IsDBNull(dts.Rows(j).Item("DisForNet")), 0, CDbl(dts.Rows(j).Item("DisForNet")))
+            dtamt = txcNum(dts.Rows(j).Item("discountrs")) + txcNum(dts.Rows(j).Item("DisForNet"))
 
             Dim sssbhag1 As Double = 0
             Dim taxp As Double = 0

@@ -214,7 +214,7 @@ Partial Module pmsMdlGSTReports
             ' The discount passed on is the rupee discount plus DisForNet. q1TaxStr is read
             ' afterwards as the breakdown: entries separated by "|PMS|", fields by ";". Field 1 is
             ' the value shown, field 5 the type, and field 7 the cess amount.
-            q1TotalDA = If(IsDBNull(dtPlan.Rows(j5)("discountrs")), 0, CDbl(dtPlan.Rows(j5)("discountrs"))) + If(IsDBNull(dtPlan.Rows(j5)("DisForNet")), 0, CDbl(dtPlan.Rows(j5)("DisForNet")))
+            q1TotalDA = txcNum(dtPlan.Rows(j5)("discountrs")) + txcNum(dtPlan.Rows(j5)("DisForNet"))
             Dim q1SumTaxRate As Double = pmsCalTaxAmt(asCon, dtPlan.Rows(j5)("taxper"), dtPlan.Rows(j5)("quantity"), dtPlan.Rows(j5)("rate"), dtPlan.Rows(j5)("mrp"), dtPlan.Rows(j5)("freequantity"), dtPlan.Rows(j5)("discountper"), 0, 0, 0, q1TotalDA, q1TaxStr, dtTaxPlan, dtTaxPlanStructure, "PMS", 0, Nothing)
             Dim taxTemp1 As Double = 0
             Dim taxperT As Double = 0

@@ -330,7 +330,7 @@ Partial Module pmsMdlGSTReports
             Dim taxstr As String = ""
             Dim discamt As Double = 0
             ' Both discount amounts are passed together. Inward rows add 0 for DisForNet.
-            discamt = If(IsDBNull(dtgstSales.Rows(i).Item("discountrs")), 0, CDbl(dtgstSales.Rows(i).Item("discountrs"))) + If(IsDBNull(dtgstSales.Rows(i).Item("DisForNet")), 0, CDbl(dtgstSales.Rows(i).Item("DisForNet")))
+            discamt = txcNum(dtgstSales.Rows(i).Item("discountrs")) + txcNum(dtgstSales.Rows(i).Item("DisForNet"))
             ' pmsCalTaxAmt fills taxstr for this query row. Its return value is not used here.
             Dim taxtotal As Double = pmsCalTaxAmt(asCon, CStr(dtgstSales.Rows(i).Item("taxper")), CDbl(dtgstSales.Rows(i).Item("quantity")), CDbl(dtgstSales.Rows(i).Item("rate")), CDbl(dtgstSales.Rows(i).Item("mrp")), CDbl(dtgstSales.Rows(i).Item("freequantity")), CDbl(dtgstSales.Rows(i).Item("discountper")), 0, 0, 0, discamt, taxstr, dtplan, dtplanstr, "PMS", 0, Nothing)
             Dim taxsum As Double = 0

@@ -74,7 +74,7 @@ Partial Module pmsMdlGSTReports
             Dim Pmsfdat As String = "", Pmsdbsfrs As Double = 0
             ' Rupee discount and net discount are combined into one amount for the tax
             ' calculation.
-            Pmsdbsfrs = If(IsDBNull(S_Table.Rows(i).Item("discountrs")), 0, CDbl(S_Table.Rows(i).Item("discountrs"))) + If(IsDBNull(S_Table.Rows(i).Item("DisForNet")), 0, CDbl(S_Table.Rows(i).Item("DisForNet")))
+            Pmsdbsfrs = txcNum(S_Table.Rows(i).Item("discountrs")) + txcNum(S_Table.Rows(i).Item("DisForNet"))
             Dim TaxAmt As Double = 0
             ' Pmsfdat starts empty and is read back below. When it stays empty, the row keeps its
             ' zero tax columns and TaxOnAmount_Invoice stays 0.
@@ -244,7 +244,7 @@ Partial Module pmsMdlGSTReports
         S_Table = pmsFillTable(SqlStr & " order by invdate,invno,HSNCode", Con)
         For i As Integer = 0 To S_Table.Rows.Count - 1
             Dim Pmsfdat As String = "", Pmsdbsfrs As Double = 0
-            Pmsdbsfrs = If(IsDBNull(S_Table.Rows(i).Item("discountrs")), 0, CDbl(S_Table.Rows(i).Item("discountrs"))) + If(IsDBNull(S_Table.Rows(i).Item("DisForNet")), 0, CDbl(S_Table.Rows(i).Item("DisForNet")))
+            Pmsdbsfrs = txcNum(S_Table.Rows(i).Item("discountrs")) + txcNum(S_Table.Rows(i).Item("DisForNet"))
             Dim TaxAmt As Double = 0
             TaxAmt = pmsCalTaxAmt(Con, S_Table.Rows(i).Item("taxper"), S_Table.Rows(i).Item("quantity"), S_Table.Rows(i).Item("rate"), S_Table.Rows(i).Item("mrp"), S_Table.Rows(i).Item("freequantity"), S_Table.Rows(i).Item("discountper"), 0, 0, 0, Pmsdbsfrs, Pmsfdat, Taxplan, taxplanstructure, "PMS", 0, Nothing)
             Dim Pmsfna As String() = Nothing

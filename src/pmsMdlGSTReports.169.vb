@@ -70,7 +70,7 @@ Partial Module pmsMdlGSTReports
             cGross = 0
             ' Purchase and credit rows carry 0 in both discount columns, so cGross is non-zero
             ' only for sales.
-            cGross = If(IsDBNull(VoucherTbl.Rows(I).Item("discountrs")), 0, CDbl(VoucherTbl.Rows(I).Item("discountrs"))) + If(IsDBNull(VoucherTbl.Rows(I).Item("DisForNet")), 0, CDbl(VoucherTbl.Rows(I).Item("DisForNet")))
+            cGross = txcNum(VoucherTbl.Rows(I).Item("discountrs")) + txcNum(VoucherTbl.Rows(I).Item("DisForNet"))
             Dim TaxAmtOnInvoice As Double
             ' isStructure is read after this call. When it comes back empty, the row keeps the
             ' zero tax columns from the query.

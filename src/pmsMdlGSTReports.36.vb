@@ -953,7 +953,7 @@ Partial Module pmsMdlGSTReports
             pdtot = 0
             ' The rupee discount and DisForNet are added together and passed as one amount,
             ' alongside discountper.
-            pdtot = If(IsDBNull(dttemp1.Rows(momo).Item("discountrs")), 0, CDbl(dttemp1.Rows(momo).Item("discountrs"))) + If(IsDBNull(dttemp1.Rows(momo).Item("DisForNet")), 0, CDbl(dttemp1.Rows(momo).Item("DisForNet")))
+            pdtot = txcNum(dttemp1.Rows(momo).Item("discountrs")) + txcNum(dttemp1.Rows(momo).Item("DisForNet"))
 
             Dim pdCalTax As Double = mdlCommon.pmsCalTaxAmt(asCon, dttemp1.Rows(momo).Item("taxper"), dttemp1.Rows(momo).Item("quantity"), dttemp1.Rows(momo).Item("rate"), dttemp1.Rows(momo).Item("mrp"), dttemp1.Rows(momo).Item("freequantity"), dttemp1.Rows(momo).Item("discountper"), 0, 0, 0, pdtot, pstr, dttaxplan, dttaxplanST, prjname, pdTAmt1, dttemp2)
             pdHtt = 0

@@ -494,7 +494,7 @@ Partial Module pmsMdlGSTReports
             Dim RowToEx As String = ""
             Dim ToBeTaxed As Double = 0.0#
             ' The discount amount plus the net discount is passed on as the amount to tax.
-            ToBeTaxed = If(IsDBNull(Rs.Rows(count2)("discountrs")), 0, CDbl(Rs.Rows(count2)("discountrs"))) + If(IsDBNull(Rs.Rows(count2)("DisForNet")), 0, CDbl(Rs.Rows(count2)("DisForNet")))
+            ToBeTaxed = txcNum(Rs.Rows(count2)("discountrs")) + txcNum(Rs.Rows(count2)("DisForNet"))
             Dim TaxAmt As Double = pmsCalTaxAmt(asCon, Rs.Rows(count2)("taxper"), Rs.Rows(count2)("quantity"), Rs.Rows(count2)("rate"), Rs.Rows(count2)("mrp"), Rs.Rows(count2)("freequantity"), Rs.Rows(count2)("discountper"), 0.0, 0, 0.0, ToBeTaxed, RowToEx, rsplan, rsstr, prjname, totunregttl)
 
             Dim totalamount As Double = 0

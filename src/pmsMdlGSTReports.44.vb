@@ -758,7 +758,7 @@ Partial Module pmsMdlGSTReports
             discamount = 0
             ' discamount adds the rupee discount and DisForNet. The TRA and HMS queries set
             ' DisForNet to 0.
-            discamount = If(IsDBNull(tblMain.Rows(aa)("discountrs")), 0, CDbl(tblMain.Rows(aa)("discountrs"))) + If(IsDBNull(tblMain.Rows(aa)("DisForNet")), 0, CDbl(tblMain.Rows(aa)("DisForNet")))
+            discamount = txcNum(tblMain.Rows(aa)("discountrs")) + txcNum(tblMain.Rows(aa)("DisForNet"))
             taxAmount = pmsCalTaxAmt(asCon, tblMain.Rows(aa)("taxper"), tblMain.Rows(aa)("quantity"), tblMain.Rows(aa)("rate"), tblMain.Rows(aa)("mrp"), tblMain.Rows(aa)("freequantity"), tblMain.Rows(aa)("discountper"), 0, 0, 0, discamount, taxDetail, tblTaxplan, tblTaxplanStructure, prjname, GreterGrossAdd, tbl1cc)
             taxSum = 0
             firstTaxable = 0

@@ -488,7 +488,7 @@ Partial Module pmsMdlGSTReports
             Dim strTaxString As String = ""
             Dim dblDiscount As Double = 0
             ' Both discount columns are passed together as one amount.
-            dblDiscount = If(IsDBNull(dtSale.Rows(i)("discountrs")), 0, CDbl(dtSale.Rows(i)("discountrs"))) + If(IsDBNull(dtSale.Rows(i)("DisForNet")), 0, CDbl(dtSale.Rows(i)("DisForNet")))
+            dblDiscount = txcNum(dtSale.Rows(i)("discountrs")) + txcNum(dtSale.Rows(i)("DisForNet"))
             Dim dblTaxAmount As Double = mdlCommon.pmsCalTaxAmt(asCon, CStr(dtSale.Rows(i)("taxper")), CDbl(dtSale.Rows(i)("quantity")), CDbl(dtSale.Rows(i)("rate")), CDbl(dtSale.Rows(i)("mrp")), CDbl(dtSale.Rows(i)("freequantity")), CDbl(dtSale.Rows(i)("discountper")), 0, 0, 0, dblDiscount, strTaxString, dtTaxplan, taxPlanGst, prjname, dblInvoiceTotal, Nothing)
             Dim dblTaxable As Double = 0
             Dim dblGrossValue As Double = 0

@@ -168,7 +168,7 @@ Partial Module pmsMdlGSTReports
                 ' nothing instead of reusing the previous line's text.
                 v_dtls = ""
                 Dim taxableNetAmount As Double = 0
-                taxableNetAmount = If(IsDBNull(dtAjd.Rows(RowIx).Item("discountrs")), 0, CDbl(dtAjd.Rows(RowIx).Item("discountrs"))) + If(IsDBNull(dtAjd.Rows(RowIx).Item("DisForNet")), 0, CDbl(dtAjd.Rows(RowIx).Item("DisForNet")))
+                taxableNetAmount = txcNum(dtAjd.Rows(RowIx).Item("discountrs")) + txcNum(dtAjd.Rows(RowIx).Item("DisForNet"))
                 Dim AdjAmt As Double = mdlCommon.pmsCalTaxAmt(asCon, dtAjd.Rows(RowIx).Item("taxper"), dtAjd.Rows(RowIx).Item("quantity"), dtAjd.Rows(RowIx).Item("rate"), dtAjd.Rows(RowIx).Item("mrp"), dtAjd.Rows(RowIx).Item("freequantity"), dtAjd.Rows(RowIx).Item("discountper"), 0, 0, 0, taxableNetAmount, v_dtls, dtTaxPlanST, dtTaxPlanSTStr, "PMS", 0, Nothing)
                 Dim ITCG1 As Double = 0
                 Dim ITCG2 As Double = 0
@@ -263,7 +263,7 @@ Partial Module pmsMdlGSTReports
             For RowIx = 0 To dtAjd.Rows.Count - 1
                 v_dtls = ""
                 Dim taxableNetAmount As Double = 0
-                taxableNetAmount = If(IsDBNull(dtAjd.Rows(RowIx).Item("discountrs")), 0, CDbl(dtAjd.Rows(RowIx).Item("discountrs"))) + If(IsDBNull(dtAjd.Rows(RowIx).Item("DisForNet")), 0, CDbl(dtAjd.Rows(RowIx).Item("DisForNet")))
+                taxableNetAmount = txcNum(dtAjd.Rows(RowIx).Item("discountrs")) + txcNum(dtAjd.Rows(RowIx).Item("DisForNet"))
                 Dim AdjAmt As Double = mdlCommon.pmsCalTaxAmt(asCon, dtAjd.Rows(RowIx).Item("taxper"), dtAjd.Rows(RowIx).Item("quantity"), dtAjd.Rows(RowIx).Item("rate"), dtAjd.Rows(RowIx).Item("mrp"), dtAjd.Rows(RowIx).Item("freequantity"), dtAjd.Rows(RowIx).Item("discountper"), 0, 0, 0, taxableNetAmount, v_dtls, dtTaxPlanST, dtTaxPlanSTStr, "PMS", 0, Nothing)
 
                 Dim ITCG1 As Double = 0
@@ -348,7 +348,7 @@ Partial Module pmsMdlGSTReports
             For RowIx = 0 To dtAjd.Rows.Count - 1
                 v_dtls = ""
                 Dim taxableNetAmount As Double = 0
-                taxableNetAmount = If(IsDBNull(dtAjd.Rows(RowIx).Item("discountrs")), 0, CDbl(dtAjd.Rows(RowIx).Item("discountrs"))) + If(IsDBNull(dtAjd.Rows(RowIx).Item("DisForNet")), 0, CDbl(dtAjd.Rows(RowIx).Item("DisForNet")))
+                taxableNetAmount = txcNum(dtAjd.Rows(RowIx).Item("discountrs")) + txcNum(dtAjd.Rows(RowIx).Item("DisForNet"))
                 Dim AdjAmt As Double = mdlCommon.pmsCalTaxAmt(asCon, dtAjd.Rows(RowIx).Item("taxper"), dtAjd.Rows(RowIx).Item("quantity"), dtAjd.Rows(RowIx).Item("rate"), dtAjd.Rows(RowIx).Item("mrp"), dtAjd.Rows(RowIx).Item("freequantity"), dtAjd.Rows(RowIx).Item("discountper"), 0, 0, 0, taxableNetAmount, v_dtls, dtTaxPlanST, dtTaxPlanSTStr, "PMS", 0, Nothing)
                 Dim ITCG1 As Double = 0
                 Dim ITCG2 As Double = 0

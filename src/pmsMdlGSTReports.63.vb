@@ -182,7 +182,7 @@ Partial Module pmsMdlGSTReports
             Dim TaxableValue As Double = 0
             ' The value passed to pmsCalTaxAmt as the taxable amount is the line's discountrs plus
             ' DisForNet.
-            TaxableValue = If(IsDBNull(dttemp.Rows(counter)("discountrs")), 0, CDbl(dttemp.Rows(counter)("discountrs"))) + If(IsDBNull(dttemp.Rows(counter)("DisForNet")), 0, CDbl(dttemp.Rows(counter)("DisForNet")))
+            TaxableValue = txcNum(dttemp.Rows(counter)("discountrs")) + txcNum(dttemp.Rows(counter)("DisForNet"))
             Dim Pramt As Double = 0
             Pramt = pmsCalTaxAmt(asCon, dttemp.Rows(counter)("taxper"), dttemp.Rows(counter)("quantity"), dttemp.Rows(counter)("rate"), dttemp.Rows(counter)("mrp"), dttemp.Rows(counter)("freequantity"), dttemp.Rows(counter)("discountper"), 0, 0, 0, +TaxableValue, StrTax, dtTpMain, dtTpdMain, "PMS")
             Dim StTaxPer As Double = 0
@@ -427,7 +427,7 @@ Partial Module pmsMdlGSTReports
             dr(6) = "OE"
             Dim StrTax As String = ""
             Dim TaxableValue As Double = 0
-            TaxableValue = If(IsDBNull(dttemp.Rows(counter)("discountrs")), 0, CDbl(dttemp.Rows(counter)("discountrs"))) + If(IsDBNull(dttemp.Rows(counter)("DisForNet")), 0, CDbl(dttemp.Rows(counter)("DisForNet")))
+            TaxableValue = txcNum(dttemp.Rows(counter)("discountrs")) + txcNum(dttemp.Rows(counter)("DisForNet"))
             Dim Pramt As Double = 0
             Pramt = pmsCalTaxAmt(asCon, dttemp.Rows(counter)("taxper"), dttemp.Rows(counter)("quantity"), dttemp.Rows(counter)("rate"), dttemp.Rows(counter)("mrp"), dttemp.Rows(counter)("freequantity"), dttemp.Rows(counter)("discountper"), 0, 0, 0, +TaxableValue, StrTax, dtTpMain, dtTpdMain, "PMS")
             Dim ttl As Double = 0

@@ -520,7 +520,7 @@ Partial Module pmsMdlGSTReports
             Dim strTaxDetail As String = ""
             Dim dblNetdisc As Double = 0
             ' Net discount is the rupee discount plus DisForNet, so 40 + 10 gives 50.
-            dblNetdisc = If(IsDBNull(dtTPB2B.Rows(i1)("discountrs")), 0, CDbl(dtTPB2B.Rows(i1)("discountrs"))) + If(IsDBNull(dtTPB2B.Rows(i1)("DisForNet")), 0, CDbl(dtTPB2B.Rows(i1)("DisForNet")))
+            dblNetdisc = txcNum(dtTPB2B.Rows(i1)("discountrs")) + txcNum(dtTPB2B.Rows(i1)("DisForNet"))
             Dim dblGtot As Double = mdlCommon.pmsCalTaxAmt(asCon, dtTPB2B.Rows(i1)("taxper"), dtTPB2B.Rows(i1)("quantity"), dtTPB2B.Rows(i1)("rate"), dtTPB2B.Rows(i1)("mrp"), dtTPB2B.Rows(i1)("freequantity"), dtTPB2B.Rows(i1)("discountper"), 0, 0, 0, dblNetdisc, strTaxDetail, dtTaxRec1, dtTaxRec2, prjname, dblGTotal, dtTempTaxRec)
             Dim dblGtot1 As Double = 0
             Dim dblGtot2 As Double = 0

@@ -643,7 +643,7 @@ Partial Module pmsMdlGSTReports
             Dim stringamtiniti As String = ""
             Dim doubledisamt As Double = 0
             ' The rupee discount and DisForNet are passed to the tax call as one amount.
-            doubledisamt = If(IsDBNull(apptable1.Rows(iChild)("discountrs")), 0, CDbl(apptable1.Rows(iChild)("discountrs"))) + If(IsDBNull(apptable1.Rows(iChild)("DisForNet")), 0, CDbl(apptable1.Rows(iChild)("DisForNet")))
+            doubledisamt = txcNum(apptable1.Rows(iChild)("discountrs")) + txcNum(apptable1.Rows(iChild)("DisForNet"))
 
             Dim taxamtval As Double = mdlCommon.pmsCalTaxAmt(asCon, apptable1.Rows(iChild)("taxper"), apptable1.Rows(iChild)("quantity"), apptable1.Rows(iChild)("rate"), apptable1.Rows(iChild)("mrp"), apptable1.Rows(iChild)("freequantity"), apptable1.Rows(iChild)("discountper"), 0, 0, 0, doubledisamt, stringamtiniti, apptableTaxPlan, apptableTaxPlanStr, prjname, dtotTCS, apptableQuAmt1)
             Dim dtaxamt1 As Double = 0

@@ -623,7 +623,7 @@ Partial Module pmsMdlGSTReports
             Dim dblratediscount As Double = 0
             ' The flat rupee discount and the discount applied to net are summed and passed to the
             ' tax calculation as one amount.
-            dblratediscount = If(IsDBNull(dt3.Rows(intlast).Item("discountrs")), 0, CDbl(dt3.Rows(intlast).Item("discountrs"))) + If(IsDBNull(dt3.Rows(intlast).Item("DisForNet")), 0, CDbl(dt3.Rows(intlast).Item("DisForNet")))
+            dblratediscount = txcNum(dt3.Rows(intlast).Item("discountrs")) + txcNum(dt3.Rows(intlast).Item("DisForNet"))
 
             '//get taxamuunt account code wise
             striamt = pmsCalTaxAmt(asCon, dt3.Rows(intlast).Item("taxper"), dt3.Rows(intlast).Item("quantity"), dt3.Rows(intlast).Item("rate"), dt3.Rows(intlast).Item("mrp"), dt3.Rows(intlast).Item("freequantity"), dt3.Rows(intlast).Item("discountper"), 0, 0, 0, dblratediscount, straccarray, dttaxplan1, dttaxplanst, prjname, Covertotalamt, Nothing)

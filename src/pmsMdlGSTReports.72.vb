@@ -696,7 +696,7 @@ Partial Module pmsMdlGSTReports
             PrevInvNo = rsData.Rows(lp)("InvNo")
             sCNNO = ""
             Dscamt = 0
-            Dscamt = If(IsDBNull(rsData.Rows(lp)("discountrs")), 0, CDbl(rsData.Rows(lp)("discountrs"))) + If(IsDBNull(rsData.Rows(lp)("DisForNet")), 0, CDbl(rsData.Rows(lp)("DisForNet")))
+            Dscamt = txcNum(rsData.Rows(lp)("discountrs")) + txcNum(rsData.Rows(lp)("DisForNet"))
             taxAmt = pmsCalTaxAmt(asCon, rsData.Rows(lp)("taxper"), rsData.Rows(lp)("quantity"), rsData.Rows(lp)("rate"), rsData.Rows(lp)("mrp"),
                                   rsData.Rows(lp)("freequantity"), rsData.Rows(lp)("discountper"), 0, 0, 0, Dscamt, sCNNO, dttaxplan, rsChargesTaxPlan, prjname, dTakeTotalAmtFromField, dtTempTaxPlan)
             cgstTaxAmt = 0

@@ -569,7 +569,7 @@ Partial Module pmsMdlGSTReports
             End If
             ajparty = ""
             Dim ajdbl39 As Double = 0
-            ajdbl39 = If(IsDBNull(dtTaxPlan.Rows(aji7).Item("discountrs")), 0, CDbl(dtTaxPlan.Rows(aji7).Item("discountrs"))) + If(IsDBNull(dtTaxPlan.Rows(aji7).Item("DisForNet")), 0, CDbl(dtTaxPlan.Rows(aji7).Item("DisForNet")))
+            ajdbl39 = txcNum(dtTaxPlan.Rows(aji7).Item("discountrs")) + txcNum(dtTaxPlan.Rows(aji7).Item("DisForNet"))
             ajdbl3 = pmsCalTaxAmt(asCon, dtTaxPlan.Rows(aji7).Item("taxper"), dtTaxPlan.Rows(aji7).Item("quantity"), dtTaxPlan.Rows(aji7).Item("rate"), dtTaxPlan.Rows(aji7).Item("mrp"), dtTaxPlan.Rows(aji7).Item("freequantity"), dtTaxPlan.Rows(aji7).Item("discountper"), 0, 0, 0, ajdbl39, ajparty, dtpjstr, dtPjStructure, prjname, ajdbl4, Nothing)
             Dim ajdbl32 As Double = 0
             Dim ajdbl33 As Double = 0

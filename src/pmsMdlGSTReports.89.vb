@@ -153,7 +153,7 @@ Partial Module pmsMdlGSTReports
                 ' stays 0 instead of reusing the previous line's breakdown.
                 ag_tx = ""
                 Dim discnet As Double = 0
-                discnet = If(IsDBNull(dt6.Rows(tot).Item("discountrs")), 0, CDbl(dt6.Rows(tot).Item("discountrs"))) + If(IsDBNull(dt6.Rows(tot).Item("DisForNet")), 0, CDbl(dt6.Rows(tot).Item("DisForNet")))
+                discnet = txcNum(dt6.Rows(tot).Item("discountrs")) + txcNum(dt6.Rows(tot).Item("DisForNet"))
                 taxamt = mdlCommon.pmsCalTaxAmt(asCon, dt6.Rows(tot).Item("taxper"), (dt6.Rows(tot).Item("quantity")), (dt6.Rows(tot).Item("rate")), (dt6.Rows(tot).Item("mrp")), (dt6.Rows(tot).Item("freequantity")), (dt6.Rows(tot).Item("discountper")), 0, 0, 0, discnet, ag_tx, dtTaxPlan, dtTaxPlanStr, "PMS", 0, Nothing)
                 Dim TXBV As Double = 0
                 Dim tx21 As Double = 0
@@ -237,7 +237,7 @@ Partial Module pmsMdlGSTReports
             For tot = 0 To dt6.Rows.Count - 1
                 ag_tx = ""
                 Dim discnet As Double = 0
-                discnet = If(IsDBNull(dt6.Rows(tot).Item("discountrs")), 0, CDbl(dt6.Rows(tot).Item("discountrs"))) + If(IsDBNull(dt6.Rows(tot).Item("DisForNet")), 0, CDbl(dt6.Rows(tot).Item("DisForNet")))
+                discnet = txcNum(dt6.Rows(tot).Item("discountrs")) + txcNum(dt6.Rows(tot).Item("DisForNet"))
                 taxamt = mdlCommon.pmsCalTaxAmt(asCon, dt6.Rows(tot).Item("taxper"), (dt6.Rows(tot).Item("quantity")), (dt6.Rows(tot).Item("rate")), (dt6.Rows(tot).Item("mrp")), (dt6.Rows(tot).Item("freequantity")), (dt6.Rows(tot).Item("discountper")), 0, 0, 0, discnet, ag_tx, dtTaxPlan, dtTaxPlanStr, "PMS", 0, Nothing)
                 Dim TXBV As Double = 0
                 Dim tx21 As Double = 0
@@ -306,7 +306,7 @@ Partial Module pmsMdlGSTReports
             For tot = 0 To dt6.Rows.Count - 1
                 ag_tx = ""
                 Dim discnet As Double = 0
-                discnet = If(IsDBNull(dt6.Rows(tot).Item("discountrs")), 0, CDbl(dt6.Rows(tot).Item("discountrs"))) + If(IsDBNull(dt6.Rows(tot).Item("DisForNet")), 0, CDbl(dt6.Rows(tot).Item("DisForNet")))
+                discnet = txcNum(dt6.Rows(tot).Item("discountrs")) + txcNum(dt6.Rows(tot).Item("DisForNet"))
                 taxamt = mdlCommon.pmsCalTaxAmt(asCon, dt6.Rows(tot).Item("taxper"), (dt6.Rows(tot).Item("quantity")), (dt6.Rows(tot).Item("rate")), (dt6.Rows(tot).Item("mrp")), (dt6.Rows(tot).Item("freequantity")), (dt6.Rows(tot).Item("discountper")), 0, 0, 0, discnet, ag_tx, dtTaxPlan, dtTaxPlanStr, "PMS", 0, Nothing)
                 Dim TXBV As Double = 0
                 Dim tx21 As Double = 0
@@ -375,7 +375,7 @@ Partial Module pmsMdlGSTReports
             For tot = 0 To dt6.Rows.Count - 1
                 ag_tx = ""
                 Dim discnet As Double = 0
-                discnet = If(IsDBNull(dt6.Rows(tot).Item("discountrs")), 0, CDbl(dt6.Rows(tot).Item("discountrs"))) + If(IsDBNull(dt6.Rows(tot).Item("DisForNet")), 0, CDbl(dt6.Rows(tot).Item("DisForNet")))
+                discnet = txcNum(dt6.Rows(tot).Item("discountrs")) + txcNum(dt6.Rows(tot).Item("DisForNet"))
                 taxamt = mdlCommon.pmsCalTaxAmt(asCon, dt6.Rows(tot).Item("taxper"), (dt6.Rows(tot).Item("quantity")), (dt6.Rows(tot).Item("rate")), (dt6.Rows(tot).Item("mrp")), (dt6.Rows(tot).Item("freequantity")), (dt6.Rows(tot).Item("discountper")), 0, 0, 0, discnet, ag_tx, dtTaxPlan, dtTaxPlanStr, "PMS", 0, Nothing)
                 Dim TXBV As Double = 0
                 Dim tx21 As Double = 0

@@ -338,7 +338,7 @@ Partial Module pmsMdlGSTReports
             Dim fTaxPlan As String = ""
             Dim dR1 As Double = 0
             ' The rupee discount and DisForNet are passed to pmsCalTaxAmt as one combined amount.
-            dR1 = If(IsDBNull(dtSale.Rows(i).Item("discountrs")), 0, CDbl(dtSale.Rows(i).Item("discountrs"))) + If(IsDBNull(dtSale.Rows(i).Item("DisForNet")), 0, CDbl(dtSale.Rows(i).Item("DisForNet")))
+            dR1 = txcNum(dtSale.Rows(i).Item("discountrs")) + txcNum(dtSale.Rows(i).Item("DisForNet"))
             Dim calTax = pmsCalTaxAmt(asCon, dtSale.Rows(i).Item("taxper"), dtSale.Rows(i).Item("quantity"), dtSale.Rows(i).Item("rate"), dtSale.Rows(i).Item("mrp"), dtSale.Rows(i).Item("freequantity"), dtSale.Rows(i).Item("discountper"), 0, 0, 0, dR1, fTaxPlan, dtPlan, dtPlanst, "PMS", 0, Nothing)
 
             Dim s1 As Double = 0
