@@ -366,7 +366,7 @@ Public Class Gstr2Tests
     Public Sub Gstr9Hsn_CessLedgerAndIgstLedgerOfTwoPlans_CountedOnce()
         NewDatabase()
         ' S2 goes on SGST 9% plus a 1% cess (no central ledger), and the IGST ledger also serves
-        ' a 12% plan.
+        ' a 12% plan. Purchase A-11 does the same with the input ledgers.
         For Each s In {"insert into party(pcode,pname,accounttype) values(109,'CESS',20)",
                        "insert into taxplanstructure(AccountNo,GSTTYPE,StructureName) values(109,4,'CESS')",
                        "insert into taxplan(taxname,applicablefor,account,percent,orderby) values('SGST9%',1,101,9,1)",
@@ -374,7 +374,13 @@ Public Class Gstr2Tests
                        "insert into taxplan(taxname,applicablefor,account,percent,orderby) values('IGST12%',1,103,12,1)",
                        "alter table Sale_TaxAc add column [109_CESS] double", "alter table Sale_TaxAc add column [109_ON_AMT_CESS] double",
                        "update SALEDETAIL set TAXPER='SGST9%' where invno='S2'",
-                       "update Sale_TaxAc set [102_CGST]=null,[102_ON_AMT_CGST]=null,[109_CESS]=10,[109_ON_AMT_CESS]=1000 where invno='S2'"}
+                       "update Sale_TaxAc set [102_CGST]=null,[102_ON_AMT_CGST]=null,[109_CESS]=10,[109_ON_AMT_CESS]=1000 where invno='S2'",
+                       "insert into taxplan(taxname,applicablefor,account,percent,orderby) values('PSGST9%',2,104,9,1)",
+                       "insert into taxplan(taxname,applicablefor,account,percent,orderby) values('PSGST9%',2,109,1,2)",
+                       "insert into taxplan(taxname,applicablefor,account,percent,orderby) values('PIGST12%',2,106,12,1)",
+                       "alter table pur_TaxAc add column [109_CESS] double", "alter table pur_TaxAc add column [109_ON_AMT_CESS] double",
+                       "update purchasedetail set taxper='PSGST9%' where sno='1'",
+                       "update pur_TaxAc set [105_ICGST]=null,[105_ON_AMT_ICGST]=null,[109_CESS]=10,[109_ON_AMT_CESS]=1000 where invno='1'"}
             Query(s)
         Next
         Dim ld As ListDictionary = Nothing
@@ -382,6 +388,8 @@ Public Class Gstr2Tests
         ' HSN, taxable value, rate, integrated tax, state tax, cess.
         Dim rows = DirectCast(ld("2"), DataTable).Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", {0, 4, 6, 7, 9, 10}.Select(Function(c) r(c)))).OrderBy(Function(r) r)
         Assert.Equal({"8471|1000|9|0|90|10", "8471|3000|18|540|0|0"}, rows)
+        rows = DirectCast(ld("3"), DataTable).Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", {0, 4, 6, 7, 9, 10}.Select(Function(c) r(c)))).OrderBy(Function(r) r)
+        Assert.Equal({"8471|1000|9|0|90|10", "8471|2000|18|360|0|0"}, rows)
     End Sub
 
     <Fact>
@@ -421,28 +429,6 @@ Public Class Gstr2Tests
         Using frm = RunJob(Sub(f) mdlGSTR.GstR_InterstateInOut(f))
             Assert.StartsWith("G-7|", GridRows(frm)(0))
         End Using
-    End Sub
-
-    <Fact>
-    Public Sub Gstr9HsnIn_CessLedgerAndIgstLedgerOfTwoPlans_CountedOnce()
-        NewDatabase()
-        ' A-11 goes on input SGST 9% plus a 1% cess (no central ledger), and the input IGST
-        ' ledger also serves a 12% plan.
-        For Each s In {"insert into party(pcode,pname,accounttype) values(109,'CESS',20)",
-                       "insert into taxplanstructure(AccountNo,GSTTYPE,StructureName) values(109,4,'CESS')",
-                       "insert into taxplan(taxname,applicablefor,account,percent,orderby) values('PSGST9%',2,104,9,1)",
-                       "insert into taxplan(taxname,applicablefor,account,percent,orderby) values('PSGST9%',2,109,1,2)",
-                       "insert into taxplan(taxname,applicablefor,account,percent,orderby) values('PIGST12%',2,106,12,1)",
-                       "alter table pur_TaxAc add column [109_CESS] double", "alter table pur_TaxAc add column [109_ON_AMT_CESS] double",
-                       "update purchasedetail set taxper='PSGST9%' where sno='1'",
-                       "update pur_TaxAc set [105_ICGST]=null,[105_ON_AMT_ICGST]=null,[109_CESS]=10,[109_ON_AMT_CESS]=1000 where invno='1'"}
-            Query(s)
-        Next
-        Dim ld As ListDictionary = Nothing
-        RunJob(Sub(f) ld = pmsMdlGSTReports.MR_GSTR9FinancialYear(f.dg, D1, D2)).Dispose()
-        ' HSN, taxable value, rate, integrated tax, state tax, cess.
-        Dim rows = DirectCast(ld("3"), DataTable).Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", {0, 4, 6, 7, 9, 10}.Select(Function(c) r(c)))).OrderBy(Function(r) r)
-        Assert.Equal({"8471|1000|9|0|90|10", "8471|2000|18|360|0|0"}, rows)
     End Sub
 
     <Fact>
