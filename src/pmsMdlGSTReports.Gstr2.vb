@@ -148,7 +148,7 @@ Partial Module pmsMdlGSTReports
     End Function
 
     ''' <summary>
-    ''' The one-row box table of GSTR3_GSTR3BReport (mdlGSTR.5.vb), built from the same SaleTable
+    ''' The one-row box table of GSTR3_GSTR3BReport (mdlGSTR.Gstr3bReport.vb), built from the same SaleTable
     ''' (dsGSTR1) and PurchaseTable (dsGSTR2) filters: 3.1 "taxable|IGST|CGST|SGST|Cess", 4
     ''' "IGST|CGST|SGST|Cess", 5 "inter|intra", 6.1 "payable|IGST paid|CGST paid|SGST paid|Cess paid".
     ''' </summary>

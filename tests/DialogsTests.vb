@@ -88,7 +88,7 @@ Public Class DialogsTests
 
     <Fact>
     Public Sub Picker_FillsEachGridFromItsArgumentBlock_AndCancelLeavesNoTicks()
-        ' The shape of the GSTR-3B call (mdlGSTR.4.vb): grid 1 from arguments 1-7, the check box
+        ' The shape of the GSTR-3B call (mdlGSTR.Gstr3bReportWorksCredit.vb): grid 1 from arguments 1-7, the check box
         ' caption in argument 10, grid 3 from arguments 18-24; "|SL|" presets a tick.
         Dim pk As JK_FrmCusparty = Nothing
         WhenShown(Of JK_FrmCusparty)(Sub(p)

@@ -620,7 +620,7 @@ Public Class Gstr1Tests
                                                                                   shown.Add(f.Text) : f.Close() : Return True
                                                                               End Function)
             frm.Show()
-            ' As the B2B button calls it (pmsMdlGSTReports.2.vb), twice: the second run finds its
+            ' As the B2B button calls it (pmsMdlGSTReports.Gstr1SectionMenu.vb), twice: the second run finds its
             ' 'B2B DETAIL' table already in gsthsn, which the builder skips on purpose.
             For i = 1 To 2
                 pmsMdlGSTReports.MR_B2BGST_MAIN(frm.dg, "PMS", 1, mrflag:=True)
