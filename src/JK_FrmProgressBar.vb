@@ -1,7 +1,7 @@
 ''' <summary>
 ''' The progress dialog of JK_Modprogress: a title (LabHead), a message (LabMsg), a detail line
 ''' (LabMsgDetail) and a bar, with the percentage in LabPercent when a total is known and a
-''' marquee otherwise. It runs its own message loop on the thread JK_ShowProgressbar starts.
+''' marquee otherwise. JK_ShowProgressbar shows it on the calling thread.
 ''' </summary>
 Public Class JK_FrmProgressBar
     Inherits Form
@@ -93,9 +93,8 @@ Public Class JK_FrmProgressBar
     End Sub
 
     ''' <summary>
-    ''' The dialog has its own message loop (Application.Run on the thread JK_ShowProgressbar
-    ''' starts); closing the dialog ends that loop, so the thread ends with it. A thread that has
-    ''' other forms open (the main window's) keeps its loop.
+    ''' Closing the dialog ends its thread's message loop only when no other form of that thread
+    ''' is open; the main window's thread keeps its loop.
     ''' </summary>
     Private Sub JK_FrmProgressBar_FormClosed(ByVal sender As Object, ByVal e As FormClosedEventArgs) Handles Me.FormClosed
         Try
