@@ -10,7 +10,7 @@ Imports System.IO
 ''' </summary>
 Partial Module mdlCommon
 
-    ' The start part sets it in pmsFrmMDI Load: "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=<file>".
+    ' pmsFrmMDI's Load sets it: "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=<file>".
     Public pmsConnectionString As String = ""
 
     ' The dorlelio modules read the same database.
