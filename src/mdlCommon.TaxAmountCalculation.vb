@@ -7,13 +7,13 @@ Partial Module mdlCommon
     ''' Returns the tax on one line under the named plan, walking the plan's rows in orderby order
     ''' the way TaxCal does (taxsur, afterbefore, TaxOnRate, TaxOnFree, CalculateOn, LessPerOnAmt,
     ''' TAXINQTY), with the plan and structure rows taken from the tables the caller loaded once.
-    ''' addl is the loading per quantity, acName limits the result to one account's share,
+    ''' addl is the loading per quantity, acCode limits the result to one account's share,
     ''' fixedDis replaces the percent discount and rsDis is added to it. breakup receives one entry
     ''' per plan row, joined by "|PMS|", each a ";" list: taxable value, percent, tax amount,
     ''' account, structure name, tax type (GSTTYPE), LessPerOnAmt and the per-quantity tax.
     ''' For "TRA" the bill total in gtotalAdd is added to the taxed amount.
     ''' </summary>
-    Public Function pmsCalTaxAmt(ByVal con As Object, ByVal taxPlan As Object, ByVal qty As Object, ByVal rate As Object, ByVal mrp As Object, ByVal freeQty As Object, ByVal discPer As Object, ByVal addl As Double, ByVal acName As Double, ByVal fixedDis As Double, ByVal rsDis As Double, ByRef breakup As String, ByVal dtTaxPlan As DataTable, ByVal dtTaxStructure As DataTable, ByVal projType As String, Optional ByVal gtotalAdd As Double = 0, Optional ByVal dtTempTaxPlan As DataTable = Nothing) As Double
+    Public Function pmsCalTaxAmt(ByVal con As Object, ByVal taxPlan As Object, ByVal qty As Object, ByVal rate As Object, ByVal mrp As Object, ByVal freeQty As Object, ByVal discPer As Object, ByVal addl As Double, ByVal acCode As Double, ByVal fixedDis As Double, ByVal rsDis As Double, ByRef breakup As String, ByVal dtTaxPlan As DataTable, ByVal dtTaxStructure As DataTable, ByVal projType As String, Optional ByVal gtotalAdd As Double = 0, Optional ByVal dtTempTaxPlan As DataTable = Nothing) As Double
         breakup = ""
         If dtTaxPlan Is Nothing Then Return 0
         Dim planName As String = txcStr(taxPlan).Trim
@@ -116,7 +116,7 @@ Partial Module mdlCommon
                 netamtwithtax = netamtwithtax + taxamt
                 AllTaxAmount = Math.Round(AllTaxAmount + taxamt, 6)
                 total += Math.Round(taxamt, 2)
-                If txcCol(r, "account") = acName Then acTotal += taxamt
+                If txcCol(r, "account") = acCode Then acTotal += taxamt
             End If
             If netamtwithouttax = 0 Then netamtwithouttax = AllTaxAmount
             If PlusOnAmt <> 3 Then AddTaxAmt1 = AllTaxAmount
@@ -129,13 +129,13 @@ Partial Module mdlCommon
             End If
         Next
         breakup = String.Join("|PMS|", parts)
-        If acName > 0 Then Return acTotal
+        If acCode > 0 Then Return acTotal
         Return total
     End Function
 
     ''' <summary>The dorlelio name of pmsCalTaxAmt (same arguments and breakup string).</summary>
-    Public Function dorlelioCalTaxAmt(ByVal con As Object, ByVal taxPlan As Object, ByVal qty As Object, ByVal rate As Object, ByVal mrp As Object, ByVal freeQty As Object, ByVal discPer As Object, ByVal addl As Double, ByVal acName As Double, ByVal fixedDis As Double, ByVal rsDis As Double, ByRef breakup As String, ByVal dtTaxPlan As DataTable, ByVal dtTaxStructure As DataTable, ByVal projType As String, Optional ByVal gtotalAdd As Double = 0, Optional ByVal dtTempTaxPlan As DataTable = Nothing) As Double
-        Return pmsCalTaxAmt(con, taxPlan, qty, rate, mrp, freeQty, discPer, addl, acName, fixedDis, rsDis, breakup, dtTaxPlan, dtTaxStructure, projType, gtotalAdd, dtTempTaxPlan)
+    Public Function dorlelioCalTaxAmt(ByVal con As Object, ByVal taxPlan As Object, ByVal qty As Object, ByVal rate As Object, ByVal mrp As Object, ByVal freeQty As Object, ByVal discPer As Object, ByVal addl As Double, ByVal acCode As Double, ByVal fixedDis As Double, ByVal rsDis As Double, ByRef breakup As String, ByVal dtTaxPlan As DataTable, ByVal dtTaxStructure As DataTable, ByVal projType As String, Optional ByVal gtotalAdd As Double = 0, Optional ByVal dtTempTaxPlan As DataTable = Nothing) As Double
+        Return pmsCalTaxAmt(con, taxPlan, qty, rate, mrp, freeQty, discPer, addl, acCode, fixedDis, rsDis, breakup, dtTaxPlan, dtTaxStructure, projType, gtotalAdd, dtTempTaxPlan)
     End Function
 
     ''' <summary>
