@@ -92,7 +92,7 @@ Partial Module dorlelioMdlGSTReports
         dorlelioOpenConnection(Acpt)
         Dim str As String
         Dim i, j, qcount As Integer
-        Dim dt, dt1, dta, dtd As DataTable
+        Dim dt, dt1, dtAdjust, dtLinkedDoc As DataTable
 
         ' DataSource must be cleared first, because a bound DataGridView refuses Rows.Add and
         ' Rows.Clear.
@@ -241,10 +241,10 @@ Partial Module dorlelioMdlGSTReports
                 ' as source (fromno with type 4), in orderby order. For type 7 the linked document
                 ' is in fromno; for type 4 it is in tono.
                 str = "select adjustvalue.* from adjustvalue where ((tono ='" & LTrim(RTrim(NARR)) & "' and type=7) or (fromno ='" & LTrim(RTrim(NARR)) & "' and type=4)) order by orderby"
-                dta = dorlelioFillTable(str, Acpt)
+                dtAdjust = dorlelioFillTable(str, Acpt)
                 dg.Rows.Add()
-                For k = 0 To dta.Rows.Count - 1
-                    If dta.Rows(k).Item("Type").ToString = 7 Then
+                For k = 0 To dtAdjust.Rows.Count - 1
+                    If dtAdjust.Rows(k).Item("Type").ToString = 7 Then
                         ' A comma is added only when the list already has text, so the joined
                         ' lists never start with a comma.
                         If Len(LTrim(RTrim(fromVouch))) > 0 Then
@@ -253,58 +253,58 @@ Partial Module dorlelioMdlGSTReports
                         If Len(LTrim(RTrim(invDate))) > 0 Then
                             invDate = invDate & ","
                         End If
-                        If dta.Rows(k).Item("totype").ToString = "Opening" Then
+                        If dtAdjust.Rows(k).Item("totype").ToString = "Opening" Then
                             ' An "O" prefix marks an opening-balance document, looked up in
                             ' openingbalance with type 'Purchase'. A "D" prefix marks a document
                             ' looked up by PURCHASE.SNO. Two links give fromVouch "O12,D45" with
                             ' fAmt "500,1200", in the same order.
-                            fromVouch = fromVouch & "O" & LTrim(RTrim(dta.Rows(k).Item("fromno").ToString))
-                            fno = dta.Rows(k).Item("fromno").ToString
+                            fromVouch = fromVouch & "O" & LTrim(RTrim(dtAdjust.Rows(k).Item("fromno").ToString))
+                            fno = dtAdjust.Rows(k).Item("fromno").ToString
                             str = "select openingbalance.* from openingbalance where no1='" & LTrim(RTrim(fno)) & "' and type='Purchase'"
-                            dtd = dorlelioFillTable(str, Acpt)
+                            dtLinkedDoc = dorlelioFillTable(str, Acpt)
                             dg.Rows.Add()
-                            invDate = invDate & Format(CDate(dtd.Rows(0).Item("date")), "")
-                        ElseIf dta.Rows(k).Item("totype").ToString = "" Or dta.Rows(k).Item("totype").ToString Then
-                            fromVouch = fromVouch & "D" & LTrim(RTrim(dta.Rows(k).Item("fromno").ToString))
-                            str = "SELECT * FROM PURCHASE WHERE PURCHASE.SNO='" & dta.Rows(k).Item("fromno").ToString & "'"
-                            dtd = dorlelioFillTable(str, Acpt)
+                            invDate = invDate & Format(CDate(dtLinkedDoc.Rows(0).Item("date")), "")
+                        ElseIf dtAdjust.Rows(k).Item("totype").ToString = "" Or dtAdjust.Rows(k).Item("totype").ToString Then
+                            fromVouch = fromVouch & "D" & LTrim(RTrim(dtAdjust.Rows(k).Item("fromno").ToString))
+                            str = "SELECT * FROM PURCHASE WHERE PURCHASE.SNO='" & dtAdjust.Rows(k).Item("fromno").ToString & "'"
+                            dtLinkedDoc = dorlelioFillTable(str, Acpt)
                             dg.Rows.Add()
-                            invDate = invDate & Format(CDate(dtd.Rows(0).Item("sdate")), "")
+                            invDate = invDate & Format(CDate(dtLinkedDoc.Rows(0).Item("sdate")), "")
 
                         Else
-                            fromVouch = fromVouch & LTrim(RTrim(dta.Rows(k).Item("fromno").ToString))
+                            fromVouch = fromVouch & LTrim(RTrim(dtAdjust.Rows(k).Item("fromno").ToString))
                         End If
                         If Len(LTrim(RTrim(fAmt))) > 0 Then
                             fAmt = fAmt & ","
                         End If
-                        fAmt = fAmt & dta.Rows(k).Item("amount").ToString
-                    ElseIf dta.Rows(k).Item("Type").ToString = 4 Then
+                        fAmt = fAmt & dtAdjust.Rows(k).Item("amount").ToString
+                    ElseIf dtAdjust.Rows(k).Item("Type").ToString = 4 Then
                         If Len(LTrim(RTrim(fromVouch))) > 0 Then
                             fromVouch = fromVouch & ","
                         End If
                         If Len(LTrim(RTrim(invDate))) > 0 Then
                             invDate = invDate & ","
                         End If
-                        If dta.Rows(k).Item("totype").ToString = "opening" Then
-                            fromVouch = fromVouch & "O" & LTrim(RTrim(dta.Rows(k).Item("tono").ToString))
-                            fno = dta.Rows(k).Item("tono").ToString
+                        If dtAdjust.Rows(k).Item("totype").ToString = "opening" Then
+                            fromVouch = fromVouch & "O" & LTrim(RTrim(dtAdjust.Rows(k).Item("tono").ToString))
+                            fno = dtAdjust.Rows(k).Item("tono").ToString
                             str = "select openingbalance.* from openingbalance where no1='" & LTrim(RTrim(fno)) & "' and type='Purchase'"
-                            dtd = dorlelioFillTable(str, Acpt)
+                            dtLinkedDoc = dorlelioFillTable(str, Acpt)
                             dg.Rows.Add()
-                            invDate = invDate & Format(CDate(dtd.Rows(0).Item("date").ToString), "")
-                        ElseIf dta.Rows(k).Item("totype").ToString = "Purchase" Then
-                            fromVouch = fromVouch & "D" & LTrim(RTrim(dta.Rows(k).Item("tono").ToString))
-                            str = "SELECT * FROM PURCHASE WHERE PURCHASE.SNO ='" & dta.Rows(k).Item("tono").ToString & "'"
-                            dtd = dorlelioFillTable(str, Acpt)
+                            invDate = invDate & Format(CDate(dtLinkedDoc.Rows(0).Item("date").ToString), "")
+                        ElseIf dtAdjust.Rows(k).Item("totype").ToString = "Purchase" Then
+                            fromVouch = fromVouch & "D" & LTrim(RTrim(dtAdjust.Rows(k).Item("tono").ToString))
+                            str = "SELECT * FROM PURCHASE WHERE PURCHASE.SNO ='" & dtAdjust.Rows(k).Item("tono").ToString & "'"
+                            dtLinkedDoc = dorlelioFillTable(str, Acpt)
                             dg.Rows.Add()
-                            invDate = invDate & Format(CDate(dtd.Rows(0).Item("sdate").ToString), "")
+                            invDate = invDate & Format(CDate(dtLinkedDoc.Rows(0).Item("sdate").ToString), "")
                         Else
-                            fromVouch = fromVouch & LTrim(RTrim(dta.Rows(k).Item("tono").ToString))
+                            fromVouch = fromVouch & LTrim(RTrim(dtAdjust.Rows(k).Item("tono").ToString))
                         End If
                         If Len(LTrim(RTrim(fAmt))) > 0 Then
                             fAmt = fAmt & ","
                         End If
-                        fAmt = fAmt & Format(Val(dta.Rows(k).Item("amount").ToString), "")
+                        fAmt = fAmt & Format(Val(dtAdjust.Rows(k).Item("amount").ToString), "")
                     End If
                 Next k
                 dg.Rows(i).Cells(7).Value = fromVouch
