@@ -37,9 +37,8 @@ Public Class GSTR1AutoGenerateOptions
         RegisteredPartyIncludeCredit = True
         UnregisteredPartyIncludeCredit = False
 
-        ' 2 is SupplyOptionExemptedNilratedHsn. Nothing in this class limits the property to the 0
-        ' to 9 constants above.
-        SupplyOptionIndex = 2
+        ' Nothing in this class limits the property to the 0 to 9 constants above.
+        SupplyOptionIndex = SupplyOptionExemptedNilratedHsn
     End Sub
 
 End Class

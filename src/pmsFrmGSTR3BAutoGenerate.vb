@@ -368,7 +368,7 @@ Partial Public Class pmsFrmGSTR3BAutoGenerate
         _Options = New GSTR3BAutoGenerateOptions With {
             .FromDate = dtpFromDate.Value.Date,
             .ToDate = dtpToDate.Value.Date,
-            .ReportStyle = 2,
+            .ReportStyle = GSTR3BAutoGenerateOptions.ReportStyleNewGstr3B,
             .RegisteredPartyIncludeCredit = chkRegisteredCredit.Checked,
             .UnregisteredPartyIncludeCredit = chkUnregisteredCredit.Checked,
             .UseInvoiceDate = rdoByInvDate.Checked,
