@@ -248,8 +248,7 @@ Namespace Global.System.Data.OleDb
         End Function
 
         Public Function Fill(dataTable As DataTable) As Integer
-            Dim src = Query()
-            Return Merge(src, dataTable)
+            Return Merge(Query(), dataTable)
         End Function
 
         Public Function Fill(dataSet As DataSet) As Integer
