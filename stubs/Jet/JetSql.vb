@@ -698,7 +698,7 @@ Namespace Global.System.Data.OleDb
                    Not (i > 0 AndAlso (l(i - 1).Kind = TK.Word AndAlso Not StopWords.Contains(l(i - 1).Text))) Then
                     Dim c = Close(l, i)
                     If c - 2 > i AndAlso l(c - 2).Is_("as") AndAlso (l(c - 1).Kind = TK.Word OrElse l(c - 1).Kind = TK.Brk) Then
-                        Dim dep = 0, top = True
+                        Dim dep = 0
                         For j = i + 1 To c - 3
                             If l(j).Is_("(") Then dep += 1
                             If l(j).Is_(")") Then dep -= 1
