@@ -18,7 +18,7 @@ Partial Module pmsMdlGSTReports
 
         Dim strSql As String
         Dim i As Integer
-        Dim dRow1, dRq, dRa, dRd As DataTable
+        Dim dRow1, dtAmount, dtAdjust, dtDoc As DataTable
         Dim t1, t2 As Double
 
         strSql = ""
@@ -106,12 +106,12 @@ Partial Module pmsMdlGSTReports
                 ' posted to parties of account type 16 or 17 within the period. For example, lines
                 ' of 500 and 1500 give 2000.
                 strSql = "select sum(dramount) as qa from moneydetail where  (mdate between # " & P_Dt1 & "# and # " & P_Dt2 & "#  and (pcode in (select party.pcode from party where (accounttype=16 or accounttype=17)) and mno='" & LTrim(RTrim(mn)) & "'))"
-                dRq = pmsFillTable(strSql, cn1)
+                dtAmount = pmsFillTable(strSql, cn1)
                 dg.Rows.Add()
-                If dRq.Rows(0).Item("QA") = False Then
-                    dg.Rows(ro).Cells(3).Value = dRq.Rows(0).Item("qa").ToString
-                    t1 = t1 + dRq.Rows(0).Item("qa").ToString
-                    stot = stot + dRq.Rows(0).Item("qa").ToString
+                If dtAmount.Rows(0).Item("QA") = False Then
+                    dg.Rows(ro).Cells(3).Value = dtAmount.Rows(0).Item("qa").ToString
+                    t1 = t1 + dtAmount.Rows(0).Item("qa").ToString
+                    stot = stot + dtAmount.Rows(0).Item("qa").ToString
                 End If
             End If
             ' CInt drops leading zeros, so receipt "007" shows as "MRT-7".
@@ -150,45 +150,45 @@ Partial Module pmsMdlGSTReports
                 ' adjustment order.
                 strSql = "select adjustvalue.* from adjustvalue where ((tono ='" & LTrim(RTrim(mn)) & "' and type=11) or (fromno ='" & LTrim(RTrim(mn)) & "' and type=15)) order by orderby"
 
-                dRa = pmsFillTable(strSql, cn1)
+                dtAdjust = pmsFillTable(strSql, cn1)
                 dg.Rows.Add()
                 ' aa, ab and ac are parallel comma-separated lists of reference, amount and date.
                 ' A comma is added only when the list is already non-empty, so no list starts with
                 ' one. For example, aa "O12,D45" pairs with ab "1000,2500". Rows whose type is
                 ' neither 11 nor 4 add nothing.
-                For j1 = 0 To dRa.Rows.Count - 1
-                    If CDbl(dRa.Rows(j1).Item("Type").ToString) = 11 Then
+                For j1 = 0 To dtAdjust.Rows.Count - 1
+                    If CDbl(dtAdjust.Rows(j1).Item("Type").ToString) = 11 Then
                         If Len(LTrim(RTrim(aa))) > 0 Then
                             aa = aa & ","
                         End If
                         If Len(LTrim(RTrim(ac))) > 0 Then
                             ac = ac & ","
                         End If
-                        If dRa.Rows(j1).Item("totype").ToString = "Opening" Then
+                        If dtAdjust.Rows(j1).Item("totype").ToString = "Opening" Then
                             ' The prefix "O" marks an opening-balance reference and "D" marks a
                             ' sale invoice. Any other totype is listed without a prefix.
-                            aa = aa & "O" & LTrim(RTrim(dRa.Rows(j1).Item("fromno").ToString))
-                            smbal = dRa.Rows(j1).Item("fromno").ToString
+                            aa = aa & "O" & LTrim(RTrim(dtAdjust.Rows(j1).Item("fromno").ToString))
+                            smbal = dtAdjust.Rows(j1).Item("fromno").ToString
                             strSql = "select openingbalance.* from openingbalance where no1='" & LTrim(RTrim(smbal)) & "' and type='Distribution'"
-                            dRd = pmsFillTable(strSql, cn1)
+                            dtDoc = pmsFillTable(strSql, cn1)
                             dg.Rows.Add()
-                            ac = ac & Format(CDate(dRd.Rows(0).Item("date")), "")
-                        ElseIf dRa.Rows(j1).Item("totype").ToString = "" Or CBool(dRa.Rows(j1).Item("totype").ToString) Then
-                            aa = aa & "D" & LTrim(RTrim(dRa.Rows(j1).Item("fromno").ToString))
-                            strSql = "SELECT * FROM SALE WHERE SALE.INVNO='" & dRa.Rows(j1).Item("fromno").ToString & "'"
-                            dRd = pmsFillTable(strSql, cn1)
+                            ac = ac & Format(CDate(dtDoc.Rows(0).Item("date")), "")
+                        ElseIf dtAdjust.Rows(j1).Item("totype").ToString = "" Or CBool(dtAdjust.Rows(j1).Item("totype").ToString) Then
+                            aa = aa & "D" & LTrim(RTrim(dtAdjust.Rows(j1).Item("fromno").ToString))
+                            strSql = "SELECT * FROM SALE WHERE SALE.INVNO='" & dtAdjust.Rows(j1).Item("fromno").ToString & "'"
+                            dtDoc = pmsFillTable(strSql, cn1)
                             dg.Rows.Add()
-                            ac = ac & Format(CDate(dRd.Rows(0).Item("invdate")), "")
+                            ac = ac & Format(CDate(dtDoc.Rows(0).Item("invdate")), "")
                         Else
 
-                            aa = aa & LTrim(RTrim(dRa.Rows(j1).Item("fromno").ToString))
+                            aa = aa & LTrim(RTrim(dtAdjust.Rows(j1).Item("fromno").ToString))
                         End If
                         If Len(LTrim(RTrim(ab))) > 0 Then
                             ab = ab & ","
                         End If
 
-                        ab = ab & dRa.Rows(j1).Item("amount").ToString
-                    ElseIf CDbl(dRa.Rows(j1).Item("Type").ToString) = 4 Then
+                        ab = ab & dtAdjust.Rows(j1).Item("amount").ToString
+                    ElseIf CDbl(dtAdjust.Rows(j1).Item("Type").ToString) = 4 Then
                         If Len(LTrim(RTrim(aa))) > 0 Then
                             aa = aa & ","
                         End If
@@ -196,29 +196,29 @@ Partial Module pmsMdlGSTReports
                             ac = ac & ","
                         End If
 
-                        If dRa.Rows(j1).Item("totype").ToString = "opening" Then
-                            aa = aa & "O" & LTrim(RTrim(dRa.Rows(j1).Item("tono").ToString))
-                            smbal = dRa.Rows(j1).Item("tono").ToString
+                        If dtAdjust.Rows(j1).Item("totype").ToString = "opening" Then
+                            aa = aa & "O" & LTrim(RTrim(dtAdjust.Rows(j1).Item("tono").ToString))
+                            smbal = dtAdjust.Rows(j1).Item("tono").ToString
                             strSql = "select openingbalance.* from openingbalance where no1='" & LTrim(RTrim(smbal)) & "' and type='Distribution'"
 
-                            dRd = pmsFillTable(strSql, cn1)
+                            dtDoc = pmsFillTable(strSql, cn1)
                             dg.Rows.Add()
-                            ac = ac & Format(CDate(dRd.Rows(0).Item("date").ToString), "")
-                        ElseIf dRa.Rows(j1).Item("totype").ToString = "Distribution" Then
-                            aa = aa & "D" & LTrim(RTrim(dRa.Rows(j1).Item("tono").ToString))
-                            strSql = "SELECT * FROM SALE WHERE SALE.INVNO ='" & dRa.Rows(j1).Item("tono").ToString & "'"
-                            dRd = pmsFillTable(strSql, cn1)
+                            ac = ac & Format(CDate(dtDoc.Rows(0).Item("date").ToString), "")
+                        ElseIf dtAdjust.Rows(j1).Item("totype").ToString = "Distribution" Then
+                            aa = aa & "D" & LTrim(RTrim(dtAdjust.Rows(j1).Item("tono").ToString))
+                            strSql = "SELECT * FROM SALE WHERE SALE.INVNO ='" & dtAdjust.Rows(j1).Item("tono").ToString & "'"
+                            dtDoc = pmsFillTable(strSql, cn1)
                             dg.Rows.Add()
-                            ac = ac & Format(CDate(dRd.Rows(0).Item("invdate").ToString), "")
+                            ac = ac & Format(CDate(dtDoc.Rows(0).Item("invdate").ToString), "")
                         Else
 
-                            aa = aa & LTrim(RTrim(dRa.Rows(j1).Item("tono").ToString))
+                            aa = aa & LTrim(RTrim(dtAdjust.Rows(j1).Item("tono").ToString))
                         End If
                         If Len(LTrim(RTrim(ab))) > 0 Then
                             ab = ab & ","
                         End If
 
-                        ab = ab & Format(Val(dRa.Rows(j1).Item("amount").ToString), "")
+                        ab = ab & Format(Val(dtAdjust.Rows(j1).Item("amount").ToString), "")
                     End If
                 Next
 
@@ -233,9 +233,9 @@ Partial Module pmsMdlGSTReports
             End If
 
             strSql = "select sum(dramount) as qa from moneydetail where  (mdate between # " & P_Dt1 & "# and # " & P_Dt2 & "#  and (pcode in (select party.pcode from party where (accounttype=16 or accounttype=17)) and mno='" & LTrim(RTrim(mn)) & "'))"
-            dRq = pmsFillTable(strSql, cn1)
+            dtAmount = pmsFillTable(strSql, cn1)
             dg.Rows.Add()
-            dg.Rows(ro).Cells(3).Value = dRq.Rows(0).Item("qa").ToString
+            dg.Rows(ro).Cells(3).Value = dtAmount.Rows(0).Item("qa").ToString
             dg.Rows(ro).Cells(12).Value = IIf(IsDBNull(dRow1.Rows(ro).Item("mrecno").ToString), "", dRow1.Rows(ro).Item("mrecno").ToString)
             tco = tco + 1
         Next

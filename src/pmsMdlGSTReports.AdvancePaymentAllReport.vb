@@ -27,7 +27,7 @@ Partial Module pmsMdlGSTReports
         Dim tc As Integer
         Dim dt As New DataTable
         str = ""
-        Dim dtBalData, dtq, dta, dtd As New DataTable
+        Dim dtBalData, dtAmount, dtAdjust, dtDoc As New DataTable
         Dim itmqty As Double
         Dim inv1 As String
         Dim rbank As String
@@ -180,12 +180,12 @@ Partial Module pmsMdlGSTReports
                 str = "select sum(dramount) as qa from moneydetail where  (mdate between # " & P_Dt1 & "# and # " & P_Dt2 & "#  and (pcode in (select party.pcode from party where (accounttype=16 or accounttype=17)) and mno=?))"
 
 
-                dtq = FillTableWithValues(str, ocn, LTrim(RTrim(strToAccount)))
+                dtAmount = FillTableWithValues(str, ocn, LTrim(RTrim(strToAccount)))
                 dg.Rows.Add()
-                If dtq.Rows(0)("QA") = False Then
-                    dg.Rows(i).Cells(3).Value = dtq.Rows(0)("qa").ToString
-                    lngTCashAmt = lngTCashAmt + dtq.Rows(0)("qa").ToString
-                    tbankamt = tbankamt + dtq.Rows(0)("qa").ToString
+                If dtAmount.Rows(0)("QA") = False Then
+                    dg.Rows(i).Cells(3).Value = dtAmount.Rows(0)("qa").ToString
+                    lngTCashAmt = lngTCashAmt + dtAmount.Rows(0)("qa").ToString
+                    tbankamt = tbankamt + dtAmount.Rows(0)("qa").ToString
                 End If
             End If
             ' Receipt 25 is shown as "MRT-25".
@@ -224,10 +224,10 @@ Partial Module pmsMdlGSTReports
                 ' type 11 and as fromno for type 15. Results follow orderby, so the lists keep
                 ' that order.
                 str = "select adjustvalue.* from adjustvalue where ((tono =? and type=11) or (fromno =? and type=15)) order by orderby"
-                dta = FillTableWithValues(str, ocn, LTrim(RTrim(strToAccount)), LTrim(RTrim(strToAccount)))
+                dtAdjust = FillTableWithValues(str, ocn, LTrim(RTrim(strToAccount)), LTrim(RTrim(strToAccount)))
                 dg.Rows.Add()
-                For j = 0 To dta.Rows.Count - 1
-                    If dta.Rows(j)("Type").ToString = 11 Then
+                For j = 0 To dtAdjust.Rows.Count - 1
+                    If dtAdjust.Rows(j)("Type").ToString = 11 Then
                         ' Each of the three lists gains a comma only after its first entry.
                         ' Adjustments against opening item 7 and sale 12 give "O7,D12", with dates
                         ' and amounts in the same order.
@@ -237,53 +237,53 @@ Partial Module pmsMdlGSTReports
                         If Len(LTrim(RTrim(invd))) > 0 Then
                             invd = invd & ","
                         End If
-                        If dta.Rows(j)("totype").ToString = "Opening" Then
-                            inv = inv & "O" & LTrim(RTrim(dta.Rows(j)("fromno").ToString))
-                            inv1 = dta.Rows(j)("fromno").ToString
+                        If dtAdjust.Rows(j)("totype").ToString = "Opening" Then
+                            inv = inv & "O" & LTrim(RTrim(dtAdjust.Rows(j)("fromno").ToString))
+                            inv1 = dtAdjust.Rows(j)("fromno").ToString
                             str = "select openingbalance.* from openingbalance where no1=? and type='Distribution'"
-                            dtd = FillTableWithValues(str, ocn, LTrim(RTrim(inv1)))
+                            dtDoc = FillTableWithValues(str, ocn, LTrim(RTrim(inv1)))
                             dg.Rows.Add()
-                            invd = invd & Format(CDate(dtd.Rows(0)("date")), "")
-                        ElseIf dta.Rows(j)("totype").ToString = "" Or dta.Rows(j)("totype").ToString Then
-                            inv = inv & "D" & LTrim(RTrim(dta.Rows(j)("fromno").ToString))
+                            invd = invd & Format(CDate(dtDoc.Rows(0)("date")), "")
+                        ElseIf dtAdjust.Rows(j)("totype").ToString = "" Or dtAdjust.Rows(j)("totype").ToString Then
+                            inv = inv & "D" & LTrim(RTrim(dtAdjust.Rows(j)("fromno").ToString))
                             str = "SELECT * FROM SALE WHERE SALE.INVNO=?"
-                            dtd = FillTableWithValues(str, ocn, dta.Rows(j)("fromno").ToString)
+                            dtDoc = FillTableWithValues(str, ocn, dtAdjust.Rows(j)("fromno").ToString)
                             dg.Rows.Add()
-                            invd = invd & Format(CDate(dtd.Rows(0)("invdate")), "")
+                            invd = invd & Format(CDate(dtDoc.Rows(0)("invdate")), "")
                         Else
-                            inv = inv & LTrim(RTrim(dta.Rows(j)("fromno").ToString))
+                            inv = inv & LTrim(RTrim(dtAdjust.Rows(j)("fromno").ToString))
                         End If
                         If Len(LTrim(RTrim(amt))) > 0 Then
                             amt = amt & ","
                         End If
-                        amt = amt & dta.Rows(j)("amount").ToString
-                    ElseIf dta.Rows(j)("Type").ToString = 4 Then
+                        amt = amt & dtAdjust.Rows(j)("amount").ToString
+                    ElseIf dtAdjust.Rows(j)("Type").ToString = 4 Then
                         If Len(LTrim(RTrim(inv))) > 0 Then
                             inv = inv & ","
                         End If
                         If Len(LTrim(RTrim(invd))) > 0 Then
                             invd = invd & ","
                         End If
-                        If dta.Rows(j)("totype").ToString = "opening" Then
-                            inv = inv & "O" & LTrim(RTrim(dta.Rows(j)("tono").ToString))
-                            inv1 = dta.Rows(j)("tono").ToString
+                        If dtAdjust.Rows(j)("totype").ToString = "opening" Then
+                            inv = inv & "O" & LTrim(RTrim(dtAdjust.Rows(j)("tono").ToString))
+                            inv1 = dtAdjust.Rows(j)("tono").ToString
                             str = "select openingbalance.* from openingbalance where no1=? and type='Distribution'"
-                            dtd = FillTableWithValues(str, ocn, LTrim(RTrim(inv1)))
+                            dtDoc = FillTableWithValues(str, ocn, LTrim(RTrim(inv1)))
                             dg.Rows.Add()
-                            invd = invd & Format(CDate(dtd.Rows(0)("date").ToString), "")
-                        ElseIf dta.Rows(j)("totype").ToString = "Distribution" Then
-                            inv = inv & "D" & LTrim(RTrim(dta.Rows(j)("tono").ToString))
+                            invd = invd & Format(CDate(dtDoc.Rows(0)("date").ToString), "")
+                        ElseIf dtAdjust.Rows(j)("totype").ToString = "Distribution" Then
+                            inv = inv & "D" & LTrim(RTrim(dtAdjust.Rows(j)("tono").ToString))
                             str = "SELECT * FROM SALE WHERE SALE.INVNO =?"
-                            dtd = FillTableWithValues(str, ocn, dta.Rows(j)("tono").ToString)
+                            dtDoc = FillTableWithValues(str, ocn, dtAdjust.Rows(j)("tono").ToString)
                             dg.Rows.Add()
-                            invd = invd & Format(CDate(dtd.Rows(0)("invdate").ToString), "")
+                            invd = invd & Format(CDate(dtDoc.Rows(0)("invdate").ToString), "")
                         Else
-                            inv = inv & LTrim(RTrim(dta.Rows(j)("tono").ToString))
+                            inv = inv & LTrim(RTrim(dtAdjust.Rows(j)("tono").ToString))
                         End If
                         If Len(LTrim(RTrim(amt))) > 0 Then
                             amt = amt & ","
                         End If
-                        amt = amt & Format(Val(dta.Rows(j)("amount").ToString), "")
+                        amt = amt & Format(Val(dtAdjust.Rows(j)("amount").ToString), "")
                     End If
                 Next
                 dg.Rows(i).Cells(7).Value = inv
@@ -296,10 +296,10 @@ Partial Module pmsMdlGSTReports
             str = "select sum(dramount) as qa from moneydetail where  (mdate between # " & P_Dt1 & "# and # " & P_Dt2 & "#  and (pcode in (select party.pcode from party where (accounttype=16 or accounttype=17)) and mno=?))"
 
 
-            dtq = FillTableWithValues(str, ocn, LTrim(RTrim(strToAccount)))
+            dtAmount = FillTableWithValues(str, ocn, LTrim(RTrim(strToAccount)))
             dg.Rows.Add()
 
-            dg.Rows(i).Cells(3).Value = dtq.Rows(0)("qa").ToString
+            dg.Rows(i).Cells(3).Value = dtAmount.Rows(0)("qa").ToString
             dg.Rows(i).Cells(12).Value = IIf(IsDBNull(dtBalData.Rows(i)("mrecno").ToString), "", dtBalData.Rows(i)("mrecno").ToString)
 
 

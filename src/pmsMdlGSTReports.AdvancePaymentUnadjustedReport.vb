@@ -27,7 +27,7 @@ Partial Module pmsMdlGSTReports
         Dim colcount As Integer
         Dim dt As New DataTable
         qrystr = ""
-        Dim dt1 As DataTable = New DataTable, dtq, dta, dtd As DataTable
+        Dim dt1 As DataTable = New DataTable, dtAmount, dtAdjust, dtDoc As DataTable
         Dim PayCashAmt As Double
         Dim PayChqamt As Double
         Dim PayCardAmt As Double
@@ -117,13 +117,13 @@ Partial Module pmsMdlGSTReports
                 ' Sums dramount for the same receipt number within the period, counting only
                 ' parties with ACCOUNTTYPE 16 or 17.
                 qrystr = "select sum(dramount) as qa from moneydetail where  (mdate between # " & P_Dt1 & "# and # " & P_Dt2 & "#  and (pcode in (select party.pcode from party where (accounttype=16 or accounttype=17)) and mno='" & LTrim(RTrim(acctype)) & "'))"
-                dtq = pmsFillTable(qrystr, cn)
+                dtAmount = pmsFillTable(qrystr, cn)
                 dg.Rows.Add()
 
-                If dtq.Rows(0)("QA") = False Then
-                    dg.Rows(i).Cells(3).Value = dtq.Rows(0)("qa").ToString
-                    PayCashAmt += dtq.Rows(0)("qa").ToString
-                    totalsaler += dtq.Rows(0)("qa").ToString
+                If dtAmount.Rows(0)("QA") = False Then
+                    dg.Rows(i).Cells(3).Value = dtAmount.Rows(0)("qa").ToString
+                    PayCashAmt += dtAmount.Rows(0)("qa").ToString
+                    totalsaler += dtAmount.Rows(0)("qa").ToString
                 End If
             End If
 
@@ -161,11 +161,11 @@ Partial Module pmsMdlGSTReports
                 ' order.
                 qrystr = "select adjustvalue.* from adjustvalue where ((tono ='" & LTrim(RTrim(acctype)) & "' and type=11) or " & _
                          "(fromno ='" & LTrim(RTrim(acctype)) & "' and type=15)) order by orderby"
-                dta = pmsFillTable(qrystr, cn)
+                dtAdjust = pmsFillTable(qrystr, cn)
                 dg.Rows.Add()
                 Dim itm As Integer
-                For itm = 0 To dta.Rows.Count - 1
-                    If dta.Rows(itm)("Type").ToString = 11 Then
+                For itm = 0 To dtAdjust.Rows.Count - 1
+                    If dtAdjust.Rows(itm)("Type").ToString = 11 Then
                         ' The three lists are built as parallel comma-joined strings. Two sale
                         ' invoices give "D101,D102" in AGT INV with dates and amounts in the same
                         ' positions, and opening-balance entries take the "O" prefix instead of
@@ -176,65 +176,65 @@ Partial Module pmsMdlGSTReports
                         If Len(LTrim(RTrim(strName))) > 0 Then
                             strName = strName & ","
                         End If
-                        If dta.Rows(itm)("totype").ToString = "Opening" Then
-                            straginv = straginv & "O" & LTrim(RTrim(dta.Rows(itm)("fromno").ToString))
+                        If dtAdjust.Rows(itm)("totype").ToString = "Opening" Then
+                            straginv = straginv & "O" & LTrim(RTrim(dtAdjust.Rows(itm)("fromno").ToString))
 
 
-                            aname = dta.Rows(itm)("fromno").ToString
+                            aname = dtAdjust.Rows(itm)("fromno").ToString
                             qrystr = "select openingbalance.* from openingbalance where no1='" & LTrim(RTrim(aname)) & "' and type='Distribution'"
-                            dtd = pmsFillTable(qrystr, cn)
+                            dtDoc = pmsFillTable(qrystr, cn)
                             dg.Rows.Add()
 
-                            strName = strName & Format(CDate(dtd.Rows(0)("date")), "")
+                            strName = strName & Format(CDate(dtDoc.Rows(0)("date")), "")
 
-                        ElseIf dta.Rows(itm)("totype").ToString = "" Or dta.Rows(itm)("totype").ToString Then
-                            straginv = straginv & "D" & LTrim(RTrim(dta.Rows(itm)("fromno").ToString))
+                        ElseIf dtAdjust.Rows(itm)("totype").ToString = "" Or dtAdjust.Rows(itm)("totype").ToString Then
+                            straginv = straginv & "D" & LTrim(RTrim(dtAdjust.Rows(itm)("fromno").ToString))
 
-                            qrystr = "SELECT * FROM SALE WHERE SALE.INVNO='" & dta.Rows(itm)("fromno").ToString & "'"
+                            qrystr = "SELECT * FROM SALE WHERE SALE.INVNO='" & dtAdjust.Rows(itm)("fromno").ToString & "'"
 
-                            dtd = pmsFillTable(qrystr, cn)
+                            dtDoc = pmsFillTable(qrystr, cn)
                             dg.Rows.Add()
-                            strName = strName & Format(CDate(dtd.Rows(0)("invdate")), "")
+                            strName = strName & Format(CDate(dtDoc.Rows(0)("invdate")), "")
 
                         Else
-                            straginv = straginv & LTrim(RTrim(dta.Rows(itm)("fromno").ToString))
+                            straginv = straginv & LTrim(RTrim(dtAdjust.Rows(itm)("fromno").ToString))
                         End If
                         If Len(LTrim(RTrim(strtype))) > 0 Then
                             strtype = strtype & ","
                         End If
-                        strtype = strtype & dta.Rows(itm)("amount").ToString
+                        strtype = strtype & dtAdjust.Rows(itm)("amount").ToString
 
-                    ElseIf dta.Rows(itm)("Type").ToString = 4 Then
+                    ElseIf dtAdjust.Rows(itm)("Type").ToString = 4 Then
                         If Len(LTrim(RTrim(straginv))) > 0 Then
                             straginv = straginv & ","
                         End If
                         If Len(LTrim(RTrim(strName))) > 0 Then
                             strName = strName & ","
                         End If
-                        If dta.Rows(itm)("totype").ToString = "opening" Then
-                            straginv = straginv & "O" & LTrim(RTrim(dta.Rows(itm)("tono").ToString))
-                            aname = dta.Rows(itm)("tono").ToString
+                        If dtAdjust.Rows(itm)("totype").ToString = "opening" Then
+                            straginv = straginv & "O" & LTrim(RTrim(dtAdjust.Rows(itm)("tono").ToString))
+                            aname = dtAdjust.Rows(itm)("tono").ToString
                             qrystr = "select openingbalance.* from openingbalance where no1='" & LTrim(RTrim(aname)) & "' and type='Distribution'"
 
-                            dtd = pmsFillTable(qrystr, cn)
+                            dtDoc = pmsFillTable(qrystr, cn)
                             dg.Rows.Add()
-                            strName = strName & Format(CDate(dtd.Rows(0)("date").ToString), "")
+                            strName = strName & Format(CDate(dtDoc.Rows(0)("date").ToString), "")
 
-                        ElseIf dta.Rows(itm)("totype").ToString = "Distribution" Then
-                            straginv = straginv & "D" & LTrim(RTrim(dta.Rows(itm)("tono").ToString))
+                        ElseIf dtAdjust.Rows(itm)("totype").ToString = "Distribution" Then
+                            straginv = straginv & "D" & LTrim(RTrim(dtAdjust.Rows(itm)("tono").ToString))
 
-                            qrystr = "SELECT * FROM SALE WHERE SALE.INVNO ='" & dta.Rows(itm)("tono").ToString & "'"
+                            qrystr = "SELECT * FROM SALE WHERE SALE.INVNO ='" & dtAdjust.Rows(itm)("tono").ToString & "'"
 
-                            dtd = pmsFillTable(qrystr, cn)
+                            dtDoc = pmsFillTable(qrystr, cn)
                             dg.Rows.Add()
-                            strName = strName & Format(CDate(dtd.Rows(0)("invdate").ToString), "")
+                            strName = strName & Format(CDate(dtDoc.Rows(0)("invdate").ToString), "")
                         Else
-                            straginv = straginv & LTrim(RTrim(dta.Rows(itm)("tono").ToString))
+                            straginv = straginv & LTrim(RTrim(dtAdjust.Rows(itm)("tono").ToString))
                         End If
                         If Len(LTrim(RTrim(strtype))) > 0 Then
                             strtype = strtype & ","
                         End If
-                        strtype = strtype & Format(Val(dta.Rows(itm)("amount").ToString), "")
+                        strtype = strtype & Format(Val(dtAdjust.Rows(itm)("amount").ToString), "")
                     End If
                 Next
                 dg.Rows(i).Cells(7).Value = straginv
@@ -247,11 +247,11 @@ Partial Module pmsMdlGSTReports
             End If
             qrystr = "select sum(dramount) as qa from moneydetail where  (mdate between # " & P_Dt1 & "# and # " & P_Dt2 & "#  and (pcode in (select party.pcode from party where (accounttype=16 or accounttype=17)) and mno='" & LTrim(RTrim(acctype)) & "'))"
 
-            dtq = pmsFillTable(qrystr, cn)
+            dtAmount = pmsFillTable(qrystr, cn)
             dg.Rows.Add()
 
 
-            dg.Rows(i).Cells(3).Value = dtq.Rows(0)("qa").ToString
+            dg.Rows(i).Cells(3).Value = dtAmount.Rows(0)("qa").ToString
             dg.Rows(i).Cells(12).Value = IIf(IsDBNull(dt1.Rows(i)("mrecno").ToString), "", dt1.Rows(i)("mrecno").ToString)
             totalbill = totalbill + 1
 

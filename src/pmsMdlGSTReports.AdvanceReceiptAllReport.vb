@@ -29,7 +29,7 @@ Partial Module pmsMdlGSTReports
         Dim incrP As Integer = 0
         Dim ssalesInvNo, sLrNo As String
         Dim dtSales, dtPurchase, dtExem As Date
-        Dim dtMain1, dtRate, dtq, dta, dtd As DataTable
+        Dim dtMain1, dtRate, dtAmount, dtAdjust, dtDoc As DataTable
         Dim Doubletotal As Double = 0
         Dim CtmpTot As Double
         ' The grid must be unbound before Rows.Clear and Columns.Clear. A bound DataGridView
@@ -206,12 +206,12 @@ Partial Module pmsMdlGSTReports
                 ' escapes it inside the SQL literal, and trimming drops stray spaces from the
                 ' voucher number.
                 str = "select sum(Cramount) as qa from VOUCHERdetail where  (mdate between # " & P_Dt1 & "# and # " & P_Dt2 & "#  and (pcode in (select party.pcode from party where (accounttype=16 or accounttype=17)) and mno='" & Replace(LTrim(RTrim(smno)), "'", "''") & "')) AND VOUCHERDETAIL.acctype='Cr'"
-                dtq = pmsFillTable(str, cnAdo)
+                dtAmount = pmsFillTable(str, cnAdo)
                 dg.Rows.Add()
-                If dtq.Rows(0)("QA") = False Then
-                    dg.Rows(j).Cells(3).Value = dtq.Rows(0)("qa").ToString
-                    sptotal = sptotal + dtq.Rows(0)("qa").ToString
-                    sstot = sstot + dtq.Rows(0)("qa").ToString
+                If dtAmount.Rows(0)("QA") = False Then
+                    dg.Rows(j).Cells(3).Value = dtAmount.Rows(0)("qa").ToString
+                    sptotal = sptotal + dtAmount.Rows(0)("qa").ToString
+                    sstot = sstot + dtAmount.Rows(0)("qa").ToString
                 End If
             End If
             dg.Rows(j).Cells(2).Value = dtMain1.Rows(j)("mno").ToString
@@ -246,11 +246,11 @@ Partial Module pmsMdlGSTReports
                 ' as type 4 with it in fromno. Sorting by orderby keeps the listed invoices in the
                 ' order they were adjusted.
                 str = "select adjustvalue.* from adjustvalue where ((tono ='" & Replace(LTrim(RTrim(smno)), "'", "''") & "' and type=7) or (fromno ='" & Replace(LTrim(RTrim(smno)), "'", "''") & "' and type=4)) order by orderby"
-                dta = pmsFillTable(str, cnAdo)
+                dtAdjust = pmsFillTable(str, cnAdo)
                 dg.Rows.Add()
 
-                For j1 = 0 To dta.Rows.Count - 1
-                    If dta.Rows(j1)("Type").ToString = 7 Then
+                For j1 = 0 To dtAdjust.Rows.Count - 1
+                    If dtAdjust.Rows(j1)("Type").ToString = 7 Then
 
                         ' A separator is added only once the list already holds text, so there is
                         ' never a leading comma. For example, two entries give "D12,O5".
@@ -260,23 +260,23 @@ Partial Module pmsMdlGSTReports
                         If Len(LTrim(RTrim(sfdt))) > 0 Then
                             sfdt = sfdt + ","
                         End If
-                        If dta.Rows(j1)("totype").ToString = "Opening" Then
+                        If dtAdjust.Rows(j1)("totype").ToString = "Opening" Then
                             ' The prefix O marks an opening-balance entry and D marks a purchase
                             ' document. Entries of any other type get no prefix.
-                            m1 = m1 + "O" + LTrim(RTrim(dta.Rows(j1)("fromno").ToString))
-                            sfrom = dta.Rows(j1)("fromno").ToString
+                            m1 = m1 + "O" + LTrim(RTrim(dtAdjust.Rows(j1)("fromno").ToString))
+                            sfrom = dtAdjust.Rows(j1)("fromno").ToString
                             str = "select openingbalance.* from openingbalance where no1='" + Replace(LTrim(RTrim(sfrom)), "'", "''") + "' and type='Purchase'"
-                            dtd = pmsFillTable(str, cnAdo)
+                            dtDoc = pmsFillTable(str, cnAdo)
                             dg.Rows.Add()
-                            sfdt = sfdt + Format(CDate(dtd.Rows(0)("date")), "")
-                        ElseIf dta.Rows(j1)("totype").ToString = "" Or dta.Rows(j1)("totype").ToString Then
-                            m1 = m1 + "D" + LTrim(RTrim(dta.Rows(j1)("fromno").ToString))
-                            str = "SELECT * FROM PURCHASE WHERE PURCHASE.SNO='" & Replace(dta.Rows(j1)("fromno").ToString, "'", "''") & "'"
-                            dtd = pmsFillTable(str, cnAdo)
+                            sfdt = sfdt + Format(CDate(dtDoc.Rows(0)("date")), "")
+                        ElseIf dtAdjust.Rows(j1)("totype").ToString = "" Or dtAdjust.Rows(j1)("totype").ToString Then
+                            m1 = m1 + "D" + LTrim(RTrim(dtAdjust.Rows(j1)("fromno").ToString))
+                            str = "SELECT * FROM PURCHASE WHERE PURCHASE.SNO='" & Replace(dtAdjust.Rows(j1)("fromno").ToString, "'", "''") & "'"
+                            dtDoc = pmsFillTable(str, cnAdo)
                             dg.Rows.Add()
-                            sfdt = sfdt + Format(CDate(dtd.Rows(0)("sdate")), "")
+                            sfdt = sfdt + Format(CDate(dtDoc.Rows(0)("sdate")), "")
                         Else
-                            m1 = m1 + LTrim(RTrim(dta.Rows(j1)("fromno").ToString))
+                            m1 = m1 + LTrim(RTrim(dtAdjust.Rows(j1)("fromno").ToString))
                         End If
 
 
@@ -285,8 +285,8 @@ Partial Module pmsMdlGSTReports
                         If Len(LTrim(RTrim(m2))) > 0 Then
                             m2 = m2 + ","
                         End If
-                        m2 = m2 + dta.Rows(j1)("amount").ToString
-                    ElseIf dta.Rows(j1)("Type").ToString = 4 Then
+                        m2 = m2 + dtAdjust.Rows(j1)("amount").ToString
+                    ElseIf dtAdjust.Rows(j1)("Type").ToString = 4 Then
 
                         If Len(LTrim(RTrim(m1))) > 0 Then
                             m1 = m1 + ","
@@ -294,28 +294,28 @@ Partial Module pmsMdlGSTReports
                         If Len(LTrim(RTrim(sfdt))) > 0 Then
                             sfdt = sfdt + ","
                         End If
-                        If dta.Rows(j1)("totype").ToString = "opening" Then
-                            m1 = m1 + "O" + LTrim(RTrim(dta.Rows(j1)("tono").ToString))
-                            sfrom = dta.Rows(j1)("tono").ToString
+                        If dtAdjust.Rows(j1)("totype").ToString = "opening" Then
+                            m1 = m1 + "O" + LTrim(RTrim(dtAdjust.Rows(j1)("tono").ToString))
+                            sfrom = dtAdjust.Rows(j1)("tono").ToString
                             str = "select openingbalance.* from openingbalance where no1='" + Replace(LTrim(RTrim(sfrom)), "'", "''") + "' and type='Purchase'"
-                            dtd = pmsFillTable(str, cnAdo)
+                            dtDoc = pmsFillTable(str, cnAdo)
                             dg.Rows.Add()
-                            sfdt = sfdt + Format(CDate(dtd.Rows(0)("date").ToString), "")
-                        ElseIf dta.Rows(j1)("totype").ToString = "Purchase" Then
-                            m1 = m1 + "D" + LTrim(RTrim(dta.Rows(j1)("tono").ToString))
-                            str = "SELECT * FROM PURCHASE WHERE PURCHASE.SNO ='" & Replace(dta.Rows(j1)("tono").ToString, "'", "''") & "'"
-                            dtd = pmsFillTable(str, cnAdo)
+                            sfdt = sfdt + Format(CDate(dtDoc.Rows(0)("date").ToString), "")
+                        ElseIf dtAdjust.Rows(j1)("totype").ToString = "Purchase" Then
+                            m1 = m1 + "D" + LTrim(RTrim(dtAdjust.Rows(j1)("tono").ToString))
+                            str = "SELECT * FROM PURCHASE WHERE PURCHASE.SNO ='" & Replace(dtAdjust.Rows(j1)("tono").ToString, "'", "''") & "'"
+                            dtDoc = pmsFillTable(str, cnAdo)
                             dg.Rows.Add()
-                            sfdt = sfdt + Format(CDate(dtd.Rows(0)("sdate").ToString), "")
+                            sfdt = sfdt + Format(CDate(dtDoc.Rows(0)("sdate").ToString), "")
                         Else
-                            m1 = m1 + LTrim(RTrim(dta.Rows(j1)("tono").ToString))
+                            m1 = m1 + LTrim(RTrim(dtAdjust.Rows(j1)("tono").ToString))
                         End If
 
 
                         If Len(LTrim(RTrim(m2))) > 0 Then
                             m2 = m2 + ","
                         End If
-                        m2 = m2 & Format(Val(dta.Rows(j1)("amount").ToString), "")
+                        m2 = m2 & Format(Val(dtAdjust.Rows(j1)("amount").ToString), "")
                     End If
 
                 Next
@@ -331,9 +331,9 @@ Partial Module pmsMdlGSTReports
             End If
 
             str = "select sum(Cramount) as qa from VOUCHERdetail where (mdate between # " & P_Dt1 & "# and # " & P_Dt2 & "#  and (pcode in (select party.pcode from party where (accounttype=16 or accounttype=17)) and mno='" & Replace(LTrim(RTrim(smno)), "'", "''") & "'))"
-            dtq = pmsFillTable(str, cnAdo)
+            dtAmount = pmsFillTable(str, cnAdo)
             dg.Rows.Add()
-            dg.Rows(j).Cells(3).Value = dtq.Rows(0)("qa").ToString
+            dg.Rows(j).Cells(3).Value = dtAmount.Rows(0)("qa").ToString
             dg.Rows(j).Cells(12).Value = IIf(IsDBNull(dtMain1.Rows(j)("mrecno").ToString), "", dtMain1.Rows(j)("mrecno").ToString)
 
             scount = scount + 1

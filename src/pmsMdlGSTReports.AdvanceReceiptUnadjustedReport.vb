@@ -28,7 +28,7 @@ Partial Module pmsMdlGSTReports
         Dim cols As Integer
         Dim dt As New DataTable
         str = ""
-        Dim rsnet, rsq, rsa, rsd As New DataTable
+        Dim rsnet, rsAmount, rsAdjust, rsDoc As New DataTable
         Dim salesmanname As String
         Dim stot, dyat As Double
         Dim cardamount As Double
@@ -124,12 +124,12 @@ Partial Module pmsMdlGSTReports
                 ' type 16 or 17. Replace doubles any single quote so a voucher number containing '
                 ' stays inside the SQL string.
                 str = "select sum(Cramount) as qa from VOUCHERdetail where  (mdate between # " & JK_ModCommonForAll.P_Dt1 & "# and # " & JK_ModCommonForAll.P_Dt2 & "# " & " and (pcode in (select party.pcode from party where (accounttype=16 or accounttype=17)) and mno='" & Replace(LTrim(RTrim(m)), "'", "''") & "')) AND VOUCHERDETAIL.acctype='Cr'"
-                rsq = mdlCommon.pmsFillTable(str, conn)
+                rsAmount = mdlCommon.pmsFillTable(str, conn)
                 dg.Rows.Add()
-                If (rsq.Rows(0)("QA") = False) Then
-                    dg.Rows(i).Cells(3).Value = rsq.Rows(0)("qa").ToString
-                    stot = stot + rsq.Rows(0)("qa").ToString
-                    dyat = dyat + rsq.Rows(0)("qa").ToString
+                If (rsAmount.Rows(0)("QA") = False) Then
+                    dg.Rows(i).Cells(3).Value = rsAmount.Rows(0)("qa").ToString
+                    stot = stot + rsAmount.Rows(0)("qa").ToString
+                    dyat = dyat + rsAmount.Rows(0)("qa").ToString
                 End If
             End If
             dg.Rows(i).Cells(2).Value = rsnet.Rows(i)("mno").ToString
@@ -163,15 +163,15 @@ Partial Module pmsMdlGSTReports
                 gst = ""
                 ' any adjustment which is done earlier for this invoice from other voucher which is recived later....
                 str = "select adjustvalue.* from adjustvalue where ((tono ='" & Replace(LTrim(RTrim(m)), "'", "''") & "' and type=7) or (fromno ='" & Replace(LTrim(RTrim(m)), "'", "''") & "' and type=4)) order by orderby"
-                rsa = mdlCommon.pmsFillTable(str, conn)
+                rsAdjust = mdlCommon.pmsFillTable(str, conn)
                 dg.Rows.Add()
                 ' Type 7 rows point at this voucher through tono and name the other document in
                 ' fromno. Type 4 rows point at it through fromno and name it in tono. Numbers,
                 ' dates and amounts build up in three parallel comma lists. For example, an
                 ' opening entry 12 then a purchase 45 give r = "O12,D45".
-                For n = 0 To (rsa.Rows.Count - 1)
+                For n = 0 To (rsAdjust.Rows.Count - 1)
 
-                    If CDbl(rsa.Rows(n).Item("Type").ToString) = 7 Then
+                    If CDbl(rsAdjust.Rows(n).Item("Type").ToString) = 7 Then
                         ' A comma is added only when the list already has text, so no list starts
                         ' with a comma.
                         If Len(LTrim(RTrim(r))) > 0 Then
@@ -182,57 +182,57 @@ Partial Module pmsMdlGSTReports
                         End If
                         ' String "=" here is case-sensitive, so type 7 matches "Opening" while
                         ' type 4 matches "opening".
-                        If rsa.Rows(n).Item("totype").ToString = "Opening" Then     ' 1 Advanced amount pending for this invoice means no more outstanding
-                            r = r & "O" & LTrim(RTrim(rsa.Rows(n).Item("fromno").ToString))
-                            sno = rsa.Rows(n).Item("fromno").ToString
+                        If rsAdjust.Rows(n).Item("totype").ToString = "Opening" Then     ' 1 Advanced amount pending for this invoice means no more outstanding
+                            r = r & "O" & LTrim(RTrim(rsAdjust.Rows(n).Item("fromno").ToString))
+                            sno = rsAdjust.Rows(n).Item("fromno").ToString
                             str = "select openingbalance.* from openingbalance where no1='" & Replace(LTrim(RTrim(sno)), "'", "''") & "' and type='Purchase'"
-                            rsd = mdlCommon.pmsFillTable(str, conn)
+                            rsDoc = mdlCommon.pmsFillTable(str, conn)
                             dg.Rows.Add()
-                            v = v & Format(CDate(rsd.Rows(0).Item("date")), "")
-                        ElseIf rsa.Rows(n).Item("totype").ToString = "" Or (rsa.Rows(n).Item("totype").ToString) Then
+                            v = v & Format(CDate(rsDoc.Rows(0).Item("date")), "")
+                        ElseIf rsAdjust.Rows(n).Item("totype").ToString = "" Or (rsAdjust.Rows(n).Item("totype").ToString) Then
 
-                            r = r & "D" & LTrim(RTrim(rsa.Rows(n).Item("fromno").ToString))
-                            str = "SELECT * FROM PURCHASE WHERE PURCHASE.SNO='" & Replace(rsa.Rows(n)("fromno").ToString, "'", "''") & "'"
-                            rsd = mdlCommon.pmsFillTable(str, conn)
+                            r = r & "D" & LTrim(RTrim(rsAdjust.Rows(n).Item("fromno").ToString))
+                            str = "SELECT * FROM PURCHASE WHERE PURCHASE.SNO='" & Replace(rsAdjust.Rows(n)("fromno").ToString, "'", "''") & "'"
+                            rsDoc = mdlCommon.pmsFillTable(str, conn)
                             dg.Rows.Add()
-                            v = v & Format(CDate(rsd.Rows(0).Item("sdate")), "")
+                            v = v & Format(CDate(rsDoc.Rows(0).Item("sdate")), "")
                         Else
-                            r = r & LTrim(RTrim(rsa.Rows(n).Item("fromno").ToString))
+                            r = r & LTrim(RTrim(rsAdjust.Rows(n).Item("fromno").ToString))
                         End If
                         If Len(LTrim(RTrim(gst))) > 0 Then
                             gst = gst & ","
                         End If
-                        gst = gst & rsa.Rows(n).Item("amount").ToString
+                        gst = gst & rsAdjust.Rows(n).Item("amount").ToString
 
-                    ElseIf CDbl(rsa.Rows(n).Item("Type").ToString) = 4 Then
+                    ElseIf CDbl(rsAdjust.Rows(n).Item("Type").ToString) = 4 Then
                         If Len(LTrim(RTrim(r))) > 0 Then
                             r = r & ","
                         End If
                         If Len(LTrim(RTrim(v))) > 0 Then
                             v = v & ","
                         End If
-                        If rsa.Rows(n).Item("totype").ToString = "opening" Then
-                            r = r & "O" & LTrim(RTrim(rsa.Rows(n).Item("tono").ToString))
-                            sno = rsa.Rows(n).Item("tono").ToString
+                        If rsAdjust.Rows(n).Item("totype").ToString = "opening" Then
+                            r = r & "O" & LTrim(RTrim(rsAdjust.Rows(n).Item("tono").ToString))
+                            sno = rsAdjust.Rows(n).Item("tono").ToString
                             str = "select openingbalance.* from openingbalance where no1='" & Replace(LTrim(RTrim(sno)), "'", "''") & "' and type='Purchase'"
-                            rsd = mdlCommon.pmsFillTable(str, conn)
+                            rsDoc = mdlCommon.pmsFillTable(str, conn)
                             dg.Rows.Add()
-                            v = v & Format(CDate(rsd.Rows(0).Item("date").ToString), "")
-                        ElseIf rsa.Rows(n).Item("totype").ToString = "Purchase" Then
-                            r = r & "D" & LTrim(RTrim(rsa.Rows(n).Item("tono").ToString))
+                            v = v & Format(CDate(rsDoc.Rows(0).Item("date").ToString), "")
+                        ElseIf rsAdjust.Rows(n).Item("totype").ToString = "Purchase" Then
+                            r = r & "D" & LTrim(RTrim(rsAdjust.Rows(n).Item("tono").ToString))
 
-                            str = "SELECT * FROM PURCHASE WHERE PURCHASE.SNO ='" & Replace(rsa.Rows(n)("tono").ToString, "'", "''") & "'"
-                            rsd = mdlCommon.pmsFillTable(str, conn)
+                            str = "SELECT * FROM PURCHASE WHERE PURCHASE.SNO ='" & Replace(rsAdjust.Rows(n)("tono").ToString, "'", "''") & "'"
+                            rsDoc = mdlCommon.pmsFillTable(str, conn)
                             dg.Rows.Add()
-                            v = v & Format(CDate(rsd.Rows(0).Item("sdate").ToString), "")
+                            v = v & Format(CDate(rsDoc.Rows(0).Item("sdate").ToString), "")
                         Else
-                            r = r & LTrim(RTrim(rsa.Rows(n).Item("tono").ToString))
+                            r = r & LTrim(RTrim(rsAdjust.Rows(n).Item("tono").ToString))
                         End If
 
                         If Len(LTrim(RTrim(gst))) > 0 Then
                             gst = gst & ","
                         End If
-                        gst = gst & Format(Val(rsa.Rows(n).Item("amount").ToString), "")
+                        gst = gst & Format(Val(rsAdjust.Rows(n).Item("amount").ToString), "")
                     End If
 
                 Next n
@@ -248,9 +248,9 @@ Partial Module pmsMdlGSTReports
             ' Unlike the sum above, this one has no acctype filter. It adds Cramount over every
             ' row of the voucher for account types 16 and 17.
             str = "select sum(Cramount) as qa from VOUCHERdetail where (mdate between # " & JK_ModCommonForAll.P_Dt1 & "# and # " & JK_ModCommonForAll.P_Dt2 & "# " & " and (pcode in (select party.pcode from party where (accounttype=16 or accounttype=17)) and mno='" & Replace(LTrim(RTrim(m)), "'", "''") & "'))"
-            rsq = mdlCommon.pmsFillTable(str, conn)
+            rsAmount = mdlCommon.pmsFillTable(str, conn)
             dg.Rows.Add()
-            dg.Rows(i).Cells(3).Value = rsq.Rows(0)("qa").ToString
+            dg.Rows(i).Cells(3).Value = rsAmount.Rows(0)("qa").ToString
             ' MRECNO is selected as '' in the main query, so this column stays empty unless a
             ' later table supplies the field.
             dg.Rows(i).Cells(12).Value = IIf(IsDBNull(rsnet.Rows(i)("mrecno").ToString), "", rsnet.Rows(i)("mrecno").ToString)
