@@ -41,7 +41,7 @@ Partial Module pmsMdlGSTReports
                     Return ld
                 End If
             End If
-        ElseIf oldnew = 2 Then
+        ElseIf oldnew = GSTR3BAutoGenerateOptions.ReportStyleNewGstr3B Then
             ' Same stored credit settings and picker as GSTR3_GSTR3BReport (new style).
             Dim lpr3 As Boolean = False : Dim lpru3 As Boolean = False
             tbl3 = pmsFillTable("Select [FieldValue1] from PARAMETER2 where ucase(fieldname1)='GSTCREDITLESSREGPARTY'", cn)
@@ -90,7 +90,7 @@ Partial Module pmsMdlGSTReports
         ' The inward routine empties the shared dtMain that dsGSTR1 holds as SaleTable, so the
         ' outward rows are copied before it runs.
         Dim dtSale As DataTable = Nothing
-        If oldnew = 2 Or AutoOptions IsNot Nothing Then
+        If oldnew = GSTR3BAutoGenerateOptions.ReportStyleNewGstr3B Or AutoOptions IsNot Nothing Then
             frm1.MR_GSTR3BOut("ALL", 1, Nothing, lpCreditLess)
             dtSale = mdlGSTR.dsGSTR1.Tables("SaleTable").Copy
             frm1.MR_GSTR3BIn("INVOICES+DEBIT", 1, Nothing, FlgRcmIn, lpCreditLess)
