@@ -491,7 +491,7 @@ Partial Module pmsMdlGSTReports
     ''' </summary>
     Friend Function ZenRunValidation(ByVal serial As Integer, ByVal d As ZenValidationData) As List(Of String())
         Dim res As New List(Of String())
-        Dim add = Sub(a As Object, b As Object, c As Object, e As String) res.Add(New String() {a & "", ZenDate(b), c & "", e})
+        Dim add = Sub(reference As Object, onDate As Object, name As Object, detail As String) res.Add(New String() {reference & "", ZenDate(onDate), name & "", detail})
         Try
             Select Case serial
                 Case 1, 2
