@@ -225,8 +225,8 @@ Partial Module pmsMdlGSTReports
         tmpDr = "SELECT sum(dramount)*(-1) as amount FROM voucherdetail INNER JOIN party ON voucherdetail.pcode = party.pcode where party.accounttype =20 and mdate between #" & frdt & "# and #" & toDtStr & "#"
 
         Dim mRecordCount As Integer
-        ' The sum is read through the OleDb connection into a table, so Rows.Count holds the real
-        ' row count.
+        ' The sum query returns a single row, whose amt is null when no journal or voucher line
+        ' falls in the range.
         Dim dtBal As DataTable = pmsFillTable("select sum(amount) AS amt from (" & tmpCr & " UNION ALL " & tmpDr & " )", cn)
         cn.Close()
         mRecordCount = 0
