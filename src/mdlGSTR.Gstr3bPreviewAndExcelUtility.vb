@@ -410,9 +410,9 @@ Partial Module mdlGSTR
         P_Dt2 = Format(dt2, "yyyy\/MM\/dd")
         Dim FormName As String = MR_PMSPROJECTTYPE(Cn)
         If FormName = "PMS" Then
-            ' Automatic runs always use style 2 and pass autoOptions through. The user is never
-            ' asked for dates or style.
-            MR_GenerateExcelForGSTR3B(frm, frm.dg, frm.lblGSTR, 2, dt1, dt2, FormName, autoOptions)
+            ' Automatic runs always use the new style and pass autoOptions through. The user is
+            ' never asked for dates or style.
+            MR_GenerateExcelForGSTR3B(frm, frm.dg, frm.lblGSTR, GSTR3BAutoGenerateOptions.ReportStyleNewGstr3B, dt1, dt2, FormName, autoOptions)
         End If
 
         ' The connection is closed only if it was actually opened.
