@@ -74,6 +74,15 @@ Public Class ExcelTests
         Return Directory.GetFiles(outDir).ToList()
     End Function
 
+    ''' <summary>RunJob as a first run: no OPERATION folder yet, the template in the program folder.</summary>
+    Private Shared Function FirstRun(template As String, job As Action(Of frmGSTNew)) As List(Of String)
+        Return RunJob(Sub(f)
+                          Directory.Delete(Path.Combine(Application.StartupPath, "OPERATION"), True)
+                          File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "OPERATION", template), Path.Combine(Application.StartupPath, template), True)
+                          job(f)
+                      End Sub)
+    End Function
+
     ''' <summary>The sheet as the program reads it back (row 1 gives the column names).</summary>
     <Fact>
     Public Sub Gstr1ExcelVr22Old_WritesTheB2BInvoicesBelowTheSectionHeadings()
@@ -128,15 +137,9 @@ Public Class ExcelTests
     <Fact>
     Public Sub FirstRun_MovesTheTemplateIntoANewOperationFolder_AndWritesTheWorkbook()
         NewDatabase()
-        Dim firstRun = Function(template As String, job As Action(Of frmGSTNew)) RunJob(
-            Sub(f)
-                Directory.Delete(Path.Combine(Application.StartupPath, "OPERATION"), True)
-                File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "OPERATION", template), Path.Combine(Application.StartupPath, template), True)
-                job(f)
-            End Sub)
-        Dim files = firstRun("GSTR1_Excel_Workbook_Template_V1.5.xlsx", Sub(f) mdlGSTR.GSTR1_GenerateExcelForOfflineUtility_Vr1_5(f))
+        Dim files = FirstRun("GSTR1_Excel_Workbook_Template_V1.5.xlsx", Sub(f) mdlGSTR.GSTR1_GenerateExcelForOfflineUtility_Vr1_5(f))
         Assert.Contains(Sheet(files.Single(Function(f) Path.GetFileName(f).StartsWith("Multi_Section_Sheet31Jul17")), "b2b"), Function(r) r.StartsWith("24CCCCC2222C1Z5|"))
-        files = firstRun("GSTR2_Excel_Workbook_TemplateNew_V1.1.xlsx", Sub(f) mdlGSTR.GSTR2_GenerateGSTR2OfflineUtility(f))
+        files = FirstRun("GSTR2_Excel_Workbook_TemplateNew_V1.1.xlsx", Sub(f) mdlGSTR.GSTR2_GenerateGSTR2OfflineUtility(f))
         Assert.Equal({"27EEEEE4444E1Z5", "24FFFFF5555F1Z5"}, Sheet(files.Single(Function(f) Path.GetFileName(f).StartsWith("Multi_Section_SheetGstr2")), "b2b").Skip(3).Select(Function(r) r.Split("|"c)(0)))
     End Sub
 
@@ -145,11 +148,7 @@ Public Class ExcelTests
     Public Sub FirstRunVr22_CopiesTheTemplateIntoANewOperationFolder_AndWritesTheWorkbook()
         NewDatabase()
         Const template As String = "GSTR1_Excel_Workbook_Template_V2.2.xlsx"
-        Dim files = RunJob(Sub(f)
-                               Directory.Delete(Path.Combine(Application.StartupPath, "OPERATION"), True)
-                               File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "OPERATION", template), Path.Combine(Application.StartupPath, template), True)
-                               mdlGSTR.GSTR1_GenerateExcelForOfflineUtilityV22(f)
-                           End Sub)
+        Dim files = FirstRun(template, Sub(f) mdlGSTR.GSTR1_GenerateExcelForOfflineUtilityV22(f))
         Assert.True(File.Exists(Path.Combine(Application.StartupPath, "OPERATION", template)))
         Assert.Contains(Sheet(files.Single(Function(f) Path.GetFileName(f).StartsWith("Multi_Section_Sheet31Jul17")), "b2b,sez,de"), Function(r) r.StartsWith("24CCCCC2222C1Z5|"))
     End Sub
