@@ -51,6 +51,18 @@ Public Class Gstr1Tests
         "insert into money(mno,csno,mdate,isAdvancePayment,ProductCode,AdvanceAmount,AdvanceTaxAmount,AdvanceTaxOnAmount,TaxPlanAdvance) values('M1','1',#2024/04/20#,1,1,1180,180,1000,'GST18%')",
         "insert into moneydetail(mno,pcode,acctype,cramount,dramount,mdate,paid) values('M1',3,'Cr',1180,0,#2024/04/20#,1180)"}
 
+    ' The insert statements up to their values, for the tests' own credit notes and sales.
+    Private Const CreditDetailInsert As String = "insert into CreditDETAIL(creditno,pno1,batchno,taxtype,quantity,quantityfree,qtyrepl,rate1,rate2,orgrate,mrp,discountper,discount,amount,taxamount,retinvno,retinvdate,status,scheme) values"
+    Private Const CreditInsert As String = "insert into Credit(creditno,csno,creditdate,pcode,gross,amount,postinginaccount) values"
+    Private Const SaleInsert As String = "insert into sale(invno,seriesname,csno,invdate,pcode,gross,total,TAXPLAN,invtype) values"
+
+    ' The sales and notes C2 and C3 of the CDNUR NoteFollowsItsOwnInvoice tests (described there).
+    Private Shared ReadOnly CdnurOwnInvoiceSeed As String() = {
+        SaleInsert & "('100007','A','7',#2024/04/11#,2,1180,1180,'IGST18%',2)", SaleInsert & "('7','A','8',#2024/04/11#,1,300000,300000,'IGST18%',2)",
+        CreditInsert & "('C2','2',#2024/04/16#,2,1180,1180,-1)", CreditDetailInsert & "('C2',1,'B1','IGST18%',1,0,0,1000,0,0,1500,0,0,1000,180,'100007',#2024/04/11#,'0','')",
+        CreditInsert & "('C3','3',#2024/04/17#,2,2360,2360,-1)", CreditDetailInsert & "('C3',1,'B1','IGST18%',1,0,0,1000,0,0,1500,0,0,1000,180,'S2',#2024/04/10#,'0','')",
+        CreditDetailInsert & "('C3',1,'B1','IGST18%',1,0,0,1000,0,0,1500,0,0,1000,180,'S2',#2024/04/10#,'0','')"}
+
     Private Shared Function NewDatabase(ParamArray extra As String()) As String
         Dim dbPath As String = Path.Combine(Path.GetTempPath(), "gstr1_" & Guid.NewGuid().ToString("N") & ".db")
         TestFolder.CopyOperationFiles()
@@ -287,10 +299,9 @@ Public Class Gstr1Tests
     Public Sub WindowReports_Cdnur_SchemeWithoutPlusIsValuedAtRate1()
         ' Note C2 to the unregistered Delhi buyer against S2: a free-goods line of 1000 whose
         ' scheme is a single number and a line of 500, both at IGST 18%, make one row.
-        Dim cols = "insert into CreditDETAIL(creditno,pno1,batchno,taxtype,quantity,quantityfree,qtyrepl,rate1,rate2,orgrate,mrp,discountper,discount,amount,taxamount,retinvno,retinvdate,status,scheme) values"
         NewDatabase("insert into Credit(creditno,csno,creditdate,pcode,gross,amount,postinginaccount) values('C2','2',#2024/04/16#,2,1770,1770,-1)",
-                    cols & "('C2',1,'B1','IGST18%',1,0,0,1000,0,0,1500,0,0,1000,180,'S2',#2024/04/10#,'F','10')",
-                    cols & "('C2',1,'B2','IGST18%',1,0,0,500,0,0,1500,0,0,500,90,'S2',#2024/04/10#,'0','')")
+                    CreditDetailInsert & "('C2',1,'B1','IGST18%',1,0,0,1000,0,0,1500,0,0,1000,180,'S2',#2024/04/10#,'F','10')",
+                    CreditDetailInsert & "('C2',1,'B2','IGST18%',1,0,0,500,0,0,1500,0,0,500,90,'S2',#2024/04/10#,'0','')")
         Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_WindowReports(f), Tick("CDNUR"))
             Dim r = DirectCast(frm.dg.DataSource, DataTable).Rows(3)
             Assert.Equal("18.00", r(9))
@@ -302,13 +313,7 @@ Public Class Gstr1Tests
     Public Sub WindowReports_Cdnur_NoteFollowsItsOwnInvoice_IdenticalLinesBothCount()
         ' To the Delhi buyer: C2 against the small invoice 100007 (a B2CS return; sale 7 of
         ' another party is large) and C3 against S2 with two identical lines of 1000.
-        Dim cols As String = "insert into CreditDETAIL(creditno,pno1,batchno,taxtype,quantity,quantityfree,qtyrepl,rate1,rate2,orgrate,mrp,discountper,discount,amount,taxamount,retinvno,retinvdate,status,scheme) values"
-        Dim sale As String = "insert into sale(invno,seriesname,csno,invdate,pcode,gross,total,TAXPLAN,invtype) values"
-        Dim note As String = "insert into Credit(creditno,csno,creditdate,pcode,gross,amount,postinginaccount) values"
-        NewDatabase(sale & "('100007','A','7',#2024/04/11#,2,1180,1180,'IGST18%',2)", sale & "('7','A','8',#2024/04/11#,1,300000,300000,'IGST18%',2)",
-                    note & "('C2','2',#2024/04/16#,2,1180,1180,-1)", cols & "('C2',1,'B1','IGST18%',1,0,0,1000,0,0,1500,0,0,1000,180,'100007',#2024/04/11#,'0','')",
-                    note & "('C3','3',#2024/04/17#,2,2360,2360,-1)", cols & "('C3',1,'B1','IGST18%',1,0,0,1000,0,0,1500,0,0,1000,180,'S2',#2024/04/10#,'0','')",
-                    cols & "('C3',1,'B1','IGST18%',1,0,0,1000,0,0,1500,0,0,1000,180,'S2',#2024/04/10#,'0','')")
+        NewDatabase(CdnurOwnInvoiceSeed)
         Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_WindowReports(f), Tick("CDNUR"))
             Dim rows = DirectCast(frm.dg.DataSource, DataTable).Rows.Cast(Of DataRow)().Skip(3)
             Assert.Equal({"C3;2000.00"}, rows.Select(Function(r) r(1).ToString & ";" & r(10).ToString))
@@ -320,15 +325,8 @@ Public Class Gstr1Tests
         ' To the Delhi buyer: C2 against the small invoice 100007 (a B2CS return; sale 7 of
         ' another party is large), C3 against S2 with two identical lines of 1000, and C4 against
         ' S2 returning 2 free units only (paid quantity 0) of a plan taxing free goods.
-        Dim cols As String = "insert into CreditDETAIL(creditno,pno1,batchno,taxtype,quantity,quantityfree,qtyrepl,rate1,rate2,orgrate,mrp,discountper,discount,amount,taxamount,retinvno,retinvdate,status,scheme) values"
-        Dim sale As String = "insert into sale(invno,seriesname,csno,invdate,pcode,gross,total,TAXPLAN,invtype) values"
-        Dim note As String = "insert into Credit(creditno,csno,creditdate,pcode,gross,amount,postinginaccount) values"
-        NewDatabase(sale & "('100007','A','7',#2024/04/11#,2,1180,1180,'IGST18%',2)", sale & "('7','A','8',#2024/04/11#,1,300000,300000,'IGST18%',2)",
-                    "update taxplan set TaxOnFree=1 where taxname='IGST18%'",
-                    note & "('C2','2',#2024/04/16#,2,1180,1180,-1)", cols & "('C2',1,'B1','IGST18%',1,0,0,1000,0,0,1500,0,0,1000,180,'100007',#2024/04/11#,'0','')",
-                    note & "('C3','3',#2024/04/17#,2,2360,2360,-1)", cols & "('C3',1,'B1','IGST18%',1,0,0,1000,0,0,1500,0,0,1000,180,'S2',#2024/04/10#,'0','')",
-                    cols & "('C3',1,'B1','IGST18%',1,0,0,1000,0,0,1500,0,0,1000,180,'S2',#2024/04/10#,'0','')",
-                    note & "('C4','4',#2024/04/18#,2,2360,2360,-1)", cols & "('C4',1,'B1','IGST18%',0,2,0,1000,0,0,1500,0,0,0,360,'S2',#2024/04/10#,'F','')")
+        NewDatabase(CdnurOwnInvoiceSeed.Concat({"update taxplan set TaxOnFree=1 where taxname='IGST18%'",
+                    CreditInsert & "('C4','4',#2024/04/18#,2,2360,2360,-1)", CreditDetailInsert & "('C4',1,'B1','IGST18%',0,2,0,1000,0,0,1500,0,0,0,360,'S2',#2024/04/10#,'F','')"}).ToArray())
         Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_WindowReports_Vr1_5(f), Tick("CDNUR"))
             Dim rows = DirectCast(frm.dg.DataSource, DataTable).Rows.Cast(Of DataRow)().Skip(3)
             Assert.Equal({"C3;2000.00", "C4;2000.00"}, rows.Select(Function(r) r(1).ToString & ";" & r(10).ToString))
