@@ -16,7 +16,6 @@ Partial Module pmsMdlGSTReports
         Dim invtypestate As String
         Dim invectypestate As String
         Dim Inipara As String
-        Dim staxacc As String
         Dim JK_sSecCaption, JK_sFormCaption, JK_sByDefWidth, JK_sMustCaption1 As String
         Dim apptableTaxPlan As New DataTable
         Dim apptableTaxPlanStr As New DataTable
@@ -159,7 +158,6 @@ Partial Module pmsMdlGSTReports
         Dim apptableQu As New DataTable
         Dim apptableTaxTemp As New DataTable
         Dim apptable3 As New DataTable
-        Dim apptableAccNo As New DataTable
         Dim boolOn1 As Boolean = False
         Dim boolOn2 As Boolean = False
         Dim blnNilAll As Boolean = False
@@ -245,20 +243,8 @@ Partial Module pmsMdlGSTReports
         ' taxper, so it must be filled before they run.
         Inipara = "delete * from temp"
         apptableTaxTemp = mdlCommon.pmsFillTable(Inipara, asCon)
-        ' staxacc becomes a comma list of the GSTTYPE=1 accounts, for example "12,15". Both IN
-        ' clauses below select the same accounts.
-        apptableAccNo = mdlCommon.pmsFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", asCon)
-        staxacc = ""
-        Dim intiloop As Integer
-        For intiloop = 0 To apptableAccNo.Rows.Count - 1
-            If staxacc = "" Then
-                staxacc = apptableAccNo.Rows(intiloop).Item("AccountNo").ToString
-            Else
-                staxacc = staxacc & "," & apptableAccNo.Rows(intiloop).Item("AccountNo").ToString
-            End If
-        Next
         Dim sqmhmr, sqmhmrTr, sqmhmrAll As String
-        ' These are the plans whose account is outside the GSTTYPE=1 list, at their full percent.
+        ' These are the plans whose account is not a GSTTYPE=1 account, at their full percent.
         ' Plans with gsttype 0 are left out.
         Inipara = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0"
         ' This reuses JK_sSecCaption as a query. GSTTYPE=1 plans are entered at half their

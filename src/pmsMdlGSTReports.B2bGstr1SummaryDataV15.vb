@@ -128,7 +128,6 @@ Partial Module pmsMdlGSTReports
         Dim dtNilTaxPlan As New DataTable
         Dim dtNonGstTaxPlan As New DataTable
         Dim dtCatTaxPlan As New DataTable
-        Dim dtAccWiseTaxPlan As New DataTable
         Dim y1 As Boolean = False
         Dim y2 As Boolean = False
         Dim y3 As Boolean = False
@@ -202,16 +201,6 @@ Partial Module pmsMdlGSTReports
         ' later joins on temp.dstring, so temp must be refilled before any of them runs.
         strQr1 = "delete * from temp"
         dtCatTaxPlan = pmsFillTable(strQr1, asCon) 'dtCatTaxPlan Start
-        dtAccWiseTaxPlan = pmsFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", asCon)
-        Dim strQuery1 As String = ""
-        ' Builds a comma list of the GSTTYPE 1 accounts, so accounts 12 and 15 give "12,15".
-        For i = 0 To dtAccWiseTaxPlan.Rows.Count - 1
-            If strQuery1 = "" Then
-                strQuery1 = dtAccWiseTaxPlan.Rows(i)("AccountNo").ToString
-            Else
-                strQuery1 = strQuery1 & "," & dtAccWiseTaxPlan.Rows(i)("AccountNo").ToString
-            End If
-        Next
         ' strQr1 lists positive-rate plans on other accounts at their full percent. strQr3
         ' lists plans on the GSTTYPE 1 accounts at half percent, so an 18 percent plan is
         ' stored as 9. Gsttype 0 rows are left out of strQr1 only.

@@ -63,7 +63,6 @@ Partial Module pmsMdlGSTReports
         dttaxplanST = pmsFillTable("select * from taxplanstructure", asCon)
         dtparty = pmsFillTable("select * from Party", asCon)
         dtComp = pmsFillTable("select * from Company", asCon)
-        Dim strINV As String = ""
         ' The period always runs from P_Dt1 to P_Dt2. The FromDate and ToDate arguments are
         ' overwritten before any query uses them.
         FromDate = CDate(P_Dt1)
@@ -181,7 +180,6 @@ Partial Module pmsMdlGSTReports
         Dim dttemp1 As New DataTable
         Dim dttemp2 As New DataTable
         Dim dtassign As New DataTable
-        Dim dtassign1 As New DataTable
         pstr = ""
         pstr1 = ""
         pstr2 = ""
@@ -269,20 +267,9 @@ Partial Module pmsMdlGSTReports
         strQry = "delete * from temp"
         dttemp = pmsFillTable(strQry, asCon)
 
-        ' strINV is a comma list of the AccountNo values of GSTTYPE=1 structures. The IN lists
-        ' below select the same accounts. Plans on these accounts are listed at half their percent, so an
-        ' 18 plan gives 9. Other plans are listed at their full percent. Plans at percent 0 come
-        ' in only through the zero-rate queries.
-        dtassign1 = pmsFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", asCon)
-        strINV = ""
-        For gminv As Integer = 0 To dtassign1.Rows.Count - 1
-            If strINV = "" Then
-                strINV = dtassign1.Rows(gminv)("AccountNo").ToString
-            Else
-                strINV = strINV + "," + dtassign1.Rows(gminv)("AccountNo").ToString
-            End If
-        Next
-
+        ' Plans on the GSTTYPE=1 accounts are listed at half their percent, so an 18 plan gives
+        ' 9. Other plans are listed at their full percent. Plans at percent 0 come in only
+        ' through the zero-rate queries.
         strQry = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0 and percent > 0 "
         strQry1 = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) and percent > 0 order by per1,taxname"
 

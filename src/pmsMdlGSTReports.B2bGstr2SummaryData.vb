@@ -34,7 +34,7 @@ Partial Module pmsMdlGSTReports
         Dim SrNo, MaxSrNo, TaxSrNo, Party As Integer
         Dim MRG1_TINN, MRG1_TIN As Integer
         Dim Parties, PartyBstNo, PartyCode, PartyName, ProductName, ProdCode, ProductCode, HSNCode As String
-        Dim Gross, invdate, tmps, invno, InvNo1, Inv, InTaxTyp, InTaxRate, Qqry, tmpParty, PartyBstNoTmp, unit,
+        Dim Gross, invdate, tmps, invno, InvNo1, Inv, InTaxTyp, InTaxRate, Qqry, PartyBstNoTmp, unit,
         unitrate, igstrate, IGSTAmount, sgstrate, SGSTAmount, cgstrate, CGSTAmount As String
         Dim Qry, Last, tmp, tmp1, InvQry As String
         Dim dt10 As New DataTable
@@ -154,23 +154,13 @@ Partial Module pmsMdlGSTReports
         End If
         Dim Party1, Party2, TaxPer1, TaxPer2, Rate1, Rate2, Qty1, Qty2, Amount1, Amount2, TaxableRate1, TaxableRate2, TaxAmount1, TaxAmount2, TotalSchAmount1, TotalSchAmount2, TotalTaxableAmount1, TotalTaxableAmount2, TaxablePer1, TaxablePer2 As Double
         Dim arrg1() As String
-        Dim g1, xcount As Integer
-        Dim dt20 As New DataTable
+        Dim xcount As Integer
         ' temp is rebuilt on every call as a lookup from tax name to rate (ddouble) and GST type
         ' (dinteger). Plans whose account has GSTTYPE 1 are listed at half their percent, the rest
         ' at full percent. For example, an 18 percent plan under a GSTTYPE 1 account is stored
         ' with ddouble 9.
         Qry = "delete * from temp"
         dt = pmsFillTable(Qry, asCon)
-        dt20 = pmsFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", asCon)
-        tmpParty = ""
-        For g1 = 0 To dt20.Rows.Count - 1
-            If tmpParty = "" Then
-                tmpParty = dt20.Rows(g1).Item("AccountNo").ToString()
-            Else
-                tmpParty = tmpParty & "," & dt20.Rows(g1).Item("AccountNo").ToString()
-            End If
-        Next
         ' The union yields one temp row per distinct tax name, rate and type. Accounts outside
         ' GSTTYPE 1 contribute only types other than 0.
         Qry = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0"

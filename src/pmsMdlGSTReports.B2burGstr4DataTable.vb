@@ -167,22 +167,10 @@ Partial Module pmsMdlGSTReports
             End If
         End If
         Dim s As String
-        Dim dt3 As New DataTable
         ' temp is emptied and rebuilt on every call.
         s = "delete * from temp"
         dttemp = pmsFillTable(s, asCon)
-
-        dt3 = pmsFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", asCon)
-
-        pur_msme = ""
         Dim intI As Integer
-        For intI = 0 To dt3.Rows.Count - 1
-            If pur_msme = "" Then
-                pur_msme = dt3.Rows(intI)("AccountNo").ToString
-            Else
-                pur_msme = pur_msme & "," & dt3.Rows(intI)("AccountNo").ToString
-            End If
-        Next
 
         s = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0"
         ' Accounts whose structure has GSTTYPE 1 get half the plan percent, and all others the

@@ -236,7 +236,6 @@ Partial Module pmsMdlGSTReports
         Dim strqury As String
         Dim dttemp As New DataTable
         Dim dtnew As New DataTable
-        Dim strnogstaccountno As String
         Dim intTotalTaxAmount As Integer
         Dim drnew As DataRow
 
@@ -248,18 +247,12 @@ Partial Module pmsMdlGSTReports
 
         '//DELETE  unit tax
 
+        ' dt3 keeps these account rows until a project branch below refills it with report rows.
+        ' For a project other than PMS, JMS, TRA or HMS, or when that query fails, the loops over
+        ' dt3 further down run on the account rows.
         dt3 = pmsFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", asCon)
-        '//empty account
-        strnogstaccountno = ""
-        ' Builds a comma list of accounts whose structure has GSTTYPE=1. Plans on these accounts
-        ' are loaded at half their percent, so an 18 plan is stored as 9.
-        For intlast = 0 To dt3.Rows.Count - 1
-            If strnogstaccountno = "" Then
-                strnogstaccountno = dt3.Rows(intlast).Item("AccountNo").ToString
-            Else
-                strnogstaccountno = strnogstaccountno & "," & dt3.Rows(intlast).Item("AccountNo").ToString
-            End If
-        Next
+        ' Plans on accounts whose structure has GSTTYPE=1 are loaded at half their percent, so an
+        ' 18 plan is stored as 9.
         ' Plans on all other accounts keep their full percent. Zero-percent plans and GST type 0
         ' are left out, and the report queries also drop rows whose type is 4.
         strqury = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0 and percent > 0 "

@@ -24,7 +24,7 @@ Partial Module pmsMdlGSTReports
         Dim rsFilter1 As New DataTable
         Dim TotGross, purttltaxbl, tottaxbl, TotalSplitRate, totalleast, GetNow, ugross As Double
         Dim GT, ScnNo, ntotal, count2, rowno, Sno As Integer
-        Dim prepareSQL, sqlr2, tmp, salestr, tostr, sqlstr2 As String
+        Dim prepareSQL, tmp, salestr, tostr, sqlstr2 As String
         Dim nowinvno, nowseriesname, nowinvsale, invsale, doctype, nowdoctype, refe, nowrefe As String
 
         Dim rsplan, rsstr, rsparty, rscompany As New DataTable
@@ -158,28 +158,18 @@ Partial Module pmsMdlGSTReports
 
         End If
 
-        Dim Rs, rsGstR2, rstmp, rsGstAsses As New DataTable
+        Dim Rs, rsGstR2, rstmp As New DataTable
         ' temp is emptied and refilled with one row per tax plan name: dstring holds the name,
         ' ddouble the rate and dinteger the GST type. Every report query joins detail tax plans to
         ' temp.dstring and orders by ddouble, so this must run before them.
         prepareSQL = "delete * from temp"
         rsGstR2 = pmsFillTable(prepareSQL, asCon)
-        rsGstAsses = pmsFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", asCon)
 
-        sqlr2 = ""
         Dim straa() As String
         Dim dtrow As DataRow
-        For nRowPosition As Integer = 0 To rsGstAsses.Rows.Count - 1
-            If sqlr2 = "" Then
-                sqlr2 = rsGstAsses.Rows(nRowPosition)("AccountNo").ToString
-            Else
-                sqlr2 = sqlr2 & "," & rsGstAsses.Rows(nRowPosition)("AccountNo").ToString
-            End If
-        Next
         ' Plans under accounts whose structure has GSTTYPE 1 are stored at half their percent; for
         ' example, a plan of 18 under such an account is stored as 9. All other plans are stored
-        ' at full percent, and GSTTYPE 0 is left out. sqlr2 is the comma list of those account
-        ' numbers.
+        ' at full percent, and GSTTYPE 0 is left out.
         prepareSQL = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo " _
             & "where account not in (select s.AccountNo from taxplanstructure as s where s.GSTTYPE=1) and gsttype<>0 and percent > 0 "
         tmp = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo " _

@@ -37,7 +37,6 @@ Partial Module pmsMdlGSTReports
         Dim ajI111 As Integer
 
         Dim ajs1 As String
-        Dim ajs2 As String
         Dim ajs3 As String
         Dim ajs4 As String
         Dim ajs5 As String
@@ -202,23 +201,13 @@ Partial Module pmsMdlGSTReports
         Dim dtA4 As New DataTable
         Dim dttemp As New DataTable
         Dim dttemp1 As New DataTable
-        Dim dtpjstr1 As New DataTable
 
         ' temp is emptied and refilled with one row per tax name, holding its rate (ddouble) and
         ' gsttype (dinteger). Every query below joins temp on the tax name, so this has to run
         ' first.
         ajs1 = "delete * from temp"
         dttemp = pmsFillTable(ajs1, asCon)
-        dtpjstr1 = pmsFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", asCon)
-        ajs2 = ""
         Dim ajsa2() As String
-        For ajcnt1 = 0 To dtpjstr1.Rows.Count - 1
-            If ajs2 = "" Then
-                ajs2 = dtpjstr1.Rows(ajcnt1).Item("AccountNo").ToString
-            Else
-                ajs2 = ajs2 & "," & dtpjstr1.Rows(ajcnt1).Item("AccountNo").ToString
-            End If
-        Next
         ' Plans on a GSTTYPE=1 account are stored at half their percent (percent/2), so a 12
         ' percent plan is stored as 6. Other plans keep the full percent, and gsttype 0 plans are
         ' left out.

@@ -20,7 +20,7 @@ Partial Module pmsMdlGSTReports
         Dim taxrs, GSTChgTotAmt, GstNetAmt, othercharge, ExcessIGST, TaxableAmt, serviceamt, packingamt, dTakeTotalAmtFromField, GSTTempPer, dGSTUNRegInvAmt As Double
         Dim CessAmt As Double = 0
         Dim tp, appType, j, Y, ln, minVal, lp, k, b2cpno, i As Integer
-        Dim ssql, strTaxAcc, strgstIgstTaxPlan, strCgstSgstTaxPlan, strselect, strSelectchalan, trfsaledata, trfpi, trfpi1, strSelectchalanCfor3b, strselectCfor3b, trfpi2 As String
+        Dim ssql, strgstIgstTaxPlan, strCgstSgstTaxPlan, strselect, strSelectchalan, trfsaledata, trfpi, trfpi1, strSelectchalanCfor3b, strselectCfor3b, trfpi2 As String
         Dim OE, scondition, gstin, RetInvvaule, CurInvNo, PrevInvNo, CurDocType, PrevDocType, strTaxTyps, SJ As String
         Dim strExNillTaxPlan, strNillSalePlan, strNillChalanPlan, CreditData, jdata As String
         Dim dttaxplan As New DataTable
@@ -180,7 +180,6 @@ Partial Module pmsMdlGSTReports
         Dim rsdata2 As New DataTable
         Dim dtTaxType As New DataTable
         Dim dtInsTemp As New DataTable
-        Dim dtTaxPlanStrc As New DataTable
         Dim blExNill As Boolean = False
         Dim blNill As Boolean = False
         Dim blNonGst As Boolean = False
@@ -276,25 +275,12 @@ Partial Module pmsMdlGSTReports
         ssql = "delete * from temp"
         dtTaxType = pmsFillTable(ssql, asCon)
 
-        'select all account which have gst tax plan
-        dtTaxPlanStrc = pmsFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", asCon)
-
-        strTaxAcc = ""
         Dim p As Integer
         Dim strCnno() As String
-        ' This builds a comma list of the ledger accounts whose tax plan structure has GSTTYPE
-        ' 1. These accounts are the ones listed at half rate below.
-        For i = 0 To dtTaxPlanStrc.Rows.Count - 1
-            If strTaxAcc = "" Then
-                strTaxAcc = dtTaxPlanStrc.Rows(i).Item("AccountNo").ToString
-            Else
-                strTaxAcc = strTaxAcc & "," & dtTaxPlanStrc.Rows(i).Item("AccountNo").ToString
-            End If
-        Next
 
-        ' Plans outside the list keep their full percent as the rate. Plans in it are listed
-        ' at half the percent, so an 18 percent plan groups under 9. Plans with percent 0
-        ' appear in neither list.
+        ' Plans on accounts whose tax plan structure is not GSTTYPE 1 keep their full percent as
+        ' the rate. Plans on GSTTYPE 1 accounts are listed at half the percent, so an 18 percent
+        ' plan groups under 9. Plans with percent 0 appear in neither list.
         strgstIgstTaxPlan = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0 and percent > 0 "
         strCgstSgstTaxPlan = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) and percent > 0 order by per1,taxname"
 

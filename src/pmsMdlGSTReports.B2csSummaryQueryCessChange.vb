@@ -43,7 +43,6 @@ Partial Module pmsMdlGSTReports
         Dim currentRow As Integer
         Dim i4 As Integer
         Dim strQuery As String
-        Dim strAccNo As String
         Dim str1 As String
         Dim str2 As String
         Dim str3 As String
@@ -208,22 +207,12 @@ Partial Module pmsMdlGSTReports
         Dim dtCredit As New DataTable
         Dim dtTemp As New DataTable
         Dim dtTemp1 As New DataTable
-        Dim dtTemp2 As New DataTable
         ' temp is emptied and refilled before any sale query runs, because every source joins temp
         ' on its tax name to get ddouble and dinteger. Stale rows would let a tax name join more
         ' than once.
         strQuery = "delete * from temp"
         dtTemp = mdlCommon.pmsFillTable(strQuery, asCon)
-        dtTemp2 = mdlCommon.pmsFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", asCon)
-        strAccNo = ""
         Dim Dp() As String
-        For pvIn = 0 To dtTemp2.Rows.Count - 1
-            If strAccNo = "" Then
-                strAccNo = dtTemp2.Rows(pvIn)("AccountNo").ToString()
-            Else
-                strAccNo = strAccNo & "," & dtTemp2.Rows(pvIn)("AccountNo").ToString()
-            End If
-        Next
         strQuery = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0"
         ' GSTTYPE=1 plans are stored at half their percent, so an 18 percent plan lands in temp
         ' with ddouble 9. Other non-zero types keep the full percent. This ddouble is the rate key

@@ -19,7 +19,7 @@ Partial Module pmsMdlGSTReports
         Dim dCess As Double, dTotCessAmt As Double, dTotalInvValue As Double, dTaxValue As Double, dTxCTValue As Double
         Dim dNonTaxAmt As Double, dCValue As Double, dCessTot As Double, dis As Double, dTxVal As Double
         Dim InvGroup As Integer, INgrp As Integer, hh As Integer, lcount As Integer, iRow As Integer, RemoveGroup As Integer
-        Dim Taxplan As String, strAccountNo As String, strQuery As String, asPcode As String, asPcodePrev As String
+        Dim Taxplan As String, strQuery As String, asPcode As String, asPcodePrev As String
         Dim strSection As String, asGSTRegNo As String, strNewInvno As String, strOldInvno As String
         Dim strGroupBy As String, NewGroup As String
         Dim dtTaxPlan As New DataTable
@@ -45,7 +45,6 @@ Partial Module pmsMdlGSTReports
         Dim dtGSTCons As New DataTable
         Dim dtTemp As New DataTable
         Dim dtHsnMain As New DataTable
-        Dim dtparty1 As New DataTable
         Dim dtTaxRate As New DataTable
 
 
@@ -53,17 +52,8 @@ Partial Module pmsMdlGSTReports
         ' in the joins below.
         Taxplan = "delete * from temp"
         dtTemp = mdlCommon.pmsFillTable(Taxplan, asCon)
-        dtparty1 = mdlCommon.pmsFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", asCon)
-        strAccountNo = ""
         Dim strInvPrice() As String
         Dim rtkk As DataTable
-        For k = 0 To dtparty1.Rows.Count - 1 Step 1
-            If strAccountNo = "" Then
-                strAccountNo = dtparty1.Rows(k).Item("AccountNo").ToString
-            Else
-                strAccountNo = strAccountNo & "," & dtparty1.Rows(k).Item("AccountNo").ToString
-            End If
-        Next k
 
 
         ' Taxes whose account has GSTTYPE 1 are listed at half their percent, so an 18 percent

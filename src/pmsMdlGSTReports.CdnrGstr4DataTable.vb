@@ -11,12 +11,11 @@ Partial Module pmsMdlGSTReports
 
         Dim dt As New DataTable
         Dim dk As New DataTable
-        Dim d1 As New DataTable
         Dim d2 As New DataTable
         Dim newdar As DataRow
         Dim tottx, totala, totala1, totald, totald1, tinvtax, tserv, tgood, cc, orgr, dmg As Double
         Dim chh, whr, dr, dr2, dr6, d3, distinvno, Index5 As Integer
-        Dim strSplit1, doctyp, prvdoctyp As String
+        Dim doctyp, prvdoctyp As String
 
         If flag = True Then
             dtm.Clear()
@@ -50,11 +49,6 @@ Partial Module pmsMdlGSTReports
         ' temp is emptied and refilled with the tax names before the main query, because the debit
         ' part joins temp on taxtype = dstring and filters on dinteger.
         dt5pur = pmsFillTable(ab1, asCon)
-        d1 = pmsFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", asCon)
-        strSplit1 = ""
-        For k = 0 To d1.Rows.Count - 1
-            If strSplit1 = "" Then strSplit1 = d1.Rows(k)("AccountNo").ToString Else strSplit1 = strSplit1 & "," & d1.Rows(k)("AccountNo").ToString
-        Next
         ab1 = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0"
         ' Accounts with GSTTYPE 1 are listed with half their percent, so 18 becomes 9. The ORDER
         ' BY applies to the whole union.

@@ -70,21 +70,11 @@ Partial Module pmsMdlGSTReports
         Dim dtTax1 As New DataTable
         Dim dtDocCnt As New DataTable
         Dim dtCredit As New DataTable
-        Dim dtGstType As New DataTable
         ' temp is emptied and refilled with one row per tax name: name in dstring, rate in
         ' ddouble, GST type in dinteger. The credit query joins on these values.
         strSQL = "delete * from temp"
         dtTax = pmsFillTable(strSQL, asCon)
-        dtGstType = pmsFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", asCon)
-        Dim Subtaxno As String = ""
         Dim Taxsplit() As String
-        For a = 0 To dtGstType.Rows.Count - 1
-            If Subtaxno = "" Then
-                Subtaxno = dtGstType.Rows(a).Item("AccountNo").ToString
-            Else
-                Subtaxno = Subtaxno & "," & dtGstType.Rows(a).Item("AccountNo").ToString
-            End If
-        Next
         strSQL = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0 and percent > 0 "
         Dim strsql2 As String
         ' Accounts of GST type 1 are listed at half their percent, e.g. an 18 plan is stored as 9.

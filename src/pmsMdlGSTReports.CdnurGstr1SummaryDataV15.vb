@@ -47,7 +47,7 @@ Partial Module pmsMdlGSTReports
         Dim dtParty As DataTable = mdlCommon.pmsFillTable("select * from Party", asCon)
         Dim dtCompany As DataTable = mdlCommon.pmsFillTable("select * from Company", asCon)
         Dim prevpageno, tmppageno, tmparcode, scheme, schemeqty As Object
-        Dim asStr, accd As String
+        Dim asStr As String
         asStr = ""
         ' The FromDate and ToDate arguments are replaced here, so the period always comes from
         ' P_Dt1 and P_Dt2.
@@ -61,21 +61,11 @@ Partial Module pmsMdlGSTReports
         Dim idtTemp As DataTable = New DataTable()
         Dim idtTempPer As DataTable = New DataTable()
         Dim dtSubAddReduSale As DataTable = New DataTable()
-        Dim dtSuppSTCD As DataTable = New DataTable()
         Dim iRowTp As Integer
         ' temp is rebuilt on every run as the tax-name to rate lookup that the report query joins
         ' on.
         asStr = "delete * from temp"
         idtparaDetail = mdlCommon.pmsFillTable(asStr, asCon)
-        dtSuppSTCD = mdlCommon.pmsFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", asCon)
-        accd = ""
-        For iRowTp = 0 To dtSuppSTCD.Rows.Count - 1
-            If accd = "" Then
-                accd = dtSuppSTCD.Rows(iRowTp).Item("AccountNo").ToString
-            Else
-                accd = accd & "," & dtSuppSTCD.Rows(iRowTp).Item("AccountNo").ToString
-            End If
-        Next iRowTp
         ' Plans whose account has GSTTYPE=1 are listed at half their percent, so an 18 plan
         ' appears as 9. Other plans keep their full percent when gsttype is not 0.
         asStr = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0 and percent > 0 "

@@ -34,7 +34,7 @@ Partial Module pmsMdlGSTReports
         Dim TotalCompValue, TotalExemptValue, TotalNonGstValue, TotalNilValue, TotalInvTemp As Double
         Dim InvCompValue, InvExemptValue, InvNonGstValue, InvNilValue As Double
         Dim radio, cntb2b, cntb2c, cnt, intcnt, rowcount, Icnt, InterCnt, IntraCnt, igstcnt As Integer
-        Dim str, strQuery, strAccounts, Date1, Date2, StrFilter, StrTitle, StrWidth, StrOption As String
+        Dim str, strQuery, Date1, Date2, StrFilter, StrTitle, StrWidth, StrOption As String
         Dim str0, StrPur, StrTin, StrImpg, strImps, StrItc As String
         Dim StCode, PrevStCode, Strb2c, Strb2b, strrcm, str5, DocNo, PrevDocNo As String
 
@@ -109,20 +109,10 @@ Partial Module pmsMdlGSTReports
             radio = 1
         End If
 
-        Dim DtAccounts As New DataTable
         ' temp is rebuilt on each run as a map from tax plan name (dstring) to rate (ddouble). The
         ' queries below join on it.
         str = "delete * from temp"
         DTTemp = pmsFillTable(str, con)
-        DtAccounts = pmsFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", con)
-        strAccounts = ""
-        For j As Integer = 0 To DtAccounts.Rows.Count - 1
-            If strAccounts = "" Then
-                strAccounts = DtAccounts.Rows(j)("AccountNo").ToString()
-            Else
-                strAccounts = strAccounts & "," & DtAccounts.Rows(j)("AccountNo").ToString()
-            End If
-        Next
 
         str = "select distinct taxname,percent as per1 from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) "
         ' Plans on GSTTYPE=1 accounts are listed at half their percent, so 18 becomes 9. Those on
