@@ -536,6 +536,8 @@ Partial Module pmsMdlGSTReports
             ' not apply to them.
             strQry = " select distinct taxname from taxplan where percent=" & Convert.ToString(plst / 2, System.Globalization.CultureInfo.InvariantCulture) & " order by taxname"
             dttaxst = pmsFillTable(strQry, asCon)
+            Dim halfTaxName As String = ""
+            If dttaxst.Rows.Count > 0 Then halfTaxName = Replace(dttaxst.Rows(0).Item("taxname").ToString, "'", "''")
             'SALE NIL
             pstr2 = "SELECT distinct  'S' as doctype" +
                        ",sale.invno" +
@@ -551,7 +553,7 @@ Partial Module pmsMdlGSTReports
                        ", sale.TotalPks AS QUANTITY" +
                        ", saledetail.freequantity" +
                        ", saledetail.repqty" +
-                       ", '" & Replace(If(dttaxst.Rows.Count > 0, dttaxst.Rows(0).Item("taxname").ToString, ""), "'", "''") & "'" +
+                       ", '" & halfTaxName & "'" +
                        "  AS TAXPER" +
                        ", saledetail.tax" +
                        ", " +
@@ -626,7 +628,7 @@ Partial Module pmsMdlGSTReports
                        ", chalan.Pks AS QUANTITY" +
                        ", 0 as freequantity" +
                        ", 0 as repqty" +
-                       ", '" & Replace(If(dttaxst.Rows.Count > 0, dttaxst.Rows(0).Item("taxname").ToString, ""), "'", "''") & "'" +
+                       ", '" & halfTaxName & "'" +
                        "  AS TAXPER" +
                        ", 0 as tax" +
                        ", " +

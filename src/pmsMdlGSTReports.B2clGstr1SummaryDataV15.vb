@@ -369,10 +369,12 @@ Partial Module pmsMdlGSTReports
             ' party.address3. csno is the numeric value of invno. gtotal is TaxAmountOn when that
             ' is set and positive, otherwise total.
             dtParam3 = pmsFillTable(strqry2, asCon)
+            Dim halfTaxName As String = ""
+            If dtParam3.Rows.Count > 0 Then halfTaxName = dtParam3.Rows(0)("taxname").ToString.Replace("'", "''")
             '-----------------------------------------
             strqryservice = "SELECT distinct  'S' as doctype,sale.invno,sale.SeriesName,val(sale.invno) AS csno , " &
             "sale.invdate, sale.pcode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE,  StateMaster.StateName, " &
-          "sale.gross, sale.TotalPks AS QUANTITY, saledetail.freequantity, saledetail.repqty, '" & If(dtParam3.Rows.Count > 0, dtParam3.Rows(0)("taxname").ToString, "").Replace("'", "''") & "'  AS TAXPER, saledetail.tax, " &
+          "sale.gross, sale.TotalPks AS QUANTITY, saledetail.freequantity, saledetail.repqty, '" & halfTaxName & "'  AS TAXPER, saledetail.tax, " &
           " saledetail.discountper, saledetail.discountrs, 0 AS DisForNet, 0 as rate, 0 as mrp,iif((isnull(sale.TaxAmountOn)=false " &
           "and sale.TaxAmountOn>0),sale.TaxAmountOn,sale.total) as gtotal,0 as  ReverseChargeBasis, " & Val(intTaxPercentageAmountForB2B / 2) & " as ddouble , 0 as dinteger" &
           " FROM (((((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) " &
@@ -394,7 +396,7 @@ Partial Module pmsMdlGSTReports
             ' This query covers untaxed chalans and does not join temp, so ddouble is the half B2B
             ' rate and dinteger is 0.
             strqryservice2 = "SELECT distinct 'U' as doctype,chalan.cno as invno,'' as SeriesName,0 AS csno , chalan.cdate as invdate, chalan.ccode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE,  StateMaster.StateName,chalan.rtotal as gross, chalan.Pks AS QUANTITY, 0 as freequantity, " &
-                                        "0 as repqty, '" & If(dtParam3.Rows.Count > 0, dtParam3.Rows(0)("taxname").ToString, "").Replace("'", "''") & "'  AS TAXPER, 0 as tax, " &
+                                        "0 as repqty, '" & halfTaxName & "'  AS TAXPER, 0 as tax, " &
                                         " 0 as discountper, 0 as discountrs, 0 AS DisForNet, 0 as rate, 0 as mrp,chalan.gtotal,0 as  ReverseChargeBasis, " & Val(intTaxPercentageAmountForB2B / 2) & " as ddouble , 0 as dinteger" &
                                         " FROM (((chalan LEFT JOIN chalandetail ON chalan.cno = chalandetail.cno)  " &
                                         " LEFT JOIN party ON chalan.ccode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) " &

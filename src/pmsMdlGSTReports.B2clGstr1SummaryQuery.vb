@@ -268,10 +268,12 @@ Partial Module pmsMdlGSTReports
                & " and temp.dinteger <> 4 "
             prepareSQL = " select distinct taxname from taxplan where percent=" & Convert.ToString(GT / 2, System.Globalization.CultureInfo.InvariantCulture) & " order by taxname"
             RsGtype = pmsFillTable(prepareSQL, asCon)
+            Dim halfTaxName As String = ""
+            If RsGtype.Rows.Count > 0 Then halfTaxName = RsGtype.Rows(0).Item("taxname").ToString.Replace("'", "''")
             ' Sales with taxper 0 are not joined to temp, so ddouble is set to GT / 2 and dinteger
             ' to 0 directly. These rows are not filtered on dinteger.
             tmp = "SELECT distinct  'S' as doctype,sale.invno,sale.SeriesName,val(sale.invno) AS csno , sale.invdate, sale.pcode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE, " _
-            & " StateMaster.StateName, sale.gross, sale.TotalPks AS QUANTITY, saledetail.freequantity, saledetail.repqty, '" & If(RsGtype.Rows.Count > 0, RsGtype.Rows(0).Item("taxname").ToString, "").Replace("'", "''") & "' " _
+            & " StateMaster.StateName, sale.gross, sale.TotalPks AS QUANTITY, saledetail.freequantity, saledetail.repqty, '" & halfTaxName & "' " _
             & " AS TAXPER, saledetail.tax, " _
             & " saledetail.discountper, saledetail.discountrs, 0 AS DisForNet, 0 as rate, 0 as mrp,iif((isnull(sale.TaxAmountOn)=false and sale.TaxAmountOn>0),sale.TaxAmountOn,sale.total) as gtotal,0 as  ReverseChargeBasis, " _
             & Convert.ToString(GT / 2, System.Globalization.CultureInfo.InvariantCulture) & " as ddouble , 0 as dinteger" _
@@ -293,7 +295,7 @@ Partial Module pmsMdlGSTReports
               & " chalan.cdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  and temp.dinteger <> 4 "
 
             sqlstr2 = "SELECT distinct 'U' as doctype,chalan.cno as invno,'' as SeriesName,0 AS csno , chalan.cdate as invdate, chalan.ccode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE, " _
-            & " StateMaster.StateName,chalan.rtotal as gross, chalan.Pks AS QUANTITY, 0 as freequantity, 0 as repqty, '" & If(RsGtype.Rows.Count > 0, RsGtype.Rows(0).Item("taxname").ToString, "").Replace("'", "''") & "' " _
+            & " StateMaster.StateName,chalan.rtotal as gross, chalan.Pks AS QUANTITY, 0 as freequantity, 0 as repqty, '" & halfTaxName & "' " _
             & " AS TAXPER, 0 as tax, " _
             & " 0 as discountper, 0 as discountrs, 0 AS DisForNet, 0 as rate, 0 as mrp,chalan.gtotal,0 as  ReverseChargeBasis, " _
             & Convert.ToString(GT / 2, System.Globalization.CultureInfo.InvariantCulture) & " as ddouble , 0 as dinteger" _

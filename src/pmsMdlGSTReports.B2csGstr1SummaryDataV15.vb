@@ -432,10 +432,12 @@ Partial Module pmsMdlGSTReports
 
             ssql = " select distinct taxname from taxplan where percent=" & Val(Y / 2) & " order by taxname"
             dtTaxName = pmsFillTable(ssql, asCon)
+            Dim halfTaxName As String = ""
+            If dtTaxName.Rows.Count > 0 Then halfTaxName = Replace(dtTaxName.Rows(0).Item("taxname").ToString, "'", "''")
 
             ' Bills with taxper 0 get the forced plan name and the rate Y / 2, with dinteger
             ' 0, so they group beside taxed bills of that rate.
-            strselectCfor3b = "SELECT distinct  'S' as doctype,sale.invno,sale.SeriesName,val(sale.invno) AS csno , sale.invdate, sale.pcode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE,  StateMaster.StateName, sale.gross, sale.TotalPks AS QUANTITY, saledetail.freequantity, saledetail.repqty, '" & Replace(If(dtTaxName.Rows.Count > 0, dtTaxName.Rows(0).Item("taxname").ToString, ""), "'", "''") & "'  AS TAXPER, saledetail.tax, " &
+            strselectCfor3b = "SELECT distinct  'S' as doctype,sale.invno,sale.SeriesName,val(sale.invno) AS csno , sale.invdate, sale.pcode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE,  StateMaster.StateName, sale.gross, sale.TotalPks AS QUANTITY, saledetail.freequantity, saledetail.repqty, '" & halfTaxName & "'  AS TAXPER, saledetail.tax, " &
                         " saledetail.discountper, saledetail.discountrs, 0 AS DisForNet, 0 as rate, 0 as mrp,iif((isnull(sale.TaxAmountOn)=false and sale.TaxAmountOn>0),sale.TaxAmountOn,sale.total) as gtotal, " &
                         Val(Y / 2) & " as ddouble , 0 as dinteger" &
                         " FROM (((((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN chalan ON saledetail.cnno = chalan.cno)left join chalandetail on chalan.cno=chalandetail.cno)  " &
@@ -448,7 +450,7 @@ Partial Module pmsMdlGSTReports
                         "FROM (((chalan LEFT JOIN chalandetail ON chalan.cno = chalandetail.cno)   LEFT JOIN party ON chalan.ccode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON chalan.TAXPLAN = temp.dstring " &
                         "where (party.faxno IS NULL OR  party.faxno = '') and iif((Party.STATECODE = '" & Replace(rsgstin.Rows(0).Item("STATECODE").ToString, "'", "''") & "'),chalan.rtotal > " & j & ", chalan.rtotal > " & j & " and chalan.rtotal <= " & dGSTUNRegInvAmt & ") and chalan.billno='0' and chalan.taxper<>0  and chalan.cdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  and temp.dinteger <> 4 "
 
-            strSelectchalanCfor3b = "SELECT distinct 'U' as doctype,chalan.cno as invno,'' as SeriesName,0 AS csno , chalan.cdate as invdate, chalan.ccode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE,  StateMaster.StateName,chalan.rtotal as gross, chalan.Pks AS QUANTITY, 0 as freequantity, 0 as repqty, '" & Replace(If(dtTaxName.Rows.Count > 0, dtTaxName.Rows(0).Item("taxname").ToString, ""), "'", "''") & "'  AS TAXPER, 0 as tax, " &
+            strSelectchalanCfor3b = "SELECT distinct 'U' as doctype,chalan.cno as invno,'' as SeriesName,0 AS csno , chalan.cdate as invdate, chalan.ccode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE,  StateMaster.StateName,chalan.rtotal as gross, chalan.Pks AS QUANTITY, 0 as freequantity, 0 as repqty, '" & halfTaxName & "'  AS TAXPER, 0 as tax, " &
                         " 0 as discountper, 0 as discountrs, 0 AS DisForNet, 0 as rate, 0 as mrp,chalan.gtotal, " &
                         Val(Y / 2) & " as ddouble , 0 as dinteger" &
                         " FROM (((chalan LEFT JOIN chalandetail ON chalan.cno = chalandetail.cno)  " &

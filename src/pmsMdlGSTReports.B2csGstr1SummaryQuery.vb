@@ -481,10 +481,12 @@ Partial Module pmsMdlGSTReports
             ' the temp join and the dinteger filter.
             strQry = " select distinct taxname from taxplan where percent=" & Convert.ToString(taxPantPer / 2, System.Globalization.CultureInfo.InvariantCulture) & " order by taxname"
             dt2 = pmsFillTable(strQry, asCon)
+            Dim halfTaxName As String = ""
+            If dt2.Rows.Count > 0 Then halfTaxName = Replace(dt2.Rows(0)("taxname").ToString, "'", "''")
             tbls = "SELECT distinct  'S' as doctype,sale.invno,sale.SeriesName,val(sale.invno) AS csno , sale.invdate, " &
                           "sale.pcode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE, " &
                           " StateMaster.StateName, sale.gross, sale.TotalPks AS QUANTITY, " &
-                          "saledetail.freequantity, saledetail.repqty, '" & Replace(If(dt2.Rows.Count > 0, dt2.Rows(0)("taxname").ToString, ""), "'", "''") & "'  AS TAXPER, " &
+                          "saledetail.freequantity, saledetail.repqty, '" & halfTaxName & "'  AS TAXPER, " &
                           "saledetail.tax, " &
                           " saledetail.discountper, saledetail.discountrs, 0 AS DisForNet, 0 as " &
                           "rate, 0 as mrp,iif((isnull(sale.TaxAmountOn)=false and sale.TaxAmountOn>0),sale.TaxAmountOn,sale.total) as gtotal, " & Convert.ToString(taxPantPer / 2, System.Globalization.CultureInfo.InvariantCulture) & " as ddouble , 0 as dinteger" &
@@ -512,7 +514,7 @@ Partial Module pmsMdlGSTReports
             tblc = "SELECT distinct 'U' as doctype,chalan.cno as invno,'' as SeriesName,0 AS csno , chalan.cdate as invdate, " &
                         "chalan.ccode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE, " &
                         " StateMaster.StateName,chalan.rtotal as gross, chalan.Pks AS QUANTITY, " &
-                        "0 as freequantity, 0 as repqty, '" & Replace(If(dt2.Rows.Count > 0, dt2.Rows(0)("taxname").ToString, ""), "'", "''") & "'  AS TAXPER, 0 as tax, " &
+                        "0 as freequantity, 0 as repqty, '" & halfTaxName & "'  AS TAXPER, 0 as tax, " &
                         " 0 as discountper, 0 as discountrs, 0 AS DisForNet, 0 as " &
                         "rate, 0 as mrp,chalan.gtotal, " & Convert.ToString(taxPantPer / 2, System.Globalization.CultureInfo.InvariantCulture) & " as ddouble , 0 as dinteger" &
                         " FROM (((chalan LEFT JOIN chalandetail ON chalan.cno = chalandetail.cno)  " &
