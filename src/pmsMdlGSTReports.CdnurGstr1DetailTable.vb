@@ -323,11 +323,11 @@ Partial Module pmsMdlGSTReports
                 Dim i As Integer
                 For i = 0 To dtGSTR3.Rows.Count - 1
                     Dim j As Integer
+                    If dtMain.Rows.Count <= i + 3 Then
+                        dr = dtMain.NewRow
+                        dtMain.Rows.Add(dr)
+                    End If
                     For j = 0 To dtGSTR3.Columns.Count - 1
-                        If dtMain.Rows.Count <= i + 3 Then
-                            dr = dtMain.NewRow
-                            dtMain.Rows.Add(dr)
-                        End If
                         ' Columns are copied by position, so the ten columns selected in the query
                         ' must stay in the same order as the ten columns made by MR_CDNURCOLUMN1.
                         ' Detail row i lands on dtMain row i+3, below the three rows from
