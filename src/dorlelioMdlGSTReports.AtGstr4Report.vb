@@ -180,15 +180,6 @@ Partial Module dorlelioMdlGSTReports
 
         strQry = "delete * from temp"
         dtRef1 = dorlelioFillTable(strQry, asCon)
-        dtVou = dorlelioFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", asCon)
-        df = ""
-        For i = 0 To dtVou.Rows.Count - 1
-            If df = "" Then
-                df = dtVou.Rows(i).Item("AccountNo").ToString
-            Else
-                df = df + "," + dtVou.Rows(i).Item("AccountNo").ToString
-            End If
-        Next
         ' Accounts of GSTTYPE 1 go into temp at half their percent and other accounts at the full
         ' percent, so an 18 percent plan of GSTTYPE 1 gives 9. temp.ddouble holds this rate and is
         ' part of the grouping key below.

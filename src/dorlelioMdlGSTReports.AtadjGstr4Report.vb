@@ -227,18 +227,8 @@ Partial Module dorlelioMdlGSTReports
         SQLStr = "delete * from temp"
         dtAdvancePayment = dorlelioFillTable(SQLStr, asCon)
 
-        ' Builds an unquoted, comma-separated list of the tax accounts whose GSTTYPE is 1.
-        dtAdvanceAdjust = dorlelioFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", asCon)
-        strCompParty = ""
-        For J = 0 To dtAdvanceAdjust.Rows.Count - 1
-            If strCompParty = "" Then
-                strCompParty = dtAdvanceAdjust.Rows(J).Item("AccountNo").ToString
-            Else
-                strCompParty = strCompParty & "," & dtAdvanceAdjust.Rows(J).Item("AccountNo").ToString
-            End If
-        Next
-        ' Plans outside the list keep their full percent. Plans in the list are stored at half,
-        ' for example 18 becomes 9, so they group under the halved rate.
+        ' Plans on accounts outside GSTTYPE 1 keep their full percent. Plans on GSTTYPE 1 accounts
+        ' are stored at half, for example 18 becomes 9, so they group under the halved rate.
         SQLStr = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0"
         strNewData = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) order by per1,taxname"
 
@@ -263,8 +253,7 @@ Partial Module dorlelioMdlGSTReports
         SQLStr = "select distinct tono from (" & SQLStr & " union all " & strNewData & ")"
         dtAdvanceAdjust = dorlelioFillTable(SQLStr, asCon)
 
-        ' Voucher numbers are quoted here, unlike the account list above, because they are matched
-        ' against mno as text.
+        ' Voucher numbers are quoted here because they are matched against mno as text.
         strCompParty = ""
         For J = 0 To dtAdvanceAdjust.Rows.Count - 1
             If strCompParty = "" Then

@@ -112,22 +112,10 @@ Partial Module dorlelioMdlGSTReports
         dtDetail = New DataTable
         dtTemptrad = New DataTable
         dtbilldetail = New DataTable
-        Dim taxtype As DataTable
         ' temp is emptied and refilled on every run. The outward supply queries join sale.TAXPLAN
         ' and chalan.TAXPLAN to temp.dstring, so temp must hold every plan before they run.
         Str = "delete * from temp"
         dtTemptrad = dorlelioFillTable(Str, asCon)
-        taxtype = dorlelioFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", asCon)
-        tstr = ""
-        ' The account numbers are joined without quotes. The IN lists below select the same
-        ' accounts.
-        For i = 0 To taxtype.Rows.Count - 1
-            If tstr = "" Then
-                tstr = taxtype.Rows(i)("AccountNo").ToString
-            Else
-                tstr = tstr & "," & taxtype.Rows(i)("AccountNo").ToString
-            End If
-        Next
         Str = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0"
         ' Plans on GSTTYPE=1 accounts are stored at half their percent and the others at full
         ' percent. For example, an 18 percent plan on such an account becomes 9 in temp.ddouble.

@@ -238,17 +238,6 @@ Partial Module pmsMdlGSTReports
         ' rows would add duplicate matches to the joins below.
         a = "delete * from temp"
         dtTemp2 = pmsFillTable(a, asCon)
-        Dim dtTaxProduct As DataTable
-        Dim strPro As String
-        dtTaxProduct = pmsFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", asCon)
-        strPro = ""
-        For i = 0 To dtTaxProduct.Rows.Count - 1
-            If strPro = "" Then
-                strPro = dtTaxProduct.Rows(i)("AccountNo").ToString
-            Else
-                strPro = strPro & "," & dtTaxProduct.Rows(i)("AccountNo").ToString
-            End If
-        Next
         a = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0 and percent > 0 "
         ' Plans whose account appears among the GSTTYPE 1 structure rows are listed at half their
         ' percent, and the others at the full percent. So an 18 percent plan of the first kind is
@@ -302,7 +291,6 @@ Partial Module pmsMdlGSTReports
 
 
         Dim AD11B As String
-        strPro = ""
         For i = 0 To dtTaxTemp.Rows.Count - 1
             a = "insert into temp(dstring1,ddouble1) values (?,?)"
             Dim cmdTemp As New OleDbCommand(a, asCon)

@@ -53,7 +53,6 @@ Partial Module pmsMdlGSTReports
         Dim dtsale As New DataTable
         Dim dtback As New DataTable
         Dim dttemp As New DataTable
-        Dim dtqty As New DataTable
         Dim objcmd As OleDbCommand = New OleDbCommand()
         ' The temp and temp1 tables are scratch tables joined by the advance query below, so they
         ' must be emptied first or rows from an earlier run would be counted again.
@@ -68,17 +67,7 @@ Partial Module pmsMdlGSTReports
         objcmd.Connection = asCon
         objcmd.ExecuteNonQuery()
 
-        ' sgst1 becomes a comma list of accounts with GSTTYPE 1, and these accounts are listed
-        ' with their percent halved, e.g. 18 becomes 9.
-        dtqty = pmsFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", asCon)
-        sgst1 = ""
-        For i As Integer = 0 To dtqty.Rows.Count - 1
-            If sgst1 = "" Then
-                sgst1 = dtqty.Rows(i).Item("AccountNo").ToString
-            Else
-                sgst1 = sgst1 & "," & dtqty.Rows(i).Item("AccountNo").ToString
-            End If
-        Next
+        ' Accounts with GSTTYPE 1 are listed with their percent halved, e.g. 18 becomes 9.
         streval = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0 and percent > 0 "
         str7 = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) and percent > 0 order by per1,taxname"
         dttemp = pmsFillTable(streval & " union all " & str7, asCon)
@@ -94,7 +83,6 @@ Partial Module pmsMdlGSTReports
         Next
         objcmd.Parameters.Clear()
         dttemp.Dispose()
-        dtqty.Dispose()
 
         ' Adjustment type 11 links a sale through fromno and type 15 through tono, and the outer
         ' union drops numbers found by both.

@@ -44,7 +44,7 @@ Partial Module pmsMdlGSTReports
         group1 = ""
         remPer = 0
         fstPer = 0
-        Dim dtPlan, dtFilteredtaxplan, dtTemp, dtTemp10 As New DataTable
+        Dim dtPlan, dtFilteredtaxplan, dtTemp As New DataTable
         Dim i, j As Integer
         i = 0
         j = 0
@@ -74,15 +74,6 @@ Partial Module pmsMdlGSTReports
         newQry = "delete * from temp"
         ' Empties temp so rates from an earlier run do not mix with this run's rows.
         dtFilteredtaxplan = pmsFillTable(newQry, asCon)
-        dtTemp10 = pmsFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", asCon) 'CGST,SGST
-        ssql1 = ""
-        For clm = 0 To dtTemp10.Rows.Count - 1
-            If ssql1 = "" Then
-                ssql1 = dtTemp10.Rows(clm)("AccountNo").ToString()
-            Else
-                ssql1 = ssql1 & "," & dtTemp10.Rows(clm)("AccountNo").ToString()
-            End If
-        Next
 
         ' Accounts outside the GSTTYPE=1 list keep their full percent, while listed accounts are
         ' halved. For example, an 18 percent plan on a listed account is stored as 9. UNION ALL

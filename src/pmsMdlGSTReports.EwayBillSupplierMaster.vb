@@ -19,7 +19,7 @@ Partial Module pmsMdlGSTReports
         Dim smRow As DataRow
         Dim snReturn, snDebit, snAdv As Double
         Dim sca, st, lbs, sta, sct, cscon, scc, nof, nop, nx As Integer
-        Dim strs, tmp11, str1, str, spFirst, strCR1, Cnl, tmp3, tmp4, tmp5, tmp6, tmp8, tmp9, tmp10, tmp12, tmp13, tmp14, tmp15, tmp16 As String
+        Dim strs, str1, str, spFirst, strCR1, Cnl, tmp3, tmp4, tmp5, tmp6, tmp8, tmp9, tmp10, tmp12, tmp13, tmp14, tmp15, tmp16 As String
         Dim dtPlan As New DataTable
         Dim dtPlanDetail As New DataTable
         Dim dtParty As New DataTable
@@ -53,7 +53,6 @@ Partial Module pmsMdlGSTReports
         Dim rsData As New DataTable
         Dim snos As New DataTable
         Dim snoss As New DataTable
-        Dim nnof As New DataTable
         nof = 0
         nop = 0
         ' The INTRAGROSS setting goes to nof and INTERGROSS to nop. A missing or non-numeric value
@@ -82,19 +81,6 @@ Partial Module pmsMdlGSTReports
         ' temp is emptied before being refilled with the tax names and rates below.
         strs = "delete * from temp"
         snos = pmsFillTable(strs, asCon)
-
-        ' Collects the GSTTYPE=1 account numbers as a comma list, for example "12,15". The IN
-        ' clauses below select the same accounts.
-        nnof = pmsFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", asCon)
-        tmp11 = ""
-        For i As Integer = 0 To nnof.Rows.Count - 1
-            If tmp11 = "" Then
-                tmp11 = nnof.Rows(i)("AccountNo").ToString
-            Else
-                tmp11 = tmp11 & "," & nnof.Rows(i)("AccountNo").ToString
-            End If
-
-        Next
 
         strs = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0"
         ' Rates on GSTTYPE=1 accounts are halved, so a plan stored at 18 is listed as 9.

@@ -16,7 +16,7 @@ Partial Module pmsMdlGSTReports
         Dim dtt11 As New DataTable, dtunit As New DataTable, dtmrp As New DataTable, dtfree As New DataTable, drno As DataRow
         Dim amt As Double, vs As Double, vx44 As Double, taxamt As Double, tax2Amt As Double, tax0Amt As Double, tax1Amt As Double, vdisc As Double
         Dim intra As Integer, inter As Integer, flg As Integer, sno As Integer, i As Integer, taxval As Integer, cessval As Integer, intragross As Integer, intergross As Integer, rowno As Integer, sCols As Integer, scount As Integer
-        Dim sqlstr As String, SA_STR1 As String, SA_STR As String, sqlstr11 As String, Query_s As String, Str101 As String, Str1001 As String, Str11 As String, Str1 As String, Str2 As String, Str3 As String, Str_Name As String
+        Dim sqlstr As String, SA_STR As String, sqlstr11 As String, Query_s As String, Str101 As String, Str1001 As String, Str11 As String, Str1 As String, Str2 As String, Str3 As String, Str_Name As String
         Dim tcno As String, tcno1 As String, dno As String, ccod As String, dattim As String, wstate As String, crtStr11 As String, preStr11 As String
         Dim dtplan As New DataTable, dtplanstr As New DataTable, dtParty As New DataTable, dtcomp As New DataTable
         ' dtmain2 is ByRef. It loses its rows and columns here and is replaced by a copy of dtMain
@@ -42,7 +42,6 @@ Partial Module pmsMdlGSTReports
         Dim dtgstSales As New DataTable
         Dim DTP2 As New DataTable
         Dim TEMP As New DataTable
-        Dim DTP1 As New DataTable
         Dim qty As Double = 0
 
         intragross = 0
@@ -75,19 +74,8 @@ Partial Module pmsMdlGSTReports
         sqlstr = "delete * from temp"
         DTP2 = pmsFillTable(sqlstr, asCon)
 
-        ' Accounts of GSTTYPE 1 are listed by number. The IN and NOT IN filters below select the same accounts.
-        DTP1 = pmsFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", asCon)
-        SA_STR1 = ""
         Dim sa1(), sa2() As String
         Dim found As Boolean
-        Dim h As Integer
-        For h = 0 To DTP1.Rows.Count - 1
-            If SA_STR1 = "" Then
-                SA_STR1 = DTP1.Rows(h).Item("AccountNo").ToString
-            Else
-                SA_STR1 = SA_STR1 & "," & DTP1.Rows(h).Item("AccountNo").ToString
-            End If
-        Next
         sqlstr = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0"
         ' GSTTYPE 1 accounts go into temp at half their percent, so an 18 percent plan is stored
         ' as 9. Other accounts keep the full percent, and those with gsttype 0 are left out.

@@ -142,7 +142,6 @@ Partial Module pmsMdlGSTReports
         Dim dtsale As New DataTable
         Dim dtdata1 As New DataTable
         Dim dttaxpercent As New DataTable
-        Dim dtaccno As New DataTable
         Dim intraGross As Integer = 0, interGross As Integer = 0
         ' A missing row leaves the value at 0. Val reads only leading digits, so text that is not
         ' a number also gives 0.
@@ -169,18 +168,6 @@ Partial Module pmsMdlGSTReports
         ' rate and GST type.
         select1 = "delete * from temp"
         dtdata1 = pmsFillTable(select1, asCon)
-        dtaccno = pmsFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", asCon)
-        Dim tmp1 As String
-        tmp1 = ""
-        ' Joins the GST type 1 account numbers into a list for the IN clauses, e.g. accounts 101
-        ' and 102 give "101,102".
-        For kk = 0 To dtaccno.Rows.Count - 1
-            If tmp1 = "" Then
-                tmp1 = dtaccno.Rows(kk)("AccountNo").ToString
-            Else
-                tmp1 = tmp1 & "," & dtaccno.Rows(kk)("AccountNo").ToString
-            End If
-        Next
         select1 = "select distinct taxname,percent as per1,taxplanstructure.gsttype" & _
           " from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo" & _
           " where account not in (select t2.AccountNo from taxplanstructure as t2 where t2.GSTTYPE=1) and gsttype<>0"

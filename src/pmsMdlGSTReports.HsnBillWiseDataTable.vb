@@ -26,10 +26,9 @@ Partial Module pmsMdlGSTReports
         Dim dt7 As DataTable = New DataTable
         Dim dt8 As DataTable = New DataTable
         Dim dt9 As DataTable = New DataTable
-        Dim rsh As DataTable = New DataTable
         Dim cessTot, taxTot, sA, rowAmt, rowCess, chk4, saleRate, orgRate As Double
         Dim i10, i4, g13, i7, jk, ok3, i6 As Integer
-        Dim str, gstrFalse, cuscod, caption, stx, a1, s1, stp, sLen1, sLen2, s2, s3, s4, strNew As String
+        Dim str, cuscod, caption, stx, a1, s1, stp, sLen1, sLen2, s2, s3, s4, strNew As String
         Dim dtPlan As DataTable = New DataTable
         Dim dtPlanStr As DataTable = New DataTable
         Dim dtParty As DataTable = New DataTable
@@ -288,20 +287,11 @@ Partial Module pmsMdlGSTReports
         ' queries join on.
         str = "delete * from temp"
         arrs9 = pmsFillTable(str, asCon)
-        rsh = pmsFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", asCon)
         Dim gstrTrue As String
-        gstrFalse = ""
-        ' gstrFalse gets the AccountNo of every structure with GSTTYPE 1.
-        For i9 = 0 To rsh.Rows.Count - 1
-            If gstrFalse = "" Then
-                gstrFalse = rsh.Rows(i9).Item("AccountNo").ToString
-            Else
-                gstrFalse = gstrFalse & "," & rsh.Rows(i9).Item("AccountNo").ToString
-            End If
-        Next
-        ' Plans on other accounts keep their full percent, but only where gsttype is not 0.
+        ' Plans on accounts outside GSTTYPE 1 keep their full percent, but only where gsttype is
+        ' not 0.
         str = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0"
-        ' Plans on those accounts get half their percent as ddouble, so 18 becomes 9.
+        ' Plans on GSTTYPE 1 accounts get half their percent as ddouble, so 18 becomes 9.
         gstrTrue = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) order by per1,taxname"
         arrs9 = pmsFillTable(str & " union all " & gstrTrue, asCon)
         For i9 = 0 To arrs9.Rows.Count - 1

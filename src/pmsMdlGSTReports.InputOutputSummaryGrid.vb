@@ -70,22 +70,11 @@ Partial Module pmsMdlGSTReports
         Dim restb2cl, foodb2cl, serviceb2cl, serviceb2cs, advreceipt, cdnrstr, prcmstr, vrcmstr, strtemp1, strtemp2, strtemp3 As String
         Dim zq, zw, za, ct As Double
         Dim prbarcode As Boolean = False
-        Dim tmptable2 As New DataTable
         ' temp is scratch storage shared by this report. The tax-plan inserts fill dstring,
         ' ddouble and dinteger; the advance inserts fill dstring1 and ddouble1. It is emptied
         ' first so rows from an earlier run do not join in.
         xsqlstr = "delete * from temp"
         tmptable3 = pmsFillTable(xsqlstr, cn)
-        ' Collects the AccountNo values of GSTTYPE 1 structures into an unquoted comma list. The
-        ' IN clauses below select the same accounts.
-        tmptable2 = pmsFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", cn) : stq = ""
-        For i As Integer = 0 To tmptable2.Rows.Count - 1
-            If stq = "" Then
-                stq = tmptable2.Rows(i).Item("AccountNo").ToString
-            Else
-                stq = stq + "," + tmptable2.Rows(i).Item("AccountNo").ToString
-            End If
-        Next i
         ' Builds the lookup that every detail line joins on by tax plan name. Plans on a GSTTYPE 1
         ' account are stored with half their percent, so 18 becomes 9. Plans on other accounts
         ' whose gsttype is not 0 keep the full percent.

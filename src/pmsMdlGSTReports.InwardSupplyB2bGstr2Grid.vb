@@ -155,17 +155,6 @@ Partial Module pmsMdlGSTReports
         s1 = pmsFillTable(strStatement, cn)
 
         Dim dtPerAcc As New DataTable
-        dtPerAcc = pmsFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", cn)
-        Dim strAcc As String = ""
-
-        ' Builds a comma list of account numbers, e.g. "3,7". The IN clauses below select the same accounts.
-        For ssp = 0 To dtPerAcc.Rows.Count - 1
-            If strAcc = "" Then
-                strAcc = dtPerAcc.Rows(ssp).Item("AccountNo").ToString
-            Else
-                strAcc = strAcc + "," + dtPerAcc.Rows(ssp).Item("AccountNo").ToString
-            End If
-        Next
         ' Accounts of GSTTYPE 1 are stored at half their percent, so 18 becomes 9. Other accounts
         ' keep their full percent when their gsttype is nonzero.
         strStatement = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0"

@@ -18,7 +18,7 @@ Partial Module pmsMdlGSTReports
         Dim amt, disamt, grossamt, dblrate, dbltaxable, dbltaxamt, dblsgst, dblcgst, dbligst, dblcess As Double
         Dim totaltaxable, totalsgst, totalcgst, totaligst, totalcess As Double
         Dim pcount, seriescount, ii, ii1, ii2, irow, pcnt, mcnt, rcmcount, cmcount, rcmvalue As Integer
-        Dim strsql, strancode, ss, ssrc, strsc, strsub, strnostk, strp, strvoucher, strmjournal, strcountsql As String
+        Dim strsql, ss, ssrc, strsc, strsub, strnostk, strp, strvoucher, strmjournal, strcountsql As String
         Dim strcsno, strdate, strsno, prevsno, strdoctype, prevdoctype, strkey, prevkey As String
         Dim dt16 As New DataTable
         Dim dt17 As New DataTable
@@ -41,15 +41,6 @@ Partial Module pmsMdlGSTReports
         Dim dtex As New DataTable
         strsql = "delete * from temp"
         dt4 = pmsFillTable(strsql, cn3)
-        dtex = pmsFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", cn3)
-        strancode = ""
-        For maxexe = 0 To dtex.Rows.Count - 1 Step 1
-            If strancode = "" Then
-                strancode = dtex.Rows(maxexe)("AccountNo").ToString
-            Else
-                strancode &= "," & dtex.Rows(maxexe)("AccountNo").ToString
-            End If
-        Next
         strsql = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0"
         strsc = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) order by per1,taxname"
         dt4 = pmsFillTable(strsql & " union all " & strsc, cn3)            ' Sorting by TaxPer

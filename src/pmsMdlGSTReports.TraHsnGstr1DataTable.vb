@@ -101,7 +101,6 @@ Partial Module pmsMdlGSTReports
             End If
         End If
 
-        Dim dtxpstruc As New DataTable
         Dim StrQry As String
         Dim StrQry2 As String
 
@@ -110,19 +109,7 @@ Partial Module pmsMdlGSTReports
         StrQry = "delete * from temp"
         dtTemp = pmsFillTable(StrQry, asCon)
 
-        ' Builds a comma list of the GSTTYPE 1 accounts. The IN clauses below select the same accounts.
-        dtxpstruc = pmsFillTable("select AccountNo from taxplanstructure where GSTTYPE=1", asCon)
-
-
-        Dim strAC As String = ""
-        For a = 0 To dtxpstruc.Rows.Count - 1
-            If strAC = "" Then
-                strAC = dtxpstruc.Rows(a).Item("AccountNo").ToString
-            Else
-                strAC = strAC & "," & dtxpstruc.Rows(a).Item("AccountNo").ToString
-            End If
-        Next
-        ' Plans on other non-zero types keep their full percent.
+        ' Plans on accounts outside GSTTYPE 1 whose type is not 0 keep their full percent.
         StrQry = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0"
         ' Plans on GSTTYPE 1 accounts are stored at half their percent, so a 5 percent plan is
         ' stored as 2.5.
