@@ -107,8 +107,6 @@ Partial Module pmsMdlGSTReports
         ' From here str3 and str4 no longer bound the sales period; advances are taken from the
         ' financial year start up to the date t.
         str3 = Format(CDate(dtCompanyt.Rows(0).Item("yearfrom")), "MM\/dd\/yy")
-        strMonth = Format(CDate(dtCompanyt.Rows(0).Item("yearfrom")), "MM\/dd\/yy")
-        strYear = Format(cdt1, "MM\/dd\/yy")
         strMonth = IIf(Month(cdt1) = 1, 12, Month(cdt1) - 1)
         strYear = IIf(Month(cdt1) = 1, Year(cdt1) - 1, Year(cdt1))
         ' This builds the first day of the month before cdt1 as text and hands it to ReturnDate,
