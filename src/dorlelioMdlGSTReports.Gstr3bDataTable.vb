@@ -295,15 +295,17 @@ Partial Module dorlelioMdlGSTReports
         ' under no name when there is none, and grouped at rate 2.5.
         Str = " select distinct taxname from taxplan where percent=" & Val(asTaxB2B / 2) & " order by taxname"
         dt1 = dorlelioFillTable(Str, asCon)
+        ' The plan name with its quotes doubled, ready for the SQL literals below.
+        Dim nilTaxName As String = Replace(If(dt1.Rows.Count > 0, dt1.Rows(0)("taxname").ToString, ""), "'", "''")
         ' Nil-rated documents have taxper 0 and no temp join. They carry dinteger 0 and are not
         ' subject to the dinteger <> 4 test.
-        strNilBillSQL = "SELECT distinct  'S' as doctype,sale.invno,sale.SeriesName,val(sale.invno) AS csno , sale.invdate, sale.pcode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE,  StateMaster.StateName, sale.gross, sale.TotalPks AS QUANTITY, saledetail.freequantity, saledetail.repqty, '" & Replace(If(dt1.Rows.Count > 0, dt1.Rows(0)("taxname").ToString, ""), "'", "''") & "'  AS TAXPER, saledetail.tax, " & _
+        strNilBillSQL = "SELECT distinct  'S' as doctype,sale.invno,sale.SeriesName,val(sale.invno) AS csno , sale.invdate, sale.pcode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE,  StateMaster.StateName, sale.gross, sale.TotalPks AS QUANTITY, saledetail.freequantity, saledetail.repqty, '" & nilTaxName & "'  AS TAXPER, saledetail.tax, " & _
                      " saledetail.discountper, saledetail.discountrs, 0 AS DisForNet, 0 as rate, 0 as mrp,iif((isnull(sale.TaxAmountOn)=false and sale.TaxAmountOn>0),sale.TaxAmountOn,sale.total) as gtotal, " & Val(asTaxB2B / 2) & " as ddouble , 0 as dinteger" & _
                     " FROM (((((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN chalan ON saledetail.cnno = chalan.cno)left join chalandetail on chalan.cno=chalandetail.cno)  " & _
                     " LEFT JOIN party ON sale.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) " & _
                     " where  sale.taxper=0 and sale.gross > " & asNointax & " and sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#   "
 
-        strNilChallanSql = "SELECT distinct 'U' as doctype,chalan.cno as invno,'' as SeriesName,0 AS csno , chalan.cdate as invdate, chalan.ccode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE,  StateMaster.StateName,chalan.rtotal as gross, chalan.Pks AS QUANTITY, 0 as freequantity, 0 as repqty, '" & Replace(If(dt1.Rows.Count > 0, dt1.Rows(0)("taxname").ToString, ""), "'", "''") & "'  AS TAXPER, 0 as tax, " & _
+        strNilChallanSql = "SELECT distinct 'U' as doctype,chalan.cno as invno,'' as SeriesName,0 AS csno , chalan.cdate as invdate, chalan.ccode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE,  StateMaster.StateName,chalan.rtotal as gross, chalan.Pks AS QUANTITY, 0 as freequantity, 0 as repqty, '" & nilTaxName & "'  AS TAXPER, 0 as tax, " & _
                     " 0 as discountper, 0 as discountrs, 0 AS DisForNet, 0 as rate, 0 as mrp,chalan.gtotal, " & Val(asTaxB2B / 2) & " as ddouble , 0 as dinteger" & _
                     " FROM (((chalan LEFT JOIN chalandetail ON chalan.cno = chalandetail.cno)  " & _
                     " LEFT JOIN party ON chalan.ccode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) " & _
@@ -403,9 +405,7 @@ Partial Module dorlelioMdlGSTReports
                      " FROM (((((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN chalan ON saledetail.cnno = chalan.cno)left join chalandetail on chalan.cno=chalandetail.cno) " & _
                      " LEFT JOIN party ON sale.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON sale.TAXPLAN = temp.dstring" & _
                      " where (party.faxno IS NULL OR  party.faxno = '') and Party.STATECODE <> '" & Replace(dtCompanyMain.Rows(0)("STATECODE").ToString, "'", "''") & "' and sale.taxper<>0  and sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  and temp.dinteger <> 4 "
-        Str = " select distinct taxname from taxplan where percent=" & Val(asTaxB2B / 2) & " order by taxname"
-        dt1 = dorlelioFillTable(Str, asCon)
-        strNilBillSQL = "SELECT distinct  'S' as doctype,sale.invno,sale.SeriesName,val(sale.invno) AS csno , sale.invdate, sale.pcode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE,  StateMaster.StateName, sale.gross, sale.TotalPks AS QUANTITY, saledetail.freequantity, saledetail.repqty, '" & Replace(If(dt1.Rows.Count > 0, dt1.Rows(0)("taxname").ToString, ""), "'", "''") & "'  AS TAXPER, saledetail.tax, " & _
+        strNilBillSQL = "SELECT distinct  'S' as doctype,sale.invno,sale.SeriesName,val(sale.invno) AS csno , sale.invdate, sale.pcode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE,  StateMaster.StateName, sale.gross, sale.TotalPks AS QUANTITY, saledetail.freequantity, saledetail.repqty, '" & nilTaxName & "'  AS TAXPER, saledetail.tax, " & _
                      " saledetail.discountper, saledetail.discountrs, 0 AS DisForNet, 0 as rate, 0 as mrp,iif((isnull(sale.TaxAmountOn)=false and sale.TaxAmountOn>0),sale.TaxAmountOn,sale.total) as gtotal, " & Val(asTaxB2B / 2) & " as ddouble , 0 as dinteger" & _
                     " FROM (((((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN chalan ON saledetail.cnno = chalan.cno)left join chalandetail on chalan.cno=chalandetail.cno)  " & _
                     " LEFT JOIN party ON sale.pcode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) " & _
@@ -414,7 +414,7 @@ Partial Module dorlelioMdlGSTReports
                     " 0 as discountper, 0 as discountrs, 0 AS DisForNet, 0 as rate, 0 as mrp,chalan.gtotal, temp.ddouble , temp.dinteger FROM (((chalan LEFT JOIN chalandetail ON chalan.cno = chalandetail.cno)  " & _
                     " LEFT JOIN party ON chalan.ccode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON chalan.TAXPLAN = temp.dstring" & _
                     " where (party.faxno IS NULL OR  party.faxno = '') and Party.STATECODE <> '" & Replace(dtCompanyMain.Rows(0)("STATECODE").ToString, "'", "''") & "' and chalan.billno='0' and chalan.taxper<>0  and chalan.cdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  and temp.dinteger <> 4 "
-        strNilChallanSql = "SELECT distinct 'U' as doctype,chalan.cno as invno,'' as SeriesName,0 AS csno , chalan.cdate as invdate, chalan.ccode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE,  StateMaster.StateName,chalan.rtotal as gross, chalan.Pks AS QUANTITY, 0 as freequantity, 0 as repqty, '" & Replace(If(dt1.Rows.Count > 0, dt1.Rows(0)("taxname").ToString, ""), "'", "''") & "'  AS TAXPER, 0 as tax, " & _
+        strNilChallanSql = "SELECT distinct 'U' as doctype,chalan.cno as invno,'' as SeriesName,0 AS csno , chalan.cdate as invdate, chalan.ccode as PartyCode, party.address3 as PartyName, party.faxno as bstno, Party.STATECODE,  StateMaster.StateName,chalan.rtotal as gross, chalan.Pks AS QUANTITY, 0 as freequantity, 0 as repqty, '" & nilTaxName & "'  AS TAXPER, 0 as tax, " & _
                     " 0 as discountper, 0 as discountrs, 0 AS DisForNet, 0 as rate, 0 as mrp,chalan.gtotal, " & Val(asTaxB2B / 2) & " as ddouble , 0 as dinteger" & _
                     " FROM (((chalan LEFT JOIN chalandetail ON chalan.cno = chalandetail.cno)  " & _
                     " LEFT JOIN party ON chalan.ccode = party.pcode) left JOIN StateMaster ON party.STATECODE = StateMaster.StateCode) " & _
