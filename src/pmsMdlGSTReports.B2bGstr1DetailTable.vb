@@ -260,8 +260,6 @@ Partial Module pmsMdlGSTReports
                         End If
                     End If
 
-                    txamtp = "[ON AMT(T)]"
-
                     If qryksum = "" Then
                         qrytaxsum = "iif(SUM([" & pcode & "_" & pname & "])is null,0,SUM([" & pcode & "_" & pname & "]))"
                         If IsDBNull(mgsthsnq.Rows(n)("gsttype")) = False Then

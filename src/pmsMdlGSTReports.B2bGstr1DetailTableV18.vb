@@ -229,8 +229,6 @@ Partial Module pmsMdlGSTReports
                         End If
                     End If
 
-                    cou = "[ON AMT(T)]"
-
                     ' iss stays empty until some account qualifies. Until then, each account takes
                     ' this first-account branch again.
                     If iss = "" Then

@@ -249,7 +249,6 @@ Partial Module pmsMdlGSTReports
                             End If
                         End If
                     End If
-                    onAmtCol = "[ON AMT(T)]"
                     If oq = "" Then
                         taxSumStr = "iif(SUM([" & taxCode & "_" & taxName & "])is null,0,SUM([" & taxCode & "_" & taxName & "]))"
                         If Not IsDBNull(dtTax.Rows(rowIdx)("gsttype")) Then
