@@ -429,16 +429,7 @@ Partial Module pmsMdlGSTReports
             For RowIx = 0 To dtAjd.Rows.Count - 1
                 v_dtls = ""
                 Dim taxableNetAmount As Double = 0
-
-                ' discountrs and DisForNet are read from the category 4 line when the columns
-                ' are present.
-                If dtAjd.Columns.Contains("discountrs") Then
-                    taxableNetAmount = taxableNetAmount + dtAjd.Rows(RowIx).Item("discountrs")
-                End If
-                If dtAjd.Columns.Contains("DisForNet") Then
-                    taxableNetAmount = taxableNetAmount + dtAjd.Rows(RowIx).Item("DisForNet")
-                End If
-
+                taxableNetAmount = txcNum(dtAjd.Rows(RowIx).Item("discountrs")) + txcNum(dtAjd.Rows(RowIx).Item("DisForNet"))
                 Dim AdjAmt As Double = mdlCommon.pmsCalTaxAmt(asCon, dtAjd.Rows(RowIx).Item("taxper"), dtAjd.Rows(RowIx).Item("quantity"), dtAjd.Rows(RowIx).Item("rate"), dtAjd.Rows(RowIx).Item("mrp"), dtAjd.Rows(RowIx).Item("freequantity"), dtAjd.Rows(RowIx).Item("discountper"), 0, 0, 0, taxableNetAmount, v_dtls, dtTaxPlanST, dtTaxPlanSTStr, "PMS", 0, Nothing)
                 Dim ITCG1 As Double = 0
                 Dim ITCG2 As Double = 0
