@@ -224,18 +224,12 @@ Partial Module pmsMdlGSTReports
         tmpCr = "SELECT sum(cramount) as amount FROM journaldetail INNER JOIN party ON journaldetail.pcode = party.pcode where party.accounttype =20 and mdate between #" & frdt & "# and #" & toDtStr & "#"
         tmpDr = "SELECT sum(dramount)*(-1) as amount FROM voucherdetail INNER JOIN party ON voucherdetail.pcode = party.pcode where party.accounttype =20 and mdate between #" & frdt & "# and #" & toDtStr & "#"
 
-        Dim mRecordCount As Integer
         ' The sum query returns a single row, whose amt is null when no journal or voucher line
         ' falls in the range.
         Dim dtBal As DataTable = pmsFillTable("select sum(amount) AS amt from (" & tmpCr & " UNION ALL " & tmpDr & " )", cn)
         cn.Close()
-        mRecordCount = 0
-        mRecordCount = dtBal.Rows.Count
         Dim taxBal As Double = 0
-
-        If mRecordCount > 0 Then
-            taxBal = IIf(IsDBNull(dtBal.Rows(0)("amt")), 0, dtBal.Rows(0)("amt"))
-        End If
+        taxBal = txcNum(dtBal.Rows(0)("amt"))
 
         Return taxBal
     End Function
