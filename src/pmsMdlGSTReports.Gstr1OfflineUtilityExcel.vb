@@ -86,7 +86,7 @@ Partial Module pmsMdlGSTReports
         If File.Exists(s1) Then
             x = MessageBox.Show("GST Returns:- Multi Section Excel File Already Exist." & vbCrLf & "Do you want to replace?", "PMS", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation)
             If x = Windows.Forms.DialogResult.No Then
-                dmEndGstRun(excelApplication, Nothing)
+                MR_QuitExcel(excelApplication)
                 Exit Function
             End If
         End If
