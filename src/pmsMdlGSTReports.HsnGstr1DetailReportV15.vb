@@ -749,8 +749,8 @@ Partial Module pmsMdlGSTReports
                 rs2 = gsthsn.Tables("HSN DETAIL")
                 dtDts.Dispose()
                 dtDts = New DataTable
-                ' The distinct HSNNO count starts the summary count. Each cell reading "BLANK"
-                ' lowers it by one at 693.
+                ' The distinct HSNNO count starts the summary count. A "BLANK" code is taken off
+                ' it once, however many rows carry it.
                 dtDts = rs2.DefaultView.ToTable(True, "HSNNO")
                 hsncont = dtDts.Rows.Count
                 ' Compute returns DBNull on an empty table; ToString then gives "" and Val turns
@@ -779,7 +779,7 @@ Partial Module pmsMdlGSTReports
                             dtMain.Rows(i + 3).Item(j) = strsql
                         ElseIf rs2.Rows(i).Item(j).ToString = "BLANK" Then
                             dtMain.Rows(i + 3).Item(j) = ""
-                            hsncont -= 1
+                            hsncont = dtDts.Rows.Count - 1
                         Else
 
                             dtMain.Rows(i + 3).Item(j) = rs2.Rows(i).Item(j)

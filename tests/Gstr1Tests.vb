@@ -583,6 +583,22 @@ Public Class Gstr1Tests
     End Sub
 
     <Fact>
+    Public Sub HsnSummaryVr1_5_BlankHsnOnTwoRows_IsTakenOffTheCountOnce()
+        ' No product has an HSN code, and C1 returns Gadget instead of Widget, so the sales and the
+        ' credit note give two BLANK rows. The distinct codes are BLANK alone: 1 - 1 = 0.
+        NewDatabase("update product set prodpack=''",
+                    "insert into product(pno1,pno,pname,prodpack,unit,gstProdCategory,itc,producttype,SaleTax,PURCHASETAX) values(2,'P2','Gadget','',1,1,1,'G',18,18)",
+                    "update CreditDETAIL set pno1=2,productpos=1", "update Credit_TaxAc set PNO1=2")
+        Dim main As DataTable = Nothing
+        Dim hsn = HsnDetail(Sub(dg)
+                                pmsMdlGSTReports.MR_HSNSUMMARYGST_MAIN_Vr1_5(dg, src:=1, lcr:=True, mrflag:=True)
+                                main = DirectCast(dg.DataSource, DataTable)
+                            End Sub)
+        Assert.Equal({"BLANK|Gadget", "BLANK|Widget"}, hsn.Rows.Cast(Of DataRow)().Select(Function(r) r("HSNNO") & "|" & r("Description")).OrderBy(Function(x) x))
+        Assert.Equal("0", main.Rows(1)(0).ToString)
+    End Sub
+
+    <Fact>
     Public Sub SectionBuilders_CompanyWithoutYear_SayItOnceAndStillLayOutTheirSection()
         NewDatabase("update Company set yearfrom=null, yearto=null")
         Dim shown As Integer = 0
