@@ -706,12 +706,12 @@ Public Class asFrmGST
         txITCDt = ITCOpening(dtp1.Value.Date, lc_Connection, dtTP, dtTS)
 
         If txITCDt.Rows.Count > 0 Then
-            ' Matching is by position. Row i of txITCDt feeds itcAmount(i) only when both lists
-            ' hold the same name at i, and the outer loop repeats the same pass.
+            ' Matching is by name. txITCDt has a row per structure and gsttype, so each
+            ' structure takes the sum of its rows' amounts.
             For itcStrCnt As Integer = 0 To itcStruct.Count - 1
                 For itcRowCnt As Integer = 0 To txITCDt.Rows.Count - 1
-                    If itcStruct(itcRowCnt) = txITCDt.Rows(itcRowCnt).Item("STRUCTURENAME") Then
-                        itcAmount(itcRowCnt) = txITCDt.Rows(itcRowCnt).Item("AMOUNT")
+                    If itcStruct(itcStrCnt) = txITCDt.Rows(itcRowCnt).Item("STRUCTURENAME") Then
+                        itcAmount(itcStrCnt) = Val(itcAmount(itcStrCnt)) + Val(txITCDt.Rows(itcRowCnt).Item("AMOUNT"))
                     End If
                 Next
             Next
@@ -1070,8 +1070,8 @@ Public Class asFrmGST
         If txITCDt.Rows.Count > 0 Then
             For itcStrCnt As Integer = 0 To itcStruct.Count - 1
                 For itcRowCnt As Integer = 0 To txITCDt.Rows.Count - 1
-                    If itcStruct(itcRowCnt) = txITCDt.Rows(itcRowCnt).Item("STRUCTURENAME") Then
-                        itcAmount(itcRowCnt) = txITCDt.Rows(itcRowCnt).Item("AMOUNT")
+                    If itcStruct(itcStrCnt) = txITCDt.Rows(itcRowCnt).Item("STRUCTURENAME") Then
+                        itcAmount(itcStrCnt) = Val(itcAmount(itcStrCnt)) + Val(txITCDt.Rows(itcRowCnt).Item("AMOUNT"))
                     End If
                 Next
             Next

@@ -302,6 +302,31 @@ Public Class GstFormsTests
     End Sub
 
     <Fact>
+    Public Sub GstForm_Gstr2_StructureWithTwoGstTypes_OpeningItcStaysWithItsStructure()
+        NewGstDatabase()
+        AddTwoInvoices()
+        ' IGST also names account 104 with gsttype 3, so the opening table has four rows for three
+        ' structures. P0, bought in June, gives IGST an opening ITC of 180.
+        Sql("insert into party(pcode, pname, accounttype) values(104, 'IGST Other', 20)",
+            "insert into taxplanstructure(AccountNo, GSTTYPE, StructureName) values(104, 3, 'IGST')",
+            "insert into taxplan(taxname, account, percent, orderby, applicablefor, taxsur, afterbefore, TaxOnRate, TaxOnFree, CalculateOn) values('PIGST18%',103,18,1,2,1,1,1,0,2)",
+            "insert into purchase(sno, invno, invdate, sdate, pcode, gross, autoinc) values('P0','T-0',#06/20/2017#,#06/20/2017#,202,1180,0)",
+            "insert into purchasedetail(sno, pno1, batchno, taxper, qtybilled, qtyfree, purchaserate, mrp, discountper, productpos) values('P0',1,'B','PIGST18%',10,0,100,0,0,1)",
+            "insert into purchase(sno, invno, invdate, sdate, pcode, gross, autoinc) values('P1','T-1',#07/05/2017#,#07/05/2017#,202,1180,1)",
+            "insert into purchasedetail(sno, pno1, batchno, taxper, qtybilled, qtyfree, purchaserate, mrp, discountper, productpos) values('P1',1,'B','PIGST18%',10,0,100,0,0,1)")
+        Using frm As New asFrmGST
+            frm.Show()
+            Application.DoEvents()
+            Find(Of ComboBox)(frm, "cmbGSTType").Text = "GSTR-2"
+            Find(Of DateTimePicker)(frm, "dtp1").Value = D1
+            Find(Of DateTimePicker)(frm, "dtp2").Value = D2
+            Find(Of Button)(frm, "Button1").PerformClick()
+            Dim p1 = Find(Of DataGridView)(frm, "Dg").Rows.Cast(Of DataGridViewRow)().First()
+            Assert.Equal({"180.00", "0.00", "0.00"}, {"IGST ITC (Total Tax Available)", "CGST ITC (Total Tax Available)", "SGST ITC (Total Tax Available)"}.Select(Function(c) p1.Cells(c).Value.ToString))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub GstForm_Send_UnregisteredRowsBetweenRegisteredParties_EachInvoiceAndNoteStaysWithItsParty()
         NewGstDatabase()
         ' Listed by party name: Chennai (B2B) K-105 and K-101 with two lines each, Kochi (B2C) K-102,
