@@ -1639,7 +1639,7 @@ Public Class asFrmGST
                         dtGrossPrevious = pmsFillTable(asQry, lc_selectConnection)
                         pmsCloseConnection(lc_selectConnection)
                         If dtGrossPrevious.Rows.Count > 0 Then
-                            lnGross = dtGrossPrevious.Rows(0)("tot")
+                            lnGross = txcNum(dtGrossPrevious.Rows(0)("tot"))
                         End If
                     ElseIf Val(lblGrossType.Text) = 2 Then 'SALE GROSS - CREDIT NOTE GROSS
                         ' Example: sales of 1,000,000 and credit notes of 50,000 give 950,000.
@@ -1648,9 +1648,9 @@ Public Class asFrmGST
                         pmsCloseConnection(lc_selectConnection)
                         For lnR As Integer = 0 To dtGrossPrevious.Rows.Count - 1
                             If dtGrossPrevious.Rows(lnR)("tp") = 1 Then
-                                lnGross = lnGross + dtGrossPrevious.Rows(lnR)("tot")
+                                lnGross = lnGross + txcNum(dtGrossPrevious.Rows(lnR)("tot"))
                             Else
-                                lnGross = lnGross - dtGrossPrevious.Rows(lnR)("tot")
+                                lnGross = lnGross - txcNum(dtGrossPrevious.Rows(lnR)("tot"))
                             End If
                         Next
                     ElseIf Val(lblGrossType.Text) = 3 Then 'SALE GROSS - SALEDISCOUNT
@@ -1658,7 +1658,7 @@ Public Class asFrmGST
                         dtGrossPrevious = pmsFillTable(asQry, lc_selectConnection)
                         pmsCloseConnection(lc_selectConnection)
                         If dtGrossPrevious.Rows.Count > 0 Then
-                            lnGross = dtGrossPrevious.Rows(0)("tot")
+                            lnGross = txcNum(dtGrossPrevious.Rows(0)("tot"))
                         End If
                     End If
                 End If
@@ -1672,7 +1672,7 @@ Public Class asFrmGST
                 dtGrossPrevious = pmsFillTable(asQry, lc_Connection)
                 pmsCloseConnection(lc_Connection)
                 If dtGrossPrevious.Rows.Count > 0 Then
-                    lnGross = dtGrossPrevious.Rows(0)("tot")
+                    lnGross = txcNum(dtGrossPrevious.Rows(0)("tot"))
                 End If
             ElseIf Val(lblGrossType.Text) = 2 Then 'SALE GROSS - CREDIT NOTE GROSS
                 asQry = "select 1 as tp, sum(gross) as tot from sale  where invdate<=#" & Format(asToday, "MM\/dd\/yyyy") & "# union select 2 as tp, sum(gross) as tot from credit  where creditdate<=#" & Format(asToday, "MM\/dd\/yyyy") & "#"
@@ -1680,9 +1680,9 @@ Public Class asFrmGST
                 pmsCloseConnection(lc_Connection)
                 For lnR As Integer = 0 To dtGrossPrevious.Rows.Count - 1
                     If dtGrossPrevious.Rows(lnR)("tp") = 1 Then
-                        lnGross = lnGross + dtGrossPrevious.Rows(lnR)("tot")
+                        lnGross = lnGross + txcNum(dtGrossPrevious.Rows(lnR)("tot"))
                     Else
-                        lnGross = lnGross - dtGrossPrevious.Rows(lnR)("tot")
+                        lnGross = lnGross - txcNum(dtGrossPrevious.Rows(lnR)("tot"))
                     End If
                 Next
             ElseIf Val(lblGrossType.Text) = 3 Then 'SALE GROSS - SALEDISCOUNT
@@ -1690,7 +1690,7 @@ Public Class asFrmGST
                 dtGrossPrevious = pmsFillTable(asQry, lc_Connection)
                 pmsCloseConnection(lc_Connection)
                 If dtGrossPrevious.Rows.Count > 0 Then
-                    lnGross = dtGrossPrevious.Rows(0)("tot")
+                    lnGross = txcNum(dtGrossPrevious.Rows(0)("tot"))
                 End If
             End If
         End If

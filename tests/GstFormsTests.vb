@@ -327,6 +327,16 @@ Public Class GstFormsTests
     End Sub
 
     <Fact>
+    Public Sub GstForm_NoSaleYet_OpensWithAGrossOfZero()
+        NewGstDatabase()
+        Using frm As New asFrmGST
+            frm.Show()
+            Application.DoEvents()
+            Assert.Equal("0.00", Find(Of TextBox)(frm, "txtGross").Text)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub GstForm_Send_UnregisteredRowsBetweenRegisteredParties_EachInvoiceAndNoteStaysWithItsParty()
         NewGstDatabase()
         ' Listed by party name: Chennai (B2B) K-105 and K-101 with two lines each, Kochi (B2C) K-102,
