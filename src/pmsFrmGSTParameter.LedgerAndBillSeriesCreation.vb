@@ -498,9 +498,26 @@ FinishSeri:
         Dim Con As New OleDb.OleDbConnection
         pmsOpenConnection(Con)
 
-        ' This runs before the sale count check. A Yes answer has already emptied billseries,
-        ' including any targeted names, even if the sale check below then stops creation. A No
-        ' answer keeps the other series and carries on.
+        'CHECK INVOICE IMPOSSIBLE
+        Dim sqlstr As String = ""
+        ' Series can only be created while the sale table is empty. A NULL count is read as 0.
+        sqlstr = "Select count(*) as tot from sale"
+        Dim dtchk As New DataTable
+        dtchk = pmsFillTable(sqlstr, Con)
+        Dim tmpCntSale As Integer = 0
+        If dtchk.Rows.Count > 0 Then
+            tmpCntSale = IIf(IsDBNull(dtchk.Rows(0)("tot")) = True, 0, dtchk.Rows(0)("tot"))
+        End If
+        If tmpCntSale > 0 Then
+            MsgBox("Can Not Create Bill Series. Sale Invoice Exists.", MsgBoxStyle.Information, "PMS GST Parameter")
+            Con.Close()
+            Exit Sub
+        End If
+        'END----------CHECK INVOICE IMPOSSIBLE----------------------------------------------------
+
+        ' This runs after the sale count check, so billseries is emptied only when creation goes
+        ' on. A Yes answer empties it, including any targeted names. A No answer keeps the other
+        ' series and carries on.
         If asCheckPreviousSeries(Con) = False Then
             msg = "Bill Series Exists Other Than Targeted Bill Series." & vbCrLf &
          "1. Press/Click YES To Delete And Create Targeted/Current Bill Series." & vbCrLf &
@@ -519,23 +536,6 @@ FinishSeri:
                 pmsRunQuery(msg, Con)
             End If
         End If
-
-        'CHECK INVOICE IMPOSSIBLE
-        Dim sqlstr As String = ""
-        ' Series can only be created while the sale table is empty. A NULL count is read as 0.
-        sqlstr = "Select count(*) as tot from sale"
-        Dim dtchk As New DataTable
-        dtchk = pmsFillTable(sqlstr, Con)
-        Dim tmpCntSale As Integer = 0
-        If dtchk.Rows.Count > 0 Then
-            tmpCntSale = IIf(IsDBNull(dtchk.Rows(0)("tot")) = True, 0, dtchk.Rows(0)("tot"))
-        End If
-        If tmpCntSale > 0 Then
-            MsgBox("Can Not Create Bill Series. Sale Invoice Exists.", MsgBoxStyle.Information, "PMS GST Parameter")
-            Con.Close()
-            Exit Sub
-        End If
-        'END----------CHECK INVOICE IMPOSSIBLE----------------------------------------------------
 
         Dim isSeriesCreated As Boolean = False
         Dim CreatedSerName As String = ""

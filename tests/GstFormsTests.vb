@@ -155,6 +155,24 @@ Public Class GstFormsTests
     End Sub
 
     <Fact>
+    Public Sub GstParameters_CreateBillSeries_SaleInvoicesExist_OtherSeriesAreKept()
+        NewGstDatabase()
+        AddTwoInvoices()
+        Sql("insert into BillSeries(SeriesName, billtype, seriessize, invoicetype, serialno) values('OL', 'SALE', 1, 1, 1)")
+        Using frm As New pmsFrmGSTParameter
+            frm.Show()
+            Application.DoEvents()
+            Find(Of TextBox)(frm, "txtBillSeriesLocal").Text = "GL"
+            ' Yes to creating, Yes to deleting the other series; the sales then stop creation.
+            Using New DialogAnswers("Yes", "Yes", "OK")
+                Find(Of Button)(frm, "btnCreateBillSeries").PerformClick()
+            End Using
+        End Using
+        Dim rows = mdlCommon.pmsFillTable("select SeriesName from BillSeries", mdlCommon.pmsConnectionString)
+        Assert.Equal({"OL"}, rows.Rows.Cast(Of DataRow)().Select(Function(r) r(0).ToString()))
+    End Sub
+
+    <Fact>
     Public Sub GstLedgers_PickedAccountIsSavedUnderItsKey_BlankComboKeepsNothing_ReopenShowsTheSaved()
         NewGstDatabase()
         Sql("insert into party(pcode, pname, accounttype) values(301, 'GST Interest', 5)",
