@@ -195,7 +195,7 @@ Partial Public Class frmGSTNew
         lblGSTR.Text = "GSTR-1 (" & sender.TEXT & ") " & "[" & Format(cdt1, "dd/MM/yyyy") & " To " & Format(cdt2, "dd/MM/yyyy") & "]"
         lblProcess.Text = ""
         lblSheetName.Text = sender.TEXT
-        If sender Is Nothing = False Then
+        If sender Is Nothing Then
             btnCRReport.Enabled = False
             btnSync.Enabled = False
             btnCRReport.Tag = ""

@@ -164,6 +164,17 @@ Public Class Gstr1Tests
     End Sub
 
     <Fact>
+    Public Sub Gstr1AllMenuItemHandler_LeavesReportAndSyncOnForGstr1()
+        NewDatabase()
+        Dim item As New ToolStripMenuItem("All") With {.Tag = "ALL"}
+        Dim handler = GetType(frmGSTNew).GetMethod("mnuGSTR1ALL_Click", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        Using frm = RunJob(Sub(f) handler.Invoke(f, {item, EventArgs.Empty}))
+            Assert.True(frm.btnCRReport.Enabled AndAlso frm.btnSync.Enabled)
+            Assert.Equal({"GSTR1", "GSTR1"}, {frm.btnCRReport.Tag, frm.btnSync.Tag})
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Gstr1All_SaleLineWithARupeeDiscountAndNoDisForNet_IsTaxedOnTheDiscountedValue()
         ' S1 less a 1000 rupee discount, its DisForNet never set (Null): IGST 18% of 9000.
         NewDatabase("update SALEDETAIL set discountrs=1000, DisForNet=Null where invno='S1'")
