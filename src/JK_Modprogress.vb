@@ -30,8 +30,9 @@ Module JK_Modprogress
 
     Public Sub ShowWait()
         Try
-            ' This turns off the cross-thread check on Windows Forms controls. The module sets
-            ' dialog controls from threads other than the one running its message loop.
+            ' This turns off the cross-thread check on Windows Forms controls and runs the
+            ' dialog's message loop on the calling thread. JK_ShowProgressbar does not call it: it
+            ' shows the dialog on the thread that calls it, and that thread sets its controls.
             Control.CheckForIllegalCrossThreadCalls = False
             Application.Run(JK_FrmProgress)
         Catch ex As Exception
