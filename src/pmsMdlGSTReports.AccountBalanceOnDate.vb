@@ -8,7 +8,9 @@ Partial Module pmsMdlGSTReports
         On Error Resume Next
         Dim cn As New OleDbConnection
         pmsOpenConnection(cn)
-        Dim dt, dt1, dt2, dt2a, dt2b, dt2e As New DataTable
+        ' dt and dt2a stay Nothing, so the party row and the company row are read below.
+        Dim dt, dt2a As DataTable
+        Dim dt1, dt2, dt2b, dt2e As New DataTable
         Dim dt3, dt4, dt5, dt6, dt7, dt8 As New DataTable
         Dim dt9, dt10, dt11, dt12 As New DataTable
         Dim dt13, dt14, dt15, dt16 As New DataTable
@@ -35,7 +37,7 @@ Partial Module pmsMdlGSTReports
             dt23 = dt.Clone
         Else
             stsql = "select * from party where pcode=" & acc & " order by pname"
-            dt21 = pmsFillTable(stsql, cn)
+            dt23 = pmsFillTable(stsql, cn)
         End If
         If IsNothing(dt2a) = False Then
             dt11 = dt2a.Clone
@@ -48,7 +50,7 @@ Partial Module pmsMdlGSTReports
             accty = dt23.Rows(i)("accounttype")
             tdt = cdtt.AddDays(-1)
             frmdate = dt11.Rows(i)("yearfrom")
-            dropos = dt23.Rows(i)("dropening").Value - dt23.Rows(i)("cropening")
+            dropos = dt23.Rows(i)("dropening") - dt23.Rows(i)("cropening")
             If acc = 4 Then
                 dt1 = pmsFillTable("Select sum((quantity+quantityfree) *purchaserate) As ss2 from prodstockopening ", cn)
                 If IsNumeric(dt1.Rows(i)("ss2")) = True Then

@@ -580,6 +580,19 @@ Public Class Gstr2Tests
     End Sub
 
     <Fact>
+    Public Sub ElectronicCashLedger_PenaltyHeadCreditOpening_IsItsBalanceOnTheFirstDay()
+        NewDatabase()
+        Query("alter table party add column dropening double")
+        Query("alter table party add column cropening double")
+        Query("insert into parameter2(fieldname1,FieldValue1) values('GST_PENALTY_AC_LIABILITY',109)")
+        Query("insert into party(pcode,pname,accounttype,dropening,cropening) values(109,'GST Penalty',3,0,500)")
+        RunJob(Sub(f) mdlGSTR.GstR_ElectronicCashLedger(f)).Dispose()
+        ' The period starts on the first day of the year, so the penalty head's balance is its
+        ' credit opening of 500, shown as a liability.
+        Assert.Equal({"V3|-500"}, Query("select InvNo, double8 from temp4").Rows.Cast(Of DataRow)().Select(Function(r) r(0) & "|" & r(1)))
+    End Sub
+
+    <Fact>
     Public Sub Gstr3BExcelUtilityAuto_WritesTheBoxesOnTheGstr3BSheet()
         NewDatabase()
         Dim files = WrittenFiles(Sub(f) mdlGSTR.GSTR3_GSTR3BExcelUtility_Auto(f, New GSTR3BAutoGenerateOptions With {.FromDate = D1, .ToDate = D2}))
