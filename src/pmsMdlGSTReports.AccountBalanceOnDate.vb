@@ -147,9 +147,9 @@ Partial Module pmsMdlGSTReports
                     dt13 = pmsFillTable("select sum(purchase.otheradj) as puractot from purchase where sdate between #" & Mid(frmdate, 4, 2) & "-" & Mid(frmdate, 1, 2) & "-" & Mid(frmdate, 7, 4) & "# and #" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# ", cn)
                     If IsDBNull(dt13.Rows(i)("puractot")) = False Then
                         If dt13.Rows(i)("puractot") > 0 Then
-                            oadjst = Format(dt13.Rows(i)("puractot").Value, "#########0.00")
+                            oadjst = Format(dt13.Rows(i)("puractot"), "#########0.00")
                         Else
-                            oadjst = Format(dt13.Rows(i)("puractot").Value * -1, "#########0.00")
+                            oadjst = Format(dt13.Rows(i)("puractot") * -1, "#########0.00")
                         End If
 
                     End If
@@ -157,8 +157,8 @@ Partial Module pmsMdlGSTReports
                     If acc = 7 Then
                         'credit
                         dt14 = pmsFillTable("select sum(credit.amount - credit.lessdiscount) as saleactot from credit where creditdate between #" & Mid(frmdate, 4, 2) & "-" & Mid(frmdate, 1, 2) & "-" & Mid(frmdate, 7, 4) & "# and #" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "# and postinginaccount = true", cn)
-                        If IsDBNull(dt14.Rows(i)("saleactot").Value) = False Then
-                            ocr6 = Format(dt14.Rows(i)("saleactot").Value, "#########0.00")
+                        If IsDBNull(dt14.Rows(i)("saleactot")) = False Then
+                            ocr6 = Format(dt14.Rows(i)("saleactot"), "#########0.00")
                         End If
                     Else
                         If acc = 3 Then
@@ -169,8 +169,8 @@ Partial Module pmsMdlGSTReports
                                 dt15 = pmsFillTable("select sum(sale.total-sale.prodwisediscount) as saleactot from sale where invdate between #" & Mid(frmdate, 4, 2) & "-" & Mid(frmdate, 1, 2) & "-" & Mid(frmdate, 7, 4) & "# and #" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "#", cn)
                             End If
 
-                            If IsDBNull(dt15.Rows(i)("saleactot").Value) = False Then
-                                olbillam = Format(dt15.Rows(i)("saleactot").Value, "#########0.00")
+                            If IsDBNull(dt15.Rows(i)("saleactot")) = False Then
+                                olbillam = Format(dt15.Rows(i)("saleactot"), "#########0.00")
                             End If
                             'Transferout
                             If showtout = 0 Then
@@ -230,58 +230,58 @@ Partial Module pmsMdlGSTReports
 
             q2 = pmsFillTable("select sum(mjournaldetail.dramount) as vtotot from mjournaldetail left join mjournal on mjournaldetail.mno = mjournal.mno where (mjournal.mdate between #" & Mid(frmdate, 4, 2) & "-" & Mid(frmdate, 1, 2) & "-" & Mid(frmdate, 7, 4) & "# and #" & Mid(tdt, 4, 2) & "-" & Mid(tdt, 1, 2) & "-" & Mid(tdt, 7, 4) & "#) and mjournaldetail.pcode = " & LTrim(Str(acc)), cn)
 
-            If IsDBNull(dt3.Rows(i)("mfromtot").Value) = True Then
+            If IsDBNull(dt3.Rows(i)("mfromtot")) = True Then
                 ocr1 = 0
             Else
-                ocr1 = Format(dt3.Rows(i)("mfromtot").Value, "#########0.00")
+                ocr1 = Format(dt3.Rows(i)("mfromtot"), "#########0.00")
             End If
 
-            If IsDBNull(dt6.Rows(i)("vfromtot").Value) = True Then
+            If IsDBNull(dt6.Rows(i)("vfromtot")) = True Then
                 ocr2 = 0
             Else
-                ocr2 = Format(dt6.Rows(i)("vfromtot").Value, "#########0.00")
+                ocr2 = Format(dt6.Rows(i)("vfromtot"), "#########0.00")
             End If
 
-            If IsDBNull(dt4.Rows(i)("mtotot").Value) = True Then
+            If IsDBNull(dt4.Rows(i)("mtotot")) = True Then
                 ocr8 = 0
             Else
-                ocr8 = Format(dt4.Rows(i)("mtotot").Value, "#########0.00")
+                ocr8 = Format(dt4.Rows(i)("mtotot"), "#########0.00")
             End If
 
-            If IsDBNull(dt2e.Rows(i)("vtotot").Value) = True Then
+            If IsDBNull(dt2e.Rows(i)("vtotot")) = True Then
                 ocr9 = 0
             Else
-                ocr9 = Format(dt2e.Rows(i)("vtotot").Value, "#########0.00")
+                ocr9 = Format(dt2e.Rows(i)("vtotot"), "#########0.00")
             End If
-            If IsDBNull(dt17.Rows(i)("vfromtot").Value) = True Then
+            If IsDBNull(dt17.Rows(i)("vfromtot")) = True Then
                 ocr5 = 0
             Else
-                ocr5 = Format(dt17.Rows(i)("vfromtot").Value, "#########0.00")
+                ocr5 = Format(dt17.Rows(i)("vfromtot"), "#########0.00")
             End If
-            If IsDBNull(dt18.Rows(i)("vtotot").Value) = True Then
+            If IsDBNull(dt18.Rows(i)("vtotot")) = True Then
                 ocr10 = 0
             Else
-                ocr10 = Format(dt18.Rows(i)("vtotot").Value, "#########0.00")
+                ocr10 = Format(dt18.Rows(i)("vtotot"), "#########0.00")
             End If
-            If IsDBNull(dt19.Rows(i)("vfromtot").Value) = True Then
+            If IsDBNull(dt19.Rows(i)("vfromtot")) = True Then
                 ocr11 = 0
             Else
-                ocr11 = Format(dt19.Rows(i)("vfromtot").Value, "#########0.00")
+                ocr11 = Format(dt19.Rows(i)("vfromtot"), "#########0.00")
             End If
-            If IsDBNull(dt20.Rows(i)("vtotot").Value) = True Then
+            If IsDBNull(dt20.Rows(i)("vtotot")) = True Then
                 ocr12 = 0
             Else
-                ocr12 = Format(dt20.Rows(i)("vtotot").Value, "##########0.00")
+                ocr12 = Format(dt20.Rows(i)("vtotot"), "##########0.00")
             End If
-            If IsDBNull(q1.Rows(i)("vfromtot").Value) = True Then
+            If IsDBNull(q1.Rows(i)("vfromtot")) = True Then
                 olbillam2 = 0
             Else
-                olbillam2 = Format(q1.Rows(i)("vfromtot").Value, "#########0.00")
+                olbillam2 = Format(q1.Rows(i)("vfromtot"), "#########0.00")
             End If
-            If IsDBNull(q2.Rows(i)("vtotot").Value) = True Then
+            If IsDBNull(q2.Rows(i)("vtotot")) = True Then
                 olbillam3 = 0
             Else
-                olbillam3 = Format(q2.Rows(i)("vtotot").Value, "##########0.00")
+                olbillam3 = Format(q2.Rows(i)("vtotot"), "##########0.00")
             End If
             bcp = Val(CStr(ocr8)) + Val(CStr(ocr9)) + Val(CStr(ocr10)) + Val(CStr(ocr12)) + Val(CStr(olbillam3)) + Val(CStr(billtot)) + Val(CStr(tount)) + Val(CStr(dropos)) + Val(CStr(ocr3)) + Val(CStr(ocr4)) + Val(CStr(ocr7)) + Val(CStr(ocr6)) _
                     - (Val(CStr(ocr1)) + Val(CStr(ocr2)) + Val(CStr(ocr5)) + Val(CStr(ocr11)) + Val(CStr(olbillam2)) + Val(CStr(ptotal)) + Val(CStr(tvtotal)) + Val(CStr(olbillam1)) + Val(CStr(olbillam)) + Val(CStr(ocr)) + Val(CStr(oadjst)))

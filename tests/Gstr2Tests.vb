@@ -593,6 +593,19 @@ Public Class Gstr2Tests
     End Sub
 
     <Fact>
+    Public Sub ElectronicCashLedger_PenaltyBookedBeforeThePeriod_IsThePenaltyHeadBalance()
+        NewDatabase()
+        Query("update Company set yearfrom=#2024/03/01#")
+        Query("insert into parameter2(fieldname1,FieldValue1) values('GST_PENALTY_AC_LIABILITY',109)")
+        Query("insert into party(pcode,pname,accounttype) values(109,'GST Penalty',3)")
+        Query("insert into voucher(mno,mdate,voucherstate,narration,MOP) values('V4',#2024/03/20#,1,'Penalty booked','Bank')")
+        Query("insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate,paid) values('V4',109,'Cr',0,300,#2024/03/20#,0)")
+        Query("insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate,paid) values('V4',108,'Dr',300,0,#2024/03/20#,0)")
+        RunJob(Sub(f) mdlGSTR.GstR_ElectronicCashLedger(f)).Dispose()
+        Assert.Equal({"V3|-300"}, Query("select InvNo, double8 from temp4").Rows.Cast(Of DataRow)().Select(Function(r) r(0) & "|" & r(1)))
+    End Sub
+
+    <Fact>
     Public Sub Gstr3BExcelUtilityAuto_WritesTheBoxesOnTheGstr3BSheet()
         NewDatabase()
         Dim files = WrittenFiles(Sub(f) mdlGSTR.GSTR3_GSTR3BExcelUtility_Auto(f, New GSTR3BAutoGenerateOptions With {.FromDate = D1, .ToDate = D2}))
