@@ -524,8 +524,8 @@ Partial Module pmsMdlGSTReports
         End If
 
         sqrystrall = ""
-        ' Purchase-only query with formatted columns. It runs as is only when neither lcr nor
-        ' lcrall is set; the blocks below replace it otherwise.
+        ' Purchase-only query with formatted columns. It runs as is only for qtype 1 when
+        ' neither lcr nor lcrall is set; the blocks below replace it otherwise.
         sqrystrall = "Select SNO AS [REC NO],SDATE AS [REC DATE],INVNO,INVDATE as BILLDATE,PARTYNAME AS [PARTY NAME],BSTNO AS [GST NO],(STATECODE & '-' & STATENAME) AS STATE2,IIF(HSNCODE='','BLANK',HSNCODE) AS HSNNO,SUM([crd qty]) AS [DBT QTY],SUM([crd amt]) AS [DBT AMT],SUM(quantity) AS QTY,SUM(freequantity) AS FREE,SUM(repqty) AS [RPL],SUM(amt1) AS AMOUNT,SUM(discount) AS DISC,SUM(ntamt1) AS [AMT-DISC]," & fmtPms & "," & netSaleFmt & "," & taxFmt & "," & taxableFmt & "," & cgstFmt & "," & sgstFmt & "," & igstFmt & "," & cessFmt &
             ",GROSS,CSNO from(  Select distinct 'S' as doctype,purchase.invno,purchase.invdate,purchase.sno,purchase.sdate,purchase.autoinc as csno, purchase.pcode as PartyCode, party.pname as PartyName, party.bstno, party.STATECODE,  StateMaster.StateName, purchase.gross,product.pno1 as ProductCode,  product.pname as ProductName,unit.unitname,  IIF(Product.prodpack is null or product.prodpack='','',product.prodpack) as HSNCODE,  PURCHASEDETAIL.TAXPER ,pur_taxac.prodpos,purchasedetail.productpos, product.producttype,product.gstProdCategory, purchasedetail.batchno , purchasedetail.qtybilled as quantity ,   purchasedetail.qtyfree as freequantity , purchasedetail.qtyrepl as repqty, purchasedetail.tax , 0 as discountrs, 0 as DisForNet,purchasedetail.total as amt1,purchasedetail.discountamount as discount,(purchasedetail.total-purchasedetail.discountamount) AS ntamt1,(purchasedetail.qtyfree*purchasedetail.purchaserate) as frvalue,0 AS [crd qty],'0.00' as [crd amt], " &
             sumPms4 & "," & netSaleExpr & "," & taxExpr & "," & onAmtExpr & "," & cgstExpr & "," & sgstExpr & "," & igstExpr & "," & cessExpr &
@@ -628,6 +628,18 @@ Partial Module pmsMdlGSTReports
 
                 Tregistercnt = "Select [REC NO],CSNO," & billdate & ",COUNT(HSNNO) AS PCOUNT,Format(SUM([DBT QTY2]),'########0.00') AS [DBT QTY],Format(SUM([DBT AMT2]),'########0.00') AS [DBT AMT],Format(SUM(QTY2),'########0.00') AS QTY,Format(SUM(FREE2),'########0.00') AS FREE,Format(SUM([RPL2]),'########0.00') AS [RPL],Format(SUM(AMOUNT2),'########0.00') AS AMOUNT,Format(SUM(DISC2),'########0.00') AS DISC,Format(SUM([AMT-DISC2]),'########0.00') AS [AMT-DISC]," & fmtPms44 & "," & netSaleFmt2 & "," & taxFmt2 & "," & taxableFmt2 & "," & cgstFmt2 & "," & sgstFmt2 & "," & igstFmt2 & "," & cessFmt2 & ", format(GROSS,'########0.00') as [GROSSAMT] from( " & qrstryth & " union all " & qrstryin & ") group by " & billdate & ",[REC NO],GROSS,CSNO,INVNO order by " & billdate & ",CSNO"
             End If
+        Else
+            ' Without debit notes only the qtype's own parts are read: purchases alone keep the
+            ' detail query built first, transfer-ins alone take its transfer-in twin, and both
+            ' together are grouped as above.
+            strtmp = sqrystrbill
+            If qtype = 2 Then strtmp = qrstryth
+            If qtype = 3 Then strtmp = sqrystrbill & " union all " & qrstryth
+            If qtype = 2 Then sqrystrall = qrstryinh
+            If qtype = 3 Then
+                sqrystrall = "Select [REC NO],FORMAT([RECV DATE],'dd/MM/yy') AS [REC DATE],INVNO,FORMAT(BILLDATE,'dd/MM/yy') AS INVDATE,[PARTY NAME],[GST NO],STATE2 AS [CODE-STATENAME],HSNNO,Format(SUM([DBT QTY2]),'########0.00') AS [DBT QTY],Format(SUM([DBT AMT2]),'########0.00') AS [DBT AMT],Format(SUM(QTY2),'########0.00') AS QTY,Format(SUM(FREE2),'########0.00') AS FREE,Format(SUM([RPL2]),'########0.00') AS [RPL],Format(SUM(AMOUNT2),'########0.00') AS AMOUNT,Format(SUM(DISC2),'########0.00') AS DISC,Format(SUM([AMT-DISC2]),'########0.00') AS [AMT-DISC]," & fmtPms44 & "," & netSaleFmt2 & "," & taxFmt2 & "," & taxableFmt2 & "," & cgstFmt2 & "," & sgstFmt2 & "," & igstFmt2 & "," & cessFmt2 & ", format(GROSS,'########0.00') as [GROSSAMT],CSNO from( " & strtmp & ") group by [REC NO],[RECV DATE],BILLDATE,GROSS,CSNO,INVNO,[PARTY NAME],[GST NO],STATE2,HSNNO order by " & billdate & ",CSNO,HSNNO"
+            End If
+            Tregistercnt = "Select [REC NO],CSNO," & billdate & ",COUNT(HSNNO) AS PCOUNT,Format(SUM([DBT QTY2]),'########0.00') AS [DBT QTY],Format(SUM([DBT AMT2]),'########0.00') AS [DBT AMT],Format(SUM(QTY2),'########0.00') AS QTY,Format(SUM(FREE2),'########0.00') AS FREE,Format(SUM([RPL2]),'########0.00') AS [RPL],Format(SUM(AMOUNT2),'########0.00') AS AMOUNT,Format(SUM(DISC2),'########0.00') AS DISC,Format(SUM([AMT-DISC2]),'########0.00') AS [AMT-DISC]," & fmtPms44 & "," & netSaleFmt2 & "," & taxFmt2 & "," & taxableFmt2 & "," & cgstFmt2 & "," & sgstFmt2 & "," & igstFmt2 & "," & cessFmt2 & ", format(GROSS,'########0.00') as [GROSSAMT] from( " & strtmp & ") group by " & billdate & ",[REC NO],GROSS,CSNO,INVNO order by " & billdate & ",CSNO"
         End If
 
         dtMain.Clear()

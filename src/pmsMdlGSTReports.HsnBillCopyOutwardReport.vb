@@ -471,8 +471,8 @@ Partial Module pmsMdlGSTReports
         If JK_ReSetProgressbar("HSN BILL COPY REPORT ", "Preparing...", 0, 0, "", -1) Then Exit Sub
 
         sqlMain = ""
-        ' Sales detail at bill and HSN level. It is used only when neither lcr nor lcrall is
-        ' set, because both of those branches replace sqlMain.
+        ' Sales detail at bill and HSN level. It is used only for qtype 1 when neither lcr nor
+        ' lcrall is set; every other case replaces sqlMain below.
         sqlMain = "Select INVNO,INVDATE,PARTYNAME AS [PARTY NAME],BSTNO AS [GST NO],(STATECODE & '-' & STATENAME) AS STATE,IIF(HSNCODE='','BLANK',HSNCODE) AS HSNNO,SUM([crd qty]) AS [CR QTY],SUM([crd amt]) AS [CR AMT],SUM(quantity) AS QTY,SUM(freequantity) AS FREE,SUM(repqty) AS [RPL],SUM(amt1) AS AMOUNT,SUM(discount) AS DISC,SUM(ntamt1) AS [AMT-DISC]," &
             fmtCols & "," & netSaleFmt & "," & taxFmt & "," & taxableFmt & "," & cgstFmt & "," & sgstFmt & "," & igstFmt & "," & cessFmt &
             ", GROSS,CSNO from(  Select distinct 'S' as doctype,sale.invno,sale.seriesname,sale.csno , sale.invdate, sale.pcode as PartyCode, party.pname as PartyName, party.bstno, party.STATECODE,  StateMaster.StateName, sale.gross,product.pno1 as ProductCode,  product.pname as ProductName,unit.unitname,  IIF(Product.prodpack is null or product.prodpack='','',product.prodpack) as HSNCODE,  SALEDETAIL.TAXPER ,sale_taxac.prodpos,saledetail.productpos, product.producttype,product.gstProdCategory, saledetail.batchno,  sale.invtype as StateType, saledetail.quantity ,   saledetail.freequantity , saledetail.repqty, saledetail.tax , saledetail.discountrs, saledetail.DisForNet,saledetail.amount as amt1,saledetail.discount,(saledetail.amount-saledetail.discount) AS ntamt1,(saledetail.freequantity*saledetail.rate) as frvalue,0 AS [crd qty],'0.00' as [crd amt], " &
@@ -611,6 +611,22 @@ Partial Module pmsMdlGSTReports
                     ",format(GROSS,'########0.00') as [GROSSAMT] from( " & transferSql & " union all " & creditSql &
                     ") group by BILLDATE,CSNO,GROSS,INVNO order by BILLDATE,CSNO"
             End If
+        Else
+            ' Without credit notes only the qtype's own parts are read. Sales alone keep the
+            ' detail query built first; transfers, alone or with sales, are grouped as above.
+            Sqlstr10 = saleSql
+            If qtype = 2 Then Sqlstr10 = transferSql
+            If qtype = 3 Then Sqlstr10 = saleSql & " union all " & transferSql
+            If qtype <> 1 Then
+                sqlMain = "Select INVNO,FORMAT(BILLDATE,'dd/MM/yy') AS INVDATE,[PARTY NAME],[GST NO],STATE2 AS [CODE-STATENAME],HSNNO,Format(SUM([CR QTY2]),'########0.00') AS [CR QTY],Format(SUM([CR AMT2]),'########0.00') AS [CR AMT],Format(SUM(QTY2),'########0.00') AS QTY,Format(SUM(FREE2),'########0.00') AS FREE,Format(SUM([RPL2]),'########0.00') AS [RPL],Format(SUM(AMOUNT2),'########0.00') AS AMOUNT,Format(SUM(DISC2),'########0.00') AS DISC,Format(SUM([AMT-DISC2]),'########0.00') AS [AMT-DISC]," &
+                    fmtTotCols & "," & netSaleTotFmt & "," & taxTotFmt & "," & taxableTotFmt & "," & cgstTotFmt & "," & sgstTotFmt & "," & igstTotFmt & "," & cessTotFmt &
+                    ",format(GROSS,'########0.00') as [GROSSAMT],CSNO from( " & Sqlstr10 &
+                    ") group by BILLDATE,CSNO,GROSS,INVNO,[PARTY NAME],[GST NO],STATE2,HSNNO order by BILLDATE,CSNO,HSNNO"
+            End If
+            billSql = "Select INVNO,CSNO,BILLDATE,COUNT(HSNNO) AS PCOUNT,Format(SUM([CR QTY2]),'########0.00') AS [CR QTY],Format(SUM([CR AMT2]),'########0.00') AS [CR AMT],Format(SUM(QTY2),'########0.00') AS QTY,Format(SUM(FREE2),'########0.00') AS FREE,Format(SUM([RPL2]),'########0.00') AS [RPL],Format(SUM(AMOUNT2),'########0.00') AS AMOUNT,Format(SUM(DISC2),'########0.00') AS DISC,Format(SUM([AMT-DISC2]),'########0.00') AS [AMT-DISC]," &
+                fmtTotCols & "," & netSaleTotFmt & "," & taxTotFmt & "," & taxableTotFmt & "," & cgstTotFmt & "," & sgstTotFmt & "," & igstTotFmt & "," & cessTotFmt &
+                ",format(GROSS,'########0.00') as [GROSSAMT] from( " & Sqlstr10 &
+                ") group by BILLDATE,CSNO,GROSS,INVNO order by BILLDATE,CSNO"
         End If
 
         ' dtMain is passed ByVal. Clearing and disposing act on the caller's table, but the

@@ -432,6 +432,27 @@ Public Class Gstr2Tests
     End Sub
 
     <Fact>
+    Public Sub HsnBillCopyOut_SalesAndTransfersWithoutCreditNotes_TotalsEachBill()
+        NewDatabase()
+        Query("insert into product(pno1,pno,pname,prodpack,unit,gstProdCategory,itc,producttype,SaleTax,PURCHASETAX) values(2,'P2','Gadget','8473',1,1,1,'G',18,18)")
+        Query("insert into transferout(invno,seriesname,csno,invdate,pcode,gross) values('T1','A','3',#2024/04/26#,5,590)")
+        Query("insert into transferoutdetail(invno,pno1,batchno,taxper,quantity,freequantity,repqty,rate,amount,discount,productpos) values('T1',1,'B1','GST18%',2,0,0,100,200,0,1)")
+        Query("insert into transferoutdetail(invno,pno1,batchno,taxper,quantity,freequantity,repqty,rate,amount,discount,productpos) values('T1',2,'B3','GST18%',3,0,0,100,300,0,2)")
+        Query("insert into Sale_TaxAc(invno,PNO1,BATCHNO,prodpos,[101_SGST],[101_ON_AMT_SGST],[101_NET_SALE_SGST],[102_CGST],[102_ON_AMT_CGST],[102_NET_SALE_CGST]) values('T1',1,'B1',1,18,200,218,18,200,218)")
+        Query("insert into Sale_TaxAc(invno,PNO1,BATCHNO,prodpos,[101_SGST],[101_ON_AMT_SGST],[101_NET_SALE_SGST],[102_CGST],[102_ON_AMT_CGST],[102_NET_SALE_CGST]) values('T1',2,'B3',2,27,300,327,27,300,327)")
+        ' The report picker always asks for credit notes, so the report without them (sales and
+        ' transfers, qtype 3) is built directly.
+        ' The program's OleDb stand-in shares System.Data's type names, so it is created late bound.
+        Dim cn As Object = Activator.CreateInstance(GetType(mdlCommon).Assembly.GetType("System.Data.OleDb.OleDbConnection"), mdlCommon.pmsConnectionString)
+        Using frm As New frmGSTNew
+            frm.Show()
+            GetType(pmsMdlGSTReports).GetMethod("MR_HSNBILLCOPYOUT", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, {frm, New DataTable, frm.dg, D1, D2, 3, cn, False, False, False, True, False, False, True})
+            Dim rows = GridTable(frm).Rows.Cast(Of DataRow)().Select(Function(r) r("INVNO").ToString & "|" & r("HSNNO").ToString & "|" & r("QTY").ToString).ToList()
+            Assert.Equal({"S1|8471|30.00", "S2|8471|10.00", "T1|8471|2.00", "T1|8473|3.00", "|TOTAL:2|5.00", "||", "|GTOTAL|45.00", "||"}, rows)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Gstr2WindowReports_Cdnur_ListsUnregisteredSupplierDebitNote()
         NewDatabase()
         Query("insert into Debit(creditno,creditdate,pcode,gross,amount,prodtax,GSTUPLOADED) values('D2',#2024/04/14#,3,118,118,18,0)")
