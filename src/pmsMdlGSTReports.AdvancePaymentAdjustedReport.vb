@@ -272,7 +272,7 @@ Partial Module pmsMdlGSTReports
                 esctot = 0
                 drb = 0
             ElseIf dg.Rows(j1).Cells(4).Value <> "" Then
-                dg.Rows(j1).Cells(14).Value = dg.Rows(j1).Cells(3)
+                dg.Rows(j1).Cells(14).Value = dg.Rows(j1).Cells(3).Value
                 t2 = t2 + dg.Rows(j1).Cells(3).Value
             End If
         Next

@@ -347,7 +347,7 @@ Partial Module pmsMdlGSTReports
                 intTECSAmt = 0
                 intTDraftAmt = 0
             ElseIf dg.Rows(n).Cells(4).Value <> "" Then
-                dg.Rows(n).Cells(14).Value = dg.Rows(n).Cells(3)
+                dg.Rows(n).Cells(14).Value = dg.Rows(n).Cells(3).Value
                 lngTOtherAmt = lngTOtherAmt + dg.Rows(n).Cells(3).Value
             End If
         Next

@@ -296,7 +296,7 @@ Partial Module pmsMdlGSTReports
                     PayDraftAmt = 0
                 Else
                     If dg.Rows(i).Cells(4).Value <> "" Then
-                        dg.Rows(i).Cells(14).Value = dg.Rows(i).Cells(3)
+                        dg.Rows(i).Cells(14).Value = dg.Rows(i).Cells(3).Value
                         PayChqamt = PayChqamt + dg.Rows(i).Cells(3).Value
                     End If
                 End If

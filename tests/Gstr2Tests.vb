@@ -574,6 +574,25 @@ Public Class Gstr2Tests
     End Sub
 
     <Fact>
+    Public Sub AdvancePaymentReports_ChequeReceipt_PutsItsAmountInChequeColumn()
+        NewDatabase()
+        For Each q In AdvanceSeed.Concat({"update [money] set MOP='H', MOPNO='CH1', MOPDATE=#2024/04/20# where mno in ('M1','12')"})
+            Query(q)
+        Next
+        Dim g = {Sub(f As frmGSTNew) mdlGSTR.GstR_AdvPaymentReportAdjusted(f), Sub(f As frmGSTNew) mdlGSTR.GstR_AdvPaymentReportUnAdjusted(f), Sub(f As frmGSTNew) mdlGSTR.GstR_AdvPaymentReportAll(f)}.Select(
+            Function(job)
+                Using frm = RunJob(job)
+                    Return GridRows(frm).Where(Function(r) r.Trim("|"c) <> "").ToList()
+                End Using
+            End Function).ToList()
+        Dim m1 As String = "20-04-2024 00:00:00|Gujarat Customer|MRT-M1|2360|Chq.|CH1|20-04-2024 00:00:00||||||||2360|||"
+        Dim m12 As String = "21-04-2024 00:00:00|Local Customer|MRT-12|1180|Chq.|CH1|20-04-2024 00:00:00|DS2|25-04-2024|1000|adv 12||||1180|||"
+        Assert.Equal({m12}, g(0))
+        Assert.Equal({m1}, g(1))
+        Assert.Equal({m1, m12}, g(2))
+    End Sub
+
+    <Fact>
     Public Sub ElectronicCreditLedger_CreditsItcAndDebitsSetOffPerAccount()
         NewDatabase()
         Using frm = RunJob(Sub(f) mdlGSTR.GstR_ElectronicCreditLedgerOfRegisteredPerson(f))
