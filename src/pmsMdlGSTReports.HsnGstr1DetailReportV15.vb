@@ -621,6 +621,45 @@ Partial Module pmsMdlGSTReports
         " group by taxname) As mrsql4 On mrsql3.taxper=mrsql4.taxname " & _
         " group by HSNCODE"
 
+        ' The same branch for transfers out, read from their own detail and tax account tables.
+        ' With only transfer out ticked (ans 2) it takes the sales' place; with both ticked (ans 3)
+        ' it joins them.
+        Dim tout1 As String = "Select IIF(HSNCODE='','BLANK',HSNCODE) AS HSNNO,IIF(HSNCODE='',FIRST(ProductName),'') AS [Description],FIRST(unitname) as [UQC_1], sum(quantity) as [Total Quantity2]," & _
+        "(" & unreg_p_on_amt_s & " + " & unregigst2 & " + " & unregcgst2 & " + " & unregsgst2 & " + " & unregcess2 & ") AS [Total Value2] , " & unreg_p_on_amt_s & " as [Taxable Value2], " & unregigst2 & " as [Integrated Tax Amount2], " & unregcgst2 & " as [Central Tax Amount2], " & unregsgst2 & " as [State/UT Tax Amount2], " & unregcess2 & " as [Cess Amount2] " & _
+        " from( " & _
+        " Select distinct 'T' as doctype,transferout.invno,transferout.seriesname,transferout.csno , transferout.invdate, transferout.pcode as PartyCode, party.pname as PartyName, party.bstno, party.STATECODE, " & _
+        " StateMaster.StateName, transferout.gross,product.pno1 as ProductCode, " & _
+        " product.pname as ProductName,unit.unitname, " & _
+        " IIF(Product.prodpack is null or product.prodpack='','',product.prodpack) as HSNCODE, " & _
+        " transferoutdetail.TAXPER ,Tout_TaxAc.prodpos,transferoutdetail.productpos, product.producttype,product.gstProdCategory, transferoutdetail.batchno, " & _
+        " transferout.invtype as StateType, transferoutdetail.quantity ,  " & _
+        " transferoutdetail.freequantity , transferoutdetail.repqty, transferoutdetail.tax , transferoutdetail.discountrs, transferoutdetail.DisForNet, " & _
+        unreg_p_on_amt & "," & unreg_sgst_s & "," & unreg_cgst_s & "," & unreg_igst_s & "," & unreg_cess_s & _
+        " from ((((( transferout left join Tout_TaxAc On transferout.invno=Tout_TaxAc.invno )left join party On transferout.pcode=party.pcode)left JOIN StateMaster On party.STATECODE = StateMaster.StateCode) " & _
+        " left JOIN transferoutdetail On (Tout_TaxAc.INVNO=transferoutdetail.INVNO And Tout_TaxAc.PNO1=transferoutdetail.PNO1 And Tout_TaxAc.BATCHNO=transferoutdetail.BATCHNO And iif(Tout_TaxAc.prodpos Is null,0,Tout_TaxAc.prodpos)=iif(transferoutdetail.productpos Is null,0,transferoutdetail.productpos))) " & _
+        "  left join product On transferoutdetail.pno1=product.pno1)left join [unit] on product.unit=[unit].unitno" & _
+        " where IIF(Product.prodpack IS NULL OR Product.prodpack ='','',Product.prodpack ) IN(" & unregl & ")" & _
+        " and transferout.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#" & _
+        " and (product.gstProdCategory=1 or product.gstProdCategory=0 " & var_f & " " & var_s & " " & var_t & "  or product.gstProdCategory is null )" & _
+        " AND transferoutdetail.quantity > 0 " & _
+        " group by transferout.invno,transferout.seriesname,transferout.csno , transferout.invdate, transferout.pcode , party.pname , party.bstno, party.STATECODE, " & _
+        " StateMaster.StateName, transferout.gross,product.pno1, " & _
+        " Product.pname,unit.unitname,product.prodpack ,transferoutdetail.TAXPER ,Tout_TaxAc.prodpos,transferoutdetail.productpos, product.producttype,product.gstProdCategory, transferoutdetail.batchno, " & _
+        " transferout.invtype, transferoutdetail.quantity , " & _
+        " transferoutdetail.freequantity , transferoutdetail.repqty, transferoutdetail.tax , transferoutdetail.discountrs, transferoutdetail.DisForNet )" & _
+        " As mrsql3 left join (Select taxname, sum(txpercnt) As taxwprcnt " & _
+        " from ( " & _
+        " Select distinct  taxplan.*,iif((taxplanstructure.GSTTYPE=0 Or taxplanstructure.GSTTYPE=1 Or taxplanstructure.GSTTYPE=2),taxplan.percent,0) As txpercnt " & _
+        " ,party.pname As tx, " & _
+        " taxplanstructure.GSTTYPE from (  taxplan inner join party On taxplan.account=party.pcode) LEFT JOIN taxplanstructure On party.pcode = taxplanstructure.AccountNo where applicablefor=1 order by orderby) " & _
+        " group by taxname) As mrsql4 On mrsql3.taxper=mrsql4.taxname " & _
+        " group by HSNCODE"
+        If ans = 2 Then
+            unreg1 = tout1
+        ElseIf ans = 3 Then
+            unreg1 = unreg1 & " union all " & tout1
+        End If
+
 
         Dim unreg2 As String = ""
 
@@ -698,7 +737,8 @@ Partial Module pmsMdlGSTReports
 
         ' Credit notes are added as UNION ALL branches and re-summed per HSNNO and Description.
         ' lcr adds unreg2, lcrall adds unreg3, and both together add both. With neither flag, the
-        ' sale-only query built at 501 is used unchanged.
+        ' sale-only gstb2b is used unchanged when only sales are chosen, and otherwise unreg1 is
+        ' re-summed alone.
         If lcr = True And lcrall = True Then
             gstb2b = "Select HSNNO,[Description],FIRST([UQC_1]) AS [UQC], sum([Total Quantity2]) as [Total Quantity],sum([Total Value2]) AS [Total Value] , sum([Taxable Value2]) as [Taxable Value], sum([Integrated Tax Amount2]) as [Integrated Tax Amount], sum([Central Tax Amount2]) as [Central Tax Amount], sum([State/UT Tax Amount2]) as [State/UT Tax Amount], sum([Cess Amount2]) as [Cess Amount] " & _
              " from( " & unreg1 & " union all " & unreg2 & " union all " & unreg3 & ") group by HSNNO,[Description] order by HSNNO"
@@ -708,6 +748,9 @@ Partial Module pmsMdlGSTReports
         ElseIf lcr = True Then
             gstb2b = "Select HSNNO,[Description],FIRST([UQC_1]) AS [UQC], sum([Total Quantity2]) as [Total Quantity],sum([Total Value2]) AS [Total Value] , sum([Taxable Value2]) as [Taxable Value], sum([Integrated Tax Amount2]) as [Integrated Tax Amount], sum([Central Tax Amount2]) as [Central Tax Amount], sum([State/UT Tax Amount2]) as [State/UT Tax Amount], sum([Cess Amount2]) as [Cess Amount] " & _
              " from( " & unreg1 & " union all " & unreg2 & ") group by HSNNO,[Description] order by HSNNO"
+        ElseIf ans <> 1 Then
+            gstb2b = "Select HSNNO,[Description],FIRST([UQC_1]) AS [UQC], sum([Total Quantity2]) as [Total Quantity],sum([Total Value2]) AS [Total Value] , sum([Taxable Value2]) as [Taxable Value], sum([Integrated Tax Amount2]) as [Integrated Tax Amount], sum([Central Tax Amount2]) as [Central Tax Amount], sum([State/UT Tax Amount2]) as [State/UT Tax Amount], sum([Cess Amount2]) as [Cess Amount] " & _
+             " from( " & unreg1 & ") group by HSNNO,[Description] order by HSNNO"
         End If
 
         '========= gst hsn========================

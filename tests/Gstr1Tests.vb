@@ -610,6 +610,23 @@ Public Class Gstr1Tests
     End Sub
 
     <Fact>
+    Public Sub HsnSummaryVr1_5_TransferOutTicked_ReportsTransfersAloneOrWithSales()
+        ' T1 transfers 2 Widgets (8471) out to the Gujarat dealer at IGST 18%: 2000 taxable, 360
+        ' tax. With both rows ticked, S1 to S3 join it: 10 + 300 + 5 + 2, 310500 + 2000, 55800 + 360.
+        NewDatabase("insert into transferout(invno,seriesname,csno,invdate,pcode,gross,total,invtype) values('T1','A','1',#2024/04/08#,1,2360,2360,2)",
+                    "insert into transferoutdetail(invno,pno1,batchno,taxper,quantity,freequantity,rate,mrp,discountper,discount,discountrs,DisForNet,amount,netamount,productpos,repqty,orgrate) values('T1',1,'B1','IGST18%',2,0,1000,1500,0,0,0,0,2000,2360,1,0,0)",
+                    "insert into Tout_TaxAc(invno,PNO1,BATCHNO,prodpos,RecPos,[103_IGST],[103_ON_AMT_IGST],[103_NET_SALE_IGST]) values('T1',1,'B1',1,1,360,2000,2360)")
+        Dim picks = {Tick("TRANSFEROUT"), TickAll}
+        Dim want = {"8471|2|2000|360", "8471|317|312500|56160"}
+        For i = 0 To 1
+            pmsMdlGSTReports.gsthsn.Tables.Clear()
+            RunJob(Sub(f) pmsMdlGSTReports.MR_HSNSUMMARYGST_MAIN_Vr1_5(f.dg, src:=0), picks(i)).Dispose()
+            Dim hsn = pmsMdlGSTReports.gsthsn.Tables("HSN DETAIL")
+            Assert.Equal({want(i)}, hsn.Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", {"HSNNO", "Total Quantity", "Taxable Value", "Integrated Tax Amount"}.Select(Function(c) r(c)))))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub SectionBuilders_CompanyWithoutYear_SayItOnceAndStillLayOutTheirSection()
         NewDatabase("update Company set yearfrom=null, yearto=null")
         Dim shown As Integer = 0
