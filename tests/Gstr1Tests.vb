@@ -618,11 +618,20 @@ Public Class Gstr1Tests
                     "insert into Tout_TaxAc(invno,PNO1,BATCHNO,prodpos,RecPos,[103_IGST],[103_ON_AMT_IGST],[103_NET_SALE_IGST]) values('T1',1,'B1',1,1,360,2000,2360)")
         Dim picks = {Tick("TRANSFEROUT"), TickAll}
         Dim want = {"8471|2|2000|360", "8471|317|312500|56160"}
-        For i = 0 To 1
-            pmsMdlGSTReports.gsthsn.Tables.Clear()
-            RunJob(Sub(f) pmsMdlGSTReports.MR_HSNSUMMARYGST_MAIN_Vr1_5(f.dg, src:=0), picks(i)).Dispose()
-            Dim hsn = pmsMdlGSTReports.gsthsn.Tables("HSN DETAIL")
-            Assert.Equal({want(i)}, hsn.Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", {"HSNNO", "Total Quantity", "Taxable Value", "Integrated Tax Amount"}.Select(Function(c) r(c)))))
+        ' The earlier V1.5 HSN detail builder, which no menu calls, asks the same picker. The
+        ' program's OleDb stand-in shares System.Data's type names, so its connection is created
+        ' late bound.
+        Dim backup = GetType(pmsMdlGSTReports).GetMethod("MR_GSTHSNREPORT_Backup30102019_Vr1_5", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+        Dim cn As Object = Activator.CreateInstance(GetType(mdlCommon).Assembly.GetType("System.Data.OleDb.OleDbConnection"), mdlCommon.pmsConnectionString)
+        For Each build As Action(Of frmGSTNew) In {Sub(f) pmsMdlGSTReports.MR_HSNSUMMARYGST_MAIN_Vr1_5(f.dg, src:=0),
+                                                  Sub(f) backup.Invoke(Nothing, New Object() {New DataTable, D1, D2, cn, False, False, False, False, False, False, False, False, False, True, False, False, False})}
+            For i = 0 To 1
+                pmsMdlGSTReports.gsthsn.Tables.Clear()
+                RunJob(build, picks(i)).Dispose()
+                ' HSN code, Total Quantity, Taxable Value and Integrated Tax Amount.
+                Dim hsn = pmsMdlGSTReports.gsthsn.Tables("HSN DETAIL")
+                Assert.Equal({want(i)}, hsn.Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", {0, 3, 5, 6}.Select(Function(c) Val(r(c).ToString)))))
+            Next
         Next
     End Sub
 
