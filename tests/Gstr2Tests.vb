@@ -622,8 +622,6 @@ Public Class Gstr2Tests
     <Fact>
     Public Sub ElectronicCashLedger_PenaltyHeadCreditOpening_IsItsBalanceOnTheFirstDay()
         NewDatabase()
-        Query("alter table party add column dropening double")
-        Query("alter table party add column cropening double")
         Query("insert into parameter2(fieldname1,FieldValue1) values('GST_PENALTY_AC_LIABILITY',109)")
         Query("insert into party(pcode,pname,accounttype,dropening,cropening) values(109,'GST Penalty',3,0,500)")
         RunJob(Sub(f) mdlGSTR.GstR_ElectronicCashLedger(f)).Dispose()
