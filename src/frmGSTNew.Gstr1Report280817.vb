@@ -286,7 +286,7 @@ Partial Public Class frmGSTNew
         ' Val turns the text numbers into numbers before Min and Max run, so "10" ranks above "9".
         ' The union yields one row for each source, in the order tp 1 purchases, tp 2 vouchers, tp
         ' 3 journals.
-        Str1 = "SELECT '1' as tp, Min(val(purchase.sno)) AS no1, Max(val(purchase.sno)) AS no2," & _
+        STR2 = "SELECT '1' as tp, Min(val(purchase.sno)) AS no1, Max(val(purchase.sno)) AS no2," & _
             "(SELECT count(sno) from purchase WHERE purchase.invdate Between #" & P_Dt1 & "# And #" & P_Dt2 & "# and purchase.ReverseChargeBasis=1 ) as tt " & _
             "FROM purchase WHERE purchase.invdate Between #" & P_Dt1 & "# And #" & P_Dt2 & "# and purchase.ReverseChargeBasis=1 " & _
             "union all " & _
@@ -296,7 +296,7 @@ Partial Public Class frmGSTNew
             "union all " & _
             "SELECT  '3' as tp, '" & Replace(sn3, "'", "''") & "' AS no1, '" & Replace(sn4, "'", "''") & "' AS no2,count(mno) as tt from mjournal WHERE mjournal.mdate Between #" & P_Dt1 & "# And #" & P_Dt2 & "# and mjournal.ReverseChargeBasis=1 and ReverseChargeBasisAmount>0 "
 
-        dtbillseries = pmsFillTable(Str1, db1)
+        dtbillseries = pmsFillTable(STR2, db1)
         Dim invnum1 As String = ""
         Dim invnum2 As String = ""
         Dim invcount1 As String = ""

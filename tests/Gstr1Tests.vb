@@ -226,6 +226,17 @@ Public Class Gstr1Tests
     End Sub
 
     <Fact>
+    Public Sub Gstr1Report280817_ListsTheDocumentsIssued()
+        NewDatabase()
+        Using frm = RunJob(Sub(f) f.pmsGSTR1_280817("", "ALL", 1))
+            Dim docs = mdlGSTR.dsGSTR1Print.Tables("docs").Rows.Cast(Of DataRow)().Select(Function(r) r("NatureOfDocument") & ";" & r("SrFrom") & ";" & r("SrTo") & ";" & r("TotalNo")).ToList()
+            Assert.Equal(12, docs.Count)
+            Assert.Equal("Invoices for outward supply;1;3;3", docs(0))
+            Assert.Contains("Credit Note;1;1;1", docs)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub DataValidationForUpdate_ListsEveryCheckAndTheWrongGstin()
         NewDatabase("insert into party(pcode,pname,bstno,STATECODE,accounttype) values(4,'Bad Gst','27ABC','27',1)")
         Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_DataValidationForUpdate(f), TickAll)
