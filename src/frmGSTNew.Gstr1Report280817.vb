@@ -8,9 +8,9 @@ Partial Public Class frmGSTNew
     ''' advances, and any other value loads sales only.
     ''' </summary>
     Public Sub pmsGSTR1_280817(frm1 As Object, TP As String, Optional Tag As Integer = 1)
-        ' Any statement that raises an error is skipped and execution carries on with the next
-        ' one, so later steps run on whatever tables were filled before the failure.
-        On Error Resume Next
+        ' A statement that raises an error ends the build with its message; the grids are still
+        ' locked and the connection closed.
+        On Error GoTo DataFailed
         Dim MyFirstDate As DateTime : MyFirstDate = Nothing
         Dim MyToDate As DateTime : MyToDate = Nothing
         Dim flage1 As Boolean
@@ -43,9 +43,9 @@ Partial Public Class frmGSTNew
 
         ' dtMain is rebuilt rather than reused so columns and rows from an earlier run cannot leak
         ' into this one.
-        dtMain.Clear()
-        dtMain.Columns.Clear()
-        dtMain.Dispose()
+        dtMain?.Clear()
+        dtMain?.Columns.Clear()
+        dtMain?.Dispose()
         dtMain = New DataTable
         dtMain.TableName = "SaleTable"
 
@@ -65,9 +65,9 @@ Partial Public Class frmGSTNew
 
         ' dtAdvancePayment is made anew on every run, and in every other case it keeps no rows,
         ' because it is still added to the datasets and filtered further down.
-        dtAdvancePayment.Clear()
-        dtAdvancePayment.Columns.Clear()
-        dtAdvancePayment.Dispose()
+        dtAdvancePayment?.Clear()
+        dtAdvancePayment?.Columns.Clear()
+        dtAdvancePayment?.Dispose()
         dtAdvancePayment = New DataTable
         dtAdvancePayment.TableName = "AdvancePaymentTable"
 
@@ -426,10 +426,14 @@ Partial Public Class frmGSTNew
         dt11A_2 = Dv.ToTable
         dt11A_2.TableName = "tblGSTR1_11A_2"
         dsGSTR1Print.Tables.Add(dt11A_2)
+DataDone:
         Call asLockGrid(dg)
         Call asLockGrid(dg1)
         db1.Close()
-
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
+        Resume DataDone
     End Sub
 
 End Class

@@ -237,6 +237,27 @@ Public Class Gstr1Tests
     End Sub
 
     <Fact>
+    Public Sub Gstr1Report280817_FirstRunSaysNothing_ACompanyWithoutItsRowIsSaid()
+        NewDatabase()
+        Dim shown As Integer = 0
+        Using frm As New frmGSTNew, answers As New ReportsTests.DialogAnswers(Function(f)
+                                                                                  If Not f.GetType().Name.Contains("MessageBox") Then Return False
+                                                                                  shown += 1 : f.Close() : Return True
+                                                                              End Function)
+            frm.Show()
+            ' As at the start of a session, before any job has made the detail tables.
+            mdlGSTR.dtMain = Nothing : mdlGSTR.dtAdvancePayment = Nothing
+            frm.pmsGSTR1_280817("", "ALL", 1)
+            Assert.Equal(0, shown)
+            ' Without the company row there is no home state to cut the sections by.
+            mdlCommon.pmsFillTable("delete from Company", mdlCommon.pmsConnectionString)
+            frm.pmsGSTR1_280817("", "ALL", 1)
+            Assert.Equal(1, shown)
+            Assert.Null(mdlGSTR.dsGSTR1Print.Tables("tblGSTR1_7A1"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub DataValidationForUpdate_ListsEveryCheckAndTheWrongGstin()
         NewDatabase("insert into party(pcode,pname,bstno,STATECODE,accounttype) values(4,'Bad Gst','27ABC','27',1)")
         Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_DataValidationForUpdate(f), TickAll)
