@@ -2,9 +2,9 @@ Imports System.Data.OleDb
 
 Partial Module mdlGSTR
     Private Sub asPrepairDataTableWithqueryGSTR1(ByVal dtMain As DataTable, ByVal TP As String, ByVal FromDate As Date, ByVal ToDate As Date, ByVal asCon As OleDbConnection, Optional ByVal lesscrdr As Integer = 0)
-        ' With On Error Resume Next any failing statement is skipped and the loop carries on,
-        ' so a row whose value cannot be converted keeps whatever was set before it.
-        On Error Resume Next
+        ' A failing statement ends the preparation with its message; the rows added before it
+        ' stay in dtMain.
+        On Error GoTo DataFailed
         Dim dt, rsSale, uregval, strsqlV, ds, fltAmount, k1, k2, fltSchm1, fltSchm2, fltTtl As Object
         Dim rsDetail As New DataTable
         Dim strSubReport As String = ""
@@ -93,7 +93,7 @@ Partial Module mdlGSTR
             "ReverseChargeBasisAmount as gross, ITEMNO as ProductCode,ITEMNAME as ProductName, voucherrevchargedetail.PRODPACK as HSNCode, 0 as producttype,voucherrevchargedetail.gstProdCategory, '' as batchno, voucherrevchargedetail.quantity,voucherrevchargedetail.freequantity , " &
                       "0 as repqty, voucherrevchargedetail.taxplan as taxper, voucherrevchargedetail.taxamt as tax, " &
                       "'' as orderno, Null as orderdate, voucherrevchargedetail.discountper, 0 as discountrs, 0 as DisForNet, voucherrevchargedetail.purchaserate as rate, 0 as orgrate, '' as status, '' as scheme,0 as rate1,0 as rate2, voucherrevchargedetail.mrp,0 as StateType, '' as RetInvno, Null as RetInvDate," &
-                      "voucherrevchargedetail.MRP, 0 as NetRate,0 as NetAmount,'' as partytaxnature,'' as pancardno,'' as Aadhaarno,'' as unitname " &
+                      "voucherrevchargedetail.MRP, 0 as NetRate,0 as NetAmount,Null as partytaxnature,'' as pancardno,'' as Aadhaarno,'' as unitname " &
                       "FROM (voucher INNER JOIN voucherrevchargedetail ON voucher.mno = voucherrevchargedetail.sno) INNER JOIN ProductServe ON voucherrevchargedetail.pno1 = ProductServe.ITEMNO " &
                       "WHERE (((ProductServe.gstProdCategory) In (0,1))) and voucherstate=2 and voucher.ReverseChargeBasis=1  and voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
 
@@ -101,7 +101,7 @@ Partial Module mdlGSTR
             "ReverseChargeBasisAmount as gross, ITEMNO as ProductCode,ITEMNAME as ProductName, mjournalrevchargedetail.PRODPACK as HSNCode, 0 as producttype,ProductServe.gstProdCategory, '' as batchno, mjournalrevchargedetail.quantity,mjournalrevchargedetail.freequantity , " &
                       "0 as repqty, mjournalrevchargedetail.taxplan as taxper, mjournalrevchargedetail.taxamt as tax, " &
                       "'' as orderno, Null as orderdate, mjournalrevchargedetail.discountper, 0 as discountrs, 0 as DisForNet, mjournalrevchargedetail.purchaserate as rate, 0 as orgrate, '' as status, '' as scheme,0 as rate1,0 as rate2, mjournalrevchargedetail.mrp,0 as StateType, '' as RetInvno, Null as RetInvDate," &
-                      "mjournalrevchargedetail.MRP, 0 as NetRate,0 as NetAmount,'' as partytaxnature,'' as pancardno,'' as Aadhaarno,'' as unitname " &
+                      "mjournalrevchargedetail.MRP, 0 as NetRate,0 as NetAmount,Null as partytaxnature,'' as pancardno,'' as Aadhaarno,'' as unitname " &
                       "FROM (Mjournal INNER JOIN mjournalrevchargedetail ON Mjournal.mno = mjournalrevchargedetail.sno) INNER JOIN ProductServe ON mjournalrevchargedetail.pno1 = ProductServe.ITEMNO " &
                       "WHERE (((ProductServe.gstProdCategory) In (0,1))) and voucherstate=2 and Mjournal.ReverseChargeBasis=1 and Mjournal.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
 
@@ -183,10 +183,10 @@ Partial Module mdlGSTR
             End If
 
             ' Starting rate; credit-note rows with status F, B, E or P replace it below.
-            NetRate = MR_GetSaleRate(rsSale, dtb.Rows(I)("rate"), rsDetail)        'rate
+            NetRate = MR_GetSaleRate(rsSale, txcNum(dtb.Rows(I)("rate")), rsDetail)        'rate
 
-            If dtb.Rows(I)("status") = "F" Or dtb.Rows(I)("status") = "B" Or dtb.Rows(I)("status") = "E" Then
-                ds = dtb.Rows(I)("scheme")
+            If dtb.Rows(I)("status").ToString = "F" Or dtb.Rows(I)("status").ToString = "B" Or dtb.Rows(I)("status").ToString = "E" Then
+                ds = dtb.Rows(I)("scheme").ToString
                 ' With no scheme, or one with no plus sign, the amount is rate1 * quantity,
                 ' which makes NetRate equal to rate1.
                 If ds = "" Or InStr(ds, "+") = 0 Then
@@ -209,7 +209,7 @@ Partial Module mdlGSTR
                 If dtb.Rows(I)("quantity") <> 0 Then
                     NetRate = fltAmount / dtb.Rows(I)("quantity")
                 End If
-            ElseIf dtb.Rows(I)("status") = "P" Then
+            ElseIf dtb.Rows(I)("status").ToString = "P" Then
                 ' Status P values the line at rate2 minus rate1; any other status keeps the
                 ' rate from MR_GetSaleRate. Rows other than credit notes carry status '' and
                 ' so keep it.
@@ -352,6 +352,8 @@ Partial Module mdlGSTR
                 rowa(67) = dtb.Rows(I)("ITC")
             End If
         Next
-
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 End Module

@@ -3,9 +3,9 @@ Imports System.Data.OleDb
 Partial Module mdlGSTR
 
     Private Sub asPrepairDataTableWithqueryGSTR2(dtMain As DataTable, TP As String, FromDate As Date, ToDate As Date, asCon As OleDbConnection, Optional oninvdt As Boolean = False)
-        ' Every failing statement is skipped rather than raised, so a bad row or missing column
-        ' leaves a row in dtMain that is only partly filled, and the loop carries on.
-        On Error Resume Next
+        ' A failing statement, such as a missing column, ends the preparation with its message;
+        ' the rows added before it stay in dtMain.
+        On Error GoTo DataFailed
         ' These module-level tables are reloaded on every call. dtCompany.Rows(0) is taken as the
         ' company's own record for the state comparison below.
         dtTaxPlan = dorlelioFillTable("Select * from taxplan", asCon)
@@ -234,15 +234,15 @@ Partial Module mdlGSTR
             dtTaxdtl = dorlelioFillTable(tg, asCon)
             orgrt = 0
             If Not IsDBNull(dtTmp.Rows(I).Item("orgrate")) Then orgrt = Val(dtTmp.Rows(I).Item("orgrate"))
-            X = MR_GetSaleRate(orgrt, dtTmp.Rows(I).Item("rate"), dtTaxdtl)
+            X = MR_GetSaleRate(orgrt, txcNum(dtTmp.Rows(I).Item("rate")), dtTaxdtl)
             ' Only debit-note rows carry a status. Every other source selects '' here, so their
             ' rate stays the one returned above.
-            If dtTmp.Rows(I).Item("status") = "F" Or dtTmp.Rows(I).Item("status") = "B" Or dtTmp.Rows(I).Item("status") = "E" Then
+            If dtTmp.Rows(I).Item("status").ToString = "F" Or dtTmp.Rows(I).Item("status").ToString = "B" Or dtTmp.Rows(I).Item("status").ToString = "E" Then
 
                 ' A scheme "a+b" charges only a/(a+b) of rate1. With scheme "10+2", rate1 60 and
                 ' quantity 12: (10*60/12)*12 = 600, and X = 600/12 = 50. An empty scheme, or one
                 ' with no plus sign, uses rate1 as is.
-                chkstr = dtTmp.Rows(I).Item("scheme")
+                chkstr = dtTmp.Rows(I).Item("scheme").ToString
                 If chkstr = "" Or InStr(chkstr, "+") = 0 Then
                     tmprate = dtTmp.Rows(I).Item("rate1") * dtTmp.Rows(I).Item("quantity")
                 Else
@@ -261,7 +261,7 @@ Partial Module mdlGSTR
             Else
                 ' This matches the rate column of the debit query: the charged rate is the
                 ' difference between rate2 and rate1.
-                If (dtTmp.Rows(I).Item("status") = "P") Then
+                If (dtTmp.Rows(I).Item("status").ToString = "P") Then
                     X = dtTmp.Rows(I).Item("rate2") - dtTmp.Rows(I).Item("rate1")
                 End If
             End If
@@ -424,6 +424,9 @@ Partial Module mdlGSTR
             End If
 
         Next
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
 End Module

@@ -117,6 +117,7 @@ Public Class Gstr2Tests
         Dim frm As New frmGSTNew
         frm.Show()
         Previewed = New List(Of DataTable)
+        Messages = New HashSet(Of Form)
         Dim picked As New HashSet(Of Form)
         Dim t As New Timer With {.Interval = 50}
         ' A dialog is answered on every tick until it closes (a click that comes before the dialog
@@ -138,6 +139,7 @@ Public Class Gstr2Tests
                                        Previewed = AllControls(f).OfType(Of DataGridView)().Select(Function(g) TryCast(g.DataSource, DataTable)).Where(Function(x) x IsNot Nothing).ToList()
                                        f.Close()
                                    ElseIf f.GetType().Name.Contains("MessageBox") Then
+                                       Messages.Add(f)
                                        f.Close()
                                    End If
                                Next
@@ -153,6 +155,8 @@ Public Class Gstr2Tests
 
     ''' <summary>The tables of the last report preview RunJob closed.</summary>
     Private Shared Previewed As New List(Of DataTable)
+    ''' <summary>The message boxes RunJob closed in its last run.</summary>
+    Private Shared Messages As New HashSet(Of Form)
     ''' <summary>The Old (1) / New (2) style RunJob picks.</summary>
     Private Shared PopupChoice As Integer = 2
 
@@ -299,6 +303,19 @@ Public Class Gstr2Tests
         Using frm = RunJob(Sub(f) mdlGSTR.GSTR4_GSTR4(f))
             Assert.Contains(Previewed.SelectMany(Function(t) t.Rows.Cast(Of DataRow)()), Function(r) r.Table.Columns.Contains("InvNo") AndAlso r("InvNo").ToString = "G-7")
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub Gstr4_LinesThatCannotBeRead_AreSaid()
+        ' The debit note D1 has no status or scheme and the voucher V1 no party: nothing to say.
+        NewDatabase()
+        RunJob(Sub(f) mdlGSTR.GSTR4_GSTR4(f)).Dispose()
+        Assert.Empty(Messages)
+        ' A database without the journal reverse-charge lines: the sale and the purchase lines
+        ' both fail to load, and each says so.
+        Query("drop table mjournalrevchargedetail")
+        RunJob(Sub(f) mdlGSTR.GSTR4_GSTR4(f)).Dispose()
+        Assert.Equal(2, Messages.Count)
     End Sub
 
     <Fact>
