@@ -316,7 +316,7 @@ Partial Module pmsMdlGSTReports
         ' temp should end up holding each tax name once. The detail queries LEFT JOIN temp on the
         ' tax name, so a name that appears twice doubles every matching detail line.
         If boolOn1 = True Or boolOn2 = True Then
-            apptableTaxTemp = mdlCommon.pmsFillTable(Inipara & " union all " & JK_sSecCaption & " union all " & sqmhmrAll, asCon)
+            apptableTaxTemp = mdlCommon.pmsFillTable(Inipara & " union all " & sqmhmrAll & " union all " & JK_sSecCaption, asCon)
         Else
             apptableTaxTemp = mdlCommon.pmsFillTable(Inipara & " union all " & JK_sSecCaption, asCon)
         End If

@@ -275,9 +275,9 @@ Partial Module pmsMdlGSTReports
             strInvoiceQry3 = "Select distinct taxname,per1,gsttype from (" & strSaleTaxQry & " union all " & strTrOutTaxQry & ")"
         End If
         ' The invoice-derived zero-rate names are added only when y1 or y2 is set. The two
-        ' plan lists are always loaded.
+        ' plan lists are always loaded. strQr3 comes last, as its ORDER BY sorts the whole union.
         If y1 = True Or y2 = True Then
-            dtCatTaxPlan = pmsFillTable(strQr1 & " union all " & strQr3 & " union all " & strInvoiceQry3, asCon)
+            dtCatTaxPlan = pmsFillTable(strQr1 & " union all " & strInvoiceQry3 & " union all " & strQr3, asCon)
         Else
             dtCatTaxPlan = pmsFillTable(strQr1 & " union all " & strQr3, asCon)
         End If

@@ -328,7 +328,7 @@ Partial Module pmsMdlGSTReports
         End If
 
         If blExNill = True Or blNill = True Then
-            dtTaxType = pmsFillTable(strgstIgstTaxPlan & " union all " & strCgstSgstTaxPlan & " union all " & strExNillTaxPlan, asCon)
+            dtTaxType = pmsFillTable(strgstIgstTaxPlan & " union all " & strExNillTaxPlan & " union all " & strCgstSgstTaxPlan, asCon)
         Else
             dtTaxType = pmsFillTable(strgstIgstTaxPlan & " union all " & strCgstSgstTaxPlan, asCon)
         End If

@@ -338,7 +338,7 @@ Partial Module pmsMdlGSTReports
         End If
 
         If haveselectall Or haveonlynil Then
-            dt11 = pmsFillTable(strQry & " union all " & strQry2 & " union all " & tblselectall, asCon)
+            dt11 = pmsFillTable(strQry & " union all " & tblselectall & " union all " & strQry2, asCon)
         Else
             dt11 = pmsFillTable(strQry & " union all " & strQry2, asCon)
         End If
