@@ -207,12 +207,13 @@ Partial Module pmsMdlGSTReports
         strQr1 = "select distinct taxname,percent as per1,taxplanstructure.gsttype from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account not in (select AccountNo from taxplanstructure where GSTTYPE=1) and gsttype<>0 and percent > 0 "
         strQr3 = "select distinct taxname,percent/2 as per1,taxplanstructure.gsttype  from taxplan inner join taxplanstructure on taxplan.account=taxplanstructure.AccountNo where account in (select AccountNo from taxplanstructure where GSTTYPE=1) and percent > 0 order by per1,taxname"
         If intCusDecide = 1 Then
-            If y1 = True Then
+            If y1 = True And y2 = False Then
                 ' Zero-rate tax names actually used in the period on category 3 products are
-                ' tagged with gsttype 555 in temp.dinteger.
+                ' tagged with gsttype 555 in temp.dinteger. When y1 and y2 are both set, the
+                ' last branch takes categories 2 and 3 together.
                 strSaleTaxQry = "Select distinct taxname,percent as per1,555 as gsttype from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join taxplan on saledetail.taxper=taxplan.taxname where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and  product.gstProdCategory=3 and taxplan.percent=0 and taxplan.TAXINQTY=0 "
             Else
-                If y2 = True Then
+                If y2 = True And y1 = False Then
                     strSaleTaxQry = "Select distinct taxname,percent as per1,555 as gsttype from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join taxplan on saledetail.taxper=taxplan.taxname where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and product.gstProdCategory=2  and taxplan.percent=0 and taxplan.TAXINQTY=0 "
                 Else
                     If y1 = True And y2 = True Then
@@ -222,11 +223,11 @@ Partial Module pmsMdlGSTReports
             End If
             strInvoiceQry3 = strSaleTaxQry
         ElseIf intCusDecide = 2 Then
-            If y1 = True Then
+            If y1 = True And y2 = False Then
                 strTrOutTaxQry = "Select distinct taxname,percent as per1,555 as gsttype from ((Transferout left join Transferoutdetail on Transferout.invno=Transferoutdetail.invno)left join product on Transferoutdetail.pno1=product.pno1)left join taxplan on Transferoutdetail.taxper=taxplan.taxname where Transferout.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and  product.gstProdCategory=3 and taxplan.percent=0 and taxplan.TAXINQTY=0 "
 
             Else
-                If y2 = True Then
+                If y2 = True And y1 = False Then
                     strTrOutTaxQry = "Select distinct taxname,percent as per1,555 as gsttype from ((Transferout left join Transferoutdetail on Transferout.invno=Transferoutdetail.invno)left join product on Transferoutdetail.pno1=product.pno1)left join taxplan on Transferoutdetail.taxper=taxplan.taxname where Transferout.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and product.gstProdCategory=2  and taxplan.percent=0 and taxplan.TAXINQTY=0 "
 
                 Else
@@ -240,11 +241,11 @@ Partial Module pmsMdlGSTReports
             End If
             strInvoiceQry3 = strTrOutTaxQry
         ElseIf intCusDecide = 3 Then
-            If y1 = True Then
+            If y1 = True And y2 = False Then
                 strSaleTaxQry = "Select distinct taxname,percent as per1,555 as gsttype from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join taxplan on saledetail.taxper=taxplan.taxname where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and  product.gstProdCategory=3 and taxplan.percent=0 and taxplan.TAXINQTY=0 "
 
             Else
-                If y2 = True Then
+                If y2 = True And y1 = False Then
                     strSaleTaxQry = "Select distinct taxname,percent as per1,555 as gsttype from ((sale left join saledetail on sale.invno=saledetail.invno)left join product on saledetail.pno1=product.pno1)left join taxplan on saledetail.taxper=taxplan.taxname where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and product.gstProdCategory=2  and taxplan.percent=0 and taxplan.TAXINQTY=0 "
 
                 Else
@@ -256,11 +257,11 @@ Partial Module pmsMdlGSTReports
                 End If
             End If
 
-            If y1 = True Then
+            If y1 = True And y2 = False Then
                 strTrOutTaxQry = "Select distinct taxname,percent as per1,555 as gsttype from ((Transferout left join Transferoutdetail on Transferout.invno=Transferoutdetail.invno)left join product on Transferoutdetail.pno1=product.pno1)left join taxplan on Transferoutdetail.taxper=taxplan.taxname where Transferout.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and  product.gstProdCategory=3 and taxplan.percent=0 and taxplan.TAXINQTY=0 "
 
             Else
-                If y2 = True Then
+                If y2 = True And y1 = False Then
                     strTrOutTaxQry = "Select distinct taxname,percent as per1,555 as gsttype from ((Transferout left join Transferoutdetail on Transferout.invno=Transferoutdetail.invno)left join product on Transferoutdetail.pno1=product.pno1)left join taxplan on Transferoutdetail.taxper=taxplan.taxname where Transferout.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and product.gstProdCategory=2  and taxplan.percent=0 and taxplan.TAXINQTY=0 "
 
                 Else

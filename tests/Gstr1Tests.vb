@@ -298,6 +298,32 @@ Public Class Gstr1Tests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The window reports' pickers: the section picked, and "Include Exempted & Nilrated In B2B &
+    ''' B2CL & B2CS And HSN" in the options.
+    ''' </summary>
+    Private Shared Function ExemptAndNilRated(section As String) As Action(Of JK_FrmCusparty)
+        Return Sub(p)
+                   Tick(section)(p)
+                   For Each r As DataGridViewRow In p.DataGridView2.Rows
+                       r.Cells(0).Value = Convert.ToString(r.Cells(1).Value).StartsWith("Include Exempted & Nilrated In B2B")
+                   Next
+               End Sub
+    End Function
+
+    <Fact>
+    Public Sub WindowReportsVr15_B2B_ExemptAndNilRatedIncluded_ListsANilRatedSale()
+        ' Nil-rated (category 2) Grain sold to the Gujarat dealer as S5 under a 0% plan that no
+        ' exempt (category 3) line uses.
+        NewDatabase("insert into taxplan(taxname,applicablefor,account,percent,taxsur,afterbefore,orderby,printname,TaxOnRate,TaxOnFree,CalculateOn,LessPerOnAmt,TAXINQTY,schemewisetaxplan) values('IGST0%',1,103,0,1,1,1,'0%',1,0,2,0,0,0)",
+                    "insert into product(pno1,pno,pname,prodpack,unit,gstProdCategory) values(4,'P4','Grain','1001',1,2)",
+                    SaleInsert & "('S5','A','5',#2024/04/16#,1,500,500,'IGST0%',2)",
+                    "insert into SALEDETAIL(invno,pno1,batchno,TAXPER,quantity,freequantity,rate,mrp,discountper,discount,discountrs,DisForNet,amount,netamount,productpos,repqty,orgrate) values('S5',4,'B1','IGST0%',10,0,50,60,0,0,0,0,500,500,1,0,0)")
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_WindowReports_Vr1_5(f), ExemptAndNilRated("B2B"))
+            Assert.Contains(GridText(frm.dg).Split("|"c), Function(r) r.StartsWith("24CCCCC2222C1Z5;Gujarat Dealer;S5;"))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub WindowReportsB2CS_LessCredit_DeductsTheNoteFromItsOwnRateOnly()
         ' A local 5% sale of 1000 with a credit note of 100, beside the local 18% sale S3 of 500.
