@@ -452,7 +452,7 @@ Partial Module pmsMdlGSTReports
                 End If
                 ' With both sources, the sale and transfer sums are added together.
                 If bcon = 3 Then
-                    dtSaleDetail = pmsFillTable("select sum(quantity) as ss,sum(freequantity) as ssfree,sum(repqty) as ssrepl,sum(amount) as sss,sum(discount) as sssdis,sum(freequantity*rate) as esssfree from saledetail where invno in (select sale.invno from sale where invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 in (select pno1 from product where prodpack='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null ))", asCon)
+                    dtSaleDetail = pmsFillTable("select sum(quantity) as ss,sum(freequantity) as ssfree,sum(repqty) as ssrepl,sum(amount) as sss,sum(discount) as sssdis,sum(freequantity*rate) as esssfree from saledetail where invno in (select sale.invno from sale where invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 in (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null ))", asCon)
                     ' A SUM over no rows is Null. ToString gives "" and Val turns that into 0, so
                     ' a pack missing from a source adds nothing. The same holds for every sum read
                     ' this way.
@@ -474,7 +474,7 @@ Partial Module pmsMdlGSTReports
                     If Not IsDBNull(dtSaleDetail.Rows(0).Item("esssfree").ToString) Then
                         sfreeQty1 = sfreeQty1 + CDbl(Val(dtSaleDetail.Rows(0).Item("esssfree").ToString))
                     End If
-                    dtTrDetail = pmsFillTable("select sum(quantity) as ss,sum(freequantity) as ssfree,sum(repqty) as ssrepl,sum(amount) as sss,sum(discount) as sssdis,sum(freequantity*rate) as esssfree from transferoutdetail where invno in (select transferout.invno from transferout where invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 in (select pno1 from product where prodpack='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null ))", asCon)
+                    dtTrDetail = pmsFillTable("select sum(quantity) as ss,sum(freequantity) as ssfree,sum(repqty) as ssrepl,sum(amount) as sss,sum(discount) as sssdis,sum(freequantity*rate) as esssfree from transferoutdetail where invno in (select transferout.invno from transferout where invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 in (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null ))", asCon)
                     If Not IsDBNull(dtTrDetail.Rows(0).Item("ss").ToString) Then
                         sqty = sqty + CDbl(Val(dtTrDetail.Rows(0).Item("ss").ToString))
                     End If
@@ -496,7 +496,7 @@ Partial Module pmsMdlGSTReports
                     End If
                 Else
                     If bcon = 1 Then
-                        strsql = "select sum(quantity) as ss,sum(freequantity) as ssfree,sum(repqty) as ssrepl,sum(amount) as sss,sum(discount) as sssdis,sum(freequantity*rate) as esssfree from saledetail where invno in (select sale.invno from sale where invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 in (select pno1 from product where prodpack='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null ))"
+                        strsql = "select sum(quantity) as ss,sum(freequantity) as ssfree,sum(repqty) as ssrepl,sum(amount) as sss,sum(discount) as sssdis,sum(freequantity*rate) as esssfree from saledetail where invno in (select sale.invno from sale where invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 in (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null ))"
                         dtSaleDetail = pmsFillTable(strsql, asCon)
                         If Not IsDBNull(dtSaleDetail.Rows(0).Item("ss").ToString) Then
                             sqty = sqty + CDbl(Val(dtSaleDetail.Rows(0).Item("ss").ToString))
@@ -518,7 +518,7 @@ Partial Module pmsMdlGSTReports
                         End If
                     Else
                         If bcon = 2 Then
-                            dtTrDetail = pmsFillTable("select sum(quantity) as ss,sum(freequantity) as ssfree,sum(repqty) as ssrepl,sum(amount) as sss,sum(discount) as sssdis, sum(freequantity*rate) as esssfree from transferoutdetail where invno in (select transferout.invno from transferout where invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 in (select pno1 from product where prodpack='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) ", asCon)
+                            dtTrDetail = pmsFillTable("select sum(quantity) as ss,sum(freequantity) as ssfree,sum(repqty) as ssrepl,sum(amount) as sss,sum(discount) as sssdis, sum(freequantity*rate) as esssfree from transferoutdetail where invno in (select transferout.invno from transferout where invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 in (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) ", asCon)
 
                             If Not IsDBNull(dtTrDetail.Rows(0).Item("ss").ToString) Then
                                 sqty = sqty + CDbl(Val(dtTrDetail.Rows(0).Item("ss").ToString))
@@ -559,13 +559,13 @@ Partial Module pmsMdlGSTReports
                             "from  ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product " & _
                             "ON saledetail.pno1 = product.pno1) left join [unit] on product.unit=[unit].unitno " & _
                             "where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# " & _
-                            "and saledetail.pno1 in (select pno1 from product where prodpack='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) "
+                            "and saledetail.pno1 in (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) "
                         asPmsPartyType = "select last(pname) as ProductName,last([unit].unitname) as unitname " & _
                              "from ((transferout LEFT JOIN transferoutdetail ON transferout.invno = transferoutdetail.invno) " & _
                              "LEFT JOIN product ON transferoutdetail.pno1 = product.pno1) left join [unit] " & _
                              "on product.unit=[unit].unitno " & _
                              "where transferout.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# " & _
-                             "and transferoutdetail.pno1 in (select pno1 from product where prodpack='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) "
+                             "and transferoutdetail.pno1 in (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) "
                         strsql = strsql & " UNION ALL " & asPmsPartyType
                     Else
                         If bcon = 1 Then
@@ -573,7 +573,7 @@ Partial Module pmsMdlGSTReports
                                 "from  ((sale LEFT JOIN saledetail ON sale.invno = saledetail.invno) LEFT JOIN product " & _
                                 "ON saledetail.pno1 = product.pno1) left join [unit] on product.unit=[unit].unitno " & _
                                 "where sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# " & _
-                                "and saledetail.pno1 in (select pno1 from product where prodpack='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) "
+                                "and saledetail.pno1 in (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) "
                         Else
                             If bcon = 2 Then
                                 strsql = "select last(pname) as ProductName,last([unit].unitname) as unitname " & _
@@ -581,7 +581,7 @@ Partial Module pmsMdlGSTReports
                                      "LEFT JOIN product ON transferoutdetail.pno1 = product.pno1) left join [unit] " & _
                                      "on product.unit=[unit].unitno " & _
                                      "where transferout.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# " & _
-                                     "and transferoutdetail.pno1 in (select pno1 from product where prodpack='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) "
+                                     "and transferoutdetail.pno1 in (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) "
                             End If
                         End If
                     End If
@@ -592,13 +592,13 @@ Partial Module pmsMdlGSTReports
                         ' added by the outer query.
                         strsql = "SELECT  sum(saledetail.netamount) AS gross " & _
                             "from (sale left join saledetail on sale.invno=saledetail.invno) " & _
-                            "where pno1 in (select pno1 from product where prodpack='" & tp & "' " & _
+                            "where pno1 in (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & tp & "' " & _
                             "and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) " & _
                             "and sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
 
                         asPmsPartyType = "SELECT  sum(transferoutdetail.netamount) AS gross " & _
                         "from (transferout left join transferoutdetail on transferout.invno=transferoutdetail.invno)" & _
-                        " where pno1 in (select pno1 from product where prodpack='" & tp & "' " & _
+                        " where pno1 in (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & tp & "' " & _
                         "and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) " & _
                         "and transferout.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
                         strsql = "Select sum(gross) as gross from ( " & strsql & " UNION ALL " & asPmsPartyType & " )"
@@ -607,14 +607,14 @@ Partial Module pmsMdlGSTReports
                         If bcon = 1 Then
                             strsql = "SELECT  sum(saledetail.netamount) AS gross " & _
                                      "from (sale left join saledetail on sale.invno=saledetail.invno) " & _
-                                     "where pno1 in (select pno1 from product where prodpack='" & tp & "' " & _
+                                     "where pno1 in (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & tp & "' " & _
                                      "and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) " & _
                                       "and sale.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
                         Else
                             If bcon = 2 Then
                                 strsql = "SELECT  sum(transferoutdetail.netamount) AS gross " & _
                                          "from (transferout left join transferoutdetail on transferout.invno=transferoutdetail.invno)" & _
-                                         " where pno1 in (select pno1 from product where prodpack='" & tp & "' " & _
+                                         " where pno1 in (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & tp & "' " & _
                                          "and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) " & _
                                          "and transferout.invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
 
@@ -647,7 +647,7 @@ Partial Module pmsMdlGSTReports
                     ' returned shows 2. lcrall takes every credit note of the period, lcr only the
                     ' filtered ones below, and lcrall wins when both are set.
                     If lcrall = True Then
-                        dtRetDetailT = pmsFillTable("select sum(quantity) as ss,sum(quantityfree) as ssfree,sum(qtyrepl) as ssrepl,sum(amount) as sss,sum(discount) as sssdis, sum(quantityfree*rate1) as esssfree from creditdetail where creditno in (select credit.creditno from credit where creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 in (select pno1 from product where prodpack='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) ", asCon)
+                        dtRetDetailT = pmsFillTable("select sum(quantity) as ss,sum(quantityfree) as ssfree,sum(qtyrepl) as ssrepl,sum(amount) as sss,sum(discount) as sssdis, sum(quantityfree*rate1) as esssfree from creditdetail where creditno in (select credit.creditno from credit where creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 in (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) ", asCon)
 
                         If Not IsDBNull(dtRetDetailT.Rows(0).Item("ss").ToString) Then
                             sretqty = sretqty + CDbl(Val(dtRetDetailT.Rows(0).Item("ss").ToString))
@@ -670,7 +670,7 @@ Partial Module pmsMdlGSTReports
                             ' state are therefore left out. The sale is found by retinvno either
                             ' whole or less a "SALE-" or "TOUT-" prefix.
                             dtRetDetailT = pmsFillTable("select sum(quantity) as ss,sum(quantityfree) as ssfree,sum(qtyrepl) as ssrepl,sum(amount) as sss,sum(discount) as sssdis, sum(quantityfree*rate1) as esssfree from creditdetail where creditno in (select distinct credit.creditno from ((credit left join creditdetail on credit.creditno=creditdetail.creditno) left join sale on (((ucase(left(creditdetail.retinvno,5))='SALE-' or ucase(left(creditdetail.retinvno,5))='TOUT-') and mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno) or creditdetail.retinvno=sale.invno))left join party on credit.pcode=party.pcode  where iif((party.bstno IS NULL OR  party.bstno = '') and Party.STATECODE <> '" & dtCompanyDetail.Rows(0).Item("STATECODE") & "',sale.gross >" & dc_unregsaleinvalval & ",party.bstno <> '')" & _
-                                                        " and   creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 in (select pno1 from product where prodpack='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) ",
+                                                        " and   creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 in (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) ",
                                                         asCon)
                             If Not IsDBNull(dtRetDetailT.Rows(0).Item("ss").ToString) Then
                                 sretqty = sretqty + CDbl(Val(dtRetDetailT.Rows(0).Item("ss").ToString))
@@ -693,15 +693,15 @@ Partial Module pmsMdlGSTReports
                     Udis = 0.0#
                     srate1 = 0.0#
                     If bcon = 3 Then
-                        strsql = "select disfornet as disfornet2,discountrs as discountrs2,amount as amount2,discount as discount2,taxper,quantity as quantity2,freequantity as freequantity2,rate,discountper,mrp,orgrate from saledetail where invno in (select sale.invno from sale where invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 IN (select pno1 from product where prodpack='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) "
-                        asPmsPartyType = "select disfornet as disfornet2,discountrs as discountrs2,amount as amount2,discount as discount2,taxper,quantity as quantity2,freequantity as freequantity2,rate,discountper,mrp,orgrate from transferoutdetail where invno in (select transferout.invno from transferout where invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 IN (select pno1 from product where prodpack='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) "
+                        strsql = "select disfornet as disfornet2,discountrs as discountrs2,amount as amount2,discount as discount2,taxper,quantity as quantity2,freequantity as freequantity2,rate,discountper,mrp,orgrate from saledetail where invno in (select sale.invno from sale where invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 IN (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) "
+                        asPmsPartyType = "select disfornet as disfornet2,discountrs as discountrs2,amount as amount2,discount as discount2,taxper,quantity as quantity2,freequantity as freequantity2,rate,discountper,mrp,orgrate from transferoutdetail where invno in (select transferout.invno from transferout where invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 IN (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) "
                         strsql = strsql & " UNION ALL " & asPmsPartyType
                     Else
                         If bcon = 1 Then
-                            strsql = "select disfornet as disfornet2,discountrs as discountrs2,amount as amount2,discount as discount2,taxper,quantity as quantity2,freequantity as freequantity2,rate,discountper,mrp,orgrate from saledetail where invno in (select sale.invno from sale where invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 IN (select pno1 from product where prodpack='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) "
+                            strsql = "select disfornet as disfornet2,discountrs as discountrs2,amount as amount2,discount as discount2,taxper,quantity as quantity2,freequantity as freequantity2,rate,discountper,mrp,orgrate from saledetail where invno in (select sale.invno from sale where invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 IN (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) "
                         Else
                             If bcon = 2 Then
-                                strsql = "select disfornet as disfornet2,discountrs as discountrs2,amount as amount2,discount as discount2,taxper,quantity as quantity2,freequantity as freequantity2,rate,discountper,mrp,orgrate from transferoutdetail where invno in (select transferout.invno from transferout where invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 IN (select pno1 from product where prodpack='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) "
+                                strsql = "select disfornet as disfornet2,discountrs as discountrs2,amount as amount2,discount as discount2,taxper,quantity as quantity2,freequantity as freequantity2,rate,discountper,mrp,orgrate from transferoutdetail where invno in (select transferout.invno from transferout where invdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 IN (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) "
                             End If
                         End If
                     End If
@@ -712,13 +712,13 @@ Partial Module pmsMdlGSTReports
                     If lcrall = True Then
                         ' Credit rows bring a constant 0 for disfornet2 and discountrs2 so Amtdis1
                         ' comes to 0, plus status and scheme for the rate rules.
-                        strsql = "select 0 as disfornet2,0 as discountrs2,amount as amount2,discount as discount2,taxtype,quantity as quantity2,quantityfree as quantityfree2,rate1 as rate,rate1,rate2,discountper,mrp,orgrate,status,scheme from creditdetail where creditno in (select creditno from credit where creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 IN (select pno1 from product where prodpack='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) "
+                        strsql = "select 0 as disfornet2,0 as discountrs2,amount as amount2,discount as discount2,taxtype,quantity as quantity2,quantityfree as quantityfree2,rate1 as rate,rate1,rate2,discountper,mrp,orgrate,status,scheme from creditdetail where creditno in (select creditno from credit where creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 IN (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) "
                         dtRetDetail = pmsFillTable(strsql, asCon)
                     Else
                         If lcr = True Then
 
                             strsql = "select 0 as disfornet2,0 as discountrs2,amount as amount2,discount as discount2,taxtype,quantity as quantity2,quantityfree as quantityfree2,rate1 as rate,rate1,rate2,discountper,mrp,orgrate,status,scheme from creditdetail where creditno in (select distinct credit.creditno from ((credit left join creditdetail on credit.creditno=creditdetail.creditno) left join sale on (((ucase(left(creditdetail.retinvno,5))='SALE-' or ucase(left(creditdetail.retinvno,5))='TOUT-') and mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno) or creditdetail.retinvno=sale.invno))left join party on credit.pcode=party.pcode  where iif((party.bstno IS NULL OR  party.bstno = '') and Party.STATECODE <> '" & dtCompanyDetail.Rows(0).Item("STATECODE") & "',sale.gross >" & dc_unregsaleinvalval & ",party.bstno <> '')" & _
-                           " and   creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 IN (select pno1 from product where prodpack='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) "
+                           " and   creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 IN (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) "
 
                             dtRetDetail = pmsFillTable(strsql, asCon)
 
@@ -1338,11 +1338,11 @@ Partial Module pmsMdlGSTReports
                     ' credit notes alone when they are being netted.
                     If lcr = True Or lcrall = True Then
                         If lcrall = True Then
-                            dtTrDetail = pmsFillTable("select sum(quantity) as ss,sum(quantityfree) as ssfree,sum(qtyrepl) as ssrepl,sum(amount) as sss,sum(discount) as sssdis, sum(quantityfree*rate1) as esssfree from creditdetail where creditno in (select credit.creditno from credit where creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 in (select pno1 from product where prodpack='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) ", asCon)
+                            dtTrDetail = pmsFillTable("select sum(quantity) as ss,sum(quantityfree) as ssfree,sum(qtyrepl) as ssrepl,sum(amount) as sss,sum(discount) as sssdis, sum(quantityfree*rate1) as esssfree from creditdetail where creditno in (select credit.creditno from credit where creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 in (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) ", asCon)
                         Else
                             If lcr = True Then
                                 dtTrDetail = pmsFillTable("select sum(quantity) as ss,sum(quantityfree) as ssfree,sum(qtyrepl) as ssrepl,sum(amount) as sss,sum(discount) as sssdis, sum(quantityfree*rate1) as esssfree from creditdetail where creditno in (select distinct credit.creditno from ((credit left join creditdetail on credit.creditno=creditdetail.creditno) left join sale on (((ucase(left(creditdetail.retinvno,5))='SALE-' or ucase(left(creditdetail.retinvno,5))='TOUT-') and mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno) or creditdetail.retinvno=sale.invno))left join party on credit.pcode=party.pcode  where iif((party.bstno IS NULL OR  party.bstno = '') and Party.STATECODE <> '" & dtCompanyDetail.Rows(0).Item("STATECODE") & "',sale.gross >" & dc_unregsaleinvalval & ",party.bstno <> '')" & _
-                                                            " and   creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 in (select pno1 from product where prodpack='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) ",
+                                                            " and   creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 in (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) ",
                                                             asCon)
 
                             End If
@@ -1378,12 +1378,12 @@ Partial Module pmsMdlGSTReports
                             "from  ((credit LEFT JOIN creditdetail ON credit.creditno = creditdetail.creditno) LEFT JOIN product " & _
                                  "ON creditdetail.pno1 = product.pno1) left join [unit] on product.unit=[unit].unitno " & _
                                  "where credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# " & _
-                                "and creditdetail.pno1 in (select pno1 from product where prodpack='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) "
+                                "and creditdetail.pno1 in (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) "
 
                             dtPurDetailT = pmsFillTable(strsql, asCon)
                             strsql = "SELECT  sum(creditdetail.amount) AS gross " & _
                                      "from (credit left join creditdetail on credit.creditno=creditdetail.creditno) " & _
-                                     "where pno1 in (select pno1 from product where prodpack='" & tp & "' " & _
+                                     "where pno1 in (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & tp & "' " & _
                                      "and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) " & _
                                       "and credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
 
@@ -1412,12 +1412,12 @@ Partial Module pmsMdlGSTReports
                             If lcrall = True Then
                                 ' Aliases here have no 2 suffix, and the loop below reads them by
                                 ' these names.
-                                strsql = "select 0 as disfornet,0 as discountrs,amount,discount,taxtype,quantity,quantityfree,rate1 as rate,rate1,rate2,discountper,mrp,orgrate,status,scheme from creditdetail where creditno in (select creditno from credit where creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 IN (select pno1 from product where prodpack='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) "
+                                strsql = "select 0 as disfornet,0 as discountrs,amount,discount,taxtype,quantity,quantityfree,rate1 as rate,rate1,rate2,discountper,mrp,orgrate,status,scheme from creditdetail where creditno in (select creditno from credit where creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 IN (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) "
                                 dtRetDetail = pmsFillTable(strsql, asCon)
                             Else
                                 If lcr = True Then
                                     strsql = "select 0 as disfornet,0 as discountrs,amount,discount,taxtype,quantity,quantityfree,rate1 as rate,rate1,rate2,discountper,mrp,orgrate,status,scheme from creditdetail where creditno in (select distinct credit.creditno from ((credit left join creditdetail on credit.creditno=creditdetail.creditno) left join sale on (((ucase(left(creditdetail.retinvno,5))='SALE-' or ucase(left(creditdetail.retinvno,5))='TOUT-') and mid(creditdetail.retinvno,6,len(creditdetail.retinvno))=sale.invno) or creditdetail.retinvno=sale.invno))left join party on credit.pcode=party.pcode  where iif((party.bstno IS NULL OR  party.bstno = '') and Party.STATECODE <> '" & dtCompanyDetail.Rows(0).Item("STATECODE") & "',sale.gross >" & dc_unregsaleinvalval & ",party.bstno <> '')" & _
-                           " and   creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 IN (select pno1 from product where prodpack='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) "
+                           " and   creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 IN (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & tp & "' and (product.gstProdCategory=1 or product.gstProdCategory=0 " & asCol1 & " " & asCol14 & " " & asCol6 & "  or product.gstProdCategory is null )) "
                                     dtRetDetail = pmsFillTable(strsql, asCon)
                                 End If
                             End If

@@ -319,7 +319,7 @@ Partial Module pmsMdlGSTReports
             ' Sums the billed, free and replacement quantities for the pack; usr 3 adds both
             ' sources. A SUM over no rows comes back null, and Val reads its text as 0.
             If usr = 3 Then
-                dt3 = pmsFillTable("select sum(qtybilled) as ss,sum(qtyfree) as ssfree,sum(qtyrepl) as ssrepl,sum(total) as sss,sum(discountamount) as sssdis,sum(qtyfree*NETrate) as esssfree from purchasedetail where sno in (select purchase.sno from purchase where sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 in (select pno1 from product where prodpack='" & prodcd & "')", asCon)
+                dt3 = pmsFillTable("select sum(qtybilled) as ss,sum(qtyfree) as ssfree,sum(qtyrepl) as ssrepl,sum(total) as sss,sum(discountamount) as sssdis,sum(qtyfree*NETrate) as esssfree from purchasedetail where sno in (select purchase.sno from purchase where sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 in (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & prodcd & "')", asCon)
                 If Not IsDBNull(dt3.Rows(0).Item("ss").ToString) Then
                     totau = totau + Val(dt3.Rows(0).Item("ss").ToString)
                 End If
@@ -338,7 +338,7 @@ Partial Module pmsMdlGSTReports
                 If Not IsDBNull(dt3.Rows(0).Item("esssfree").ToString) Then
                     entrytotaxfree = entrytotaxfree + Val(dt3.Rows(0).Item("esssfree").ToString)
                 End If
-                dt5 = pmsFillTable("select sum(qtybilled) as ss,sum(qtyfree) as ssfree,sum(qtyrepl) as ssrepl,sum(total) as sss,sum(discountamount) as sssdis,sum(qtyfree*NETrate) as esssfree from transferindetail where sno in (select transferin.sno from transferin where sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 in (select pno1 from product where prodpack='" & prodcd & "')", asCon)
+                dt5 = pmsFillTable("select sum(qtybilled) as ss,sum(qtyfree) as ssfree,sum(qtyrepl) as ssrepl,sum(total) as sss,sum(discountamount) as sssdis,sum(qtyfree*NETrate) as esssfree from transferindetail where sno in (select transferin.sno from transferin where sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 in (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & prodcd & "')", asCon)
                 If Not IsDBNull(dt5.Rows(0).Item("ss").ToString) Then
                     totau = totau + Val(dt5.Rows(0).Item("ss").ToString)
                 End If
@@ -359,7 +359,7 @@ Partial Module pmsMdlGSTReports
                 End If
             Else
                 If usr = 1 Then
-                    dt3 = pmsFillTable("select sum(qtybilled) as ss,sum(qtyfree) as ssfree,sum(qtyrepl) as ssrepl,sum(total) as sss,sum(discountamount) as sssdis,sum(qtyfree*NETrate) as esssfree from purchasedetail where sno in (select purchase.sno from purchase where sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 in (select pno1 from product where prodpack='" & prodcd & "')", asCon)
+                    dt3 = pmsFillTable("select sum(qtybilled) as ss,sum(qtyfree) as ssfree,sum(qtyrepl) as ssrepl,sum(total) as sss,sum(discountamount) as sssdis,sum(qtyfree*NETrate) as esssfree from purchasedetail where sno in (select purchase.sno from purchase where sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 in (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & prodcd & "')", asCon)
                     If Not IsDBNull(dt3.Rows(0).Item("ss").ToString) Then
                         totau = totau + Val(dt3.Rows(0).Item("ss").ToString)
                     End If
@@ -380,7 +380,7 @@ Partial Module pmsMdlGSTReports
                     End If
                 Else
                     If usr = 2 Then
-                        dt5 = pmsFillTable("select sum(qtybilled) as ss,sum(qtyfree) as ssfree,sum(qtyrepl) as ssrepl,sum(total) as sss,sum(discountamount) as sssdis,sum(qtyfree*NETrate) as esssfree from transferindetail where sno in (select transferin.sno from transferin where sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 in (select pno1 from product where prodpack='" & prodcd & "')", asCon)
+                        dt5 = pmsFillTable("select sum(qtybilled) as ss,sum(qtyfree) as ssfree,sum(qtyrepl) as ssrepl,sum(total) as sss,sum(discountamount) as sssdis,sum(qtyfree*NETrate) as esssfree from transferindetail where sno in (select transferin.sno from transferin where sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#) and pno1 in (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & prodcd & "')", asCon)
                         If Not IsDBNull(dt5.Rows(0).Item("ss").ToString) Then
                             totau = totau + Val(dt5.Rows(0).Item("ss").ToString)
                         End If
@@ -412,16 +412,16 @@ Partial Module pmsMdlGSTReports
                     ' Last() without grouping makes each query return exactly one row, even when
                     ' nothing matches. With both sources, only row 0, the purchase half, is read
                     ' below.
-                    qq1 = "select last(pname) as ProductName,last([unit].unitname) as unitname from  ((purchase LEFT JOIN purchasedetail ON purchase.sno = purchasedetail.sno) LEFT JOIN product ON purchasedetail.pno1 = product.pno1) left join [unit] on product.unit=[unit].unitno where purchase.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and purchasedetail.pno1 in (select pno1 from product where prodpack='" & prodcd & "' ) "
+                    qq1 = "select last(pname) as ProductName,last([unit].unitname) as unitname from  ((purchase LEFT JOIN purchasedetail ON purchase.sno = purchasedetail.sno) LEFT JOIN product ON purchasedetail.pno1 = product.pno1) left join [unit] on product.unit=[unit].unitno where purchase.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and purchasedetail.pno1 in (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & prodcd & "' ) "
 
-                    qq2 = "select last(pname) as ProductName,last([unit].unitname) as unitname from ((transferin LEFT JOIN transferindetail ON transferin.sno = transferindetail.sno) LEFT JOIN product ON transferindetail.pno1 = product.pno1) left join [unit] on product.unit=[unit].unitno where transferin.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and transferindetail.pno1 in (select pno1 from product where prodpack='" & prodcd & "' ) "
+                    qq2 = "select last(pname) as ProductName,last([unit].unitname) as unitname from ((transferin LEFT JOIN transferindetail ON transferin.sno = transferindetail.sno) LEFT JOIN product ON transferindetail.pno1 = product.pno1) left join [unit] on product.unit=[unit].unitno where transferin.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and transferindetail.pno1 in (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & prodcd & "' ) "
                     qq1 = qq1 & " UNION ALL " & qq2
                 Else
                     If usr = 1 Then
-                        qq1 = "select last(pname) as ProductName,last([unit].unitname) as unitname from  ((purchase LEFT JOIN purchasedetail ON purchase.sno = purchasedetail.sno) LEFT JOIN product ON purchasedetail.pno1 = product.pno1) left join [unit] on product.unit=[unit].unitno where purchase.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and purchasedetail.pno1 in (select pno1 from product where prodpack='" & prodcd & "' ) "
+                        qq1 = "select last(pname) as ProductName,last([unit].unitname) as unitname from  ((purchase LEFT JOIN purchasedetail ON purchase.sno = purchasedetail.sno) LEFT JOIN product ON purchasedetail.pno1 = product.pno1) left join [unit] on product.unit=[unit].unitno where purchase.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and purchasedetail.pno1 in (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & prodcd & "' ) "
                     Else
                         If usr = 2 Then
-                            qq1 = "select last(pname) as ProductName,last([unit].unitname) as unitname from ((transferin LEFT JOIN transferindetail ON transferin.sno = transferindetail.sno) LEFT JOIN product ON transferindetail.pno1 = product.pno1) left join [unit] on product.unit=[unit].unitno where transferin.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and transferindetail.pno1 in (select pno1 from product where prodpack='" & prodcd & "' ) "
+                            qq1 = "select last(pname) as ProductName,last([unit].unitname) as unitname from ((transferin LEFT JOIN transferindetail ON transferin.sno = transferindetail.sno) LEFT JOIN product ON transferindetail.pno1 = product.pno1) left join [unit] on product.unit=[unit].unitno where transferin.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and transferindetail.pno1 in (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & prodcd & "' ) "
                         End If
                     End If
                 End If
@@ -430,15 +430,15 @@ Partial Module pmsMdlGSTReports
 
 
                 If usr = 3 Then
-                    qq1 = "SELECT  sum(purchasedetail.netamount) AS gross from (purchase left join purchasedetail on purchase.sno=purchasedetail.sno) where pno1 in (select pno1 from product where prodpack='" & prodcd & "' ) and purchase.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
-                    qq2 = "SELECT  sum(transferindetail.netamount) AS gross from (transferin left join transferindetail on transferin.sno=transferindetail.sno) where pno1 in (select pno1 from product where prodpack='" & prodcd & "' ) and transferin.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
+                    qq1 = "SELECT  sum(purchasedetail.netamount) AS gross from (purchase left join purchasedetail on purchase.sno=purchasedetail.sno) where pno1 in (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & prodcd & "' ) and purchase.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
+                    qq2 = "SELECT  sum(transferindetail.netamount) AS gross from (transferin left join transferindetail on transferin.sno=transferindetail.sno) where pno1 in (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & prodcd & "' ) and transferin.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
                     qq1 = "Select sum(gross) as gross from ( " & qq1 & " UNION ALL " & qq2 & " )"
                 Else
                     If usr = 1 Then
-                        qq1 = "SELECT  sum(purchasedetail.netamount) AS gross from (purchase left join purchasedetail on purchase.sno=purchasedetail.sno) where pno1 in (select pno1 from product where prodpack='" & prodcd & "' ) and purchase.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
+                        qq1 = "SELECT  sum(purchasedetail.netamount) AS gross from (purchase left join purchasedetail on purchase.sno=purchasedetail.sno) where pno1 in (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & prodcd & "' ) and purchase.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
                     Else
                         If usr = 2 Then
-                            qq1 = "SELECT  sum(transferindetail.netamount) AS gross from (transferin left join transferindetail on transferin.sno=transferindetail.sno) where pno1 in (select pno1 from product where prodpack='" & prodcd & "' ) and transferin.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
+                            qq1 = "SELECT  sum(transferindetail.netamount) AS gross from (transferin left join transferindetail on transferin.sno=transferindetail.sno) where pno1 in (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & prodcd & "' ) and transferin.sdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
                         End If
                     End If
                 End If
@@ -472,15 +472,15 @@ Partial Module pmsMdlGSTReports
                     ' This query takes its period from cdt1 and cdt2. It reads characters 1–2 as
                     ' day, 4–5 as month and 7–10 as year, and rebuilds them as month-day-year.
                     ' Other queries use P_Dt1 and P_Dt2, or FromDate and ToDate.
-                    qq1 = "select total,discountamount,taxper,qtybilled,qtyfree,purchaserate,discountper,mrp,0 as orgrate from Purchasedetail where sno in (select Purchase.sno from Purchase where sdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and pno1 IN (select pno1 from product where prodpack='" & prodcd & "') "
-                    qq2 = "select total,discountamount,taxper,qtybilled,qtyfree,purchaserate,discountper,mrp,0 as orgrate from transferindetail where sno in (select transferin.sno from transferin where sdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and pno1 IN (select pno1 from product where prodpack='" & prodcd & "') "
+                    qq1 = "select total,discountamount,taxper,qtybilled,qtyfree,purchaserate,discountper,mrp,0 as orgrate from Purchasedetail where sno in (select Purchase.sno from Purchase where sdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and pno1 IN (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & prodcd & "') "
+                    qq2 = "select total,discountamount,taxper,qtybilled,qtyfree,purchaserate,discountper,mrp,0 as orgrate from transferindetail where sno in (select transferin.sno from transferin where sdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and pno1 IN (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & prodcd & "') "
                     qq1 = qq1 & " UNION ALL " & qq2
                 Else
                     If usr = 1 Then
-                        qq1 = "select total,discountamount,taxper,qtybilled,qtyfree,purchaserate,discountper,mrp,0 as orgrate from Purchasedetail where sno in (select Purchase.sno from Purchase where sdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and pno1 IN (select pno1 from product where prodpack='" & prodcd & "') "
+                        qq1 = "select total,discountamount,taxper,qtybilled,qtyfree,purchaserate,discountper,mrp,0 as orgrate from Purchasedetail where sno in (select Purchase.sno from Purchase where sdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and pno1 IN (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & prodcd & "') "
                     Else
                         If usr = 2 Then
-                            qq1 = "select total,discountamount,taxper,qtybilled,qtyfree,purchaserate,discountper,mrp,0 as orgrate from transferindetail where sno in (select transferin.sno from transferin where sdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and pno1 IN (select pno1 from product where prodpack='" & prodcd & "') "
+                            qq1 = "select total,discountamount,taxper,qtybilled,qtyfree,purchaserate,discountper,mrp,0 as orgrate from transferindetail where sno in (select transferin.sno from transferin where sdate between #" & Mid(cdt1, 4, 2) & "-" & Mid(cdt1, 1, 2) & "-" & Mid(cdt1, 7, 4) & "# and #" & Mid(cdt2, 4, 2) & "-" & Mid(cdt2, 1, 2) & "-" & Mid(cdt2, 7, 4) & "#) and pno1 IN (select pno1 from product where iif(isnull(prodpack) or prodpack='Blank','',prodpack)='" & prodcd & "') "
                         End If
                     End If
                 End If

@@ -642,6 +642,25 @@ Public Class Gstr1Tests
     End Sub
 
     <Fact>
+    Public Sub HsnSummaryWindow_PackNullOrStoredAsBlank_CountsInTheBlankRow()
+        ' Gadget has no pack (Null) and Sprocket's pack is stored as the text Blank. S4 sells 2 and
+        ' 3 of them to the local buyer at 100, GST 18%: 500 taxable, 45 central and 45 state tax.
+        Dim line = "insert into SALEDETAIL(invno,pno1,batchno,TAXPER,quantity,freequantity,rate,mrp,discountper,discount,discountrs,DisForNet,amount,netamount,productpos,repqty,orgrate) values"
+        NewDatabase("insert into product(pno1,pno,pname,prodpack,unit,gstProdCategory) values(2,'P2','Gadget',Null,1,1)",
+                    "insert into product(pno1,pno,pname,prodpack,unit,gstProdCategory) values(3,'P3','Sprocket','Blank',1,1)",
+                    SaleInsert & "('S4','A','4',#2024/04/14#,3,590,590,'GST18%',1)",
+                    line & "('S4',2,'B1','GST18%',2,0,100,150,0,0,0,0,200,236,1,0,0)", line & "('S4',3,'B1','GST18%',3,0,100,150,0,0,0,0,300,354,2,0,0)")
+        ' The window's HSN summary, V1.5 and V1.7.
+        For Each build As Action(Of DataGridView) In {Sub(dg) pmsMdlGSTReports.MR_HSNSUMMARY_Vr1_5(dg, src:=1), Sub(dg) pmsMdlGSTReports.MR_HSNSUMMARY(dg, src:=1)}
+            Using dg As New DataGridView, answers As New GstFormsTests.DialogAnswers()
+                build(dg)
+                Dim blank = DirectCast(dg.DataSource, DataTable).Rows.Cast(Of DataRow)().Skip(3).Where(Function(r) r(0).ToString = "")
+                Assert.Equal({"5;500.00;45.00;45.00"}, blank.Select(Function(r) String.Join(";", r(3), r(5), r(7), r(8))))
+            End Using
+        Next
+    End Sub
+
+    <Fact>
     Public Sub HsnSummary_CreditNoteOfAProductWithoutHsn_IsNettedWithItsSales()
         ' Widget loses its HSN code; C1 takes 1 of the 10 sold to the registered dealer back.
         NewDatabase("update product set prodpack=''", "update CreditDETAIL set productpos=1")
