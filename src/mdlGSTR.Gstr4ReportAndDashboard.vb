@@ -78,10 +78,15 @@ Partial Module mdlGSTR
         dtAdvancePayment.Dispose()
         dtAdvancePayment = New DataTable
         dtAdvancePayment.TableName = "AdvancePaymentTable"
+        asCreateColumnForAdvanceDetailsGSTR2(dtAdvancePayment)
+        asPrepairDataTableWithqueryAdvanceGSTR2(dtAdvancePayment, Cdt1, Cdt2, CON)
         Dim dtAdvancex As New DataTable
         dtAdvancex = dtAdvancePayment.Clone()
         dtAdvancex = dtAdvancePayment.Copy
         dtAdvancex.TableName = "GSTR3_PADV"
+        ' The period's advance payments stay in dtAdvancex for 8A and 8B. dtAdvancePayment also
+        ' takes those from the year start to the day before Cdt1, which 8B_1 and 8B_2 pick below.
+        asPrepairDataTableWithqueryAdvanceGSTR2(dtAdvancePayment, CDate(dtCompany.Rows(0)("yearfrom").ToString()), Cdt1.AddDays(-1), CON)
 
         Dim dt1 As New DataTable
         Dim DV As DataView = GSTR3_dt_Purchase.DefaultView

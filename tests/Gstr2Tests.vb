@@ -319,6 +319,22 @@ Public Class Gstr2Tests
     End Sub
 
     <Fact>
+    Public Sub Gstr4_AdvancePaymentsOfThePeriodIn8A_AndEarlierAdjustedOnesIn8B1()
+        NewDatabase()
+        ' The year starts in January. Advance V0 (March, 1000 at 18% to the local supplier) is
+        ' adjusted in full against purchase 1; advance V2 is April's own.
+        Query("update Company set yearfrom=#2024/01/01#")
+        Query("insert into voucher(mno,mdate,voucherstate,isAdvancePayment,ProductCode,AdvanceAmount,AdvanceTaxAmount,AdvanceTaxOnAmount,TaxPlanAdvance) values('V0',#2024/03/10#,2,1,1,1180,180,1000,'PGST18%')")
+        Query("insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate,paid) values('V0',3,'Dr',1180,0,#2024/03/10#,0)")
+        Query("insert into adjustvalue(tono,type,fromno,totype,amount,orderby) values('V0',7,'1','Purchase',1180,1)")
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR4_GSTR4(f))
+            Dim mnos = Function(name As String) Previewed.Single(Function(t) t.TableName = name).Rows.Cast(Of DataRow)().Select(Function(r) r("MNO").ToString).ToArray()
+            Assert.Equal({"V2"}, mnos("GSTR4_8A"))
+            Assert.Equal({"V0"}, mnos("GSTR4_8B_1"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Gstr4B2B_OneRowPerRegisteredSupplierInvoiceWithTotals()
         NewDatabase()
         Using frm = RunJob(Sub(f) pmsMdlGSTReports.MR_PGST4(f.dg, "PMS"))
