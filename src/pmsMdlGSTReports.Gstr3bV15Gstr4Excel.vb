@@ -106,16 +106,16 @@ Partial Module pmsMdlGSTReports
         Dim adccb As New OleDbConnection
         pmsOpenConnection(adccb)
         If File.Exists(Application.StartupPath + "\" + "OPERATION" + "\" + "GSTR_4_Offline_Utility_v3.3.xls") = False Then
-            ' The export goes on if any of the listed utility versions is present in the startup
-            ' folder.
+            ' With none of the listed utility versions in the startup folder, the user is told the
+            ' file is missing.
             If File.Exists(Application.StartupPath + "\" + "GSTR_4_Offline_Utility_v2.1.xls") = False And File.Exists(Application.StartupPath + "\" + "GSTR_4_Offline_Utility_v2.2.xls") = False And File.Exists(Application.StartupPath + "\" + "GSTR_4_Offline_Utility_v2.3.xls") = False And File.Exists(Application.StartupPath + "\" + "GSTR_4_Offline_Utility_v3.2.xls") = False And File.Exists(Application.StartupPath + "\" + "GSTR_4_Offline_Utility_v3.3.xls") = False Then
                 MessageBox.Show("FILE: GSTR_4_Offline_Utility_v3.3.xls Not Exist in PMS." & vbCrLf & "Please copy this file under folder:-" & Application.StartupPath)
                 adccb.Close()
                 Exit Function
             Else
-                ' If only 2.x versions are present, with no 3.2 or 3.3, the user is told the Excel
+                ' If only 2.x or 3.2 versions are present, with no 3.3, the user is told the Excel
                 ' is too old and nothing is filled.
-                If (File.Exists(Application.StartupPath + "\" + "GSTR_4_Offline_Utility_v2.1.xls") = True Or File.Exists(Application.StartupPath + "\" + "GSTR_4_Offline_Utility_v2.2.xls") = True Or File.Exists(Application.StartupPath + "\" + "GSTR_4_Offline_Utility_v2.3.xls") = True) And File.Exists(Application.StartupPath + "\" + "GSTR_4_Offline_Utility_v3.2.xls") = False And File.Exists(Application.StartupPath + "\" + "GSTR_4_Offline_Utility_v3.3.xls") = False Then
+                If (File.Exists(Application.StartupPath + "\" + "GSTR_4_Offline_Utility_v2.1.xls") = True Or File.Exists(Application.StartupPath + "\" + "GSTR_4_Offline_Utility_v2.2.xls") = True Or File.Exists(Application.StartupPath + "\" + "GSTR_4_Offline_Utility_v2.3.xls") = True Or File.Exists(Application.StartupPath + "\" + "GSTR_4_Offline_Utility_v3.2.xls") = True) And File.Exists(Application.StartupPath + "\" + "GSTR_4_Offline_Utility_v3.3.xls") = False Then
                     MessageBox.Show(" You have older Version of Excel " & vbCrLf & "FILE: GSTR_4_Offline_Utility_v3.3.xls Not Exist in PMS." & vbCrLf & "Please copy this file under folder:-" & Application.StartupPath)
                     adccb.Close()
                     Exit Function

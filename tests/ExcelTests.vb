@@ -161,6 +161,32 @@ Public Class ExcelTests
         Assert.Equal({"A-11", "G-7"}, Sheet(xls, "4-A&B(B2B)").Skip(3).Select(Function(r) r.Split("|"c)(1)))
     End Sub
 
+    ''' <summary>A first run with only the older v3.2 utility in the program folder.</summary>
+    <Fact>
+    Public Sub Gstr4OfflineUtility_FirstRunWithOnlyTheV32Utility_SaysItIsOlder()
+        NewDatabase()
+        Dim operation As String = Path.Combine(Application.StartupPath, "OPERATION")
+        Dim template As String = Path.Combine(Application.StartupPath, "GSTR_4_Offline_Utility_v3.2.xls")
+        If Directory.Exists(operation) Then Directory.Delete(operation, True)
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "OPERATION", "GSTR_4_Offline_Utility_v3.2.xls"), template, True)
+        ' The text of each message box shown (Mono's message box keeps it in msgbox_text).
+        Dim shown As New List(Of String)
+        Try
+            Using frm As New frmGSTNew, answers As New ReportsTests.DialogAnswers(Function(f)
+                                                                                      If Not f.GetType().Name.Contains("MessageBox") Then Return False
+                                                                                      shown.Add(CStr(f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f)))
+                                                                                      f.Close() : Return True
+                                                                                  End Function)
+                frm.Show()
+                mdlGSTR.GSTR4_GSTR4OfflineUtility(frm)
+            End Using
+            Assert.StartsWith(" You have older Version of Excel", Assert.Single(shown))
+        Finally
+            File.Delete(template)
+            TestFolder.CopyOperationFiles()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub GridExportToExcel_AddsEachGridAsASheetOfTheOneWorkbook()
         NewDatabase()
