@@ -1,8 +1,8 @@
 Partial Module pmsMdlGSTReports
     ''' <summary>
     ''' Fills dtMain with one row per credit or debit note line group for the period, plus totals in
-    ''' row 1. When flag is True it also rebuilds dtm with the template header rows followed by a
-    ''' copy of dtMain.
+    ''' row 1. When flag is True it also rebuilds dtm with the template header rows, dtMain's
+    ''' totals and a copy of its note rows.
     ''' </summary>
     Private Sub MR_PrepairDataTablePRGSTR4(dtMain As DataTable, FromDate As Date, ToDate As Date, asCon As OleDb.OleDbConnection, Optional ByRef dtm As DataTable = Nothing, Optional ByVal flag As Boolean = False)
         ' Any failing statement is skipped and the next one runs. A missing row or a null cell
@@ -396,13 +396,16 @@ aaa:
             Next
 
             For ac = 0 To dtMain.Rows.Count - 1
-                newdar = dtm.NewRow
-                dtm.Rows.Add(newdar)
+                If ac > 2 Then
+                    newdar = dtm.NewRow
+                    dtm.Rows.Add(newdar)
+                End If
                 ' All columns except the last are copied by index, so dtm and dtMain must keep the
-                ' same column order.
+                ' same column order. The heading rows 0 and 2 of dtm are kept, and the totals of
+                ' row 1 are copied.
                 For k = 0 To dtMain.Columns.Count - 2
-                    dtm.Rows(ac)(k) = dtMain.Rows(ac)(k)
-                    dtm.Rows(ac).Item(15) = "Add"
+                    If ac = 1 Or ac > 2 Then dtm.Rows(ac)(k) = dtMain.Rows(ac)(k)
+                    If ac > 2 Then dtm.Rows(ac).Item(15) = "Add"
                 Next
 
                 ' Column 7 is reverse charge. Credit notes get No. Debit notes take it from the

@@ -7,7 +7,7 @@ Partial Module pmsMdlGSTReports
     ''' <summary>
     ''' Fills dtMain with one row for each unregistered-party credit or debit note and rate,
     ''' plus totals in row 1. When flag is True, it also rebuilds dtm's columns and copies
-    ''' dtMain into dtm under heading rows.
+    ''' dtMain's totals and note rows into dtm under heading rows.
     ''' </summary>
     Friend Sub MR_PrepairDataTablePURGSTR4(dtMain As DataTable, FromDate As Date, ToDate As Date, asCon As OleDbConnection, Optional ByRef dtm As DataTable = Nothing, Optional ByVal flag As Boolean = False)
         ' Any runtime error moves on to the next statement, so a failed query, conversion or
@@ -498,13 +498,16 @@ Partial Module pmsMdlGSTReports
             Next
 
             ' Copies every dtMain column except the last, by position, into the dtm row with
-            ' the same index, starting at row 0, and sets column 14 to Add.
+            ' the same index, and sets column 14 of each note row to Add. The heading rows 0
+            ' and 2 of dtm are kept, and the totals of row 1 are copied.
             For m = 0 To dtMain.Rows.Count - 1
-                row = dtm.NewRow
-                dtm.Rows.Add(row)
+                If m > 2 Then
+                    row = dtm.NewRow
+                    dtm.Rows.Add(row)
+                End If
                 For i = 0 To dtMain.Columns.Count - 2
-                    dtm.Rows(m)(i) = dtMain.Rows(m)(i)
-                    dtm.Rows(m)(14) = "Add"
+                    If m = 1 Or m > 2 Then dtm.Rows(m)(i) = dtMain.Rows(m)(i)
+                    If m > 2 Then dtm.Rows(m)(14) = "Add"
                 Next
             Next
 

@@ -161,6 +161,29 @@ Public Class ExcelTests
         Assert.Equal({"A-11", "G-7"}, Sheet(xls, "4-A&B(B2B)").Skip(3).Select(Function(r) r.Split("|"c)(1)))
     End Sub
 
+    <Fact>
+    Public Sub Gstr4OfflineUtility_NoteSheetsKeepTheirHeadingRowsAboveTheTotalsAndNotes()
+        NewDatabase()
+        ' A debit note to an unregistered supplier (5B CDNUR) and one to the registered local supplier (5B CDNR).
+        GstFormsTests.Sql("insert into party(pcode, pname, accounttype, bstno, STATECODE, state, partytype) values(303, 'Cash Supplier', 2, '', '27', 'Maharashtra', 0)",
+                          "insert into Debit(creditno,csno,creditdate,pcode,gross,amount,prodtax,GSTUPLOADED,PREGST) values('D1','1',#07/15/2017#,303,118,118,18,0,0)",
+                          "insert into DebitDETAIL(creditno,pno1,batchno,taxtype,quantity,quantityfree,rate1,mrp,discountper,amount,taxamount,retinvno,retinvdate,productpos,status,scheme) values('D1',1,'B','GST18%',1,0,100,150,0,100,18,'1',#07/05/2017#,1,'','')",
+                          "update party set partytype=0 where pcode=301",
+                          "insert into Debit(creditno,csno,creditdate,pcode,gross,amount,prodtax,GSTUPLOADED,PREGST) values('D2','2',#07/16/2017#,301,118,118,18,0,0)",
+                          "insert into DebitDETAIL(creditno,pno1,batchno,taxtype,quantity,quantityfree,rate1,mrp,discountper,amount,taxamount,retinvno,retinvdate,productpos,status,scheme) values('D2',1,'B','GST18%',1,0,100,150,0,100,18,'A-11',#07/05/2017#,1,'','')")
+        Dim files = RunJob(Sub(f) mdlGSTR.GSTR4_GSTR4OfflineUtility(f))
+        Dim xls = files.Single(Function(f) Path.GetFileName(f).StartsWith("GSTR_4_Excel_Utility31Jul17") AndAlso f.EndsWith(".xls"))
+        ' Heading row, totals row (count of notes, then the note value), column headings, then the note.
+        Dim cdnur = Sheet(xls, "5B(CDNUR)")
+        Assert.Equal({"1", "118.00"}, {cdnur(1).Split("|"c)(0), cdnur(1).Split("|"c)(7)})
+        Assert.EndsWith("|Action", cdnur(2))
+        Assert.Equal({"D1"}, cdnur.Skip(3).Select(Function(r) r.Split("|"c)(0)))
+        Dim cdnr = Sheet(xls, "5B(CDNR)")
+        Assert.Equal({"1", "118.00"}, {cdnr(1).Split("|"c)(0), cdnr(1).Split("|"c)(8)})
+        Assert.EndsWith("|Action", cdnr(2))
+        Assert.Equal({"D2"}, cdnr.Skip(3).Select(Function(r) r.Split("|"c)(1)))
+    End Sub
+
     ''' <summary>A first run with only the older v3.2 utility in the program folder.</summary>
     <Fact>
     Public Sub Gstr4OfflineUtility_FirstRunWithOnlyTheV32Utility_SaysItIsOlder()
