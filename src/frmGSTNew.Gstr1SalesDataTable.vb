@@ -11,10 +11,9 @@ Partial Public Class frmGSTNew
 
 
     Private Sub asPrepairDataTableWithqueryGSTR1(ByVal dtMain As DataTable, ByVal TP As String, ByVal FromDate As Date, ByVal ToDate As Date, ByVal asCon As OleDbConnection, Optional lesscrdr As Integer = 0)
-        ' Any statement that throws is skipped and execution carries on. Because the row is
-        ' already added to dtMain, a failing assignment leaves that column unset rather than
-        ' stopping the build.
-        On Error Resume Next
+        ' A failing statement ends the build with its message and closes the progress bar; the
+        ' rows added before it stay in dtMain.
+        On Error GoTo DataFailed
         Dim asGrossLimit, asP As Object
         Dim asPlusSet, AsMinisSet, asAsli, asWrong, asFinalSign, asQty, asTouch, asorgrate As Object
         Dim asStr As String = ""
@@ -107,13 +106,13 @@ Partial Public Class frmGSTNew
                  " party.bstno = '') and Party.STATECODE <> '" & dtCompany.Rows(0)("STATECODE") & "',sale.gross >" & asGrossLimit & ",party.bstno <> '') and credit.creditdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  "
         End If
 
-        sqlstr4 = "SELECT ProductServe.ITC AS ITC, voucher.CSNO as no1, 1 AS tp,'PURREVERCE' AS DocType,'' as INVMODE, voucher.mno as invno, voucher.mdate as invdate, 0 as PartyCode, '' as PartyName, '' as bstno, '' as STATECODE, '' as StateName, ReverseChargeBasisAmount as gross, ITEMNO as ProductCode,ITEMNAME as ProductName, voucherrevchargedetail.PRODPACK as HSNCode, 0 as producttype,voucherrevchargedetail.gstProdCategory, '' as batchno, voucherrevchargedetail.quantity,voucherrevchargedetail.freequantity , 0 as repqty, voucherrevchargedetail.taxplan as taxper, voucherrevchargedetail.taxamt as tax, '' as orderno, Null as orderdate, voucherrevchargedetail.discountper, 0 as discountrs, 0 as DisForNet, voucherrevchargedetail.purchaserate as rate, 0 as orgrate, '' as status, '' as scheme,0 as rate1,0 as rate2, voucherrevchargedetail.mrp,0 as StateType, '' as RetInvno, Null as RetInvDate,voucherrevchargedetail.MRP, 0 as NetRate,0 as NetAmount,'' as partytaxnature,'' as pancardno,'' as Aadhaarno,'' as unitname " &
+        sqlstr4 = "SELECT ProductServe.ITC AS ITC, voucher.CSNO as no1, 1 AS tp,'PURREVERCE' AS DocType,'' as INVMODE, voucher.mno as invno, voucher.mdate as invdate, 0 as PartyCode, '' as PartyName, '' as bstno, '' as STATECODE, '' as StateName, ReverseChargeBasisAmount as gross, ITEMNO as ProductCode,ITEMNAME as ProductName, voucherrevchargedetail.PRODPACK as HSNCode, 0 as producttype,voucherrevchargedetail.gstProdCategory, '' as batchno, voucherrevchargedetail.quantity,voucherrevchargedetail.freequantity , 0 as repqty, voucherrevchargedetail.taxplan as taxper, voucherrevchargedetail.taxamt as tax, '' as orderno, Null as orderdate, voucherrevchargedetail.discountper, 0 as discountrs, 0 as DisForNet, voucherrevchargedetail.purchaserate as rate, 0 as orgrate, '' as status, '' as scheme,0 as rate1,0 as rate2, voucherrevchargedetail.mrp,0 as StateType, '' as RetInvno, Null as RetInvDate,voucherrevchargedetail.MRP, 0 as NetRate,0 as NetAmount,Null as partytaxnature,'' as pancardno,'' as Aadhaarno,'' as unitname " &
                   "FROM (voucher INNER JOIN voucherrevchargedetail ON voucher.mno = voucherrevchargedetail.sno) INNER JOIN ProductServe ON voucherrevchargedetail.pno1 = ProductServe.ITEMNO " &
                   "WHERE (((ProductServe.gstProdCategory) In (0,1))) and voucherstate=2 and voucher.ReverseChargeBasis=1  and " &
                   "voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
 
 
-        sqlstr3 = "SELECT ProductServe.ITC AS ITC, AutoInc as no1, 1 AS tp,'PURREVERCE' AS DocType,'' as INVMODE, Mjournal.mno as invno, Mjournal.mdate as invdate, 0 as PartyCode, '' as PartyName, '' as bstno, '' as STATECODE, '' as StateName, ReverseChargeBasisAmount as gross, ITEMNO as ProductCode,ITEMNAME as ProductName, mjournalrevchargedetail.PRODPACK as HSNCode, 0 as producttype,ProductServe.gstProdCategory, '' as batchno, mjournalrevchargedetail.quantity,mjournalrevchargedetail.freequantity , 0 as repqty, mjournalrevchargedetail.taxplan as taxper, mjournalrevchargedetail.taxamt as tax, '' as orderno, Null as orderdate, mjournalrevchargedetail.discountper, 0 as discountrs, 0 as DisForNet, mjournalrevchargedetail.purchaserate as rate, 0 as orgrate, '' as status, '' as scheme,0 as rate1,0 as rate2, mjournalrevchargedetail.mrp,0 as StateType, '' as RetInvno, Null as RetInvDate,mjournalrevchargedetail.MRP, 0 as NetRate,0 as NetAmount,'' as partytaxnature,'' as pancardno,'' as Aadhaarno,'' as unitname " &
+        sqlstr3 = "SELECT ProductServe.ITC AS ITC, AutoInc as no1, 1 AS tp,'PURREVERCE' AS DocType,'' as INVMODE, Mjournal.mno as invno, Mjournal.mdate as invdate, 0 as PartyCode, '' as PartyName, '' as bstno, '' as STATECODE, '' as StateName, ReverseChargeBasisAmount as gross, ITEMNO as ProductCode,ITEMNAME as ProductName, mjournalrevchargedetail.PRODPACK as HSNCode, 0 as producttype,ProductServe.gstProdCategory, '' as batchno, mjournalrevchargedetail.quantity,mjournalrevchargedetail.freequantity , 0 as repqty, mjournalrevchargedetail.taxplan as taxper, mjournalrevchargedetail.taxamt as tax, '' as orderno, Null as orderdate, mjournalrevchargedetail.discountper, 0 as discountrs, 0 as DisForNet, mjournalrevchargedetail.purchaserate as rate, 0 as orgrate, '' as status, '' as scheme,0 as rate1,0 as rate2, mjournalrevchargedetail.mrp,0 as StateType, '' as RetInvno, Null as RetInvDate,mjournalrevchargedetail.MRP, 0 as NetRate,0 as NetAmount,Null as partytaxnature,'' as pancardno,'' as Aadhaarno,'' as unitname " &
                   "FROM (Mjournal INNER JOIN mjournalrevchargedetail ON Mjournal.mno = mjournalrevchargedetail.sno) INNER JOIN ProductServe ON mjournalrevchargedetail.pno1 = ProductServe.ITEMNO " &
                   "WHERE (((ProductServe.gstProdCategory) In (0,1))) and voucherstate=2 and Mjournal.ReverseChargeBasis=1 and " &
                   "Mjournal.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# "
@@ -225,9 +224,9 @@ Partial Public Class frmGSTNew
             ' a*rate1/(a+b). For example, scheme "10+2", rate1 60 and quantity 12 give asTouch 600
             ' and a rate of 50. An empty scheme keeps rate1. Every other source selects status '',
             ' so these branches only ever apply to credit notes.
-            If asdtmain.Rows(i)("status") = "F" Or asdtmain.Rows(i)("status") = "B" Or asdtmain.Rows(i)("status") = "E" Then
+            If asdtmain.Rows(i)("status").ToString = "F" Or asdtmain.Rows(i)("status").ToString = "B" Or asdtmain.Rows(i)("status").ToString = "E" Then
 
-                asPlusSet = asdtmain.Rows(i)("scheme")
+                asPlusSet = asdtmain.Rows(i)("scheme").ToString
                 If asPlusSet = "" OrElse InStr(asPlusSet, "+") = 0 Then
                     asTouch = asdtmain.Rows(i)("rate1") * asdtmain.Rows(i)("quantity")
                 Else
@@ -245,7 +244,7 @@ Partial Public Class frmGSTNew
                 End If
                 asTaxRate = asTouch / asdtmain.Rows(i)("quantity")
 
-            ElseIf asdtmain.Rows(i)("status") = "P" Then
+            ElseIf asdtmain.Rows(i)("status").ToString = "P" Then
                 asTaxRate = (asdtmain.Rows(i)("rate2") - asdtmain.Rows(i)("rate1"))
             End If
 
@@ -393,6 +392,10 @@ Partial Public Class frmGSTNew
         Next
         ' This closes the progress bar that was opened before the loop.
         JK_Modprogress.JK_CloseProgressbar(True)
+        Exit Sub
+DataFailed:
+        JK_Modprogress.JK_CloseProgressbar(True)
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
 End Class

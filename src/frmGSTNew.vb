@@ -5,12 +5,11 @@ Partial Public Class frmGSTNew
 
     ' === GSTR-1 BEGIN ===
     Sub pmsGSTR1(frm1 As Object, TP As String, Optional Tag As Integer = 1)
-        ' Any failing statement is skipped and the run continues, so later steps work with
-        ' whatever the earlier ones left in the tables. This sub builds the sale and advance
-        ' grids, the GSTR-1 dataset and the print dataset for the dates picked in the dialog. TP
-        ' "AT" builds only advance rows, "ALL" builds both, and any other value builds only sale
-        ' rows.
-        On Error Resume Next
+        ' A failing statement ends the run with its message; the grids are still locked and the
+        ' connection closed. This sub builds the sale and advance grids, the GSTR-1 dataset and
+        ' the print dataset for the dates picked in the dialog. TP "AT" builds only advance rows,
+        ' "ALL" builds both, and any other value builds only sale rows.
+        On Error GoTo DataFailed
         Dim sqlString As Object, strOutwardDocs As Object
         Dim iFromDt As New DateTime
         Dim iToDt As New DateTime
@@ -44,9 +43,9 @@ Partial Public Class frmGSTNew
         dtTaxStructure = pmsFillTable("select * from taxplanstructure", cn)
         dtParty = pmsFillTable("select * from Party", cn)
         dtCompany = pmsFillTable("select * from Company", cn)
-        dtMain.Clear()
-        dtMain.Columns.Clear()
-        dtMain.Dispose()
+        dtMain?.Clear()
+        dtMain?.Columns.Clear()
+        dtMain?.Dispose()
         dtMain = New DataTable
         dtMain.TableName = "SaleTable"
 
@@ -63,9 +62,9 @@ Partial Public Class frmGSTNew
             dg.DataSource = dtMain
         End If
         ' The advance table is made anew on every run; only "ALL" and "AT" fill it.
-        dtAdvancePayment.Clear()
-        dtAdvancePayment.Columns.Clear()
-        dtAdvancePayment.Dispose()
+        dtAdvancePayment?.Clear()
+        dtAdvancePayment?.Columns.Clear()
+        dtAdvancePayment?.Dispose()
         dtAdvancePayment = New DataTable
         dtAdvancePayment.TableName = "AdvancePaymentTable"
 
@@ -175,8 +174,7 @@ Partial Public Class frmGSTNew
 
         'B2BCS
         dv = dtMain.DefaultView()
-        ' This needs at least one Company row. If there is none, this statement fails and is
-        ' skipped, so the view keeps the empty filter and this section gets every row.
+        ' This needs at least one Company row; without one the run ends here with its message.
         dv.RowFilter = "Documenttype<>'PURREVERCE' AND isnull(GSTIN,'')='' AND TAXPERCENT>0 AND IntegratedTaxAmount=0 AND STATECODE='" & dtCompany.Rows(0).Item("statecode") & "'"
         dt_AdjOfAdvance = dv.ToTable()
         dt_AdjOfAdvance.TableName = "tblGSTR1_7A1"
@@ -455,10 +453,15 @@ Partial Public Class frmGSTNew
         dsGSTR1Print.Tables.Add(dt_advmrtype1)
 
         ' LockGrids
+DataDone:
         asLockGrid(dg)
         ' Both grids are locked only after they are bound to the new tables.
         asLockGrid(dg1)
         cn.Close()
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
+        Resume DataDone
     End Sub
     ' === GSTR-1 END ===
 

@@ -226,6 +226,26 @@ Public Class Gstr1Tests
     End Sub
 
     <Fact>
+    Public Sub Gstr1All_FirstRunSaysNothing_LinesThatCannotBeReadAreSaid()
+        NewDatabase()
+        Dim shown As Integer = 0
+        Using frm As New frmGSTNew, answers As New ReportsTests.DialogAnswers(Function(f)
+                                                                                  If Not f.GetType().Name.Contains("MessageBox") Then Return False
+                                                                                  shown += 1 : f.Close() : Return True
+                                                                              End Function)
+            frm.Show()
+            ' As at the start of a session, before any job has made the detail tables.
+            mdlGSTR.dtMain = Nothing : mdlGSTR.dtAdvancePayment = Nothing
+            mdlGSTR.GSTR1_All(frm, "All", Nothing)
+            Assert.Equal(0, shown)
+            ' A database without the journal reverse-charge lines: the sale lines fail to load.
+            mdlCommon.pmsFillTable("drop table mjournalrevchargedetail", mdlCommon.pmsConnectionString)
+            mdlGSTR.GSTR1_All(frm, "All", Nothing)
+            Assert.Equal(1, shown)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Gstr1Report280817_ListsTheDocumentsIssued()
         NewDatabase()
         Using frm = RunJob(Sub(f) f.pmsGSTR1_280817("", "ALL", 1))
