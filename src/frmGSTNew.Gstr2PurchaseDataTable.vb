@@ -10,7 +10,9 @@ Partial Public Class frmGSTNew
     ''' used below.
     ''' </summary>
     Private Sub asPrepairDataTableWithqueryGSTR2(ByVal dtMain As DataTable, ByVal TP As String, ByVal FromDate As Date, ByVal ToDate As Date, ByVal asCon As OleDb.OleDbConnection, Optional ByVal oninvdt As Boolean = False)
-        On Error Resume Next
+        ' A failing statement, such as a missing column, ends the preparation with its message;
+        ' the rows added before it stay in dtMain.
+        On Error GoTo DataFailed
 
         ' These lookup tables are loaded once per call. pmsCalTaxAmt uses the tax plan and
         ' structure, asFilterParty uses the parties, and state matching uses row 0 of Company.
@@ -205,15 +207,15 @@ Partial Public Class frmGSTNew
 
             ' This is the default rate for the tax calculation. Debit-note rows with status F, B,
             ' E or P replace it below.
-            asentry = MR_GetSaleRate(asOrgRate, dtTemp.Rows(cnt).Item("rate"), dtItemTaxPlan)
+            asentry = MR_GetSaleRate(asOrgRate, txcNum(dtTemp.Rows(cnt).Item("rate")), dtItemTaxPlan)
 
 
             ' The scheme is read as "a+b", and the unit rate becomes rate1 * a / (a + b). For
             ' example, "10+2" with rate1 60 gives 60 * 10 / 12 = 50. An empty scheme, or one with no
             ' plus sign, uses rate1 as it is. A zero quantity keeps the rate above.
-            If (dtTemp.Rows(cnt).Item("status") = "F" Or dtTemp.Rows(cnt).Item("status") = "B" Or dtTemp.Rows(cnt).Item("status") = "E") And dtTemp.Rows(cnt).Item("quantity") <> 0 Then
+            If (dtTemp.Rows(cnt).Item("status").ToString = "F" Or dtTemp.Rows(cnt).Item("status").ToString = "B" Or dtTemp.Rows(cnt).Item("status").ToString = "E") And txcNum(dtTemp.Rows(cnt).Item("quantity")) <> 0 Then
 
-                asscheme = dtTemp.Rows(cnt).Item("scheme")
+                asscheme = dtTemp.Rows(cnt).Item("scheme").ToString
 
                 If asscheme = "" Or InStr(asscheme, "+") = 0 Then
                     asentry = dtTemp.Rows(cnt).Item("rate1") * dtTemp.Rows(cnt).Item("quantity")
@@ -237,7 +239,7 @@ Partial Public Class frmGSTNew
                 ' a per-unit rate.
                 asentry = asentry / dtTemp.Rows(cnt).Item("quantity")
 
-            ElseIf dtTemp.Rows(cnt).Item("status") = "P" Then
+            ElseIf dtTemp.Rows(cnt).Item("status").ToString = "P" Then
                 ' This is the same rate difference the debit-note select already returns as rate.
                 asentry = (dtTemp.Rows(cnt).Item("rate2") - dtTemp.Rows(cnt).Item("rate1"))
 
@@ -380,6 +382,9 @@ Partial Public Class frmGSTNew
 
         Next
 
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
 End Class

@@ -8,9 +8,9 @@ Partial Public Class frmGSTNew
 
     Private Sub asPrepairDataTableWithqueryGSTR2_g010917(ByVal dtMain As DataTable, ByVal TP As String, ByVal FromDate As Date,
                                                          ByVal ToDate As Date, ByVal asCon As OleDb.OleDbConnection)
-        ' Any statement that raises an error is skipped and execution carries on, so a row that
-        ' fails partway stays in dtMain with only some columns filled.
-        On Error Resume Next
+        ' A failing statement ends the preparation with its message; the rows added before it
+        ' stay in dtMain.
+        On Error GoTo DataFailed
 
         ' These are reloaded on every call: dtTaxPlan and dtTaxStructure feed pmsCalTaxAmt,
         ' dtParty gives names for tax party codes, and dtCompany gives the home state.
@@ -315,6 +315,9 @@ Partial Public Class frmGSTNew
         Next
 
 
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
 End Class

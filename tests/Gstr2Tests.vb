@@ -214,6 +214,20 @@ Public Class Gstr2Tests
     End Sub
 
     <Fact>
+    Public Sub Gstr2DataPreparation_LinesThatCannotBeRead_AreSaid()
+        ' The debit note D1 has no status or scheme and the bill 4 no lines: nothing to say.
+        NewDatabase()
+        Query("insert into purchase(sno,invno,invdate,sdate,pcode,gross,total,ReverseChargeBasis,autoinc) values('4','A-12',#2024/04/06#,#2024/04/06#,1,0,0,0,4)")
+        RunJob(Sub(f) mdlGSTR.GSTR2_All(f, "All", "ALL")).Dispose()
+        Assert.Empty(Messages)
+        ' A database without the journal reverse-charge lines: the purchase lines fail to load,
+        ' and that is said.
+        Query("drop table mjournalrevchargedetail")
+        RunJob(Sub(f) mdlGSTR.GSTR2_All(f, "All", "ALL")).Dispose()
+        Assert.Equal(1, Messages.Count)
+    End Sub
+
+    <Fact>
     Public Sub Gstr2WindowReports_B2B_ListsRegisteredSupplierInvoices()
         NewDatabase()
         Using frm = RunJob(Sub(f) mdlGSTR.GSTR2_WindowReports(f))
