@@ -88,6 +88,7 @@ Public Class Gstr1Tests
     Private Shared Function RunJob(job As Action(Of frmGSTNew), Optional pick As Action(Of JK_FrmCusparty) = Nothing) As frmGSTNew
         Dim frm As New frmGSTNew
         frm.Show()
+        Messages = New HashSet(Of Form)
         ' A picker form is shown again by the next picker, so a form is answered again once its
         ' last answer is past.
         Dim answered As New Dictionary(Of Form, Date)
@@ -105,6 +106,7 @@ Public Class Gstr1Tests
                                        If pick IsNot Nothing Then pick(DirectCast(f, JK_FrmCusparty))
                                        DirectCast(f, JK_FrmCusparty).btnOK.PerformClick()
                                    Else
+                                       If f.GetType().Name.Contains("MessageBox") Then Messages.Add(f)
                                        Dim b = f.Controls.Find("btnOption2", True).FirstOrDefault()
                                        If b IsNot Nothing Then DirectCast(b, Button).PerformClick() Else f.Close()
                                    End If
@@ -118,6 +120,9 @@ Public Class Gstr1Tests
         End Try
         Return frm
     End Function
+
+    ''' <summary>The message boxes RunJob closed in its last run.</summary>
+    Private Shared Messages As New HashSet(Of Form)
 
     Private Shared Function Tick(text As String) As Action(Of JK_FrmCusparty)
         Return Sub(p)
@@ -228,21 +233,14 @@ Public Class Gstr1Tests
     <Fact>
     Public Sub Gstr1All_FirstRunSaysNothing_LinesThatCannotBeReadAreSaid()
         NewDatabase()
-        Dim shown As Integer = 0
-        Using frm As New frmGSTNew, answers As New ReportsTests.DialogAnswers(Function(f)
-                                                                                  If Not f.GetType().Name.Contains("MessageBox") Then Return False
-                                                                                  shown += 1 : f.Close() : Return True
-                                                                              End Function)
-            frm.Show()
-            ' As at the start of a session, before any job has made the detail tables.
-            mdlGSTR.dtMain = Nothing : mdlGSTR.dtAdvancePayment = Nothing
-            mdlGSTR.GSTR1_All(frm, "All", Nothing)
-            Assert.Equal(0, shown)
-            ' A database without the journal reverse-charge lines: the sale lines fail to load.
-            mdlCommon.pmsFillTable("drop table mjournalrevchargedetail", mdlCommon.pmsConnectionString)
-            mdlGSTR.GSTR1_All(frm, "All", Nothing)
-            Assert.Equal(1, shown)
-        End Using
+        ' As at the start of a session, before any job has made the detail tables.
+        mdlGSTR.dtMain = Nothing : mdlGSTR.dtAdvancePayment = Nothing
+        RunJob(Sub(f) mdlGSTR.GSTR1_All(f, "All", Nothing)).Dispose()
+        Assert.Empty(Messages)
+        ' A database without the journal reverse-charge lines: the sale lines fail to load.
+        mdlCommon.pmsFillTable("drop table mjournalrevchargedetail", mdlCommon.pmsConnectionString)
+        RunJob(Sub(f) mdlGSTR.GSTR1_All(f, "All", Nothing)).Dispose()
+        Assert.Equal(1, Messages.Count)
     End Sub
 
     <Fact>
@@ -259,22 +257,16 @@ Public Class Gstr1Tests
     <Fact>
     Public Sub Gstr1Report280817_FirstRunSaysNothing_ACompanyWithoutItsRowIsSaid()
         NewDatabase()
-        Dim shown As Integer = 0
-        Using frm As New frmGSTNew, answers As New ReportsTests.DialogAnswers(Function(f)
-                                                                                  If Not f.GetType().Name.Contains("MessageBox") Then Return False
-                                                                                  shown += 1 : f.Close() : Return True
-                                                                              End Function)
-            frm.Show()
-            ' As at the start of a session, before any job has made the detail tables.
-            mdlGSTR.dtMain = Nothing : mdlGSTR.dtAdvancePayment = Nothing
-            frm.pmsGSTR1_280817("", "ALL", 1)
-            Assert.Equal(0, shown)
-            ' Without the company row there is no home state to cut the sections by.
-            mdlCommon.pmsFillTable("delete from Company", mdlCommon.pmsConnectionString)
-            frm.pmsGSTR1_280817("", "ALL", 1)
-            Assert.Equal(1, shown)
-            Assert.Null(mdlGSTR.dsGSTR1Print.Tables("tblGSTR1_7A1"))
-        End Using
+        ' As at the start of a session, before any job has made the detail tables.
+        mdlGSTR.dtMain = Nothing : mdlGSTR.dtAdvancePayment = Nothing
+        RunJob(Sub(f) f.pmsGSTR1_280817("", "ALL", 1)).Dispose()
+        Assert.Empty(Messages)
+        ' Without the company row there is no home state to cut the sale lines and the sections
+        ' by, and each says so.
+        mdlCommon.pmsFillTable("delete from Company", mdlCommon.pmsConnectionString)
+        RunJob(Sub(f) f.pmsGSTR1_280817("", "ALL", 1)).Dispose()
+        Assert.Equal(2, Messages.Count)
+        Assert.Null(mdlGSTR.dsGSTR1Print.Tables("tblGSTR1_7A1"))
     End Sub
 
     <Fact>
