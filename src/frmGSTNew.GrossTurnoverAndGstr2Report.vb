@@ -6,8 +6,8 @@ Partial Public Class frmGSTNew
 
     ''' <summary>
     ''' Builds the one-row Header table from three sources: firm details from dtCompany, which must
-    ''' already hold a row, the return period, and turnover totals from the current and previous
-    ''' year databases.
+    ''' already hold a row, the return period, and turnover totals from the previous year
+    ''' database and, for the quarter before the period, from the current one.
     ''' </summary>
     Private Sub dorlelioLoadGrossGSTR1(asCon As OleDbConnection, FromDAte As Date, ToDate As Date)
         ' A failing statement is skipped and the rest still run, so any value not reached stays
@@ -119,19 +119,20 @@ Partial Public Class frmGSTNew
             End If
         End If
 
-        ''Current Year
-        Dim asCurDate As Date = Today.Date
-        ' Current-year totals run up to today's date, not to ToDate; the chosen period only fills
-        ' ReturnPeriodFrom and ReturnPeriodTo. Access reads a #...# date literal month first.
-        qry = "select sum(gross) as tot from sale where invdate<=#" & Format(asCurDate, "MM\/dd\/yyyy") & "#"
+        ''Previous Quarter
+        ' The quarter before the one the chosen period starts in: asQtrFrom to asCurDate, its last
+        ' day. Access reads a #...# date literal month first.
+        Dim asCurDate As Date = DateSerial(FromDAte.Year, ((FromDAte.Month - 1) \ 3) * 3 + 1, 1).AddDays(-1)
+        Dim asQtrFrom As Date = asCurDate.AddDays(1).AddMonths(-3)
+        qry = "select sum(gross) as tot from sale where invdate>=#" & Format(asQtrFrom, "MM\/dd\/yyyy") & "# and invdate<=#" & Format(asCurDate, "MM\/dd\/yyyy") & "#"
         dtTemp1 = dorlelioFillTable(qry, asCon)
         dorlelioCloseConnection(asCon)
         If dtTemp1.Rows.Count > 0 Then
             gTotal = Val(dtTemp1.Rows(0)("tot").ToString)
         End If
-        rowT(8) = gTotal
+        rowT(9) = gTotal
         gTotal = 0
-        qry = "select 1 as tp, sum(gross) as tot from sale  where invdate<=#" & Format(asCurDate, "MM\/dd\/yyyy") & "# union select 2 as tp, sum(gross) as tot from credit  where creditdate<=#" & Format(asCurDate, "MM\/dd\/yyyy") & "#"
+        qry = "select 1 as tp, sum(gross) as tot from sale  where invdate>=#" & Format(asQtrFrom, "MM\/dd\/yyyy") & "# and invdate<=#" & Format(asCurDate, "MM\/dd\/yyyy") & "# union select 2 as tp, sum(gross) as tot from credit  where creditdate>=#" & Format(asQtrFrom, "MM\/dd\/yyyy") & "# and creditdate<=#" & Format(asCurDate, "MM\/dd\/yyyy") & "#"
         dtTemp1 = dorlelioFillTable(qry, asCon)
         dorlelioCloseConnection(asCon)
         For I = 0 To dtTemp1.Rows.Count - 1
@@ -142,16 +143,16 @@ Partial Public Class frmGSTNew
                 gTotal = gTotal - IIf(IsDBNull(dtTemp1.Rows(I)("tot")), 0, dtTemp1.Rows(I)("tot"))
             End If
         Next
-        rowT(9) = gTotal
+        rowT(10) = gTotal
 
         gTotal = 0
-        qry = "select sum(gross)-sum(prodwisediscount) as tot from sale  where invdate<=#" & Format(asCurDate, "MM\/dd\/yyyy") & "#"
+        qry = "select sum(gross)-sum(prodwisediscount) as tot from sale  where invdate>=#" & Format(asQtrFrom, "MM\/dd\/yyyy") & "# and invdate<=#" & Format(asCurDate, "MM\/dd\/yyyy") & "#"
         dtTemp1 = dorlelioFillTable(qry, asCon)
         dorlelioCloseConnection(asCon)
         If dtTemp1.Rows.Count > 0 Then
             gTotal = Val(dtTemp1.Rows(0)("tot").ToString)
         End If
-        rowT(10) = gTotal
+        rowT(11) = gTotal
 
     End Sub
     ''' <summary>

@@ -7,9 +7,9 @@ Partial Public Class frmGSTNew
 
     ''' <summary>
     ''' Builds the one-row "Header" table: firm details from dtCompany, sale totals from the
-    ''' database file of the highest-numbered company in companylist, and sale totals from the
-    ''' current database up to today. With On Error Resume Next, a failing statement is skipped, so
-    ''' that field keeps DBNull or the previous value.
+    ''' database file of the highest-numbered company in companylist, and sale totals of the
+    ''' quarter before the chosen period from the current database. With On Error Resume Next, a
+    ''' failing statement is skipped, so that field keeps DBNull or the previous value.
     ''' </summary>
     Private Sub pmsLoadGrossGSTR2(ByVal asCon As OleDbConnection)
         On Error Resume Next
@@ -113,23 +113,24 @@ Partial Public Class frmGSTNew
         End If
 
         Dim ldtCurr As New DataTable
-        ' The current figures have no lower date bound. They cover every sale up to and including
-        ' today.
-        Dim ldZCurQtr1 As Date = Today.Date
+        ' The previous-quarter figures cover the quarter before the one the chosen period (cdt1)
+        ' starts in, from ldZQtrFrom to its last day ldZCurQtr1.
+        Dim ldZCurQtr1 As Date = DateSerial(cdt1.Year, ((cdt1.Month - 1) \ 3) * 3 + 1, 1).AddDays(-1)
+        Dim ldZQtrFrom As Date = ldZCurQtr1.AddDays(1).AddMonths(-3)
         ' Jet reads #...# date literals month-first, hence the MM/dd/yyyy pattern.
-        lsQuery = "select sum(gross) as tot from sale where invdate<=#" & Format(ldZCurQtr1, "MM\/dd\/yyyy") & "#"
+        lsQuery = "select sum(gross) as tot from sale where invdate>=#" & Format(ldZQtrFrom, "MM\/dd\/yyyy") & "# and invdate<=#" & Format(ldZCurQtr1, "MM\/dd\/yyyy") & "#"
         ldtCurr = pmsFillTable(lsQuery, asCon)
         pmsCloseConnection(asCon)
         If ldtCurr.Rows.Count > 0 Then
             lnValue = ldtCurr.Rows(0)("tot")
         End If
-        lrNewHExcell(8) = lnValue
+        lrNewHExcell(9) = lnValue
         lnValue = 0
 
         lsQuery = "select 1 as tp, sum(gross) as tot from sale  " & _
-                  "where invdate<=#" & Format(ldZCurQtr1, "MM\/dd\/yyyy") & "# union " & _
+                  "where invdate>=#" & Format(ldZQtrFrom, "MM\/dd\/yyyy") & "# and invdate<=#" & Format(ldZCurQtr1, "MM\/dd\/yyyy") & "# union " & _
                   "select 2 as tp, sum(gross) as tot from credit  " & _
-                  "where creditdate<=#" & Format(ldZCurQtr1, "MM\/dd\/yyyy") & "#"
+                  "where creditdate>=#" & Format(ldZQtrFrom, "MM\/dd\/yyyy") & "# and creditdate<=#" & Format(ldZCurQtr1, "MM\/dd\/yyyy") & "#"
 
         ldtCurr = pmsFillTable(lsQuery, asCon)
         pmsCloseConnection(asCon)
@@ -142,18 +143,18 @@ Partial Public Class frmGSTNew
                 lnValue = lnValue - Val(ldtCurr.Rows(lnc)("tot").ToString)
             End If
         Next
-        lrNewHExcell(9) = lnValue
+        lrNewHExcell(10) = lnValue
         lnValue = 0
 
         lsQuery = "select sum(gross)-sum(prodwisediscount) as tot from sale " & _
-           " where invdate<=#" & Format(ldZCurQtr1, "MM\/dd\/yyyy") & "#"
+           " where invdate>=#" & Format(ldZQtrFrom, "MM\/dd\/yyyy") & "# and invdate<=#" & Format(ldZCurQtr1, "MM\/dd\/yyyy") & "#"
         ldtCurr = pmsFillTable(lsQuery, asCon)
         pmsCloseConnection(asCon)
 
         If ldtCurr.Rows.Count > 0 Then
             lnValue = Val(ldtCurr.Rows(0)("tot").ToString)
         End If
-        lrNewHExcell(10) = lnValue
+        lrNewHExcell(11) = lnValue
 
     End Sub
 

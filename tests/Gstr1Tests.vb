@@ -169,6 +169,14 @@ Public Class Gstr1Tests
     End Sub
 
     <Fact>
+    Public Sub Gstr1All_HeaderHasThePreviousQuarterTurnoverInItsColumns()
+        ' March, the quarter before April: a sale of 5000 less 200 discount and a credit note of 500.
+        NewDatabase(SaleInsert & "('S0','A','0',#2024/03/20#,3,5000,5000,'GST18%',1)", "update sale set prodwisediscount=200 where invno='S0'", CreditInsert & "('C0','0',#2024/03/25#,3,500,500,-1)")
+        RunJob(Sub(f) mdlGSTR.GSTR1_All(f, "All", Nothing)).Dispose()
+        Assert.Equal("5000|4500|4800", String.Join("|", mdlGSTR.dtHeader.Rows(0).ItemArray.Skip(9).Take(3)))
+    End Sub
+
+    <Fact>
     Public Sub Gstr1AllMenuItemHandler_LeavesReportAndSyncOnForGstr1()
         NewDatabase()
         Dim item As New ToolStripMenuItem("All") With {.Tag = "ALL"}

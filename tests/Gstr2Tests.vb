@@ -201,6 +201,16 @@ Public Class Gstr2Tests
     End Sub
 
     <Fact>
+    Public Sub Gstr2DataPreparation_All_HeaderHasThePreviousQuarterTurnoverInItsColumns()
+        ' March, the quarter before April: a sale of 5000 less 200 discount and a credit note of 500.
+        NewDatabase()
+        Query("insert into sale(invno,invdate,pcode,gross,prodwisediscount) values('S0',#2024/03/20#,5,5000,200)")
+        Query("insert into credit(creditno,creditdate,pcode,gross) values('C0',#2024/03/25#,5,500)")
+        RunJob(Sub(f) mdlGSTR.GSTR2_All(f, "All", "ALL")).Dispose()
+        Assert.Equal("5000|4500|4800", String.Join("|", mdlGSTR.dtHeader.Rows(0).ItemArray.Skip(9).Take(3)))
+    End Sub
+
+    <Fact>
     Public Sub Gstr2DataPreparation_DebitNote_SupplierWithoutGstinIsB2C()
         NewDatabase()
         Query("insert into party(pcode,pname,STATECODE,accounttype,partytype) values(9,'New Supplier','27',2,0)")
