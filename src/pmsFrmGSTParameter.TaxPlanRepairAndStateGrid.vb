@@ -179,7 +179,8 @@ Partial Public Class pmsFrmGSTParameter
         asDtable = pmsFillTable(ttlCmd, asCon)
 
         ' A null state is turned into an empty string so it can be shown and grouped. The update
-        ' in btnOIUpdateStates uses the same IIF, so these rows can still be matched there.
+        ' in btnOIUpdateStates reads a null state or code as empty, so these rows can still be
+        ' matched there.
         ttlCmd = "Select distinct IIF([state] IS NULL,'',[STATE]) AS STATENAME, statecode, count(*) as tot from party where accounttype in (1,2) group by [state],statecode "
         Dim asDtable1 As New DataTable
         asDtable1 = pmsFillTable(ttlCmd, asCon)
@@ -300,9 +301,9 @@ Partial Public Class pmsFrmGSTParameter
             End If
 
             If asNewCode <> "" Then
-                ' Parties are matched on the old state/code pair shown in the grid, limited to
-                ' account types 1 and 2 as in the fill query.
-                ttlCmd = "Update Party set [state]='" & asCmbText.Replace("'", "''") & "' , statecode='" & asNewCode.Replace("'", "''") & "' where iif([state] is null,'',[state])='" & asState.Replace("'", "''") & "' and statecode='" & asStCode.Replace("'", "''") & "' and accounttype in (1,2)"
+                ' Parties are matched on the old state/code pair shown in the grid, a null one
+                ' as empty, limited to account types 1 and 2 as in the fill query.
+                ttlCmd = "Update Party set [state]='" & asCmbText.Replace("'", "''") & "' , statecode='" & asNewCode.Replace("'", "''") & "' where iif([state] is null,'',[state])='" & asState.Replace("'", "''") & "' and iif(statecode is null,'',statecode)='" & asStCode.Replace("'", "''") & "' and accounttype in (1,2)"
                 Dim lnRowEffected As Integer = 0
                 lnRowEffected = pmsRunQuery(ttlCmd, asCon)
 

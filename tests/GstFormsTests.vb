@@ -500,6 +500,24 @@ Public Class GstFormsTests
     End Sub
 
     <Fact>
+    Public Sub GstParameters_StateGrid_PartyWithoutStateOrCodeTakesTheChosenState()
+        NewGstDatabase()
+        Sql("insert into party(pcode, pname, accounttype) values(401, 'Buyer', 1)")
+        Using frm As New pmsFrmGSTParameter
+            frm.Show()
+            Application.DoEvents()
+            frm.TabControl1.SelectedTab = frm.TabPage3
+            frm.btnTab3FillState.PerformClick()
+            ' The grid's one row, the buyer with no state and no code, is given Maharashtra.
+            frm.dgStateMaster.Rows(0).Cells(3).Value = "27" : frm.dgStateMaster.Rows(0).Cells(4).Value = "27"
+            Using New DialogAnswers("OK")
+                frm.btnOIUpdateStates.PerformClick()
+            End Using
+        End Using
+        Assert.Equal("27", mdlCommon.pmsFillTable("select statecode from party where pcode=401", mdlCommon.pmsConnectionString).Rows(0)(0))
+    End Sub
+
+    <Fact>
     Public Sub GstParameters_RepairTaxPlan_RemovesTheDuplicateAndKeepsEveryPlanWithItsValues()
         NewGstDatabase()
         Sql("update taxplan set TAXINQTY=2.5, showkot='K' where taxname='IGST18%'",
