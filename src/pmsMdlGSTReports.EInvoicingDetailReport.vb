@@ -2,7 +2,8 @@ Imports System.Data.OleDb
 Imports System.IO.Compression
 Partial Module pmsMdlGSTReports
     Private Sub MRV_EINVOICINGREPORT(dtMain As DataTable, FromDate As Date, ToDate As Date, asCon As OleDbConnection, bill_no As String, dtMn As DataTable, Optional useCusParty As Boolean = True, Optional ExNilAll As Boolean = False, Optional ExNilHsn As Boolean = False, Optional ExAll As Boolean = False, Optional ExHsn As Boolean = False, Optional NilAll As Boolean = False, Optional NilHsn As Boolean = False, Optional NonGstAll As Boolean = False, Optional NonGstHsn As Boolean = False, Optional NonOpt As Boolean = False, Optional pflag As Boolean = False, Optional ByVal prjnm As String = "PMS")
-        On Error Resume Next
+        ' A failing step ends the report with its message.
+        On Error GoTo DataFailed
         Dim tblfilddet As New DataTable
         Dim rowDet As DataRow
         Dim tblprod As New DataTable
@@ -329,7 +330,9 @@ Partial Module pmsMdlGSTReports
             dtMain.Rows(1).Item(12) = Format(totb2c, "########0.00")
 
         End If
-
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
 

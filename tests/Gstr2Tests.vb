@@ -782,6 +782,18 @@ Public Class Gstr2Tests
     End Sub
 
     <Fact>
+    Public Sub EInvoiceFormB_InvoicesThatCannotBeRead_AreSaid()
+        ' The ordinary run says only that it exported the two sheets.
+        NewDatabase()
+        WrittenFiles(Sub(f) mdlGSTR.MRV_EInvoicingSystemFormB(f))
+        Assert.Equal(2, Messages.Count)
+        ' A database without the transport master: the invoices fail to load, and that is said.
+        Query("drop table TransportMaster")
+        WrittenFiles(Sub(f) mdlGSTR.MRV_EInvoicingSystemFormB(f))
+        Assert.Equal(3, Messages.Count)
+    End Sub
+
+    <Fact>
     Public Sub EwbPreparationTool_ListsTheSaleLinesOfThePickedParties()
         NewDatabase()
         ' The picker's rows are All, Register Wise and UnRegister Wise; only choice is ticked.
