@@ -11,7 +11,8 @@ Partial Module pmsMdlGSTReports
                                Optional ByVal ExHsn As Boolean = False, Optional ByVal NilAll As Boolean = False, Optional ByVal NilHsn As Boolean = False,
                                Optional ByVal NonGstAll As Boolean = False, Optional ByVal NonGstHsn As Boolean = False, Optional ByVal NonOpt As Boolean = False, Optional pflag As Boolean = False, Optional ByVal prjnm As String = "PMS")
 
-        On Error Resume Next
+        ' A failing step ends the sheet with its message.
+        On Error GoTo DataFailed
         Dim dtMK As New DataTable, dtPK As New DataTable, dtAK As New DataTable, drNew As DataRow, asstk As String, asbilldtr As Integer, i As Integer, j As Integer, k As Integer, R3 As Integer, asstk4 As String, astds1 As String, slNo As Integer _
        , arrayf() As String, ste3 As String, ggtd() As String, slNo2 As Integer, pan As Integer, gst As Integer, cin As Long, reg As Boolean, filepath As String, fstring As String, cntc2 As Integer, ste As String, agst As String, kk As Integer, invamt1 As Double _
         , invamt As Double, osamt As Double, prvinv As String, invamt2 As Double, ccnt1 As Integer, ccnt2 As Integer, ccnt3 As Integer, ccnt4 As Integer, ccnt5 As Integer, Joins As String, Joins2 As String, joins1 As String, _
@@ -497,7 +498,9 @@ Partial Module pmsMdlGSTReports
             dtMain.Rows(1)(11) = Format(invamt, "########0.00")
             dtMain.Rows(1)(12) = Format(osamt, "########0.00")
         End If
-
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 #End Region
 

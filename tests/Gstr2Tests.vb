@@ -834,4 +834,16 @@ Public Class Gstr2Tests
         Assert.Equal({"27TRANS1234T1Z5|Fast Movers|9000000000|Maharashtra"}, Under(file, "Tranporter", "Transporter ID *", "Transporter Name *", "Mobile No *", "State *"))
     End Sub
 
+    <Fact>
+    Public Sub MastersPreparationTool_ClientsThatCannotBeRead_AreSaid()
+        ' The ordinary run says only that it wrote the workbook.
+        NewDatabase()
+        WrittenFiles(Sub(f) mdlGSTR.MRV_EWAYBILLSYSTEM(f, 3))
+        Assert.Equal(1, Messages.Count)
+        ' A database without the transport master: the clients fail to load, and that is said.
+        Query("drop table TransportMaster")
+        WrittenFiles(Sub(f) mdlGSTR.MRV_EWAYBILLSYSTEM(f, 3))
+        Assert.Equal(2, Messages.Count)
+    End Sub
+
 End Class
