@@ -9,8 +9,11 @@ Partial Public Class pmsFrmMDI
     Private Sub GstrAutoHomeButton_Click(sender As Object, e As EventArgs)
         Dim dlg As New pmsFrmGSTR1AutoGenerate
         If dlg.ShowDialog(Me) <> DialogResult.OK Then Exit Sub
-        On Error Resume Next
+        On Error GoTo DataFailed
         mdlGSTR.GSTR1_GenerateExcelForOfflineUtilityV22_Auto(NewGstChild(), dlg.Options)
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub GstrAutoHomeHost_Resize(sender As Object, e As EventArgs)

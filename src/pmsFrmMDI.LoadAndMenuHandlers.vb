@@ -60,24 +60,36 @@ Partial Public Class pmsFrmMDI
 
     '---GSTR-1-----------------------------------------------------------------------------------
     Private Sub InvoiceTypeWiseReportsToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles InvoiceTypeWiseReportsToolStripMenuItem.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         mdlGSTR.GSTR1_WindowReports(NewGstChild())
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub InvoiceTypeWiseReportsToolStripMenuItem1_Click(sender As Object, e As EventArgs) Handles InvoiceTypeWiseReportsToolStripMenuItem1.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         mdlGSTR.GSTR1_CrystalReport(NewGstChild())
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub GenerateExcelForEWayBillToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles GenerateExcelForEWayBillToolStripMenuItem.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         mdlGSTR.GSTR1_GenerateExcelForEWayBill(NewGstChild())
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     '---GSTR-2-----------------------------------------------------------------------------------
     Private Sub GenerateGSTR2OfflineUtilityToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles GenerateGSTR2OfflineUtilityToolStripMenuItem.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         mdlGSTR.GSTR2_GenerateGSTR2OfflineUtility(NewGstChild())
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     ''' <summary>
@@ -85,67 +97,103 @@ Partial Public Class pmsFrmMDI
     ''' AT), which is passed on with the Text.
     ''' </summary>
     Private Sub AllToolStripMenuItem1_Click(sender As Object, e As EventArgs) Handles AllToolStripMenuItem1.Click, InvoicesToolStripMenuItem1.Click, CreditDebitNoteToolStripMenuItem1.Click, ReverseTaxInputToolStripMenuItem1.Click, AdvanceTaxReceiptToolStripMenuItem1.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         mdlGSTR.GSTR2_All(NewGstChild(), sender.Text, sender.Tag)
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub InvoiceTypeWiseReportsToolStripMenuItem2_Click(sender As Object, e As EventArgs) Handles InvoiceTypeWiseReportsToolStripMenuItem2.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         mdlGSTR.GSTR2_WindowReports(NewGstChild())
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     '---GSTR-3-----------------------------------------------------------------------------------
     Private Sub GSTR3BReportToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles GSTR3BReportToolStripMenuItem.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         mdlGSTR.GSTR3_GSTR3BReport(NewGstChild(), "All")
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub GSTR3ToolStripMenuItem2_Click(sender As Object, e As EventArgs) Handles GSTR3ToolStripMenuItem2.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         mdlGSTR.GSTR3_GSTR3T(NewGstChild())
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub GSTR3BExcelUtilityToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles GSTR3BExcelUtilityToolStripMenuItem.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         mdlGSTR.GSTR3_GSTR3BExcelUtility(NewGstChild())
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub GSTR3BExcelUtilityAutoToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles GSTR3BExcelUtilityAutoToolStripMenuItem.Click
         Dim dlg As New pmsFrmGSTR3BAutoGenerate
         If dlg.ShowDialog(Me) <> DialogResult.OK Then Exit Sub
-        On Error Resume Next
+        On Error GoTo DataFailed
         mdlGSTR.GSTR3_GSTR3BExcelUtility_Auto(NewGstChild(), dlg.Options)
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     '---GSTR-4 / GSTR-9---------------------------------------------------------------------------
     Private Sub GSTR4OfflineUtilityToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles GSTR4OfflineUtilityToolStripMenuItem.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         mdlGSTR.GSTR4_GSTR4OfflineUtility(NewGstChild())
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub GSTR4ToolStripMenuItem1_Click(sender As Object, e As EventArgs) Handles GSTR4ToolStripMenuItem1.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         mdlGSTR.GSTR4_GSTR4(NewGstChild())
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub GRAPHDemoToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles GRAPHDemoToolStripMenuItem.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         mdlGSTR.GSTR4_GRAPHDemo(NewGstChild())
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub GRAPHDemo2ToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles GRAPHDemo2ToolStripMenuItem.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         mdlGSTR.GSTR4_GRAPHDEMO2(NewGstChild())
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub DashboardToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles DashboardToolStripMenuItem.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         mdlGSTR.GSTR4_Dashboard(NewGstChild())
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub GenerateExcelForOfflineUtilityToolStripMenuItem1_Click(sender As Object, e As EventArgs) Handles GenerateExcelForOfflineUtilityToolStripMenuItem1.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         mdlGSTR.GSTR9_GenerateExcelForOfflineUtility(NewGstChild())
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub ExitToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles ExitToolStripMenuItem.Click
@@ -154,83 +202,131 @@ Partial Public Class pmsFrmMDI
 
     '---GST Report-------------------------------------------------------------------------------
     Private Sub HSNSummaryToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles HSNSummaryToolStripMenuItem.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         mdlGSTR.GSTR_HSNSUMMARYOUTREPORT(NewGstChild())
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub HSNBillCopyDateWiseToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles HSNBillCopyDateWiseToolStripMenuItem.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         mdlGSTR.GSTR_HSNBILLCOPYOUTREPORT(NewGstChild())
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub HSNSummaryToolStripMenuItem1_Click(sender As Object, e As EventArgs) Handles HSNSummaryToolStripMenuItem1.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         mdlGSTR.GSTR_HSNSUMMARYINREPORT(NewGstChild())
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub HSNBillCopyDateWiseToolStripMenuItem1_Click(sender As Object, e As EventArgs) Handles HSNBillCopyDateWiseToolStripMenuItem1.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         mdlGSTR.GSTR_HSNBILLCOPYINREPORT(NewGstChild())
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub TaxStructureListToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles TaxStructureListToolStripMenuItem.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         mdlGSTR.GSTR_TaxStructureListReport(NewGstChild())
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub HSNWiseTaxListWithTaxPlanToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles HSNWiseTaxListWithTaxPlanToolStripMenuItem.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         mdlGSTR.GstR_HsnWiseTaxListWithTaxPlan(NewGstChild())
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub ReverseChargeReportToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles ReverseChargeReportToolStripMenuItem.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         mdlGSTR.GstR_ReverseChargeReport(NewGstChild())
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub AdjustedToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles AdjustedToolStripMenuItem.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         mdlGSTR.GstR_AdvanceReceiptReportAdjusted(NewGstChild())
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub UnAdjustedToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles UnAdjustedToolStripMenuItem.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         mdlGSTR.GstR_AdvanceReceiptReportUnAdjusted(NewGstChild())
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub ALLToolStripMenuItem2_Click(sender As Object, e As EventArgs) Handles ALLToolStripMenuItem2.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         mdlGSTR.GstR_AdvanceReceiptReportAll(NewGstChild())
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub AdjustedToolStripMenuItem1_Click(sender As Object, e As EventArgs) Handles AdjustedToolStripMenuItem1.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         mdlGSTR.GstR_AdvPaymentReportAdjusted(NewGstChild())
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub UnAdjustedToolStripMenuItem1_Click(sender As Object, e As EventArgs) Handles UnAdjustedToolStripMenuItem1.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         mdlGSTR.GstR_AdvPaymentReportUnAdjusted(NewGstChild())
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub ALLToolStripMenuItem3_Click(sender As Object, e As EventArgs) Handles ALLToolStripMenuItem3.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         mdlGSTR.GstR_AdvPaymentReportAll(NewGstChild())
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub INTERINTRASTATEINOUTReportToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles INTERINTRASTATEINOUTReportToolStripMenuItem.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         mdlGSTR.GstR_InterstateInOut(NewGstChild())
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub GSTInputOutputReportToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles GSTInputOutputReportToolStripMenuItem.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         mdlGSTR.GstR_InputOutputReport(NewGstChild())
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub GSTLedgerToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles GSTLedgerToolStripMenuItem.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         mdlGSTR.GstR_ElectronicCashLedger(NewGstChild())
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     '---GST Reporting (hidden menu)---------------------------------------------------------------

@@ -32,9 +32,9 @@ Partial Public Class pmsFrmMDI
     Private reportPathAttentionIsOn As Boolean
 
     Private Sub ElectronicCreditLedgerForRegisteredPersonToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles ElectronicCreditLedgerForRegisteredPersonToolStripMenuItem.Click
-        ' On Error Resume Next makes any failure here silent and every later statement still runs,
-        ' so the report routine can be called even if the form did not show.
-        On Error Resume Next
+        ' A failing statement, in the form or in the report routine, ends the click with its
+        ' message; the job window stays open as far as it was filled.
+        On Error GoTo DataFailed
         Dim frmGst As frmGSTNew
         frmGst = New frmGSTNew
         ' MdiParent is set before Show so the form opens inside this window; every click opens a
@@ -43,20 +43,26 @@ Partial Public Class pmsFrmMDI
         frmGst.WindowState = FormWindowState.Maximized
         frmGst.Show()
         mdlGSTR.GstR_ElectronicCreditLedgerOfRegisteredPerson(frmGst)
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub InvoiceTypeWiseReportsToolStripMenuItem3_Click(sender As Object, e As EventArgs) Handles InvoiceTypeWiseReportsToolStripMenuItem3.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         Dim frmGst As frmGSTNew
         frmGst = New frmGSTNew
         frmGst.MdiParent = Me
         frmGst.WindowState = FormWindowState.Maximized
         frmGst.Show()
         mdlGSTR.GSTR1_WindowReports_Vr1_5(frmGst)
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub GstDataValidation_Click(sender As Object, e As EventArgs) Handles GstDataValidation.Click, DataValidationForUpdateToolStripMenuItem.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         Dim frmGst As frmGSTNew
         'Data Validation for update------------------------------------------------------------------------
         frmGst = New frmGSTNew
@@ -64,10 +70,13 @@ Partial Public Class pmsFrmMDI
         frmGst.WindowState = FormWindowState.Maximized
         frmGst.Show()
         mdlGSTR.GSTR1_DataValidationForUpdate(frmGst)
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub ADDITIONALREPORTToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles ADDITIONALREPORTToolStripMenuItem.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         Dim frmGst As frmGSTNew
         'Additional Reports for GSTR------------------------------------------------------------------------
         frmGst = New frmGSTNew
@@ -76,10 +85,13 @@ Partial Public Class pmsFrmMDI
         frmGst.Show()
         mdlGSTR.GSTR1_AdditionalReports(frmGst)
         'Additional Reports For GSTR------------------------------------------------------------------------
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub ALLToolStripMenuItem4_Click(sender As Object, e As EventArgs) Handles ALLToolStripMenuItem4.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         Dim frmGst As frmGSTNew
         'All GSTR One------------------------------------------------------------------------
         frmGst = New frmGSTNew
@@ -90,10 +102,13 @@ Partial Public Class pmsFrmMDI
         ' GSTR1_All differ only in which item raised the click.
         mdlGSTR.GSTR1_All(frmGst, sender.Text, sender.Tag)
         'All GSTR One------------------------------------------------------------------------
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub CREDITDEBITNOTEToolStripMenuItem2_Click(sender As Object, e As EventArgs) Handles CREDITDEBITNOTEToolStripMenuItem2.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         Dim frmGst As frmGSTNew
         'All GSTR One------------------------------------------------------------------------
         frmGst = New frmGSTNew
@@ -102,10 +117,13 @@ Partial Public Class pmsFrmMDI
         frmGst.Show()
         mdlGSTR.GSTR1_All(frmGst, sender.Text, sender.Tag)
         'All GSTR One------------------------------------------------------------------------
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub REVERSETAXINPUTToolStripMenuItem2_Click(sender As Object, e As EventArgs) Handles REVERSETAXINPUTToolStripMenuItem2.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         Dim frmGst As frmGSTNew
         'All GSTR One------------------------------------------------------------------------
         frmGst = New frmGSTNew
@@ -114,10 +132,13 @@ Partial Public Class pmsFrmMDI
         frmGst.Show()
         mdlGSTR.GSTR1_All(frmGst, sender.Text, sender.Tag)
         'All GSTR One------------------------------------------------------------------------
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub ADVANCETAXRECEIPTToolStripMenuItem2_Click(sender As Object, e As EventArgs) Handles ADVANCETAXRECEIPTToolStripMenuItem2.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         Dim frmGst As frmGSTNew
         'All GSTR One------------------------------------------------------------------------
         frmGst = New frmGSTNew
@@ -126,10 +147,13 @@ Partial Public Class pmsFrmMDI
         frmGst.Show()
         mdlGSTR.GSTR1_All(frmGst, sender.Text, sender.Tag)
         'All GSTR One------------------------------------------------------------------------
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub HSNBILLWISEToolStripMenuItem1_Click(sender As Object, e As EventArgs) Handles HSNBILLWISEToolStripMenuItem1.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         Dim frmGst As frmGSTNew
         'HSN Bill Wise for GSTR 1
         frmGst = New frmGSTNew
@@ -137,20 +161,26 @@ Partial Public Class pmsFrmMDI
         frmGst.WindowState = FormWindowState.Maximized
         frmGst.Show()
         mdlGSTR.GSTR1_HSNBILLWISE(frmGst)
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub FORMBToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles FORMBToolStripMenuItem.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         Dim frmGst As frmGSTNew
         frmGst = New frmGSTNew
         frmGst.MdiParent = Me
         frmGst.WindowState = FormWindowState.Maximized
         frmGst.Show()
         mdlGSTR.MRV_EInvoicingSystemFormB(frmGst)
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub EWBPREPARATIONTOOLToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles EWBPREPARATIONTOOLToolStripMenuItem.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         Dim frmGst As frmGSTNew
         frmGst = New frmGSTNew
         frmGst.MdiParent = Me
@@ -159,10 +189,13 @@ Partial Public Class pmsFrmMDI
         ' The same routine serves three menu items, told apart only by the mode argument 1, 2 or
         ' 3.
         mdlGSTR.MRV_EWAYBILLSYSTEM(frmGst, 1)
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub CEWBPREPARATIONTOOLToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles CEWBPREPARATIONTOOLToolStripMenuItem.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         Dim frmGst As frmGSTNew
 
         frmGst = New frmGSTNew
@@ -170,20 +203,26 @@ Partial Public Class pmsFrmMDI
         frmGst.WindowState = FormWindowState.Maximized
         frmGst.Show()
         mdlGSTR.MRV_EWAYBILLSYSTEM(frmGst, 2)
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub MASTERPREPAToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles MASTERPREPAToolStripMenuItem.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         Dim frmGst As frmGSTNew
         frmGst = New frmGSTNew
         frmGst.MdiParent = Me
         frmGst.WindowState = FormWindowState.Maximized
         frmGst.Show()
         mdlGSTR.MRV_EWAYBILLSYSTEM(frmGst, 3)
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub GenerateExcelForOfflineUtilityVr19LatestToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles GenerateExcelForOfflineUtilityVr19LatestToolStripMenuItem.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         Dim frmGst As frmGSTNew
         'Generate Excel for Offline Utility-----------------------------------------------------------------------
         frmGst = New frmGSTNew
@@ -192,10 +231,13 @@ Partial Public Class pmsFrmMDI
         frmGst.Show()
         mdlGSTR.GSTR1_GenerateExcelForOfflineUtility(frmGst, False)
         'Generate Excel for Offline Utility-----------------------------------------------------------------------
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub GenerateExcelForOfflineUtilityVr19LatestToolStripMenuItemFast_Click(sender As Object, e As EventArgs) Handles GenerateExcelForOfflineUtilityVr19LatestToolStripMenuItemFast.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         Dim frmGst As frmGSTNew
         ' The fast export needs prepared data; if fnPrepairRecPos returns False, a message is
         ' shown and no form is opened.
@@ -210,10 +252,13 @@ Partial Public Class pmsFrmMDI
         frmGst.Show()
         mdlGSTR.GSTR1_GenerateExcelForOfflineUtility(frmGst, True)
         'Generate Excel for Offline Utility-----------------------------------------------------------------------
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub Tsmi_GenerateExcelForOfflineUtilityVr20_Click(sender As Object, e As EventArgs) Handles Tsmi_GenerateExcelForOfflineUtilityVr20.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         Dim frmGst As frmGSTNew
         'Generate Excel for Offline Utility-----------------------------------------------------------------------
         frmGst = New frmGSTNew
@@ -223,11 +268,14 @@ Partial Public Class pmsFrmMDI
         mdlGSTR.GSTR1_GenerateExcelForOfflineUtilityV20(frmGst)
         'Generate Excel for Offline Utility-----------------------------------------------------------------------
 
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
 
     Private Sub TSMI_GenerateExcelForOfflineUtilityVr21_Click(sender As Object, e As EventArgs) Handles TSMI_GenerateExcelForOfflineUtilityVr21.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         Dim frmGst As frmGSTNew
         'Generate Excel for Offline Utility-----------------------------------------------------------------------
         frmGst = New frmGSTNew
@@ -236,6 +284,9 @@ Partial Public Class pmsFrmMDI
         frmGst.Show()
         mdlGSTR.GSTR1_GenerateExcelForOfflineUtilityV21(frmGst)
         'Generate Excel for Offline Utility-----------------------------------------------------------------------
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub TSMI_GenerateExcelForOfflineUtilityVr22Auto_Click(sender As Object, e As EventArgs) Handles TSMI_GenerateExcelForOfflineUtilityVr22Auto.Click
@@ -244,7 +295,7 @@ Partial Public Class pmsFrmMDI
     End Sub
 
     Private Sub TSMI_GenerateExcelForOfflineUtilityVr22_Click(sender As Object, e As EventArgs) Handles TSMI_GenerateExcelForOfflineUtilityVr22.Click
-        On Error Resume Next
+        On Error GoTo DataFailed
         Dim frmGst As frmGSTNew
         'Generate Excel for Offline Utility-----------------------------------------------------------------------
         frmGst = New frmGSTNew
@@ -253,6 +304,9 @@ Partial Public Class pmsFrmMDI
         frmGst.Show()
         mdlGSTR.GSTR1_GenerateExcelForOfflineUtilityV22(frmGst)
         'Generate Excel for Offline Utility-----------------------------------------------------------------------
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
 

@@ -63,6 +63,23 @@ Public Class MainWindowTests
     End Sub
 
     <Fact>
+    Public Sub ReportMenu_DataFileGone_SaysWhyTheJobWindowStaysEmpty()
+        Using mdi As pmsFrmMDI = OpenMainWindow()
+            mdlCommon.pmsConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & Path.Combine(Path.GetTempPath(), "gone_" & Guid.NewGuid().ToString("N") & ".db")
+            ' The text of each message box shown (Mono's message box keeps it in msgbox_text).
+            Dim shown As New List(Of String)
+            Using answers As New ReportsTests.DialogAnswers(Function(f)
+                                                                If Not f.GetType().Name.Contains("MessageBox") Then Return False
+                                                                shown.Add(CStr(f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f)))
+                                                                f.Close() : Return True
+                                                            End Function)
+                MenuItem(mdi, "TaxStructureListToolStripMenuItem").PerformClick()
+            End Using
+            Assert.StartsWith("Could not find file", Assert.Single(shown))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub HiddenGstReportingItems_OpenAsFrmGstOnTheirGstType()
         Using mdi As pmsFrmMDI = OpenMainWindow()
             ' The form totals the sales gross on load, so the data holds one sale.
