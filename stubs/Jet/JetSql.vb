@@ -72,7 +72,7 @@ Namespace Global.System.Data.OleDb
                         PendingError = Nothing
                         Try
                             Using r = cmd.ExecuteReader()
-                                Dim dt = ReadTable(r)
+                                Dim dt = ReadTable(r, text)
                                 r.Close()
                                 affected = r.RecordsAffected
                                 If PendingError IsNot Nothing Then Throw New OleDbException(PendingError.Message, PendingError)
@@ -169,7 +169,7 @@ Namespace Global.System.Data.OleDb
             Return Nothing
         End Function
 
-        Private Function ReadTable(r As SqliteDataReader) As DataTable
+        Private Function ReadTable(r As SqliteDataReader, Optional sql As String = Nothing) As DataTable
             Dim dt As New DataTable()
             Dim n = r.FieldCount
             If n = 0 Then Return dt
@@ -196,6 +196,9 @@ Namespace Global.System.Data.OleDb
             End While
             For i = 0 To n - 1
                 Dim t = ColumnType(decl(i), rows, i)
+                ' Jet types a Sum as a number, also when it has only Nulls to add
+                If decl(i) Is Nothing AndAlso sql IsNot Nothing AndAlso names(i) <> "" AndAlso rows.All(Function(v) v(i) Is Nothing OrElse TypeOf v(i) Is DBNull) AndAlso
+                   Regex.IsMatch(sql, "\bsum\s*\((?:[^()]|\([^()]*\))*\)\s+as\s+\[?" & Regex.Escape(names(i)) & "(\W|$)", RegexOptions.IgnoreCase) Then t = GetType(Double)
                 Dim nm = If(String.IsNullOrEmpty(names(i)), "Expr" & (1000 + i), names(i))
                 Dim k = 1, baseNm = nm
                 While dt.Columns.Contains(nm)
