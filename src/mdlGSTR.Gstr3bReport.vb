@@ -15,9 +15,9 @@ Partial Module mdlGSTR
     ''' options decide which routines fill the data and whether credit and debit notes are deducted.
     ''' </summary>
     Public Sub GSTR3_GSTR3BReport(ByVal frm As Object, ByVal Rptname As String)
-        ' Any runtime error is skipped and the next statement runs, so a failed query or Compute
-        ' leaves its variable at the value it already held, usually the zero set just before.
-        On Error Resume Next
+        ' A failing statement, such as a failed query or Compute, ends the report with its message
+        ' and closes the connection; no preview is shown.
+        On Error GoTo DataFailed
         Dim CN As New OleDbConnection
         Dim atext, aheading, acolwid, acolalign As Object
         pmsOpenConnection(CN)
@@ -381,8 +381,8 @@ Partial Module mdlGSTR
         GSTR3Btab_3_2.Columns.Add("[3.2]", GetType(String)) : GSTR3Btab_3_2.Columns.Add("placeofsupply", GetType(String))
         GSTR3Btab_3_2.Columns.Add("TotalTaxableValue", GetType(Double)) : GSTR3Btab_3_2.Columns.Add("AmountOfIntegratedTax", GetType(Double))
         Dim ptx As String = "" : Dim dtxs As DataTable : dtxs = New DataTable
-        ' dt3 is the SaleTable when it exists. Otherwise it is the empty table from 183, and no
-        ' 3.2 state rows are built.
+        ' dt3 is the SaleTable when it exists. Otherwise it is the empty table from 183, which has
+        ' no statecode column, so the report ends at ToTable below with its message.
         Dim dvxs As DataView = New DataView(dt3) : Dim sltxr As String = ""
         ptx = dsGSTR1.Tables("company").Rows(0).Item("statecode")
         dtxs = dvxs.ToTable(True, "statecode", "StateName")
@@ -780,6 +780,11 @@ Partial Module mdlGSTR
         End If
         CN.Close() : CN.Dispose()
 
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
+        frm.lblProcess.Text = ""
+        CN.Close() : CN.Dispose()
     End Sub
 
 End Module

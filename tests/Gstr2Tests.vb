@@ -287,6 +287,25 @@ Public Class Gstr2Tests
     End Sub
 
     <Fact>
+    Public Sub Gstr3BReport_OrdinaryRunSaysNothing_MissingCompanyRowIsSaid()
+        NewDatabase()
+        RunJob(Sub(f) mdlGSTR.GSTR3_GSTR3BReport(f, "All")).Dispose()
+        Assert.Empty(Messages)
+        PopupChoice = 1
+        Try
+            RunJob(Sub(f) mdlGSTR.GSTR3_GSTR3BReport(f, "All")).Dispose()
+        Finally
+            PopupChoice = 2
+        End Try
+        Assert.Empty(Messages)
+        ' Without the company row the home state cannot be read: that is said, and no preview.
+        Query("delete from company")
+        RunJob(Sub(f) mdlGSTR.GSTR3_GSTR3BReport(f, "All")).Dispose()
+        Assert.NotEmpty(Messages)
+        Assert.Empty(Previewed)
+    End Sub
+
+    <Fact>
     Public Sub Gstr3BReport_CompositionSupplierNilRatedPurchaseCountsOnceIn5A()
         NewDatabase()
         Query("insert into party(pcode,pname,bstno,STATECODE,accounttype,partytype) values(9,'Composition Supplier','27GGGGG6666G1Z5','27',2,1)")
