@@ -434,6 +434,7 @@ Partial Module dorlelioMdlGSTReports
         dtMain.Columns.Add(New System.Data.DataColumn("3-2A", GetType(Object)))
         dtMain.Columns.Add(New System.Data.DataColumn("3-2B", GetType(Object)))
         dtMain.Columns.Add(New System.Data.DataColumn("3-2C", GetType(Object)))
+        dtMain.Columns.Add(New System.Data.DataColumn("3-2D", GetType(Object)))
         tmpstr = ""
         tmpstr2 = ""
         strTime1 = ""
@@ -485,7 +486,8 @@ Partial Module dorlelioMdlGSTReports
             mflt = dtDetail.Rows(Cntr)("StateName").ToString & " " & dtDetail.Rows(Cntr)("ddouble")
             tamt = 0
             ' Column 0 (_TYPE) is always "a". Column 1 (3-2A) takes "code-name" of the state,
-            ' column 2 (3-2B) the rate sum and column 3 (3-2C) the type 1 tax.
+            ' column 2 (3-2B) the rate sum, column 3 (3-2C) the type 1 tax and column 4 (3-2D) the
+            ' type 4 tax.
             dtMain.Rows(ftax)(0) = "a"
             ' Column 1 is written only when both the state code and the state name are non-blank.
             If (IsDBNull(Conversion.Str(dtDetail.Rows(Cntr)("StateCode"))) = False And dtDetail.Rows(Cntr)("StateCode").ToString <> "") And (IsDBNull(dtDetail.Rows(Cntr)("StateName")) = False And dtDetail.Rows(Cntr)("StateName").ToString <> "") Then
