@@ -4,9 +4,9 @@ Partial Module pmsMdlGSTReports
     ''' pflag is set, it also copies the rows into dtMain and fills the summary line.
     ''' </summary>
     Private Sub MR_B2CLGSTREPORT(ByVal dtMain As DataTable, ByVal FromDate As Date, ByVal ToDate As Date, ByVal asCon As OleDb.OleDbConnection, Optional ByVal useCusParty As Boolean = True, Optional ByVal ExNilAll As Boolean = False, Optional ByVal ExNilHsn As Boolean = False, Optional ByVal ExAll As Boolean = False, Optional ByVal ExHsn As Boolean = False, Optional ByVal NilAll As Boolean = False, Optional ByVal NilHsn As Boolean = False, Optional ByVal NonGstAll As Boolean = False, Optional ByVal NonGstHsn As Boolean = False, Optional ByVal NonOpt As Boolean = False, Optional ByVal pflag As Boolean = False, Optional ByVal prjnm As String = "PMS")
-        ' Any runtime error moves on to the next statement, so a failed query or a missing row
-        ' does not stop the method.
-        On Error Resume Next
+        ' A failing step, such as a failed query or a missing row, ends the method with its
+        ' message.
+        On Error GoTo DataFailed
         Dim dtstk As New DataTable
         Dim dsty As New DataTable
         Dim dtty As New DataTable
@@ -510,9 +510,10 @@ Partial Module pmsMdlGSTReports
         Next
 
 
-        ' This name is the key read back below. gsthsn must already be set and must not already
-        ' hold a table of this name, since DataSet table names are unique.
+        ' This name is the key read back below. gsthsn must already be set; a table of this name
+        ' from an earlier run is replaced, since DataSet table names are unique.
         dtty.TableName = "B2CL DETAIL"
+        If gsthsn.Tables.Contains("B2CL DETAIL") Then gsthsn.Tables.Remove("B2CL DETAIL")
         gsthsn.Tables.Add(dtty)
         If pflag = True Then
             dRow = dtMain.NewRow
@@ -562,5 +563,8 @@ Partial Module pmsMdlGSTReports
             dtMain.Rows(1).Item(6) = Format(d2210, "########0.00")
             dtMain.Rows(1).Item(7) = Format(d2240, "########0.00")
         End If
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 End Module

@@ -777,4 +777,26 @@ Public Class Gstr1Tests
             Next
         End Using
     End Sub
+
+    <Fact>
+    Public Sub B2clMain_SecondRunShowsTheBillsLeft_ATaxLedgerWithoutColumnsIsSaid()
+        NewDatabase()
+        pmsMdlGSTReports.gsthsn.Tables.Clear()
+        Dim shown As Integer = 0
+        Using frm As New frmGSTNew, answers As New ReportsTests.DialogAnswers(Function(f)
+                                                                                  If Not f.GetType().Name.Contains("MessageBox") Then Return False
+                                                                                  shown += 1 : f.Close() : Return True
+                                                                              End Function)
+            frm.Show()
+            ' As the B2CL button calls it, on the seed, after S2 is deleted and after a tax ledger
+            ' is added that has no [104_ON_AMT_Cess] column on Sale_TaxAc.
+            For Each change In {"", "delete from sale where invno='S2'", "insert into party(pcode,pname,accounttype) values(104,'Cess',20)"}
+                If change <> "" Then mdlCommon.pmsFillTable(change, mdlCommon.pmsConnectionString)
+                pmsMdlGSTReports.MR_B2CLGST_MAIN(frm.dg, "PMS", 1, mrflag:=True)
+                Application.DoEvents()
+                Assert.Equal(change = "", GridText(frm.dg).Contains("S2"))
+                Assert.Equal(If(change.Contains("104"), 1, 0), shown)
+            Next
+        End Using
+    End Sub
 End Class
