@@ -345,6 +345,19 @@ Public Class Gstr1Tests
     End Sub
 
     <Fact>
+    Public Sub B2bVr15_HotelProject_ListsTheCheckoutOfARegisteredGuest()
+        ' The hotel project (HMS) takes checkouts, restaurant bills and food and service bills.
+        NewDatabase("insert into checkin(checkinno,STATECODE,bstno,name) values('K1','24','24CCCCC2222C1Z5','Gujarat Dealer')",
+                    "insert into checkout(checkinno,CheckOutNo,CheckOutDate,gross) values('K1','1',#2024/04/08#,2360)",
+                    "insert into checkoutdetail(CheckOutNo,roomno,TaxPer,Days,Disper,Rate) values('1','R1','IGST18%','2',0,1000)",
+                    "insert into room(roomno,gstProdCategory) values('R1',1)")
+        Using dg As New DataGridView
+            pmsMdlGSTReports.MR_B2BGST_Vr1_5(dg, "HMS", 1)
+            Assert.Contains(GridText(dg).Split("|"c), Function(r) r.StartsWith("24CCCCC2222C1Z5;Gujarat Dealer;CHKOUT-1;"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub WindowReportsB2CS_LessCredit_DeductsTheNoteFromItsOwnRateOnly()
         ' A local 5% sale of 1000 with a credit note of 100, beside the local 18% sale S3 of 500.
         NewDatabase("insert into taxplan(taxname,applicablefor,account,percent,taxsur,afterbefore,orderby,printname,TaxOnRate,TaxOnFree,CalculateOn,LessPerOnAmt,TAXINQTY,schemewisetaxplan) values('GST5%',1,101,2.5,1,1,1,'5%',1,0,2,0,0,0)",
