@@ -416,44 +416,44 @@ Partial Module pmsMdlGSTReports
             End If
 
             Dim dtB2Ss As DataTable = New DataTable
-            dtB2Ss = dtMain.DefaultView.ToTable(True, "GSTIN of Supplier")
+            dtB2Ss = ds.DefaultView.ToTable(True, "GSTIN of Supplier")
             NoOfData = dtB2Ss.Rows.Count
             dtB2Ss.Dispose()
             dtB2Ss = New DataTable
-            dtB2Ss = dtMain.DefaultView.ToTable(True, "Invoice Number")
+            dtB2Ss = ds.DefaultView.ToTable(True, "Invoice Number")
             TotalNoInvoice = dtB2Ss.Rows.Count
             dtB2Ss.Dispose()
             dtB2Ss = New DataTable
             ' Distinct (number, value) pairs count an invoice once even when it spans several
             ' rates. For example, invoice 101 worth 1180 with rows at 5 and 18 adds 1180, not
             ' 2360.
-            dtB2Ss = dtMain.DefaultView.ToTable(True, "Invoice Number", "Invoice Value")
+            dtB2Ss = ds.DefaultView.ToTable(True, "Invoice Number", "Invoice Value")
             TotalInvValue = Val(dtB2Ss.Compute("sum([Invoice Value])", "").ToString)
-            TotalTaxValue = Val(dtMain.Compute("sum([Taxable Value])", "").ToString)
-            TotalIntegrated = Val(dtMain.Compute("sum([Integrated Tax Paid])", "").ToString)
-            TotalCentralTax = Val(dtMain.Compute("sum([Central Tax Paid])", "").ToString)
-            TotalStateTax = Val(dtMain.Compute("sum([State/UT Tax Paid])", "").ToString)
-            CESSAmount = Val(dtMain.Compute("sum([Cess Paid])", "").ToString)
+            TotalTaxValue = Val(ds.Compute("sum([Taxable Value])", "").ToString)
+            TotalIntegrated = Val(ds.Compute("sum([Integrated Tax Paid])", "").ToString)
+            TotalCentralTax = Val(ds.Compute("sum([Central Tax Paid])", "").ToString)
+            TotalStateTax = Val(ds.Compute("sum([State/UT Tax Paid])", "").ToString)
+            CESSAmount = Val(ds.Compute("sum([Cess Paid])", "").ToString)
 
-            ' Row 1 holds the totals: column 1 is distinct GSTINs, 2 is distinct invoice numbers,
-            ' 4 is invoice value, 9 to 13 are taxable value and taxes, and 15 to 18 are availed
-            ' ITC. Amounts are text with two decimals and no grouping, so 12345.6 becomes
-            ' "12345.60".
-            dtMain.Rows(1)(1) = NoOfData
-            dtMain.Rows(1)(2) = TotalNoInvoice
-            dtMain.Rows(1)(4) = Format(TotalInvValue, "#########0.00")
-            dtMain.Rows(1)(9) = Format(TotalTaxValue, "#########0.00")
-            dtMain.Rows(1)(10) = Format(TotalIntegrated, "#########0.00")
-            dtMain.Rows(1)(11) = Format(TotalCentralTax, "#########0.00")
-            dtMain.Rows(1)(12) = Format(TotalStateTax, "#########0.00")
-            dtMain.Rows(1)(13) = Format(CESSAmount, "#########0.00")
+            ' Row 1 holds the totals under the captions of row 0: column 0 is distinct GSTINs, 1
+            ' is distinct invoice numbers, 3 is invoice value, 8 to 12 are taxable value and
+            ' taxes, and 14 to 17 are availed ITC. Amounts are text with two decimals and no
+            ' grouping, so 12345.6 becomes "12345.60".
+            dtMain.Rows(1)(0) = NoOfData
+            dtMain.Rows(1)(1) = TotalNoInvoice
+            dtMain.Rows(1)(3) = Format(TotalInvValue, "#########0.00")
+            dtMain.Rows(1)(8) = Format(TotalTaxValue, "#########0.00")
+            dtMain.Rows(1)(9) = Format(TotalIntegrated, "#########0.00")
+            dtMain.Rows(1)(10) = Format(TotalCentralTax, "#########0.00")
+            dtMain.Rows(1)(11) = Format(TotalStateTax, "#########0.00")
+            dtMain.Rows(1)(12) = Format(CESSAmount, "#########0.00")
 
             ' Availed ITC totals repeat the tax-paid totals because the query selects the same
             ' sums for both.
-            dtMain.Rows(1)(15) = Format(TotalIntegrated, "#########0.00")
-            dtMain.Rows(1)(16) = Format(TotalCentralTax, "#########0.00")
-            dtMain.Rows(1)(17) = Format(TotalStateTax, "#########0.00")
-            dtMain.Rows(1)(18) = Format(CESSAmount, "#########0.00")
+            dtMain.Rows(1)(14) = Format(TotalIntegrated, "#########0.00")
+            dtMain.Rows(1)(15) = Format(TotalCentralTax, "#########0.00")
+            dtMain.Rows(1)(16) = Format(TotalStateTax, "#########0.00")
+            dtMain.Rows(1)(17) = Format(CESSAmount, "#########0.00")
 
             TotalTaxValue = 0
             TotalInvValue = 0

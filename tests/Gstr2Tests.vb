@@ -250,6 +250,19 @@ Public Class Gstr2Tests
     End Sub
 
     <Fact>
+    Public Sub B2bGstr2Section_TotalsRowCountsAndSumsTheInvoicesUnderItsCaptions()
+        ' The GSTR-2 B2B section with its totals row (mrflag): row 0 captions, row 1 totals.
+        NewDatabase()
+        pmsMdlGSTReports.gsthsn.Tables.Clear()
+        Using dg As New DataGridView
+            pmsMdlGSTReports.MR_B2BGST2_Main(dg, "PMS", 1, mrflag:=True)
+            Dim dt = DirectCast(dg.DataSource, DataTable)
+            Assert.Equal({"No. of Suppliers=2", "No. of Invoices=2", "Total Invoice Value=3540.00", "Total Taxable Value=3000.00", "Total Integrated Tax Paid=360.00", "Total Availed ITC Cess=0.00"},
+                         {0, 1, 3, 8, 9, 17}.Select(Function(c) dt.Rows(0)(c).ToString & "=" & dt.Rows(1)(c).ToString))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Gstr3BTables_NetDebitNoteOutOfItc_AndListInterStateSalesPerState()
         NewDatabase()
         Dim ld As ListDictionary = Nothing
