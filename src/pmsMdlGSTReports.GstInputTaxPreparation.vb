@@ -2,7 +2,9 @@ Partial Module pmsMdlGSTReports
 
     Public Sub RG_PrepareInputTax(ByVal P_Dt1 As String, ByVal P_Dt2 As String)
 
-        On Error Resume Next
+        ' A failing step, such as a missing column, ends the preparation with its message; the
+        ' temp4 rows written before it stay.
+        On Error GoTo DataFailed
 
         Dim cnPMS2 As New OleDb.OleDbConnection
 
@@ -15,6 +17,8 @@ Partial Module pmsMdlGSTReports
         Dim rsPartyDetail As New ADODB.Recordset
         Dim RsTransfer As New ADODB.Recordset
         Dim dgSTAT As New DataGridView
+        ' Each step below adds a row here, and a grid without a column refuses a row.
+        dgSTAT.Columns.Add("0", "")
 
         strSQL = "delete from temp4"
         Tdp4 = pmsFillTable(strSQL, cnPMS2)
@@ -40,7 +44,6 @@ Partial Module pmsMdlGSTReports
             Else
                 saccounts = saccounts & "," & Tdp4.Rows(Z).Item("account").ToString
             End If
-            rsDailySalesTax.MoveNext()
         Next
 
         If saccounts = "" Then Exit Sub
@@ -50,7 +53,7 @@ Partial Module pmsMdlGSTReports
         strSQL = "select count(*) as qq from party where accounttype=20 AND PARTY.PCODE IN(" & saccounts & ")"
         Tdp4 = pmsFillTable(strSQL, cnPMS2)
         dgSTAT.Rows.Add()
-        vtotalrecord = Tdp4.Rows("qq").ToString
+        vtotalrecord = Tdp4.Rows(0)("qq").ToString
         strSQL = "select party.pname,party.pcode from party where accounttype=20 AND PARTY.PCODE IN(" & saccounts & ") order by pcode"
         Tdp4 = pmsFillTable(strSQL, cnPMS2)
         dgSTAT.Rows.Add()
@@ -98,6 +101,9 @@ Partial Module pmsMdlGSTReports
             RG_TaxLineToTemp4(cnPMS2, "P", ln.Item("sdate"), ln.Item("taxper").ToString, Val(ln.Item("qtybilled").ToString), Val(ln.Item("qtyfree").ToString), Rate1, NetMrp, Val(ln.Item("discountper").ToString), PercentCess, Val(ln.Item("discountrs").ToString) + Val(ln.Item("DisForNet").ToString), dtPlanIn, dtStrIn, dtTaxAcIn)
         Next
 
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Function RG_DaysInMonth(ByVal pMonth As Long, ByVal pYear As Long) As Long

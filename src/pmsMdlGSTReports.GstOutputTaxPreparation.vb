@@ -2,7 +2,9 @@ Imports System.Data.OleDb
 
 Partial Module pmsMdlGSTReports
     Sub RG_PrepareOutputTax(dg As System.Windows.Forms.DataGridView, P_Dt1 As String, P_Dt2 As String)
-        On Error Resume Next
+        ' A failing step, such as a missing column, ends the preparation with its message; the
+        ' temp4 rows written before it stay.
+        On Error GoTo DataFailed
         Dim C As New OleDbConnection
         Dim Str As String, Str2 As String
         Dim ObjRs As New ADODB.Recordset, objRs2 As New ADODB.Recordset, objRs3 As New ADODB.Recordset
@@ -34,7 +36,7 @@ Partial Module pmsMdlGSTReports
         n = pmsFillTable(Str111, C)
         dg.Rows.Add()
 
-        Dim ll As String = objRs2.Fields("qq").Value
+        Dim ll As String = n.Rows(0)("qq").ToString
 
         Str111 = "select party.pname,party.pcode from party where accounttype=20 AND PARTY.PCODE IN(" & Itax & ") order by pcode"
         n = pmsFillTable(Str111, C)
@@ -112,6 +114,9 @@ Partial Module pmsMdlGSTReports
                 Format(Val(xx), "########0.00") & "," & Format(Val(pin), "########0.00") & ")"
             pmsFillTable(Str, C)
         Next
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
 End Module

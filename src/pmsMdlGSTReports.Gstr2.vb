@@ -566,6 +566,7 @@ Partial Module pmsMdlGSTReports
         Dim d2 As String = Format(cdt2, "MM\/dd\/yyyy")
         RG_PrepareInputTax(d1, d2)
         Dim dgWork As New DataGridView
+        dgWork.Columns.Add("0", "") ' RG_PrepareOutputTax adds a row to it after each step
         RG_PrepareOutputTax(dgWork, d1, d2)
 
         Dim dtIO As DataTable = pmsFillTable("select string2, string1, sum(double2) as taxable, sum(double3) as tax from temp4 where string2 in ('P','S') group by string2, string1 order by string2, string1", cn)
@@ -614,6 +615,7 @@ Partial Module pmsMdlGSTReports
         Dim cn As New OleDbConnection
         pmsOpenConnection(cn)
         Dim dgWork As New DataGridView
+        dgWork.Columns.Add("0", "") ' RG_PrepareOutputTax adds a row to it after each step
         Dim opn(4) As Double
         Dim dtc As DataTable = pmsFillTable("select yearfrom from company", cn)
         If OpDate <> "" And dtc.Rows.Count > 0 Then

@@ -289,6 +289,18 @@ Public Class Gstr2Tests
             Assert.Equal(900.0, row("OUTPUT", "IGST")("Tax Amount"))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub GstInputOutputReport_LinesThatCannotBeRead_AreSaid()
+        NewDatabase()
+        RunJob(Sub(f) mdlGSTR.GstR_InputOutputReport(f)).Dispose()
+        Assert.Empty(Messages)
+        ' Without the reverse-charge purchase lines the input and the output lines fail to load,
+        ' and each preparation says so.
+        Query("drop table purrevchargedetail")
+        RunJob(Sub(f) mdlGSTR.GstR_InputOutputReport(f)).Dispose()
+        Assert.Equal(2, Messages.Count)
+    End Sub
     <Fact>
     Public Sub Gstr3BReport_PreviewsTheBoxesAndTheInterStateTable()
         NewDatabase()
