@@ -121,7 +121,7 @@ Partial Module pmsMdlGSTReports
         If adbtGSTR1.Rows.Count > 0 Then
             ldbSaleGross = Val(adbtGSTR1.Rows(0)("tot").ToString)
         End If
-        ldrNew.Item(8) = ldbSaleGross
+        ldrNew.Item(9) = ldbSaleGross
         ldbSaleGross = 0
 
         lsSql = "select 1 as tp, sum(gross) as tot from sale " & _
@@ -139,7 +139,7 @@ Partial Module pmsMdlGSTReports
                 ldbSaleGross = ldbSaleGross - IIf(IsDBNull(adbtGSTR1.Rows(lnI).Item("tot")), 0, adbtGSTR1.Rows(lnI).Item("tot"))
             End If
         Next
-        ldrNew.Item(9) = ldbSaleGross
+        ldrNew.Item(10) = ldbSaleGross
         ldbSaleGross = 0
 
 
@@ -151,7 +151,7 @@ Partial Module pmsMdlGSTReports
         If adbtGSTR1.Rows.Count > 0 Then
             ldbSaleGross = Val(adbtGSTR1.Rows(0)("tot").ToString)
         End If
-        ldrNew.Item(10) = ldbSaleGross
+        ldrNew.Item(11) = ldbSaleGross
 
     End Sub
     ''' <summary>
