@@ -16,10 +16,10 @@ Partial Module pmsMdlGSTReports
     ''' early exit.
     ''' </summary>
     Public Function dmGenerateExcelForOfflineItility_Vr1_5(ByVal frm1 As Object, ByVal dg As DataGridView, ByVal lbl As Label, ByVal FromDate As Date, ByVal ToDate As Date, Optional ByVal defval As Integer = 1, Optional ByVal prjname As String = "PMS")
-        ' Every failing statement is skipped and execution carries on with the next one. A missing
-        ' sheet, failed query or COM error therefore does not stop the remaining sections from
-        ' being written.
-        On Error Resume Next
+        ' A failing step, such as a missing sheet, failed query or COM error, ends the export with
+        ' its message: the progress bar is closed, Excel and the connection are released, and the
+        ' result is Nothing, not the "" of a finished run.
+        On Error GoTo DataFailed
         Dim ExcelApplication As Object, fnamePasor1 As String
         Dim msgbuttons As MsgBoxStyle
         Dim chk As DialogResult = Nothing
@@ -329,39 +329,39 @@ Partial Module pmsMdlGSTReports
 
                     End If
 
-                    If JK_FrmCusparty.DataGridView3.Rows.Item(0).Cells(0).Value = True Then
+                    If JK_FrmCusparty.DataGridView2.Rows.Item(0).Cells(0).Value = True Then
                         bHsnexempted = True
 
                     End If
-                    If JK_FrmCusparty.DataGridView3.Rows.Item(1).Cells(0).Value = True Then
+                    If JK_FrmCusparty.DataGridView2.Rows.Item(1).Cells(0).Value = True Then
                         bHsnexemptedrated = True
 
                     End If
-                    If JK_FrmCusparty.DataGridView3.Rows.Item(2).Cells(0).Value = True Then
+                    If JK_FrmCusparty.DataGridView2.Rows.Item(2).Cells(0).Value = True Then
                         bHsnonlyexempted = True
 
                     End If
-                    If JK_FrmCusparty.DataGridView3.Rows.Item(3).Cells(0).Value = True Then
+                    If JK_FrmCusparty.DataGridView2.Rows.Item(3).Cells(0).Value = True Then
                         bHsnonlyexemptedrated = True
 
                     End If
-                    If JK_FrmCusparty.DataGridView3.Rows.Item(4).Cells(0).Value = True Then
+                    If JK_FrmCusparty.DataGridView2.Rows.Item(4).Cells(0).Value = True Then
                         bHsnonlyratedsupply = True
 
                     End If
-                    If JK_FrmCusparty.DataGridView3.Rows.Item(5).Cells(0).Value = True Then
+                    If JK_FrmCusparty.DataGridView2.Rows.Item(5).Cells(0).Value = True Then
                         bAocnilrated = True
 
                     End If
-                    If JK_FrmCusparty.DataGridView3.Rows.Item(6).Cells(0).Value = True Then
+                    If JK_FrmCusparty.DataGridView2.Rows.Item(6).Cells(0).Value = True Then
                         bHsnonlynon_gst = True
 
                     End If
-                    If JK_FrmCusparty.DataGridView3.Rows.Item(7).Cells(0).Value = True Then
+                    If JK_FrmCusparty.DataGridView2.Rows.Item(7).Cells(0).Value = True Then
                         bHsnnon_gst = True
 
                     End If
-                    If JK_FrmCusparty.DataGridView3.Rows.Item(8).Cells(0).Value = True Then
+                    If JK_FrmCusparty.DataGridView2.Rows.Item(8).Cells(0).Value = True Then
                         bOtherRateGst = True
 
                     End If
@@ -964,6 +964,10 @@ Partial Module pmsMdlGSTReports
         bHsnnon_gst = False
         bOtherRateGst = False
         Return ""
+DataFailed:
+        JK_CloseProgressbar(True)
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
+        dmReleaseGstr1Vr1_5Run(ExcelApplication, CN)
     End Function
 
     Private Sub dmReleaseGstr1Vr1_5Run(ByVal ExcelApplication As Object, ByVal CN As OleDbConnection)

@@ -592,6 +592,29 @@ Public Class Gstr1Tests
     End Sub
 
     <Fact>
+    Public Sub Gstr1ExcelVr15_OldStyleExemptAndNilRatedIncluded_ListsTheNilRatedSaleOnB2B()
+        ' Without tax account preparation (no *_TaxAc tables) the export takes the old style; its
+        ' options picker gets only "Include Exempted & Nilrated In B2B & B2CL & B2CS And HSN"
+        ' ticked. S5 sells nil-rated (category 2) Grain to the Gujarat dealer under a 0% plan.
+        NewDatabase("drop table Sale_TaxAc", "drop table Credit_TaxAc", "drop table Tout_TaxAc",
+                    "insert into taxplan(taxname,applicablefor,account,percent,taxsur,afterbefore,orderby,printname,TaxOnRate,TaxOnFree,CalculateOn,LessPerOnAmt,TAXINQTY,schemewisetaxplan) values('IGST0%',1,103,0,1,1,1,'0%',1,0,2,0,0,0)",
+                    "insert into product(pno1,pno,pname,prodpack,unit,gstProdCategory) values(4,'P4','Grain','1001',1,2)",
+                    SaleInsert & "('S5','A','5',#2024/04/16#,1,500,500,'IGST0%',2)",
+                    "insert into SALEDETAIL(invno,pno1,batchno,TAXPER,quantity,freequantity,rate,mrp,discountper,discount,discountrs,DisForNet,amount,netamount,productpos,repqty,orgrate) values('S5',4,'B1','IGST0%',10,0,50,60,0,0,0,0,500,500,1,0,0)")
+        Dim since As Date = Now.AddSeconds(-1)
+        pmsMdlGSTReports.gbool = True
+        Try
+            RunJob(Sub(f) mdlGSTR.GSTR1_GenerateExcelForOfflineUtility_Vr1_5(f), ExemptAndNilRated("B2B")).Dispose()
+        Finally
+            pmsMdlGSTReports.gbool = False
+        End Try
+        ' Only the "Excel file created" box: the options are read from the picker's grid that holds them.
+        Assert.Equal({"PMS"}, Messages.Select(Function(m) m.Text))
+        Dim file = Directory.GetFiles(Path.Combine(Application.StartupPath, "OPERATION", "GSTUPDATE"), "Multi_Section_Sheet30Apr24*.xlsx").Single(Function(p) IO.File.GetLastWriteTime(p) >= since)
+        Assert.Equal({"S1", "S5"}, Sheet(file, "b2b").Skip(3).Select(Function(r) r.Split("|"c)(2)))
+    End Sub
+
+    <Fact>
     Public Sub NilExemptedNonGst_DiscountsAndUnregisteredCreditNotes_AreNetted()
         ' Non-GST (category 4) Tarpaulin: 1000 less a 100 discount to the Gujarat dealer, 300 to a
         ' local buyer less a 100 note; nil-rated (category 2) Grain: 500 to a Delhi buyer, less a
