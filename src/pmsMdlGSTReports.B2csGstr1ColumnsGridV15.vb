@@ -67,10 +67,10 @@ Partial Module pmsMdlGSTReports
         drr = Nothing
     End Sub
     Public Sub MR_B2CSGST_Vr1_5(ByVal dg As DataGridView, ByVal prjname As String, Optional ByVal src As Integer = 0, Optional ByVal b2cscdnr As Boolean = False, Optional ByVal ExNilAll As Boolean = False, Optional ByVal ExNilHsn As Boolean = False, Optional ByVal ExAll As Boolean = False, Optional ByVal ExHsn As Boolean = False, Optional ByVal NilAll As Boolean = False, Optional ByVal NilHsn As Boolean = False, Optional ByVal NonGstAll As Boolean = False, Optional ByVal NonGstHsn As Boolean = False, Optional ByVal NonOpt As Boolean = False)
-        ' Any failing statement is skipped. If the company table has no rows, both year reads
-        ' fail, so the whole data-preparation call is skipped and the grid gets only the heading
-        ' columns.
-        On Error Resume Next
+        ' A failing step before the grid is bound, e.g. a company table without rows, is shown
+        ' once and the grid still gets the heading rows. After that any failing statement is
+        ' skipped and the next one runs.
+        On Error GoTo DataFailed
         Dim ConGstr1 As New OleDbConnection
         pmsOpenConnection(ConGstr1)
         Dim SaleredTable As New DataTable
@@ -101,6 +101,8 @@ Partial Module pmsMdlGSTReports
         Else
             Call MR_PrepairDataTableWithqueryGSTR3_Vr1_5(AdvTable2, CDate(CMPTable.Rows(0).Item("yearfrom")), CDate(CMPTable.Rows(0).Item("yearto")), prjname, ConGstr1, False, b2cscdnr, ExNilAll, ExNilHsn, ExAll, ExHsn, NilAll, NilHsn, NonGstAll, NonGstHsn, NonOpt)
         End If
+DataPrepared:
+        On Error Resume Next
         ' The grid is unbound before clearing rows, because clearing rows on a bound DataGridView
         ' throws.
         dg.DataSource = Nothing
@@ -161,7 +163,11 @@ Partial Module pmsMdlGSTReports
 
         ' The connection stays open through every query above and is closed only here.
         ConGstr1.Close()
-
-
+        Exit Sub
+DataFailed:
+        ' The preparation's own skipped errors do not come here; the grid is still bound, as the
+        ' callers copy it to the b2cs sheet.
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
+        Resume DataPrepared
     End Sub
 End Module
