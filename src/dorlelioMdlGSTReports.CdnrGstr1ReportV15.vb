@@ -72,9 +72,10 @@ Partial Module dorlelioMdlGSTReports
     End Sub
 
     Public Sub MR_CDNRGST_MAIN_Vr1_5(ByVal dg As DataGridView, Optional ByVal mrflag As Boolean = False)
-        ' Any failing statement is skipped and the next one runs. If company has no rows, the
-        ' report call is skipped and the grid binds to whatever dtNew already holds.
-        On Error Resume Next
+        ' A failing step before the grid is bound, e.g. a company table without rows, is shown
+        ' once and the grid is still bound to what dtNew holds. After that any failing statement
+        ' is skipped and the next one runs.
+        On Error GoTo DataFailed
         Dim dtInv As New DataTable
         Dim dtHSN As New DataTable
         Dim dtGSTR2 As New DataTable
@@ -109,6 +110,8 @@ Partial Module dorlelioMdlGSTReports
         Call MR_CDNRCOLUMN2_Vr1_5(dtNew)
 
         Call MR_CDNRGSTREPORT_Vr1_5(dtNew, CDate(dtComp.Rows(0).Item("yearfrom")), CDate(dtComp.Rows(0).Item("yearto")), Proxy, mrflag)
+DataPrepared:
+        On Error Resume Next
 
         dg.DataSource = Nothing
         dg.Rows.Clear()
@@ -233,6 +236,11 @@ Partial Module dorlelioMdlGSTReports
         ' On Error Resume Next lets execution reach this line after earlier failures, so the
         ' connection is still closed.
         Proxy.Close()
-
+        Exit Sub
+DataFailed:
+        ' The report's own skipped errors do not come here; the grid is still bound, as the
+        ' callers copy it to the cdnr sheet.
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
+        Resume DataPrepared
     End Sub
 End Module

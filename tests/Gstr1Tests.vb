@@ -782,7 +782,8 @@ Public Class Gstr1Tests
             For Each build As Action(Of DataGridView) In {Sub(dg) pmsMdlGSTReports.MR_B2BGST_Vr1_5(dg, "PMS", 1), Sub(dg) pmsMdlGSTReports.MR_B2CLGST_Vr1_5(dg, "PMS", 1),
                                                           Sub(dg) pmsMdlGSTReports.MR_GST4_Vr1_5(dg), Sub(dg) pmsMdlGSTReports.MR_CDNURGST_MAIN_Vr1_5(dg, False),
                                                           Sub(dg) pmsMdlGSTReports.MR_CDUNREGISTERED(dg), Sub(dg) pmsMdlGSTReports.MR_DOCS_Vr1_5(dg, False),
-                                                          Sub(dg) pmsMdlGSTReports.MR_HSNSUMMARYIN(dg, 0), Sub(dg) pmsMdlGSTReports.MR_B2CSGST_Vr1_5(dg, "PMS", 1)}
+                                                          Sub(dg) pmsMdlGSTReports.MR_HSNSUMMARYIN(dg, 0), Sub(dg) pmsMdlGSTReports.MR_B2CSGST_Vr1_5(dg, "PMS", 1),
+                                                          Sub(dg) dorlelioMdlGSTReports.MR_CDNRGST_MAIN_Vr1_5(dg, False)}
                 Dim before As New DataTable
                 before.Columns.Add("Previous section")
                 frm.dg.DataSource = before
