@@ -315,7 +315,7 @@ Partial Module pmsMdlGSTReports
                 codeP = "Select All"
                 titleP = "1000"
                 widthP = "1"
-                ' This list has one item fewer than the defval 2 list, so only DataGridView3 rows
+                ' This list has one item fewer than the defval 2 list, so only DataGridView2 rows
                 ' 0 to 8 are read.
                 s = "|SL|Include None,Include Exempted & Nilrated In B2B & B2CL & B2CS And HSN,Include Exempted & Nilrated Only In HSN," +
                      "Include Only Exempted In B2B & B2CL & B2CS And HSN,Include Exempted Only In HSN," +
@@ -340,31 +340,31 @@ Partial Module pmsMdlGSTReports
                 If JK_FrmCusparty.Check1.Checked = True Then
                     creditlessregisteredparty = True
                 End If
-                If JK_FrmCusparty.DataGridView3.Rows(0).Cells(0).Value = True Then
+                If JK_FrmCusparty.DataGridView2.Rows(0).Cells(0).Value = True Then
                     credit_less_exp_gst = True
                 End If
-                If JK_FrmCusparty.DataGridView3.Rows(1).Cells(0).Value = True Then
+                If JK_FrmCusparty.DataGridView2.Rows(1).Cells(0).Value = True Then
                     credit_less_exp_gst_noncomp = True
                 End If
-                If JK_FrmCusparty.DataGridView3.Rows(2).Cells(0).Value = True Then
+                If JK_FrmCusparty.DataGridView2.Rows(2).Cells(0).Value = True Then
                     credit_less_exp_all_noncomp = True
                 End If
-                If JK_FrmCusparty.DataGridView3.Rows(3).Cells(0).Value = True Then
+                If JK_FrmCusparty.DataGridView2.Rows(3).Cells(0).Value = True Then
                     credit_less_exp_gst_all = True
                 End If
-                If JK_FrmCusparty.DataGridView3.Rows(4).Cells(0).Value = True Then
+                If JK_FrmCusparty.DataGridView2.Rows(4).Cells(0).Value = True Then
                     credit_less_exp_all_all = True
                 End If
-                If JK_FrmCusparty.DataGridView3.Rows(5).Cells(0).Value = True Then
+                If JK_FrmCusparty.DataGridView2.Rows(5).Cells(0).Value = True Then
                     credit_less_exp_all_summunreg = True
                 End If
-                If JK_FrmCusparty.DataGridView3.Rows(6).Cells(0).Value = True Then
+                If JK_FrmCusparty.DataGridView2.Rows(6).Cells(0).Value = True Then
                     credit_less_exp_all_summreg = True
                 End If
-                If JK_FrmCusparty.DataGridView3.Rows(7).Cells(0).Value = True Then
+                If JK_FrmCusparty.DataGridView2.Rows(7).Cells(0).Value = True Then
                     firstblank = True
                 End If
-                If JK_FrmCusparty.DataGridView3.Rows(8).Cells(0).Value = True Then
+                If JK_FrmCusparty.DataGridView2.Rows(8).Cells(0).Value = True Then
                     hsnwithpan = True
                 End If
 

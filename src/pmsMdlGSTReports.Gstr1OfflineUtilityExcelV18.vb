@@ -274,31 +274,31 @@ Partial Module pmsMdlGSTReports
                     oSLAmt = True
                 End If
 
-                If JK_FrmCusparty.DataGridView3.Rows(0).Cells(0).Value = True Then
+                If JK_FrmCusparty.DataGridView2.Rows(0).Cells(0).Value = True Then
                     chkcommonecomgstn = True
                 End If
-                If JK_FrmCusparty.DataGridView3.Rows(1).Cells(0).Value = True Then
+                If JK_FrmCusparty.DataGridView2.Rows(1).Cells(0).Value = True Then
                     isAmtSL = True
                 End If
-                If JK_FrmCusparty.DataGridView3.Rows(2).Cells(0).Value = True Then
+                If JK_FrmCusparty.DataGridView2.Rows(2).Cells(0).Value = True Then
                     isRateSL = True
                 End If
-                If JK_FrmCusparty.DataGridView3.Rows(3).Cells(0).Value = True Then
+                If JK_FrmCusparty.DataGridView2.Rows(3).Cells(0).Value = True Then
                     isCessSL = True
                 End If
-                If JK_FrmCusparty.DataGridView3.Rows(4).Cells(0).Value = True Then
+                If JK_FrmCusparty.DataGridView2.Rows(4).Cells(0).Value = True Then
                     a14 = True
                 End If
-                If JK_FrmCusparty.DataGridView3.Rows(5).Cells(0).Value = True Then
+                If JK_FrmCusparty.DataGridView2.Rows(5).Cells(0).Value = True Then
                     isPlaceSupplySL = True
                 End If
-                If JK_FrmCusparty.DataGridView3.Rows(6).Cells(0).Value = True Then
+                If JK_FrmCusparty.DataGridView2.Rows(6).Cells(0).Value = True Then
                     isRNOSL = True
                 End If
-                If JK_FrmCusparty.DataGridView3.Rows(7).Cells(0).Value = True Then
+                If JK_FrmCusparty.DataGridView2.Rows(7).Cells(0).Value = True Then
                     iseinvoice = True
                 End If
-                If JK_FrmCusparty.DataGridView3.Rows(8).Cells(0).Value = True Then
+                If JK_FrmCusparty.DataGridView2.Rows(8).Cells(0).Value = True Then
                     iseinvtntr = True
                 End If
             End If

@@ -289,31 +289,31 @@ Partial Module pmsMdlGSTReports
                     If JK_FrmCusparty.Check1.Checked = True Then
                         cdt = True        '' CREDIT GSTR-1 LESS FROM B2CS
                     End If
-                    If JK_FrmCusparty.DataGridView3.Rows(0).Cells(0).Value = True Then
+                    If JK_FrmCusparty.DataGridView2.Rows(0).Cells(0).Value = True Then
                         b2bsetting1 = True      '' INCLUDE BLANK GSTIN; <TABLE_NS>B2B NOT CONSIDER= TRUE
                     End If
-                    If JK_FrmCusparty.DataGridView3.Rows(1).Cells(0).Value = True Then
+                    If JK_FrmCusparty.DataGridView2.Rows(1).Cells(0).Value = True Then
                         b2bsetting2 = True      '' INCLUDE EXEMPTED GOODS IN ABOVER; <TABLE_NS>B2B NOT CONSIDER= TRUE
                     End If
-                    If JK_FrmCusparty.DataGridView3.Rows(2).Cells(0).Value = True Then
+                    If JK_FrmCusparty.DataGridView2.Rows(2).Cells(0).Value = True Then
                         b2bsetting3 = True      '' INCLUDE ONLY EXEMPTED GOODS IN ABOVER; <TABLE_NS>B2B NOT CONSIDER= TRUE
                     End If
-                    If JK_FrmCusparty.DataGridView3.Rows(3).Cells(0).Value = True Then
+                    If JK_FrmCusparty.DataGridView2.Rows(3).Cells(0).Value = True Then
                         b2bsetting4 = True      '' INCLUDE ONLY NILL GOODS IN ABOVer; <TABLE_NS>B2B NOT CONSIDER= TRUE
                     End If
-                    If JK_FrmCusparty.DataGridView3.Rows(4).Cells(0).Value = True Then
+                    If JK_FrmCusparty.DataGridView2.Rows(4).Cells(0).Value = True Then
                         b2bsetting5 = True     '' INCLUDE ONLY NONGST GOODS IN ABOVer; <B2C(Small)> NOT CONSIDER= TRUE
                     End If
-                    If JK_FrmCusparty.DataGridView3.Rows(5).Cells(0).Value = True Then
+                    If JK_FrmCusparty.DataGridView2.Rows(5).Cells(0).Value = True Then
                         b2clsetting1 = True     '' CONSIDER EXEMPTED GST <TABLE_NS> [SELL_INV_PRODUCT tABLE Name] M.GSTTYPE= E
                     End If
-                    If JK_FrmCusparty.DataGridView3.Rows(6).Cells(0).Value = True Then
+                    If JK_FrmCusparty.DataGridView2.Rows(6).Cells(0).Value = True Then
                         b2csssetting1 = True     '' CONSIDER EXEMPTED GST <TABLE_NS> [SELL_INV_PRODUCT tABLE Name] M.GSTTYPE= E
                     End If
-                    If JK_FrmCusparty.DataGridView3.Rows(7).Cells(0).Value = True Then
+                    If JK_FrmCusparty.DataGridView2.Rows(7).Cells(0).Value = True Then
                         b2bsetting6 = True     '' CONSIDER Nilrated GST <TABLE_NS> [SELL_INV_PRODUCT tABLE Name] M.GSTTYPE= NIL
                     End If
-                    If JK_FrmCusparty.DataGridView3.Rows(8).Cells(0).Value = True Then
+                    If JK_FrmCusparty.DataGridView2.Rows(8).Cells(0).Value = True Then
                         b2clsetting2 = True     '' CONSIDER Nilrated GST <TABLE_NS> [SELL_INV_PRODUCT tABLE Name] M.GSTTYPE= NIL
                     End If
                 End If

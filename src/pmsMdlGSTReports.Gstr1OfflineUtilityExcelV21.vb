@@ -430,32 +430,32 @@ Partial Module pmsMdlGSTReports
                     End If
                     If JK_FrmCusparty.Check1.Checked = True Then b2crall = True
 
-                    If JK_FrmCusparty.DataGridView3.Rows(0).Cells(0).Value = True Then
+                    If JK_FrmCusparty.DataGridView2.Rows(0).Cells(0).Value = True Then
                         SupplyPosANeg = True
                     End If
-                    If JK_FrmCusparty.DataGridView3.Rows(1).Cells(0).Value = True Then
+                    If JK_FrmCusparty.DataGridView2.Rows(1).Cells(0).Value = True Then
                         Expalone = True
                     End If
-                    If JK_FrmCusparty.DataGridView3.Rows(2).Cells(0).Value = True Then
+                    If JK_FrmCusparty.DataGridView2.Rows(2).Cells(0).Value = True Then
                         ExpWithTax = True
                     End If
-                    If JK_FrmCusparty.DataGridView3.Rows(3).Cells(0).Value = True Then
+                    If JK_FrmCusparty.DataGridView2.Rows(3).Cells(0).Value = True Then
                         ExpWithOutTax = True
                     End If
-                    If JK_FrmCusparty.DataGridView3.Rows(4).Cells(0).Value = True Then
+                    If JK_FrmCusparty.DataGridView2.Rows(4).Cells(0).Value = True Then
                         B2CLarge = True
                     End If
-                    If JK_FrmCusparty.DataGridView3.Rows(5).Cells(0).Value = True Then
+                    If JK_FrmCusparty.DataGridView2.Rows(5).Cells(0).Value = True Then
                         CDNORMCreditNote = True
                     End If
-                    If JK_FrmCusparty.DataGridView3.Rows(6).Cells(0).Value = True Then
+                    If JK_FrmCusparty.DataGridView2.Rows(6).Cells(0).Value = True Then
                         CDNORUnRegister = True
                     End If
 
-                    If JK_FrmCusparty.DataGridView3.Rows(7).Cells(0).Value = True Then
+                    If JK_FrmCusparty.DataGridView2.Rows(7).Cells(0).Value = True Then
                         SupplyPos = True
                     End If
-                    If JK_FrmCusparty.DataGridView3.Rows(8).Cells(0).Value = True Then
+                    If JK_FrmCusparty.DataGridView2.Rows(8).Cells(0).Value = True Then
                         SupplyNeg = True
                     End If
                 End If
