@@ -10,7 +10,9 @@ Partial Module pmsMdlGSTReports
     ''' replaced by JK_ModCommonForAll.P_Dt1 and P_Dt2.
     ''' </summary>
     Private Sub MR_PrepairDataTableWithqueryGSTR4_Vr1_5(ByVal dtMain As DataTable, ByVal FromDate As Date, ByVal ToDate As Date, ByVal asCon As OleDbConnection)
-        On Error Resume Next
+        ' A failing statement, such as a failed query or a bad cast, ends the preparation with its
+        ' message; the rows written before it stay in dtMain.
+        On Error GoTo DataFailed
         Dim dtTaxVal As New DataTable
         Dim dtHsnQty As New DataTable
         Dim dtHsnVal As New DataTable
@@ -178,13 +180,15 @@ Partial Module pmsMdlGSTReports
 
             ' A "SALE-" or "TOUT-" prefix is removed, ignoring case, so "SALE-1024" becomes
             ' "1024".
-            If UCase(LTrim(RTrim(Mid(dtGSTCons.Rows(iRow).Item("Retinvno"), 1, 5)))) = "SALE-" Or UCase(LTrim(RTrim(Mid(dtGSTCons.Rows(iRow).Item("Retinvno"), 1, 5)))) = "TOUT-" Then
-                dtMain.Rows(INgrp).Item(2) = LTrim(RTrim(Mid(dtGSTCons.Rows(iRow).Item("Retinvno"), 6, Len(dtGSTCons.Rows(iRow).Item("Retinvno").ToString))))
+            If UCase(LTrim(RTrim(Mid(dtGSTCons.Rows(iRow).Item("Retinvno").ToString, 1, 5)))) = "SALE-" Or UCase(LTrim(RTrim(Mid(dtGSTCons.Rows(iRow).Item("Retinvno").ToString, 1, 5)))) = "TOUT-" Then
+                dtMain.Rows(INgrp).Item(2) = LTrim(RTrim(Mid(dtGSTCons.Rows(iRow).Item("Retinvno").ToString, 6, Len(dtGSTCons.Rows(iRow).Item("Retinvno").ToString))))
             Else
                 dtMain.Rows(INgrp).Item(2) = dtGSTCons.Rows(iRow).Item("Retinvno")
             End If
 
-            dtMain.Rows(INgrp).Item(3) = Format(dtGSTCons.Rows(iRow).Item("Retinvdate"), "dd-MMM-yyyy")
+            If Not IsDBNull(dtGSTCons.Rows(iRow).Item("Retinvdate")) Then
+                dtMain.Rows(INgrp).Item(3) = Format(dtGSTCons.Rows(iRow).Item("Retinvdate"), "dd-MMM-yyyy")
+            End If
             dtMain.Rows(INgrp).Item(4) = dtGSTCons.Rows(iRow).Item("Invno")
             dtMain.Rows(INgrp).Item(5) = Format(dtGSTCons.Rows(iRow).Item("InvDate"), "dd-MMM-yyyy")
             dtMain.Rows(INgrp).Item(6) = UCase(dtGSTCons.Rows(iRow).Item("doctype"))
@@ -227,9 +231,9 @@ Partial Module pmsMdlGSTReports
             ' For statuses F, B and E the rate is spread over paid and free units. With scheme
             ' "10+2", rate1 100 and quantity 12, the value is 10*100/12*12 = 1000 and dRate =
             ' 1000/12 = 83.33. An empty scheme, or one without "+", gives rate1 * quantity.
-            If dtGSTCons.Rows(iRow).Item("status") = "F" Or dtGSTCons.Rows(iRow).Item("status") = "B" Or dtGSTCons.Rows(iRow).Item("status") = "E" Then
+            If dtGSTCons.Rows(iRow).Item("status").ToString = "F" Or dtGSTCons.Rows(iRow).Item("status").ToString = "B" Or dtGSTCons.Rows(iRow).Item("status").ToString = "E" Then
 
-                asSchemes = dtGSTCons.Rows(iRow).Item("scheme")
+                asSchemes = dtGSTCons.Rows(iRow).Item("scheme").ToString
 
                 If asSchemes = "" Or InStr(asSchemes, "+") = 0 Then
                     dTxVal = (dtGSTCons.Rows(iRow).Item("rate1") * dtGSTCons.Rows(iRow).Item("quantity"))
@@ -249,7 +253,7 @@ Partial Module pmsMdlGSTReports
                 dRate = (dTxVal / dtGSTCons.Rows(iRow).Item("quantity"))
             Else
                 ' For status P the rate is the difference rate2 - rate1.
-                If dtGSTCons.Rows(iRow).Item("status") = "P" Then
+                If dtGSTCons.Rows(iRow).Item("status").ToString = "P" Then
                     dRate = dtGSTCons.Rows(iRow).Item("rate2") - dtGSTCons.Rows(iRow).Item("rate1")
                 End If
             End If
@@ -329,6 +333,9 @@ Partial Module pmsMdlGSTReports
         dtMain.Rows(1).Item(11) = Format(dTotalInvValue, "#######0.00")
         dtMain.Rows(1).Item(12) = Format(dTotCessAmt, "#######0.00")
 
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
 End Module

@@ -6,9 +6,9 @@ Partial Module pmsMdlGSTReports
     ''' index 3 on, and the totals in row 1.
     ''' </summary>
     Private Sub MR_PrepairDataTableWithqueryGSTR4(ByVal dtMain As DataTable, ByVal FromDate As Date, ByVal ToDate As Date, ByVal asCon As OleDbConnection)
-        ' With this in force a failing statement is skipped and the next one runs, so a bad row
-        ' can leave some of its cells blank while the rest of the report is still built.
-        On Error Resume Next
+        ' A failing statement, such as a failed query or a bad cast, ends the preparation with its
+        ' message; the rows written before it stay in dtMain.
+        On Error GoTo DataFailed
         Dim dtRawDSH As New DataTable
         Dim dtRawB2B As New DataTable
         Dim dtRawCDNR As New DataTable
@@ -220,12 +220,14 @@ Partial Module pmsMdlGSTReports
             dtMain.Rows(MR_BillRowCounter).Item(1) = dtRawCDNR.Rows(rowCount).Item("PartyName") ''' party name
             ' Strips a leading "SALE-" or "TOUT-" in any letter case, so "SALE-123" is shown as
             ' "123". Other numbers are copied as they are.
-            If UCase(LTrim(RTrim(Mid(dtRawCDNR.Rows(rowCount).Item("Retinvno"), 1, 5)))) = "SALE-" Or UCase(LTrim(RTrim(Mid(dtRawCDNR.Rows(rowCount).Item("Retinvno"), 1, 5)))) = "TOUT-" Then
-                dtMain.Rows(MR_BillRowCounter).Item(2) = LTrim(RTrim(Mid(dtRawCDNR.Rows(rowCount).Item("Retinvno"), 6, Len(dtRawCDNR.Rows(rowCount).Item("Retinvno").ToString))))
+            If UCase(LTrim(RTrim(Mid(dtRawCDNR.Rows(rowCount).Item("Retinvno").ToString, 1, 5)))) = "SALE-" Or UCase(LTrim(RTrim(Mid(dtRawCDNR.Rows(rowCount).Item("Retinvno").ToString, 1, 5)))) = "TOUT-" Then
+                dtMain.Rows(MR_BillRowCounter).Item(2) = LTrim(RTrim(Mid(dtRawCDNR.Rows(rowCount).Item("Retinvno").ToString, 6, Len(dtRawCDNR.Rows(rowCount).Item("Retinvno").ToString))))
             Else
                 dtMain.Rows(MR_BillRowCounter).Item(2) = dtRawCDNR.Rows(rowCount).Item("Retinvno")
             End If
-            dtMain.Rows(MR_BillRowCounter).Item(3) = Format(dtRawCDNR.Rows(rowCount).Item("Retinvdate"), "dd-MMM-yyyy")
+            If Not IsDBNull(dtRawCDNR.Rows(rowCount).Item("Retinvdate")) Then
+                dtMain.Rows(MR_BillRowCounter).Item(3) = Format(dtRawCDNR.Rows(rowCount).Item("Retinvdate"), "dd-MMM-yyyy")
+            End If
             '*** 9. Note Type (d)
             dtMain.Rows(MR_BillRowCounter).Item(4) = dtRawCDNR.Rows(rowCount).Item("Invno") ''' Replaced Bill No
             '*** 9. Note Type (d)
@@ -264,8 +266,8 @@ Partial Module pmsMdlGSTReports
             dblNetAmount = MR_GetSaleRate(MR_dblQTYFree, dtRawCDNR.Rows(rowCount).Item("rate"), dtTemp3)
 
             ' code added for tax list end
-            If (dtRawCDNR.Rows(rowCount).Item("status") = "F" Or dtRawCDNR.Rows(rowCount).Item("status") = "B" Or dtRawCDNR.Rows(rowCount).Item("status") = "E") Then
-                MR_BatchCheck = dtRawCDNR.Rows(rowCount).Item("scheme")
+            If (dtRawCDNR.Rows(rowCount).Item("status").ToString = "F" Or dtRawCDNR.Rows(rowCount).Item("status").ToString = "B" Or dtRawCDNR.Rows(rowCount).Item("status").ToString = "E") Then
+                MR_BatchCheck = dtRawCDNR.Rows(rowCount).Item("scheme").ToString
                 If MR_BatchCheck = "" Or InStr(MR_BatchCheck, "+") = 0 Then
                     dblNetAmtAfterDisc = (dtRawCDNR.Rows(rowCount).Item("rate1") * dtRawCDNR.Rows(rowCount).Item("quantity"))
                 Else
@@ -282,7 +284,7 @@ Partial Module pmsMdlGSTReports
                 dblNetAmount = dblNetAmtAfterDisc / dtRawCDNR.Rows(rowCount).Item("quantity")
             Else
                 '**** 3.3. For that particular sales -if rate has changed then Quantity * (Rate - Ref/Replc. Rate)
-                If dtRawCDNR.Rows(rowCount).Item("status") = "P" Then
+                If dtRawCDNR.Rows(rowCount).Item("status").ToString = "P" Then
                     dblNetAmount = dtRawCDNR.Rows(rowCount).Item("rate2") - dtRawCDNR.Rows(rowCount).Item("rate1")
                 End If
             End If
@@ -357,5 +359,8 @@ Partial Module pmsMdlGSTReports
         dtMain.Rows(1).Item(8) = Format(dblAmountOFAdvance, "#######0.00")
         dtMain.Rows(1).Item(11) = Format(MR_dblTaxAmount, "#######0.00")
         dtMain.Rows(1).Item(12) = Format(MR_dblSumTax, "#######0.00")
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 End Module

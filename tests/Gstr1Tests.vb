@@ -398,6 +398,18 @@ Public Class Gstr1Tests
     End Sub
 
     <Fact>
+    Public Sub WindowReports_Cdnr_LineWithoutStatusOrReturnInvoice_IsValuedAtItsRateAndSaysNothing_Vr17AndVr15()
+        ' C1's line as saved with the product's scheme but no status (no free goods) and no return invoice.
+        NewDatabase("update CreditDETAIL set status=null, scheme='10+2', retinvno=null, retinvdate=null where creditno='C1'")
+        For Each job As Action(Of frmGSTNew) In {Sub(f) mdlGSTR.GSTR1_WindowReports(f), Sub(f) mdlGSTR.GSTR1_WindowReports_Vr1_5(f)}
+            Using frm = RunJob(job, Tick("CDNR"))
+                Assert.Equal("C1;1000.00", DirectCast(frm.dg.DataSource, DataTable).Rows(3)(4).ToString & ";" & DirectCast(frm.dg.DataSource, DataTable).Rows(3)(11).ToString)
+                Assert.Empty(Messages)
+            End Using
+        Next
+    End Sub
+
+    <Fact>
     Public Sub WindowReports_Cdnur_SchemeWithoutPlusIsValuedAtRate1()
         ' Note C2 to the unregistered Delhi buyer against S2: a free-goods line of 1000 whose
         ' scheme is a single number and a line of 500, both at IGST 18%, make one row.
