@@ -15,9 +15,9 @@ Partial Module pmsMdlGSTReports
     Private Sub MR_PrepairDataTableTXOSGSTR4(ByVal dtMain As DataTable, ByVal FromDate As Date, ByVal ToDate As Date, _
                                         ByVal prjname As String, ByVal asCon As OleDbConnection, Optional ByVal useCusParty As Boolean = True, _
                                         Optional ByRef dtmain2 As DataTable = Nothing, Optional flagg As Boolean = False)
-        ' Any failing statement is skipped and execution carries on. A failed query, a missing
-        ' column or a bad cast leaves blank or partial cells instead of raising an error.
-        On Error Resume Next
+        ' A failing statement, such as a failed query, a missing column or a bad cast, ends the
+        ' preparation with its message; the rows written before it stay in dtMain.
+        On Error GoTo DataFailed
         Dim dtreport As New DataTable
         Dim dtdata7 As New DataTable
         Dim dtswppp As New DataTable
@@ -327,7 +327,7 @@ Partial Module pmsMdlGSTReports
             ' in temp are left out.
             ssr1 = "SELECT  'C' as doctype, Checkout.CheckOutNo as invno , Checkout.CheckOutDate AS invdate, checkin.bstno AS bstno, " & _
             "checkin.statecode AS STATECODE,  StateMaster.StateName, Checkout.gross,checkoutdetail.Days AS quantity,  0 as freequantity, checkoutdetail.TaxPer, " & _
-            " checkoutdetail.Disper as discountper, 0 as discountrs, 0 as DisForNet, checkoutdetail.Rate, checkoutdetail.Rate as mrp,temp.ddouble , temp.dinteger" & _
+            " checkoutdetail.Disper as discountper, 0 as discountrs, 0 as DisForNet, checkoutdetail.Rate, checkoutdetail.Rate as mrp,temp.ddouble , temp.dinteger,0 as ReverseChargeBasis" & _
             " FROM ((((checkout LEFT JOIN checkoutdetail ON checkout.CheckOutNo = checkoutdetail.CheckOutNo)" & _
             " LEFT JOIN room ON checkoutdetail.roomno = room.roomno) " & _
             " LEFT JOIN checkin  ON checkout.checkinno = checkin.checkinno) left JOIN StateMaster ON checkin.STATECODE = StateMaster.StateCode)" & _
@@ -341,7 +341,7 @@ Partial Module pmsMdlGSTReports
             " RestaurentBilldetail.qty as quantity,  " & _
             " 0  as freequantity, RestaurentBilldetail.taxper, " & _
             " RestaurentBilldetail.Disper as discountper, 0 as discountrs, 0 as DisForNet, RestaurentBilldetail.rate, RestaurentBilldetail.rate as mrp, " & _
-            "temp.ddouble , temp.dinteger" & _
+            "temp.ddouble , temp.dinteger,0 as ReverseChargeBasis" & _
             " FROM ((((RestaurentBill LEFT JOIN RestaurentBilldetail ON RestaurentBill.Billno = RestaurentBilldetail.Billno)" & _
             " LEFT JOIN items ON RestaurentBilldetail.itemno = items.Itemno) " & _
             " left JOIN StateMaster ON restaurentbill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON RestaurentBilldetail.taxper = temp.dstring)" & _
@@ -353,7 +353,7 @@ Partial Module pmsMdlGSTReports
             ' Wrapping the restaurant query as a derived table lets it be ordered by the bare
             ' column name ddouble.
             prods = "SELECT  doctype, invno , invdate, bstno, STATECODE, StateName, gross, quantity, freequantity, taxper, " & _
-                    " discountper, discountrs, DisForNet, rate, mrp, ddouble , dinteger from (" & R & ")as mr"
+                    " discountper, discountrs, DisForNet, rate, mrp, ddouble , dinteger, ReverseChargeBasis from (" & R & ")as mr"
 
             fstr = " SELECT  'F' as doctype,val(FoodNServiceBill.Billno) as invno , FoodNServiceBill.Billdate as invdate, FoodNServiceBill.bstno, FoodNServiceBill.STATECODE, " & _
             " StateMaster.StateName," & _
@@ -361,7 +361,7 @@ Partial Module pmsMdlGSTReports
             " Foodbilldetail.qty as quantity,  " & _
             " 0  as freequantity, FoodBilldetail.taxper, " & _
             " Foodbilldetail.Disper as discountper, 0 as discountrs, 0 as DisForNet, Foodbilldetail.Rate, Foodbilldetail.Rate as mrp, " & _
-            "temp.ddouble , temp.dinteger FROM (((FoodNServiceBill LEFT JOIN FoodBilldetail ON FoodNServiceBill.Billno = FoodBilldetail.Billno)" & _
+            "temp.ddouble , temp.dinteger,0 as ReverseChargeBasis FROM (((FoodNServiceBill LEFT JOIN FoodBilldetail ON FoodNServiceBill.Billno = FoodBilldetail.Billno)" & _
             " LEFT JOIN items ON FoodBilldetail.itemno = items.Itemno) " & _
             " left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON FoodBilldetail.taxper = temp.dstring " & _
             "where FoodNServiceBill.bstno <>'' " & _
@@ -374,7 +374,7 @@ Partial Module pmsMdlGSTReports
            " ServiceBilldetail.qty as quantity,  " & _
            " 0  as freequantity, ServiceBilldetail.taxper, " & _
            " ServiceBilldetail.Disper as discountper, 0 as discountrs, 0 as DisForNet, ServiceBilldetail.Rate, ServiceBilldetail.Rate as mrp, " & _
-           "temp.ddouble , temp.dinteger FROM (((FoodNServiceBill LEFT JOIN ServiceBilldetail ON FoodNServiceBill.Billno = ServiceBilldetail.Billno)" & _
+           "temp.ddouble , temp.dinteger,0 as ReverseChargeBasis FROM (((FoodNServiceBill LEFT JOIN ServiceBilldetail ON FoodNServiceBill.Billno = ServiceBilldetail.Billno)" & _
            " LEFT JOIN services ON ServiceBilldetail.serviceno = services.serviceno) " & _
            " left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON ServiceBilldetail.taxper = temp.dstring " & _
            "where FoodNServiceBill.bstno <>'' " & _
@@ -661,6 +661,9 @@ Partial Module pmsMdlGSTReports
         ' A copy, so later changes to dtMain do not show in dtmain2.
         If flagg Then dtmain2 = dtMain.Copy
 
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
 End Module
