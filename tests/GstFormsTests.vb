@@ -53,6 +53,14 @@ Public Class GstFormsTests
         Return DirectCast(f.Controls.Find(name, True).Single(), T)
     End Function
 
+    ' Picks the return and the test period on the GST form and lists it, as a user does.
+    Private Shared Sub ListReturn(frm As asFrmGST, gstType As String)
+        Find(Of ComboBox)(frm, "cmbGSTType").Text = gstType
+        Find(Of DateTimePicker)(frm, "dtp1").Value = D1
+        Find(Of DateTimePicker)(frm, "dtp2").Value = D2
+        Find(Of Button)(frm, "Button1").PerformClick()
+    End Sub
+
     Private Shared Function AllControls(c As Control) As IEnumerable(Of Control)
         Return c.Controls.Cast(Of Control)().SelectMany(Function(x) {x}.Concat(AllControls(x)))
     End Function
@@ -232,10 +240,7 @@ Public Class GstFormsTests
         Using frm As New asFrmGST
             frm.Show()
             Application.DoEvents()
-            Find(Of ComboBox)(frm, "cmbGSTType").Text = "GSTR-1"
-            Find(Of DateTimePicker)(frm, "dtp1").Value = D1
-            Find(Of DateTimePicker)(frm, "dtp2").Value = D2
-            Find(Of Button)(frm, "Button1").PerformClick()
+            ListReturn(frm, "GSTR-1")
             Dim rows = Find(Of DataGridView)(frm, "Dg").Rows.Cast(Of DataGridViewRow)().Where(Function(r) Not r.IsNewRow).ToList()
             Dim local = rows.Single(Function(r) r.Cells("INV NO").Value.ToString = "S1")
             Assert.Equal({"1000", "9", "90.00", "9", "90.00", ""}, {"SGST ON AMT", "SGST TAX PER", "SGST TAX AMT", "CGST TAX PER", "CGST TAX AMT", "IGST TAX AMT"}.Select(Function(c) local.Cells(c).Value.ToString))
@@ -283,10 +288,7 @@ Public Class GstFormsTests
         Using frm As New asFrmGST
             frm.Show()
             Application.DoEvents()
-            Find(Of ComboBox)(frm, "cmbGSTType").Text = "GSTR-2"
-            Find(Of DateTimePicker)(frm, "dtp1").Value = D1
-            Find(Of DateTimePicker)(frm, "dtp2").Value = D2
-            Find(Of Button)(frm, "Button1").PerformClick()
+            ListReturn(frm, "GSTR-2")
             Dim p1 = Find(Of DataGridView)(frm, "Dg").Rows.Cast(Of DataGridViewRow)().First()
             Assert.Equal({"1000.00", "18", "180.00", "180.00", "180.00"}, {"IGST ON AMT", "IGST RATE", "IGST TAX AMT", "IGST ITC (Total Tax Available)", "IGST (Total ITC available This Month)"}.Select(Function(c) p1.Cells(c).Value.ToString))
 
@@ -335,10 +337,7 @@ Public Class GstFormsTests
         Using frm As New asFrmGST
             frm.Show()
             Application.DoEvents()
-            Find(Of ComboBox)(frm, "cmbGSTType").Text = "GSTR-2"
-            Find(Of DateTimePicker)(frm, "dtp1").Value = D1
-            Find(Of DateTimePicker)(frm, "dtp2").Value = D2
-            Find(Of Button)(frm, "Button1").PerformClick()
+            ListReturn(frm, "GSTR-2")
             Dim p1 = Find(Of DataGridView)(frm, "Dg").Rows.Cast(Of DataGridViewRow)().First()
             Assert.Equal({"180.00", "0.00", "0.00"}, {"IGST ITC (Total Tax Available)", "CGST ITC (Total Tax Available)", "SGST ITC (Total Tax Available)"}.Select(Function(c) p1.Cells(c).Value.ToString))
         End Using
@@ -555,10 +554,7 @@ Public Class GstFormsTests
             Application.DoEvents()
             Dim listed = New List(Of Integer)
             For Each gstr In {"GSTR-1", "GSTR-2"}
-                Find(Of ComboBox)(frm, "cmbGSTType").Text = gstr
-                Find(Of DateTimePicker)(frm, "dtp1").Value = D1
-                Find(Of DateTimePicker)(frm, "dtp2").Value = D2
-                Find(Of Button)(frm, "Button1").PerformClick()
+                ListReturn(frm, gstr)
                 Assert.True(Find(Of Button)(frm, "btnSend").Enabled)
                 listed.Add(Find(Of DataGridView)(frm, "Dg").Rows.Cast(Of DataGridViewRow)().Count(Function(r) Not r.IsNewRow))
                 listed.Add(Find(Of DataGridView)(frm, "dg1").Rows.Cast(Of DataGridViewRow)().Count(Function(r) Not r.IsNewRow))
