@@ -192,14 +192,9 @@ Public Class ExcelTests
         Dim template As String = Path.Combine(Application.StartupPath, "GSTR_4_Offline_Utility_v3.2.xls")
         If Directory.Exists(operation) Then Directory.Delete(operation, True)
         File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "OPERATION", "GSTR_4_Offline_Utility_v3.2.xls"), template, True)
-        ' The text of each message box shown (Mono's message box keeps it in msgbox_text).
         Dim shown As New List(Of String)
         Try
-            Using frm As New frmGSTNew, answers As New ReportsTests.DialogAnswers(Function(f)
-                                                                                      If Not f.GetType().Name.Contains("MessageBox") Then Return False
-                                                                                      shown.Add(CStr(f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f)))
-                                                                                      f.Close() : Return True
-                                                                                  End Function)
+            Using frm As New frmGSTNew, answers As New ReportsTests.DialogAnswers(shown)
                 frm.Show()
                 mdlGSTR.GSTR4_GSTR4OfflineUtility(frm)
             End Using

@@ -783,11 +783,8 @@ Public Class Gstr1Tests
     <Fact>
     Public Sub SectionBuilders_CompanyWithoutYear_SayItOnceAndStillLayOutTheirSection()
         NewDatabase("update Company set yearfrom=null, yearto=null")
-        Dim shown As Integer = 0
-        Using frm As New frmGSTNew, answers As New ReportsTests.DialogAnswers(Function(f)
-                                                                                  If Not f.GetType().Name.Contains("MessageBox") Then Return False
-                                                                                  shown += 1 : f.Close() : Return True
-                                                                              End Function)
+        Dim shown As New List(Of String)
+        Using frm As New frmGSTNew, answers As New ReportsTests.DialogAnswers(shown)
             frm.Show()
             ' Each builder as its caller calls it, on a grid still holding the section before (the
             ' Export All jobs copy the grid to the section's sheet whatever it holds).
@@ -799,9 +796,9 @@ Public Class Gstr1Tests
                 Dim before As New DataTable
                 before.Columns.Add("Previous section")
                 frm.dg.DataSource = before
-                shown = 0
+                shown.Clear()
                 build(frm.dg)
-                Assert.Equal(1, shown)
+                Assert.Single(shown)
                 Assert.NotSame(before, frm.dg.DataSource)
             Next
         End Using
@@ -812,10 +809,7 @@ Public Class Gstr1Tests
         NewDatabase()
         pmsMdlGSTReports.gsthsn.Tables.Clear()
         Dim shown As New List(Of String)
-        Using frm As New frmGSTNew, answers As New ReportsTests.DialogAnswers(Function(f)
-                                                                                  If Not f.GetType().Name.Contains("MessageBox") Then Return False
-                                                                                  shown.Add(f.Text) : f.Close() : Return True
-                                                                              End Function)
+        Using frm As New frmGSTNew, answers As New ReportsTests.DialogAnswers(shown)
             frm.Show()
             ' As the B2B button calls it (pmsMdlGSTReports.Gstr1SectionMenu.vb), twice: the second run finds its
             ' 'B2B DETAIL' table already in gsthsn, which the builder skips on purpose.
@@ -831,11 +825,8 @@ Public Class Gstr1Tests
     Public Sub B2clMain_SecondRunShowsTheBillsLeft_ATaxLedgerWithoutColumnsIsSaid()
         NewDatabase()
         pmsMdlGSTReports.gsthsn.Tables.Clear()
-        Dim shown As Integer = 0
-        Using frm As New frmGSTNew, answers As New ReportsTests.DialogAnswers(Function(f)
-                                                                                  If Not f.GetType().Name.Contains("MessageBox") Then Return False
-                                                                                  shown += 1 : f.Close() : Return True
-                                                                              End Function)
+        Dim shown As New List(Of String)
+        Using frm As New frmGSTNew, answers As New ReportsTests.DialogAnswers(shown)
             frm.Show()
             ' As the B2CL button calls it, on the seed, after S2 is deleted and after a tax ledger
             ' is added that has no [104_ON_AMT_Cess] column on Sale_TaxAc.
@@ -844,7 +835,7 @@ Public Class Gstr1Tests
                 pmsMdlGSTReports.MR_B2CLGST_MAIN(frm.dg, "PMS", 1, mrflag:=True)
                 Application.DoEvents()
                 Assert.Equal(change = "", GridText(frm.dg).Contains("S2"))
-                Assert.Equal(If(change.Contains("104"), 1, 0), shown)
+                Assert.Equal(If(change.Contains("104"), 1, 0), shown.Count)
             Next
         End Using
     End Sub

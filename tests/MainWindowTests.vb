@@ -66,13 +66,8 @@ Public Class MainWindowTests
     Public Sub ReportMenu_DataFileGone_SaysWhyTheJobWindowStaysEmpty()
         Using mdi As pmsFrmMDI = OpenMainWindow()
             mdlCommon.pmsConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & Path.Combine(Path.GetTempPath(), "gone_" & Guid.NewGuid().ToString("N") & ".db")
-            ' The text of each message box shown (Mono's message box keeps it in msgbox_text).
             Dim shown As New List(Of String)
-            Using answers As New ReportsTests.DialogAnswers(Function(f)
-                                                                If Not f.GetType().Name.Contains("MessageBox") Then Return False
-                                                                shown.Add(CStr(f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f)))
-                                                                f.Close() : Return True
-                                                            End Function)
+            Using answers As New ReportsTests.DialogAnswers(shown)
                 MenuItem(mdi, "TaxStructureListToolStripMenuItem").PerformClick()
             End Using
             Assert.StartsWith("Could not find file", Assert.Single(shown))

@@ -40,6 +40,14 @@ Public Class ReportsTests
             Me.other = other
             tmr.Start()
         End Sub
+        ' Closes each message box and keeps its text in shown (Mono's message box holds it in msgbox_text).
+        Public Sub New(shown As List(Of String))
+            Me.New(Function(f)
+                       If Not f.GetType().Name.Contains("MessageBox") Then Return False
+                       shown.Add(CStr(f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f)))
+                       f.Close() : Return True
+                   End Function)
+        End Sub
         Private Sub Tick(sender As Object, e As EventArgs) Handles tmr.Tick
             For Each f As Form In Application.OpenForms.Cast(Of Form)().ToList()
                 If Not f.Visible OrElse done.Contains(f) Then Continue For
