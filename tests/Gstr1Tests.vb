@@ -63,6 +63,14 @@ Public Class Gstr1Tests
         CreditInsert & "('C3','3',#2024/04/17#,2,2360,2360,-1)", CreditDetailInsert & "('C3',1,'B1','IGST18%',1,0,0,1000,0,0,1500,0,0,1000,180,'S2',#2024/04/10#,'0','')",
         CreditDetailInsert & "('C3',1,'B1','IGST18%',1,0,0,1000,0,0,1500,0,0,1000,180,'S2',#2024/04/10#,'0','')"}
 
+    ' Nil-rated (category 2) Grain sold to the Gujarat dealer as S5 under a 0% plan that no exempt
+    ' (category 3) line uses.
+    Private Shared ReadOnly NilRatedSaleSeed As String() = {
+        "insert into taxplan(taxname,applicablefor,account,percent,taxsur,afterbefore,orderby,printname,TaxOnRate,TaxOnFree,CalculateOn,LessPerOnAmt,TAXINQTY,schemewisetaxplan) values('IGST0%',1,103,0,1,1,1,'0%',1,0,2,0,0,0)",
+        "insert into product(pno1,pno,pname,prodpack,unit,gstProdCategory) values(4,'P4','Grain','1001',1,2)",
+        SaleInsert & "('S5','A','5',#2024/04/16#,1,500,500,'IGST0%',2)",
+        "insert into SALEDETAIL(invno,pno1,batchno,TAXPER,quantity,freequantity,rate,mrp,discountper,discount,discountrs,DisForNet,amount,netamount,productpos,repqty,orgrate) values('S5',4,'B1','IGST0%',10,0,50,60,0,0,0,0,500,500,1,0,0)"}
+
     Private Shared Function NewDatabase(ParamArray extra As String()) As String
         Dim dbPath As String = Path.Combine(Path.GetTempPath(), "gstr1_" & Guid.NewGuid().ToString("N") & ".db")
         TestFolder.CopyOperationFiles()
@@ -333,12 +341,7 @@ Public Class Gstr1Tests
 
     <Fact>
     Public Sub WindowReportsVr15_B2B_ExemptAndNilRatedIncluded_ListsANilRatedSale()
-        ' Nil-rated (category 2) Grain sold to the Gujarat dealer as S5 under a 0% plan that no
-        ' exempt (category 3) line uses.
-        NewDatabase("insert into taxplan(taxname,applicablefor,account,percent,taxsur,afterbefore,orderby,printname,TaxOnRate,TaxOnFree,CalculateOn,LessPerOnAmt,TAXINQTY,schemewisetaxplan) values('IGST0%',1,103,0,1,1,1,'0%',1,0,2,0,0,0)",
-                    "insert into product(pno1,pno,pname,prodpack,unit,gstProdCategory) values(4,'P4','Grain','1001',1,2)",
-                    SaleInsert & "('S5','A','5',#2024/04/16#,1,500,500,'IGST0%',2)",
-                    "insert into SALEDETAIL(invno,pno1,batchno,TAXPER,quantity,freequantity,rate,mrp,discountper,discount,discountrs,DisForNet,amount,netamount,productpos,repqty,orgrate) values('S5',4,'B1','IGST0%',10,0,50,60,0,0,0,0,500,500,1,0,0)")
+        NewDatabase(NilRatedSaleSeed)
         Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_WindowReports_Vr1_5(f), ExemptAndNilRated("B2B"))
             Assert.Contains(GridText(frm.dg).Split("|"c), Function(r) r.StartsWith("24CCCCC2222C1Z5;Gujarat Dealer;S5;"))
         End Using
@@ -607,12 +610,8 @@ Public Class Gstr1Tests
     Public Sub Gstr1ExcelVr15_OldStyleExemptAndNilRatedIncluded_ListsTheNilRatedSaleOnB2B()
         ' Without tax account preparation (no *_TaxAc tables) the export takes the old style; its
         ' options picker gets only "Include Exempted & Nilrated In B2B & B2CL & B2CS And HSN"
-        ' ticked. S5 sells nil-rated (category 2) Grain to the Gujarat dealer under a 0% plan.
-        NewDatabase("drop table Sale_TaxAc", "drop table Credit_TaxAc", "drop table Tout_TaxAc",
-                    "insert into taxplan(taxname,applicablefor,account,percent,taxsur,afterbefore,orderby,printname,TaxOnRate,TaxOnFree,CalculateOn,LessPerOnAmt,TAXINQTY,schemewisetaxplan) values('IGST0%',1,103,0,1,1,1,'0%',1,0,2,0,0,0)",
-                    "insert into product(pno1,pno,pname,prodpack,unit,gstProdCategory) values(4,'P4','Grain','1001',1,2)",
-                    SaleInsert & "('S5','A','5',#2024/04/16#,1,500,500,'IGST0%',2)",
-                    "insert into SALEDETAIL(invno,pno1,batchno,TAXPER,quantity,freequantity,rate,mrp,discountper,discount,discountrs,DisForNet,amount,netamount,productpos,repqty,orgrate) values('S5',4,'B1','IGST0%',10,0,50,60,0,0,0,0,500,500,1,0,0)")
+        ' ticked.
+        NewDatabase({"drop table Sale_TaxAc", "drop table Credit_TaxAc", "drop table Tout_TaxAc"}.Concat(NilRatedSaleSeed).ToArray())
         Dim since As Date = Now.AddSeconds(-1)
         pmsMdlGSTReports.gbool = True
         Try
