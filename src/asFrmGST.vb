@@ -1612,12 +1612,11 @@ Public Class asFrmGST
                 lc_cs = pmsConnectionString
 
                 ' DataSource still returns the path after the connection is closed. The datafile
-                ' value is appended straight to the folder path with .mdb, so it needs its own
-                ' leading separator.
+                ' value and .mdb follow the folder path and a separator.
                 Dim lc_mainDBPath As String = lc_Connection.DataSource
                 Dim lc_di As DirectoryInfo = New DirectoryInfo(lc_mainDBPath)
                 Dim asRefDBPath As String = ""
-                asRefDBPath = lc_di.Parent.FullName
+                asRefDBPath = lc_di.Parent.FullName & Path.DirectorySeparatorChar
                 asRefDBPath = asRefDBPath & asSelectedYear & ".mdb"
 
                 ' If that file is missing, the gross stays 0.00.

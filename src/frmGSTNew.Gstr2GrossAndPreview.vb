@@ -60,7 +60,7 @@ Partial Public Class frmGSTNew
             Dim lsURL As String = asCon.DataSource
             Dim dr As New DirectoryInfo(lsURL)
             Dim lsDBLast As String = ""
-            lsDBLast = dr.Parent.FullName
+            lsDBLast = dr.Parent.FullName & Path.DirectorySeparatorChar
             lsDBLast = lsDBLast & lsLDName & ".mdb"
             If File.Exists(lsDBLast) Then
                 lsPMSNew = pmsConnectionString

@@ -354,6 +354,24 @@ Public Class GstFormsTests
     End Sub
 
     <Fact>
+    Public Sub GstForm_PreviousYear_ShowsTheGrossOfTheFileCompanylistNames()
+        ' The previous year's file, next to the current one, has a sale of 8000.
+        NewGstDatabase()
+        Dim dbPath = mdlCommon.pmsConnectionString.Split("="c).Last()
+        Dim lastYear = "gstforms_last_" & Guid.NewGuid().ToString("N")
+        Dim lastYearPath = Path.Combine(Path.GetDirectoryName(dbPath), lastYear & ".mdb")
+        mdlCommon.pmsCreateDatabase(lastYearPath)
+        mdlCommon.pmsFillTable("insert into sale(invno, invdate, pcode, gross) values('L1', #01/10/2017#, 201, 8000)", mdlCommon.pmsConnectionString.Replace(dbPath, lastYearPath))
+        Sql("insert into companylist(companyno, datafile) values('1', '" & lastYear & "')")
+        Using frm As New asFrmGST
+            frm.Show()
+            Application.DoEvents()
+            Find(Of RadioButton)(frm, "rbPY").PerformClick()
+            Assert.Equal("8000.00", Find(Of TextBox)(frm, "txtGross").Text)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub GstForm_Send_UnregisteredRowsBetweenRegisteredParties_EachInvoiceAndNoteStaysWithItsParty()
         NewGstDatabase()
         ' Listed by party name: Chennai (B2B) K-105 and K-101 with two lines each, Kochi (B2C) K-102,

@@ -211,6 +211,21 @@ Public Class Gstr2Tests
     End Sub
 
     <Fact>
+    Public Sub Gstr2DataPreparation_All_HeaderHasThePreviousYearTurnoverOfTheFileCompanylistNames()
+        ' The previous year's file, next to the current one: a sale of 8000 less 300 discount and
+        ' a credit note of 1000.
+        Dim dbPath = NewDatabase()
+        Dim lastYear = "gstr2_last_" & Guid.NewGuid().ToString("N")
+        Dim lastYearPath = Path.Combine(Path.GetDirectoryName(dbPath), lastYear & ".mdb")
+        mdlCommon.pmsCreateDatabase(lastYearPath)
+        mdlCommon.pmsFillTable("insert into sale(invno,invdate,pcode,gross,prodwisediscount) values('L1',#2024/01/10#,5,8000,300)", mdlCommon.pmsConnectionString.Replace(dbPath, lastYearPath))
+        mdlCommon.pmsFillTable("insert into credit(creditno,creditdate,pcode,gross) values('LC1',#2024/02/10#,5,1000)", mdlCommon.pmsConnectionString.Replace(dbPath, lastYearPath))
+        Query("insert into companylist(companyno,datafile) values('1','" & lastYear & "')")
+        RunJob(Sub(f) mdlGSTR.GSTR2_All(f, "All", "ALL")).Dispose()
+        Assert.Equal("8000|7000|7700", String.Join("|", mdlGSTR.dtHeader.Rows(0).ItemArray.Skip(5).Take(3)))
+    End Sub
+
+    <Fact>
     Public Sub Gstr2DataPreparation_DebitNote_SupplierWithoutGstinIsB2C()
         NewDatabase()
         Query("insert into party(pcode,pname,STATECODE,accounttype,partytype) values(9,'New Supplier','27',2,0)")
