@@ -593,8 +593,7 @@ Partial Module pmsMdlGSTReports
 
             dtCardR.Dispose()
             dtCardR = New DataTable
-            ' The count covers every row in dtMain, not only the rows copied above.
-            dtCardR = dtMain.DefaultView.ToTable(True, "Invoice Number")
+            dtCardR = dtGST.DefaultView.ToTable(True, "Invoice Number")
             distinctInvoices = dtCardR.Rows.Count
 
             dtCardR.Dispose()
@@ -602,7 +601,7 @@ Partial Module pmsMdlGSTReports
             ' Taking distinct pairs of number and value makes an invoice split over several rates
             ' count once. For example, invoice 101 of value 1180 on two rate rows adds 1180, not
             ' 2360.
-            dtCardR = dtMain.DefaultView.ToTable(True, "Invoice Number", "Invoice Value")
+            dtCardR = dtGST.DefaultView.ToTable(True, "Invoice Number", "Invoice Value")
 
 
             Dim invTotal As Double = 0
@@ -612,29 +611,30 @@ Partial Module pmsMdlGSTReports
             Dim stAmtVal As Double = 0
             Dim cessVal As Double = 0
             invTotal = Val(dtCardR.Compute("sum([Invoice Value])", "").ToString())
-            onAmtVal = Val(dtMain.Compute("sum([Taxable Value])", "").ToString())
-            integAmtVal = Val(dtMain.Compute("sum([Integrated Tax Paid])", "").ToString())
-            cenAmtVal = Val(dtMain.Compute("sum([Central Tax Paid])", "").ToString())
-            stAmtVal = Val(dtMain.Compute("sum([State/UT Tax Paid])", "").ToString())
-            cessVal = Val(dtMain.Compute("sum([Cess Paid])", "").ToString())
+            onAmtVal = Val(dtGST.Compute("sum([Taxable Value])", "").ToString())
+            integAmtVal = Val(dtGST.Compute("sum([Integrated Tax Paid])", "").ToString())
+            cenAmtVal = Val(dtGST.Compute("sum([Central Tax Paid])", "").ToString())
+            stAmtVal = Val(dtGST.Compute("sum([State/UT Tax Paid])", "").ToString())
+            cessVal = Val(dtGST.Compute("sum([Cess Paid])", "").ToString())
 
-            ' Summary row 1 layout: column 2 holds the invoice count, 4 the invoice total and 8
-            ' the taxable value. Columns 9 to 12 hold integrated, central, state/UT and cess tax,
-            ' and columns 14 to 17 repeat those taxes as availed ITC.
-            dtMain.Rows(1)(2) = distinctInvoices
+            ' Summary row 1 layout, under the captions of row 0: column 1 holds the invoice
+            ' count, 3 the invoice total and 7 the taxable value. Columns 8 to 11 hold integrated,
+            ' central, state/UT and cess tax, and columns 13 to 16 repeat those taxes as availed
+            ' ITC.
+            dtMain.Rows(1)(1) = distinctInvoices
             ' Totals are stored as text with two decimals and no grouping; for example, 1234567.5
             ' becomes "1234567.50".
-            dtMain.Rows(1)(4) = Format(invTotal, "#########0.00")
-            dtMain.Rows(1)(8) = Format(onAmtVal, "#########0.00")
-            dtMain.Rows(1)(9) = Format(integAmtVal, "#########0.00")
-            dtMain.Rows(1)(10) = Format(cenAmtVal, "#########0.00")
-            dtMain.Rows(1)(11) = Format(stAmtVal, "#########0.00")
-            dtMain.Rows(1)(12) = Format(cessVal, "#########0.00")
+            dtMain.Rows(1)(3) = Format(invTotal, "#########0.00")
+            dtMain.Rows(1)(7) = Format(onAmtVal, "#########0.00")
+            dtMain.Rows(1)(8) = Format(integAmtVal, "#########0.00")
+            dtMain.Rows(1)(9) = Format(cenAmtVal, "#########0.00")
+            dtMain.Rows(1)(10) = Format(stAmtVal, "#########0.00")
+            dtMain.Rows(1)(11) = Format(cessVal, "#########0.00")
 
-            dtMain.Rows(1)(14) = Format(integAmtVal, "#########0.00")
-            dtMain.Rows(1)(15) = Format(cenAmtVal, "#########0.00")
-            dtMain.Rows(1)(16) = Format(stAmtVal, "#########0.00")
-            dtMain.Rows(1)(17) = Format(cessVal, "#########0.00")
+            dtMain.Rows(1)(13) = Format(integAmtVal, "#########0.00")
+            dtMain.Rows(1)(14) = Format(cenAmtVal, "#########0.00")
+            dtMain.Rows(1)(15) = Format(stAmtVal, "#########0.00")
+            dtMain.Rows(1)(16) = Format(cessVal, "#########0.00")
 
             onAmtVal = 0 : invTotal = 0 : integAmtVal = 0 : cenAmtVal = 0 : stAmtVal = 0 : cessVal = 0
         End If

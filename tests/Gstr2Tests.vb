@@ -278,6 +278,22 @@ Public Class Gstr2Tests
     End Sub
 
     <Fact>
+    Public Sub B2csGstr2Section_TotalsRowCountsAndSumsTheInvoicesUnderItsCaptions()
+        ' The GSTR-2 B2C section with its totals row (mrflag): U-5 from the supplier without a GSTIN.
+        NewDatabase()
+        Query("insert into purchase(sno,invno,invdate,sdate,pcode,gross,total,ReverseChargeBasis,actualrate,orgmrp,Excise,CstSuffered) values('5','U-5',#2024/04/09#,#2024/04/09#,3,590,590,0,0,0,'0','0')")
+        Query("insert into purchasedetail(sno,pno1,batchno,taxper,qtybilled,qtyfree,qtyrepl,purchaserate,mrp,discountper,productpos) values('5',1,'B5','PGST18%',5,0,0,100,150,0,1)")
+        Query("insert into pur_TaxAc(invno,PNO1,BATCHNO,prodpos,[104_ISGST],[104_ON_AMT_ISGST],[104_NET_SALE_ISGST],[105_ICGST],[105_ON_AMT_ICGST],[105_NET_SALE_ICGST]) values('5',1,'B5',1,45,500,545,45,500,545)")
+        pmsMdlGSTReports.gsthsn.Tables.Clear()
+        Using dg As New DataGridView
+            pmsMdlGSTReports.MR_B2CSGST2_Main(dg, "PMS", 1, mrflag:=True)
+            Dim dt = DirectCast(dg.DataSource, DataTable)
+            Assert.Equal({"No. of Invoices (Of Reg Recipient)=1", "Total Invoice Value=590.00", "Total Taxable Value=500.00", "Total Central Tax Paid=45.00", "Total Availed ITC State/UT Tax=45.00"},
+                         {1, 3, 7, 9, 15}.Select(Function(c) dt.Rows(0)(c).ToString & "=" & dt.Rows(1)(c).ToString))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Gstr3BTables_NetDebitNoteOutOfItc_AndListInterStateSalesPerState()
         NewDatabase()
         Dim ld As ListDictionary = Nothing
