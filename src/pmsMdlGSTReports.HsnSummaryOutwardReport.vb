@@ -483,9 +483,8 @@ Partial Module pmsMdlGSTReports
             If JK_Modprogress.JK_ReSetProgressbar("HSN BILL COPY REPORT ", "Preparing...", 0, 0, "", -1) = True Then Exit Sub
 
             mainQry = ""
-            ' This sales-only query is the one that runs when neither lcr nor lcrall is set. With
-            ' either flag and qtype 1 to 3 it is replaced below. A blank HSN code is shown as
-            ' BLANK.
+            ' This sales-only query runs as is only for qtype 1 when neither lcr nor lcrall is
+            ' set; every other case replaces it below. A blank HSN code is shown as BLANK.
             mainQry = "Select IIF(HSNCODE='','BLANK',HSNCODE) AS HSNNO,SUM([crd qty]) AS [CR QTY],SUM([crd amt]) AS [CR AMT],SUM(quantity) AS QTY,SUM(freequantity) AS FREE,SUM(repqty) AS [RPL],SUM(amt1) AS AMOUNT,SUM(discount) AS DISC,SUM(ntamt1) AS [AMT-DISC]," &
                 rbyrcdaddonvalue & "," & reydvalue & "," & rbyrup & "," & rbyadd & "," & cgstFmt & "," & sgstFmt & "," & igstFmt & "," & cessFmt &
                 " from(  Select distinct 'S' as doctype,sale.invno,sale.seriesname,sale.csno , sale.invdate, sale.pcode as PartyCode, party.pname as PartyName, party.bstno, party.STATECODE,  StateMaster.StateName, sale.gross,product.pno1 as ProductCode,  product.pname as ProductName,unit.unitname,  IIF(Product.prodpack is null or product.prodpack='','',product.prodpack) as HSNCODE,  SALEDETAIL.TAXPER ,sale_taxac.prodpos,saledetail.productpos, product.producttype,product.gstProdCategory, saledetail.batchno,  sale.invtype as StateType, saledetail.quantity ,   saledetail.freequantity , saledetail.repqty, saledetail.tax , saledetail.discountrs, saledetail.DisForNet,saledetail.amount as amt1,saledetail.discount,(saledetail.amount-saledetail.discount) AS ntamt1,(saledetail.freequantity*saledetail.rate) as frvalue,0 AS [crd qty],'0.00' as [crd amt], " &
@@ -589,6 +588,14 @@ Partial Module pmsMdlGSTReports
                             End If
                         End If
                     End If
+                Else
+                    ' Without credit notes only the qtype's own parts are read. Sales alone keep
+                    ' the query built first; transfers, alone or with sales, are grouped as above.
+                    qry = saleQry
+                    If qtype = 2 Then qry = transferQry
+                    If qtype = 3 Then qry = saleQry & " union all " & transferQry
+                    If qtype <> 1 Then mainQry = "Select HSNNO,Format(SUM([CR QTY2]),'########0.00') AS [CR QTY],Format(SUM([CR AMT2]),'########0.00') AS [CR AMT],Format(SUM(QTY2),'########0.00') AS QTY,Format(SUM(FREE2),'########0.00') AS FREE,Format(SUM([RPL2]),'########0.00') AS [RPL],Format(SUM(AMOUNT2),'########0.00') AS AMOUNT,Format(SUM(DISC2),'########0.00') AS DISC,Format(SUM([AMT-DISC2]),'########0.00') AS [AMT-DISC]," & rbyaddonvalue & "," & rbyvalue1 & "," & rbyrupup2 & "," & rbyvalue & "," & cgstTot & "," & sgstTot & "," & igstTot & "," & cessTot & " from( " & qry & ") group by HSNNO order by HSNNO"
+                    totalQry = "Select Format(SUM([CR QTY2]),'########0.00') AS [CR QTY],Format(SUM([CR AMT2]),'########0.00') AS [CR AMT],Format(SUM(QTY2),'########0.00') AS QTY,Format(SUM(FREE2),'########0.00') AS FREE,Format(SUM([RPL2]),'########0.00') AS [RPL],Format(SUM(AMOUNT2),'########0.00') AS AMOUNT,Format(SUM(DISC2),'########0.00') AS DISC,Format(SUM([AMT-DISC2]),'########0.00') AS [AMT-DISC]," & rbyaddonvalue & "," & rbyvalue1 & "," & rbyrupup2 & "," & rbyvalue & "," & cgstTot & "," & sgstTot & "," & igstTot & "," & cessTot & " from( " & qry & ") "
                 End If
             End If
 

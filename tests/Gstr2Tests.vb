@@ -585,6 +585,26 @@ Public Class Gstr2Tests
     End Sub
 
     <Fact>
+    Public Sub HsnSummaryOut_SalesAndTransfersWithoutCreditNotes_TotalsTheirRows()
+        NewDatabase()
+        Query("insert into product(pno1,pno,pname,prodpack,unit,gstProdCategory,itc,producttype,SaleTax,PURCHASETAX) values(2,'P2','Gadget','8473',1,1,1,'G',18,18)")
+        Query("insert into transferout(invno,seriesname,csno,invdate,pcode,gross) values('T1','A','3',#2024/04/26#,5,590)")
+        Query("insert into transferoutdetail(invno,pno1,batchno,taxper,quantity,freequantity,repqty,rate,amount,discount,productpos) values('T1',1,'B1','GST18%',2,0,0,100,200,0,1)")
+        Query("insert into transferoutdetail(invno,pno1,batchno,taxper,quantity,freequantity,repqty,rate,amount,discount,productpos) values('T1',2,'B3','GST18%',3,0,0,100,300,0,2)")
+        Query("insert into Sale_TaxAc(invno,PNO1,BATCHNO,prodpos,[101_SGST],[101_ON_AMT_SGST],[101_NET_SALE_SGST],[102_CGST],[102_ON_AMT_CGST],[102_NET_SALE_CGST]) values('T1',1,'B1',1,18,200,218,18,200,218)")
+        Query("insert into Sale_TaxAc(invno,PNO1,BATCHNO,prodpos,[101_SGST],[101_ON_AMT_SGST],[101_NET_SALE_SGST],[102_CGST],[102_ON_AMT_CGST],[102_NET_SALE_CGST]) values('T1',2,'B3',2,27,300,327,27,300,327)")
+        ' The report picker always asks for credit notes, so the summary without them (sales and
+        ' transfers, qtype 3) is built directly, as its bill copy twin above.
+        Dim cn As Object = Activator.CreateInstance(GetType(mdlCommon).Assembly.GetType("System.Data.OleDb.OleDbConnection"), mdlCommon.pmsConnectionString)
+        Using frm As New frmGSTNew
+            frm.Show()
+            GetType(pmsMdlGSTReports).GetMethod("MR_HSNSUMMARYOUT", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, {frm, New DataTable, frm.dg, D1, D2, 3, cn, False, False, False, True, False, False, True})
+            Dim rows = GridTable(frm).Rows.Cast(Of DataRow)().Select(Function(r) r("HSNNO").ToString & "|" & r("QTY").ToString & "|" & r("TAXABLE VALUE").ToString).ToList()
+            Assert.Equal({"8471|42.00|4200.00", "8473|3.00|300.00", "||", "TOTAL|45.00|4500.00", "||"}, rows)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Gstr2WindowReports_Cdnur_ListsUnregisteredSupplierDebitNote()
         NewDatabase()
         Query("insert into Debit(creditno,creditdate,pcode,gross,amount,prodtax,GSTUPLOADED) values('D2',#2024/04/14#,3,118,118,18,0)")
