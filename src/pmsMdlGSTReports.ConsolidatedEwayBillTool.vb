@@ -7,7 +7,8 @@ Imports System.Data.SqlTypes
 
 Partial Module pmsMdlGSTReports
     Private Sub MRV_CEWBPREPARATIONTOOL(ByVal dtMain As DataTable, ByVal FromDate As DateTime, ByVal ToDate As DateTime, ByVal asCon As OleDbConnection, ByVal bill_no As String, ByVal dtMn As DataTable, Optional ByVal useCusParty As Boolean = True, Optional ByVal ExNilAll As Boolean = False, Optional ByVal ExNilHsn As Boolean = False, Optional ByVal ExAll As Boolean = False, Optional ByVal ExHsn As Boolean = False, Optional ByVal NilAll As Boolean = False, Optional ByVal NilHsn As Boolean = False, Optional ByVal NonGstAll As Boolean = False, Optional ByVal NonGstHsn As Boolean = False, Optional ByVal NonOpt As Boolean = False, Optional ByVal pflag As Boolean = False, Optional ByVal prjnm As String = "PMS")
-        On Error Resume Next
+        ' A failing step ends the sheet with its message.
+        On Error GoTo DataFailed
         Dim dt3 As New DataTable
         Dim dt4 As New DataTable
         Dim dt5 As New DataTable
@@ -511,5 +512,8 @@ Partial Module pmsMdlGSTReports
             dtMain.Rows(1)(12) = Format(GssU, "########0.00")
 
         End If
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 End Module

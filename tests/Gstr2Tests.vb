@@ -917,6 +917,19 @@ Public Class Gstr2Tests
     End Sub
 
     <Fact>
+    Public Sub CewbPreparationTool_SalesThatCannotBeRead_AreSaid()
+        ' The ordinary run says only that it wrote the workbook.
+        NewDatabase()
+        ToolSeed.ToList().ForEach(Sub(q) Query(q))
+        WrittenFiles(Sub(f) mdlGSTR.MRV_EWAYBILLSYSTEM(f, 2))
+        Assert.Equal(1, Messages.Count)
+        ' A database without the transport master: the sales fail to load, and that is said.
+        Query("drop table TransportMaster")
+        WrittenFiles(Sub(f) mdlGSTR.MRV_EWAYBILLSYSTEM(f, 2))
+        Assert.Equal(2, Messages.Count)
+    End Sub
+
+    <Fact>
     Public Sub MastersPreparationTool_ListsClientsProductsSuppliersAndTransporters()
         NewDatabase()
         ToolSeed.ToList().ForEach(Sub(q) Query(q))
