@@ -5,7 +5,7 @@ Imports System.Data.SqlClient
 
 Partial Module pmsMdlGSTReports
     Public Function ReturnBalance(ByRef acc As Integer, ByRef cdtt As Date, Optional ByRef showsale As Object = 1, Optional ByRef showtout As Object = 1) As Object
-        On Error Resume Next
+        On Error GoTo DataFailed
         Dim cn As New OleDbConnection
         pmsOpenConnection(cn)
         ' dt and dt2a stay Nothing, so the party row and the company row are read below.
@@ -50,7 +50,7 @@ Partial Module pmsMdlGSTReports
             accty = dt23.Rows(i)("accounttype")
             tdt = cdtt.AddDays(-1)
             frmdate = dt11.Rows(i)("yearfrom")
-            dropos = dt23.Rows(i)("dropening") - dt23.Rows(i)("cropening")
+            dropos = txcNum(dt23.Rows(i)("dropening")) - txcNum(dt23.Rows(i)("cropening"))
             If acc = 4 Then
                 dt1 = pmsFillTable("Select sum((quantity+quantityfree) *purchaserate) As ss2 from prodstockopening ", cn)
                 If IsNumeric(dt1.Rows(i)("ss2")) = True Then
@@ -293,6 +293,10 @@ Partial Module pmsMdlGSTReports
             End If
             ReturnBalance = bcp
         End If
+        Exit Function
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
+        cn.Close()
     End Function
 
 End Module

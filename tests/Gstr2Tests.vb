@@ -793,6 +793,20 @@ Public Class Gstr2Tests
         Query("insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate,paid) values('V4',108,'Dr',300,0,#2024/03/20#,0)")
         RunJob(Sub(f) mdlGSTR.GstR_ElectronicCashLedger(f)).Dispose()
         Assert.Equal({"V3|-300"}, Query("select InvNo, double8 from temp4").Rows.Cast(Of DataRow)().Select(Function(r) r(0) & "|" & r(1)))
+        Assert.Empty(Messages)
+    End Sub
+
+    <Fact>
+    Public Sub ElectronicCashLedger_PenaltyHeadBalanceThatCannotBeSummed_IsSaid()
+        ' The year starts before the period, so the penalty head's balance sums its earlier lines;
+        ' on a database without the footer lines that sum fails, and that is said.
+        NewDatabase()
+        Query("update Company set yearfrom=#2024/03/01#")
+        Query("insert into parameter2(fieldname1,FieldValue1) values('GST_PENALTY_AC_LIABILITY',109)")
+        Query("insert into party(pcode,pname,accounttype) values(109,'GST Penalty',3)")
+        Query("drop table footerdetail")
+        RunJob(Sub(f) mdlGSTR.GstR_ElectronicCashLedger(f)).Dispose()
+        Assert.Equal(1, Messages.Count)
     End Sub
 
     <Fact>
