@@ -9,8 +9,8 @@ Partial Module pmsMdlGSTReports
     ''' <summary>
     ''' Returns the tax for one invoice line by walking the plan's rows in orderby order, so each
     ''' row can build on the tax of the rows before it. With acname &gt; 0 it returns only that
-    ''' account's share. It returns Nothing when the plan has no rows, and whatever was last
-    ''' assigned if an error occurs.
+    ''' account's share. It returns Nothing when the plan has no rows, and also when an error
+    ''' occurs, after saying it.
     ''' </summary>
     Public Function TaxCal(ByVal Rate1 As Double, ByVal Mrp1 As Double, ByVal Qty1 As Double, ByVal Free1 As Double, ByVal Dis1 As Single, ByVal TaxPlan1 As String, ByVal Addl As Double, ByVal acname As Integer, ByVal ddd As Double, ByVal RsDis As Double, Optional ByVal Actualrate As Double = 0, Optional ByVal KotAmt As Double = 0, Optional ByVal jkonamt As Double = 0) As Object
 
@@ -63,7 +63,7 @@ Partial Module pmsMdlGSTReports
             ZeroTaxAcCheck = 0
             If dtTaxPlan.Rows.Count > 0 Then
                 For i As Integer = 0 To dtTaxPlan.Rows.Count - 1
-                    If dtTaxPlan.Rows(i)("account").Value = acname Then
+                    If dtTaxPlan.Rows(i)("account") = acname Then
                         ZeroTaxAcCheck = ZeroTaxAcCheck + 1
                     End If
                 Next
@@ -76,7 +76,7 @@ Partial Module pmsMdlGSTReports
         If Actualrate > 0 Then
             IncludeTax = False
             For p As Integer = 0 To dtTaxPlan.Rows.Count - 1
-                If dtTaxPlan.Rows(p)("schemewisetaxplan").Value > 0 Then
+                If txcNum(dtTaxPlan.Rows(p)("schemewisetaxplan")) > 0 Then
                     IncludeTax = True
                     Exit For
                 End If
@@ -93,39 +93,39 @@ Partial Module pmsMdlGSTReports
         ' reuses the previous row's base and discount.
         For i As Integer = 0 To dtTaxPlan.Rows.Count - 1
 
-            If IsDBNull(dtTaxPlan.Rows(i)("TaxInQty").Value) = False Then
-                Stockincludetaxqty1 = dtTaxPlan.Rows(i)("TaxInQty").Value
+            If IsDBNull(dtTaxPlan.Rows(i)("TaxInQty")) = False Then
+                Stockincludetaxqty1 = dtTaxPlan.Rows(i)("TaxInQty")
             Else
                 Stockincludetaxqty1 = 0
             End If
 
-            If IsDBNull(dtTaxPlan.Rows(i)("taxsur").Value) = False Then
-                dsTaxPlan = dtTaxPlan.Rows(i)("taxsur").Value
+            If IsDBNull(dtTaxPlan.Rows(i)("taxsur")) = False Then
+                dsTaxPlan = dtTaxPlan.Rows(i)("taxsur")
             Else
                 dsTaxPlan = 0
             End If
-            If IsDBNull(dtTaxPlan.Rows(i)("afterbefore").Value) = False Then
-                AfterBefore = dtTaxPlan.Rows(i)("afterbefore").Value
+            If IsDBNull(dtTaxPlan.Rows(i)("afterbefore")) = False Then
+                AfterBefore = dtTaxPlan.Rows(i)("afterbefore")
             Else
                 AfterBefore = 0
             End If
-            If IsDBNull(dtTaxPlan.Rows(i)("taxonrate").Value) = False Then
-                TaxRatio = dtTaxPlan.Rows(i)("taxonrate").Value
+            If IsDBNull(dtTaxPlan.Rows(i)("taxonrate")) = False Then
+                TaxRatio = dtTaxPlan.Rows(i)("taxonrate")
             Else
                 TaxRatio = 0
             End If
-            If IsDBNull(dtTaxPlan.Rows(i)("taxonfree").Value) = False Then
-                TaxOnFree = dtTaxPlan.Rows(i)("taxonfree").Value
+            If IsDBNull(dtTaxPlan.Rows(i)("taxonfree")) = False Then
+                TaxOnFree = dtTaxPlan.Rows(i)("taxonfree")
             Else
                 TaxOnFree = 0
             End If
-            If IsDBNull(dtTaxPlan.Rows(i)("calculateon").Value) = False Then
-                PlusOnAmt = dtTaxPlan.Rows(i)("calculateon").Value
+            If IsDBNull(dtTaxPlan.Rows(i)("calculateon")) = False Then
+                PlusOnAmt = dtTaxPlan.Rows(i)("calculateon")
             Else
                 PlusOnAmt = 0
             End If
-            If IsDBNull(dtTaxPlan.Rows(i)("LessPerOnAmt").Value) = False Then
-                LessPer = dtTaxPlan.Rows(i)("LessPerOnAmt").Value
+            If IsDBNull(dtTaxPlan.Rows(i)("LessPerOnAmt")) = False Then
+                LessPer = dtTaxPlan.Rows(i)("LessPerOnAmt")
             Else
                 LessPer = 0
             End If
@@ -166,9 +166,9 @@ Partial Module pmsMdlGSTReports
                 If TaxOnFree = 0 Then
                     ' Backs the row's own percent out of a tax-inclusive MRP. For example, MRP 118
                     ' at 18% and quantity 1 gives a base of 100.
-                    Amt = 100 / (100 + Val(dtTaxPlan.Rows(i)("percent").Value)) * Mrp1 * Qty1
+                    Amt = 100 / (100 + Val(dtTaxPlan.Rows(i)("percent"))) * Mrp1 * Qty1
                 Else
-                    Amt = 100 / (100 + Val(dtTaxPlan.Rows(i)("percent").Value)) * Mrp1 * (Qty1 + Free1)
+                    Amt = 100 / (100 + Val(dtTaxPlan.Rows(i)("percent"))) * Mrp1 * (Qty1 + Free1)
                 End If
                 Dis2 = 0
             End If
@@ -203,7 +203,7 @@ Partial Module pmsMdlGSTReports
             PlusOnAmt1 = 0
             taxamt = 0
             ' With showkot 2, KotAmt is taxed along with the line amount.
-            If dtTaxPlan.Rows(i)("showkot").Value = 2 Then
+            If txcNum(dtTaxPlan.Rows(i)("showkot")) = 2 Then
                 chargablekot = Amt + KotAmt
                 tmpvalue = chargablekot
             Else
@@ -211,7 +211,7 @@ Partial Module pmsMdlGSTReports
                 tmpvalue = chargablekot
             End If
             ' Taxsur 2 rows take their base from running totals rather than from the line amount.
-            If dtTaxPlan.Rows(i)("taxsur").Value = 2 Then
+            If dtTaxPlan.Rows(i)("taxsur") = 2 Then
                 If PlusOnAmt = 2 Then
                     tmpvalue = netamtwithouttax
                 ElseIf PlusOnAmt = 3 Then
@@ -223,53 +223,53 @@ Partial Module pmsMdlGSTReports
             End If
             ' afterbefore 1 taxes the amount after the discount; any other value taxes it before
             ' the discount.
-            If dtTaxPlan.Rows(i)("afterbefore").Value = 1 Then
+            If dtTaxPlan.Rows(i)("afterbefore") = 1 Then
                 ' Taxsur 3 rows are worked into PlusOnAmt1 and PlusOnAmt3 and taken off
                 ' chargablekot. They never reach AllTaxAmount or the list, so they are left out of
                 ' the returned total, and taxamt stays 0 for them.
-                If dtTaxPlan.Rows(i)("taxsur").Value = 3 Then
-                    PlusOnAmt1 = (netamtwithtax - PlusOnAmt1) + (((tmpvalue - Dis2) * dtTaxPlan.Rows(i)("percent").Value) / 100)
-                    PlusOnAmt3 = PlusOnAmt3 + (((tmpvalue - Dis2) * dtTaxPlan.Rows(i)("percent").Value) / 100)
-                    chargablekot = chargablekot - (((tmpvalue - Dis2) * dtTaxPlan.Rows(i)("percent").Value) / 100)
+                If dtTaxPlan.Rows(i)("taxsur") = 3 Then
+                    PlusOnAmt1 = (netamtwithtax - PlusOnAmt1) + (((tmpvalue - Dis2) * dtTaxPlan.Rows(i)("percent")) / 100)
+                    PlusOnAmt3 = PlusOnAmt3 + (((tmpvalue - Dis2) * dtTaxPlan.Rows(i)("percent")) / 100)
+                    chargablekot = chargablekot - (((tmpvalue - Dis2) * dtTaxPlan.Rows(i)("percent")) / 100)
                 Else
                     ' A nonzero TaxInQty turns the row into a fixed duty per quantity, for example
                     ' 5 × 2 = 10, and the percent is ignored.
                     If Val(CStr(Stockincludetaxqty1)) = 0 Then
-                        netamtwithtax = (netamtwithtax - PlusOnAmt1) + ((((tmpvalue - Dis2)) * dtTaxPlan.Rows(i)("percent").Value) / 100)
-                        AllTaxAmount = AllTaxAmount + ((tmpvalue - Dis2) * dtTaxPlan.Rows(i)("percent").Value) / 100
-                        taxamt = ((tmpvalue - Dis2) * dtTaxPlan.Rows(i)("percent").Value) / 100
+                        netamtwithtax = (netamtwithtax - PlusOnAmt1) + ((((tmpvalue - Dis2)) * dtTaxPlan.Rows(i)("percent")) / 100)
+                        AllTaxAmount = AllTaxAmount + ((tmpvalue - Dis2) * dtTaxPlan.Rows(i)("percent")) / 100
+                        taxamt = ((tmpvalue - Dis2) * dtTaxPlan.Rows(i)("percent")) / 100
                         Stockincludetaxqty.Add(taxamt)
 
-                        chargablekot = chargablekot + ((((tmpvalue - Dis2)) * dtTaxPlan.Rows(i)("percent").Value) / 100)
+                        chargablekot = chargablekot + ((((tmpvalue - Dis2)) * dtTaxPlan.Rows(i)("percent")) / 100)
                     Else
-                        netamtwithtax = (netamtwithtax - PlusOnAmt1) + ((Qty1 * dtTaxPlan.Rows(i)("TAXINQTY").Value))
-                        AllTaxAmount = AllTaxAmount + (Qty1 * dtTaxPlan.Rows(i)("TAXINQTY").Value)
-                        taxamt = (Qty1 * dtTaxPlan.Rows(i)("TAXINQTY").Value)
+                        netamtwithtax = (netamtwithtax - PlusOnAmt1) + ((Qty1 * dtTaxPlan.Rows(i)("TAXINQTY")))
+                        AllTaxAmount = AllTaxAmount + (Qty1 * dtTaxPlan.Rows(i)("TAXINQTY"))
+                        taxamt = (Qty1 * dtTaxPlan.Rows(i)("TAXINQTY"))
                         Stockincludetaxqty.Add(taxamt)
 
-                        chargablekot = chargablekot + (Qty1 * dtTaxPlan.Rows(i)("TAXINQTY").Value)
+                        chargablekot = chargablekot + (Qty1 * dtTaxPlan.Rows(i)("TAXINQTY"))
                     End If
                 End If
 
             Else
-                If dtTaxPlan.Rows(i)("taxsur").Value = 3 Then
-                    PlusOnAmt1 = (netamtwithtax - PlusOnAmt1) + (((tmpvalue - Dis2) * dtTaxPlan.Rows(i)("percent").Value) / 100)
-                    PlusOnAmt3 = PlusOnAmt3 + (((tmpvalue - Dis2) * dtTaxPlan.Rows(i)("percent").Value) / 100)
-                    chargablekot = chargablekot - (((tmpvalue - Dis2) * dtTaxPlan.Rows(i)("percent").Value) / 100)
+                If dtTaxPlan.Rows(i)("taxsur") = 3 Then
+                    PlusOnAmt1 = (netamtwithtax - PlusOnAmt1) + (((tmpvalue - Dis2) * dtTaxPlan.Rows(i)("percent")) / 100)
+                    PlusOnAmt3 = PlusOnAmt3 + (((tmpvalue - Dis2) * dtTaxPlan.Rows(i)("percent")) / 100)
+                    chargablekot = chargablekot - (((tmpvalue - Dis2) * dtTaxPlan.Rows(i)("percent")) / 100)
                 Else
                     If Val(CStr(Stockincludetaxqty1)) = 0 Then
-                        netamtwithtax = (netamtwithtax - PlusOnAmt1) + ((tmpvalue * dtTaxPlan.Rows(i)("percent").Value) / 100)
-                        AllTaxAmount = AllTaxAmount + ((tmpvalue * dtTaxPlan.Rows(i)("percent").Value) / 100)
-                        taxamt = ((tmpvalue * dtTaxPlan.Rows(i)("percent").Value) / 100)
+                        netamtwithtax = (netamtwithtax - PlusOnAmt1) + ((tmpvalue * dtTaxPlan.Rows(i)("percent")) / 100)
+                        AllTaxAmount = AllTaxAmount + ((tmpvalue * dtTaxPlan.Rows(i)("percent")) / 100)
+                        taxamt = ((tmpvalue * dtTaxPlan.Rows(i)("percent")) / 100)
                         Stockincludetaxqty.Add(taxamt)
-                        chargablekot = chargablekot + ((tmpvalue * dtTaxPlan.Rows(i)("percent").Value) / 100)
+                        chargablekot = chargablekot + ((tmpvalue * dtTaxPlan.Rows(i)("percent")) / 100)
 
                     Else
-                        netamtwithtax = (netamtwithtax - PlusOnAmt1) + ((Qty1 * dtTaxPlan.Rows(i)("TAXINQTY").Value))
-                        AllTaxAmount = AllTaxAmount + (Qty1 * dtTaxPlan.Rows(i)("TAXINQTY").Value)
-                        taxamt = (Qty1 * dtTaxPlan.Rows(i)("TAXINQTY").Value)
+                        netamtwithtax = (netamtwithtax - PlusOnAmt1) + ((Qty1 * dtTaxPlan.Rows(i)("TAXINQTY")))
+                        AllTaxAmount = AllTaxAmount + (Qty1 * dtTaxPlan.Rows(i)("TAXINQTY"))
+                        taxamt = (Qty1 * dtTaxPlan.Rows(i)("TAXINQTY"))
                         Stockincludetaxqty.Add(taxamt)
-                        chargablekot = chargablekot + (Qty1 * dtTaxPlan.Rows(i)("TAXINQTY").Value)
+                        chargablekot = chargablekot + (Qty1 * dtTaxPlan.Rows(i)("TAXINQTY"))
                     End If
 
                 End If
@@ -284,17 +284,17 @@ Partial Module pmsMdlGSTReports
             If PlusOnAmt <> 3 Then
                 AddTaxAmt1 = AllTaxAmount
             End If
-            If dtTaxPlan.Rows(i)("taxsur").Value = 1 Then
+            If dtTaxPlan.Rows(i)("taxsur") = 1 Then
                 tmpvalue = chargablekot
             Else
-                If dtTaxPlan.Rows(i)("taxsur").Value = 3 Then
+                If dtTaxPlan.Rows(i)("taxsur") = 3 Then
                     tmpvalue = chargablekot
 
                 End If
             End If
 
 
-            If dtTaxPlan.Rows(i)("account").Value = acname Then
+            If dtTaxPlan.Rows(i)("account") = acname Then
                 miscamt = miscamt + taxamt
             End If
             ' Trims the running total to 6 decimals so floating-point noise doesn't pass into the
@@ -344,6 +344,7 @@ Partial Module pmsMdlGSTReports
         dtTaxPlan = Nothing
         Exit Function
 errHandler:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
         cn.Close()
         Exit Function
 
