@@ -6,9 +6,9 @@ Imports Microsoft.Win32
 
 Partial Module pmsMdlGSTReports
     Private Sub MR_B2BGSTREPORT_Vr1_5(dtMain As DataTable, FromDate As Date, ToDate As Date, prjname As String, asCon As OleDbConnection, Optional useCusParty As Boolean = True, Optional ExNilAll As Boolean = False, Optional ExNilHsn As Boolean = False, Optional ExAll As Boolean = False, Optional ExHsn As Boolean = False, Optional NilAll As Boolean = False, Optional NilHsn As Boolean = False, Optional NonGstAll As Boolean = False, Optional NonGstHsn As Boolean = False, Optional NonOpt As Boolean = False, Optional pflag As Boolean = False)
-            ' From here on, any runtime error is skipped and the next statement runs. A failed
-            ' query or missing grid row leaves values as they were instead of stopping the report.
-            On Error Resume Next
+            ' A failing step, such as a failed query or a missing grid row, ends the report with
+            ' its message.
+            On Error GoTo DataFailed
             Dim sqlstr, sqlstr1, sqlstr2, sqlstr3 As String
             Dim sqlrs, sqlrs3, sqlrs4 As New DataTable
             Dim row1 As DataRow
@@ -379,8 +379,9 @@ Partial Module pmsMdlGSTReports
                 Next
             Next
             sqlrs2.TableName = "B2B DETAIL"
-            ' gsthsn must already exist and must not yet hold a table named "B2B DETAIL", because
-            ' DataSet rejects a duplicate table name.
+            ' gsthsn must already exist; a table named "B2B DETAIL" from an earlier run is
+            ' replaced, because DataSet rejects a duplicate table name.
+            If gsthsn.Tables.Contains("B2B DETAIL") Then gsthsn.Tables.Remove("B2B DETAIL")
             gsthsn.Tables.Add(sqlrs2)
 
             If pflag Then
@@ -434,6 +435,9 @@ Partial Module pmsMdlGSTReports
                 dtMain.Rows(1).Item(11) = Format(ptot, "########0.00")
                 dtMain.Rows(1).Item(12) = Format(pcess, "########0.00")
             End If
+            Exit Sub
+DataFailed:
+            MsgBox(Err.Description, MsgBoxStyle.Exclamation)
         End Sub
 
 

@@ -9,9 +9,8 @@ Partial Module pmsMdlGSTReports
     ''' stores it in gsthsn, and with pflag set also copies it with totals into dtMain.
     ''' </summary>
     Private Sub MR_B2BGSTREPORT(ByVal dtMain As DataTable, ByVal FromDate As Date, ByVal ToDate As Date, ByVal asCon As OleDbConnection, Optional ByVal useCusParty As Boolean = True, Optional ByVal ExNilAll As Boolean = False, Optional ByVal ExNilHsn As Boolean = False, Optional ByVal ExAll As Boolean = False, Optional ByVal ExHsn As Boolean = False, Optional ByVal NilAll As Boolean = False, Optional ByVal NilHsn As Boolean = False, Optional ByVal NonGstAll As Boolean = False, Optional ByVal NonGstHsn As Boolean = False, Optional ByVal NonOpt As Boolean = False, Optional ByVal pflag As Boolean = False, Optional ByVal prjnm As String = "PMS")
-        ' Any failing statement is skipped and the next one runs, so a failed query leaves its
-        ' table empty instead of stopping the report.
-        On Error Resume Next
+        ' A failing step, such as a failed query, ends the report with its message.
+        On Error GoTo DataFailed
         Dim dr As DataRow
         Dim dcol As DataColumn
 
@@ -435,8 +434,9 @@ Partial Module pmsMdlGSTReports
             Next
         Next
         dttmp.TableName = "B2B DETAIL"
-        ' If gsthsn already holds a table with this name, Add raises an error that is skipped, and
-        ' the older table is what gets read below.
+        ' A table of this name from an earlier run is replaced, since DataSet table names are
+        ' unique.
+        If gsthsn.Tables.Contains("B2B DETAIL") Then gsthsn.Tables.Remove("B2B DETAIL")
         gsthsn.Tables.Add(dttmp)
 
         ' Detail goes to dtMain row rr+3 and the totals go to row 1. dtMain must already hold its
@@ -496,7 +496,9 @@ Partial Module pmsMdlGSTReports
             dtMain.Rows(1)(11) = Format(totArea, "########0.00")
             dtMain.Rows(1)(12) = Format(totOBuyCost, "########0.00")
         End If
-
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 #End Region
 End Module

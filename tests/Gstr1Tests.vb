@@ -804,20 +804,26 @@ Public Class Gstr1Tests
     End Sub
 
     <Fact>
-    Public Sub B2BMain_SecondRunInASession_ShowsNoError()
-        NewDatabase()
-        pmsMdlGSTReports.gsthsn.Tables.Clear()
-        Dim shown As New List(Of String)
-        Using frm As New frmGSTNew, answers As New ReportsTests.DialogAnswers(shown)
-            frm.Show()
-            ' As the B2B button calls it (pmsMdlGSTReports.Gstr1SectionMenu.vb), twice: the second run finds its
-            ' 'B2B DETAIL' table already in gsthsn, which the builder skips on purpose.
-            For i = 1 To 2
-                pmsMdlGSTReports.MR_B2BGST_MAIN(frm.dg, "PMS", 1, mrflag:=True)
-                Application.DoEvents()
-                Assert.Empty(shown)
-            Next
-        End Using
+    Public Sub B2bMain_SecondRunShowsTheBillsLeft_ATaxLedgerWithoutColumnsIsSaid_Vr17AndVr15()
+        For Each build As Action(Of DataGridView) In {Sub(dg) pmsMdlGSTReports.MR_B2BGST_MAIN(dg, "PMS", 1, mrflag:=True),
+                                                      Sub(dg) pmsMdlGSTReports.MR_B2BGST_MAIN_Vr1_5(dg, "PMS", 1, mrflag:=True)}
+            NewDatabase()
+            pmsMdlGSTReports.gsthsn.Tables.Clear()
+            Dim shown As New List(Of String)
+            Using frm As New frmGSTNew, answers As New ReportsTests.DialogAnswers(shown)
+                frm.Show()
+                ' As the B2B button calls it (MR_GST and MR_GST_Vr1_5 with the new style), on the
+                ' seed, after S1 is deleted and after a tax ledger is added that has no
+                ' [104_ON_AMT_Cess] column on Sale_TaxAc.
+                For Each change In {"", "delete from sale where invno='S1'", "insert into party(pcode,pname,accounttype) values(104,'Cess',20)"}
+                    If change <> "" Then mdlCommon.pmsFillTable(change, mdlCommon.pmsConnectionString)
+                    build(frm.dg)
+                    Application.DoEvents()
+                    Assert.Equal(change = "", GridText(frm.dg).Contains("S1"))
+                    Assert.Equal(If(change.Contains("104"), 1, 0), shown.Count)
+                Next
+            End Using
+        Next
     End Sub
 
     <Fact>
