@@ -8,9 +8,9 @@ Partial Module pmsMdlGSTReports
     ''' routes the sections that have one to their _MAIN builder with a trailing True.
     ''' </summary>
     Public Function MR_GST_Vr1_5(ByVal dg As DataGridView, ByVal lbl As Label, FromDate As Date, ToDate As Date, Optional defval As Integer = 1) As String
-        ' With this, any failing statement is skipped and the next one runs, so one failing
-        ' section does not stop the remaining sheets from being written.
-        On Error Resume Next
+        ' A failing step, such as the template move or copy, the workbook open or a section
+        ' builder's query, ends the run with its message; Excel and the connection are released.
+        On Error GoTo DataFailed
         MR_GST_Vr1_5 = ""
         Dim dbsT As New OleDbConnection
         pmsOpenConnection(dbsT)
@@ -32,6 +32,7 @@ Partial Module pmsMdlGSTReports
         Dim NgBal As Boolean = False : Dim PsBal As Boolean = False : Dim NsBal As Boolean = False : Dim ZsBal As Boolean = False : Dim ExBal As Boolean = False : Dim ExWt As Boolean = False : Dim _1kg As Boolean = False
         Dim NgBal1 As Boolean = False : Dim PsBal1 As Boolean = False : Dim B2B_TOTAL As Boolean = False : Dim B2CL_TOTAL As Boolean = False
         Dim SLESSCREDITFROMB2CS As Boolean = False
+        Dim P_ExcelVariable As Object = Nothing
 
         ' PMS, JMS and TRA get every section. HMS gets only B2B, B2CL and B2CS. Any other type
         ' passes an empty choice list and leaves fdefault, fEntries and fselect_all unassigned.
@@ -190,7 +191,7 @@ Partial Module pmsMdlGSTReports
 
         ElseIf MR_GST_Vr1_5 = "EXPORT ALL TO EXCEL" Then
 
-            Dim P_ExcelVariable As Object = CreateObject("Excel.Application")
+            P_ExcelVariable = CreateObject("Excel.Application")
             Dim P_DtaSet As New DataTable
             Dim P_DtaSets As New DataSet
             Dim P_SrHd As String = ""
@@ -295,9 +296,10 @@ Partial Module pmsMdlGSTReports
         NgBal = Nothing : PsBal = Nothing : NsBal = Nothing : ZsBal = Nothing : ExBal = Nothing : ExWt = Nothing : _1kg = Nothing
         NgBal1 = Nothing : PsBal1 = Nothing : B2B_TOTAL = Nothing : B2CL_TOTAL = Nothing
         SLESSCREDITFROMB2CS = Nothing : fchk = Nothing
-
-
-
+        Exit Function
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
+        dmEndGstRun(P_ExcelVariable, dbsT)
     End Function
 
 End Module

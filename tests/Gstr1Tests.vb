@@ -326,6 +326,23 @@ Public Class Gstr1Tests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub WindowReportsVr15_ExportAll_TemplateThatIsNoWorkbook_IsSaidOnce()
+        NewDatabase()
+        ' The template in OPERATION is no workbook (e.g. a copy cut short), and no month file is
+        ' there yet.
+        IO.File.WriteAllText(Path.Combine(Application.StartupPath, "OPERATION", "GSTR1_Excel_Workbook_Template_V1.5.xlsx"), "not a workbook")
+        Dim monthFile As String = Path.Combine(Application.StartupPath, "OPERATION", "GSTUPDATE", "Multi_Section_Sheet" & MonthName(D2.Month) & D2.Year & ".xlsx")
+        If IO.File.Exists(monthFile) Then IO.File.Delete(monthFile)
+        Try
+            RunJob(Sub(f) mdlGSTR.GSTR1_WindowReports_Vr1_5(f), Tick("EXPORT ALL")).Dispose()
+        Finally
+            TestFolder.CopyOperationFiles()
+        End Try
+        ' The workbook that cannot be opened is said once, not each sheet that then cannot be written.
+        Assert.Single(Messages)
+    End Sub
+
     ''' <summary>
     ''' The window reports' pickers: the section picked, and "Include Exempted & Nilrated In B2B &
     ''' B2CL & B2CS And HSN" in the options.
