@@ -6,9 +6,10 @@ Imports System.Data.OleDb
 Partial Module pmsMdlGSTReports
 
     Function MR_GenerateExcelForGSTR3B_Vr1_5(frm1 As Object, dg As DataGridView, lbl As Label, oldnew As Integer, Optional ByVal FromDate As Date = #12:00:00 AM#, Optional ByVal ToDate As Date = #12:00:00 AM#)
-        ' Errors never stop this function: a failing statement is skipped, the next one runs, and
-        ' the caller still gets an empty string.
-        On Error Resume Next
+        ' A failing step, such as a template copy, workbook open or data fetch, ends the export with
+        ' its message: Excel and the connection are released, and the result is Nothing, not the
+        ' "" of a finished run.
+        On Error GoTo DataFailed
 
         Dim adccb As New OleDbConnection
         pmsOpenConnection(adccb)
@@ -76,6 +77,9 @@ Partial Module pmsMdlGSTReports
         ActVar = ""
 
         MR_CopyToExcelGST3B(dg, dt, dtcol, "GSTR-3B", "", ExcelApp, True, 2, "", filename, frm1, False, False)
+        ' The workbook is written and Excel has quit: a release step below that fails on it is
+        ' skipped, as in MR_GenerateExcelForGSTR3B.
+        On Error Resume Next
         ' Quit comes first, then the COM reference is released, so the Excel process can end.
         ExcelApp.Quit()
         System.Runtime.InteropServices.Marshal.ReleaseComObject(ExcelApp)
@@ -85,9 +89,12 @@ Partial Module pmsMdlGSTReports
         ExcelApp = Nothing
         filename = Nothing
         Return ""
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
+        dmEndGstRun(ExcelApp, adccb)
     End Function
     Function MR_GenerateExcelForGSTR4(dg As DataGridView, lbl As Label, FromDate As Date, ToDate As Date)
-        On Error Resume Next
+        On Error GoTo DataFailed
         Dim dct As New ListDictionary
         Dim dt As New DataTable
         Dim dtcol As New DataTable
@@ -143,9 +150,9 @@ Partial Module pmsMdlGSTReports
         'ONLY IF Party type is Composition
 
         dtCompany = pmsFillTable("select partytype from Company", adccb)
-        ' Party type 1 is composition. Any other value closes the opened copy and quits Excel
-        ' before any sheet is filled.
-        PARTYTYPE = CInt(dtCompany.Rows(0)("partytype"))
+        ' Party type 1 is composition. Any other value, or none, closes the opened copy and quits
+        ' Excel before any sheet is filled.
+        PARTYTYPE = CInt(txcNum(dtCompany.Rows(0)("partytype")))
         If PARTYTYPE = 1 Then
 
 
@@ -262,7 +269,9 @@ Partial Module pmsMdlGSTReports
         adccb.Close()
 
         Return ("")
-
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
+        dmEndGstRun(ExcelApp, adccb)
 
     End Function
 

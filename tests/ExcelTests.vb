@@ -205,6 +205,23 @@ Public Class ExcelTests
         End Try
     End Sub
 
+    ''' <summary>A company whose type was never set is not of composition type; a company table without its row is said.</summary>
+    <Fact>
+    Public Sub Gstr4OfflineUtility_CompanyWithoutItsTypeIsNotComposition_MissingCompanyRowIsSaid()
+        NewDatabase()
+        Dim shown As New List(Of String)
+        Using frm As New frmGSTNew, answers As New ReportsTests.DialogAnswers(shown)
+            frm.Show()
+            GstFormsTests.Sql("update company set partytype=null")
+            mdlGSTR.GSTR4_GSTR4OfflineUtility(frm)
+            ' The copy that run left would be offered for replacing when the next one starts in the same second.
+            Directory.Delete(Path.Combine(Application.StartupPath, "OPERATION", "GSTUPDATE"), True)
+            GstFormsTests.Sql("delete from company")
+            mdlGSTR.GSTR4_GSTR4OfflineUtility(frm)
+        End Using
+        Assert.Equal({"Your Organisation in not of Composition Type, Exiting!", "There is no row at position 0."}, shown)
+    End Sub
+
     <Fact>
     Public Sub GridExportToExcel_AddsEachGridAsASheetOfTheOneWorkbook()
         NewDatabase()
