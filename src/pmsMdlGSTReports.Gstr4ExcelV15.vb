@@ -10,12 +10,13 @@ Partial Module pmsMdlGSTReports
 #Region "GSTR-4 INV"
     ''' <summary>
     ''' Fills the GSTR-4 workbook one sheet at a time from the grid and the company database, and
-    ''' returns an empty string.
+    ''' returns an empty string, or Nothing when a step fails.
     ''' </summary>
     Public Function MR_GenerateExcelForGSTR4_Vr1_5(dg As DataGridView, lbl As Label, FromDate As Date, ToDate As Date)
-        ' Any failing statement is skipped and the run carries on, so one failed step does not
-        ' stop the later sheets.
-        On Error Resume Next
+        ' A failing step, such as a missing company row, an Excel error or a failed file copy or
+        ' move, ends the export with its message: Excel and the connection are released, and the
+        ' result is Nothing, not the "" of a finished run.
+        On Error GoTo DataFailed
 
         Dim ld As New Collections.Specialized.ListDictionary
         Dim dt As New DataTable
@@ -34,7 +35,7 @@ Partial Module pmsMdlGSTReports
 
         dtComposition = pmsFillTable("select partytype from Company", CONNCMP)
         ' A partytype of 1 marks a composition-scheme company.
-        tms = dtComposition.Rows(0).Item("partytype")
+        tms = txcNum(dtComposition.Rows(0).Item("partytype"))
         If tms <> 1 Then
             MsgBox("Your Organisation in not of Composition Type, Exiting!", MsgBoxStyle.Information, "Report Cancel")
             CONNCMP.Close()
@@ -176,6 +177,9 @@ Partial Module pmsMdlGSTReports
         dg.DataSource = Nothing
         CONNCMP.Close()
         Return ""
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
+        dmEndGstRun(excel, CONNCMP)
 
     End Function
 #End Region
