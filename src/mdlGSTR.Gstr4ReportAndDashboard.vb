@@ -15,8 +15,9 @@ Partial Module mdlGSTR
     ''' subreport.
     ''' </summary>
     Sub GSTR4_GSTR4(ByVal frm As Object)
-        ' Any runtime error below is skipped and execution continues at the following statement.
-        On Error Resume Next
+        ' A failing statement ends the report with its message and closes the connections; no
+        ' preview is shown.
+        On Error GoTo DataFailed
         Dim CON As New OleDb.OleDbConnection
         CON.ConnectionString = pmsConnectionString
         CON.Open()
@@ -38,18 +39,18 @@ Partial Module mdlGSTR
         dtTaxPlan = pmsFillTable("Select * from taxplan", CON)
         dtTaxStructure = pmsFillTable("select * from taxplanstructure", CON)
 
-        dtMain.Clear()
-        dtMain.Columns.Clear()
-        dtMain.Dispose()
+        dtMain?.Clear()
+        dtMain?.Columns.Clear()
+        dtMain?.Dispose()
 
         dtMain = New DataTable
         dtMain.TableName = "SaleTable"
         asCreateColumnForDetailsGSTR1(dtMain)
         asPrepairDataTableWithqueryGSTR1(dtMain, "ALL", Cdt1, Cdt2, CON, 0)
 
-        GSTR3_dt_Sale.Clear()
-        GSTR3_dt_Sale.Columns.Clear()
-        GSTR3_dt_Sale.Dispose()
+        GSTR3_dt_Sale?.Clear()
+        GSTR3_dt_Sale?.Columns.Clear()
+        GSTR3_dt_Sale?.Dispose()
         GSTR3_dt_Sale = New DataTable
         GSTR3_dt_Sale = dtMain.Clone()
         ' Copy carries both schema and rows and replaces the Clone above. This table therefore
@@ -65,17 +66,17 @@ Partial Module mdlGSTR
         dtMain.TableName = "PurchaseTable"
         asCreateColumnForDetailsGSTR2(dtMain)
         asPrepairDataTableWithqueryGSTR2(dtMain, "ALL", Cdt1, Cdt2, CON, False)
-        GSTR3_dt_Purchase.Clear()
-        GSTR3_dt_Purchase.Columns.Clear()
-        GSTR3_dt_Purchase.Dispose()
+        GSTR3_dt_Purchase?.Clear()
+        GSTR3_dt_Purchase?.Columns.Clear()
+        GSTR3_dt_Purchase?.Dispose()
         GSTR3_dt_Purchase = New DataTable
         GSTR3_dt_Purchase = dtMain.Clone()
         GSTR3_dt_Purchase = dtMain.Copy
         GSTR3_dt_Purchase.TableName = "GSTR3_Purchase"
 
-        dtAdvancePayment.Clear()
-        dtAdvancePayment.Columns.Clear()
-        dtAdvancePayment.Dispose()
+        dtAdvancePayment?.Clear()
+        dtAdvancePayment?.Columns.Clear()
+        dtAdvancePayment?.Dispose()
         dtAdvancePayment = New DataTable
         dtAdvancePayment.TableName = "AdvancePaymentTable"
         asCreateColumnForAdvanceDetailsGSTR2(dtAdvancePayment)
@@ -279,6 +280,11 @@ Partial Module mdlGSTR
         rptview.ShowDialog()
         rptview = Nothing
         ConB.Close()
+        CON.Close()
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
+        ConB?.Close()
         CON.Close()
     End Sub
 

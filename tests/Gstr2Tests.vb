@@ -418,6 +418,17 @@ Public Class Gstr2Tests
     End Sub
 
     <Fact>
+    Public Sub Gstr4_MissingCompanyRow_IsSaidAndNothingPreviewed()
+        ' Without the company row the year start and home state cannot be read: that is said,
+        ' and no preview.
+        NewDatabase()
+        Query("delete from company")
+        RunJob(Sub(f) mdlGSTR.GSTR4_GSTR4(f)).Dispose()
+        Assert.NotEmpty(Messages)
+        Assert.Empty(Previewed)
+    End Sub
+
+    <Fact>
     Public Sub Gstr4_AdvancePaymentsOfThePeriodIn8A_AndEarlierAdjustedOnesIn8B1()
         NewDatabase()
         ' The year starts in January. Advance V0 (March, 1000 at 18% to the local supplier) is
