@@ -9,9 +9,9 @@ Partial Module pmsMdlGSTReports
     ''' </summary>
     Private Sub MR_PrepairDataTableWithqueryGSTR12_G28052019(ByVal dtMain As DataTable, ByVal FromDate As Date, _
                                                               ByVal ToDate As Date, ByVal asCon As OleDbConnection)
-        ' A failing statement is skipped and the next one runs. A query that fails, or a row that
-        ' is missing, leaves that cell unset and the report carries on.
-        On Error Resume Next
+        ' A failing statement, such as a failed query or a missing row, ends the preparation with
+        ' its message; the rows added before it stay in dtMain.
+        On Error GoTo DataFailed
         Dim rsR As New DataTable
         Dim rsR0 As New DataTable
         Dim rsR1 As New DataTable
@@ -295,25 +295,27 @@ Partial Module pmsMdlGSTReports
         rsR0 = pmsFillTable(mQureystr, asCon)
 
         ' Receipts are ranged by csno but shown by mno. The lowest csno in the period picks the
-        ' row whose mno is displayed. With no receipts in the period the min is null, nothing
-        ' follows csno= and this query fails, so the first-number cell stays unset.
-        mFromStr1 = "select mno as invno2 from [money] where [money].mdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
-                        & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and csno=" & rsR0.Rows(0).Item("invno")
+        ' row whose mno is displayed. With no receipts in the period the min is null and both
+        ' number cells stay empty, as they do for payments and refunds.
+        If IsDBNull(rsR0.Rows(0).Item("invno")) = False Then
+            mFromStr1 = "select mno as invno2 from [money] where [money].mdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                            & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and csno=" & rsR0.Rows(0).Item("invno")
 
-        rsR2 = pmsFillTable(mFromStr1, asCon)
-        nRow.Item(1) = rsR2.Rows(0).Item("InvNo2")
-        '2nd
-        mFromStr1 = ""
-        rsR2.Dispose()
-        mFromStr1 = "select max(csno) as inv from [money]  where [money].mdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
-                                    & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
-        rsR1 = pmsFillTable(mFromStr1, asCon)
+            rsR2 = pmsFillTable(mFromStr1, asCon)
+            nRow.Item(1) = rsR2.Rows(0).Item("InvNo2")
+            '2nd
+            mFromStr1 = ""
+            rsR2.Dispose()
+            mFromStr1 = "select max(csno) as inv from [money]  where [money].mdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                                        & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
+            rsR1 = pmsFillTable(mFromStr1, asCon)
 
-        ' The highest csno found above picks the receipt whose mno is shown as the last number.
-        ContCount = "select mno as inv2 from [money] where csno=" & rsR1.Rows(0).Item("inv").ToString
-        rsR3 = pmsFillTable(ContCount, asCon)
+            ' The highest csno found above picks the receipt whose mno is shown as the last number.
+            ContCount = "select mno as inv2 from [money] where csno=" & rsR1.Rows(0).Item("inv").ToString
+            rsR3 = pmsFillTable(ContCount, asCon)
 
-        nRow.Item(2) = rsR3.Rows(0).Item("Inv2")
+            nRow.Item(2) = rsR3.Rows(0).Item("Inv2")
+        End If
         '4th
 
         ContCount = ""
@@ -344,24 +346,26 @@ Partial Module pmsMdlGSTReports
                         & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
         rsR0 = pmsFillTable(mQureystr, asCon)
 
-        mFromStr1 = "select mno as invno2 from voucher where voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
-                        & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# AND AutoInc=" & rsR0.Rows(0).Item("invno")
+        If IsDBNull(rsR0.Rows(0).Item("invno")) = False Then
+            mFromStr1 = "select mno as invno2 from voucher where voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                            & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# AND AutoInc=" & rsR0.Rows(0).Item("invno")
 
-        rsR2 = pmsFillTable(mFromStr1, asCon)
-        nRow.Item(1) = rsR2.Rows(0).Item("InvNo2")
-        '2nd
+            rsR2 = pmsFillTable(mFromStr1, asCon)
+            nRow.Item(1) = rsR2.Rows(0).Item("InvNo2")
+            '2nd
 
-        mFromStr1 = ""
-        rsR2.Dispose()
-        mFromStr1 = "select max(AutoInc) as inv from voucher  where voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
-                                    & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
-        rsR1 = pmsFillTable(mFromStr1, asCon)
+            mFromStr1 = ""
+            rsR2.Dispose()
+            mFromStr1 = "select max(AutoInc) as inv from voucher  where voucher.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                                        & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#"
+            rsR1 = pmsFillTable(mFromStr1, asCon)
 
-        ' The highest AutoInc found above picks the voucher whose mno is shown as the last number.
-        ContCount = "select mno as inv2 from voucher where AutoInc=" & rsR1.Rows(0).Item("inv").ToString
-        rsR3 = pmsFillTable(ContCount, asCon)
+            ' The highest AutoInc found above picks the voucher whose mno is shown as the last number.
+            ContCount = "select mno as inv2 from voucher where AutoInc=" & rsR1.Rows(0).Item("inv").ToString
+            rsR3 = pmsFillTable(ContCount, asCon)
 
-        nRow.Item(2) = rsR3.Rows(0).Item("Inv2")
+            nRow.Item(2) = rsR3.Rows(0).Item("Inv2")
+        End If
         '4th
 
         ContCount = ""
@@ -389,24 +393,26 @@ Partial Module pmsMdlGSTReports
                         & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and instr(type,'REFUND')>0 "
         rsR0 = pmsFillTable(mQureystr, asCon)
 
-        mFromStr1 = "select mno as invno2 from mjournal where  mjournal.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
-                        & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and instr(type,'REFUND')>0 and AutoInc=" & rsR0.Rows(0).Item("invno")
+        If IsDBNull(rsR0.Rows(0).Item("invno")) = False Then
+            mFromStr1 = "select mno as invno2 from mjournal where  mjournal.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                            & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and instr(type,'REFUND')>0 and AutoInc=" & rsR0.Rows(0).Item("invno")
 
-        rsR2 = pmsFillTable(mFromStr1, asCon)
-        nRow.Item(1) = rsR2.Rows(0).Item("InvNo2")
-        '2nd
+            rsR2 = pmsFillTable(mFromStr1, asCon)
+            nRow.Item(1) = rsR2.Rows(0).Item("InvNo2")
+            '2nd
 
-        mFromStr1 = ""
-        rsR2.Dispose()
-        mFromStr1 = "select max(AutoInc) as inv from mjournal where mjournal.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
-                                    & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and instr(type,'REFUND')>0 "
-        rsR1 = pmsFillTable(mFromStr1, asCon)
+            mFromStr1 = ""
+            rsR2.Dispose()
+            mFromStr1 = "select max(AutoInc) as inv from mjournal where mjournal.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                                        & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and instr(type,'REFUND')>0 "
+            rsR1 = pmsFillTable(mFromStr1, asCon)
 
-        ContCount = "select mno as inv2 from mjournal where mjournal.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
-                                    & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and instr(type,'REFUND')>0 and  AutoInc=" & rsR1.Rows(0).Item("inv").ToString
-        rsR3 = pmsFillTable(ContCount, asCon)
+            ContCount = "select mno as inv2 from mjournal where mjournal.mdate between #" & Format(FromDate, "MM\/dd\/yyyy") _
+                                        & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and instr(type,'REFUND')>0 and  AutoInc=" & rsR1.Rows(0).Item("inv").ToString
+            rsR3 = pmsFillTable(ContCount, asCon)
 
-        nRow.Item(2) = rsR3.Rows(0).Item("Inv2")
+            nRow.Item(2) = rsR3.Rows(0).Item("Inv2")
+        End If
         '4th
 
         ContCount = ""
@@ -498,6 +504,9 @@ Partial Module pmsMdlGSTReports
         dtMain.Rows(1).Item(3) = l1
         dtMain.Rows(1).Item(4) = m1
 
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
 End Module
