@@ -14,9 +14,9 @@ Partial Module pmsMdlGSTReports
     ''' EXEMPTED.
     ''' </summary>
     Friend Sub MR_NILRATED_EXEMPTED_NONGSTREPORT(ByVal dtMain As DataTable, ByVal FromDate As Date, ByVal ToDate As Date, ByVal lcr As Boolean, ByVal lcrall As Boolean, ByVal asCon As OleDbConnection)
-        ' Any statement that raises an error is skipped and the next one runs, so a row can still
-        ' be added with whatever values were set before the failure.
-        On Error Resume Next
+        ' A failing step, such as a failed query or a missing row, ends the method with its
+        ' message.
+        On Error GoTo DataFailed
         Dim dtTaxCalST As New DataTable
         Dim dtTaxCalCD As New DataTable
         Dim dtTaxCalFR As New DataTable
@@ -480,14 +480,18 @@ Partial Module pmsMdlGSTReports
         End If
         bTot1 = False
         ' The totals overwrite columns 1 to 3 of whichever row sits at index 1 of dtMain. If
-        ' dtMain has fewer than two rows, the assignment raises an error that is skipped.
+        ' dtMain has fewer than two rows, the assignment fails with its message.
         dtMain.Rows(1).Item(1) = Format(GrossAmt1, "#######0.00")
         dtMain.Rows(1).Item(2) = Format(GrossAmt2, "#######0.00")
         dtMain.Rows(1).Item(3) = Format(GrossAmt3, "#######0.00")
-        ' DataSet.Tables.Add fails if gsthsn already holds a table named EXEMPTED or dtMain
-        ' belongs to another data set. That error is skipped, and the table is then not added.
+        ' A table of this name from an earlier run is replaced, since DataSet table names are
+        ' unique.
         dtMain.TableName = "EXEMPTED"
+        If gsthsn.Tables.Contains("EXEMPTED") Then gsthsn.Tables.Remove("EXEMPTED")
         gsthsn.Tables.Add(dtMain)
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
 
