@@ -238,8 +238,8 @@ DataPrepared:
         Proxy.Close()
         Exit Sub
 DataFailed:
-        ' The report's own skipped errors do not come here; the grid is still bound, as the
-        ' callers copy it to the cdnr sheet.
+        ' The report says its own failures, which do not come here; the grid is still bound,
+        ' as the callers copy it to the cdnr sheet.
         MsgBox(Err.Description, MsgBoxStyle.Exclamation)
         Resume DataPrepared
     End Sub

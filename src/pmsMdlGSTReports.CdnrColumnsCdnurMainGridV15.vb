@@ -261,8 +261,8 @@ DataPrepared:
         cn.Close()
         Exit Sub
 DataFailed:
-        ' The loader's own skipped errors do not come here. The grid is still bound, as the
-        ' callers copy it to the cdnur sheet.
+        ' The loader says its own failures, which do not come here. The grid is still bound,
+        ' as the callers copy it to the cdnur sheet.
         MsgBox(Err.Description, MsgBoxStyle.Exclamation)
         Resume DataPrepared
     End Sub

@@ -9,9 +9,9 @@ Partial Module pmsMdlGSTReports
     ''' and three rows from MR_CDNRCOLUMN1 and MR_CDNRCOLUMN2.
     ''' </summary>
     Friend Sub MR_CDNRGSTREPORT_Vr1_5(ByVal dtMain As DataTable, ByVal FromDate As Date, ByVal ToDate As Date, ByVal asCon As OleDbConnection, Optional ByVal pflag As Boolean = False)
-        ' Every failing statement is skipped and execution continues. A failed fill leaves its
-        ' variable as it was, and the later steps still run.
-        On Error Resume Next
+        ' A failing step, such as a failed query or malformed generated SQL, ends the method with
+        ' its message.
+        On Error GoTo DataFailed
 
         Dim dtSearched3 As New DataTable
         Dim Row_main As DataRow
@@ -267,8 +267,9 @@ Partial Module pmsMdlGSTReports
             Next
         Next
         objgsthsn1.TableName = "CDNR DETAIL"
-        ' If gsthsn already holds a table with this name, Add throws and the error is skipped. The
-        ' sheet below is then filled from the table already there.
+        ' A table of this name from an earlier run is replaced, since DataSet table names are
+        ' unique.
+        If gsthsn.Tables.Contains("CDNR DETAIL") Then gsthsn.Tables.Remove("CDNR DETAIL")
         gsthsn.Tables.Add(objgsthsn1)
         If pflag = True Then
             Row_main = dtMain.NewRow
@@ -342,6 +343,9 @@ Partial Module pmsMdlGSTReports
                 dtMain.Rows(1).Item(12) = Format(ccess, "#########0.00")
             End If
         End If
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
     ''' <summary>
     ''' Adds the 14 columns, indexes 0 to 13, that the other routines address by position. If a

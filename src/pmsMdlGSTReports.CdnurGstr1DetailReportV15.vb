@@ -13,9 +13,8 @@ Partial Module pmsMdlGSTReports
     ''' and totals into dtMain row 1.
     ''' </summary>
     Private Sub MR_CDNURGSTREPORT_Vr1_5(ByVal dtMain As DataTable, ByVal FromDate As Date, ByVal ToDate As Date, ByVal asCon As OleDbConnection, Optional ByVal pflag As Boolean = False)
-        ' With this in effect, a statement that raises an error is skipped and the next one runs,
-        ' so a failing query leaves later steps working on empty or partial tables.
-        On Error Resume Next
+        ' A failing step, such as a failed query, ends the method with its message.
+        On Error GoTo DataFailed
 
         Dim dtSale As New DataTable
         Dim dtSaleRet As New DataTable
@@ -251,8 +250,9 @@ Partial Module pmsMdlGSTReports
             Next
         Next
         dtp1.TableName = "CDNUR DETAIL"
-        ' gsthsn must already exist and must not already hold a table named "CDNUR DETAIL", since
-        ' Add throws otherwise.
+        ' gsthsn must already exist; a table of this name from an earlier run is replaced, since
+        ' DataSet table names are unique.
+        If gsthsn.Tables.Contains("CDNUR DETAIL") Then gsthsn.Tables.Remove("CDNUR DETAIL")
         gsthsn.Tables.Add(dtp1)
 
         If pflag = True Then
@@ -319,7 +319,9 @@ Partial Module pmsMdlGSTReports
             End If
 
         End If
-
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
 

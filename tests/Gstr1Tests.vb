@@ -480,6 +480,34 @@ Public Class Gstr1Tests
         Assert.Equal(1000.0, CDbl(pmsMdlGSTReports.gsthsn.Tables("CDNUR DETAIL").Rows(0)("Taxable Value")))
     End Sub
 
+    ' The Credit_TaxAc insert up to its values, for the new-style tests' own notes at IGST 18%.
+    Private Const CreditTaxAcInsert As String = "insert into Credit_TaxAc(invno,PNO1,BATCHNO,prodpos,RecPos,[103_IGST],[103_ON_AMT_IGST],[103_NET_SALE_IGST]) values"
+
+    <Fact>
+    Public Sub CdnrAndCdnurNewStyleVr15_SecondRunShowsTheNotesLeft_ATaxLedgerWithoutColumnsIsSaid()
+        ' C1 to the Gujarat dealer (CDNR) and C2 to the Delhi buyer against the large S2 (CDNUR).
+        NewDatabase(CreditInsert & "('C2','2',#2024/04/16#,2,1180,1180,-1)", CreditDetailInsert & "('C2',1,'B1','IGST18%',1,0,0,1000,0,0,1500,0,0,1000,180,'S2',#2024/04/10#,'0','')",
+                    "update CreditDETAIL set productpos=1", CreditTaxAcInsert & "('C2',1,'B1',1,2,180,1000,1180)")
+        pmsMdlGSTReports.gsthsn.Tables.Clear()
+        Dim shown As New List(Of String)
+        Using frm As New frmGSTNew, answers As New ReportsTests.DialogAnswers(shown)
+            frm.Show()
+            ' As the V1.5 window reports' new-style CDNR and CDNUR branches call them, after the notes
+            ' are deleted and after a tax ledger is added that has no [104_ON_AMT_Cess] column on
+            ' Credit_TaxAc.
+            For Each change In {"", "delete from Credit", "insert into party(pcode,pname,accounttype) values(104,'Cess',20)"}
+                If change <> "" Then mdlCommon.pmsFillTable(change, mdlCommon.pmsConnectionString)
+                dorlelioMdlGSTReports.MR_CDNRGST_MAIN_Vr1_5(frm.dg, True)
+                Application.DoEvents()
+                Assert.Equal(change = "", GridText(frm.dg).Contains(";C1;"))
+                pmsMdlGSTReports.MR_CDNURGST_MAIN_Vr1_5(frm.dg, True)
+                Application.DoEvents()
+                Assert.Equal(change = "", GridText(frm.dg).Contains(";C2;"))
+                Assert.Equal(If(change.Contains("104"), 2, 0), shown.Count)
+            Next
+        End Using
+    End Sub
+
     <Fact>
     Public Sub WindowReports_At_AdjustmentOfAnotherTypeLeavesTheAdvanceUnadjusted()
         ' A type 5 adjustment that names advance M1 as fromno is no type 15 adjustment of it.
