@@ -215,6 +215,11 @@ Partial Module pmsMdlGSTReports
             TmepSum1 = "SUM(" & TmepSum1 & ")"
         End If
 
+        ' A note counts only against a sale above the unregistered invoice limit, as in
+        ' MR_CDNURGSTREPORT: parameter2's GSTUNREGINVOICEVALUE when above zero, else 250000.
+        Dim dtUnreg As DataTable = mdlCommon.pmsFillTable("Select FieldValue1 as ugross from parameter2 where ucase(FieldName1)='GSTUNREGINVOICEVALUE'", asCon)
+        saleamtbeforedis = 250000
+        If dtUnreg.Rows.Count > 0 AndAlso Val(dtUnreg.Rows(0).Item("ugross").ToString) > 0 Then saleamtbeforedis = Val(dtUnreg.Rows(0).Item("ugross").ToString)
         Dim Qr As String
         Qr = ""
         ' The inner query gives one row per note line, mrsql4 gives one rate per tax plan, and the

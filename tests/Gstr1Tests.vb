@@ -509,6 +509,19 @@ Public Class Gstr1Tests
     End Sub
 
     <Fact>
+    Public Sub CdnurNewStyleVr15_NoteAgainstASmallInvoice_IsNoCdnurNote()
+        ' To the Delhi buyer: C2 against the small invoice 100007 (1180, a B2CS sale) and C3
+        ' against the large S2. The Excel V1.5 export (new style) takes the notes from "CDNUR DETAIL".
+        NewDatabase(SaleInsert & "('100007','A','7',#2024/04/11#,2,1180,1180,'IGST18%',2)",
+                    CreditInsert & "('C2','2',#2024/04/16#,2,1180,1180,-1)", CreditDetailInsert & "('C2',1,'B1','IGST18%',1,0,0,1000,0,0,1500,0,0,1000,180,'100007',#2024/04/11#,'0','')",
+                    CreditInsert & "('C3','3',#2024/04/17#,2,1180,1180,-1)", CreditDetailInsert & "('C3',1,'B1','IGST18%',1,0,0,1000,0,0,1500,0,0,1000,180,'S2',#2024/04/10#,'0','')",
+                    "update CreditDETAIL set productpos=1", CreditTaxAcInsert & "('C2',1,'B1',1,2,180,1000,1180)", CreditTaxAcInsert & "('C3',1,'B1',1,3,180,1000,1180)")
+        pmsMdlGSTReports.gsthsn.Tables.Clear()
+        RunJob(Sub(f) pmsMdlGSTReports.MR_CDNURGST_MAIN_Vr1_5(f.dg, False)).Dispose()
+        Assert.Equal({"C3"}, pmsMdlGSTReports.gsthsn.Tables("CDNUR DETAIL").Rows.Cast(Of DataRow)().Select(Function(r) r("Note/Refund Voucher Number").ToString))
+    End Sub
+
+    <Fact>
     Public Sub WindowReports_At_AdjustmentOfAnotherTypeLeavesTheAdvanceUnadjusted()
         ' A type 5 adjustment that names advance M1 as fromno is no type 15 adjustment of it.
         NewDatabase("insert into adjustvalue(tono,type,fromno,totype,amount,orderby) values('X1',5,'M1','Sale',1180,1)")
