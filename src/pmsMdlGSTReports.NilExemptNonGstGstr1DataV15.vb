@@ -9,10 +9,9 @@ Imports System.Data.Common
 
 Partial Module pmsMdlGSTReports
     Private Sub MR_NILRATED_EXEMPTED_NONGSTREPORT_Vr1_5(ByVal dtMain As DataTable, ByVal FromDate As Date, ByVal ToDate As Date, ByVal lcr As Boolean, ByVal lcrall As Boolean, ByVal asCon As OleDbConnection)
-        ' Any statement that throws is skipped and the next one runs. A query that fails therefore
-        ' leaves dt2, dt4 or dt6 holding the previous group's table, and a failed Compute leaves
-        ' xx1 at 0.
-        On Error Resume Next
+        ' A failing step, such as a failed query or a missing row, ends the method with its
+        ' message.
+        On Error GoTo DataFailed
         Dim dt1 As New DataTable
         Dim dt2 As New DataTable
         Dim dt4 As New DataTable
@@ -420,16 +419,19 @@ Partial Module pmsMdlGSTReports
         End If
         xxcol1 = False
         ' The grand totals overwrite columns 1 to 3 of the row at index 1 as two-decimal strings.
-        ' dtMain must already hold that row when this runs; with fewer rows the error is skipped
-        ' and no totals are written.
+        ' dtMain must already hold that row when this runs; with fewer rows it fails with its
+        ' message.
         dtMain.Rows(1).Item(1) = Format(tx4, "#######0.00")
         dtMain.Rows(1).Item(2) = Format(tx3, "#######0.00")
         dtMain.Rows(1).Item(3) = Format(tx1, "#######0.00")
-        ' DataSet.Tables.Add throws for a second table with the same name or for a table already
-        ' in another data set. Under On Error Resume Next a repeat run therefore leaves gsthsn
-        ' holding the first EXEMPTED table.
+        ' A table of this name from an earlier run is replaced, since DataSet table names are
+        ' unique.
         dtMain.TableName = "EXEMPTED"
+        If gsthsn.Tables.Contains("EXEMPTED") Then gsthsn.Tables.Remove("EXEMPTED")
         gsthsn.Tables.Add(dtMain)
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
     
 End Module
