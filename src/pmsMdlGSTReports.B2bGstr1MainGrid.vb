@@ -162,8 +162,8 @@ DataPrepared:
 
         Exit Sub
 DataFailed:
-        ' The loader's own skipped errors do not come here. The grid is still bound, as the
-        ' callers copy it.
+        ' The loader says its own failures, which do not come here. The grid is still bound,
+        ' as the callers copy it.
         MsgBox(Err.Description, MsgBoxStyle.Exclamation)
         Resume DataPrepared
     End Sub

@@ -165,8 +165,8 @@ DataPrepared:
         Exit Sub
 
 DataFailed:
-        ' The loader's own skipped errors do not come here; the grid is still bound, as the
-        ' callers copy it to the next sheet.
+        ' The loader says its own failures, which do not come here; the grid is still bound,
+        ' as the callers copy it to the next sheet.
         MsgBox(Err.Description, MsgBoxStyle.Exclamation)
         Resume DataPrepared
     End Sub
