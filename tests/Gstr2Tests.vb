@@ -574,15 +574,21 @@ Public Class Gstr2Tests
         End Using
     End Sub
 
+    ' Transfer T1 of two lines, one of them a second product with its own HSN code.
+    Private Shared ReadOnly TransferSeed As String() = {
+        "insert into product(pno1,pno,pname,prodpack,unit,gstProdCategory,itc,producttype,SaleTax,PURCHASETAX) values(2,'P2','Gadget','8473',1,1,1,'G',18,18)",
+        "insert into transferout(invno,seriesname,csno,invdate,pcode,gross) values('T1','A','3',#2024/04/26#,5,590)",
+        "insert into transferoutdetail(invno,pno1,batchno,taxper,quantity,freequantity,repqty,rate,amount,discount,productpos) values('T1',1,'B1','GST18%',2,0,0,100,200,0,1)",
+        "insert into transferoutdetail(invno,pno1,batchno,taxper,quantity,freequantity,repqty,rate,amount,discount,productpos) values('T1',2,'B3','GST18%',3,0,0,100,300,0,2)",
+        "insert into Sale_TaxAc(invno,PNO1,BATCHNO,prodpos,[101_SGST],[101_ON_AMT_SGST],[101_NET_SALE_SGST],[102_CGST],[102_ON_AMT_CGST],[102_NET_SALE_CGST]) values('T1',1,'B1',1,18,200,218,18,200,218)",
+        "insert into Sale_TaxAc(invno,PNO1,BATCHNO,prodpos,[101_SGST],[101_ON_AMT_SGST],[101_NET_SALE_SGST],[102_CGST],[102_ON_AMT_CGST],[102_NET_SALE_CGST]) values('T1',2,'B3',2,27,300,327,27,300,327)"}
+
     <Fact>
     Public Sub HsnBillCopyOut_SalesAndTransfersWithoutCreditNotes_TotalsEachBill()
         NewDatabase()
-        Query("insert into product(pno1,pno,pname,prodpack,unit,gstProdCategory,itc,producttype,SaleTax,PURCHASETAX) values(2,'P2','Gadget','8473',1,1,1,'G',18,18)")
-        Query("insert into transferout(invno,seriesname,csno,invdate,pcode,gross) values('T1','A','3',#2024/04/26#,5,590)")
-        Query("insert into transferoutdetail(invno,pno1,batchno,taxper,quantity,freequantity,repqty,rate,amount,discount,productpos) values('T1',1,'B1','GST18%',2,0,0,100,200,0,1)")
-        Query("insert into transferoutdetail(invno,pno1,batchno,taxper,quantity,freequantity,repqty,rate,amount,discount,productpos) values('T1',2,'B3','GST18%',3,0,0,100,300,0,2)")
-        Query("insert into Sale_TaxAc(invno,PNO1,BATCHNO,prodpos,[101_SGST],[101_ON_AMT_SGST],[101_NET_SALE_SGST],[102_CGST],[102_ON_AMT_CGST],[102_NET_SALE_CGST]) values('T1',1,'B1',1,18,200,218,18,200,218)")
-        Query("insert into Sale_TaxAc(invno,PNO1,BATCHNO,prodpos,[101_SGST],[101_ON_AMT_SGST],[101_NET_SALE_SGST],[102_CGST],[102_ON_AMT_CGST],[102_NET_SALE_CGST]) values('T1',2,'B3',2,27,300,327,27,300,327)")
+        For Each q In TransferSeed
+            Query(q)
+        Next
         ' The report picker always asks for credit notes, so the report without them (sales and
         ' transfers, qtype 3) is built directly.
         ' The program's OleDb stand-in shares System.Data's type names, so it is created late bound.
@@ -598,12 +604,9 @@ Public Class Gstr2Tests
     <Fact>
     Public Sub HsnSummaryOut_SalesAndTransfersWithoutCreditNotes_TotalsTheirRows()
         NewDatabase()
-        Query("insert into product(pno1,pno,pname,prodpack,unit,gstProdCategory,itc,producttype,SaleTax,PURCHASETAX) values(2,'P2','Gadget','8473',1,1,1,'G',18,18)")
-        Query("insert into transferout(invno,seriesname,csno,invdate,pcode,gross) values('T1','A','3',#2024/04/26#,5,590)")
-        Query("insert into transferoutdetail(invno,pno1,batchno,taxper,quantity,freequantity,repqty,rate,amount,discount,productpos) values('T1',1,'B1','GST18%',2,0,0,100,200,0,1)")
-        Query("insert into transferoutdetail(invno,pno1,batchno,taxper,quantity,freequantity,repqty,rate,amount,discount,productpos) values('T1',2,'B3','GST18%',3,0,0,100,300,0,2)")
-        Query("insert into Sale_TaxAc(invno,PNO1,BATCHNO,prodpos,[101_SGST],[101_ON_AMT_SGST],[101_NET_SALE_SGST],[102_CGST],[102_ON_AMT_CGST],[102_NET_SALE_CGST]) values('T1',1,'B1',1,18,200,218,18,200,218)")
-        Query("insert into Sale_TaxAc(invno,PNO1,BATCHNO,prodpos,[101_SGST],[101_ON_AMT_SGST],[101_NET_SALE_SGST],[102_CGST],[102_ON_AMT_CGST],[102_NET_SALE_CGST]) values('T1',2,'B3',2,27,300,327,27,300,327)")
+        For Each q In TransferSeed
+            Query(q)
+        Next
         ' The report picker always asks for credit notes, so the summary without them (sales and
         ' transfers, qtype 3) is built directly, as its bill copy twin above.
         Dim cn As Object = Activator.CreateInstance(GetType(mdlCommon).Assembly.GetType("System.Data.OleDb.OleDbConnection"), mdlCommon.pmsConnectionString)
