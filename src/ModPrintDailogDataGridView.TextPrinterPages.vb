@@ -281,7 +281,7 @@ Partial Module ModPrintDailogDataGridView
                     leftspace = Left(P_RHeaderText, 80)
                     RLen = Len(leftspace)
                     RLen = Len(P_RHeaderText)
-                    For k = RLen To 1
+                    For k = RLen To 1 Step -1
                         tempch = Mid(leftspace, k, 1)
                         If tempch = " " Then
                             leftpa = Left(P_RHeaderText, k)
@@ -292,7 +292,7 @@ Partial Module ModPrintDailogDataGridView
                             TitlelineCnt = Fix(Val(TitlelineCnt))
                             FSpace = Val(SpaceBefore) - Val(TitlelineCnt)
                             leftpa = Space(Val(TitlelineCnt)) & leftpa
-                            rightspace = Right(P_RHeaderText, TxtLen - k)
+                            rightspace = Right(P_RHeaderText, RLen - k)
                             rightspace = LTrim(RTrim(rightspace))
                             SpaceBefore = 0 : TitlelineCnt = 0 : FSpace = 0
                             SpaceBefore = Val(strstr) - (Val(Len(rightspace)))
@@ -300,6 +300,7 @@ Partial Module ModPrintDailogDataGridView
                             TitlelineCnt = Fix(Val(TitlelineCnt))
                             FSpace = Val(SpaceBefore) - Val(TitlelineCnt)
                             rightspace = Space(Val(TitlelineCnt)) & rightspace
+                            Exit For
                         End If
                     Next
                     leftpa = "|~|" & leftpa

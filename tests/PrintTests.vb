@@ -80,6 +80,25 @@ Public Class PrintTests
     End Sub
 
     <Fact>
+    Public Sub Preview_SplitsATitleWiderThanTheLineAtItsLastSpaceThatFits()
+        Dim page As String = ""
+        Using frm = ReportWindow(3)
+            frm.lblGSTR.Text = "GSTR-1 (B2B INVOICES FOR REGISTERED PERSONS WITH ALL THEIR LINES) [01/04/2017 To 31/03/2018]"
+            PrintTo(frm, Function(pd) pd.Option10,
+                    Function(f)
+                        If TypeOf f IsNot DorlelioFrmPreview Then Return False
+                        page = DirectCast(f, DorlelioFrmPreview).txtPage.Text
+                        f.Close()
+                        Return True
+                    End Function)
+        End Using
+        Dim lines = page.Split({vbCrLf}, StringSplitOptions.None).Select(Function(l) l.Trim()).ToList()
+        Dim first = lines.IndexOf("GSTR-1 (B2B INVOICES FOR REGISTERED PERSONS WITH ALL THEIR LINES) [01/04/2017")
+        Assert.True(first >= 0, page)
+        Assert.Equal("To 31/03/2018]", lines(first + 1))
+    End Sub
+
+    <Fact>
     Public Sub PrintToFile_SavesThePagesAsTheChosenFile()
         Dim target As String = Path.Combine(Path.GetTempPath(), "rpsave_" & Guid.NewGuid().ToString("N") & ".txt")
         Using frm = ReportWindow(3)
