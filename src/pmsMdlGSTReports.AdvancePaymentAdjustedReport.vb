@@ -173,7 +173,7 @@ Partial Module pmsMdlGSTReports
                             dtDoc = pmsFillTable(strSql, cn1)
                             dg.Rows.Add()
                             ac = ac & Format(CDate(dtDoc.Rows(0).Item("date")), "")
-                        ElseIf dtAdjust.Rows(j1).Item("totype").ToString = "" Or CBool(dtAdjust.Rows(j1).Item("totype").ToString) Then
+                        ElseIf dtAdjust.Rows(j1).Item("totype").ToString = "" Or dtAdjust.Rows(j1).Item("totype").ToString = "Distribution" Then
                             aa = aa & "D" & LTrim(RTrim(dtAdjust.Rows(j1).Item("fromno").ToString))
                             strSql = "SELECT * FROM SALE WHERE SALE.INVNO='" & dtAdjust.Rows(j1).Item("fromno").ToString & "'"
                             dtDoc = pmsFillTable(strSql, cn1)

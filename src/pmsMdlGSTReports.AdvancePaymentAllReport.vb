@@ -244,7 +244,7 @@ Partial Module pmsMdlGSTReports
                             dtDoc = FillTableWithValues(str, ocn, LTrim(RTrim(inv1)))
                             dg.Rows.Add()
                             invd = invd & Format(CDate(dtDoc.Rows(0)("date")), "")
-                        ElseIf dtAdjust.Rows(j)("totype").ToString = "" Or dtAdjust.Rows(j)("totype").ToString Then
+                        ElseIf dtAdjust.Rows(j)("totype").ToString = "" Or dtAdjust.Rows(j)("totype").ToString = "Distribution" Then
                             inv = inv & "D" & LTrim(RTrim(dtAdjust.Rows(j)("fromno").ToString))
                             str = "SELECT * FROM SALE WHERE SALE.INVNO=?"
                             dtDoc = FillTableWithValues(str, ocn, dtAdjust.Rows(j)("fromno").ToString)

@@ -187,7 +187,7 @@ Partial Module pmsMdlGSTReports
 
                             strName = strName & Format(CDate(dtDoc.Rows(0)("date")), "")
 
-                        ElseIf dtAdjust.Rows(itm)("totype").ToString = "" Or dtAdjust.Rows(itm)("totype").ToString Then
+                        ElseIf dtAdjust.Rows(itm)("totype").ToString = "" Or dtAdjust.Rows(itm)("totype").ToString = "Distribution" Then
                             straginv = straginv & "D" & LTrim(RTrim(dtAdjust.Rows(itm)("fromno").ToString))
 
                             qrystr = "SELECT * FROM SALE WHERE SALE.INVNO='" & dtAdjust.Rows(itm)("fromno").ToString & "'"

@@ -269,7 +269,7 @@ Partial Module pmsMdlGSTReports
                             dtDoc = pmsFillTable(str, cnAdo)
                             dg.Rows.Add()
                             sfdt = sfdt + Format(CDate(dtDoc.Rows(0)("date")), "")
-                        ElseIf dtAdjust.Rows(j1)("totype").ToString = "" Or dtAdjust.Rows(j1)("totype").ToString Then
+                        ElseIf dtAdjust.Rows(j1)("totype").ToString = "" Or dtAdjust.Rows(j1)("totype").ToString = "Purchase" Then
                             m1 = m1 + "D" + LTrim(RTrim(dtAdjust.Rows(j1)("fromno").ToString))
                             str = "SELECT * FROM PURCHASE WHERE PURCHASE.SNO='" & Replace(dtAdjust.Rows(j1)("fromno").ToString, "'", "''") & "'"
                             dtDoc = pmsFillTable(str, cnAdo)

@@ -189,7 +189,7 @@ Partial Module pmsMdlGSTReports
                             rsDoc = mdlCommon.pmsFillTable(str, conn)
                             dg.Rows.Add()
                             v = v & Format(CDate(rsDoc.Rows(0).Item("date")), "")
-                        ElseIf rsAdjust.Rows(n).Item("totype").ToString = "" Or (rsAdjust.Rows(n).Item("totype").ToString) Then
+                        ElseIf rsAdjust.Rows(n).Item("totype").ToString = "" Or rsAdjust.Rows(n).Item("totype").ToString = "Purchase" Then
 
                             r = r & "D" & LTrim(RTrim(rsAdjust.Rows(n).Item("fromno").ToString))
                             str = "SELECT * FROM PURCHASE WHERE PURCHASE.SNO='" & Replace(rsAdjust.Rows(n)("fromno").ToString, "'", "''") & "'"

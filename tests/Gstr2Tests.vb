@@ -759,6 +759,29 @@ Public Class Gstr2Tests
     End Sub
 
     <Fact>
+    Public Sub AdvanceReports_AdvanceAdjustedAgainstTwoBillsAndATransfer_MarkOnlyTheBillsWithD()
+        ' Advance V4 is also adjusted against purchase 2 and transfer-in T5, receipt 12 against sale
+        ' S1 and transfer-out T9: a transfer is listed by its number alone.
+        NewDatabase()
+        For Each q In AdvanceSeed.Concat({
+            "insert into adjustvalue(tono,type,fromno,totype,amount,orderby) values('V4',7,'2','Purchase',300,2)",
+            "insert into adjustvalue(tono,type,fromno,totype,amount,orderby) values('V4',7,'T5','TransferIn',50,3)",
+            "insert into adjustvalue(tono,type,fromno,totype,amount,orderby) values('12',11,'S1','Distribution',150,2)",
+            "insert into adjustvalue(tono,type,fromno,totype,amount,orderby) values('12',11,'T9','TransferOut',30,3)"})
+            Query(q)
+        Next
+        Dim agtInv = Function(job As Action(Of frmGSTNew), mno As String)
+                         Using frm = RunJob(job)
+                             Return GridRows(frm).Single(Function(r) r.Contains("|" & mno & "|")).Split("|"c).Skip(7).Take(3).ToArray()
+                         End Using
+                     End Function
+        Assert.Equal({"D1,D2,T5", "05-04-2024,10-04-2024,", "600,300,50"}, agtInv(Sub(f) mdlGSTR.GstR_AdvanceReceiptReportAll(f), "V4"))
+        For Each job In {Sub(f As frmGSTNew) mdlGSTR.GstR_AdvPaymentReportAdjusted(f), Sub(f As frmGSTNew) mdlGSTR.GstR_AdvPaymentReportAll(f)}
+            Assert.Equal({"DS2,DS1,T9", "25-04-2024,22-04-2024,", "1000,150,30"}, agtInv(job, "MRT-12"))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub ElectronicCreditLedger_CreditsItcAndDebitsSetOffPerAccount()
         NewDatabase()
         Using frm = RunJob(Sub(f) mdlGSTR.GstR_ElectronicCreditLedgerOfRegisteredPerson(f))
