@@ -264,7 +264,7 @@ Partial Module dorlelioMdlGSTReports
                             dtLinkedDoc = dorlelioFillTable(str, Acpt)
                             dg.Rows.Add()
                             invDate = invDate & Format(CDate(dtLinkedDoc.Rows(0).Item("date")), "")
-                        ElseIf dtAdjust.Rows(k).Item("totype").ToString = "" Or dtAdjust.Rows(k).Item("totype").ToString Then
+                        ElseIf dtAdjust.Rows(k).Item("totype").ToString = "" Or dtAdjust.Rows(k).Item("totype").ToString = "Purchase" Then
                             fromVouch = fromVouch & "D" & LTrim(RTrim(dtAdjust.Rows(k).Item("fromno").ToString))
                             str = "SELECT * FROM PURCHASE WHERE PURCHASE.SNO='" & dtAdjust.Rows(k).Item("fromno").ToString & "'"
                             dtLinkedDoc = dorlelioFillTable(str, Acpt)

@@ -775,7 +775,9 @@ Public Class Gstr2Tests
                              Return GridRows(frm).Single(Function(r) r.Contains("|" & mno & "|")).Split("|"c).Skip(7).Take(3).ToArray()
                          End Using
                      End Function
-        Assert.Equal({"D1,D2,T5", "05-04-2024,10-04-2024,", "600,300,50"}, agtInv(Sub(f) mdlGSTR.GstR_AdvanceReceiptReportAll(f), "V4"))
+        For Each job In {Sub(f As frmGSTNew) mdlGSTR.GstR_AdvanceReceiptReportAdjusted(f), Sub(f As frmGSTNew) mdlGSTR.GstR_AdvanceReceiptReportAll(f)}
+            Assert.Equal({"D1,D2,T5", "05-04-2024,10-04-2024,", "600,300,50"}, agtInv(job, "V4"))
+        Next
         For Each job In {Sub(f As frmGSTNew) mdlGSTR.GstR_AdvPaymentReportAdjusted(f), Sub(f As frmGSTNew) mdlGSTR.GstR_AdvPaymentReportAll(f)}
             Assert.Equal({"DS2,DS1,T9", "25-04-2024,22-04-2024,", "1000,150,30"}, agtInv(job, "MRT-12"))
         Next
