@@ -13,10 +13,9 @@ Partial Module pmsMdlGSTReports
     ''' PMS or JMS.
     ''' </summary>
     Private Sub MR_PrepairDataTableWithqueryGSTR3_ChangeForCess_12062019(ByVal dtMain As DataTable, ByVal FromDate As Date, ByVal ToDate As Date, ByVal prjname As String, ByVal asCon As OleDbConnection, Optional ByVal useCusParty As Boolean = True, Optional b2cscdnr As Boolean = False)
-        ' With this in force, a statement that raises an error is skipped and execution carries
-        ' on. A failing step leaves its variables at their previous values instead of stopping the
-        ' report.
-        On Error Resume Next
+        ' A failing step, such as a failed query, ends the preparation with its message; the rows
+        ' written before it stay in dtMain.
+        On Error GoTo DataFailed
         Dim dt As New DataTable
         Dim dtTaxForB2B As New DataTable
         Dim dtColl As New DataTable
@@ -567,6 +566,9 @@ Partial Module pmsMdlGSTReports
         ' Row 1 holds the grand totals over all groups.
         dtMain.Rows(1)(4) = Format(dblTotalGross, "#######0.00")
         dtMain.Rows(1)(5) = Format(dblTotalCess, "#######0.00")
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
 
