@@ -10,9 +10,9 @@ Partial Module pmsMdlGSTReports
     ''' dtMain's totals and note rows into dtm under heading rows.
     ''' </summary>
     Friend Sub MR_PrepairDataTablePURGSTR4(dtMain As DataTable, FromDate As Date, ToDate As Date, asCon As OleDbConnection, Optional ByRef dtm As DataTable = Nothing, Optional ByVal flag As Boolean = False)
-        ' Any runtime error moves on to the next statement, so a failed query, conversion or
-        ' missing cell leaves earlier values in place instead of stopping the report.
-        On Error Resume Next
+        ' A failing statement, such as a failed query, conversion or missing cell, ends the
+        ' preparation with its message; the rows written before it stay in dtMain.
+        On Error GoTo DataFailed
         Dim dts As New DataTable
         Dim row As DataRow
         Dim MinUnregAmt As Double
@@ -298,11 +298,11 @@ Partial Module pmsMdlGSTReports
                 ' share a/(a+b). Example: rate1 12, quantity 12 and scheme "10+2" give visrate
                 ' 10 * 12 / 12 * 12 = 120, so splRate is 10. An empty scheme keeps rate1. A
                 ' scheme whose parts add up to zero gives splRate 0.
-                If dtp1.Rows(j)("status") = "F" Or dtp1.Rows(j)("status") = "B" Or dtp1.Rows(j)("status") = "E" Then
+                If dtp1.Rows(j)("status").ToString = "F" Or dtp1.Rows(j)("status").ToString = "B" Or dtp1.Rows(j)("status").ToString = "E" Then
 
                     Dim visrate As Double
 
-                    value1 = dtp1.Rows(j)("scheme")
+                    value1 = dtp1.Rows(j)("scheme").ToString
                     If value1 = "" Then
                         visrate = dtp1.Rows(j)("rate1") * dtp1.Rows(j)("quantity")
 
@@ -320,7 +320,7 @@ Partial Module pmsMdlGSTReports
                     End If
                     splRate = visrate / dtp1.Rows(j)("quantity")
 
-                ElseIf dtp1.Rows(j)("status") = "P" Then
+                ElseIf dtp1.Rows(j)("status").ToString = "P" Then
 
                     ' Status P uses the gap between rate2 and rate1 in place of the rate from
                     ' MR_GetSaleRate.
@@ -438,6 +438,8 @@ Partial Module pmsMdlGSTReports
                 dtm.Columns.Add(New DataColumn("A14", GetType(Object)))
             End If
 
+            ' The grid report passes no dtm; its rows are all in dtMain.
+            If dtm Is Nothing Then Exit Sub
             ' dtm gets three leading rows: row 0 holds total headings, row 1 stays blank and
             ' row 2 holds column headings.
             For m = 0 To 2
@@ -513,5 +515,8 @@ Partial Module pmsMdlGSTReports
 
         End If
 
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 End Module
