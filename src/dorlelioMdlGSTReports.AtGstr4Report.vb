@@ -208,6 +208,10 @@ Partial Module dorlelioMdlGSTReports
                 df = df + ",'" & Replace(dtref.Rows(i).Item("tono").ToString, "'", "''") & "'"
             End If
         Next
+        ' With no adjusted voucher the list holds '0' alone, as an empty NOT IN list is no valid SQL.
+        If df = "" Then
+            df = "'0'"
+        End If
         Dim ItemType As Integer = 0
         ItemType = Val(dtMas3.Rows(0).Item("partytype").ToString)
         If IsDBNull(ItemType) Then

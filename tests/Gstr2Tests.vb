@@ -679,6 +679,22 @@ Public Class Gstr2Tests
     End Sub
 
     <Fact>
+    Public Sub Gstr2WindowReports_AdvancesPaid_NoneAdjusted_EachStateAndRateWithItsOwnTax()
+        ' No advance is adjusted in April. V2 (1000 from the local cash supplier) and V5 (2000 at
+        ' IGST from an unregistered Gujarat supplier) each make a group with its own tax.
+        NewDatabase()
+        Query("insert into party(pcode,pname,bstno,STATECODE,accounttype,partytype) values(6,'Gujarat Cash Supplier','','24',2,0)")
+        Query("insert into voucher(mno,mdate,voucherstate,isAdvancePayment,ProductCode,AdvanceAmount,AdvanceTaxAmount,AdvanceTaxOnAmount,TaxPlanAdvance) values('V5',#2024/04/19#,2,1,1,2360,360,2000,'PIGST18%')")
+        Query("insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate,paid) values('V5',6,'Dr',2360,0,#2024/04/19#,0)")
+        Query("insert into advancetax(mno,accountno,invtype) values('V5',106,2)")
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR2_WindowReports(f), Sub(p) p.DataGridView1.Rows.Cast(Of DataGridViewRow)().ToList().ForEach(Sub(r) r.Cells(0).Value = (r.Index = 9)))
+            Dim rows = GridRows(frm)
+            Assert.Contains("24-Gujarat|Inter State|18.00|2000.00|360.00||||Inter State|", rows)
+            Assert.Contains("27-Maharashtra|Intra State|9.00|1000.00|||90.00||Intra State|", rows)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ReverseChargeReport_ListsReverseChargePurchaseLine()
         NewDatabase()
         Query("insert into purchase(sno,invno,invdate,sdate,pcode,gross,total,ReverseChargeBasis,ReverseChargeBasisAmount) values('3','RC-1',#2024/04/08#,#2024/04/08#,3,500,500,1,500)")
