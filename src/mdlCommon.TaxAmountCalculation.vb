@@ -133,9 +133,10 @@ Partial Module mdlCommon
         Return total
     End Function
 
-    ''' <summary>The dorlelio name of pmsCalTaxAmt (same arguments and breakup string).</summary>
+    ''' <summary>The dorlelio name of pmsCalTaxAmt (same arguments); its callers split the breakup on "|DORLELIO|".</summary>
     Public Function dorlelioCalTaxAmt(ByVal con As Object, ByVal taxPlan As Object, ByVal qty As Object, ByVal rate As Object, ByVal mrp As Object, ByVal freeQty As Object, ByVal discPer As Object, ByVal addl As Double, ByVal acCode As Double, ByVal fixedDis As Double, ByVal rsDis As Double, ByRef breakup As String, ByVal dtTaxPlan As DataTable, ByVal dtTaxStructure As DataTable, ByVal projType As String, Optional ByVal gtotalAdd As Double = 0, Optional ByVal dtTempTaxPlan As DataTable = Nothing) As Double
-        Return pmsCalTaxAmt(con, taxPlan, qty, rate, mrp, freeQty, discPer, addl, acCode, fixedDis, rsDis, breakup, dtTaxPlan, dtTaxStructure, projType, gtotalAdd, dtTempTaxPlan)
+        dorlelioCalTaxAmt = pmsCalTaxAmt(con, taxPlan, qty, rate, mrp, freeQty, discPer, addl, acCode, fixedDis, rsDis, breakup, dtTaxPlan, dtTaxStructure, projType, gtotalAdd, dtTempTaxPlan)
+        breakup = breakup.Replace("|PMS|", "|DORLELIO|")
     End Function
 
     ''' <summary>

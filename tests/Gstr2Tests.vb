@@ -669,10 +669,10 @@ Public Class Gstr2Tests
         Query("insert into adjustvalue(tono,type,fromno,totype,amount,orderby) values('V2',7,'1','Purchase',1180,1)")
         ' Row 9 of the report list is (10) advances paid/adjusted.
         Using frm = RunJob(Sub(f) mdlGSTR.GSTR2_WindowReports(f), Sub(p) p.DataGridView1.Rows.Cast(Of DataGridViewRow)().ToList().ForEach(Sub(r) r.Cells(0).Value = (r.Index = 9)))
-            ' The adjusted part: tax totals under their captions, and V2 (SGST 90 on 1000 from a
-            ' local party) as an intra-state row.
+            ' The adjusted part: tax totals under their captions, and V2 (CGST and SGST 90 each on
+            ' 1000 from a local party) as an intra-state row.
             Dim rows = GridRows(frm)
-            Assert.Contains("|||1000.00|0.00|0.00|90.00|0.00||", rows)
+            Assert.Contains("|||1000.00|0.00|90.00|90.00|0.00||", rows)
             Dim v2 = rows.Single(Function(r) r.StartsWith("27-Maharashtra|")).Split("|"c)
             Assert.Equal({"Intra State", "1000.00", "90.00", "Intra State"}, {1, 3, 6, 8}.Select(Function(k) v2(k)))
         End Using
@@ -690,7 +690,7 @@ Public Class Gstr2Tests
         Using frm = RunJob(Sub(f) mdlGSTR.GSTR2_WindowReports(f), Sub(p) p.DataGridView1.Rows.Cast(Of DataGridViewRow)().ToList().ForEach(Sub(r) r.Cells(0).Value = (r.Index = 9)))
             Dim rows = GridRows(frm)
             Assert.Contains("24-Gujarat|Inter State|18.00|2000.00|360.00||||Inter State|", rows)
-            Assert.Contains("27-Maharashtra|Intra State|9.00|1000.00|||90.00||Intra State|", rows)
+            Assert.Contains("27-Maharashtra|Intra State|18.00|1000.00||90.00|90.00||Intra State|", rows)
         End Using
     End Sub
 
