@@ -240,8 +240,8 @@ DataPrepared:
         prjname = Nothing
         Exit Sub
 DataFailed:
-        ' The loader's own skipped errors do not come here. The grid is still bound, as the
-        ' callers copy it to the b2b sheet.
+        ' The loader says its own failures, which do not come here. The grid is still bound,
+        ' as the callers copy it to the b2b sheet.
         MsgBox(Err.Description, MsgBoxStyle.Exclamation)
         Resume DataPrepared
     End Sub

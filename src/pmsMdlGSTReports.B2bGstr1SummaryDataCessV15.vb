@@ -1,9 +1,9 @@
 Imports System.Data.OleDb
 Partial Module pmsMdlGSTReports
     Private Sub MR_PrepairDataTableWithqueryGSTR1_ChangeForCess_12062019_Vr1_5(ByVal dtMain As DataTable, ByVal FromDate As Date, ByVal ToDate As Date, ByVal prjname As String, ByVal asCon As OleDbConnection, Optional ByVal useCusParty As Boolean = True, Optional ByVal ExNilAll As Boolean = False, Optional ByVal ExNilHsn As Boolean = False, Optional ByVal ExAll As Boolean = False, Optional ByVal ExHsn As Boolean = False, Optional ByVal NilAll As Boolean = False, Optional ByVal NilHsn As Boolean = False, Optional ByVal NonGstAll As Boolean = False, Optional ByVal NonGstHsn As Boolean = False, Optional ByVal NonOpt As Boolean = False)
-        ' Every failing statement is skipped and the next one runs. A query that errors leaves the
-        ' earlier value of its variable in place, and the report carries on with it.
-        On Error Resume Next
+        ' A failing step, such as a failed query or a missing column, ends the report with its
+        ' message.
+        On Error GoTo DataFailed
 
         Dim apptabletax As New DataTable
         Dim dttaxoutput As New DataTable
@@ -452,7 +452,7 @@ Partial Module pmsMdlGSTReports
                     Dim invrestypestate As String = ""
                     invectypestate = "SELECT  'C' as doctype, Checkout.CheckOutNo as invno , Checkout.CheckOutDate AS invdate, checkin.bstno AS bstno,checkin.name as PartyName, checkin.statecode AS STATECODE, " &
                         " StateMaster.StateName, Checkout.gross,checkoutdetail.Days AS quantity, " &
-                        " 0 as freequantity, checkoutdetail.TaxPer,  checkoutdetail.Disper as discountper, 0 as discountrs, 0 as DisForNet, checkoutdetail.Rate, checkoutdetail.Rate as mrp,temp.ddouble , temp.dinteger " &
+                        " 0 as freequantity, checkoutdetail.TaxPer,  checkoutdetail.Disper as discountper, 0 as discountrs, 0 as DisForNet, checkoutdetail.Rate, checkoutdetail.Rate as mrp,0 as ReverseChargeBasis,temp.ddouble , temp.dinteger " &
                         "FROM ((((checkout LEFT JOIN checkoutdetail ON checkout.CheckOutNo = checkoutdetail.CheckOutNo) LEFT JOIN room ON checkoutdetail.roomno = room.roomno)  LEFT JOIN checkin  ON checkout.checkinno = checkin.checkinno)" &
                         " left JOIN StateMaster ON checkin.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON checkoutdetail.TaxPer = temp.dstring" &
                         " where checkin.bstno <>'' and Checkout.CheckOutDate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "#  and (room.gstProdCategory=1 or room.gstProdCategory=0  or room.gstProdCategory is null ) and temp.dinteger <> 4 "
@@ -463,12 +463,12 @@ Partial Module pmsMdlGSTReports
                         " StateMaster.StateName, RestaurentBill.gross, RestaurentBilldetail.qty as quantity,   0  as freequantity, RestaurentBilldetail.taxper,  RestaurentBilldetail.Disper as discountper, 0 as discountrs, 0 as DisForNet, RestaurentBilldetail.rate, RestaurentBilldetail.rate as mrp, temp.ddouble , temp.dinteger " &
                         "FROM ((((RestaurentBill LEFT JOIN RestaurentBilldetail ON RestaurentBill.Billno = RestaurentBilldetail.Billno) LEFT JOIN items ON RestaurentBilldetail.itemno = items.Itemno)  left JOIN StateMaster ON restaurentbill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON RestaurentBilldetail.taxper = temp.dstring)LEFT JOIN RESTAURENT ON RestaurentBill.RestaurentNo=RESTAURENT.SNO " &
                         " where restaurentbill.bstno <>''  AND restaurentbill.Billdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory is null ) and temp.dinteger <> 4 "
-                    invrtypestate = "SELECT  doctype, invno , invdate, bstno, PartyName, STATECODE, StateName, gross, quantity, freequantity, taxper,  discountper, discountrs, DisForNet, rate, mrp, ddouble , dinteger from (" & invrestypestate & ")as mr"
+                    invrtypestate = "SELECT  doctype, invno , invdate, bstno, PartyName, STATECODE, StateName, gross, quantity, freequantity, taxper,  discountper, discountrs, DisForNet, rate, mrp, 0 as ReverseChargeBasis, ddouble , dinteger from (" & invrestypestate & ")as mr"
                     invfstypestate = " SELECT  'F' as doctype,val(FoodNServiceBill.Billno) as invno , FoodNServiceBill.Billdate as invdate, FoodNServiceBill.bstno,'' as PartyName, FoodNServiceBill.STATECODE, " &
-                        " StateMaster.StateName, FoodNServiceBill.gross, Foodbilldetail.qty as quantity,   0  as freequantity, FoodBilldetail.taxper,  Foodbilldetail.Disper as discountper, 0 as discountrs, 0 as DisForNet, Foodbilldetail.Rate, Foodbilldetail.Rate as mrp, temp.ddouble , temp.dinteger " &
+                        " StateMaster.StateName, FoodNServiceBill.gross, Foodbilldetail.qty as quantity,   0  as freequantity, FoodBilldetail.taxper,  Foodbilldetail.Disper as discountper, 0 as discountrs, 0 as DisForNet, Foodbilldetail.Rate, Foodbilldetail.Rate as mrp, 0 as ReverseChargeBasis, temp.ddouble , temp.dinteger " &
                         "FROM (((FoodNServiceBill LEFT JOIN FoodBilldetail ON FoodNServiceBill.Billno = FoodBilldetail.Billno) LEFT JOIN items ON FoodBilldetail.itemno = items.Itemno)  left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON FoodBilldetail.taxper = temp.dstring where FoodNServiceBill.bstno <>''  AND FoodNServiceBill.Billdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory is null ) and temp.dinteger <> 4 "
                     Dim invstypestate As String = " SELECT  'F' as doctype, val(FoodNServiceBill.Billno) as invno , FoodNServiceBill.Billdate as invdate, FoodNServiceBill.bstno,'' as PartyName, FoodNServiceBill.STATECODE, " &
-                        " StateMaster.StateName, FoodNServiceBill.gross, ServiceBilldetail.qty as quantity,   0  as freequantity, ServiceBilldetail.taxper,  ServiceBilldetail.Disper as discountper, 0 as discountrs, 0 as DisForNet, ServiceBilldetail.Rate, ServiceBilldetail.Rate as mrp, temp.ddouble , temp.dinteger " &
+                        " StateMaster.StateName, FoodNServiceBill.gross, ServiceBilldetail.qty as quantity,   0  as freequantity, ServiceBilldetail.taxper,  ServiceBilldetail.Disper as discountper, 0 as discountrs, 0 as DisForNet, ServiceBilldetail.Rate, ServiceBilldetail.Rate as mrp, 0 as ReverseChargeBasis, temp.ddouble , temp.dinteger " &
                         "FROM (((FoodNServiceBill LEFT JOIN ServiceBilldetail ON FoodNServiceBill.Billno = ServiceBilldetail.Billno) LEFT JOIN services ON ServiceBilldetail.serviceno = services.serviceno)  left JOIN StateMaster ON FoodNServiceBill.STATECODE = StateMaster.StateCode) LEFT JOIN temp ON ServiceBilldetail.taxper = temp.dstring where FoodNServiceBill.bstno <>''  AND FoodNServiceBill.Billdate between #" & Format(FromDate, "MM\/dd\/yyyy") & "# and #" & Format(ToDate, "MM\/dd\/yyyy") & "# and (services.gstProdCategory=1 or services.gstProdCategory=0 or services.gstProdCategory is null ) and temp.dinteger <> 4 "
                     ' UNION ALL keeps a food line and a service line of one bill that match in
                     ' every selected column.
@@ -617,8 +617,8 @@ Partial Module pmsMdlGSTReports
             If Not IsDBNull(apptable1.Rows(iChild)("StateCode")) And Not IsDBNull(apptable1.Rows(iChild)("StateName")) Then
                 dtMain.Rows(iRow).Item(5) = apptable1.Rows(iChild)("StateCode") & "-" & apptable1.Rows(iChild)("StateName")
             End If
-            ' The PMS, JMS and TRA queries all select 0 for ReverseChargeBasis, so their rows get
-            ' N.
+            ' The PMS, JMS, TRA and HMS queries all select 0 for ReverseChargeBasis, so their rows
+            ' get N.
             If apptable1.Rows(iChild)("ReverseChargeBasis") = 0 Then
                 dtMain.Rows(iRow).Item(6) = "N"
             Else
@@ -700,7 +700,9 @@ Partial Module pmsMdlGSTReports
         dtMain.Rows(1)(4) = Format(sumgross1, "#######0.00")
         dtMain.Rows(1)(11) = Format(sumgrossB2B, "#######0.00")
         dtMain.Rows(1)(12) = Format(sumgrossB2C, "#######0.00")
-
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
 End Module

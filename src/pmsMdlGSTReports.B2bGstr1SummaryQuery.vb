@@ -9,9 +9,9 @@ Partial Module pmsMdlGSTReports
                                                Optional useCusParty As Boolean = True, Optional ExNilAll As Boolean = False, Optional ExNilHsn As Boolean = False, Optional ExAll As Boolean = False,
                                                Optional ExHsn As Boolean = False, Optional NilAll As Boolean = False, Optional NilHsn As Boolean = False, Optional NonGstAll As Boolean = False,
                                                Optional NonGstHsn As Boolean = False, Optional NonOpt As Boolean = False)
-        ' A statement that fails is skipped and the method carries on. The variable or row it
-        ' would have set keeps its earlier value.
-        On Error Resume Next
+        ' A failing step, such as a failed query or a missing column, ends the report with its
+        ' message.
+        On Error GoTo DataFailed
 
         Dim dttaxst As New DataTable
         Dim dttaxst1 As New DataTable
@@ -689,7 +689,7 @@ Partial Module pmsMdlGSTReports
                                ", 0 as discountrs" +
                                ", 0 as DisForNet" +
                                ", checkoutdetail.Rate" +
-                               ", checkoutdetail.Rate as mrp,temp.ddouble , temp.dinteger" +
+                               ", checkoutdetail.Rate as mrp,0 as ReverseChargeBasis,temp.ddouble , temp.dinteger" +
                                " FROM ((((checkout" +
                                " LEFT JOIN checkoutdetail ON checkout.CheckOutNo = checkoutdetail.CheckOutNo)" +
                                " LEFT JOIN room ON checkoutdetail.roomno = room.roomno) " +
@@ -730,7 +730,7 @@ Partial Module pmsMdlGSTReports
                            " AND restaurentbill.Billdate between #" + Format(FromDate, "MM\/dd\/yyyy") + "# and #" + Format(ToDate, "MM\/dd\/yyyy") + "#" +
                            " and (items.gstProdCategory=1 or items.gstProdCategory=0 or items.gstProdCategory is null ) " +
                            "and temp.dinteger <> 4 "
-            strQry1 = "SELECT  doctype, invno , invdate, bstno, PartyName, STATECODE, StateName, gross, quantity, freequantity, taxper,  discountper, discountrs, DisForNet, rate, mrp, ddouble , dinteger from (" + pstr9 + ")as mr"
+            strQry1 = "SELECT  doctype, invno , invdate, bstno, PartyName, STATECODE, StateName, gross, quantity, freequantity, taxper,  discountper, discountrs, DisForNet, rate, mrp, 0 as ReverseChargeBasis, ddouble , dinteger from (" + pstr9 + ")as mr"
             'food and service
             pstr10 = " SELECT  'F' as doctype" +
                            ",val(FoodNServiceBill.Billno) as invno" +
@@ -750,7 +750,7 @@ Partial Module pmsMdlGSTReports
                            ", 0 as DisForNet," +
                            " Foodbilldetail.Rate," +
                            " Foodbilldetail.Rate as mrp," +
-                           " temp.ddouble , temp.dinteger" +
+                           " 0 as ReverseChargeBasis, temp.ddouble , temp.dinteger" +
                            " FROM (((FoodNServiceBill" +
                            " LEFT JOIN FoodBilldetail ON FoodNServiceBill.Billno = FoodBilldetail.Billno)" +
                            " LEFT JOIN items ON FoodBilldetail.itemno = items.Itemno) " +
@@ -780,7 +780,7 @@ Partial Module pmsMdlGSTReports
                            ", 0 as DisForNet," +
                            " ServiceBilldetail.Rate," +
                            " ServiceBilldetail.Rate as mrp," +
-                           " temp.ddouble , temp.dinteger" +
+                           " 0 as ReverseChargeBasis, temp.ddouble , temp.dinteger" +
                            " FROM (((FoodNServiceBill" +
                            " LEFT JOIN ServiceBilldetail ON FoodNServiceBill.Billno = ServiceBilldetail.Billno)" +
                            " LEFT JOIN services ON ServiceBilldetail.serviceno = services.serviceno) " +
@@ -926,8 +926,8 @@ Partial Module pmsMdlGSTReports
             If Not IsDBNull(dttemp1.Rows(momo).Item("StateCode")) And Not IsDBNull(dttemp1.Rows(momo).Item("StateName")) Then
                 dtMain.Rows(plGrpat).Item(5) = dttemp1.Rows(momo).Item("StateCode") & "-" & dttemp1.Rows(momo).Item("StateName")
             End If
-            ' The sale, transfer and TRA queries select a constant 0 for ReverseChargeBasis, so
-            ' their rows get "N".
+            ' The sale, transfer, TRA and HMS queries select a constant 0 for ReverseChargeBasis,
+            ' so their rows get "N".
             If dttemp1.Rows(momo).Item("ReverseChargeBasis") = 0 Then
                 dtMain.Rows(plGrpat).Item(6) = "N"
             Else
@@ -1016,5 +1016,8 @@ Partial Module pmsMdlGSTReports
         dtMain.Rows(1).Item(4) = Format(pdTotGross, "#######0.00")
         dtMain.Rows(1).Item(11) = Format(pdHs, "#######0.00")
         dtMain.Rows(1).Item(12) = Format(pdtotalt, "#######0.00")
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 End Module
