@@ -282,11 +282,12 @@ Partial Module pmsMdlGSTReports
                 dtMain.Rows(rowno).Item(28) = sa2(1).ToString
             End If
             dtt11.Dispose()
-            ' Quantity and gross are summed over the merged query rows. For example, 10 and 5.5
-            ' give "15.50".
+            ' Quantity is summed over the merged query rows. For example, 10 and 5.5 give "15.50".
+            ' Gross is the document's own gross, the same on each merged query row, so it is taken
+            ' once, not summed.
             qty += Val(dtgstSales.Rows(i).Item("quantity").ToString)
             dtMain.Rows(rowno).Item(29) = Format(qty, "#######0.00")
-            amt += Val(dtgstSales.Rows(i).Item("gross").ToString)
+            amt = Val(dtgstSales.Rows(i).Item("gross").ToString)
             dtMain.Rows(rowno).Item(44) = Format(amt, "#######0.00")
             dtMain.Rows(rowno).Item(36) = dtgstSales.Rows(i).Item("transmodename")
             ' The document's own distance is used when it is positive. Otherwise the party's

@@ -579,6 +579,19 @@ Public Class Gstr1Tests
         Assert.True(IO.File.GetLastWriteTime(file) >= since)
     End Sub
 
+    <Fact>
+    Public Sub GenerateExcelForEWayBill_SystemSheet_TwoProductsOfOneHsn_OneRowWithTheInvoiceGross()
+        ' S1 goes by vehicle with a second line of Widget's HSN, Gadget of 1001.25.
+        NewDatabase("update sale set VehicleNo='GJ05XY9999' where invno='S1'",
+                    "insert into product(pno1,pno,pname,prodpack,unit,gstProdCategory,itc,producttype,SaleTax,PURCHASETAX) values(2,'P2','Gadget','8471',1,1,1,'G',18,18)",
+                    "insert into SALEDETAIL(invno,pno1,batchno,TAXPER,quantity,freequantity,rate,mrp,discountper,discount,discountrs,DisForNet,amount,netamount,productpos,repqty,orgrate) values('S1',2,'B7','IGST18%',5,0,200.25,300,0,0,0,0,1001.25,1181.48,2,0,0)")
+        ' The second list's third row is the e-way bill system workbook, whose table the grid shows.
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_GenerateExcelForEWayBill(f), Sub(p) p.DataGridView2.Rows.Cast(Of DataGridViewRow)().ToList().ForEach(Sub(r) r.Cells(0).Value = (r.Index = 2)))
+            Dim dt As DataTable = DirectCast(frm.dg.DataSource, DataTable)
+            Assert.Equal({"S1|11800.00"}, dt.Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", {"Doc No", "Gross"}.Select(Function(c) r(c).ToString))))
+        End Using
+    End Sub
+
     ' ---- rules and branches ----
 
     <Fact>
