@@ -15,7 +15,7 @@ Partial Module pmsMdlGSTReports
         On Error Resume Next
         Dim dtt11 As New DataTable, dtunit As New DataTable, dtmrp As New DataTable, dtfree As New DataTable, drno As DataRow
         Dim amt As Double, vs As Double, vx44 As Double, taxamt As Double, tax2Amt As Double, tax0Amt As Double, tax1Amt As Double, vdisc As Double
-        Dim intra As Integer, inter As Integer, flg As Integer, sno As Integer, i As Integer, taxval As Integer, cessval As Integer, intragross As Integer, intergross As Integer, rowno As Integer, sCols As Integer, scount As Integer
+        Dim intra As Integer, inter As Integer, flg As Integer, sno As Integer, i As Integer, taxval As Double, cessval As Double, intragross As Integer, intergross As Integer, rowno As Integer, sCols As Integer, scount As Integer
         Dim sqlstr As String, SA_STR As String, sqlstr11 As String, Query_s As String, Str101 As String, Str1001 As String, Str11 As String, Str1 As String, Str2 As String, Str3 As String, Str_Name As String
         Dim tcno As String, tcno1 As String, dno As String, ccod As String, dattim As String, wstate As String, crtStr11 As String, preStr11 As String
         Dim dtplan As New DataTable, dtplanstr As New DataTable, dtParty As New DataTable, dtcomp As New DataTable
@@ -335,7 +335,7 @@ Partial Module pmsMdlGSTReports
                     Dim partyname As String = ""
                     partyname = asFilterParty(dtParty, CLng(Val(sa1(3))))
                     taxsum += Val(sa1(1))
-                    ' Only the first entry's field 0 becomes the rate for this query row.
+                    ' Only the first entry's field 0, its taxable value, is taken for this query row.
                     If taxrate = 0 Then
                         taxrate = Val(sa1(0))
                     End If
@@ -380,8 +380,8 @@ Partial Module pmsMdlGSTReports
             ' sa1 holds the last entry parsed, which is from an earlier query row when this row's
             ' taxstr is empty.
             If Not IsDBNull(sa1(5)) Then
-                ' taxval is an Integer, so the running rate sum is rounded at each step. Two
-                ' merged query rows at 12 give "24.00", and a single 2.5 gives "2.00".
+                ' taxval sums the taxable values of the merged query rows into column 30, so two
+                ' rows of 10000 and 1001.25 give "11001.25".
                 taxval = taxval + Val(taxrate)
                 dtMain.Rows(rowno).Item(30) = Format(taxval, "#######0.00")
                 vx44 += Val(taxrate)

@@ -580,15 +580,18 @@ Public Class Gstr1Tests
     End Sub
 
     <Fact>
-    Public Sub GenerateExcelForEWayBill_SystemSheet_TwoProductsOfOneHsn_OneRowWithTheInvoiceGross()
-        ' S1 goes by vehicle with a second line of Widget's HSN, Gadget of 1001.25.
+    Public Sub GenerateExcelForEWayBill_SystemSheet_TwoProductsOfOneHsn_OneRowWithTheirPaiseAndTheInvoiceGross()
+        ' S1 goes by vehicle with a second line of Widget's HSN, Gadget of 1001.25, and IGST18% takes a 1% cess.
         NewDatabase("update sale set VehicleNo='GJ05XY9999' where invno='S1'",
                     "insert into product(pno1,pno,pname,prodpack,unit,gstProdCategory,itc,producttype,SaleTax,PURCHASETAX) values(2,'P2','Gadget','8471',1,1,1,'G',18,18)",
-                    "insert into SALEDETAIL(invno,pno1,batchno,TAXPER,quantity,freequantity,rate,mrp,discountper,discount,discountrs,DisForNet,amount,netamount,productpos,repqty,orgrate) values('S1',2,'B7','IGST18%',5,0,200.25,300,0,0,0,0,1001.25,1181.48,2,0,0)")
+                    "insert into SALEDETAIL(invno,pno1,batchno,TAXPER,quantity,freequantity,rate,mrp,discountper,discount,discountrs,DisForNet,amount,netamount,productpos,repqty,orgrate) values('S1',2,'B7','IGST18%',5,0,200.25,300,0,0,0,0,1001.25,1181.48,2,0,0)",
+                    "insert into party(pcode,pname,accounttype) values(104,'CESS',20)",
+                    "insert into taxplanstructure(AccountNo,GSTTYPE,StructureName) values(104,4,'CESS')",
+                    "insert into taxplan(taxname,applicablefor,account,percent,taxsur,afterbefore,orderby,printname,TaxOnRate,TaxOnFree,CalculateOn,LessPerOnAmt,TAXINQTY,schemewisetaxplan) values('IGST18%',1,104,1,1,1,2,'18%',1,0,2,0,0,0)")
         ' The second list's third row is the e-way bill system workbook, whose table the grid shows.
         Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_GenerateExcelForEWayBill(f), Sub(p) p.DataGridView2.Rows.Cast(Of DataGridViewRow)().ToList().ForEach(Sub(r) r.Cells(0).Value = (r.Index = 2)))
             Dim dt As DataTable = DirectCast(frm.dg.DataSource, DataTable)
-            Assert.Equal({"S1|11800.00"}, dt.Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", {"Doc No", "Gross"}.Select(Function(c) r(c).ToString))))
+            Assert.Equal({"S1|11001.25|110.01|11800.00"}, dt.Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", {"Doc No", "Assessable value", "CESS Amount", "Gross"}.Select(Function(c) r(c).ToString))))
         End Using
     End Sub
 
