@@ -580,9 +580,13 @@ Public Class Gstr1Tests
     End Sub
 
     <Fact>
-    Public Sub GenerateExcelForEWayBill_SystemSheet_TwoProductsOfOneHsn_OneRowWithTheirPaiseAndTheInvoiceGross()
+    Public Sub GenerateExcelForEWayBill_SystemSheet_TwoLinesOfOneHsn_OneRowWithTheirPaiseAndTheInvoiceGrossAndDistance()
         ' S1 goes by vehicle with a second line of Widget's HSN, Gadget of 1001.25, and IGST18% takes a 1% cess.
+        ' S8, 300 km away, has Widget twice on two like lines.
         NewDatabase("update sale set VehicleNo='GJ05XY9999' where invno='S1'",
+                    SaleInsert & "('S8','A','8',#2024/04/18#,1,236,236,'IGST18%',2)", "update sale set VehicleNo='GJ05XY9999',PartyDistanceInKM=300 where invno='S8'",
+                    "insert into SALEDETAIL(invno,pno1,batchno,TAXPER,quantity,freequantity,rate,mrp,discountper,discount,discountrs,DisForNet,amount,netamount,productpos,repqty,orgrate) values('S8',1,'B1','IGST18%',1,0,100,150,0,0,0,0,100,118,1,0,0)",
+                    "insert into SALEDETAIL(invno,pno1,batchno,TAXPER,quantity,freequantity,rate,mrp,discountper,discount,discountrs,DisForNet,amount,netamount,productpos,repqty,orgrate) values('S8',1,'B1','IGST18%',1,0,100,150,0,0,0,0,100,118,2,0,0)",
                     "insert into product(pno1,pno,pname,prodpack,unit,gstProdCategory,itc,producttype,SaleTax,PURCHASETAX) values(2,'P2','Gadget','8471',1,1,1,'G',18,18)",
                     "insert into SALEDETAIL(invno,pno1,batchno,TAXPER,quantity,freequantity,rate,mrp,discountper,discount,discountrs,DisForNet,amount,netamount,productpos,repqty,orgrate) values('S1',2,'B7','IGST18%',5,0,200.25,300,0,0,0,0,1001.25,1181.48,2,0,0)",
                     "insert into party(pcode,pname,accounttype) values(104,'CESS',20)",
@@ -591,7 +595,7 @@ Public Class Gstr1Tests
         ' The second list's third row is the e-way bill system workbook, whose table the grid shows.
         Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_GenerateExcelForEWayBill(f), Sub(p) p.DataGridView2.Rows.Cast(Of DataGridViewRow)().ToList().ForEach(Sub(r) r.Cells(0).Value = (r.Index = 2)))
             Dim dt As DataTable = DirectCast(frm.dg.DataSource, DataTable)
-            Assert.Equal({"S1|11001.25|110.01|11800.00"}, dt.Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", {"Doc No", "Assessable value", "CESS Amount", "Gross"}.Select(Function(c) r(c).ToString))))
+            Assert.Equal({"S1|11001.25|110.01||11800.00", "S8|200.00|2.00|300|236.00"}, dt.Rows.Cast(Of DataRow)().Select(Function(r) String.Join("|", {"Doc No", "Assessable value", "CESS Amount", "Distance level(km)", "Gross"}.Select(Function(c) r(c).ToString))))
         End Using
     End Sub
 
