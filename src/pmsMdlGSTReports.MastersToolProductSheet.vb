@@ -13,9 +13,8 @@ Partial Module pmsMdlGSTReports
     ''' When pflag is set it also copies the sheet into dtMain and writes totals into row 1.
     ''' </summary>
     Private Sub MRV_PRODUCTTOOL(dtMain As DataTable, FromDate As Date, ToDate As Date, asCon As OleDb.OleDbConnection, bill_no As String, dtMn As DataTable, Optional ByVal useCusParty As Boolean = True, Optional ByVal ExNilAll As Boolean = False, Optional ByVal ExNilHsn As Boolean = False, Optional ByVal ExAll As Boolean = False, Optional ByVal ExHsn As Boolean = False, Optional ByVal NilAll As Boolean = False, Optional ByVal NilHsn As Boolean = False, Optional ByVal NonGstAll As Boolean = False, Optional ByVal NonGstHsn As Boolean = False, Optional ByVal NonOpt As Boolean = False, Optional ByVal pflag As Boolean = False, Optional ByVal prjnm As String = "PMS")
-        ' Any failing statement is skipped and the next one runs. A failed query leaves its table
-        ' empty, or leaves a variable at its earlier value, with no error raised to the caller.
-        On Error Resume Next
+        ' A failing step ends the sheet with its message.
+        On Error GoTo DataFailed
         Dim dt As New DataTable
         Dim dtE As New DataTable
         Dim dth As New DataTable
@@ -70,7 +69,7 @@ Partial Module pmsMdlGSTReports
         compGstin = ""
         ' Text values are wrapped in single quotes so they can sit in SQL as literals, while the
         ' state code stays bare as a number. These reads need at least one Company row. Without
-        ' one, each value keeps the default set above.
+        ' one, the sheet ends with its message.
         compGstin = "'" & dtCompany.Rows(0)("bstno") & "'"
         compStCode = dtCompany.Rows(0)("STCODE")
         compName = "'" & dtCompany.Rows(0)("name") & "'"
@@ -441,9 +440,8 @@ Partial Module pmsMdlGSTReports
             Next
         Next
         dtProd.TableName = "Product Detail"
-        ' DataSet.Tables.Add rejects a second table named "Product Detail". Under On Error Resume
-        ' Next that rejection passes silently and the new sheet is not added, so gsthsn must not
-        ' already hold one.
+        ' DataSet.Tables.Add rejects a second table named "Product Detail", which ends the sheet
+        ' with its message, so gsthsn must not already hold one.
         gsthsn.Tables.Add(dtProd)
         If pflag Then
             dtr = dtMain.NewRow()
@@ -498,6 +496,9 @@ Partial Module pmsMdlGSTReports
             dtMain.Rows(1)(11) = Format(tr3, "########0.00")
             dtMain.Rows(1)(12) = Format(tr7, "########0.00")
         End If
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
 End Module

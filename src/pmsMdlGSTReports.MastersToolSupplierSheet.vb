@@ -166,9 +166,8 @@ Partial Module pmsMdlGSTReports
     Private Sub MRV_SUPPLIERTOOL(ByVal dtMain As DataTable, ByVal FromDate As Date, ByVal ToDate As Date, ByVal asCon As OleDbConnection, ByVal bill_no As String,
                                 ByVal dtMn As DataTable, Optional ByVal useCusParty As Boolean = True,
                                 Optional ByVal ExNilAll As Boolean = False, Optional ByVal ExNilHsn As Boolean = False, Optional ByVal ExAll As Boolean = False, Optional ByVal ExHsn As Boolean = False, Optional ByVal NilAll As Boolean = False, Optional ByVal NilHsn As Boolean = False, Optional ByVal NonGstAll As Boolean = False, Optional ByVal NonGstHsn As Boolean = False, Optional ByVal NonOpt As Boolean = False, Optional ByVal pflag As Boolean = False, Optional ByVal prjnm As String = "PMS")
-        ' Under On Error Resume Next a failing query, lookup or assignment is skipped, and the
-        ' method carries on with whatever the tables hold.
-        On Error Resume Next
+        ' A failing step ends the sheet with its message.
+        On Error GoTo DataFailed
 
         Dim dtComp As New DataTable
         Dim dtParty As New DataTable
@@ -395,9 +394,9 @@ Partial Module pmsMdlGSTReports
         Next
 
         dta.TableName = "Supplier Detail"
-        ' A second table named "Supplier Detail" in gsthsn raises a duplicate-name error, which On
-        ' Error Resume Next skips, so the earlier table stays and is the one read below. gsthsn
-        ' must exist and must not already hold that table before each run.
+        ' A second table named "Supplier Detail" in gsthsn raises a duplicate-name error, which
+        ' ends the sheet with its message. gsthsn must exist and must not already hold that table
+        ' before each run.
         gsthsn.Tables.Add(dta)
 
         ' With pflag, row 0 is left blank, row 1 takes the summary values below, and supplier rows
@@ -463,7 +462,9 @@ Partial Module pmsMdlGSTReports
 
         End If
 
-
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
     ''' <summary>
     ''' Adds the same eleven Object columns, in the order the supplier query returns them.

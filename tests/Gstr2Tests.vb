@@ -1029,6 +1029,16 @@ Public Class Gstr2Tests
     End Sub
 
     <Fact>
+    Public Sub MastersPreparationTool_ProductsAndSuppliersThatCannotBeRead_AreSaid()
+        ' A database without the unit master: the products and the suppliers fail to load as the
+        ' clients do, and each is said besides the written workbook.
+        NewDatabase()
+        Query("drop table [unit]")
+        WrittenFiles(Sub(f) mdlGSTR.MRV_EWAYBILLSYSTEM(f, 3))
+        Assert.Equal(4, Messages.Count)
+    End Sub
+
+    <Fact>
     Public Sub MastersPreparationTool_ClientsThatCannotBeRead_AreSaid()
         ' The ordinary run says only that it wrote the workbook.
         NewDatabase()
