@@ -192,21 +192,21 @@ Partial Module pmsMdlGSTReports
             adjqlt = "'0'"
             stsql = "SELECT 0  AS FROMNO FROM ADJUSTVALUE UNION SELECT adjustvalue.fromno FROM adjustvalue LEFT JOIN transferout ON transferout.invno=adjustvalue.tono WHERE transferout.postinginaccount=false and UCASE(adjustvalue.totype)='TRANSFEROUT'"
             dtjt = pmsFillTable(stsql, cn)
-            For i = 0 To dt21.Rows.Count - 1
+            For n As Integer = 0 To dtjt.Rows.Count - 1
                 If adjqln = "" Then
-                    adjqln = "'" & dtjt.Rows(i)("FROMNO").Value & "'"
+                    adjqln = "'" & dtjt.Rows(n)("FROMNO") & "'"
                 Else
-                    adjqln = adjqln & ",'" & dtjt.Rows(i)("FROMNO").Value & "'"
+                    adjqln = adjqln & ",'" & dtjt.Rows(n)("FROMNO") & "'"
                 End If
             Next
 
             stsql = " SELECT 0  AS FROMNO FROM ADJUSTVALUE UNION SELECT adjustvalue.fromno FROM adjustvalue LEFT JOIN TRANSFERIN ON TRANSFERIN.invno=adjustvalue.tono WHERE TRANSFERIN.postinginaccount=false and UCASE(adjustvalue.totype)='TRANSFERIN'"
             dtjt = pmsFillTable(stsql, cn)
-            For i = 0 To dt21.Rows.Count - 1
+            For n As Integer = 0 To dtjt.Rows.Count - 1
                 If adjqlt = "" Then
-                    adjqlt = "'" & dtjt.Rows(i)("FROMNO").Value & "'"
+                    adjqlt = "'" & dtjt.Rows(n)("FROMNO") & "'"
                 Else
-                    adjqlt = adjqlt & ",'" & dtjt.Rows(i)("FROMNO").Value & "'"
+                    adjqlt = adjqlt & ",'" & dtjt.Rows(n)("FROMNO") & "'"
                 End If
             Next
 

@@ -869,6 +869,30 @@ Public Class Gstr2Tests
     End Sub
 
     <Fact>
+    Public Sub ElectronicCashLedger_EntriesAdjustedAgainstUnpostedTransfers_AreLeftOutOfThePenaltyHeadBalance()
+        ' Before the period the penalty head has a voucher credit of 300 (V4), a receipt credit of
+        ' 300 (M5) adjusted against transfer-out T5 and a payment debit of 200 (V5) adjusted against
+        ' transfer-in T6; neither transfer is posted in accounts, so M5 and V5 are left out as well.
+        NewDatabase()
+        Query("update Company set yearfrom=#2024/03/01#")
+        Query("insert into parameter2(fieldname1,FieldValue1) values('GST_PENALTY_AC_LIABILITY',109)")
+        Query("insert into party(pcode,pname,accounttype) values(109,'GST Penalty',3)")
+        Query("insert into voucher(mno,mdate,voucherstate,narration,MOP) values('V4',#2024/03/20#,1,'Penalty booked','Bank')")
+        Query("insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate,paid) values('V4',109,'Cr',0,300,#2024/03/20#,0)")
+        Query("insert into money(mno,mdate) values('M5',#2024/03/21#)")
+        Query("insert into moneydetail(mno,pcode,acctype,cramount,dramount,mdate,paid) values('M5',109,'Cr',300,0,#2024/03/21#,0)")
+        Query("insert into transferout(invno,invdate,pcode,postinginaccount) values('T5',#2024/03/21#,5,false)")
+        Query("insert into adjustvalue(tono,type,fromno,totype,amount,orderby) values('T5',11,'M5','TransferOut',300,1)")
+        Query("insert into voucher(mno,mdate,voucherstate,narration,MOP) values('V5',#2024/03/22#,2,'Branch paid','Bank')")
+        Query("insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate,paid) values('V5',109,'Dr',200,0,#2024/03/22#,0)")
+        Query("insert into transferin(invno,invdate,pcode,postinginaccount) values('T6',#2024/03/22#,1,false)")
+        Query("insert into adjustvalue(tono,type,fromno,totype,amount,orderby) values('T6',7,'V5','TransferIn',200,1)")
+        RunJob(Sub(f) mdlGSTR.GstR_ElectronicCashLedger(f)).Dispose()
+        Assert.Equal({"V3|-300"}, Query("select InvNo, double8 from temp4").Rows.Cast(Of DataRow)().Select(Function(r) r(0) & "|" & r(1)))
+        Assert.Empty(Messages)
+    End Sub
+
+    <Fact>
     Public Sub ElectronicCashLedger_PenaltyHeadBalanceThatCannotBeSummed_IsSaid()
         ' The year starts before the period, so the penalty head's balance sums its earlier lines;
         ' on a database without the footer lines that sum fails, and that is said.
