@@ -78,7 +78,7 @@ Partial Module pmsMdlGSTReports
                 pmsCloseConnection(lasLastYearCon)
 
                 If adbtGSTR1.Rows.Count > 0 Then
-                    ldbSaleGross = adbtGSTR1.Rows(0)("tot")
+                    ldbSaleGross = Val(adbtGSTR1.Rows(0)("tot").ToString)
                     ldrNew.Item(5) = ldbSaleGross
                 End If
                 ldbSaleGross = 0
@@ -104,7 +104,7 @@ Partial Module pmsMdlGSTReports
                 pmsCloseConnection(lasLastYearCon)
 
                 If adbtGSTR1.Rows.Count > 0 Then
-                    ldbSaleGross = adbtGSTR1.Rows(0)("tot")
+                    ldbSaleGross = Val(adbtGSTR1.Rows(0)("tot").ToString)
                 End If
                 ldrNew.Item(7) = ldbSaleGross
                 ldbSaleGross = 0

@@ -315,8 +315,12 @@ Public Class Gstr1Tests
     End Sub
 
     <Fact>
-    Public Sub WindowReports_B2BSection_Vr17AndVr15()
-        NewDatabase()
+    Public Sub WindowReports_B2BSection_Vr17AndVr15_PreviousYearFileWithoutSales()
+        ' The previous year's file that companylist names holds no sale yet, so its sums are empty.
+        Dim dbPath = NewDatabase()
+        Dim lastYear = "gstr1_last_" & Guid.NewGuid().ToString("N")
+        mdlCommon.pmsCreateDatabase(Path.Combine(Path.GetDirectoryName(dbPath), lastYear & ".mdb"))
+        mdlCommon.pmsFillTable("insert into companylist(companyno,datafile) values('1','" & lastYear & "')", mdlCommon.pmsConnectionString)
         Using frm = RunJob(Sub(f) mdlGSTR.GSTR1_WindowReports(f), Tick("B2B"))
             Assert.Contains("24CCCCC2222C1Z5", GridText(frm.dg))
             Assert.Equal("B2B", frm.lblSheetName.Text)
