@@ -13,10 +13,9 @@ Partial Module pmsMdlGSTReports
     ''' two rows before the call.
     ''' </summary>
     Private Sub MR_PrepairDataTableWithqueryGSTR7_Vr1_5(ByVal dtMain As DataTable, ByVal FromDate As Date, ByVal ToDate As Date, ByVal asCon As OleDb.OleDbConnection, Optional ByVal ExNilAll As Boolean = False, Optional ByVal ExNilHsn As Boolean = False, Optional ByVal ExAll As Boolean = False, Optional ByVal ExHsn As Boolean = False, Optional ByVal NilAll As Boolean = False, Optional ByVal NilHsn As Boolean = False, Optional ByVal NonGstAll As Boolean = False, Optional ByVal NonGstHsn As Boolean = False, Optional ByVal NonOpt As Boolean = False, Optional ByVal useCusParty As Boolean = True, Optional ByVal lcr As Boolean = False, Optional ByVal lcrall As Boolean = False)
-        ' Any statement that fails is skipped and the routine carries on. Variables then keep
-        ' whatever value they held before, and a failed query leaves the previous DataTable in
-        ' place.
-        On Error Resume Next
+        ' A failing step, such as a failed query or a null where a number is read, ends the
+        ' routine with its message.
+        On Error GoTo DataFailed
         Dim dtLg As New DataTable
         Dim dtAddLess As New DataTable
         Dim dtServFunc As New DataTable
@@ -690,7 +689,7 @@ Partial Module pmsMdlGSTReports
                         saleRate = dtDetail.Rows(j)("rate")
                         dicper = dtDetail.Rows(j)("discountper")
                         mrp = dtDetail.Rows(j)("mrp")
-                        linedisc = dtDetail.Rows(j)("disfornet2") + dtDetail.Rows(j)("discountrs2")
+                        linedisc = txcNum(dtDetail.Rows(j)("disfornet2")) + txcNum(dtDetail.Rows(j)("discountrs2"))
                         ' The tax-plan rows must arrive sorted by orderby. taxTotal, taxRun and
                         ' firstTax carry from one component to the next, so a different order
                         ' changes compounded and tax-on-tax amounts.
@@ -982,8 +981,8 @@ Partial Module pmsMdlGSTReports
                             ' free units. A scheme of 10+2 with rate1 60 and quantity 12 gives
                             ' schemeAmt = 10 * 60 / 12 * 12 = 600, so saleRate becomes 50. An
                             ' empty scheme leaves saleRate equal to rate1.
-                            If dtCrDetail.Rows(j)("status") = "F" Or dtCrDetail.Rows(j)("status") = "B" Or dtCrDetail.Rows(j)("status") = "E" Then
-                                schemeStr = dtCrDetail.Rows(j)("scheme")
+                            If dtCrDetail.Rows(j)("status").ToString = "F" Or dtCrDetail.Rows(j)("status").ToString = "B" Or dtCrDetail.Rows(j)("status").ToString = "E" Then
+                                schemeStr = dtCrDetail.Rows(j)("scheme").ToString
                                 If schemeStr = "" Or InStr(schemeStr, "+") = 0 Then
                                     schemeAmt = dtCrDetail.Rows(j)("rate1") * dtCrDetail.Rows(j)("quantity2")
                                 Else
@@ -998,7 +997,7 @@ Partial Module pmsMdlGSTReports
                                     End If
                                 End If
                                 saleRate = schemeAmt / dtCrDetail.Rows(j)("quantity2")
-                            ElseIf dtCrDetail.Rows(j)("status") = "P" Then
+                            ElseIf dtCrDetail.Rows(j)("status").ToString = "P" Then
                                 ' Status P reverses only the price difference per unit. For
                                 ' example, rate2 120 and rate1 100 give 20.
                                 saleRate = dtCrDetail.Rows(j)("rate2") - dtCrDetail.Rows(j)("rate1")
@@ -1305,8 +1304,8 @@ Partial Module pmsMdlGSTReports
                                         orgrate = Val(dtCrDetail.Rows(j)("orgrate"))
                                     End If
                                     saleRate = MR_GetSaleRate(orgrate, dtCrDetail.Rows(j)("rate"), dtTx)
-                                    If dtCrDetail.Rows(j)("status") = "F" Or dtCrDetail.Rows(j)("status") = "B" Or dtCrDetail.Rows(j)("status") = "E" Then
-                                        schemeStr = dtCrDetail.Rows(j)("scheme")
+                                    If dtCrDetail.Rows(j)("status").ToString = "F" Or dtCrDetail.Rows(j)("status").ToString = "B" Or dtCrDetail.Rows(j)("status").ToString = "E" Then
+                                        schemeStr = dtCrDetail.Rows(j)("scheme").ToString
                                         If schemeStr = "" Or InStr(schemeStr, "+") = 0 Then
                                             schemeAmt = dtCrDetail.Rows(j)("rate1") * dtCrDetail.Rows(j)("quantity")
                                         Else
@@ -1321,7 +1320,7 @@ Partial Module pmsMdlGSTReports
                                             End If
                                         End If
                                         saleRate = schemeAmt / dtCrDetail.Rows(j)("quantity")
-                                    ElseIf dtCrDetail.Rows(j)("status") = "P" Then
+                                    ElseIf dtCrDetail.Rows(j)("status").ToString = "P" Then
                                         saleRate = dtCrDetail.Rows(j)("rate2") - dtCrDetail.Rows(j)("rate1")
                                     End If
                                     less3 = 0
@@ -1548,5 +1547,8 @@ Partial Module pmsMdlGSTReports
             dtMain.Rows(1)(8) = Format(totSgst, "#######0.00")
             dtMain.Rows(1)(9) = Format(totCess, "#######0.00")
         End If
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 End Module
