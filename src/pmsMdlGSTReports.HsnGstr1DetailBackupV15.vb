@@ -4,9 +4,8 @@ Partial Module pmsMdlGSTReports
     ''' them and the HSN SUMMARY row into dtMain.
     ''' </summary>
     Private Sub MR_GSTHSNREPORT_Backup30102019_Vr1_5(ByVal dtMain As DataTable, ByVal FromDate As Date, ByVal ToDate As Date, ByVal asCon As OleDb.OleDbConnection, Optional ByVal ExNilAll As Boolean = False, Optional ByVal ExNilHsn As Boolean = False, Optional ByVal ExAll As Boolean = False, Optional ByVal ExHsn As Boolean = False, Optional ByVal NilAll As Boolean = False, Optional ByVal NilHsn As Boolean = False, Optional ByVal NonGstAll As Boolean = False, Optional ByVal NonGstHsn As Boolean = False, Optional ByVal NonOpt As Boolean = False, Optional ByVal useCusParty As Boolean = True, Optional ByVal lcr As Boolean = False, Optional ByVal lcrall As Boolean = False, Optional ByVal pflag As Boolean = False)
-        ' Any failing statement is skipped. A failed query leaves its table empty or its string
-        ' unchanged, and the method carries on to the end.
-        On Error Resume Next
+        ' A failing step, such as a failed query, ends the method with its message.
+        On Error GoTo DataFailed
         Dim dtpercnt As New DataTable
         Dim dtprodtype As New DataTable
         Dim dtStatewise As New DataTable
@@ -500,9 +499,9 @@ Partial Module pmsMdlGSTReports
         dtsale = New DataTable
         dtsale = pmsFillTable(str, asCon)
         dtsale.TableName = "HSN DETAIL"
-        ' This must be the only "HSN DETAIL" table in gsthsn. Tables.Add throws on a duplicate
-        ' name, and that error is skipped here, leaving any earlier table in place for the copy
-        ' below.
+        ' A table of this name from an earlier run is replaced, since DataSet table names are
+        ' unique.
+        If gsthsn.Tables.Contains("HSN DETAIL") Then gsthsn.Tables.Remove("HSN DETAIL")
         gsthsn.Tables.Add(dtsale)
         ' pflag copies the results into dtMain, which needs at least two rows and four more
         ' columns than the summary table.
@@ -546,5 +545,8 @@ Partial Module pmsMdlGSTReports
                 Next
             End If
         End If
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 End Module
