@@ -6,9 +6,8 @@ Imports CrystalDecisions.Shared
 Partial Module pmsMdlGSTReports
     Private Sub MR_HSNGSTREPORT_Vr1_5(ByVal dtMain As DataTable, ByVal FromDate As Date, ByVal ToDate As Date, ByVal asCon As OleDbConnection, Optional ByVal ExNilAll As Boolean = False, Optional ByVal ExNilHsn As Boolean = False, Optional ByVal ExAll As Boolean = False, Optional ByVal ExHsn As Boolean = False, Optional ByVal NilAll As Boolean = False, Optional ByVal NilHsn As Boolean = False, Optional ByVal NonGstAll As Boolean = False, Optional ByVal NonGstHsn As Boolean = False, Optional ByVal NonOpt As Boolean = False, Optional ByVal useCusParty As Boolean = True, Optional ByVal lcr As Boolean = False, Optional ByVal lcrall As Boolean = False, Optional ByVal pflag As Boolean = False)
 
-        ' Any failing statement is skipped and the next one runs with whatever the variables hold
-        ' at that moment.
-        On Error Resume Next
+        ' A failing step, such as a failed query, ends the method with its message.
+        On Error GoTo DataFailed
         Dim dtRateDif As New DataTable  '24.11.2017
         Dim dtSts As New DataTable
         Dim dtState As New DataTable
@@ -777,8 +776,9 @@ Partial Module pmsMdlGSTReports
             Next
         Next
         rs2.TableName = "HSN DETAIL"
-        ' DataSet.Tables.Add throws when a table named "HSN DETAIL" already exists in gsthsn. The
-        ' error is then skipped, and the block below reads the table already there.
+        ' A table of this name from an earlier run is replaced, since DataSet table names are
+        ' unique.
+        If gsthsn.Tables.Contains("HSN DETAIL") Then gsthsn.Tables.Remove("HSN DETAIL")
         gsthsn.Tables.Add(rs2)
         ' dtMain is filled only when pflag is set. Otherwise the result exists only as the "HSN
         ' DETAIL" table in gsthsn.
@@ -846,7 +846,9 @@ Partial Module pmsMdlGSTReports
                 dtMain.Rows(1).Item(9) = Format(temp_cist, "#########0.00")
             End If
         End If
-
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
 End Module

@@ -874,26 +874,28 @@ Public Class Gstr1Tests
     End Sub
 
     <Fact>
-    Public Sub HsnDetailBackupVr1_5_SecondRunShowsTheSalesLeft_ATaxLedgerWithoutColumnsIsSaid()
-        NewDatabase()
-        pmsMdlGSTReports.gsthsn.Tables.Clear()
+    Public Sub HsnDetailVr1_5_SecondRunShowsTheSalesLeft_ATaxLedgerWithoutColumnsIsSaid()
         Dim backup = GetType(pmsMdlGSTReports).GetMethod("MR_GSTHSNREPORT_Backup30102019_Vr1_5", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
-        Dim cn As Object = Activator.CreateInstance(GetType(mdlCommon).Assembly.GetType("System.Data.OleDb.OleDbConnection"), mdlCommon.pmsConnectionString)
-        Dim shown As New List(Of String)
-        Using answers As New ReportsTests.DialogAnswers(shown)
-            ' Sales only, without the picker: on the seed (10 + 300 + 5 Widgets), after S1 is deleted,
-            ' and after the IGST plan also books a Cess ledger that has no [104_Cess] column on
-            ' Sale_TaxAc.
-            For Each change As String() In {New String() {}, New String() {"delete from sale where invno='S1'"},
-                                New String() {"insert into party(pcode,pname,accounttype) values(104,'Cess',20)", "insert into taxplan(taxname,applicablefor,account,percent,orderby) values('IGST18%',1,104,0,2)"}}
-                For Each q In change
-                    mdlCommon.pmsFillTable(q, mdlCommon.pmsConnectionString)
+        ' The earlier builder and the one the V1.5 HSN summary uses (new style), sales only.
+        For Each build As Action(Of DataGridView) In {Sub(dg) backup.Invoke(Nothing, New Object() {New DataTable, D1, D2, Activator.CreateInstance(GetType(mdlCommon).Assembly.GetType("System.Data.OleDb.OleDbConnection"), mdlCommon.pmsConnectionString), False, False, False, False, False, False, False, False, False, False, False, False, False}),
+                                                      Sub(dg) pmsMdlGSTReports.MR_HSNSUMMARYGST_MAIN_Vr1_5(dg, src:=1)}
+            NewDatabase()
+            pmsMdlGSTReports.gsthsn.Tables.Clear()
+            Dim shown As New List(Of String)
+            Using dg As New DataGridView, answers As New ReportsTests.DialogAnswers(shown)
+                ' On the seed (10 + 300 + 5 Widgets), after S1 is deleted, and after the IGST plan
+                ' also books a Cess ledger that has no [104_Cess] column on Sale_TaxAc.
+                For Each change As String() In {New String() {}, New String() {"delete from sale where invno='S1'"},
+                                                New String() {"insert into party(pcode,pname,accounttype) values(104,'Cess',20)", "insert into taxplan(taxname,applicablefor,account,percent,orderby) values('IGST18%',1,104,0,2)"}}
+                    For Each q In change
+                        mdlCommon.pmsFillTable(q, mdlCommon.pmsConnectionString)
+                    Next
+                    build(dg)
+                    If change.Length < 2 Then Assert.Equal(If(change.Length = 0, 315, 305), Val(pmsMdlGSTReports.gsthsn.Tables("HSN DETAIL").Rows(0)("Total Quantity").ToString))
+                    Assert.Equal(If(change.Length = 2, 1, 0), shown.Count)
                 Next
-                backup.Invoke(Nothing, New Object() {New DataTable, D1, D2, cn, False, False, False, False, False, False, False, False, False, False, False, False, False})
-                If change.Length < 2 Then Assert.Equal(If(change.Length = 0, "315.00", "305.00"), pmsMdlGSTReports.gsthsn.Tables("HSN DETAIL").Rows(0)("Total Quantity").ToString)
-                Assert.Equal(If(change.Length = 2, 1, 0), shown.Count)
-            Next
-        End Using
+            End Using
+        Next
     End Sub
 
     <Fact>
