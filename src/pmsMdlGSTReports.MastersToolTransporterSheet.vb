@@ -129,7 +129,8 @@ Partial Module pmsMdlGSTReports
     End Sub
 
     Private Sub ZENMEVEX_TRANSPORTERTOOL(ByVal dtMain As System.Data.DataTable, ByVal FromDate As Date, ByVal ToDate As Date, ByVal asCon As OleDb.OleDbConnection, ByVal bill_no As String, ByVal dtMn As System.Data.DataTable, Optional ByVal useCusParty As Boolean = True, Optional ByVal ExNilAll As Boolean = False, Optional ByVal ExNilHsn As Boolean = False, Optional ByVal ExAll As Boolean = False, Optional ByVal ExHsn As Boolean = False, Optional ByVal NilAll As Boolean = False, Optional ByVal NilHsn As Boolean = False, Optional ByVal NonGstAll As Boolean = False, Optional ByVal NonGstHsn As Boolean = False, Optional ByVal NonOpt As Boolean = False, Optional ByVal pflag As Boolean = False, Optional ByVal prjnm As String = "PMS")
-        On Error Resume Next
+        ' A failing step ends the sheet with its message.
+        On Error GoTo DataFailed
         '----------------------------------------
         Dim dtHsn As New DataTable '01.11.2019
         Dim dtAdvcn As New DataTable
@@ -453,7 +454,9 @@ Partial Module pmsMdlGSTReports
 
 
         End If
-
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
     Private Sub ZENMEVEX_TRANSPORTERTOOLCOLUMN1(ByVal dtAdv As DataTable)

@@ -1054,12 +1054,12 @@ Public Class Gstr2Tests
 
     <Fact>
     Public Sub MastersPreparationTool_ProductsAndSuppliersThatCannotBeRead_AreSaid()
-        ' A database without the unit master: the products and the suppliers fail to load as the
-        ' clients do, and each is said besides the written workbook.
+        ' A database without the unit master: the products, the suppliers and the transporters
+        ' fail to load as the clients do, and each is said besides the written workbook.
         NewDatabase()
         Query("drop table [unit]")
         WrittenFiles(Sub(f) mdlGSTR.MRV_EWAYBILLSYSTEM(f, 3))
-        Assert.Equal(4, Messages.Count)
+        Assert.Equal(5, Messages.Count)
     End Sub
 
     <Fact>
@@ -1068,10 +1068,11 @@ Public Class Gstr2Tests
         NewDatabase()
         WrittenFiles(Sub(f) mdlGSTR.MRV_EWAYBILLSYSTEM(f, 3))
         Assert.Equal(1, Messages.Count)
-        ' A database without the transport master: the clients fail to load, and that is said.
+        ' A database without the transport master: the clients and the transporters fail to load,
+        ' and each is said.
         Query("drop table TransportMaster")
         WrittenFiles(Sub(f) mdlGSTR.MRV_EWAYBILLSYSTEM(f, 3))
-        Assert.Equal(2, Messages.Count)
+        Assert.Equal(3, Messages.Count)
     End Sub
 
 End Class
