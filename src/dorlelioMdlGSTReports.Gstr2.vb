@@ -191,7 +191,12 @@ Partial Module dorlelioMdlGSTReports
     ''' ZENMEVEX_TRANSPORTERTOOL_MAIN) written to a copy of Masters_Preparation_Tool.xlsm.
     ''' </summary>
     Public Function MRV_MASTERPREPERATIONUTILITY_13052021(ByVal frm As Object, ByVal dg As DataGridView, ByVal lbl As Label, ByVal SDT As Date, ByVal EDT As Date, ByVal STTRANS As Integer, ByVal M_STTrans As String) As String
-        On Error Resume Next
+        ' A failing step, such as a sheet builder that passes on its failure (the products of a
+        ' company table without a row) or a workbook copy that cannot be opened, ends the tool with
+        ' its message before the workbook is filled: Excel and the connection are released, and the
+        ' result is Nothing.
+        On Error GoTo DataFailed
+        Dim lobjExcel As Object = Nothing
         Dim cn As New OleDbConnection
         dorlelioOpenConnection(cn)
         P_Dt1 = Format(SDT, "yyyy\/MM\/dd") : P_Dt2 = Format(EDT, "yyyy\/MM\/dd")
@@ -213,7 +218,7 @@ Partial Module dorlelioMdlGSTReports
 
         Dim lstrfile As String = MRV_PrepareToolWorkbook("Masters_Preparation_Tool.xlsm", "Masters_Preparation_Tool_", EDT)
         If lstrfile <> "" Then
-            Dim lobjExcel As Object = CreateObject("Excel.Application")
+            lobjExcel = CreateObject("Excel.Application")
             lobjExcel.Workbooks.Open(lstrfile)
             MR_CopyToeWayBill(dg, "Welcome", "", lobjExcel, False, 1, Nothing)
             MR_CopyToeWayBill(dg, "Products", "", lobjExcel, False, 2, dtProd)
@@ -221,6 +226,9 @@ Partial Module dorlelioMdlGSTReports
             MR_CopyToeWayBill(dg, "Suppliers", "", lobjExcel, False, 4, dtSupp)
             MR_CopyToeWayBill(dg, "Tranporter", "", lobjExcel, False, 5, dtTrans, "", "")
             MR_CopyToeWayBill(dg, "Master Codes", "", lobjExcel, True, 6, Nothing, "", lstrfile)
+            ' The workbook is written and Excel has quit: a release step below that fails on it is
+            ' skipped, as in MR_WriteEwayBillTool.
+            On Error Resume Next
             Marshal.ReleaseComObject(lobjExcel)
             lobjExcel = Nothing
         End If
@@ -231,6 +239,14 @@ Partial Module dorlelioMdlGSTReports
         lbl.Text = "E-WAY BILL SYSTEM > MASTER PREPARATION TOOL [" & Format(SDT, "dd/MM/yyyy") & " To " & Format(EDT, "dd/MM/yyyy") & "]"
         cn.Close()
         Return ""
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
+        If lobjExcel IsNot Nothing Then
+            lobjExcel.DisplayAlerts = False
+            lobjExcel.Quit()
+            dmReleaseObjects(lobjExcel)
+        End If
+        cn.Close()
     End Function
 #End Region
 

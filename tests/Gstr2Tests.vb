@@ -1060,6 +1060,11 @@ Public Class Gstr2Tests
         Query("drop table [unit]")
         WrittenFiles(Sub(f) mdlGSTR.MRV_EWAYBILLSYSTEM(f, 3))
         Assert.Equal(5, Messages.Count)
+        ' Without the company row the products cannot be read: that alone is said, and no
+        ' workbook is written.
+        Query("delete from company")
+        Assert.Empty(WrittenFiles(Sub(f) mdlGSTR.MRV_EWAYBILLSYSTEM(f, 3)))
+        Assert.Equal(1, Messages.Count)
     End Sub
 
     <Fact>
