@@ -108,7 +108,10 @@ Partial Module dorlelioMdlGSTReports
     ''' grid writer asCopyToExcel to OPERATION\GSTUPDATE\EInvoice_FormB_(Month)(Year).xls.
     ''' </summary>
     Public Function MRV_FormBEInvoiceSystem_20042021(ByVal frm As Object, ByVal dg As DataGridView, ByVal lbl As Label, ByVal SDT As Date, ByVal EDT As Date, ByVal STTRANS As Integer, ByVal M_STTrans As String) As String
-        On Error Resume Next
+        ' A failing step, such as a sheet builder that passes on its failure (the invoice lines of
+        ' a company table without a row), ends the form with its message before the sheet is
+        ' exported: the connection is closed, and the result is Nothing.
+        On Error GoTo DataFailed
         Dim cn As New OleDbConnection
         dorlelioOpenConnection(cn)
         P_Dt1 = Format(SDT, "yyyy\/MM\/dd") : P_Dt2 = Format(EDT, "yyyy\/MM\/dd")
@@ -139,6 +142,9 @@ Partial Module dorlelioMdlGSTReports
         lbl.Text = title
         cn.Close()
         Return ""
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
+        cn.Close()
     End Function
 
     ''' <summary>

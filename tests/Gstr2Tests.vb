@@ -996,6 +996,11 @@ Public Class Gstr2Tests
         Query("drop table TransportMaster")
         WrittenFiles(Sub(f) mdlGSTR.MRV_EInvoicingSystemFormB(f))
         Assert.Equal(3, Messages.Count)
+        ' Without the company row the invoice lines cannot be read: that alone is said, and no
+        ' workbook is written.
+        Query("delete from company")
+        Assert.Empty(WrittenFiles(Sub(f) mdlGSTR.MRV_EInvoicingSystemFormB(f)))
+        Assert.Equal(1, Messages.Count)
     End Sub
 
     <Fact>
