@@ -5,9 +5,9 @@ Partial Module pmsMdlGSTReports
     ''' totals and a copy of its note rows.
     ''' </summary>
     Private Sub MR_PrepairDataTablePRGSTR4(dtMain As DataTable, FromDate As Date, ToDate As Date, asCon As OleDb.OleDbConnection, Optional ByRef dtm As DataTable = Nothing, Optional ByVal flag As Boolean = False)
-        ' Any failing statement is skipped and the next one runs. A missing row or a null cell
-        ' therefore leaves cells unset instead of stopping the sub.
-        On Error Resume Next
+        ' A failing statement, such as a failed query, conversion or missing cell, ends the
+        ' preparation with its message; the rows written before it stay in dtMain.
+        On Error GoTo DataFailed
 
         Dim dt As New DataTable
         Dim dk As New DataTable
@@ -151,8 +151,10 @@ Partial Module pmsMdlGSTReports
             dtMain.Rows(chh).Item(3) = dt.Rows(dr2)("Retinvno")
 
             ' With flag False dates use the month-name form. For the template they use numeric
-            ' dd-MM-yyyy.
-            dtMain.Rows(chh).Item(4) = IIf(flag = False, Format(dt.Rows(dr2)("RetInvDate"), "dd-MMM-yyyy"), Format(dt.Rows(dr2)("RetInvDate"), "dd-MM-yyyy"))
+            ' dd-MM-yyyy. A line without a return invoice date leaves its cell blank.
+            If Not IsDBNull(dt.Rows(dr2)("RetInvDate")) Then
+                dtMain.Rows(chh).Item(4) = IIf(flag = False, Format(dt.Rows(dr2)("RetInvDate"), "dd-MMM-yyyy"), Format(dt.Rows(dr2)("RetInvDate"), "dd-MM-yyyy"))
+            End If
             dtMain.Rows(chh).Item(1) = dt.Rows(dr2)("Invno")
             dtMain.Rows(chh).Item(2) = IIf(flag = False, Format(dt.Rows(dr2)("InvDate"), "dd-MMM-yyyy"), Format(dt.Rows(dr2)("InvDate"), "dd-MM-yyyy"))
             dtMain.Rows(chh).Item(5) = UCase(dt.Rows(dr2)("doctype"))
@@ -177,7 +179,9 @@ Partial Module pmsMdlGSTReports
             prvdoctyp = UCase(dt.Rows(dr2)("doctype"))
             ab2 = dt.Rows(dr2)("InvNo")
             ' itc 0 gives Ineligible. itc 1 with producttype S gives Input services. Every other
-            ' case gives Inputs.
+            ' case gives Inputs. The sheet has no eligibility column (its 16 columns end with
+            ' Action at 15), so these writes to column 17 fail and are skipped.
+            On Error Resume Next
             If dt.Rows(dr2)("itc") = 0 Then
                 dtMain.Rows(chh).Item(17) = "Ineligible"
             Else
@@ -194,6 +198,7 @@ Partial Module pmsMdlGSTReports
                 End If
 
             End If
+            On Error GoTo DataFailed
 
             strSql = "select taxplan.* , party.* from  (taxplan left join party on party.pcode=taxplan.account) where taxname ='" & Replace(LTrim(RTrim(dt.Rows(dr2)("taxper").ToString)), "'", "''") & "' order by orderby"
             d2 = pmsFillTable(strSql, asCon)
@@ -206,8 +211,8 @@ Partial Module pmsMdlGSTReports
             ' For status F, B or E the base rate is rate1 spread over paid plus free quantity from
             ' a scheme written as "a+b". For scheme "10+2", rate1 60 and quantity 5: nqty is 12,
             ' dmg is 10*60/12*5 = 250, and basrate is 50. An empty scheme gives basrate = rate1.
-            If dt.Rows(dr2)("status") = "F" Or dt.Rows(dr2)("status") = "B" Or dt.Rows(dr2)("status") = "E" Then
-                sch = dt.Rows(dr2)("scheme")
+            If dt.Rows(dr2)("status").ToString = "F" Or dt.Rows(dr2)("status").ToString = "B" Or dt.Rows(dr2)("status").ToString = "E" Then
+                sch = dt.Rows(dr2)("scheme").ToString
                 If sch = "" Or InStr(sch, "+") = 0 Then
                     dmg = dt.Rows(dr2)("rate1") * dt.Rows(dr2)("quantity")
                 Else
@@ -218,7 +223,7 @@ Partial Module pmsMdlGSTReports
                     End If
                 End If
                 basrate = dmg / dt.Rows(dr2)("quantity")
-            ElseIf dt.Rows(dr2)("status") = "P" Then
+            ElseIf dt.Rows(dr2)("status").ToString = "P" Then
                 ' For status P the base rate is the difference rate2 - rate1.
                 basrate = dt.Rows(dr2)("rate2") - dt.Rows(dr2)("rate1")
             End If
@@ -432,6 +437,9 @@ aaa:
             Next
         End If
 
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
 

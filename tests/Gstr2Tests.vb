@@ -650,6 +650,24 @@ Public Class Gstr2Tests
     End Sub
 
     <Fact>
+    Public Sub Gstr2WindowReports_Cdnr_LineWithoutStatusOrReturnInvoiceSaysNothing_NoteLinesThatCannotBeReadAreSaid()
+        ' The seed's note D1 to the registered local supplier has no status or scheme, here also
+        ' no return invoice: listed, nothing said. Without the note line table the notes cannot
+        ' be read: said, where an empty section was shown.
+        NewDatabase()
+        Query("update Debit set GSTUPLOADED=0 where creditno='D1'")
+        Query("update DebitDETAIL set retinvno=null, retinvdate=null where creditno='D1'")
+        Dim cdnr As Action(Of JK_FrmCusparty) = Sub(p) p.DataGridView1.Rows.Cast(Of DataGridViewRow)().ToList().ForEach(Sub(r) r.Cells(0).Value = (r.Index = 2))
+        Using frm = RunJob(Sub(f) mdlGSTR.GSTR2_WindowReports(f), cdnr)
+            Assert.Contains(GridRows(frm), Function(r) r.StartsWith("27BBBBB1111B1Z5|D1|"))
+        End Using
+        Assert.Empty(Messages)
+        Query("drop table DebitDETAIL")
+        RunJob(Sub(f) mdlGSTR.GSTR2_WindowReports(f), cdnr).Dispose()
+        Assert.Single(Messages)
+    End Sub
+
+    <Fact>
     Public Sub Gstr2WindowReports_B2bur_ListsPurchaseOfProductWithoutGstCategory()
         NewDatabase()
         Query("insert into product(pno1,pno,pname,prodpack,unit,itc,producttype,SaleTax,PURCHASETAX) values(2,'P2','Gadget','8473',1,1,'G',18,18)")
