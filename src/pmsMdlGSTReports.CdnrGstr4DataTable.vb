@@ -414,16 +414,17 @@ aaa:
                 Next
 
                 ' Column 7 is reverse charge. Credit notes get No. Debit notes take it from the
-                ' purchase matching column 3 and the date in column 2. If no purchase matches, the
-                ' copied value stays. Rows 0 to 2 are left unchanged.
+                ' purchase matching the invoice number in column 3 and its date in column 4. If no
+                ' purchase matches, or the note has no invoice date, the copied value stays. Rows
+                ' 0 to 2 are left unchanged.
                 If dtm.Rows(ac).Item("A5") = "CREDIT NOTE" Then
                     If ac > 2 Then
                         dtm.Rows(ac).Item(7) = "No"
                         dtMain.Rows(ac).Item(7) = "No"
                     End If
                 ElseIf dtm.Rows(ac).Item("A5") = "DEBIT NOTE" Then
-                    If ac > 2 Then
-                        ab4 = "Select iif(reversechargebasis=0,'No','Yes') as rcv from purchase where invno='" & Replace(dtMain.Rows(ac).Item(3).ToString, "'", "''") & "' and invdate=#" & Format(CDate(dtMain.Rows(ac).Item(2)), "MM\/dd\/yyyy") & "#"
+                    If ac > 2 And Not IsDBNull(dtMain.Rows(ac).Item(4)) Then
+                        ab4 = "Select iif(reversechargebasis=0,'No','Yes') as rcv from purchase where invno='" & Replace(dtMain.Rows(ac).Item(3).ToString, "'", "''") & "' and invdate=#" & Format(CDate(dtMain.Rows(ac).Item(4)), "MM\/dd\/yyyy") & "#"
                         dt5pur = pmsFillTable(ab4, asCon)
                         If dt5pur.Rows.Count > 0 Then
                             dtm.Rows(ac).Item(7) = dt5pur.Rows(0).Item("rcv")

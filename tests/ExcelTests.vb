@@ -184,6 +184,21 @@ Public Class ExcelTests
         Assert.Equal({"D2"}, cdnr.Skip(3).Select(Function(r) r.Split("|"c)(1)))
     End Sub
 
+    <Fact>
+    Public Sub Gstr4OfflineUtility_CdnrDebitNote_TakesReverseChargeFromItsInvoice()
+        NewDatabase()
+        ' A debit note of 16 July to the registered local supplier against A-11 of 5 July, a
+        ' reverse-charge purchase here.
+        GstFormsTests.Sql("update party set partytype=0 where pcode=301",
+                          "update purchase set ReverseChargeBasis=1 where invno='A-11'",
+                          "insert into Debit(creditno,csno,creditdate,pcode,gross,amount,prodtax,GSTUPLOADED,PREGST) values('D2','2',#07/16/2017#,301,118,118,18,0,0)",
+                          "insert into DebitDETAIL(creditno,pno1,batchno,taxtype,quantity,quantityfree,rate1,mrp,discountper,amount,taxamount,retinvno,retinvdate,productpos) values('D2',1,'B','GST18%',1,0,100,150,0,100,18,'A-11',#07/05/2017#,1)")
+        Dim files = RunJob(Sub(f) mdlGSTR.GSTR4_GSTR4OfflineUtility(f))
+        Dim xls = files.Single(Function(f) Path.GetFileName(f).StartsWith("GSTR_4_Excel_Utility31Jul17") AndAlso f.EndsWith(".xls"))
+        ' Note number and Reverse Charge.
+        Assert.Equal({"D2|Yes"}, Sheet(xls, "5B(CDNR)").Skip(3).Select(Function(r) r.Split("|"c)(1) & "|" & r.Split("|"c)(7)))
+    End Sub
+
     ''' <summary>A first run with only the older v3.2 utility in the program folder.</summary>
     <Fact>
     Public Sub Gstr4OfflineUtility_FirstRunWithOnlyTheV32Utility_SaysItIsOlder()
