@@ -258,8 +258,11 @@ Partial Module pmsMdlGSTReports
                 End If
 
                 dtMain.Rows(srno1)(2) = dtp1.Rows(j)("Retinvno")
-                ' flag False writes dates as dd-MMM-yyyy and flag True as dd-MM-yyyy.
-                dtMain.Rows(srno1)(3) = IIf(Not flag, Format(dtp1.Rows(j)("RetInvDate"), "dd-MMM-yyyy"), Format(dtp1.Rows(j)("RetInvDate"), "dd-MM-yyyy"))
+                ' flag False writes dates as dd-MMM-yyyy and flag True as dd-MM-yyyy. A line without a
+                ' return invoice date leaves its cell blank.
+                If Not IsDBNull(dtp1.Rows(j)("RetInvDate")) Then
+                    dtMain.Rows(srno1)(3) = IIf(Not flag, Format(dtp1.Rows(j)("RetInvDate"), "dd-MMM-yyyy"), Format(dtp1.Rows(j)("RetInvDate"), "dd-MM-yyyy"))
+                End If
                 dtMain.Rows(srno1)(0) = dtp1.Rows(j)("Invno")
                 dtMain.Rows(srno1)(1) = IIf(Not flag, Format(dtp1.Rows(j)("InvDate"), "dd-MMM-yyyy"), Format(dtp1.Rows(j)("InvDate"), "dd-MM-yyyy"))
                 dtMain.Rows(srno1)(4) = UCase(dtp1.Rows(j)("doctype"))

@@ -634,11 +634,11 @@ Public Class Gstr2Tests
 
     <Fact>
     Public Sub Gstr2WindowReports_Cdnur_LineWithoutStatusSaysNothing_NoteLinesThatCannotBeReadAreSaid()
-        ' The note D2 has no status or scheme: listed, nothing said. Without the note line table
-        ' the notes cannot be read: said, where an empty section was shown.
+        ' The note D2 has no status or scheme, nor a return invoice: listed, nothing said. Without
+        ' the note line table the notes cannot be read: said, where an empty section was shown.
         NewDatabase()
         Query("insert into Debit(creditno,creditdate,pcode,gross,amount,prodtax,GSTUPLOADED) values('D2',#2024/04/14#,3,118,118,18,0)")
-        Query("insert into DebitDETAIL(creditno,pno1,batchno,taxtype,quantity,quantityfree,rate1,mrp,discountper,amount,taxamount,retinvno,retinvdate,productpos) values('D2',1,'B1','PGST18%',1,0,100,150,0,100,18,'1',#2024/04/05#,1)")
+        Query("insert into DebitDETAIL(creditno,pno1,batchno,taxtype,quantity,quantityfree,rate1,mrp,discountper,amount,taxamount,productpos) values('D2',1,'B1','PGST18%',1,0,100,150,0,100,18,1)")
         Dim cdnur As Action(Of JK_FrmCusparty) = Sub(p) p.DataGridView1.Rows.Cast(Of DataGridViewRow)().ToList().ForEach(Sub(r) r.Cells(0).Value = (r.Index = 3))
         Using frm = RunJob(Sub(f) mdlGSTR.GSTR2_WindowReports(f), cdnur)
             Assert.Contains(GridRows(frm), Function(r) r.StartsWith("D2|"))
