@@ -16,9 +16,9 @@ Partial Module pmsMdlGSTReports
     ''' picker and reports sales only.
     ''' </summary>
     Private Sub MR_PrepairDataTableWithqueryGSTR7(ByVal dtMain As DataTable, ByVal FromDate As Date, ByVal ToDate As Date, ByVal asCon As OleDbConnection, Optional ByVal ExNilAll As Boolean = False, Optional ByVal ExNilHsn As Boolean = False, Optional ByVal ExAll As Boolean = False, Optional ByVal ExHsn As Boolean = False, Optional ByVal NilAll As Boolean = False, Optional ByVal NilHsn As Boolean = False, Optional ByVal NonGstAll As Boolean = False, Optional ByVal NonGstHsn As Boolean = False, Optional ByVal NonOpt As Boolean = False, Optional ByVal useCusParty As Boolean = True, Optional ByVal lcr As Boolean = False, Optional ByVal lcrall As Boolean = False)
-        ' Every runtime error moves on to the next statement. A failing query or a missing column
-        ' therefore leaves the values it would have set as they were, and the report carries on.
-        On Error Resume Next
+        ' A failing step, such as a failed query or a null where a number is read, ends the
+        ' routine with its message.
+        On Error GoTo DataFailed
         Dim dtQty As New DataTable
         Dim dtExempted As New DataTable
         Dim dtNIL As New DataTable
@@ -739,7 +739,7 @@ Partial Module pmsMdlGSTReports
                         srate = CDbl(dtSaleRows.Rows(J).Item("rate"))
                         cgstrate = CDbl(dtSaleRows.Rows(J).Item("discountper"))
                         mrp = CDbl(dtSaleRows.Rows(J).Item("mrp"))
-                        Amtdis1 = CDbl(dtSaleRows.Rows(J).Item("disfornet2") + dtSaleRows.Rows(J).Item("discountrs2"))
+                        Amtdis1 = txcNum(dtSaleRows.Rows(J).Item("disfornet2")) + txcNum(dtSaleRows.Rows(J).Item("discountrs2"))
                         ' Components come back in orderby sequence, and that order is part of the
                         ' calculation. addtaxamt and cc2 carry the tax of earlier components into
                         ' later ones, so reordering plan rows changes the amounts. Both joins are
@@ -1069,7 +1069,7 @@ Partial Module pmsMdlGSTReports
                             ' 50 per unit, because the division by quantity cancels the multiply.
                             ' An empty scheme keeps rate1, and a sum of 0 gives rate 0. This
                             ' replaces the value from MR_GetSaleRate.
-                            If dtRetDetail.Rows(J).Item("status") = "F" Or dtRetDetail.Rows(J).Item("status") = "B" Or dtRetDetail.Rows(J).Item("status") = "E" Then
+                            If dtRetDetail.Rows(J).Item("status").ToString = "F" Or dtRetDetail.Rows(J).Item("status").ToString = "B" Or dtRetDetail.Rows(J).Item("status").ToString = "E" Then
                                 Dim sch As Object
                                 Dim is1 As Object
                                 Dim a1 As Object
@@ -1077,7 +1077,7 @@ Partial Module pmsMdlGSTReports
                                 Dim c1 As Object
                                 Dim schTot As Object
 
-                                sch = dtRetDetail.Rows(J).Item("scheme")
+                                sch = dtRetDetail.Rows(J).Item("scheme").ToString
                                 If sch = "" Then
                                     Amt_Ds = dtRetDetail.Rows(J).Item("rate1") * dtRetDetail.Rows(J).Item("quantity2")
                                 Else
@@ -1096,7 +1096,7 @@ Partial Module pmsMdlGSTReports
                             Else
                                 ' Status P uses rate2 - rate1 as the rate, for example 55 - 50 = 5
                                 ' per unit.
-                                If dtRetDetail.Rows(J).Item("status") = "P" Then
+                                If dtRetDetail.Rows(J).Item("status").ToString = "P" Then
                                     srate = dtRetDetail.Rows(J).Item("rate2") - dtRetDetail.Rows(J).Item("rate1")
                                 End If
                             End If
@@ -1447,7 +1447,7 @@ Partial Module pmsMdlGSTReports
                                         gst = Val(dtRetDetail.Rows(J).Item("orgrate"))
                                     End If
                                     srate = MR_GetSaleRate(gst, CDbl(dtRetDetail.Rows(J).Item("rate")), dtStr1)
-                                    If dtRetDetail.Rows(J).Item("status") = "F" Or dtRetDetail.Rows(J).Item("status") = "B" Or dtRetDetail.Rows(J).Item("status") = "E" Then
+                                    If dtRetDetail.Rows(J).Item("status").ToString = "F" Or dtRetDetail.Rows(J).Item("status").ToString = "B" Or dtRetDetail.Rows(J).Item("status").ToString = "E" Then
                                         Dim sch As Object
                                         Dim is1 As Object
                                         Dim a1 As Object
@@ -1455,7 +1455,7 @@ Partial Module pmsMdlGSTReports
                                         Dim c1 As Object
                                         Dim schTot As Object
 
-                                        sch = dtRetDetail.Rows(J).Item("scheme")
+                                        sch = dtRetDetail.Rows(J).Item("scheme").ToString
                                         If sch = "" Then
                                             Amt_Ds = dtRetDetail.Rows(J).Item("rate1") * dtRetDetail.Rows(J).Item("quantity")
                                         Else
@@ -1472,7 +1472,7 @@ Partial Module pmsMdlGSTReports
                                         End If
                                         srate = Amt_Ds / dtRetDetail.Rows(J).Item("quantity")
                                     Else
-                                        If dtRetDetail.Rows(J).Item("status") = "P" Then
+                                        If dtRetDetail.Rows(J).Item("status").ToString = "P" Then
                                             srate = dtRetDetail.Rows(J).Item("rate2") - dtRetDetail.Rows(J).Item("rate1")
                                         End If
                                     End If
@@ -1728,6 +1728,9 @@ Partial Module pmsMdlGSTReports
             dtMain.Rows(1).Item(8) = Format(cIGST, "#######0.00")
             dtMain.Rows(1).Item(9) = Format(cCESS, "#######0.00")
         End If
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 #End Region
 

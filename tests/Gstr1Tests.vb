@@ -810,15 +810,17 @@ Public Class Gstr1Tests
     End Sub
 
     <Fact>
-    Public Sub HsnSummaryWindowVr1_5_SaleLineWithARupeeDiscountAndNoDisForNet_IsTaxedOnTheDiscountedValue()
+    Public Sub HsnSummaryWindow_SaleLineWithARupeeDiscountAndNoDisForNet_IsTaxedOnTheDiscountedValue_Vr17AndVr15()
         ' S1 less a 1000 rupee discount, its DisForNet never set (Null): 8471 is 9000 + 300000 + 500
         ' taxable, with IGST 1620 + 54000.
         NewDatabase("update SALEDETAIL set discountrs=1000, DisForNet=Null where invno='S1'")
-        Using dg As New DataGridView, answers As New GstFormsTests.DialogAnswers()
-            pmsMdlGSTReports.MR_HSNSUMMARY_Vr1_5(dg, src:=1)
-            Dim row = DirectCast(dg.DataSource, DataTable).Rows(3)
-            Assert.Equal("8471;309500.00;55620.00", String.Join(";", row(0), row(5), row(6)))
-        End Using
+        For Each build As Action(Of DataGridView) In {Sub(dg) pmsMdlGSTReports.MR_HSNSUMMARY_Vr1_5(dg, src:=1), Sub(dg) pmsMdlGSTReports.MR_HSNSUMMARY(dg, src:=1)}
+            Using dg As New DataGridView, answers As New GstFormsTests.DialogAnswers()
+                build(dg)
+                Dim row = DirectCast(dg.DataSource, DataTable).Rows(3)
+                Assert.Equal("8471;309500.00;55620.00", String.Join(";", row(0), row(5), row(6)))
+            End Using
+        Next
     End Sub
 
     <Fact>
