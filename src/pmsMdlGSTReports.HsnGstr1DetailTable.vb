@@ -7,9 +7,8 @@ Partial Module pmsMdlGSTReports
     ''' whose HSN carries more than one rate, and returns.
     ''' </summary>
     Private Sub MR_HSNGSTREPORT(dtMain As DataTable, FromDate As Date, ToDate As Date, asCon As OleDbConnection, Optional ByVal ExNilAll As Boolean = False, Optional ByVal ExNilHsn As Boolean = False, Optional ByVal ExAll As Boolean = False, Optional ByVal ExHsn As Boolean = False, Optional ByVal NilAll As Boolean = False, Optional ByVal NilHsn As Boolean = False, Optional ByVal NonGstAll As Boolean = False, Optional ByVal NonGstHsn As Boolean = False, Optional ByVal NonOpt As Boolean = False, Optional useCusParty As Boolean = True, Optional ByVal lcr As Boolean = False, Optional ByVal lcrall As Boolean = False, Optional ByVal pflag As Boolean = False, Optional ByVal prjnm As String = "PMS", Optional ByVal hsnFromB2B As Boolean = False)
-        ' A failing statement is skipped and the next one runs. A failed query leaves its target
-        ' table empty or as it was, and later steps carry on with it.
-        On Error Resume Next
+        ' A failing step, such as a failed query, ends the method with its message.
+        On Error GoTo DataFailed
 
         Dim dtTemp As New DataTable
         Dim dtm As New DataTable
@@ -909,9 +908,9 @@ Partial Module pmsMdlGSTReports
             Next
         Next
         tblas2.TableName = "HSN DETAIL"
-        ' DataTableCollection.Add raises an error if gsthsn already holds a table named "HSN
-        ' DETAIL". On Error Resume Next skips it, and the read below then finds the table already
-        ' there.
+        ' A table of this name from an earlier run is replaced, since DataSet table names are
+        ' unique.
+        If gsthsn.Tables.Contains("HSN DETAIL") Then gsthsn.Tables.Remove("HSN DETAIL")
         gsthsn.Tables.Add(tblas2)
 
         ' Data row rp is copied to dtMain row rp + 3 and the totals to row 1, at the same column
@@ -975,7 +974,9 @@ Partial Module pmsMdlGSTReports
                 dtMain.Rows(1).Item(tblas2.Columns("Cess Amount").Ordinal) = Format(mshsn5, "#########0.00")
             End If
         End If
-
+        Exit Sub
+DataFailed:
+        MsgBox(Err.Description, MsgBoxStyle.Exclamation)
     End Sub
 
 End Module

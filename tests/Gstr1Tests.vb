@@ -876,11 +876,12 @@ Public Class Gstr1Tests
     End Sub
 
     <Fact>
-    Public Sub HsnDetailVr1_5_SecondRunShowsTheSalesLeft_ATaxLedgerWithoutColumnsIsSaid()
+    Public Sub HsnDetail_SecondRunShowsTheSalesLeft_ATaxLedgerWithoutColumnsIsSaid_Vr17AndVr15()
         Dim backup = GetType(pmsMdlGSTReports).GetMethod("MR_GSTHSNREPORT_Backup30102019_Vr1_5", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
-        ' The earlier builder and the one the V1.5 HSN summary uses (new style), sales only.
+        ' The earlier V1.5 builder and the ones the V1.5 and V1.7 HSN summaries use (new style),
+        ' sales only.
         For Each build As Action(Of DataGridView) In {Sub(dg) backup.Invoke(Nothing, New Object() {New DataTable, D1, D2, Activator.CreateInstance(GetType(mdlCommon).Assembly.GetType("System.Data.OleDb.OleDbConnection"), mdlCommon.pmsConnectionString), False, False, False, False, False, False, False, False, False, False, False, False, False}),
-                                                      Sub(dg) pmsMdlGSTReports.MR_HSNSUMMARYGST_MAIN_Vr1_5(dg, src:=1)}
+                                                      Sub(dg) pmsMdlGSTReports.MR_HSNSUMMARYGST_MAIN_Vr1_5(dg, src:=1), Sub(dg) pmsMdlGSTReports.MR_HSNSUMMARYGST_MAIN(dg, src:=1)}
             NewDatabase()
             pmsMdlGSTReports.gsthsn.Tables.Clear()
             Dim shown As New List(Of String)
