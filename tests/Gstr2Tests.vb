@@ -633,38 +633,28 @@ Public Class Gstr2Tests
     End Sub
 
     <Fact>
-    Public Sub Gstr2WindowReports_Cdnur_LineWithoutStatusSaysNothing_NoteLinesThatCannotBeReadAreSaid()
-        ' The note D2 has no status or scheme, nor a return invoice: listed, nothing said. Without
-        ' the note line table the notes cannot be read: said, where an empty section was shown.
-        NewDatabase()
-        Query("insert into Debit(creditno,creditdate,pcode,gross,amount,prodtax,GSTUPLOADED) values('D2',#2024/04/14#,3,118,118,18,0)")
-        Query("insert into DebitDETAIL(creditno,pno1,batchno,taxtype,quantity,quantityfree,rate1,mrp,discountper,amount,taxamount,productpos) values('D2',1,'B1','PGST18%',1,0,100,150,0,100,18,1)")
-        Dim cdnur As Action(Of JK_FrmCusparty) = Sub(p) p.DataGridView1.Rows.Cast(Of DataGridViewRow)().ToList().ForEach(Sub(r) r.Cells(0).Value = (r.Index = 3))
-        Using frm = RunJob(Sub(f) mdlGSTR.GSTR2_WindowReports(f), cdnur)
-            Assert.Contains(GridRows(frm), Function(r) r.StartsWith("D2|"))
-        End Using
-        Assert.Empty(Messages)
-        Query("drop table DebitDETAIL")
-        RunJob(Sub(f) mdlGSTR.GSTR2_WindowReports(f), cdnur).Dispose()
-        Assert.Single(Messages)
-    End Sub
-
-    <Fact>
-    Public Sub Gstr2WindowReports_Cdnr_LineWithoutStatusOrReturnInvoiceSaysNothing_NoteLinesThatCannotBeReadAreSaid()
-        ' The seed's note D1 to the registered local supplier has no status or scheme, here also
-        ' no return invoice: listed, nothing said. Without the note line table the notes cannot
-        ' be read: said, where an empty section was shown.
+    Public Sub Gstr2WindowReports_CdnrAndCdnur_LinesWithoutStatusOrReturnInvoiceSayNothing_NoteLinesThatCannotBeReadAreSaid()
+        ' The seed's note D1 to the registered local supplier and the note D2 to the unregistered
+        ' cash supplier have no status or scheme, nor a return invoice: each is listed in its
+        ' section (CDNR, row 2 of the list; CDNUR, row 3), nothing said. Without the note line
+        ' table the notes cannot be read: said, where an empty section was shown.
         NewDatabase()
         Query("update Debit set GSTUPLOADED=0 where creditno='D1'")
         Query("update DebitDETAIL set retinvno=null, retinvdate=null where creditno='D1'")
-        Dim cdnr As Action(Of JK_FrmCusparty) = Sub(p) p.DataGridView1.Rows.Cast(Of DataGridViewRow)().ToList().ForEach(Sub(r) r.Cells(0).Value = (r.Index = 2))
-        Using frm = RunJob(Sub(f) mdlGSTR.GSTR2_WindowReports(f), cdnr)
-            Assert.Contains(GridRows(frm), Function(r) r.StartsWith("27BBBBB1111B1Z5|D1|"))
-        End Using
-        Assert.Empty(Messages)
+        Query("insert into Debit(creditno,creditdate,pcode,gross,amount,prodtax,GSTUPLOADED) values('D2',#2024/04/14#,3,118,118,18,0)")
+        Query("insert into DebitDETAIL(creditno,pno1,batchno,taxtype,quantity,quantityfree,rate1,mrp,discountper,amount,taxamount,productpos) values('D2',1,'B1','PGST18%',1,0,100,150,0,100,18,1)")
+        Dim section = Function(k As Integer) CType(Sub(p As JK_FrmCusparty) p.DataGridView1.Rows.Cast(Of DataGridViewRow)().ToList().ForEach(Sub(r) r.Cells(0).Value = (r.Index = k)), Action(Of JK_FrmCusparty))
+        For Each c In {(2, "27BBBBB1111B1Z5|D1|"), (3, "D2|")}
+            Using frm = RunJob(Sub(f) mdlGSTR.GSTR2_WindowReports(f), section(c.Item1))
+                Assert.Contains(GridRows(frm), Function(r) r.StartsWith(c.Item2))
+            End Using
+            Assert.Empty(Messages)
+        Next
         Query("drop table DebitDETAIL")
-        RunJob(Sub(f) mdlGSTR.GSTR2_WindowReports(f), cdnr).Dispose()
-        Assert.Single(Messages)
+        For Each k In {2, 3}
+            RunJob(Sub(f) mdlGSTR.GSTR2_WindowReports(f), section(k)).Dispose()
+            Assert.Single(Messages)
+        Next
     End Sub
 
     <Fact>
