@@ -863,21 +863,7 @@ Public Class Gstr2Tests
     End Sub
 
     <Fact>
-    Public Sub ElectronicCashLedger_PenaltyBookedBeforeThePeriod_IsThePenaltyHeadBalance()
-        NewDatabase()
-        Query("update Company set yearfrom=#2024/03/01#")
-        Query("insert into parameter2(fieldname1,FieldValue1) values('GST_PENALTY_AC_LIABILITY',109)")
-        Query("insert into party(pcode,pname,accounttype) values(109,'GST Penalty',3)")
-        Query("insert into voucher(mno,mdate,voucherstate,narration,MOP) values('V4',#2024/03/20#,1,'Penalty booked','Bank')")
-        Query("insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate,paid) values('V4',109,'Cr',0,300,#2024/03/20#,0)")
-        Query("insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate,paid) values('V4',108,'Dr',300,0,#2024/03/20#,0)")
-        RunJob(Sub(f) mdlGSTR.GstR_ElectronicCashLedger(f)).Dispose()
-        Assert.Equal({"V3|-300"}, Query("select InvNo, double8 from temp4").Rows.Cast(Of DataRow)().Select(Function(r) r(0) & "|" & r(1)))
-        Assert.Empty(Messages)
-    End Sub
-
-    <Fact>
-    Public Sub ElectronicCashLedger_EntriesAdjustedAgainstUnpostedTransfers_AreLeftOutOfThePenaltyHeadBalance()
+    Public Sub ElectronicCashLedger_PenaltyBookedBeforeThePeriod_IsThePenaltyHeadBalance_WithoutEntriesAdjustedAgainstUnpostedTransfers()
         ' Before the period the penalty head has a voucher credit of 300 (V4), a receipt credit of
         ' 300 (M5) adjusted against transfer-out T5 and a payment debit of 200 (V5) adjusted against
         ' transfer-in T6; neither transfer is posted in accounts, so M5 and V5 are left out as well.
@@ -887,6 +873,7 @@ Public Class Gstr2Tests
         Query("insert into party(pcode,pname,accounttype) values(109,'GST Penalty',3)")
         Query("insert into voucher(mno,mdate,voucherstate,narration,MOP) values('V4',#2024/03/20#,1,'Penalty booked','Bank')")
         Query("insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate,paid) values('V4',109,'Cr',0,300,#2024/03/20#,0)")
+        Query("insert into voucherdetail(mno,pcode,acctype,dramount,Cramount,mdate,paid) values('V4',108,'Dr',300,0,#2024/03/20#,0)")
         Query("insert into money(mno,mdate) values('M5',#2024/03/21#)")
         Query("insert into moneydetail(mno,pcode,acctype,cramount,dramount,mdate,paid) values('M5',109,'Cr',300,0,#2024/03/21#,0)")
         Query("insert into transferout(invno,invdate,pcode,postinginaccount) values('T5',#2024/03/21#,5,false)")
