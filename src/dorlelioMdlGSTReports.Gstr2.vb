@@ -247,12 +247,7 @@ DataFailed:
         Return ""
 DataFailed:
         MsgBox(Err.Description, MsgBoxStyle.Exclamation)
-        If lobjExcel IsNot Nothing Then
-            lobjExcel.DisplayAlerts = False
-            lobjExcel.Quit()
-            dmReleaseObjects(lobjExcel)
-        End If
-        cn.Close()
+        dmEndGstRun(lobjExcel, cn)
     End Function
 #End Region
 

@@ -345,7 +345,7 @@ ErrHandler:
         xlApp = Nothing
     End Sub
 
-    Private Sub dmEndGstRun(ByVal xlApp As Object, ByVal conn As OleDb.OleDbConnection)
+    Friend Sub dmEndGstRun(ByVal xlApp As Object, ByVal conn As OleDb.OleDbConnection)
         MR_QuitExcel(xlApp)
         If conn IsNot Nothing Then conn.Close()
     End Sub
